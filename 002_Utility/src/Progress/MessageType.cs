@@ -1,0 +1,22 @@
+using System.Diagnostics.CodeAnalysis;
+
+namespace Utility.Progress
+{
+	/// <summary>
+	/// Kinds of message passed with MessageReportedEventHandler, from task lifecycle and timing
+	/// through to debug output.
+	/// </summary>
+	[SuppressMessage("StyleCop.CSharp.DocumentationRules", "SA1602:EnumerationItemsMustBeDocumented", Justification = "Reviewed. Suppression is OK here.")]
+	public enum MessageType
+	{
+		TaskStart,
+		TaskEnd,
+		TimeTaken,
+		Status,
+		Success,
+		Warning,
+		FatalError,
+		ProgressUpdate,
+		Debug
+	}
+}

@@ -1,0 +1,7 @@
+namespace ParticleTracking
+{
+    /// <summary>
+    /// Order of the Runge-Kutta integration step.
+    /// </summary>
+    public enum RungeKuttaOrder { RK1, RK2, RK4 };
+}

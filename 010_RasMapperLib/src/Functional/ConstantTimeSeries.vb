@@ -1,0 +1,11 @@
+Namespace Functional
+  Partial Public Class ConstantTimeSeries
+    Inherits FunctionalTimeSeries
+
+    Sub New(constVal As Double)
+      ' Forwards to the three-argument overload with empty variable and units.
+      Me.New(constVal, "", "")
+    End Sub
+
+  End Class
+End Namespace

@@ -1,0 +1,13 @@
+Imports System.Xml
+''' <summary>
+''' Contract for a data source: extent, XML persistence, and importing its features into a layer.
+''' </summary>
+Public Interface ISource
+    Function Name() As String
+    Function Description() As String
+    Function Extent() As Extent
+    Sub XMLLoad(sourceElement As XmlElement)
+    Function XMLSaveSource() As Boolean
+    Sub XMLSave(sourceElement As XmlElement)
+    Function ImportFeatures(layer As Layer, sourceID As Integer) As Integer
+End Interface

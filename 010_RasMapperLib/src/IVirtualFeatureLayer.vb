@@ -1,0 +1,3 @@
+Public Interface IVirtualFeatureLayer
+    ReadOnly Property SourceLayer As FeatureLayer
+End Interface

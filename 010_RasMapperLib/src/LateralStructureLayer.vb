@@ -1,0 +1,608 @@
+Option Strict On
+Option Explicit On
+
+Imports H5Assist
+Imports OxyPlot
+Imports ZeroFormatter
+Imports System.Linq
+Imports System.Windows.Forms
+Imports RasMapperLib.EditLayers
+Imports RasMapperLib.ExtensionMethods
+Imports RasMapperLib.Structures
+
+''' <summary>
+''' A layer containing representations of each lateral structure.
+''' </summary>
+Public Class LateralStructureLayer
+    Inherits PolylineFeatureLayer
+    Implements IGeometryLayer, IVirtualFeatureLayer, IProvideWidth, IHasProfileProperties
+
+    Public Const sLateral = "Lateral Structures"
+    Public Const HDFGroupName = "Geometry/Structures"
+
+    Private _structLayer As StructureLayer
+
+    Private _uniqueColumnGroups As List(Of DataColumnGroup)
+
+    Public Overrides Property SimpleFeatureTypeName As String = "Lateral Structure"
+    Public Overrides ReadOnly Property ForwardEditRequestsToParent As Boolean = True
+    Public Overrides ReadOnly Property CanMoveToAnotherLevel As Boolean = False
+    Public Overrides ReadOnly Property CanMoveWithinLevel As Boolean = False
+    Public Overrides ReadOnly Property CanRename As Boolean = False
+    Public Overrides ReadOnly Property CanRemove As Boolean = False
+    Public Overrides ReadOnly Property UsesParentSourceFilename As Boolean = True
+    Public Overrides ReadOnly Property RefreshOnNodeSelection As Boolean = True
+
+    Public Overrides ReadOnly Property FeatureRowFilter As Predicate(Of DataRow)
+        Get
+            Return Function(row As DataRow) As Boolean
+                       ' A null or empty type attribute counts as lateral. DBNull converts to
+                       ' an empty string, so rows with no type set also show in this layer.
+                       If String.IsNullOrEmpty(row(XMLTypeAttr).ToString()) Then
+                           Return True
+                       End If
+                       Return row(XMLTypeAttr).ToString() = "Lateral"
+                   End Function
+        End Get
+    End Property
+
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
+        Get
+            ' Nothing when the layer has no parent structure layer.
+            Return _structLayer?.Geometry
+        End Get
+    End Property
+
+    Public ReadOnly Property Layer As FeatureLayer Implements IVirtualFeatureLayer.Layer
+        Get
+            Return Me
+        End Get
+    End Property
+
+    Public ReadOnly Property SourceLayer As FeatureLayer Implements IVirtualFeatureLayer.SourceLayer
+        Get
+            Return _structLayer
+        End Get
+    End Property
+
+    Private ReadOnly Property HDF5LayerName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
+
+    Public ReadOnly Property CountAttributeName As String Implements IVirtualFeatureLayer.CountAttributeName
+        Get
+            Return "Lateral Structure Count"
+        End Get
+    End Property
+
+    Public Sub New(structLayer As StructureLayer)
+
+        MyBase.New(sLateral)
+
+        ' The parent has to be assigned before the plot option calls below, because those
+        ' overrides read it. Only the plot option, terrain profile and right-click paths
+        ' handle a missing parent; most other members call it without a check.
+        _structLayer = structLayer
+
+        ' add available plot options from the structures layer
+        AvailablePlotOptions = New PlotOptionCollection
+
+        Dim plotOptions = GetStaticPlotOptions()
+        If Not plotOptions Is Nothing Then
+            For Each plotOption In plotOptions
+                AvailablePlotOptions.Add(plotOption)
+            Next
+        End If
+
+        Dim defaultPlotOptions = GetDefaultPlotOptions()
+        For Each plotOption In defaultPlotOptions
+            SelectedPlotOptions.Add(plotOption)
+        Next
+
+    End Sub
+
+    Protected Overrides Sub LoadDefaultAttributeColumns()
+
+        MyBase.LoadDefaultAttributeColumns()
+
+        SetRenderOverride("Plot Width", New RenderPolylineAsPolygonModifier(Of LateralStructureLayer)(Me, {"Weir Width"}, True, Function() SharedData.LayerSymbology.StructuresWidth), RenderOverrideType.BeforeNormalRender)
+        ' Uses the same "Plot Breach" name as the plot option added in GetStaticPlotOptions
+        ' and GetDefaultPlotOptions.
+        SetRenderOverride("Plot Breach", New RenderBreachesOnStructure(Of LateralStructureLayer)(Me, Function() SharedData.LayerSymbology.Errors), RenderOverrideType.AfterNormalRender)
+
+    End Sub
+
+    Public Overrides Function GetStaticPlotOptions() As List(Of PlotOption)
+        Dim plotOptions As List(Of PlotOption)
+
+        If _structLayer Is Nothing Then
+            plotOptions = MyBase.GetStaticPlotOptions()
+        Else
+            plotOptions = _structLayer.GetStaticPlotOptions()
+        End If
+
+        ' The breach option is appended to whatever the parent or base supplies and starts
+        ' switched off.
+        plotOptions.Add(New PlotOption("Plot Breach", "", False))
+
+        Return plotOptions
+    End Function
+
+    Public Overrides Function GetDefaultPlotOptions() As List(Of PlotOption)
+        Dim plotOptions As List(Of PlotOption)
+
+        If _structLayer Is Nothing Then
+            plotOptions = MyBase.GetDefaultPlotOptions()
+        Else
+            plotOptions = _structLayer.GetDefaultPlotOptions()
+        End If
+
+        plotOptions.Add(New PlotOption("Plot Breach", "", False))
+
+        Return plotOptions
+    End Function
+
+    Protected Overrides Sub OnFeatureRightClicked(fid As Integer,
+                                                  hitPt As Geospatial.Core.PointM,
+                                                  cms As ContextMenuStrip)
+
+        ' Base items come first, then the parent's items, and then the plot entry is inserted
+        ' at the title position ahead of them.
+        MyBase.OnFeatureRightClicked(fid, hitPt, cms)
+
+        If _structLayer IsNot Nothing Then
+            _structLayer.StructureLayerBaseRightClick(Me, fid, hitPt, cms)
+        End If
+
+        ' Add plot option to the context menu
+        Dim cmsTitleIndex = GetCMSTitleIndex(fid, cms)
+        ' For example, this gives "  Plot Lateral Structure Data". The leading spaces indent
+        ' it under the menu title.
+        Dim cmsText = "  Plot " & SimpleFeatureTypeName.ToString & " Data"
+        cms.Items.Insert(cmsTitleIndex,
+                         New ToolStripMenuItem(cmsText, My.Resources.XS_StaElev_16,
+                                               Sub(ob, ev)
+                                                   PlotStructureProfile(fid, SimpleFeatureTypeName & " Profile", GetCMSTitle(fid))
+                                               End Sub))
+
+    End Sub
+
+    Public Overrides Sub PlotDefaultTerrainProfile(tr As TerrainLayer, fid As Integer, title As String, lineLabel As String)
+        If _structLayer Is Nothing Then
+            MyBase.PlotDefaultTerrainProfile(tr, fid, title, lineLabel)
+        Else
+            _structLayer.PlotDefaultTerrainProfile(tr, fid, title, lineLabel)
+        End If
+    End Sub
+
+    Public Sub PlotStructureProfile(fid As Integer, title As String, lineLabel As String, Optional result As RASResults = Nothing)
+
+        'Setup oxyPlottable computers
+        Dim upStreamComp = New Func(Of OxyPlottables)(Function() New OxyPlottables)
+        Dim dnStreamComp = New Func(Of OxyPlottables)(Function() New OxyPlottables)
+
+        Dim elevationMap As RASResultsMap = Nothing
+        ' Double.MaxValue is the starting point before any weir elevation is known.
+        Dim minWeirElev As Double = Double.MaxValue
+        ' With no result, elevationMap stays Nothing, and the list built from it below then
+        ' holds a single Nothing entry.
+        If Not result Is Nothing Then
+            ' An elevation map already present in the result is reused. Otherwise one is
+            ' created for this plot only.
+            elevationMap = result.FindAllMaps().FirstOrDefault(Function(resMap) resMap.MapType = RasMapperLib.Mapping.MapTypes.Elevation)
+            If elevationMap Is Nothing Then
+                elevationMap = New RASResultsMap(result, RasMapperLib.Mapping.MapTypes.Elevation)
+            End If
+        End If
+
+        Dim combineStructureComputers As Func(Of OxyPlottables) = Nothing
+
+        ' Needs a parent structure layer; there is no fallback here when it is missing.
+        _structLayer.GetOutletOxyComputers(fid,
+                                           StructureLayer.StructureType.Lateral,
+                                           upStreamComp, dnStreamComp,
+                                           {elevationMap}.ToList,
+                                           minWeirElev, combineStructureComputers)
+
+        'Get profiles
+        Dim profiles As New List(Of RasMapperLib.Oxy.LinePlotter.ProfileWithTerrainPayload)
+
+        ' Upstream and downstream plottables are merged into one computer that is shared by
+        ' the weir payload and the final plot.
+        Dim combineComputers = RasMapperLib.Oxy.LinePlotter.CombineComputers({upStreamComp, dnStreamComp})
+
+        _structLayer.AddUserDefinedWeirToPayloadList(fid,
+                                                     minWeirElev,
+                                                     combineStructureComputers,
+                                                     profiles, combineComputers,
+                                                     Nothing,
+                                                     Nothing)
+
+        RasMapperLib.Oxy.LinePlotter.PlotProfilesWithTerrain(Me, fid, profiles, GetCMSTitle(fid) & " Weir Profile", combineComputers)
+
+    End Sub
+
+    ''' <summary>
+    ''' Lateral structure rows belong to the parent structure layer, so this layer reads and
+    ''' writes nothing of its own.
+    ''' </summary>
+    Public Sub HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+
+    End Sub
+
+    Public Sub HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+
+    End Sub
+
+    'The GetUniqueColumnGroups generates a lot of overhead.  Both the StructureLayer and the LateralStructureLayer seem to need this overhead simultanouusly, so only generate it once.
+    Public Overrides Function GetUniqueColumnGroups() As List(Of DataColumnGroup)
+
+        Return _structLayer.GetUniqueColumnGroups()
+
+    End Function
+
+    ''' <summary>
+    ''' Built once and cached. Later calls return the same list even if the parent's column
+    ''' groups change.
+    ''' </summary>
+    Public Overrides Function GetUniqueColumnGroupCopies() As List(Of DataColumnGroup)
+        If _uniqueColumnGroups Is Nothing Then
+
+            Dim uniqueColumnGroups = _structLayer.GetUniqueColumnGroupCopies()
+
+            _uniqueColumnGroups = New List(Of DataColumnGroup)
+            For Each dcg In uniqueColumnGroups
+                ' Matching is by exact display name, so a group renamed in the parent becomes
+                ' hidden here. Only these five groups are shown.
+                If dcg.DisplayName = "River, Reach, River Station" _
+                    OrElse dcg.DisplayName = "Geospatial Relevant" _
+                    OrElse dcg.DisplayName = "Downstream Information" _
+                    OrElse dcg.DisplayName = "LS Weir Information" _
+                    OrElse dcg.DisplayName = "Mode" Then
+
+                    dcg.IsVisible = True
+                Else
+                    dcg.IsVisible = False
+                End If
+                _uniqueColumnGroups.Add(dcg)
+            Next
+        End If
+        Return _uniqueColumnGroups
+    End Function
+
+    Public Overrides Function GetFeatureDisplayLabel(fid As Integer) As String
+        Return _structLayer.GetFeatureDisplayLabel(fid)
+    End Function
+
+    Protected Overrides Function GetBalloonText(fid As Integer) As String
+        Return GetCMSTitle(fid)
+    End Function
+
+    Public Overrides Function GetFeatureEditor() As FeatureEditor
+        Return _structLayer.GetDerivedFeatureEditor(Me)
+    End Function
+
+    Public Overrides Sub OnStartEditSession()
+        MyBase.OnStartEditSession()
+        ' Each edit session adds one to the parent's counter and AfterStoppedEditing removes
+        ' it. The two calls must stay paired or the parent's count drifts.
+        _structLayer.IsEditingDataSemaphore += 1
+    End Sub
+
+    Public Overrides Sub AfterStoppedEditing()
+        MyBase.AfterStoppedEditing()
+        _structLayer.IsEditingDataSemaphore -= 1
+        ' The selection is cleared once editing ends.
+        SelectedFeatures.ClearSelection()
+    End Sub
+
+#Region "IProvideWidth Implementation"
+    Public Function GetWidth(fid As Integer) As Single Implements IProvideWidth.GetWidth
+        ' The parent must implement IProvideWidth. Otherwise the CType throws an
+        ' InvalidCastException. The same applies to the profile members below.
+        Return CType(_structLayer, IProvideWidth).GetWidth(fid)
+    End Function
+#End Region
+
+#Region "IHasProfileProperties Implementation"
+
+    Function GetProfile(xsid As Integer) As Profile Implements IHasProfileProperties.GetProfile
+        Return CType(_structLayer, IHasProfileProperties).GetProfile(xsid)
+    End Function
+
+    Sub SetProfile(xsid As Integer, pf As Profile) Implements IHasProfileProperties.SetProfile
+        CType(_structLayer, IHasProfileProperties).SetProfile(xsid, pf)
+    End Sub
+
+    Function GetProfileProperties(xsid As Integer) As IProfileInfo Implements IHasProfileProperties.GetProfileProperties
+        Return CType(_structLayer, IHasProfileProperties).GetProfileProperties(xsid)
+    End Function
+
+    Sub SetProfileProperties(xsid As Integer, pfInfo As IProfileInfo) Implements IHasProfileProperties.SetProfileProperties
+        CType(_structLayer, IHasProfileProperties).SetProfileProperties(xsid, pfInfo)
+    End Sub
+#End Region
+
+#Region "IVirtualFeatureLayer Children"
+
+    Public Overrides Function GetFeatureName(fid As Integer) As String
+        Return _structLayer.GetFeatureName(fid)
+    End Function
+
+    Public Overrides Sub SetFeatureName(fid As Integer, newName As String)
+        _structLayer.SetFeatureName(fid, newName)
+    End Sub
+
+#End Region
+
+End Class
+
+Public Class PumpGroupLayer
+    Inherits DependentPolygonFeatureLayer
+    Implements IGeometryLayer, IGroupLayer
+
+    Class Cols
+        Public Const PumpStationID As String = "Pump Station ID"
+        Public Const PumpGroupName As String = "Name"
+        Public Const BiasOn As String = "Bias On"
+        Public Const StartupTime As String = "Startup Time"
+        Public Const ShutdownTime As String = "Shutdown Time"
+        Public Const Width As String = "Width"
+        Public Const EfficiencyCurves As String = "Efficiency Curves"
+    End Class
+
+    Public Const HDFGroupName = "Geometry/Pump Stations/Pump Groups"
+
+    Public Const sPumpGroups As String = "Pump Groups"
+
+    Public Overrides Property SimpleFeatureTypeName As String = "Group"
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
+    Public Overrides ReadOnly Property ForwardEditRequestsToParent As Boolean = True
+
+    Public Overrides ReadOnly Property DefaultLayerName As String
+        Get
+            Return sPumpGroups
+        End Get
+    End Property
+
+    Private ReadOnly Property HDF5LayerName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
+
+    Public Sub New(geometry As RASGeometry)
+        ' geometry must not be Nothing; its source file name becomes this layer's file.
+        MyBase.New(PumpGroupLayer.sPumpGroups, geometry.SourceFilename)
+        ' Sets the backing field of the read-only auto property.
+        _Geometry = geometry
+    End Sub
+
+    Protected Overrides Sub LoadDefaultAttributeColumns()
+
+        MyBase.LoadDefaultAttributeColumns()
+
+        ' All managed columns are grayed out in the table. Only the efficiency curves column
+        ' is left free for editing.
+        Dim state As DataColumnViewState = DataColumnViewState.GrayedOut
+
+        AddManagedAttributeColumn(Cols.PumpStationID, Cols.PumpStationID, GetType(Integer), Nothing, state, False)
+        AddManagedAttributeColumn(Cols.PumpGroupName, Cols.PumpGroupName, GetType(String), Nothing, state, False)
+        AddManagedAttributeColumn(Cols.BiasOn, Cols.BiasOn, GetType(Boolean), Nothing, state, False)
+        AddManagedAttributeColumn(Cols.StartupTime, "Start Up Time", GetType(Single), Nothing, state, False)
+        AddManagedAttributeColumn(Cols.ShutdownTime, "Shut Down Time", GetType(Single), Nothing, state, False)
+        AddManagedAttributeColumn(Cols.Width, Cols.Width, GetType(Single), Nothing, state, False)
+        ' Efficiency curves are a plain attribute column, not a managed one, so the managed
+        ' column read above does not load them. They are loaded from their own dataset.
+        AddAttributeColumn(Cols.EfficiencyCurves, GetType(Point2DCollection), Nothing, DataColumnViewState.FreeRange)
+    End Sub
+
+    Protected Sub HDFLoadFeatureTable(hr As H5Reader)
+
+        If hr.ExistsAsGroup(PumpGroupLayer.HDFGroupName) Then
+            Dim AttrPath As String = PumpGroupLayer.HDFGroupName & "/Attributes"
+            If hr.ExistsAsDataset(AttrPath) Then
+                Dim dims = hr.GetDatasetDimensions(AttrPath)
+                ' Pads the layer with null polygons until it has one feature per attribute
+                ' row. For example, 5 rows and 2 existing features adds 3. If the layer
+                ' already has as many features as rows or more, nothing is added and nothing
+                ' is removed.
+                For s = 0 To CInt(dims(0)) - 1 - FeatureCount()
+                    AddFeature(Polygon.NullPolygon())
+                Next
+                ReadManagedColumns(hr, AttrPath)
+
+                ' Curve i is assigned to feature i, so the order of the curve list must match
+                ' the order of the attribute rows read above.
+                Dim effCurves = HDF5Storage.ReadPointCollection(hr, "Geometry/Pump Stations/Pump Groups/Efficiency Curves")
+                For i = 0 To effCurves.Count - 1
+                    SetEfficiencyCurves(i, New Point2DCollection(effCurves(i)))
+                Next
+            End If
+        End If
+
+    End Sub
+
+    Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+        HDFLoadFeatureTable(hr)
+    End Sub
+
+    Protected Sub HDFSaveFeatureTable(hw As H5Writer)
+
+        ' With no groups, the whole HDF group is deleted so that earlier pump group data does
+        ' not stay in the file.
+        If FeatureCount() = 0 Then
+            hw.Delete(PumpGroupLayer.HDFGroupName)
+            Exit Sub
+        End If
+
+        ' The group has to exist before the Attributes dataset is written beneath it.
+        hw.CreateGroup(PumpGroupLayer.HDFGroupName)
+
+        WriteManagedColumns(hw, "Geometry/Pump Stations/Pump Groups/Attributes")
+    End Sub
+
+    Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+        HDFSaveFeatureTable(hw)
+    End Sub
+
+    Protected Overrides Sub OnFeatureChanged(args As FeatureChangedEventArgs)
+        MyBase.OnFeatureChanged(args)
+
+        ' Pumps refer to their group by index, so every old-to-new index pair from this change
+        ' is passed to the pump layer to keep those references pointing at the same group.
+        Dim fidCountMap = args.GetOldNewIndexMap(FeatureCount())
+
+        For Each pair In fidCountMap
+            Geometry.Pumps.UpdateAssociations(pair.Item1, pair.Item2)
+        Next
+    End Sub
+
+#Region "Grouped Layer Members"
+
+    Protected Overrides Function GetColumnDependecies() As List(Of String)
+        ' "Width" is the same key as Cols.Width. Changes to it trigger a polygon recompute.
+        Return New List(Of String)({"Width"})
+    End Function
+
+    Protected Overrides Function GetLayerDependencies() As List(Of FeatureLayer)
+        Return New List(Of FeatureLayer)(New FeatureLayer() {Geometry.Pumps})
+    End Function
+
+    Protected Overrides Function RecomputePolygon(fid As Integer) As Polygon
+        Return RecomputeGroupPolygon(Me, Geometry.Pumps, fid)
+    End Function
+
+    Protected Overrides Function GetFIDsFromDependentFeatureChanged(flyr As FeatureLayer, e As FeatureChangedEventArgs) As List(Of Integer)
+        ' Only the pump layer may report to this group layer. Any other layer is a wiring
+        ' error.
+        If TypeOf flyr IsNot PumpLayer Then
+            Throw New ArgumentException("The wrong grouped layer is reporting to this group, expected a PumpLayer, but got a " & flyr.GetType.ToString)
+        End If
+
+        Dim dependentLayer = CType(flyr, PumpLayer)
+        Dim changedGroupIDs As New List(Of Integer)
+        For Each fid In e.FeatureIndicesChanged
+            Dim groupid As Integer = dependentLayer.GetPumpGroupID(fid)
+            ' Ids outside the current feature range, such as -1 for a pump with no group, are
+            ' dropped rather than passed on as features to recompute.
+            If groupid >= 0 AndAlso groupid < FeatureCount() Then
+                changedGroupIDs.Add(groupid)
+            End If
+        Next
+        Return changedGroupIDs
+    End Function
+
+    Public Overrides Function GetFeatureName(fid As Integer) As String
+        Return GetGroupName(fid)
+    End Function
+
+    Public Overrides Sub SetFeatureName(fid As Integer, newName As String)
+        SetGroupName(fid, newName)
+    End Sub
+
+#End Region
+
+#Region "IGroupLayer"
+
+    ''' <summary>
+    ''' Adds a new group of xsNumbers to the associated StructureLayerBase.
+    ''' </summary>
+    ''' <param name="parentStructureIndex">The index of the parent structure</param>
+    ''' <param name="groupName">The name of the group</param>
+    ''' <returns>the index of the new group layer (usually the last one in the list)</returns>
+    Public Function AddNewGroup(parentStructureIndex As Integer, Optional groupName As String = "") As Integer Implements IGroupLayer.AddNewGroup
+        Return IGroupLayerExtensions.AddNewGroup(Of PumpGroupLayer)(Me, parentStructureIndex, groupName)
+    End Function
+
+    ''' <summary>
+    ''' Sets the structure index that this hydraulic structure is associated with.
+    ''' </summary>
+    ''' <param name="fid">The index of this hydraulic structure's feature in a StructureBaseLayer</param>
+    ''' <param name="parentStructureIndex">The index of the parent structure in it's StructureBaseLayer list that this hydraulic structure is associated with.</param>
+    Public Sub SetAssociatedStructure(fid As Integer, parentStructureIndex As Integer) Implements IGroupLayer.SetAssociatedStructure
+        Me.SetActualStructureIndex(fid, parentStructureIndex)
+    End Sub
+
+    Public Sub UpdateAssociations(fromStructureFID As Integer, toStructureFID As Integer) Implements IGroupLayer.UpdateAssociations
+        ' -1 stands for no structure. Returning here stops every unassigned group from being
+        ' moved to the new index.
+        If fromStructureFID = -1 Then Return
+        For fid = 0 To FeatureCount() - 1
+            If TryGetStructureIndex(fid) = fromStructureFID Then
+                Me.SetActualStructureIndex(fid, toStructureFID)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Safe to call, returns -1 if no structure is associated. 
+    ''' </summary>
+    ''' <param name="fid"></param>
+    ''' <returns></returns>
+    Public Function TryGetStructureIndex(fid As Integer) As Integer Implements IGroupLayer.TryGetStructureIndex
+        Return FeatureTable().GetInteger(fid, PumpGroupLayer.Cols.PumpStationID, -1) '-1 is the null value for integer columns because actual in practice this will throw an error because no hydraulic structure assigned yet
+    End Function
+
+    Private Sub SetActualStructureIndex(fid As Integer, idx As Integer) Implements IGroupLayer.SetActualStructureIndex
+        FeatureRow(fid)(PumpGroupLayer.Cols.PumpStationID) = idx
+    End Sub
+
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements IGroupLayer.GetAssociatedStructureLayer
+        Return Geometry.PumpStations
+    End Function
+
+#End Region
+
+#Region "Getters and Setters"
+
+    Public Function GetGroupName(fid As Integer) As String
+        ' An empty string when the group has no name.
+        Return FeatureTable().GetString(fid, PumpGroupLayer.Cols.PumpGroupName, "")
+    End Function
+
+    Public Sub SetGroupName(fID As Integer, sta As String)
+        FeatureRow(fID)(PumpGroupLayer.Cols.PumpGroupName) = sta
+    End Sub
+
+    Public Function GetWidth(fID As Integer) As Single Implements IGroupLayer.GetWidth
+        ' NaN when no width is stored.
+        Return FeatureTable().GetSingle(fID, Cols.Width, Single.NaN)
+    End Function
+
+    Public Sub SetWidth(fID As Integer, width As Single) Implements IGroupLayer.SetWidth
+        FeatureRow(fID)(Cols.Width) = width
+    End Sub
+
+    Public Function GetPumpStationID(fid As Integer) As Integer
+        ' An empty cell reads as 0 here, not -1 as in TryGetStructureIndex, so this getter
+        ' cannot tell an unassigned group from one on station 0.
+        Return FeatureTable().GetInteger(fid, Cols.PumpStationID, 0)
+    End Function
+
+    Public Sub SetPumpStationID(fid As Integer, id As Integer)
+        FeatureRow(fid)(Cols.PumpStationID) = id
+    End Sub
+
+    Public Function GetEfficiencyCurves(fid As Integer) As Point2DCollection
+
+        Dim value As Object = FeatureRow(fid)(Cols.EfficiencyCurves)
+
+        ' Both Nothing and DBNull mean no curve. A value of any other type also comes back as
+        ' Nothing through TryCast.
+        If value Is Nothing OrElse IsDBNull(value) Then
+            Return Nothing
+        Else
+            Return TryCast(value, Point2DCollection)
+        End If
+    End Function
+
+    Public Sub SetEfficiencyCurves(fid As Integer, curve As Point2DCollection)
+        FeatureRow(fid)(Cols.EfficiencyCurves) = curve
+    End Sub
+
+#End Region
+
+End Class

@@ -1,0 +1,24 @@
+Imports RasMapperLib.Utility
+Imports HDF = HDFPInvokeDotNet
+
+Namespace Render
+
+  ''' <summary>
+  ''' Depth times velocity. All computation is in DepthAndVelocityRenderer, selected by
+  ''' DepthTimesVelocity.
+  ''' </summary>
+  Public Class DVRenderer
+    Inherits DepthAndVelocityRenderer
+
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocity As Single(), Optional ByVal cache As HDF.CacheCollection = Nothing)
+      Dim dr As New DVRenderer(res, cache)
+      dr.Compute(profile, mps, terrain, outDepthTimesVelocity)
+    End Sub
+
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+      MyBase.New(res, cache, DepthVelocityMethod.DepthTimesVelocity)
+    End Sub
+
+  End Class
+
+End Namespace
