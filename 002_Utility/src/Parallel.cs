@@ -32,7 +32,7 @@ namespace Utility
         public static void SmartFor(int count, Action<int, int> StartToEndSubLoop, int loopSize = DefaultLoopSize)
         {
             //count/loopSize == outer loop count; If the remainder is not zero, exec on the remainder as well
-            int numLoops = (int)Math.Ceiling((double)count / (double)loopSize);
+            int numLoops = (int)System.Math.Ceiling((double)count / (double)loopSize);
             // Ranges are inclusive. A count of 10000 with loopSize 4000 gives 3 chunks: 0–3999,
             // 4000–7999 and 8000–9999, the last clamped to last. A count of 0 gives no chunks and
             // no calls.

@@ -232,8 +232,8 @@ namespace Utility
             _countValid--;
 
             //Min,max
-            this._min = Math.Min(_min, value);
-            this._max = Math.Max(_max, value);
+            this._min = System.Math.Min(_min, value);
+            this._max = System.Math.Max(_max, value);
 
             //Sums
             double d_value = value;
@@ -259,8 +259,8 @@ namespace Utility
             _countValid--;
 
             //Min,max
-            this._min = Math.Min(_min, value);
-            this._max = Math.Max(_max, value);
+            this._min = System.Math.Min(_min, value);
+            this._max = System.Math.Max(_max, value);
 
             //Sums
             double d_value = value;
@@ -285,8 +285,8 @@ namespace Utility
             //okay, valid/real data
             this._countValid++;
             //Min,max
-            this._min = Math.Min(_min, value);
-            this._max = Math.Max(_max, value);
+            this._min = System.Math.Min(_min, value);
+            this._max = System.Math.Max(_max, value);
 
             //Sums
             double d_value = value;
@@ -307,8 +307,8 @@ namespace Utility
             //okay, valid/real data
             this._countValid++;
             //Min,max
-            this._min = Math.Min(_min, value);
-            this._max = Math.Max(_max, value);
+            this._min = System.Math.Min(_min, value);
+            this._max = System.Math.Max(_max, value);
 
             //Sums
             double d_value = value;
@@ -332,8 +332,8 @@ namespace Utility
                 //okay, valid/real data
                 this._countValid++;
                 //Min,max
-                this._min = Math.Min(_min, values[i]);
-                this._max = Math.Max(_max, values[i]);
+                this._min = System.Math.Min(_min, values[i]);
+                this._max = System.Math.Max(_max, values[i]);
 
                 //Sums
                 double d_value = values[i];
@@ -357,8 +357,8 @@ namespace Utility
                 //okay, valid/real data
                 this._countValid++;
                 //Min,max
-                this._min = Math.Min(_min, values[i]);
-                this._max = Math.Max(_max, values[i]);
+                this._min = System.Math.Min(_min, values[i]);
+                this._max = System.Math.Max(_max, values[i]);
 
                 //Sums
                 double d_value = values[i];
@@ -401,7 +401,7 @@ namespace Utility
                 // give mean 2, variance 14/3 − 4 ≈ 0.667 and SD ≈ 0.816.
                 _mean = _sum / _countValid;
                 double var = _sqSum / _countValid - _mean * _mean;
-                _stdDev = Math.Sqrt(var);
+                _stdDev = System.Math.Sqrt(var);
                 // Three valid values out of four give 0.25. The ratio is taken in float precision.
                 this._fractionNoData = 1 - (float)_countValid / (float)_countTotal;
             }            
@@ -501,10 +501,10 @@ namespace Utility
                     total_SqSum += stats._sqSum;
 
                 if (stats._min != stats.NoData)
-                    min = Math.Min(min, stats._min);
+                    min = System.Math.Min(min, stats._min);
 
                 if (stats._max != stats.NoData)
-                    max = Math.Max(max, stats._max);
+                    max = System.Math.Max(max, stats._max);
 
                 // Counts, sums and squared sums add across parts, so the combined mean and SD
                 // equal those of the pooled data.
@@ -529,7 +529,7 @@ namespace Utility
             // If every cell was NoData, 0/0 makes mean and std NaN, while min and max keep their
             // starting sentinels.
             mean = total_sum / total_ValidCount;
-            std = Math.Sqrt(total_SqSum / total_ValidCount - mean * mean);
+            std = System.Math.Sqrt(total_SqSum / total_ValidCount - mean * mean);
 
             return new Stats(min, max, mean, std, (float)fracNoData, total_ValidCount, total_Count, total_sum, total_SqSum, noData);
         }

@@ -61,7 +61,7 @@ namespace Utility
 			{
 				// Only gigabytes keep two decimals; 1610612736 bytes gives 1.5 GB, while the
 				// smaller units truncate, so 1536 bytes gives 1 KB.
-				result = Math.Round(sizeInBytes / 1073741824.0, 2).ToString() + " GB";
+				result = System.Math.Round(sizeInBytes / 1073741824.0, 2).ToString() + " GB";
 			}
 			// Sizes of 1 TB and over return an empty string.
 			return result;

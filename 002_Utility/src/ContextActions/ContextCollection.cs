@@ -8,7 +8,7 @@ namespace Utility.ContextActions
     /// <summary>
     /// Group of context entries that also acts as a list; FlattenHierarchy is only stored here.
     /// </summary>
-    public class ContextCollection : ContextBase, IContextCollection 
+    public class ContextCollection : ContextBase, IContextCollection, IList<IContextBase>
     {
         public bool FlattenHierarchy { get; set; }
         public List<IContextBase> ContextElements { get; private set; }

@@ -246,7 +246,7 @@ namespace Utility.DGML
 		[XmlAttribute]
 		public string Label;
 
-		public Link(string source, string target, string label)
+		public Link(string source, string target, string label = "")
 		{
 			Source = source;
 			Target = target;

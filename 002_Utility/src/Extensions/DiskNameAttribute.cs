@@ -80,7 +80,7 @@ namespace Utility.Extensions {
 			foreach (var e in EnumHelpers.Enumerate<T>()) {
 				var attr = e.GetAttribute<DiskNameAttribute>();
 				if (attr != null) {
-					maxStringLength = Math.Max(attr.DiskName.Length, maxStringLength);
+					maxStringLength = System.Math.Max(attr.DiskName.Length, maxStringLength);
 				}
 			}
 		}

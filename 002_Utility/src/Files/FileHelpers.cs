@@ -89,7 +89,7 @@ namespace Utility.Files {
 					if (fs != null) {
 						fs.Dispose();
 					}
-					Thread.Sleep(Math.Max(0, sleepBetweenTries));
+					Thread.Sleep(System.Math.Max(0, sleepBetweenTries));
 				}
 			}
 
@@ -144,7 +144,7 @@ namespace Utility.Files {
 			if (timeoutMS <= 0) {
 				timeoutMS = 1;
 			}
-			int num = (int)Math.Ceiling(timeoutMS / 50.0);
+			int num = (int)System.Math.Ceiling(timeoutMS / 50.0);
 			for (int i = 0; i < num; i++) {
 				try {
 					File.Delete(fullPath);
@@ -321,13 +321,13 @@ namespace Utility.Files {
 		/// </summary>
 		public static string PrettyByteCount(long numBytes) {
 			if (numBytes > 1073741824) {
-				return Math.Round((numBytes / 1073741824m), 3).ToString() + " GB";
+				return System.Math.Round((numBytes / 1073741824m), 3).ToString() + " GB";
 			}
 			else if (numBytes > 1048576) {
-				return Math.Round((numBytes / (double)1048576), 3).ToString() + " MB";
+				return System.Math.Round((numBytes / (double)1048576), 3).ToString() + " MB";
 			}
 			else if (numBytes > 1024) {
-				return Math.Round((numBytes / (double)1024), 3).ToString() + " KB";
+				return System.Math.Round((numBytes / (double)1024), 3).ToString() + " KB";
 			}
 			else {
 				return numBytes.ToString() + " Bytes";

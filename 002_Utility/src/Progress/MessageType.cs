@@ -17,6 +17,23 @@ namespace Utility.Progress
 		Warning,
 		FatalError,
 		ProgressUpdate,
-		Debug
+		Debug,
+		Info,
+		Information = Info,
+		Error,
+		Error_ = Error,
+		CriticalError,
+		GeneralError,
+		ConsoleLogOnly,
+		Completion,
+		Default,
+		Detailed,
+		Header,
+		MetaData,
+		Minor,
+		PlainText,
+		Progress,
+		Title,
+		Verbose
 	}
 }

@@ -13,7 +13,7 @@ namespace Utility.RasterOperations
       {
          Type tempType = null;
          MethodInfo tempMethod = null;
-         if (!Systems.Processor.CompileTo(lang, code, ref tempType, ref tempMethod, out errors))
+         if (!Processor.CompileTo(lang, code, ref tempType, ref tempMethod, out errors))
             return null;
          // Binding requires the compiled method to be static with signature float(float, float),
          // or CreateDelegate throws.

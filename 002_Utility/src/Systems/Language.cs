@@ -6,6 +6,7 @@ namespace Utility.Systems
     public enum Language
     {
         VisualBasic,
-        CSharp
+        CSharp,
+        VB = VisualBasic
     }
 }

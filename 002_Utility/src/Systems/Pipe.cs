@@ -67,7 +67,7 @@ namespace Utility.Systems
                 int remaining = count;
                 while (remaining > 0)
                 {
-                    byte[] chunk = reader.ReadBytes(Math.Min(remaining, chunkSize));
+                    byte[] chunk = reader.ReadBytes(System.Math.Min(remaining, chunkSize));
                     if (chunk.Length == 0)
                         throw new EndOfStreamException();
                     ms.Write(chunk, 0, chunk.Length);

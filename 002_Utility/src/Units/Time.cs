@@ -156,7 +156,7 @@ namespace Utility.Units {
             float bestMatch = value / options[0];
             for (var i = 1; i < options.Length; i++) {
                 float calc = value / options[i];
-                if (Math.Abs(calc - targetTickCount) < Math.Abs(bestMatch - targetTickCount)) {
+                if (System.Math.Abs(calc - targetTickCount) < System.Math.Abs(bestMatch - targetTickCount)) {
                     bestOption = i;
                     bestMatch = calc;
                 }
@@ -342,7 +342,7 @@ namespace Utility.Units {
             double closestMatchDif = double.MaxValue;
             Tuple<int, DateAxisInterval, TimeSpan> match = null;
             foreach (var option in possible) {
-                var diff = Math.Abs(option.Item3.TotalHours - ts.TotalHours);
+                var diff = System.Math.Abs(option.Item3.TotalHours - ts.TotalHours);
                 if (diff < closestMatchDif) {
                     match = option;
                     closestMatchDif = diff;

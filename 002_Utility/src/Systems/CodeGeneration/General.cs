@@ -9,7 +9,8 @@ namespace Utility.Systems.CodeGeneration
     {
         None,
         Static,
-        Constant
+        Constant,
+        Normal = None
     }
 
     public enum AccessModifier
@@ -25,6 +26,7 @@ namespace Utility.Systems.CodeGeneration
     public enum Types
     {
         Bool,
+        Boolean = Bool,
         String,
         Int,
         Long,
