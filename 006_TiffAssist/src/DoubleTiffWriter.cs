@@ -3,6 +3,8 @@ using System.Collections.Concurrent;
 using System.Threading.Tasks;
 using BitMiracle.LibTiff.Classic;
 using Utility;
+using Math = System.Math;
+using Parallel = System.Threading.Tasks.Parallel;
 
 
 

@@ -7,6 +7,7 @@ using System.Xml.Linq;
 using Utility;
 using Utility.Files;
 using Utility.Progress;
+using Math = System.Math;
 
 namespace TiffAssist
 {
@@ -1031,7 +1032,7 @@ namespace TiffAssist
             base.Dispose(isDisposing);
 
             //This is now done on Dispose, so that it can be deleted without closing the driver.
-            if (Paths.FileExistsLong(this._tiffFileName) && this._tiffFileName != this.StreamName)
+            if (Paths.FileExistsLong(this._tiffFileName) && this._tiffFileName != StreamName)
             {
                 //first add the no data:
                 if (this.Metadata.NoDataValue == float.MinValue)

@@ -25,9 +25,9 @@ namespace TiffAssist
         public T? MaxReasonableValue;
         public T? MinReasonableValue;
         /// <summary>
-        /// Only nodata and rounding are required. Everything else keeps the field defaults.
+        /// Only nodata is required; rounding defaults to None. Everything else keeps the field defaults.
         /// </summary>
-        public TiffMetadata(T noDataValue, RoundTo rounding)
+        public TiffMetadata(T noDataValue, RoundTo rounding = RoundTo.None)
         {
             this.NoDataValue = noDataValue;
             this.Rounding = rounding;

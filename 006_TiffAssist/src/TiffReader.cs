@@ -509,7 +509,7 @@ namespace TiffAssist
         public byte[] GetCustomTagValue(int DirectoryNumber, CustomTags CustomTag)
         {
             SetDirectory((Int16)DirectoryNumber);
-            var CustomTagInfo = _tiffImage.GetField(CustomTag);
+            var CustomTagInfo = _tiffImage.GetField((TiffTag)CustomTag);
 
             //This returns the actual NoData value, no matter what type it is
             //yah, this is hokey, but it is what it is!
@@ -529,7 +529,7 @@ namespace TiffAssist
             using (var tiffReader = TiffOpenCheckMode(Filename, ref mode))
             {
                 tiffReader.SetDirectory((Int16)DirectoryNumber);
-                var CustomTagInfo = tiffReader.GetField(CustomTag);
+                var CustomTagInfo = tiffReader.GetField((TiffTag)CustomTag);
 
                 if (CustomTagInfo == null) { return null; }
 

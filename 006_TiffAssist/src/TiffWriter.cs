@@ -7,6 +7,7 @@ using System.Xml.Linq;
 using Utility;
 using BitMiracle.LibTiff.Classic;
 using Utility.Progress;
+using Files = Utility.Files;
 
 namespace TiffAssist
 {
