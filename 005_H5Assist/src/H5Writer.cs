@@ -82,6 +82,21 @@ namespace H5Assist
             UseCompression = true;
         }
 
+        /// <summary>
+        /// As the private read/write constructor, but an existing file is first replaced by an empty one when overwrite is true.
+        /// </summary>
+        public H5Writer(string fileName, bool openReadWriteMode, bool overwrite)
+            : this(PrepareOverwrite(fileName, overwrite), openReadWriteMode)
+        {
+        }
+
+        private static string PrepareOverwrite(string fileName, bool overwrite)
+        {
+            if (overwrite && Paths.FileExistsLong(fileName))
+                File.Delete(fileName);
+            return fileName;
+        }
+
         private H5Writer()
         {
         }
@@ -151,13 +166,13 @@ namespace H5Assist
             {
                 using (H5Writer writer = new H5Writer(destFile))
                 {
-                    string[] groupNames = reader.GetGroupNames("/");
+                    string[] groupNames = reader.GetGroupNames("/").ToArray();
                     foreach (string groupName in groupNames)
                     {
                         reader.CopyTo(writer, groupName, groupName);
                     }
 
-                    string[] datasetNames = reader.GetDatasetNames("/");
+                    string[] datasetNames = reader.GetDatasetNames("/").ToArray();
                     foreach (string name in datasetNames)
                     {
                         reader.CopyTo(writer, name, name);
@@ -263,12 +278,12 @@ namespace H5Assist
                 return;
             }
             // Only direct children are deleted. The group itself and its attributes remain.
-            string[] groupNames = GetGroupNames(groupName);            
+            string[] groupNames = GetGroupNames(groupName).ToArray();            
             foreach(string subGroup in groupNames)
             {
                 Delete(groupName + "/" + subGroup);
             }
-            string[] datasets = GetDatasetNames(groupName);
+            string[] datasets = GetDatasetNames(groupName).ToArray();
             foreach (string dataset in datasets)
             {
                 Delete(groupName + "/" + dataset);
@@ -282,7 +297,7 @@ namespace H5Assist
             {
                 return;
             }
-            string[] groupNames = GetGroupNames(groupName);
+            string[] groupNames = GetGroupNames(groupName).ToArray();
             foreach (string subGroup in groupNames)
             {
                 // Keep-list entries are bare child names, not full paths.
@@ -291,7 +306,7 @@ namespace H5Assist
                     Delete(groupName + "/" + subGroup);
                 }
             }
-            string[] datasets = GetDatasetNames(groupName);
+            string[] datasets = GetDatasetNames(groupName).ToArray();
             foreach (string dataset in datasets)
             {
                 if (!keepList.Contains(dataset))

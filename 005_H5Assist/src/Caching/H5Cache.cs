@@ -86,6 +86,14 @@ namespace H5Assist.Caching
         public abstract void EnsureDataset(string dset, bool pinned = false);
 
         /// <summary>
+        /// Registers a dataset with the cache (no-op when it is already registered).
+        /// </summary>
+        public void AddDataset(string dset, bool pinned)
+        {
+            EnsureDataset(dset, pinned);
+        }
+
+        /// <summary>
         /// Cache object constructor. 
         /// </summary>
         /// <param name="h5r">An already open reader of the H5 file.</param>
