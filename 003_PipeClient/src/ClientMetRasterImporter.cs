@@ -32,7 +32,7 @@ namespace PipeClient
                     try
                     {
                         outputs.Success = br.ReadBoolean();
-                        outputs.Summary = br.ReadString();
+                        outputs.Summary = Utility.Systems.Pipe.ReadString(br);
                     }
 
                     catch (Exception e)

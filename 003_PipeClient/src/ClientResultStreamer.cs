@@ -46,7 +46,7 @@ namespace PipeClient
         public void Dispose()
         {
             // The "-" string tells the server to stop serving files.
-            _bw.Write("-");
+            _bw.WriteStringA("-");
             _bw.Dispose();
             _br.Dispose();
             _client.Dispose();

@@ -39,9 +39,8 @@ namespace PipeClient
 
         public void Dispose()
         {
-            // The "-" string tells the server to stop; it is written with BinaryWriter's own
-            // string format, not Pipe.WriteString.
-            _bw.Write("-");
+            // The "-" string (no such file) tells the server to stop.
+            Pipe.WriteString(_bw, "-");
             _bw.Dispose();
             _br.Dispose();
             _client.Dispose();

@@ -174,17 +174,12 @@ namespace PipeServer
                     Pipe.WriteString(bw, msg);
                     Console.WriteLine($"Status: {msg}");
 
-                    // The bad-face count is always written, but the array follows only when it is
-                    // non-null and non-empty, so the client must read the array only when the
-                    // count is positive.
+                    // The bad-face count is always written, and the array follows exactly when the
+                    // count is positive, which is when the client reads it.
                     bw.Write(nBadFaceIndx);
                     if (nBadFaceIndx > 0)
                     {
                         Console.WriteLine($"{nBadFaceIndx} bad points found.");
-                    }
-
-                    if (badFaces != null && badFaces.Length > 0)
-                    {
                         Pipe.WriteArray<int>(bw, badFaces);
                     }
 

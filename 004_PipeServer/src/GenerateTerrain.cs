@@ -7,7 +7,7 @@ using System.Text;
 namespace PipeServer
 {
     /// <summary>
-    /// Handles no registered command; it reads nothing and only drains the pipe and disconnects.
+    /// Handles the "GenerateTerrain" command; it reads nothing and only drains the pipe and disconnects.
     /// </summary>
     public static class GenerateTerrain
     {

@@ -89,7 +89,7 @@ namespace PipeServer
                     irmf.Text = title;
                     if (canBeNegative)
                     {
-                        irmf.OverrideSaveMethod(Precipitation.SaveGridHdf5);
+                        irmf.OverrideSaveMethod((tsR, dataType, unit, prog) => SaveGridHdf5(hw, outputDs, tsR, (Precipitation)unit, prog));
                     }
                     // Blocks in a modal dialog until the user closes it; the reply is only sent
                     // afterwards.
@@ -109,6 +109,17 @@ namespace PipeServer
             }
 
             server.Disconnect();
+        }
+
+        /// <summary>
+        /// Writes the precipitation grids with the units and the data type (period-cumulative or
+        /// period-average) of the chosen precipitation unit, which the precipitation layer reads back.
+        /// </summary>
+        private static void SaveGridHdf5(H5Writer hw, string dataset, ITimeSeriesRaster<float> tsR, Precipitation unit, ProgressReporter prog)
+        {
+            Geospatial.IO.H5RasterWriter.WriteTimeSeriesRaster(hw, tsR, dataset, -9999, prog);
+            hw.WriteAttribute<string>(dataset, ImportRasterMetData.UnitsAttributeName, unit.Name);
+            hw.WriteAttribute<string>(dataset, ImportRasterMetData.DataTypeAttributeName, unit.DataTypeName);
         }
     }
 }

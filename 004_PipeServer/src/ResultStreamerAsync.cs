@@ -30,7 +30,7 @@ namespace PipeServer
                     {
                         // The length must arrive as its own 4-byte read; any other byte count ends
                         // the loop.
-                        int rx = await server.ReadAsync(filenameBuf, 0, 1024);
+                        int rx = await server.ReadAsync(filenameBuf, 0, 4);
                         if (rx != 4)
                         {
                             break;
@@ -38,7 +38,7 @@ namespace PipeServer
                         var len = System.BitConverter.ToInt32(filenameBuf, 0);
                         // The name read's byte count is not checked, so the length from the prefix
                         // decides how many bytes become the string.
-                        await server.ReadAsync(filenameBuf, 0, filenameBuf.Length);
+                        await server.ReadAsync(filenameBuf, 0, len);
                         string filename = enc.GetString(filenameBuf, 0, len);
                         
                         if (string.IsNullOrEmpty(filename) || !Paths.FileExistsLong(filename))

@@ -28,7 +28,8 @@ namespace PipeServer
         {
             {"Mapper", RASMapper.Start }, {"GenerateMesh", GenerateMesh.Start}, 
             {"ImportMetRasterData", ImportMetData.Start}, {"StreamGeometry", GeometryStreamer.Start},
-            {"StreamResult", ResultStreamer.Start}, {"ReadHDF5", ReadHDF5.Start}
+            {"StreamResult", ResultStreamer.Start}, {"ReadHDF5", ReadHDF5.Start},
+            {"GenerateTerrain", GenerateTerrain.Start}
         };
 
         private static Dictionary<string, ServerActionAsync> AvailableAsyncCommands = new Dictionary<string, ServerActionAsync>
@@ -168,7 +169,7 @@ namespace PipeServer
             byte[] filenameBuf = new byte[bufSize];            
             var enc = new System.Text.ASCIIEncoding();
             
-            int rx = await server.ReadAsync(filenameBuf, 0, bufSize);
+            int rx = await server.ReadAsync(filenameBuf, 0, 4);
             if (rx != 4)
             {
                 return "";
@@ -176,7 +177,7 @@ namespace PipeServer
             
             var len = System.BitConverter.ToInt32(filenameBuf, 0);
             // With the default 1024-byte buffer, a length over 1024 makes GetString throw.
-            await server.ReadAsync(filenameBuf, 0, filenameBuf.Length);            
+            await server.ReadAsync(filenameBuf, 0, len);
             return enc.GetString(filenameBuf, 0, len);
         }
     }

@@ -5,6 +5,10 @@ Partial Public Class AddWebTerrain
     Inherits System.Windows.Forms.Form
     Implements IWebPolygonLayerController
 
+    ''' <summary>
+    ''' These strings are compared with the combo box's SelectedItem, so they must equal the item
+    ''' texts exactly.
+    ''' </summary>
     Private Const sGeometry As String = "Geometry", _
         sCurrentView As String = "Current View", _
         sShapefile As String = "Shapefile", _
@@ -15,6 +19,8 @@ Partial Public Class AddWebTerrain
         sUSGSTopoMaps As String = "Topo Maps"
     ''' <summary>
     ''' The corners stay NaN until entered, which marks them as not yet set.
+    ''' _rowToLink: DataGridViewRow does not override equality, so keys match by reference; a
+    ''' recreated row with the same contents will not find its link.
     ''' </summary>
     Dim _downloadDirectory As String, _shpFilename As String, _topLeftLat As Double = Double.NaN, _topLeftLong As Double = Double.NaN, _bottomRightLat As Double = Double.NaN, _bottomRightLong As Double = Double.NaN, _
         _gridRequests As New GRiDRequests(), _
@@ -28,8 +34,6 @@ Partial Public Class AddWebTerrain
         _rowToLink As New Dictionary(Of DataGridViewRow, String), _
         _lastColumnWidths As List(Of Int32), _
         _checkBoxToFilterFunc As New Dictionary(Of CheckBox, Func(Of String, String, Boolean))
-
-    Public ReadOnly Property CurrenWebSource As WebSource
 
     Private Sub New(source As WebSource)
 
@@ -532,7 +536,7 @@ Partial Public Class AddWebTerrain
         ' checkbox column.
         If e.ColumnIndex = dgv.Columns(ChrW(30)).Index AndAlso e.RowIndex = -1 Then
             e.PaintBackground(e.ClipBounds, False)
-            Dim p As Point = e.CellBounds.Location
+            Dim p As System.Drawing.Point = e.CellBounds.Location
             Dim bmp As Bitmap = My.Resources.download_16
             ' Centres the icon, e.g. a 16 px image in the 30 px column gives an offset of 7.
             Dim xOffset As Int32 = (e.CellBounds.Width - bmp.Width) / 2

@@ -9,16 +9,6 @@ Partial Public Class AddWebTerrain
     Inherits System.Windows.Forms.Form
     Implements IWebPolygonLayerController
 
-    ''' <summary>
-    ''' These strings are compared with the combo box's SelectedItem, so they must equal the item
-    ''' texts exactly.
-    ''' </summary>
-    Private Const sGeometry As String = "Geometry"
-
-    Private _topLeftLong As Double
-    Private _bottomRightLat As Double
-    Private _bottomRightLong As Double
-
     Private Sub dgv_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgv.CellContentClick
         ' Do not perform any action if the user is clicking on the column headers.
         If e.ColumnIndex <> -1 AndAlso e.RowIndex <> -1 Then
@@ -332,9 +322,9 @@ Partial Public Class AddWebTerrain
         ' A at X=10 (width 60) and B at X=80, the gap is 10; if two boxes are shown and C sits at
         ' X=150, the label lands at 170.
         Dim shift As Integer = fixedPos + (chbB.Location.X - (chbA.Location.X + chbA.Width)) + 10
-        lblFilter.Location = New Point(shift, lblFilter.Location.Y)
-        tbCustom.Location = New Point(lblFilter.Location.X + lblFilter.Width + 5, tbCustom.Location.Y)
-        btnApplyFilter.Location = New Point(tbCustom.Location.X + tbCustom.Width + 5, btnApplyFilter.Location.Y)
+        lblFilter.Location = New System.Drawing.Point(shift, lblFilter.Location.Y)
+        tbCustom.Location = New System.Drawing.Point(lblFilter.Location.X + lblFilter.Width + 5, tbCustom.Location.Y)
+        btnApplyFilter.Location = New System.Drawing.Point(tbCustom.Location.X + tbCustom.Width + 5, btnApplyFilter.Location.Y)
     End Sub
 
     ''' <summary>

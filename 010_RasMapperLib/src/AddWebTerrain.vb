@@ -80,43 +80,15 @@ Partial Public Class AddWebTerrain
     Friend WithEvents btnApplyFilter As Button
 
     Private Const sDownload As String = ChrW(30)    'This is just a character that is not usually entered by users in any of their directory names, web paths, or shapefile attribute table column names.
-    Private Const sGeometry As String = "Geometry"
-    Private Const sCurrentView As String = "Current View"
-    Private Const sShapefile As String = "Shapefile"
-    Private Const sLatLong As String = "Latitude/Longitude"
-    Private Const sWeb As String = "Web"
-    Private Const sLink As String = "Link"
-    Private Const sUSGSGRiDElevationModels As String = "Elevation Models"
-    Private Const sUSGSTopoMaps As String = "Topo Maps"
 
-    Private _shpFilename As String
     Private _shpLayer As FeatureLayer                                'display shapefile
-    Private _topLeftLat As Double,
-            _topLeftLong As Double,
-            _bottomRightLat As Double,
-            _bottomRightLong As Double
-    Private _gridRequests As GRiDRequests
-    Private _usgsRequests As USGSRequests
-    Private _lastProductQueryExtentOption As String
-    Private _lastProductQueryPolygonRegionsForFiltering As List(Of Polygon)
-    Private _lastProductQueryProjection As Projection
-    Private _lastProductQueryDataSource As System.Collections.IList
     Private _allAvailableWebPolygonLayer As WebPolygonLayer
     Private _allAvailableWebPolygonNames As List(Of String)
-    Private _selectedForDownloadWebPolygonLayer As WebPolygonLayer
 
     Private _success As Boolean
-    Private _dgvMode As WebSource
     Private _previousIndex As Integer
     Private _sortDirection As Boolean
     Private _downloadAllChecked As Boolean
-    ''' <summary>
-    ''' DataGridViewRow does not override equality, so keys match by reference; a recreated row with
-    ''' the same contents will not find its link.
-    ''' </summary>
-    Private _rowToLink As Dictionary(Of DataGridViewRow, String)
-    Private _lastColumnWidths As List(Of Integer)
-    Private _checkBoxToFilterFunc As Dictionary(Of CheckBox, Func(Of String, String, Boolean))
     Private _availableFilters() As String
 
     ''' <summary>

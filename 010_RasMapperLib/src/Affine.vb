@@ -35,6 +35,13 @@ Public Class Affine
         End If
     End Sub
 
+    ''' <summary>The rotation (target bearing minus source bearing) in degrees, counter-clockwise.</summary>
+    Public ReadOnly Property AngleRotationDegrees As Double
+        Get
+            Return _angle * 180.0 / Math.PI
+        End Get
+    End Property
+
     Public Overrides Sub TransformPointM(ByRef PointM As PointM)
         'Move to the origin, rotate and scale, then move to the target position
         Dim x = PointM.X - _curX

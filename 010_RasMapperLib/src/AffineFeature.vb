@@ -13,6 +13,8 @@ Implements IAreaGeometry
 
     Public MustOverride Sub ScaleFeature(transformer As Transform, index As ModificationBoundingBoxIndices)
     Public MustOverride Sub RotateFeature(transformer As Transform)
+    ''' <summary>The shape's extent before its rotation is applied.</summary>
+    Public MustOverride Function GetUnrotatedBoundingBox() As Extent
     Public MustOverride Function Contains(pline As Polyline) As Boolean Implements IAreaGeometry.Contains
     Public MustOverride Function GetContainedSubsegments(polyline As Polyline) As List(Of Tuple(Of Double, Double)) Implements IAreaGeometry.GetContainedSubsegments
     Public MustOverride Function Contains(ptm As PointM) As Boolean Implements IAreaGeometry.Contains

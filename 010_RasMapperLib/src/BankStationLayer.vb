@@ -53,11 +53,11 @@ Public Class BankStationLayer
     ''' The points are derived from the cross sections, so this layer has no table of its own to
     ''' load or save.
     ''' </summary>
-    Public Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         'Do nothing.
     End Sub
 
-    Public Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         'Do nothing.
     End Sub
 End Class

@@ -60,7 +60,7 @@ Public Class CalculatedLayer
         For i As Integer = 0 To _rasterFilenames.Count - 1
           Dim filename As String = _rasterFilenames(i)
           ' Relative raster paths are resolved against the folder of the RasMap file.
-          Dim parentdir As String = IO.Path.GetDirectoryName(SharedData.RasMapFilename)
+          Dim parentdir As String = System.IO.Path.GetDirectoryName(SharedData.RasMapFilename)
           Dim gdalFilename As String = Path.MakeAbsolute(filename, parentdir)
           ' A raster that cannot be opened just adds no extent.
           Try
@@ -233,7 +233,7 @@ Public Class CalculatedLayer
 #Region " Constructors "
 
   Public Shared Function GetSaveFolder() As String
-    Return IO.Path.Combine(SharedData.RasMapFolder, "Calculated Layers")
+    Return System.IO.Path.Combine(SharedData.RasMapFolder, "Calculated Layers")
   End Function
 
   Public Sub New()
@@ -242,7 +242,7 @@ Public Class CalculatedLayer
   Public Sub New(ByVal srcfilename As String, ByVal rasterDefinitions As IList(Of RasterMapDefinition),
                  ByVal terrainNames As IList(Of String), gdalFilenames As IList(Of String),
                  ByVal code As String)
-    MyBase.New(IO.Path.GetFileNameWithoutExtension(srcfilename))
+    MyBase.New(System.IO.Path.GetFileNameWithoutExtension(srcfilename))
     _codeBase = code
     _mapDefinitions = rasterDefinitions.ToList
     _terrainNames = terrainNames.ToList()
@@ -262,7 +262,7 @@ Public Class CalculatedLayer
     _mapDefinitions = rasterDefinitions.ToList
     _terrainNames = terrainNames.ToList()
     _rasterFilenames = gdalFilenames.ToList
-    SourceFilename = IO.Path.Combine(outputLocation, lyrName & ".rasscript")
+    SourceFilename = System.IO.Path.Combine(outputLocation, lyrName & ".rasscript")
     ' Clearing the flag forces a recompile and a rebuild of the maps, profiles and terrains from
     ' the new definitions.
     _hasDataLoaded = False
@@ -280,7 +280,7 @@ Public Class CalculatedLayer
 
 #Region " XML Loading "
 
-  Protected Overrides Sub XMLSaveMetadata(doc As Xml.XmlDocument, xmlLayer As Xml.XmlElement)
+  Protected Overrides Sub XMLSaveMetadata(doc As System.Xml.XmlDocument, xmlLayer As System.Xml.XmlElement)
     MyBase.XMLSaveMetadata(doc, xmlLayer)
 
     'This assumes that the file name is already what it'll be when it is subsequently saved.
@@ -288,27 +288,27 @@ Public Class CalculatedLayer
 
     ' The script is rewritten to SourceFilename on every save, and the folder is created first.
     ' With no code, no file is written.
-    Dim folder As String = IO.Path.GetDirectoryName(SourceFilename)
-    If Not IO.Directory.Exists(folder) Then IO.Directory.CreateDirectory(folder)
+    Dim folder As String = System.IO.Path.GetDirectoryName(SourceFilename)
+    If Not System.IO.Directory.Exists(folder) Then System.IO.Directory.CreateDirectory(folder)
     If _codeBase IsNot Nothing Then IO.File.WriteAllText(SourceFilename, _codeBase)
 
     'Write raster definitions
     RasterMapDefinition.XMLSaveAll(_mapDefinitions, doc, xmlLayer)
 
     For Each tName As String In _terrainNames
-      Dim xmlTerrain As Xml.XmlElement = doc.CreateElement("Terrain")
+      Dim xmlTerrain As System.Xml.XmlElement = doc.CreateElement("Terrain")
       xmlLayer.AppendChild(xmlTerrain)
       xmlTerrain.SetAttribute("Name", tName)
     Next
 
     For Each rasterFilename As String In _rasterFilenames
-      Dim xmlRaster As Xml.XmlElement = doc.CreateElement("Raster")
+      Dim xmlRaster As System.Xml.XmlElement = doc.CreateElement("Raster")
       xmlLayer.AppendChild(xmlRaster)
       xmlRaster.SetAttribute("Filename", rasterFilename)
     Next
   End Sub
 
-  Protected Overrides Sub XMLLoadMetadata(ByVal xmlLayer As Xml.XmlElement)
+  Protected Overrides Sub XMLLoadMetadata(ByVal xmlLayer As System.Xml.XmlElement)
     MyBase.XMLLoadMetadata(xmlLayer)
     ' If the attribute is missing, the layer starts on the Min profile.
     _profileIndex = XML.IntegerAttribute(xmlLayer, "ProfileIndex", Integer.MinValue)
@@ -324,12 +324,12 @@ Public Class CalculatedLayer
     _mapDefinitions = RasterMapDefinition.XMLLoadAll(xmlLayer)
 
     _terrainNames = New List(Of String)
-    For Each xmlTerrain As Xml.XmlElement In (xmlLayer.SelectNodes("Terrain"))
+    For Each xmlTerrain As System.Xml.XmlElement In (xmlLayer.SelectNodes("Terrain"))
       _terrainNames.Add(xmlTerrain.GetAttribute("Name"))
     Next
 
     _rasterFilenames = New List(Of String)
-    For Each xmlRaster As Xml.XmlElement In (xmlLayer.SelectNodes("Raster"))
+    For Each xmlRaster As System.Xml.XmlElement In (xmlLayer.SelectNodes("Raster"))
       _rasterFilenames.Add(xmlRaster.GetAttribute("Filename"))
     Next
   End Sub
@@ -433,7 +433,7 @@ Public Class CalculatedLayer
     'Finally the input raster layers
     For i As Integer = 0 To _rasterFilenames.Count - 1
       Dim filename As String = _rasterFilenames(i)
-      Dim parentdir As String = IO.Path.GetDirectoryName(SharedData.RasMapFilename)
+      Dim parentdir As String = System.IO.Path.GetDirectoryName(SharedData.RasMapFilename)
       Dim gdalFilename As String = Path.MakeAbsolute(filename, parentdir)
       Try
         Using ds As New GDALRaster(gdalFilename)
@@ -530,9 +530,9 @@ Public Class CalculatedLayer
 
   End Function
 
-  Public Shared Function TryDetectLanguage(code As String) As Utility.Systems.Language
+  Public Shared Function TryDetectLanguage(code As String) As Global.Utility.Systems.Language
     ' Any script containing this exact text is compiled as C#; everything else is compiled as VB.
-    Return If(code.Contains("using System;"), Utility.Systems.Language.CSharp, Utility.Systems.Language.VB)
+    Return If(code.Contains("using System;"), Global.Utility.Systems.Language.CSharp, Global.Utility.Systems.Language.VB)
   End Function
 
   Public Sub SetToMaxProfile() Implements IAnimatingLayer.SetToMaxProfile
@@ -598,7 +598,7 @@ Public Class CalculatedLayer
     input.ShowDialog()
     If input.Success Then
       Dim newLayerName As String = Trim(input.txtInput.Text)
-      Dim newFilename As String = IO.Path.Combine(IO.Path.GetDirectoryName(SourceFilename), newLayerName & ".rasscript")
+      Dim newFilename As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(SourceFilename), newLayerName & ".rasscript")
       ' The constructor compiles the script and loads the data right away. The profile is applied
       ' after that.
       Dim newLayer As New CalculatedLayer(newFilename, _mapDefinitions, _terrainNames, _rasterFilenames, _codeBase)
@@ -659,10 +659,10 @@ Public Class CalculatedLayer
         ' Each terrain raster file yields one output named <base>.<terrain file base name> plus
         ' sGeoTiffExtension.
         Dim gTiffFilename As String = mapBaseFilename & "." & templateTerrain.RasterFileInfo(i).BaseName & sGeoTiffExtension
-        If FileExistsLong(gTiffFilename) Then existingGTiffFiles.Add(IO.Path.GetFileName(gTiffFilename))
+        If FileExistsLong(gTiffFilename) Then existingGTiffFiles.Add(System.IO.Path.GetFileName(gTiffFilename))
       Next
       If FileExistsLong(mapBaseFilename & ".vrt") Then
-        existingGTiffFiles.Add(IO.Path.GetFileName(mapBaseFilename & ".vrt"))
+        existingGTiffFiles.Add(System.IO.Path.GetFileName(mapBaseFilename & ".vrt"))
       End If
       If existingGTiffFiles.Count <= 0 Then Exit Do
       userMessage = "The following files already exist: "
@@ -671,10 +671,10 @@ Public Class CalculatedLayer
       Next
       userMessage &= vbCrLf & "Would you like to overwrite them?"
       answer = MessageBox.Show(userMessage, "Overwrite Files?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
-      If answer = Windows.Forms.DialogResult.Cancel Then
+      If answer = System.Windows.Forms.DialogResult.Cancel Then
         Exit Sub
       End If
-    Loop Until answer = Windows.Forms.DialogResult.Yes
+    Loop Until answer = System.Windows.Forms.DialogResult.Yes
 
     'Now that we have a filename, get the export extents.  
     Using New WaitCursor(SharedData.RasMapper)
@@ -701,17 +701,17 @@ Public Class CalculatedLayer
   End Function
 
   Private Function GetMapBaseFileName(baseFileName As String) As String
-    Dim CalculatedLayersFolder As String = IO.Path.Combine(SharedData.RasMapFolder, "Calculated Layers")
-    If Not IO.Directory.Exists(CalculatedLayersFolder) Then IO.Directory.CreateDirectory(CalculatedLayersFolder)
-    Return CalculatedLayersFolder & IO.Path.DirectorySeparatorChar & baseFileName
+    Dim CalculatedLayersFolder As String = System.IO.Path.Combine(SharedData.RasMapFolder, "Calculated Layers")
+    If Not System.IO.Directory.Exists(CalculatedLayersFolder) Then System.IO.Directory.CreateDirectory(CalculatedLayersFolder)
+    Return CalculatedLayersFolder & System.IO.Path.DirectorySeparatorChar & baseFileName
   End Function
 
   ''' <summary>
   '''   Calculates data value for each cell they fall in the template
   '''   raster and store them to a set of GeoTIFF files.
   ''' </summary>
-  Public Function StoreCalculated(baseFileName As String, extent As Extent, terrain As TerrainLayer, Optional reporter As Utility.Progress.ProgressReporter = Nothing) As Boolean
-    If reporter Is Nothing Then reporter = Utility.Progress.ProgressReporter.None
+  Public Function StoreCalculated(baseFileName As String, extent As Extent, terrain As TerrainLayer, Optional reporter As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+    If reporter Is Nothing Then reporter = Global.Utility.Progress.ProgressReporter.None
     EnsureDataLoaded()
     ' Cleared so the check below reflects only this export. The inner StoreCalculated reports
     ' failure only through ErrorMessage.
@@ -723,17 +723,17 @@ Public Class CalculatedLayer
     Dim mapBaseFilename As String = GetMapBaseFileName(baseFileName)
     StoreCalculated(terrain, extent, mapBaseFilename, reporter)
     If ErrorMessage = "" Then
-      reporter.ReportMessage("Raster file '" & System.IO.Path.GetFileName(mapBaseFilename) & "' created.", Utility.Progress.MessageType.Info)
+      reporter.ReportMessage("Raster file '" & System.IO.Path.GetFileName(mapBaseFilename) & "' created.", Global.Utility.Progress.MessageType.Info)
       MessageBox.Show("Raster file '" & System.IO.Path.GetFileName(mapBaseFilename) & "' created.", "Success", MessageBoxButtons.OK, MessageBoxIcon.Information)
       Return True
     Else
-      reporter.ReportMessage("Error Generating raster file: " & ErrorMessage, Utility.Progress.MessageType.Info)
+      reporter.ReportMessage("Error Generating raster file: " & ErrorMessage, Global.Utility.Progress.MessageType.Info)
       MessageBox.Show("Error Generating raster file: " & ErrorMessage, "Failure", MessageBoxButtons.OK, MessageBoxIcon.Error)
       Return False
     End If
   End Function
 
-  Private Sub StoreCalculated(terrain As TerrainLayer, exportExtent As Extent, mapBaseFilename As String, reporter As Utility.Progress.ProgressReporter)
+  Private Sub StoreCalculated(terrain As TerrainLayer, exportExtent As Extent, mapBaseFilename As String, reporter As Global.Utility.Progress.ProgressReporter)
 
     'Make sure geometry feature tables are loaded.
     For Each mapAndValue In _mapLayers
@@ -791,15 +791,15 @@ Public Class CalculatedLayer
       For t As Integer = 0 To terrain.RasterFileCount - 1
         Dim terrainFilename As String = mapBaseFilename & "." & terrain.RasterBaseName(t) & sGeoTiffExtension
         If reporter.CancelRequested Then Exit For
-        reporter.ReportMessage("Processing Terrain File " & (t + 1).ToString & " of " & terrain.RasterFileCount.ToString, Utility.Progress.MessageType.Info)
+        reporter.ReportMessage("Processing Terrain File " & (t + 1).ToString & " of " & terrain.RasterFileCount.ToString, Global.Utility.Progress.MessageType.Info)
         Dim thisFileStart As Integer = GetProgressStartingPoint(fileProgress, t)
-        Dim thisChunkReporter As Utility.Progress.ActionProgressReporter = reporter.WithProgressModifier(thisFileStart, fileProgress(t))
+        Dim thisChunkReporter As Global.Utility.Progress.ActionProgressReporter = reporter.WithProgressModifier(thisFileStart, fileProgress(t))
         ' This copy of the loop index is what the lambdas capture.
         Dim tileIndex As Integer = t
         Dim fileProgressMessage As String = "(Map Generation)"
         ' The handler reads fileProgressMessage when it runs, so later stages change the message
         ' text.
-        AddHandler thisChunkReporter.ProgressReported, Sub(p) thisChunkReporter.ReportMessage("File " & (tileIndex + 1).ToString & " of " & terrain.RasterFileCount.ToString & ": " & p.ToString & "% processed " & fileProgressMessage, Utility.Progress.MessageType.Verbose)
+        AddHandler thisChunkReporter.ProgressReported, Sub(p) thisChunkReporter.ReportMessage("File " & (tileIndex + 1).ToString & " of " & terrain.RasterFileCount.ToString & ": " & p.ToString & "% processed " & fileProgressMessage, Global.Utility.Progress.MessageType.Verbose)
         Dim synclockTifWrite As Object = New Object
         Dim synclockTileRead As Object = New Object
         Dim synclockTileProcess As Object = New Object
@@ -899,7 +899,7 @@ Public Class CalculatedLayer
 
         If hasData Then
           madeTifs.Add(terrainFilename)
-          Dim addoReporter As Utility.Progress.ActionProgressReporter = thisChunkReporter.WithProgressModifier(60, 0.2F)
+          Dim addoReporter As Global.Utility.Progress.ActionProgressReporter = thisChunkReporter.WithProgressModifier(60, 0.2F)
           fileProgressMessage = "(Computing Histogram)"
           AddHistogram(terrainFilename, Nothing, addoReporter)
           If reporter.CancelRequested Then
@@ -915,7 +915,7 @@ Public Class CalculatedLayer
             AddSRSGeorefAddo(terrainFilename, w, h, fileExtent.MinX, fileExtent.MaxY, terrain.RasterFileCellSize(t), False, AddressOf gdalProgress.ReportStdOut, Nothing, Nothing) 'AddressOF needed so that we don't implicitly have a Double Cast.
           End SyncLock
         Else
-          thisChunkReporter.ReportMessage("File " & terrainFilename.InSingleQuotes & " has zero data, removing...", Utility.Progress.MessageType.Info)
+          thisChunkReporter.ReportMessage("File " & terrainFilename.InSingleQuotes & " has zero data, removing...", Global.Utility.Progress.MessageType.Info)
           ' Files with no data are deleted and left out of the mosaic.
           IO.File.Delete(terrainFilename)
         End If
@@ -926,7 +926,7 @@ Public Class CalculatedLayer
 
 
     If reporter.CancelRequested Then
-      reporter.ReportMessage("Cancelling...", Utility.Progress.MessageType.Info)
+      reporter.ReportMessage("Cancelling...", Global.Utility.Progress.MessageType.Info)
       ' Every file made in this run is deleted, and failures to delete are ignored.
       For Each gtfile In madeTifs
         Try

@@ -14,7 +14,7 @@ Public Structure circle
     ''' the denominator zero, so the centre becomes infinite or NaN. Example: A(0,0), B(2,0), C(0,2)
     ''' give denominator 8, centre (1,1) and r = √2.
     ''' </summary>
-    Public Sub Compute(ByVal A As pt, ByVal B As pt, ByVal C As pt)
+    Public Sub Compute(ByVal A As PointM, ByVal B As PointM, ByVal C As PointM)
         Dim temp, bx, by, cx, cy, d As Double
 
         bx = B.X - A.X
@@ -34,7 +34,7 @@ Public Structure circle
 
     End Sub
 
-    Public Function ContainsPoint(ByVal pt As pt) As Boolean
+    Public Function ContainsPoint(ByVal pt As PointM) As Boolean
         Return PointInside(pt.X, pt.Y)
     End Function
 

@@ -2,7 +2,7 @@ Imports H5Assist
 Imports Geospatial.Rasters.Classifications
 
 
-Public Interface IGeometryLayer
+Partial Public Interface IGeometryLayer
     ReadOnly Property HDFGroupName As String 'Typically = "Geometry/" + geoSubFolder'
 End Interface
 ''' <summary>

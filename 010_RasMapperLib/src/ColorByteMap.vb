@@ -1,4 +1,4 @@
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports TiffAssist
 Imports System.Xml
 Imports RasMapperLib.Utility
@@ -68,7 +68,7 @@ Public Class ColorByteMap
         Dim cm As New ColorByteMap(alpha)
         ' Entry i colours value i, and the index is cast to Byte, so only the first 256 entries
         ' are used; a 300-entry table keeps values 0 to 255.
-        For i As Integer = 0 To Math.Min(values.Count, 256) - 1
+        For i As Integer = 0 To System.Math.Min(values.Count, 256) - 1
             Dim vals As Tuple(Of Byte, Byte, Byte) = values(i)
             cm.SetColor(CType(i, Byte), Color.FromArgb(CInt(vals.Item1), CInt(vals.Item2), CInt(vals.Item3)))
         Next
@@ -77,7 +77,7 @@ Public Class ColorByteMap
     Private Shared Function FromValues(alpha As Byte, values() As Tuple(Of Byte, Byte, Byte, Byte)) As ColorByteMap
         If ListExtensionMethods.IsNullOrEmpty(values) Then Return Nothing
         Dim cm As New ColorByteMap(alpha)
-        For i As Integer = 0 To Math.Min(values.Count, 256) - 1
+        For i As Integer = 0 To System.Math.Min(values.Count, 256) - 1
             Dim vals As Tuple(Of Byte, Byte, Byte, Byte) = values(i)
             ' The fourth tuple item is ignored; the alpha comes from the map through SetColor.
             cm.SetColor(CType(i, Byte), Color.FromArgb(vals.Item1, vals.Item2, vals.Item3))

@@ -9,9 +9,9 @@ Public Class Computable
     ''' Wraps an action so a progress display can run it. The title becomes the display header.
     ''' </summary>
     Private _title As String
-    Private _operation As Action(Of Utility.Progress.ProgressReporter)
+    Private _operation As Action(Of Global.Utility.Progress.ProgressReporter)
     Private _cw As RasMapperLib.Progress.IDisplayProgress
-    Sub New(ByVal operation As Action(Of Utility.Progress.ProgressReporter), ByVal title As String)
+    Sub New(ByVal operation As Action(Of Global.Utility.Progress.ProgressReporter), ByVal title As String)
         _operation = operation
         _title = title
     End Sub
@@ -22,7 +22,7 @@ Public Class Computable
             _cw.SetHeaderText(_title)
         End If
     End Sub
-    Public Sub Run(reporter As Utility.Progress.ProgressReporter) Implements RasMapperLib.Progress.IAmComputable.Run
+    Public Sub Run(reporter As Global.Utility.Progress.ProgressReporter) Implements RasMapperLib.Progress.IAmComputable.Run
         ' Exceptions from the operation propagate to the caller.
         _operation.Invoke(reporter)
     End Sub

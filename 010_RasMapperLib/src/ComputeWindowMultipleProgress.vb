@@ -179,7 +179,7 @@ Public Class ComputeWindowMultipleProgress
         ' clamped to 0 to keep the window on screen.
         Dim xIdx As Integer = Me._centerLocation.X - Me.Width / 2
         Dim yIdx As Integer = Me._centerLocation.Y - Me.Height / 2
-        Me.Location = New Drawing.Point(Math.Max(0, xIdx), Math.Max(0, yIdx))
+        Me.Location = New System.Drawing.Point(Math.Max(0, xIdx), Math.Max(0, yIdx))
 
         If Not Me.btnCancel.Visible Then
             ' Removes the space kept for the hidden cancel button.
@@ -259,7 +259,7 @@ Public Class ComputeWindowMultipleProgress
 
     Private Sub subBtnCancel_Click(sender As Object, e As EventArgs)
         Dim clickedBtn As Button = DirectCast(sender, Button)
-        Dim pr As Utility.Progress.ProgressReporter = Me._cancelBtnToSubProgressReporter(clickedBtn)
+        Dim pr As Global.Utility.Progress.ProgressReporter = Me._cancelBtnToSubProgressReporter(clickedBtn)
         pr.RequestCancel()
         Dim idx As Integer = Me._subProgressReporterToIdx(pr)
         Me._subClickedCancel(idx) = True

@@ -48,7 +48,7 @@ Public Class ConfirmFileReplaceForm
 
         Me.lblExistingFilename.Text = Me._conflictingFilepath
         Dim fi As New IO.FileInfo(Me._conflictingFilepath)
-        Me.lblExistingFilesize.Text = Utility.StringHelpers.FormatBytes(fi.Length)
+        Me.lblExistingFilesize.Text = Global.Utility.StringHelpers.FormatBytes(fi.Length)
         Me.lblExistingLastModified.Text = fi.LastWriteTime.ToString
         Me.pbExistingIcon.Image = System.Drawing.Bitmap.FromHicon(System.Drawing.Icon.ExtractAssociatedIcon(Me._conflictingFilepath).Handle)
 
@@ -58,7 +58,7 @@ Public Class ConfirmFileReplaceForm
         If Me._newFileSizeBytes = -1 Then
             Me.lblNewFilesize.Text = "(Unknown)"
         Else
-            Me.lblNewFilesize.Text = Utility.StringHelpers.FormatBytes(Me._newFileSizeBytes)
+            Me.lblNewFilesize.Text = Global.Utility.StringHelpers.FormatBytes(Me._newFileSizeBytes)
         End If
 
         ' Both files share a name and extension, so the existing file's icon stands for the new
@@ -89,7 +89,7 @@ Public Class ConfirmFileReplaceForm
         Dim currBaseName As String = IO.Path.GetFileNameWithoutExtension(existingFilepath)
         ' Each pass renames the previous base, so the loop ends on the first path that doesn't
         ' exist.
-        While (Utility.Files.Paths.FileExistsLong(newFilename & IO.Path.DirectorySeparatorChar & currBaseName & postfix))
+        While (Global.Utility.Files.Paths.FileExistsLong(newFilename & IO.Path.DirectorySeparatorChar & currBaseName & postfix))
             currBaseName = currBaseName.AssignNameADuplicateNumber
         End While
         Return newFilename & IO.Path.DirectorySeparatorChar & currBaseName & postfix

@@ -48,7 +48,7 @@ Public Class ConstantMetLayer
     Public Overloads Function RasterizeSaveData(ByVal hdfFilename As String,
                                                 ByVal folder As String,
                                                 ByVal res As RASResults,
-                                                Optional ByVal prog As Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
+                                                Optional ByVal prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
 
         If prog Is Nothing Then prog = ProgressReporter.None
         ' A Nothing res throws here, outside the Try, instead of being reported through prog.

@@ -110,8 +110,8 @@ Public Class ConstantPrecipitationLayer
         Return True
     End Function
 
-    Public Overloads Function RasterizeSaveData(ByVal hdfFilename As String, ByVal precipFolder As String, ByVal res As RASResults, Optional prog As Progress.ProgressReporter = Nothing) As Boolean Implements IPrecipitationLayer.RasterizeSaveData
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Overloads Function RasterizeSaveData(ByVal hdfFilename As String, ByVal precipFolder As String, ByVal res As RASResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IPrecipitationLayer.RasterizeSaveData
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
         Dim geom = res.Geometry
         Dim pat = res.PlanAttributes
@@ -159,7 +159,7 @@ Public Class ConstantPrecipitationLayer
                 MultiBandInterpolatedLayer.SaveMetadata(h5f, precipFolder, SharedData.PrecipLengthUnits.Name, "PER-CUM", _defaultRaster, Nothing, prog)
             End Using
         Catch ex As Exception
-            prog.ReportMessage("Error processing precipitation data: " & ex.Message, Progress.MessageType.Error)
+            prog.ReportMessage("Error processing precipitation data: " & ex.Message, Global.Utility.Progress.MessageType.Error)
             Return False
         End Try
 
@@ -241,7 +241,7 @@ Public Class ConstantPrecipitationProvider
     ''' <param name="h5r">Open HDF file.</param>
     ''' <param name="hdfGroup">HDF 'dataset' or folder in which precip timeseries data is stored</param>
     ''' <param name="prog">Progress reporter</param>
-    Public Shared Function TryLoad(ByVal h5r As H5Assist.H5Reader, ByVal hdfGroup As String, ByRef cpp As ConstantPrecipitationProvider, ByVal prog As Utility.Progress.ProgressReporter) As Boolean
+    Public Shared Function TryLoad(ByVal h5r As H5Assist.H5Reader, ByVal hdfGroup As String, ByRef cpp As ConstantPrecipitationProvider, ByVal prog As Global.Utility.Progress.ProgressReporter) As Boolean
         Dim val As Single
         ' The attribute is required. On failure cpp is left as passed in. Units come from the
         ' project setting, and the data type is always InstantaneousRate.
@@ -259,7 +259,7 @@ Public Class ConstantPrecipitationProvider
         Utility.Math.ArraySetAll(values, PrecipitationValue)
     End Sub
 
-    Public Function EnsureDataLoaded(forceReload As Boolean, prog As Utility.Progress.ProgressReporter) As Boolean Implements IPrecipitationProvider.EnsureDataLoaded
+    Public Function EnsureDataLoaded(forceReload As Boolean, prog As Global.Utility.Progress.ProgressReporter) As Boolean Implements IPrecipitationProvider.EnsureDataLoaded
         Return True
     End Function
 

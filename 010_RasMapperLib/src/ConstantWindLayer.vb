@@ -287,9 +287,9 @@ Inherits InterpolatedLayer
     ''' sampling on a one-cell raster, then metadata. Returns False if sampling fails or any
     ''' step throws; the error message goes to prog.
     ''' </summary>
-    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RASResults, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
+    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RASResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
         ' The no-op reporter replaces Nothing so later calls need no null checks.
-        If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
         Dim geom As RASGeometry = res.Geometry
         Try
             Using hdfOut = New H5Writer(hdfFilename)
@@ -327,7 +327,7 @@ Inherits InterpolatedLayer
         Catch ex As Exception
             ' Any exception is turned into a reported error and a False return instead of
             ' propagating.
-            prog.ReportMessage("Error processing wind data: " & ex.Message, Utility.Progress.MessageType.Error)
+            prog.ReportMessage("Error processing wind data: " & ex.Message, Global.Utility.Progress.MessageType.Error)
             Return False
         End Try
         Return True

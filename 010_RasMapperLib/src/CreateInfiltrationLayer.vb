@@ -167,7 +167,7 @@ Public Class CreateInfiltrationLayer
         ' The box is read-only and filled in the constructor, so it is normally never empty.
         If Not String.IsNullOrEmpty(tbFileName.Text) Then
             ' Existing files are never overwritten; the user has to browse to a new name.
-            If Utility.Files.Paths.FileExistsLong(_filename) Then
+            If Global.Utility.Files.Paths.FileExistsLong(_filename) Then
                 MessageBox.Show(_filename + " already exists on the file system.")
                 Return
             End If

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports Utility.Progress
 
 ''' <summary>
@@ -140,16 +140,16 @@ Public Class CulvertBarrelLayer
     ''' Returns true if no structures are omitted due to complexity.
     ''' </summary>
     ''' <returns></returns>
-    Public Function EnsureConnectivity(Optional prog As ProgressReporterBase = Nothing) As Boolean
+    Public Function EnsureConnectivity(Optional prog As ProgressReporter = Nothing) As Boolean
         ' This overload opens the source file and disposes the writer itself. Use the other
         ' overload when a writer is already open on that file.
-        If prog Is Nothing Then prog = ProgressReporterBase.None()
+        If prog Is Nothing Then prog = ProgressReporter.None()
         Using hw = New H5Writer(Me.SourceFilename, True, False)
             Return EnsureConnectivity(hw, prog)
         End Using
     End Function
-    Public Function EnsureConnectivity(ByVal hw As H5Writer, Optional prog As ProgressReporterBase = Nothing) As Boolean
-        If prog Is Nothing Then prog = ProgressReporterBase.None()
+    Public Function EnsureConnectivity(ByVal hw As H5Writer, Optional prog As ProgressReporter = Nothing) As Boolean
+        If prog Is Nothing Then prog = ProgressReporter.None()
 
         ' The suppressor covers the connectivity computation and both writes. If
         ' ComputeSetConnectivity fails, this returns False before writing, so the existing cell

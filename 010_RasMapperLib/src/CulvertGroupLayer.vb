@@ -93,7 +93,7 @@ Public Class CulvertGroupLayer
 #End Region
 
 #Region " Save and Load "
-    Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
             ' This must stay equal to HDFGroupName & "/Attributes" and to the path written in
             ' HDFSaveFeatureTable, or saved groups will not load back.
@@ -111,7 +111,7 @@ Public Class CulvertGroupLayer
         End If
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer removes the whole group from the file rather than writing a zero-row
         ' table. Loading then finds no group and adds no features.
         If Me.FeatureCount = 0 Then

@@ -126,9 +126,9 @@ Public Class DSSPrecipitationLayer
       ' Period-average values are passed as they are. Period-cumulative values go through
       ' FromPeriodCumulativeData. Any other type yields no resampler.
       If sampleGrid.DataType = DssDataType.PER_AVER Then
-        nRaster = New AccumulatedRaster(Utilities.Converter.Convert(defaultRaster), BandTimes, allProfiles, Time.Hours)
+        nRaster = New AccumulatedRaster(Utilities.Converter.Convert(defaultRaster), BandTimes, allProfiles, Global.Utility.Units.Time.Hours)
       ElseIf sampleGrid.DataType = DssDataType.PER_CUM Then
-        nRaster = AccumulatedRaster.FromPeriodCumulativeData(Utilities.Converter.Convert(defaultRaster), BandTimes, allProfiles, Time.Hours)
+        nRaster = AccumulatedRaster.FromPeriodCumulativeData(Utilities.Converter.Convert(defaultRaster), BandTimes, allProfiles, Global.Utility.Units.Time.Hours)
       Else
         Return Nothing
       End If
@@ -141,7 +141,7 @@ Public Class DSSPrecipitationLayer
 
   End Function
 
-  Private Function GetNativeLengthUnits(ByVal sampleGrid As Hec.Dss.Grid) As Utility.Units.Length
+  Private Function GetNativeLengthUnits(ByVal sampleGrid As Hec.Dss.Grid) As Global.Utility.Units.Length
     Return Length.TryParse(sampleGrid.DataUnits)
   End Function
 
@@ -158,8 +158,8 @@ Public Class DSSPrecipitationLayer
     Return _ratio * defaultFactor
   End Function
 
-  Public Overloads Function RasterizeSaveData(ByVal hdfFilename As String, ByVal precipFolder As String, ByVal res As RASResults, Optional prog As Progress.ProgressReporter = Nothing) As Boolean Implements IPrecipitationLayer.RasterizeSaveData
-    If prog Is Nothing Then prog = Progress.ProgressReporter.None
+  Public Overloads Function RasterizeSaveData(ByVal hdfFilename As String, ByVal precipFolder As String, ByVal res As RASResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IPrecipitationLayer.RasterizeSaveData
+    If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
     Dim geom = res.Geometry
     ' Checked before anything is read, since the rasters cannot be reprojected without a project
@@ -173,7 +173,7 @@ Public Class DSSPrecipitationLayer
     Try
       EnsureMetadataLoaded()
       If Not Me.SourceFileExists Then
-        prog.ReportMessage("Error: Source file missing: " & Me.SourceFilename.InDoubleQuotes, Progress.MessageType.Error)
+        prog.ReportMessage("Error: Source file missing: " & Me.SourceFilename.InDoubleQuotes, Global.Utility.Progress.MessageType.Error)
         Return False
       End If
 
@@ -245,7 +245,7 @@ Public Class DSSPrecipitationLayer
               ' One unreadable step aborts the whole save with False.
               If TryReadRatioTile(dssr, rowNdx, convFactor, pfVals) Then
                 ' Cells at -9999 are written as 0 rather than as a negative depth.
-                Utility.Math.ReplaceValue(pfVals, -9999.0F, 0.0F)
+                Global.Utility.Math.ReplaceValue(pfVals, -9999.0F, 0.0F)
                 h5f.AddRow(valuesArryId, pfVals)
               Else
                 prog.ReportError("Could not read timestep " & datePart(i).Item2.ToString)
@@ -263,7 +263,7 @@ Public Class DSSPrecipitationLayer
       End Using
 
     Catch ex As Exception
-      prog.ReportMessage("Error processing data: " & ex.Message, Progress.MessageType.Error)
+      prog.ReportMessage("Error processing data: " & ex.Message, Global.Utility.Progress.MessageType.Error)
       Return False
     End Try
     Return True
@@ -386,17 +386,17 @@ Public Class DSSPrecipitationProvider
     End Using
   End Sub
 
-  Public Function EnsureDataLoaded(forceReload As Boolean, prog As Progress.ProgressReporter) As Boolean Implements IPrecipitationProvider.EnsureDataLoaded
+  Public Function EnsureDataLoaded(forceReload As Boolean, prog As Global.Utility.Progress.ProgressReporter) As Boolean Implements IPrecipitationProvider.EnsureDataLoaded
     ' Loads once, and later calls return the stored result unless forceReload is set. The lists
     ' are assigned before the file is read, so a load that throws still counts as attempted.
     If ((_profileTimes IsNot Nothing) AndAlso Not forceReload) Then Return _loadedSuccessfully
-    If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
     _loadedSuccessfully = ProcessFileInfo(prog)
     Return _loadedSuccessfully
   End Function
 
-  Private Function ProcessFileInfo(prog As Progress.ProgressReporter) As Boolean
-    If prog Is Nothing Then prog = Progress.ProgressReporter.None
+  Private Function ProcessFileInfo(prog As Global.Utility.Progress.ProgressReporter) As Boolean
+    If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
     _profilePathNames = New List(Of String)
     _profileTimes = New List(Of Date)
     Dim success As Boolean = True
@@ -409,8 +409,8 @@ Public Class DSSPrecipitationProvider
         Dim pth = filteredPaths(i)
         Dim parsedPath As New Hec.Dss.DssPath(pth)
 
-        Dim dtA = Utilities.DSS.ConvertFromDSSDateTime(parsedPath.Dpart)
-        Dim dtB = Utilities.DSS.ConvertFromDSSDateTime(parsedPath.Epart)
+        Dim dtA = Utility.DSS.ConvertFromDSSDateTime(parsedPath.Dpart)
+        Dim dtB = Utility.DSS.ConvertFromDSSDateTime(parsedPath.Epart)
 
         ' Only the first record sets the raster, units and data type. Later records are taken to
         ' share them.

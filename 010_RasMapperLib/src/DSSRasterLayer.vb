@@ -114,8 +114,8 @@ Public Class DSSRasterLayer
             For idx As Integer = 0 To fnlCats.Count - 1
                 Dim dssPath As String = fnlCats(idx)
                 Dim path As New DssPath(dssPath)
-                Utilities.DSS.ConvertFromDSSDateTime(path.Dpart)
-                Dim dateKey As DateTime = Utilities.DSS.ConvertFromDSSDateTime(path.Epart)
+                Utility.DSS.ConvertFromDSSDateTime(path.Dpart)
+                Dim dateKey As DateTime = Utility.DSS.ConvertFromDSSDateTime(path.Epart)
                 Dim paths As List(Of String) = Nothing
                 If Not datasets.TryGetValue(dateKey, paths) Then
                     paths = New List(Of String)
@@ -230,7 +230,7 @@ Public Class DSSRasterLayer
             Next
 
             ' Runs after all datasets are merged, so zeros from any grid become no data.
-            If Me.TreatZeroAsNoData Then Utility.Math.ReplaceValue(values, 0, -9999)
+            If Me.TreatZeroAsNoData Then Global.Utility.Math.ReplaceValue(values, 0, -9999)
 
             Return True
         End Using
@@ -306,7 +306,7 @@ Public Class DSSRasterLayer
     ''' </summary>
     Public Shared Sub ReadInvertRatioDSSGrid(grid As Grid, ByRef values As Single(), ratio As Single)
         Dim gValues = grid.Data
-        Utility.Math.EnsureArraySize(values, gValues.Length)
+        Global.Utility.Math.EnsureArraySize(values, gValues.Length)
 
         For j = 0 To grid.NumberOfCellsY - 1
             Dim invertedJ As Integer = grid.NumberOfCellsY - j - 1

@@ -1226,7 +1226,7 @@ Public Class DevelopmentTin
     Dim raster As New RasterM(height, width, e.MaxX, e.MinX, e.MaxY, e.MinY)
 
     'Write the world file for future reference
-    Dim worldFilename As String = Utility.Path.CreateWorldFilename(filename)
+    Dim worldFilename As String = Utilities.Path.CreateWorldFilename(filename)
 
     ' The world file lines are the x cell size, two rotation terms, and the negated y cell size
     ' because rows run downward. Then comes the centre of the upper-left pixel, hence the

@@ -54,7 +54,7 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
 
 #Region " Public "
 
-  Public Overrides Function ModifySymbologyShowDialog(Optional ownerForm As Form = Nothing) As Boolean
+  Public Overrides Function ModifySymbologyShowDialog(Optional ownerForm As System.Windows.Forms.Form = Nothing) As Boolean
 
     'The message form will show up in the center of the app.
     If ownerForm Is Nothing Then
@@ -81,7 +81,7 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
       noData = _noDataValue
       Return _hasNoData
     End If
-    If Not Utility.Files.Paths.FileExistsLong(Me.SourceFilename) Then Return False
+    If Not Global.Utility.Files.Paths.FileExistsLong(Me.SourceFilename) Then Return False
     ' This is set only once the file exists, so a missing file is looked up again on a later call.
     ' If the read throws after this point, the layer is treated as having no no-data value from
     ' then on.
@@ -125,7 +125,7 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
   ''' <remarks>The values array should be indexed like this: [row * raster.Cols + col].</remarks>
   Public Function Rasterize(raster As RasterM, ByRef values() As Integer, ByRef validRegion As PixelRange) As Boolean
       Try
-          If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then
+          If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then
               ErrorMessage = "Unable to find file:'" & SourceFilename & "'"
               Return False
           End If

@@ -107,7 +107,7 @@ Public Class DynamicResultMap
         ErrorMessage = ""
 
         ' Get the cache we are working with
-        Dim cache As HDFPInvokeDotNet.CacheCollection = SharedData.GetMapCache(Results)
+        Dim cache As H5Assist.Caching.CacheCollection = SharedData.GetMapCache(Results)
 
 
         ' The buffer is sized to the raster and filled with NoData first, so any pixel the
@@ -151,7 +151,7 @@ Public Class DynamicResultMap
         Dim geomRenderMapData As RASGeometryMapPoints = geom.MapPixels(raster)
 
         Dim PlottedValues() As Single = Me.CurrentPlottedValues
-        Dim cache As HDFPInvokeDotNet.CacheCollection = SharedData.GetMapCache(Results)
+        Dim cache As H5Assist.Caching.CacheCollection = SharedData.GetMapCache(Results)
 
         If SelectedPlotOptions.Contains(sPlotConnectedFaces) Then
             Dim SlopedMesh As List(Of SlopingMeshMap) = geomRenderMapData.SlopingMapped2DAreas

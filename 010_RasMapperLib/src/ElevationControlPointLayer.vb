@@ -129,7 +129,7 @@ Public Class ElevationControlPointLayer : Inherits PointFeatureLayer
     Public Function GetDataHash() As Byte()
         Dim ptCount = FeatureCount()
         If ptCount = 0 Then Return {0}
-        Dim hash As New Utilities.Hash
+        Dim hash As New Utility.Hash
         Dim vertices(ptCount * 2 - 1) As Double
         Dim z(ptCount - 1) As Single
         For i = 0 To ptCount - 1

@@ -250,7 +250,7 @@ Public Class ElevationModificationGroup
         Dim dv As Integer
         ' SetValue is given as the default enum value. The resulting converters let
         ' HDF5MemoryDiskMap store ElevationModificationType values as strings.
-        Utility.Extensions.DiskNameAttribute.GetDefaultEnumSerializers(Of ElevationModificationType)(toater, toet, dv, ElevationModificationType.SetValue)
+        Global.Utility.Extensions.DiskNameAttribute.GetDefaultEnumSerializers(Of ElevationModificationType)(toater, toet, dv, ElevationModificationType.SetValue)
         HDF5MemoryDiskMap.SetTypeSerializer(Of ElevationModificationType)(toater, toet, dv)
     End Sub
 

@@ -189,7 +189,7 @@ Public Class Ellipse
         CanDrawModificationBoundingBox = True
     End Sub
 
-    Public Overrides Sub MD5HashAppend(hash As Utilities.Hash)
+    Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
         ' Section, Z and M are not hashed, so two halves of the same ellipse hash alike.
         hash.Add(New Double() {Me.Center.X, Me.Center.Y, Me.RadiusX, Me.RadiusY, Me.AngleRotation})
     End Sub
@@ -426,7 +426,7 @@ Public Class Ellipse
         Dim x As Single = xmin
         For i As Integer = 0 To 9
             UseBinaryDivision(x, dx, nx, ny, eq1, sign1, eq2, sign2, small)
-            If Utility.Math.IsNumber(ny) = True Then
+            If Global.Utility.Math.IsNumber(ny) = True Then
                 Dim isUnique As Boolean = True
                 For Each root As System.Drawing.PointF In roots
                     If Abs(root.X - nx) < small Then
@@ -471,8 +471,8 @@ Public Class Ellipse
         ' NaN ends get the marker -2 so they never match a real sign. A bracket with one NaN end
         ' is then narrowed toward the edge of the branch's domain, where the square-root argument
         ' reaches zero.
-        If Utility.Math.IsNumber(y_val) = True Then sign_val = Math.Sign(y_val) Else sign_val = -2
-        If Utility.Math.IsNumber(y_other) = True Then sign_other = Math.Sign(y_other) Else sign_other = -2
+        If Global.Utility.Math.IsNumber(y_val) = True Then sign_val = Math.Sign(y_val) Else sign_val = -2
+        If Global.Utility.Math.IsNumber(y_other) = True Then sign_other = Math.Sign(y_other) Else sign_other = -2
 
         'Need check because if both are NaN then the while loop AND code breaks!
         'Better to have crap root location than endless loop.
@@ -490,7 +490,7 @@ Public Class Ellipse
         While iterations < 200
             x_mid = (x_var + x_other) / 2
             y_mid = G(x_mid, eq1, sign1, eq2, sign2)
-            If Utility.Math.IsNumber(y_mid) Then sign_mid = Math.Sign(y_mid) Else sign_mid = -2
+            If Global.Utility.Math.IsNumber(y_mid) Then sign_mid = Math.Sign(y_mid) Else sign_mid = -2
             If sign_mid = 0 Then Exit While
             If sign_mid = sign_val Then
                 x_var = x_mid
@@ -513,17 +513,17 @@ Public Class Ellipse
         End While
         ' After bisecting, the midpoint, the low end and the high end are tried in that order. The
         ' first within small of zero is taken as the root.
-        If Utility.Math.IsNumber(y_mid) AndAlso Math.Abs(y_mid) < small Then
+        If Global.Utility.Math.IsNumber(y_mid) AndAlso Math.Abs(y_mid) < small Then
             x = x_mid
             y = y_mid
             Exit Sub
         End If
-        If Utility.Math.IsNumber(y_val) AndAlso Math.Abs(y_val) < small Then
+        If Global.Utility.Math.IsNumber(y_val) AndAlso Math.Abs(y_val) < small Then
             x = x_var
             y = y_val
             Exit Sub
         End If
-        If Utility.Math.IsNumber(y_other) AndAlso Math.Abs(y_other) < small Then
+        If Global.Utility.Math.IsNumber(y_other) AndAlso Math.Abs(y_other) < small Then
             x = x_other
             y = y_other
             Exit Sub

@@ -110,7 +110,7 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
             Next
             ' The cell centres are rotated about the ellipse centre by its angle, so that
             ' containment can be tested against the rotated point.
-            Utilities.Math.SmartRotatePoints(CSng(pl.AngleRotation), New PointF(CSng(pl.Center.X), CSng(pl.Center.Y)), rotatedPts)
+            Utility.Math.SmartRotatePoints(CSng(pl.AngleRotation), New PointF(CSng(pl.Center.X), CSng(pl.Center.Y)), rotatedPts)
             ai = 0
             For i = rng.MinRow To rng.MaxRow
                 For j = rng.MinCol To rng.MaxCol

@@ -7,15 +7,15 @@ Public Class MessageLogEventArgs
     ''' Handlers can only tell whether the type is Header; every other message type looks the
     ''' same to them.
     ''' </summary>
-    Sub New(msg As String, ty As MessageType)
+    Sub New(msg As String, ty As Global.Utility.Progress.MessageType)
         Message = msg
         _type = ty
     End Sub
     Property Message As String
-    Private _type As MessageType = MessageType.Default
+    Private _type As Global.Utility.Progress.MessageType = Global.Utility.Progress.MessageType.Default
     Public ReadOnly Property IsHeader As Boolean
         Get
-            Return _type = MessageType.Header
+            Return _type = Global.Utility.Progress.MessageType.Header
         End Get
     End Property
 End Class

@@ -3,6 +3,9 @@ Imports System.Xml
 Imports RasMapperLib.utilMath
 
 
+' This copy of Extent repeats the class that Extent.vb builds (Extent.2.vb is another); it stays out of the
+' build. FeatureCollection(Of FeatureType) below is built.
+#If False Then
 ''' <summary>
 ''' Axis-aligned bounding box. An axis is absent when its max is NaN; HasZ, HasM, CenterPoint and
 ''' the scaling methods test only the max.
@@ -568,6 +571,7 @@ Public Class Extent
   End Function
 
 End Class
+#End If
 
 #Region "FeatureCollections"
 ''' <summary>

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports RasMapperLib.EditLayers
 Imports RasMapperLib.Symbols
 Imports System
@@ -12,6 +12,21 @@ Imports System.Linq
 
 Partial Public Class Extent
     Inherits Feature
+
+    ' The fields, as Extent.2.vb declares them (that copy of the class stays out of the build).
+    Private ReadOnly _maxY As Double
+    Private ReadOnly _minY As Double
+    Private ReadOnly _maxX As Double
+    Private ReadOnly _minX As Double
+    Private ReadOnly _maxZ As Double
+    Private ReadOnly _minZ As Double
+    Private ReadOnly _maxM As Double
+    Private ReadOnly _minM As Double
+    Private _UsesPointSymbol As Boolean = False
+    Private _UsesPen As Boolean = True
+    Private _UsesBrush As Boolean = False
+    Private _UsesSurfaceFill As Boolean = False
+    Private _Count As Integer = 1
 
     ''' <summary>
     ''' Also rejects the MinValue/MaxValue sentinels left by the point-sequence constructors, and
@@ -283,10 +298,10 @@ Partial Public Class Extent
     ''' eight values.
     ''' </summary>
     Public Sub New(node As XmlNode)
-        _maxX = Utility.XML.DoubleTextElement(node, "MaxX", Nothing)
-        _minX = Utility.XML.DoubleTextElement(node, "MinX", Nothing)
-        _maxY = Utility.XML.DoubleTextElement(node, "MaxY", Nothing)
-        _minY = Utility.XML.DoubleTextElement(node, "MinY", Nothing)
+        _maxX = Utilities.XML.DoubleTextElement(node, "MaxX", Nothing)
+        _minX = Utilities.XML.DoubleTextElement(node, "MinX", Nothing)
+        _maxY = Utilities.XML.DoubleTextElement(node, "MaxY", Nothing)
+        _minY = Utilities.XML.DoubleTextElement(node, "MinY", Nothing)
         _maxZ = Double.NaN
         _minZ = Double.NaN
         _maxM = Double.NaN
@@ -407,19 +422,19 @@ Partial Public Class Extent
 
         Dim node As XmlNode = doc.CreateElement(XMLNodeName())
         sourceElement.AppendChild(node)
-        RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MaxX", _maxX.ToString())
-        RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MinX", _minX.ToString())
-        RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MaxY", _maxY.ToString())
-        RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MinY", _minY.ToString())
+        RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MaxX", _maxX.ToString())
+        RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MinX", _minX.ToString())
+        RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MaxY", _maxY.ToString())
+        RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MinY", _minY.ToString())
 
         If HasZ Then
-            RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MaxZ", _maxZ.ToString())
-            RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MinZ", _minZ.ToString())
+            RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MaxZ", _maxZ.ToString())
+            RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MinZ", _minZ.ToString())
         End If
 
         If HasM Then
-            RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MaxM", _maxM.ToString())
-            RasMapperLib.Utility.XML.AddTextElementSanitized(doc, node, "MinM", _minM.ToString())
+            RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MaxM", _maxM.ToString())
+            RasMapperLib.Utilities.XML.AddTextElementSanitized(doc, node, "MinM", _minM.ToString())
         End If
 
     End Sub
@@ -429,22 +444,22 @@ Partial Public Class Extent
     ''' M.
     ''' </summary>
     Public Sub XMLSave(ByVal doc As XmlDocument, ByVal node As XmlNode)
-        Utility.XML.AddTextElementSanitized(doc, node, "MaxX", _maxX.ToString())
-        Utility.XML.AddTextElementSanitized(doc, node, "MinX", _minX.ToString())
-        Utility.XML.AddTextElementSanitized(doc, node, "MaxY", _maxY.ToString())
-        Utility.XML.AddTextElementSanitized(doc, node, "MinY", _minY.ToString())
+        Utilities.XML.AddTextElementSanitized(doc, node, "MaxX", _maxX.ToString())
+        Utilities.XML.AddTextElementSanitized(doc, node, "MinX", _minX.ToString())
+        Utilities.XML.AddTextElementSanitized(doc, node, "MaxY", _maxY.ToString())
+        Utilities.XML.AddTextElementSanitized(doc, node, "MinY", _minY.ToString())
     End Sub
 
     Public Shared Function XMLLoad(ByVal baseNode As XmlElement) As Extent
-        Dim maxX = Utility.XML.DoubleTextElement(baseNode, "MaxX", Nothing)
-        Dim minX = Utility.XML.DoubleTextElement(baseNode, "MinX", Nothing)
-        Dim maxY = Utility.XML.DoubleTextElement(baseNode, "MaxY", Nothing)
-        Dim minY = Utility.XML.DoubleTextElement(baseNode, "MinY", Nothing)
+        Dim maxX = Utilities.XML.DoubleTextElement(baseNode, "MaxX", Nothing)
+        Dim minX = Utilities.XML.DoubleTextElement(baseNode, "MinX", Nothing)
+        Dim maxY = Utilities.XML.DoubleTextElement(baseNode, "MaxY", Nothing)
+        Dim minY = Utilities.XML.DoubleTextElement(baseNode, "MinY", Nothing)
 
-        Dim maxZ = Utility.XML.DoubleTextElement(baseNode, "MaxZ", Nothing)
-        Dim minZ = Utility.XML.DoubleTextElement(baseNode, "MinZ", Nothing)
-        Dim maxM = Utility.XML.DoubleTextElement(baseNode, "MaxM", Nothing)
-        Dim minM = Utility.XML.DoubleTextElement(baseNode, "MinM", Nothing)
+        Dim maxZ = Utilities.XML.DoubleTextElement(baseNode, "MaxZ", Nothing)
+        Dim minZ = Utilities.XML.DoubleTextElement(baseNode, "MinZ", Nothing)
+        Dim maxM = Utilities.XML.DoubleTextElement(baseNode, "MaxM", Nothing)
+        Dim minM = Utilities.XML.DoubleTextElement(baseNode, "MinM", Nothing)
 
 
         Dim ext = New Extent(maxX, minX, maxY, minY, maxZ, minZ, maxM, minM)
@@ -1278,4 +1293,55 @@ Partial Public Class Extent
     Public Overrides Function AvailablePlotOptions(debugMode As Boolean) As List(Of PlotOption)
         Return New List(Of PlotOption)
     End Function
+
+    ' Members that callers use, as Extent.2.vb has them (that copy of the class stays out of the build).
+    Public ReadOnly Property UpperLeft As PointM
+        Get
+            Return New PointM(_minX, _maxY)
+        End Get
+    End Property
+
+    Public ReadOnly Property UpperRight As PointM
+        Get
+            Return New PointM(_maxX, _maxY)
+        End Get
+    End Property
+
+    Public ReadOnly Property LowerLeft As PointM
+        Get
+            Return New PointM(_minX, _minY)
+        End Get
+    End Property
+
+    Public ReadOnly Property LowerRight As PointM
+        Get
+            Return New PointM(_maxX, _minY)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True only for a non-null extent that passes IsFinite.
+    ''' </summary>
+    Public Shared Function IsValid(ByVal ext As Extent) As Boolean
+        Return Not IsNullOrInfinite(ext)
+    End Function
+
+    Public Shared Function IsNullOrInfinite(ByVal ext As Extent) As Boolean
+        If ext Is Nothing Then Return True
+        If ext.IsFinite Then Return False Else Return True
+    End Function
+
+    ''' <summary>
+    ''' Unions a collection of extents in an untyped manner. Less efficient than bespoke overloads
+    ''' </summary>
+    ''' <param name="exts">A collection of Extent</param>
+    ''' <returns>An extent resulting from unioning all valid values of exts</returns>
+    Public Shared Function Combine(ByVal exts As IEnumerable(Of Extent)) As Extent
+        Return New Extent(exts.ToArray)
+    End Function
+
+    ''' <summary>
+    ''' IsFinite rejects Infinite.
+    ''' </summary>
+    Public Shared ReadOnly Infinite As Extent = New Extent(Double.PositiveInfinity, Double.NegativeInfinity, Double.PositiveInfinity, Double.NegativeInfinity)
 End Class

@@ -25,13 +25,13 @@ Public Class FavoriteSedSettings
     ''' </summary>
     Sub New(xmlNode As XmlNode)
 
-        Name = Utility.XML.StringAttribute(xmlNode, "Name", "")
-        Variable = Utility.XML.StringAttribute(xmlNode, "Variable", "")
-        GrainClassIndex = Utility.XML.IntegerAttribute(xmlNode, "GrainClassIndex", 0)
-        GrainClass = Utility.XML.StringAttribute(xmlNode, "GrainClass", "")
-        Type = Utility.XML.IntegerAttribute(xmlNode, "Type", 0)
-        River = Utility.XML.StringAttribute(xmlNode, "River", "")
-        Reach = Utility.XML.StringAttribute(xmlNode, "Reach", "")
+        Name = Utilities.XML.StringAttribute(xmlNode, "Name", "")
+        Variable = Utilities.XML.StringAttribute(xmlNode, "Variable", "")
+        GrainClassIndex = Utilities.XML.IntegerAttribute(xmlNode, "GrainClassIndex", 0)
+        GrainClass = Utilities.XML.StringAttribute(xmlNode, "GrainClass", "")
+        Type = Utilities.XML.IntegerAttribute(xmlNode, "Type", 0)
+        River = Utilities.XML.StringAttribute(xmlNode, "River", "")
+        Reach = Utilities.XML.StringAttribute(xmlNode, "Reach", "")
 
         Dim ps As XmlNodeList = xmlNode.SelectNodes("Profile")
         For Each p As XmlNode In ps
@@ -62,11 +62,11 @@ Public Class FavoriteSedSettings
         If Reach <> "" Then favNode.SetAttribute("Reach", Reach)
 
         For Each p In Profiles
-            Utility.XML.AddTextElement(doc, favNode, "Profile", p)
+            Utilities.XML.AddTextElement(doc, favNode, "Profile", p)
         Next
 
         For Each rs In RSs
-            Utility.XML.AddTextElement(doc, favNode, "RS", rs)
+            Utilities.XML.AddTextElement(doc, favNode, "RS", rs)
         Next
     End Sub
 

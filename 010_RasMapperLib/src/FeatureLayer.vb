@@ -538,7 +538,7 @@ Public Class FeatureLayer
             If ext = ".shp" Then Call ShapefileStorage.LoadFeatureTable(SourceFilename, Me) : Return
             If TypeOf Me Is IGeometryLayer Then
                 If ext = ".hdf" OrElse ext = ".h5" Then
-                    Using hr As New HDFPInvokeDotNet.H5Reader(SourceFilename)
+                    Using hr As New H5Assist.H5Reader(SourceFilename)
                         CType(Me, IGeometryLayer).HDFLoadFeatureTable(hr)
                     End Using
                 End If
@@ -574,7 +574,7 @@ Public Class FeatureLayer
             If ext = ".shp" Then Return ShapefileStorage.WriteShapefile(Me, SourceFilename, "")
             If TypeOf Me Is IGeometryLayer Then
                 If ext = ".hdf" OrElse ext = ".h5" Then
-                    Using hw As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+                    Using hw As New H5Assist.H5Writer(SourceFilename, True, False)
                         CType(Me, IGeometryLayer).HDFSaveFeatureTable(hw)
                     End Using
                     Return True
@@ -667,10 +667,12 @@ Public Class FeatureLayer
 
     Public Sub AddManagedAttributeColumn(ByVal columnName As String, ByVal diskColumnName As String,
                                          ByVal columnType As Type, Optional group As DataColumnGroup = Nothing,
-                                         Optional viewState As DataColumnViewState = DataColumnViewState.FreeRange)
+                                         Optional viewState As DataColumnViewState = DataColumnViewState.FreeRange,
+                                         Optional readOnlyColumn As Boolean = False)
         ' The column is added to the live table, which loads it if needed, and also registered
         ' with the disk column name for HDF read and write.
-        AddAttributeColumn(columnName, columnType, group, viewState)
+        Dim idx As Integer = AddAttributeColumn(columnName, columnType, group, viewState)
+        If readOnlyColumn Then FeatureTable().Columns(idx).ReadOnly = True
         _dtManager.Add(columnName, diskColumnName, columnType, group, viewState)
     End Sub
 
@@ -686,11 +688,11 @@ Public Class FeatureLayer
         End Get
     End Property
 
-    Protected Sub ReadManagedColumns(hr As HDFPInvokeDotNet.H5Reader, datasetName As String)
+    Protected Sub ReadManagedColumns(hr As H5Assist.H5Reader, datasetName As String)
         DatatableManager.Read(hr, datasetName, FeatureTable())
     End Sub
 
-    Protected Sub WriteManagedColumns(hw As HDFPInvokeDotNet.H5Writer, datasetName As String)
+    Protected Sub WriteManagedColumns(hw As H5Assist.H5Writer, datasetName As String)
         DatatableManager.Write(hw, datasetName, FeatureTable())
     End Sub
 
@@ -1078,7 +1080,7 @@ Public Class FeatureLayer
         If args.ChangeType = FeatureChangedType.FeatureAdded Then
             If _extent IsNot Nothing Then
                 For Each i As Integer In args.FeatureIndicesChanged
-                    _extent = Utility.Vector.MaximumExtent(_extent, Feature(i), False)
+                    _extent = Utilities.Vector.MaximumExtent(_extent, Feature(i), False)
                 Next
             End If
         Else
@@ -1258,6 +1260,22 @@ Public Class FeatureLayer
         Return -1
     End Function
 
+    ''' <summary>
+    ''' The column's value for each feature, in feature order.
+    ''' </summary>
+    Public Function GetValuesFromColumn(columnName As String) As List(Of Object)
+        Dim ft As DataTable = FeatureTable()
+        Dim colIdx As Integer = ft.Columns.IndexOf(columnName)
+        If colIdx = -1 Then Throw New ArgumentException("Column " & columnName & " not found in layer " & Name)
+        Return (From row As DataRow In ft.Rows Select row(colIdx)).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Set by callers that only add features and save. This layer keeps no quad tree of its own,
+    ''' so there is nothing for it to switch off.
+    ''' </summary>
+    Public Property DisableQuadTree As Boolean
+
     Public Function GetUniqueColumnStringValue(columnName As String, prefix As String) As String
         Dim ft As DataTable = FeatureTable()
         Dim colIdx As Integer = FeatureTable.Columns.IndexOf(columnName)
@@ -1300,12 +1318,12 @@ Public Class FeatureLayer
     End Function
 
     Protected Function ReadVariableUnitDataset(h5Filename As String, dset As String) As List(Of TimeSeriesVariable)
-        Using h5r As New HDFPInvokeDotNet.H5Reader(h5Filename) 'read variables and units
+        Using h5r As New H5Assist.H5Reader(h5Filename) 'read variables and units
             Return ReadVariableUnitDataset(h5r, dset)
         End Using
     End Function
 
-    Protected Function ReadVariableUnitDataset(h5r As HDFPInvokeDotNet.H5Reader, dset As String) As List(Of TimeSeriesVariable)
+    Protected Function ReadVariableUnitDataset(h5r As H5Assist.H5Reader, dset As String) As List(Of TimeSeriesVariable)
         ' Nothing, not an empty list, is returned when the dataset or its Variable_Unit attribute
         ' is absent, or when the shapes disagree.
         If Not h5r.ExistsAsDataset(dset) Then Return Nothing
@@ -1550,7 +1568,7 @@ Public Class FeatureLayer
         End If
     End Sub
 
-    Private Sub PlotFeatures(ByVal plot As Plot, ByVal g As Graphics)
+    Friend Overridable Sub PlotFeatures(ByVal plot As Plot, ByVal g As Geospatial.Rendering.IGraphics)
         Dim r As RasterM = plot.Raster
         ' The open feature is left out here; PlotSelectedFeatures draws it in edit symbology
         ' instead.
@@ -1563,7 +1581,7 @@ Public Class FeatureLayer
         Next
     End Sub
 
-    Public Overrides Function HighlightMouseMove(ByVal row As Integer, ByVal col As Integer, ByVal point As Utility.PointM, ByVal nearDistance As Double) As Boolean
+    Public Overrides Function HighlightMouseMove(ByVal row As Integer, ByVal col As Integer, ByVal point As PointM, ByVal nearDistance As Double) As Boolean
         If EnableMouseHighlight = False Then Return False
 
         Dim oldHightlightFeature As Feature = _hightlightFeature
@@ -1628,11 +1646,11 @@ Public Class FeatureLayer
         Return True
     End Function
 
-    Protected Overridable Function GetBalloonText(fid As Integer) As String
+    Protected Overridable Overloads Function GetBalloonText(fid As Integer) As String
         Return GetFeatureName(fid)
     End Function
 
-    Public Overrides Sub RightClickContextMenuStripItems(ByVal row As Integer, ByVal col As Integer, ByVal point As Utility.PointM, ByVal nearDistance As Double, ByVal cms As System.Windows.Forms.ContextMenuStrip)
+    Public Overrides Sub RightClickContextMenuStripItems(ByVal row As Integer, ByVal col As Integer, ByVal point As PointM, ByVal nearDistance As Double, ByVal cms As System.Windows.Forms.ContextMenuStrip)
         ' Only the first feature hit, by lowest index, gets the feature menu. The layer menu is
         ' always added afterwards.
         For i As Integer = 0 To FeatureCount() - 1
@@ -1913,7 +1931,7 @@ Public Class FeatureLayer
         End Try
     End Sub
 
-    Protected Overrides Sub StopEditing(save As Boolean)
+    Public Overrides Sub StopEditing(save As Boolean)
         If save Then
             FeatureEditor?.SaveAndClose()
         Else
@@ -2267,21 +2285,21 @@ Public Class FeatureLayer
 
         Dim xmlLabels As System.Xml.XmlNode = xmlLayer.SelectSingleNode("LabelFeatures")
         If xmlLabels IsNot Nothing Then
-            LabelFeatures = Utility.XML.BooleanAttribute(xmlLabels, "Checked", False)
-            LabelFeatureCenter = Utility.XML.BooleanAttribute(xmlLabels, "Center", False)
-            Dim rowCountLabel As Integer = Utility.XML.IntegerAttribute(xmlLabels, "rows", Integer.MinValue)
-            Dim colCountLabel As Integer = Utility.XML.IntegerAttribute(xmlLabels, "cols", Integer.MinValue)
+            LabelFeatures = Utilities.XML.BooleanAttribute(xmlLabels, "Checked", False)
+            LabelFeatureCenter = Utilities.XML.BooleanAttribute(xmlLabels, "Center", False)
+            Dim rowCountLabel As Integer = Utilities.XML.IntegerAttribute(xmlLabels, "rows", Integer.MinValue)
+            Dim colCountLabel As Integer = Utilities.XML.IntegerAttribute(xmlLabels, "cols", Integer.MinValue)
             ' Both counts must be positive; otherwise the current label columns are kept.
             If rowCountLabel > 0 And colCountLabel > 0 Then
                 ReDim _labelFeaturesColumns(rowCountLabel - 1, colCountLabel - 1)
                 For r As Integer = 0 To rowCountLabel - 1
                     For c As Integer = 0 To colCountLabel - 1
-                        _labelFeaturesColumns(r, c) = Utility.XML.StringAttribute(xmlLabels, "r" & Format(r) & "c" & Format(c), "")
+                        _labelFeaturesColumns(r, c) = Utilities.XML.StringAttribute(xmlLabels, "r" & Format(r) & "c" & Format(c), "")
                     Next
                 Next
             End If
-            LabelFeaturePosition = CType(Utility.XML.IntegerAttribute(xmlLabels, "Position", Integer.MinValue), StringPosition)
-            Dim intColor As Integer = Utility.XML.IntegerAttribute(xmlLabels, "Color", Integer.MinValue)
+            LabelFeaturePosition = CType(Utilities.XML.IntegerAttribute(xmlLabels, "Position", Integer.MinValue), StringPosition)
+            Dim intColor As Integer = Utilities.XML.IntegerAttribute(xmlLabels, "Color", Integer.MinValue)
             ' A missing Color attribute falls back to black.
             If intColor = Integer.MinValue Then
                 LabelFeaturesColor = Color.Black

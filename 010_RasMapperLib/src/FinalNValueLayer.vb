@@ -208,7 +208,7 @@ Public Class FinalNValueLayer : Inherits InterpolatedLayer : Implements IGeometr
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub EnsureCurrentData()
-        If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Exit Sub
+        If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Exit Sub
         ' Reload when the associated layer changed, the source file date changed, or the region
         ' table's n values no longer match the cached base values.
         If _landCoverLayer Is Geometry.NValueLayer AndAlso _dataReadTime = SourceFileDate Then
@@ -331,7 +331,7 @@ LoadData:
     Private Sub ResampleInternal(landCover As LandCoverLayer, raster As RasterM, ByRef nValues As Single(), ByRef landCoverIDRaster As Int32(), ByRef regionFIDRaster As Int32())
 
         ' Every cell starts at NoData, so cells no layer covers stay NoData.
-        Utility.Math.EnsureArraySize(nValues, raster.CellCount)
+        Global.Utility.Math.EnsureArraySize(nValues, raster.CellCount)
         Utility.Math.ArraySetAll(nValues, NoData)
 
         'Setup Land Cover Stuff First

@@ -68,7 +68,7 @@ Public Module FlowHydrographExtensions
 
         Dim fpd As New FunctionalPairedDataF(flows, tss)
         fpd.ComputeForShape(Sub(s)
-                                vols(s.NextPointIdx) += s.Area * Math.Sign(s.CenterOfMass.Y) 'Y value will be negative as we're running under the curve
+                                vols(s.NextPointIdx) += s.Area * System.Math.Sign(s.CenterOfMass.Y) 'Y value will be negative as we're running under the curve
                             End Sub)
 
         Return vols

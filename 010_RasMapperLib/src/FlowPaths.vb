@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 ''' <summary>
 ''' Left and right flow path lines, stored under HDFGroupName and regenerated from cross-section

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports System.Drawing
 
 Imports RasMapperLib.EditLayers
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports Utility.Progress
 
 ''' <summary>
@@ -102,7 +102,7 @@ Public Class GateGroupLayer
     ''' <summary>
     ''' Handling for reading and writing of the feature table.
     ''' </summary>
-    Public Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Public Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         ' A missing group or a missing attributes dataset leaves the layer empty, with no error
         ' raised.
         If Not hr.ExistsAsGroup(HDFGroupName) Then Return

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports System.Drawing
 
 Imports RasMapperLib.EditLayers
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports MeshFV2D
 Imports Utility.Progress
 
@@ -97,7 +97,7 @@ Public Class GateOpeningLayer
     ''' Reads the information about the geometry for the features.
     ''' </summary>
     ''' <remarks>Only supports polyline features right now... but point and polygon could be added.</remarks>
-    Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader)
 
         Dim ngName = HDFGroupName
         If Not hr.ExistsAsGroup(ngName) Then Return
@@ -140,15 +140,15 @@ Public Class GateOpeningLayer
         HDFSaveFeatureTable(hw)
     End Sub
 
-    Public Function EnsureConnectivity(Optional prog As ProgressReporterBase = Nothing) As Boolean
-        If prog Is Nothing Then prog = ProgressReporterBase.None
+    Public Function EnsureConnectivity(Optional prog As ProgressReporter = Nothing) As Boolean
+        If prog Is Nothing Then prog = ProgressReporter.None
         Using hw = New H5Writer(SourceFilename, True, False)
             Return EnsureConnectivity(hw, prog)
         End Using
     End Function
 
-    Public Function EnsureConnectivity(hw As H5Writer, Optional prog As ProgressReporterBase = Nothing) As Boolean
-        If prog Is Nothing Then prog = ProgressReporterBase.None
+    Public Function EnsureConnectivity(hw As H5Writer, Optional prog As ProgressReporter = Nothing) As Boolean
+        If prog Is Nothing Then prog = ProgressReporter.None
 
         ' The connectivity is computed first. If that fails, False is returned and neither cells
         ' dataset is written.
@@ -164,7 +164,7 @@ Public Class GateOpeningLayer
         Return True
     End Function
 
-    Private Sub WriteCellsConnectivity(hw As H5Writer, datasetname As String, getCellList As Func(Of Integer, List(Of ProfileCellRange)))
+    Private Sub WriteCellsConnectivity(hw As H5Writer, datasetname As String, getCellList As Func(Of Integer, List(Of MeshFV2D.ProfileCellRange)))
         ' The first pass counts the rows so the column arrays can be sized exactly. A zero count
         ' deletes any earlier dataset instead of writing an empty one.
         Dim numCells As Integer = 0

@@ -59,7 +59,7 @@ Public Class GdalFileDisplay
     Private Sub PopulateInitial()
         ClearData()
         Dim fullFn = tbFilename.Text
-        If String.IsNullOrEmpty(fullFn) OrElse Not Utility.Files.Paths.FileExistsLong(fullFn) Then
+        If String.IsNullOrEmpty(fullFn) OrElse Not Global.Utility.Files.Paths.FileExistsLong(fullFn) Then
             lblDriver.Text = "File does not exist."
             Exit Sub
         End If
@@ -89,7 +89,7 @@ Public Class GdalFileDisplay
     Private Sub Reinitialize()
 
         Dim fullFn = tbFilename.Text
-        If String.IsNullOrEmpty(fullFn) OrElse Not Utility.Files.Paths.FileExistsLong(fullFn) Then
+        If String.IsNullOrEmpty(fullFn) OrElse Not Global.Utility.Files.Paths.FileExistsLong(fullFn) Then
             ClearData()
             Exit Sub
         End If

@@ -37,6 +37,65 @@ Public MustInherit Class Feature
 
     Public MustOverride Function SpatialSelect(PointM As PointM, nearDistance As Double) As Boolean
 
+    ''' <summary>
+    ''' Z and M ranges. Features without Z or M keep NaN; those that carry them override these.
+    ''' </summary>
+    Public Overridable ReadOnly Property MaxZ As Double = Double.NaN
+    Public Overridable ReadOnly Property MinZ As Double = Double.NaN
+    Public Overridable ReadOnly Property MaxM As Double = Double.NaN
+    Public Overridable ReadOnly Property MinM As Double = Double.NaN
+
+    ''' <summary>By default the bounding box decides; shapes override this with their exact test.</summary>
+    Public Overridable Function SpatialSelect(extent As Extent) As Boolean
+        Return Intersects(extent)
+    End Function
+
+    Public Overridable Function Intersects(pointM As PointM, nearDistance As Double) As Boolean
+        Return SpatialSelect(pointM, nearDistance)
+    End Function
+
+    Public Overridable Function Intersects(extent As Extent) As Boolean
+        Return MBROverlaps(extent)
+    End Function
+
+    ''' <summary>
+    ''' By default the bounding boxes agree to within tolerance on every side; shapes override
+    ''' this to compare their defining points.
+    ''' </summary>
+    Public Overridable Function RoughlyEqualXY(feature As Feature, tolerance As Double) As Boolean
+        If feature Is Nothing Then Return False
+        Return System.Math.Abs(MinX - feature.MinX) <= tolerance AndAlso System.Math.Abs(MaxX - feature.MaxX) <= tolerance AndAlso
+               System.Math.Abs(MinY - feature.MinY) <= tolerance AndAlso System.Math.Abs(MaxY - feature.MaxY) <= tolerance
+    End Function
+
+    ''' <summary>
+    ''' Z and M per vertex, or one value for all; each setter returns the changed feature. Only
+    ''' features that carry Z and M override them.
+    ''' </summary>
+    Public Overridable Function SetZAll(z As Double) As Feature
+        Throw New NotSupportedException(Me.GetType.Name & " does not hold Z values.")
+    End Function
+
+    Public Overridable Function SetMAll(m As Double) As Feature
+        Throw New NotSupportedException(Me.GetType.Name & " does not hold M values.")
+    End Function
+
+    Public Overridable Function GetZPerVertex() As IList(Of Double)
+        Throw New NotSupportedException(Me.GetType.Name & " does not hold Z values.")
+    End Function
+
+    Public Overridable Function GetMPerVertex() As IList(Of Double)
+        Throw New NotSupportedException(Me.GetType.Name & " does not hold M values.")
+    End Function
+
+    Public Overridable Function SetZPerVertex(zs As IList(Of Double)) As Feature
+        Throw New NotSupportedException(Me.GetType.Name & " does not hold Z values.")
+    End Function
+
+    Public Overridable Function SetMPerVertex(ms As IList(Of Double)) As Feature
+        Throw New NotSupportedException(Me.GetType.Name & " does not hold M values.")
+    End Function
+
     Public MustOverride Function AvailablePlotOptions(debugMode As Boolean) As List(Of PlotOption)
 
     Public MustOverride ReadOnly Property UsesPointSymbol As Boolean
@@ -44,7 +103,18 @@ Public MustInherit Class Feature
     Public MustOverride ReadOnly Property UsesBrush As Boolean
     Public MustOverride ReadOnly Property UsesSurfaceFill As Boolean
 
-    Public MustOverride Function PlotFeature(plot As Plot, g As System.Drawing.Graphics, symbology As Symbology, Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
+    ''' <summary>
+    ''' Draws the feature. Features are written against one of the two forms (a Plot with a
+    ''' Graphics, or its RasterM with an IGraphics); each form hands on to the other, so every
+    ''' concrete feature must override one of them.
+    ''' </summary>
+    Public Overridable Function PlotFeature(plot As Plot, g As System.Drawing.Graphics, symbology As Symbology, Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
+        Return PlotFeature(plot.Raster, CType(g, Geospatial.Rendering.IGraphics), symbology, plotOptions)
+    End Function
+
+    Public Overridable Function PlotFeature(raster As RasterM, g As Geospatial.Rendering.IGraphics, symbology As Symbology, Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
+        Return PlotFeature(New Plot(raster), CType(g, System.Drawing.Graphics), symbology, plotOptions)
+    End Function
     Public MustOverride Function PlotGraphic(raster As RasterM, g As System.Drawing.Graphics, symbology As Symbology) As Boolean Implements IGraphic.PlotGraphic
     Public MustOverride Sub MD5HashAppend(hash As Utility.Hash)
     Public MustOverride Function GetMutableView() As IEditableFeature
@@ -106,7 +176,7 @@ Public MustInherit Class Feature
         Return True
     End Function
 
-    Public Function MBROverlaps(Feature As Feature) As Boolean
+    Public Overridable Function MBROverlaps(Feature As Feature) As Boolean
         If Feature Is Nothing Then
             Return False
         ElseIf Double.IsNaN(Feature.MinX) OrElse Double.IsNaN(Feature.MinY) Then
@@ -126,7 +196,7 @@ Public MustInherit Class Feature
     ''' <summary>
     ''' A point on the boundary counts as inside, because every test is strict.
     ''' </summary>
-    Public Function MBROverlaps(PointM As PointM) As Boolean
+    Public Overridable Function MBROverlaps(PointM As PointM) As Boolean
         If Me.MaxX < PointM.X Then
             Return False
         ElseIf Me.MinX > PointM.X Then

@@ -95,7 +95,7 @@ Public Class GeometryAssociation
             ' A missing file gives "" rather than a formatted date, so SaveAssociation then skips
             ' the date attribute.
             If dt = Nothing Then Return ""
-            Return Utilities.DSS.ConvertToDSSDateTime(dt)
+            Return Utility.DSS.ConvertToDSSDateTime(dt)
         End Get
     End Property
 

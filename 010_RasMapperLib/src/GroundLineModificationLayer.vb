@@ -601,7 +601,7 @@ Public Class GroundLineModificationLayer
                Me.TopWidth = topWidth AndAlso
                Me.ElevationModType = elevModType AndAlso
                profilesAreEqual Then
-                If Utilities.Hash.HashEquals(Me.ControlPointHash, ctrlPtHash) Then Return True
+                If Utility.Hash.HashEquals(Me.ControlPointHash, ctrlPtHash) Then Return True
             End If
             Return False
         End Function

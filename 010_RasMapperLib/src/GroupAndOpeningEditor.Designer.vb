@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOpeningLayer}, GroupLayer As {FeatureLayer, IGroupLayer})
+Partial Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, Structures.IOpeningLayer}, GroupLayer As {FeatureLayer, Structures.IGroupLayer})
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 ''' <summary>
 ''' This is a plain container layer named by the caller. Its editing, removal and rename flags are

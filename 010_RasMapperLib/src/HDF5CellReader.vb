@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 ''' <summary>
 ''' Keeps the in-memory column definitions used to build a table together with the map that reads
 ''' and writes the table against a compound HDF5 dataset.

@@ -152,8 +152,8 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
     Private _unitStr As String
     Private _typeStr As String
     Private _localProj As Geospatial.GDALAssist.Projection
-    Private _units As Utility.Units.Precipitation
-    Private _precipType As Utility.Units.PrecipitationDataType
+    Private _units As Global.Utility.Units.Precipitation
+    Private _precipType As Global.Utility.Units.PrecipitationDataType
     Private _loadingError As Boolean = False
 
     Private _nativeAccumulator As IAccumulatedRasterizer(Of Single)
@@ -167,7 +167,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
     Private Sub RebuildAccumulators()
         ' The scale factor already combines Ratio and the unit conversion, so callers of the
         ' scaled accumulator never convert again.
-        _scaledNativeAccumulator = _nativeAccumulator.WithValueTransformer_Raster(New ScaleValueTransformer(GetConversionFactor()), Utility.Units.Time.Hours)
+        _scaledNativeAccumulator = _nativeAccumulator.WithValueTransformer_Raster(New ScaleValueTransformer(GetConversionFactor()), Global.Utility.Units.Time.Hours)
         If _gdTransformer IsNot Nothing Then
             _projectedAccumulator = _scaledNativeAccumulator.WithTransformer(_gdTransformer)
         Else
@@ -220,7 +220,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
                 Return
             End If
 
-            Dim sb = Utility.Progress.ProgressReporter.BuildString(New StringBuilder())
+            Dim sb = Global.Utility.Progress.ProgressReporter.BuildString(New StringBuilder())
             _nativeAccumulator = H5RasterWriter.TryReadAccumulatedRaster(srcFilename, datasetName, sb)
 
             If _nativeAccumulator Is Nothing Then
@@ -241,7 +241,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
             _times = _nativeAccumulator.Times.ToList()
             ' One DSS-formatted name per band time, in the same order as the times list, so one
             ' index serves both.
-            _profiles = _nativeAccumulator.Times.Select(Function(dt) Utilities.DSS.ConvertToDSSDateTime(dt)).ToList()
+            _profiles = _nativeAccumulator.Times.Select(Function(dt) Utility.DSS.ConvertToDSSDateTime(dt)).ToList()
             RebuildAccumulators()
 
         End Using

@@ -1,7 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 Public Class HDF5Storage
 

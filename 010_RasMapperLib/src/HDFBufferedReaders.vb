@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 ''' <summary>
 ''' Streams a 1D or 2D dataset forward only and keeps one block of rows in memory. Each ReadRow

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 ''' <summary>
 ''' Buffered HDF Writer class compatible with Strings for Column Labels

@@ -26,7 +26,7 @@ Friend Module StructureElementLayerExtensions
 
         ' The TypeOf checks run against the runtime type of lyr, so one call adds whichever column
         ' sets the layer's interfaces call for.
-        If TypeOf lyr Is IStructureElementLayer Then
+        If TypeOf lyr Is Structures.IStructureElementLayer Then
             ' The same "Name" string is passed as both the display name and the stored column
             ' name.
             InitializeStructureElements(lyr, "Name")
@@ -65,8 +65,8 @@ Friend Module StructureElementLayerExtensions
         ' each pair in step.
         lyr.AddAttributeColumn("US Cells Count", GetType(Integer), Nothing, DataColumnViewState.FreeRange)
         lyr.AddAttributeColumn("DS Cells Count", GetType(Integer), Nothing, DataColumnViewState.FreeRange)
-        lyr.AddAttributeColumn("US Cells Crossed", GetType(List(Of ProfileCellRange)), Nothing, DataColumnViewState.Invisible)
-        lyr.AddAttributeColumn("DS Cells Crossed", GetType(List(Of ProfileCellRange)), Nothing, DataColumnViewState.Invisible)
+        lyr.AddAttributeColumn("US Cells Crossed", GetType(List(Of MeshFV2D.ProfileCellRange)), Nothing, DataColumnViewState.Invisible)
+        lyr.AddAttributeColumn("DS Cells Crossed", GetType(List(Of MeshFV2D.ProfileCellRange)), Nothing, DataColumnViewState.Invisible)
     End Sub
 
     <System.Runtime.CompilerServices.Extension()>
@@ -142,19 +142,19 @@ Friend Module StructureElementLayerExtensions
     End Sub
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetStructureIndex(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fid As Integer) As Integer
+    Public Function GetStructureIndex(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fid As Integer) As Integer
         Return lyr.FeatureTable.GetInteger(fid, "Struct ID", 0)
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetStructureIdentifier(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fid As Integer) As StructureIdentifier
+    Public Function GetStructureIdentifier(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fid As Integer) As StructureIdentifier
         ' Type is not part of the identifier. Two features that differ only in Type will match.
         Return New StructureIdentifier(lyr.GetRiverName(fid), lyr.GetReachName(fid), lyr.GetRiverStationName(fid), lyr.GetConnectionName(fid))
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetUSCellList(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fid As Integer) As List(Of ProfileCellRange)
-        Dim cells As List(Of ProfileCellRange)
+    Public Function GetUSCellList(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fid As Integer) As List(Of MeshFV2D.ProfileCellRange)
+        Dim cells As List(Of MeshFV2D.ProfileCellRange)
 
         ' Returns Nothing when the cell is unset or DBNull. TryCast also returns Nothing if some
         ' other type was stored, so callers must handle Nothing.
@@ -162,14 +162,14 @@ Friend Module StructureElementLayerExtensions
         If listObj Is Nothing OrElse IsDBNull(listObj) Then
             cells = Nothing
         Else
-            cells = TryCast(listObj, List(Of ProfileCellRange))
+            cells = TryCast(listObj, List(Of MeshFV2D.ProfileCellRange))
         End If
 
         Return cells
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Sub SetUSCellList(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fID As Integer, list As List(Of ProfileCellRange))
+    Public Sub SetUSCellList(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fID As Integer, list As List(Of MeshFV2D.ProfileCellRange))
         ' The count is written together with the list: Nothing stores a count of 0, otherwise
         ' list.Count.
         lyr.FeatureRow(fID).Item("US Cells Crossed") = list
@@ -181,20 +181,20 @@ Friend Module StructureElementLayerExtensions
     End Sub
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetDSCellList(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fid As Integer) As List(Of ProfileCellRange)
-        Dim cells As List(Of ProfileCellRange)
+    Public Function GetDSCellList(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fid As Integer) As List(Of MeshFV2D.ProfileCellRange)
+        Dim cells As List(Of MeshFV2D.ProfileCellRange)
         Dim listObj = lyr.FeatureRow(fid).Item("DS Cells Crossed")
         If listObj Is Nothing OrElse IsDBNull(listObj) Then
             cells = Nothing
         Else
-            cells = TryCast(listObj, List(Of ProfileCellRange))
+            cells = TryCast(listObj, List(Of MeshFV2D.ProfileCellRange))
         End If
 
         Return cells
     End Function
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Sub SetDSCellList(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fID As Integer, list As List(Of ProfileCellRange))
+    Public Sub SetDSCellList(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fID As Integer, list As List(Of MeshFV2D.ProfileCellRange))
         lyr.FeatureRow(fID).Item("DS Cells Crossed") = list
         If list Is Nothing Then
             SetDSCellCount(lyr, fID, 0)
@@ -204,7 +204,7 @@ Friend Module StructureElementLayerExtensions
     End Sub
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetUSCellCount(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fid As Integer) As Integer
+    Public Function GetUSCellCount(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fid As Integer) As Integer
         Return lyr.FeatureTable.GetInteger(fid, "US Cells Count", 0)
     End Function
 
@@ -212,12 +212,12 @@ Friend Module StructureElementLayerExtensions
     ''' Private, so the count can only change through SetUSCellList.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
-    Private Sub SetUSCellCount(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fID As Integer, usCount As Integer)
+    Private Sub SetUSCellCount(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fID As Integer, usCount As Integer)
         lyr.FeatureRow(fID).Item("US Cells Count") = usCount
     End Sub
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetDSCellCount(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fid As Integer) As Integer
+    Public Function GetDSCellCount(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fid As Integer) As Integer
         Return lyr.FeatureTable.GetInteger(fid, "DS Cells Count", 0)
     End Function
 
@@ -225,7 +225,7 @@ Friend Module StructureElementLayerExtensions
     ''' Private, so the count can only change through SetDSCellList.
     ''' </summary>
     <System.Runtime.CompilerServices.Extension()>
-    Private Sub SetDSCellCount(Of T As {FeatureLayer, IStructureElementLayer})(lyr As T, fID As Integer, dsCount As Integer)
+    Private Sub SetDSCellCount(Of T As {FeatureLayer, Structures.IStructureElementLayer})(lyr As T, fID As Integer, dsCount As Integer)
         lyr.FeatureRow(fID).Item("DS Cells Count") = dsCount
     End Sub
 

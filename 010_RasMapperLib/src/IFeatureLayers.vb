@@ -4,14 +4,14 @@
 ''' to allow posting of the data to the live user interface.
 ''' </summary>
 ''' <remarks></remarks>
-Public Interface IGeometryLayer
+Partial Public Interface IGeometryLayer
     ReadOnly Property Geometry As RASGeometry
 
     ''' <summary>
     ''' Load and save work through an HDF5 reader or writer supplied by the caller.
     ''' </summary>
-    Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader)
-    Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer)
+    Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
+    Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
 End Interface
 ''' <summary>
 ''' A simple interface that will make it so that you can calcualte the width of any feature. This is going to be used

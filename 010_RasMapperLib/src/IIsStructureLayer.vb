@@ -3,7 +3,7 @@
 ''' </summary>
 ''' <remarks></remarks>
 Public Interface IPolylineStructureElementLayer
-    Inherits IStructureElementLayer
+    Inherits Structures.IStructureElementLayer
     ''' <summary>
     ''' Width is looked up per feature id, separately from the line geometry.
     ''' </summary>
@@ -15,14 +15,14 @@ End Interface
 ''' </summary>
 ''' <remarks></remarks>
 Public Interface IGroupStructureElementLayer
-    Inherits IStructureElementLayer
+    Inherits Structures.IStructureElementLayer
     Function GetWidth(fID As Int32) As Single
 End Interface
 ''' <summary>
 ''' Elements are tied together by group name and group index columns rather than by geometry.
 ''' </summary>
 Public Interface IGroupedStructureElementLayer
-    Inherits IStructureElementLayer
+    Inherits Structures.IStructureElementLayer
 
     ''' <summary>
     ''' Returns the column that contains the group names for the layer. Returns empty string if user

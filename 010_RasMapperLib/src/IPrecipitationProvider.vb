@@ -5,8 +5,8 @@ Public Interface IPrecipitationProvider
 
     ReadOnly Property NativeProjection() As Projection
     ReadOnly Property NativeRaster() As RasterM
-    ReadOnly Property NativeUnits() As Utility.Units.Length
-    ReadOnly Property NativeDataType() As Utility.Units.PrecipitationDataType
+    ReadOnly Property NativeUnits() As Global.Utility.Units.Length
+    ReadOnly Property NativeDataType() As Global.Utility.Units.PrecipitationDataType
 
     ''' <summary>
     ''' Gets the IAccumulated interpolator for this layer.
@@ -22,7 +22,7 @@ Public Interface IPrecipitationProvider
     ''' Returns whether the data could be loaded. forceReload rereads the data even when it is
     ''' already loaded.
     ''' </summary>
-    Function EnsureDataLoaded(forceReload As Boolean, prog As Utility.Progress.ProgressReporter) As Boolean
+    Function EnsureDataLoaded(forceReload As Boolean, prog As Global.Utility.Progress.ProgressReporter) As Boolean
     ''' <summary>
     ''' pfIdx indexes ProfileTimes. Because values is ByRef, the implementation may replace the
     ''' array.

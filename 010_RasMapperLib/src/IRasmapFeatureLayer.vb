@@ -321,3 +321,13 @@ Public Class RasmapPolygonLayer
 	End Function
 
 End Class
+
+''' <summary>
+''' A feature layer whose features are kept inside the .rasmap itself: FeatureLayer writes them
+''' as XMLElementName elements (name, type and "x,y,..." text) under an XMLGroupName element of
+''' the layer, and reads them back from there.
+''' </summary>
+Public Interface IRasmapFeatureLayer
+    ReadOnly Property XMLGroupName As String
+    ReadOnly Property XMLElementName As String
+End Interface

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Xml
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports RasMapperLib.Utility
 Imports TiffAssist
 

@@ -1,4 +1,4 @@
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 
 Public Class ImageProperty
 

@@ -106,7 +106,7 @@ Public Class ImportRasterMetData
         End If
 
         ' Map each input filename to the connection string used to open it
-        Dim mapping = New Utility.DataStructures.Map(Of String, String)
+        Dim mapping = New Global.Utility.DataStructures.Map(Of String, String)
         Dim newInputFilenames = New List(Of String)()
         Dim inputDriver = ""
         ' The driver name is read from the first file only and applied to every file. For example,

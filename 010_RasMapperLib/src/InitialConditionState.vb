@@ -27,9 +27,9 @@ Public Class InitialConditionState
     ''' result's own geometry. Any exception is caught and Nothing is returned, so callers must
     ''' check for Nothing.
     ''' </summary>
-    Public Shared Function ComputeFromExistingResult(result As RASResults, pfIdx As Integer, forGeometry As RASGeometry, Optional prog As Utility.Progress.ProgressReporter = Nothing) As InitialConditionState
+    Public Shared Function ComputeFromExistingResult(result As RASResults, pfIdx As Integer, forGeometry As RASGeometry, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As InitialConditionState
         ' Swapping in the no-op reporter lets every step report progress without null checks.
-        If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
         Try
             Dim PlanIDX As Integer = pfIdx
             Dim rslt As RASResults = result

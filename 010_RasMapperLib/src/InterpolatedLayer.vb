@@ -1,4 +1,4 @@
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports System.Xml
 Imports System.Threading.Tasks
 Imports System.ComponentModel
@@ -75,7 +75,7 @@ Partial Public Class InterpolatedLayer
         If n IsNot Nothing Then
             ' A Surface node without an On attribute turns the surface off. With no node at all,
             ' the current value stays.
-            _plotSurface = Utility.XML.BooleanAttribute(n, "On", False)
+            _plotSurface = Utilities.XML.BooleanAttribute(n, "On", False)
         End If
     End Sub
 

@@ -531,7 +531,7 @@ Public Class InterpolatedSurfaceFill
             ' Once ind passes the number of breaks, value keeps the last one read, so extra
             ' positions repeat it.
             If ind < Me.Values.Count Then value = Me.GetMostRecentValuesForDisplay(ind)
-            If Math.Abs(value) = Double.MaxValue Then
+            If System.Math.Abs(value) = Double.MaxValue Then
                 'Do nothing we're in river data mesh where the first and last colors are placeholders only
             Else
                 ' Positions are read in reverse, so the first value is drawn at the last position.
@@ -576,7 +576,7 @@ Public Class InterpolatedSurfaceFill
         Dim value As Double
         For ind As Integer = 0 To positions.Count - 1
             If ind < Me.Values.Count Then value = Me.GetMostRecentValuesForDisplay(ind)
-            If Math.Abs(value) = Double.MaxValue Then
+            If System.Math.Abs(value) = Double.MaxValue Then
                 'Do nothing we're in river data mesh where the first and last colors are placeholders only
             Else
                 Dim lineY As Integer = rect.Top + (rect.Height - 1) * positions(positions.Count - ind - 1)
@@ -611,13 +611,13 @@ Public Class InterpolatedSurfaceFill
     End Sub
     Public Function GetStringFormat_OLD() As String
         Dim stringFormat As String
-        If Math.Abs(Me.MaxValue) <= 1 Then
+        If System.Math.Abs(Me.MaxValue) <= 1 Then
             stringFormat = "0.000"
-        ElseIf Math.Abs(Me.MaxValue) < 10 Then
+        ElseIf System.Math.Abs(Me.MaxValue) < 10 Then
             stringFormat = "0.00"
-        ElseIf Math.Abs(Me.MaxValue) < 100 Then
+        ElseIf System.Math.Abs(Me.MaxValue) < 100 Then
             stringFormat = "#0.0"
-        ElseIf Math.Abs(Me.MaxValue) < 1000 Then
+        ElseIf System.Math.Abs(Me.MaxValue) < 1000 Then
             stringFormat = "##0.0"
         Else
             stringFormat = "###0.0"
@@ -648,13 +648,13 @@ Public Class InterpolatedSurfaceFill
         Dim stringFormat As String
         ' The integer part depends on the magnitude of localMax, and the decimals depend on the
         ' span. For example, localMax 250 with span 5 and non-integer values gives "##0.00".
-        If Math.Abs(localMax) <= 1 Then
+        If System.Math.Abs(localMax) <= 1 Then
             stringFormat = "0"
-        ElseIf Math.Abs(localMax) < 10 Then
+        ElseIf System.Math.Abs(localMax) < 10 Then
             stringFormat = "0"
-        ElseIf Math.Abs(localMax) < 100 Then
+        ElseIf System.Math.Abs(localMax) < 100 Then
             stringFormat = "#0"
-        ElseIf Math.Abs(localMax) < 1000 Then
+        ElseIf System.Math.Abs(localMax) < 1000 Then
             stringFormat = "##0"
         Else
             stringFormat = "###0"

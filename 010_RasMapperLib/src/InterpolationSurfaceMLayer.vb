@@ -1,5 +1,5 @@
 Imports RasMapperLib.EditLayers
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 ''' <summary>
 ''' This virtual layer shows the M surface of a cross section interpolation surface. Its features

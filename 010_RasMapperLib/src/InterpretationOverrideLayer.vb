@@ -381,7 +381,7 @@ Public Class InterpretationOverrideLayer
         Next
     End Sub
 
-    Public Overrides Sub MD5HashAppend(hash As Utilities.Hash)
+    Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
         MyBase.MD5HashAppend(hash)
 
         ' Base overrides are hashed before the per-feature tables. Changing this order changes the
@@ -394,7 +394,7 @@ Public Class InterpretationOverrideLayer
         Next
     End Sub
 
-    Private Shared Sub HashAppend(hash As Utilities.Hash, vars As ParameterSet)
+    Private Shared Sub HashAppend(hash As Utility.Hash, vars As ParameterSet)
         If vars Is Nothing Then Return
         For i As Integer = 0 To vars.Count - 1
             Dim v As Parameter = vars(i)

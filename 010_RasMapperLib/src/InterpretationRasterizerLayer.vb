@@ -211,7 +211,7 @@ Public Class InterpretationRasterizerLayer
                                 sw.Stop()
                                 ' Milliseconds are converted to seconds with two decimals, e.g.
                                 ' 2500 ms is reported as "2.5s".
-                                SharedData.ReportMessage(tif & " exported in " & Math.Round(sw.ElapsedMilliseconds / 1000.0F, 2).ToString() & "s", False, False)
+                                SharedData.ReportMessage(tif & " exported in " & System.Math.Round(sw.ElapsedMilliseconds / 1000.0F, 2).ToString() & "s", False, False)
                             End If
                         End Sub)
                     _mnuExport.DropDownItems.Add(tiffItem)

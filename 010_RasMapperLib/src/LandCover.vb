@@ -1,7 +1,7 @@
 Option Strict On
 
 Imports System.Xml
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports System.Collections.Generic
 Imports System.ComponentModel
 Imports System.Drawing
@@ -93,7 +93,7 @@ Public Class LandCover
     Private Sub InitializeLandCover()
         Try
             If IO.File.Exists(HDFFilename) Then
-                Using h5File As New HDFPInvokeDotNet.H5Reader(HDFFilename)
+                Using h5File As New H5Assist.H5Reader(HDFFilename)
                     h5File.ReadDataset(Of String)(LandCover.NAMES_HDF, _names)
                     h5File.ReadDataset(Of Byte)(LandCover.IDS_HDF, _IDs)
                     If h5File.ExistsAsDataset(MANNINGS_HDF) Then

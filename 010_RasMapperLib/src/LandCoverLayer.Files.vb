@@ -118,7 +118,7 @@ Partial Public Class LandCoverLayer
             Return Nothing
         End If
 
-        Dim dataHash = New Utilities.Hash()
+        Dim dataHash = New Utility.Hash()
         If (HasRasterFile) Then
             If FileExistsLong(Me.TiffFilename) Then
                 dataHash.Add(File.GetLastWriteTime(Me.TiffFilename))

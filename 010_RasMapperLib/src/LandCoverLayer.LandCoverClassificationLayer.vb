@@ -133,7 +133,7 @@ Partial Public Class LandCoverLayer
         ''' Adds each polygon's geometry and class name, so moving or reclassifying a polygon
         ''' changes the data hash.
         ''' </summary>
-        Public Sub HashAppend(ByVal hash As Hash)
+        Public Sub HashAppend(ByVal hash As Utility.Hash)
             For i As Integer = 0 To FeatureCount() - 1
                 Polygon(i).MD5HashAppend(hash)
                 hash.Add(GetClassificationName(i))

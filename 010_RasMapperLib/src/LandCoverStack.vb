@@ -18,8 +18,8 @@ Public Class LandCoverStack
     Public ReadOnly Property FileDateString As String
         Get
             ' Returns an empty string when the file is missing rather than raising an error.
-            If Utility.Files.Paths.FileExistsLong(_filename) Then
-                Return Utilities.DSS.ConvertToDSSDateTime(IO.File.GetLastWriteTime(_filename))
+            If Global.Utility.Files.Paths.FileExistsLong(_filename) Then
+                Return Utility.DSS.ConvertToDSSDateTime(IO.File.GetLastWriteTime(_filename))
             End If
             Return ""
         End Get
@@ -120,7 +120,7 @@ Public Class LandCoverStack
     ''' is added.
     ''' </summary>
     Private Shared Function TryFindOrCreateLayer(Of T As Layer)(fn As String, baseGroup As BaseGroup, construct As Func(Of T)) As T
-        If Utility.Files.Paths.FileExistsLong(fn) Then
+        If Global.Utility.Files.Paths.FileExistsLong(fn) Then
             If baseGroup IsNot Nothing Then
                 Dim l = TryCast(baseGroup.FindLayerBySourceFilename(fn), T)
                 If l Is Nothing Then

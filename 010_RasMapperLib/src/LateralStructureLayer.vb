@@ -145,7 +145,7 @@ Public Class LateralStructureLayer
     End Function
 
     Protected Overrides Sub OnFeatureRightClicked(fid As Integer,
-                                                  hitPt As Geospatial.Core.PointM,
+                                                  hitPt As PointM,
                                                   cms As ContextMenuStrip)
 
         ' Base items come first, then the parent's items, and then the plot entry is inserted

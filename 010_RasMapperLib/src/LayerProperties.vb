@@ -317,7 +317,7 @@ Public Class LayerProperties
     For Each row As DataGridViewRow In dgvFeature.SelectedRows
       Dim fid As Integer = DGVIndexOf(row)
       Dim feat As Feature = TryCast(_layer, FeatureLayer)?.Feature(fid)
-      ext = Utility.Vector.MaximumExtent(ext, feat)
+      ext = Utilities.Vector.MaximumExtent(ext, feat)
     Next
     Return CType(_layer, FeatureLayer).BufferZoomExtent(ext)
   End Function

@@ -710,13 +710,13 @@ Partial Public Class RASMapper
                     If prj IsNot Nothing Then
                         ' Relative paths resolve against SharedData.RasMapFilename, not the
                         ' rasmapFilename argument.
-                        SharedData.SRSFilename = Utility.Path.MakeAbsolute(Utility.XML.StringAttribute(prj, "Filename", ""), SharedData.RasMapFilename)
+                        SharedData.SRSFilename = Utilities.Path.MakeAbsolute(Utilities.XML.StringAttribute(prj, "Filename", ""), SharedData.RasMapFilename)
                     End If
 
                     'Grab versioning info and set as required
                     Dim major As Integer = 0
                     Dim minor As Integer = 0
-                    Dim verString As String = Utility.XML.GetTextElementText(documentRoot, "Version")
+                    Dim verString As String = Utilities.XML.GetTextElementText(documentRoot, "Version")
                     If verString <> "" Then
                         Dim verStrings As String() = verString.Split(New Char() {"."c})
                         ' Only a three-part "a.b.c" string is parsed, matching the "2.0.0" written
@@ -791,7 +791,7 @@ Partial Public Class RASMapper
         'Add a version identifier in case we want to handle later versioning differences
         Dim versionText As String = "2.0.0"
         ' This three-part string is what LoadRASMapFile expects to parse.
-        Utility.XML.AddTextElement(doc, mapNode, "Version", versionText)
+        Utilities.XML.AddTextElement(doc, mapNode, "Version", versionText)
 
         'If a projection file is defined, save the path and file information to the project
         ' file in a path that is relative to the project file
@@ -799,7 +799,7 @@ Partial Public Class RASMapper
             Dim prjElem As XmlElement = doc.CreateElement("RASProjectionFilename")
             ' Stored relative to the project file; LoadRASMapFile turns it back into an absolute
             ' path.
-            Dim prjRelPath As String = Utility.Path.MakeRelative(SharedData.SRSFilename, SharedData.RasMapFilename)
+            Dim prjRelPath As String = Utilities.Path.MakeRelative(SharedData.SRSFilename, SharedData.RasMapFilename)
             prjElem.SetAttribute("Filename", prjRelPath)
             mapNode.AppendChild(prjElem)
         End If
@@ -865,7 +865,7 @@ Partial Public Class RASMapper
                 ' The point buffer is reused, so it is cleared for every line.
                 pms.Clear()
                 pll.CopyTo(pms, 0)
-                Utility.XML.AddTextElement(doc, pmE, "posList", pms.ToSSString)
+                Utilities.XML.AddTextElement(doc, pmE, "posList", pms.ToSSString)
             Next
         End If
 
@@ -875,11 +875,11 @@ Partial Public Class RASMapper
         Dim velSettings As XmlNode = doc.CreateElement("VelocitySettings")
         node.AppendChild(velSettings)
 
-        Utility.XML.AddTextElement(doc, velSettings, "Density", _vel.GetParticleDensity().ToString)
-        Utility.XML.AddTextElement(doc, velSettings, "Lifetime", _vel.GetParticleLifetime().ToString)
-        Utility.XML.AddTextElement(doc, velSettings, "Radius", _vel.GetParticleWidth().ToString)
-        Utility.XML.AddTextElement(doc, velSettings, "Method", _vel.GetParticleMethodology().ToString)
-        Utility.XML.AddTextElement(doc, velSettings, "Timestep", _vel.GetParticleTimestep().ToString)
+        Utilities.XML.AddTextElement(doc, velSettings, "Density", _vel.GetParticleDensity().ToString)
+        Utilities.XML.AddTextElement(doc, velSettings, "Lifetime", _vel.GetParticleLifetime().ToString)
+        Utilities.XML.AddTextElement(doc, velSettings, "Radius", _vel.GetParticleWidth().ToString)
+        Utilities.XML.AddTextElement(doc, velSettings, "Method", _vel.GetParticleMethodology().ToString)
+        Utilities.XML.AddTextElement(doc, velSettings, "Timestep", _vel.GetParticleTimestep().ToString)
 
         'Save color for static vel arrows
         Dim arrowclr As Color = DirectCast(_vel.GetArrowBrush, System.Drawing.SolidBrush).Color
@@ -887,16 +887,16 @@ Partial Public Class RASMapper
         ' omitted.
         Dim index As Integer = Utility.Drawing.NameColors.IndexOf(Function(x) x.Color.Equals(arrowclr))
         If index <> -1 Then
-            Utility.XML.AddTextElement(doc, velSettings, "StaticColor", Utility.Drawing.NameColors(index).Name)
+            Utilities.XML.AddTextElement(doc, velSettings, "StaticColor", Utility.Drawing.NameColors(index).Name)
         End If
 
         'Saving the animation settings
         Dim animationSettings As XmlNode = doc.CreateElement("AnimationSettings")
         node.AppendChild(animationSettings)
-        Utility.XML.AddTextElement(doc, animationSettings, "DelayTimer", AnimationDelayMS.ToString)
+        Utilities.XML.AddTextElement(doc, animationSettings, "DelayTimer", AnimationDelayMS.ToString)
 
         'Saving the units and rendering mode saved in the rasmap file
-        Utility.XML.AddTextElement(doc, node, "Units", SharedData.UnitsSystem)
+        Utilities.XML.AddTextElement(doc, node, "Units", SharedData.UnitsSystem)
 
         Dim renderModeString As String = ""
         ' Horizontal takes precedence over sloping; anything else is saved as hybrid.
@@ -907,10 +907,10 @@ Partial Public Class RASMapper
         Else
             renderModeString = "hybrid"
         End If
-        Utility.XML.AddTextElement(doc, node, "RenderMode", renderModeString)
+        Utilities.XML.AddTextElement(doc, node, "RenderMode", renderModeString)
 
         'Record if the Newest Warp Method is being used
-        Utility.XML.AddTextElement(doc, node, "MarksWarpMethod", SharedData.UseMarksNewWarpMethod.ToString)
+        Utilities.XML.AddTextElement(doc, node, "MarksWarpMethod", SharedData.UseMarksNewWarpMethod.ToString)
 
         'Record the current settings parameters
         SharedData.SaveCurrentSettingsToXML(doc, node)

@@ -89,8 +89,8 @@ Public Class ManageGeometryTerrains
       If Not terrain Is Nothing Then
         ' Both paths are made relative to the geometry's own file, so an absolute and a relative
         ' spelling of the same terrain compare equal.
-        Dim sFn1 As String = Utility.Path.MakeRelative(geom.TerrainFilename, geom.SourceFilename)
-        Dim sFn2 As String = Utility.Path.MakeRelative(terrain.SourceFilename, geom.SourceFilename)
+        Dim sFn1 As String = Utilities.Path.MakeRelative(geom.TerrainFilename, geom.SourceFilename)
+        Dim sFn2 As String = Utilities.Path.MakeRelative(terrain.SourceFilename, geom.SourceFilename)
         If sFn1 <> sFn2 Then
           ' Terrain filename should use the base file name.
           ' Fix this and write parameters.

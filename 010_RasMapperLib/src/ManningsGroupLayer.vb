@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 ''' <summary>
 ''' This is a fixed "Manning's N" grouping layer. It draws nothing and its load and save do nothing,

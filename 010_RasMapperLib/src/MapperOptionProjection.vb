@@ -68,7 +68,7 @@ Public Class MapperOptionProjection
     Public Sub DisplaySRSFileText(filename As String, txt As TextBox)
 
         Dim FileStr As String = txt.Text
-        If Utility.Files.Paths.FileExistsLong(filename) Then
+        If Global.Utility.Files.Paths.FileExistsLong(filename) Then
             Dim fi As IO.FileInfo = New IO.FileInfo(filename)
             ' Files of 10 KB (10,240 bytes) or more are neither read nor parsed; only a notice is
             ' shown.
@@ -113,7 +113,7 @@ Public Class MapperOptionProjection
         fd.Title = "Browse for the coordinate reference system file for this project"
         Dim fdInitialDir As String = ""
 
-        If Utility.Files.Paths.FileExistsLong(tbFilename.Text) Then
+        If Global.Utility.Files.Paths.FileExistsLong(tbFilename.Text) Then
             fdInitialDir = System.IO.Path.GetDirectoryName(tbFilename.Text)
 
         ElseIf Not SharedData.RasMapFilename = "" AndAlso System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(SharedData.RasMapFilename)) Then

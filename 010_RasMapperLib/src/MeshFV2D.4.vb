@@ -58,7 +58,7 @@ Partial Public Class MeshFV2D
             ' For example, minFaceLen 10 and aveFaceLen 30 give Min(10, 15) = 10, and the default
             ' factor 0.5 gives magRad 5. A zero-length face gives magRad 0, so the point never
             ' moves.
-            Dim magRad As Single = Math.Min(minFaceLen, aveFaceLen * 0.5)
+            Dim magRad As Single = System.Math.Min(minFaceLen, aveFaceLen * 0.5)
             magRad *= magneticRadiusFactor
             Dim fp As FacePoint = FacePoints(fpidx)
 
@@ -271,7 +271,7 @@ Partial Public Class MeshFV2D
                                                                                        ' Each consecutive triple must give a cross product
                                                                                        ' above 0.0001. Collinear triples fail as well as
                                                                                        ' reversed ones.
-                                                                                       If CSng(Vector.CrossProduct(pt1, pt2, pt3)) <= 0.0001F Then Return False
+                                                                                       If CSng(Utilities.Vector.CrossProduct(pt1, pt2, pt3)) <= 0.0001F Then Return False
                                                                                        Return True
                                                                                    End Function
         Dim cnt As Integer = pts.Count
@@ -298,8 +298,8 @@ Partial Public Class MeshFV2D
         ' A triple is rejected if its cross product is at most 1e-8 or its angle reaches the
         ' threshold. Either test alone fails the cell.
         Dim cpTest As Func(Of Point2Double, Point2Double, Point2Double, Boolean) = Function(pt1, pt2, pt3)
-                                                                                       If CSng(Vector.CrossProduct(pt1, pt2, pt3)) <= 0.00000001F Then Return True
-                                                                                       If CSng(Vector.AngleBetween(pt2, pt3, pt1)) >= 2.9670596F Then Return True
+                                                                                       If CSng(Utilities.Vector.CrossProduct(pt1, pt2, pt3)) <= 0.00000001F Then Return True
+                                                                                       If CSng(Utilities.Vector.AngleBetween(pt2, pt3, pt1)) >= 2.9670596F Then Return True
                                                                                        Return False
                                                                                    End Function
         Dim cnt As Integer = pts.Count

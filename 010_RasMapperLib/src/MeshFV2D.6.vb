@@ -1,6 +1,6 @@
 Imports System.Drawing
 Imports RasMapperLib.Mesh
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.TinHelpers
 
 Partial Public Class MeshFV2D

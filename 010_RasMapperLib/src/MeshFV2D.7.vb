@@ -10,13 +10,11 @@ Imports Utility.Progress
 Imports Utility.Buffers
 Imports System.Threading.Tasks
 
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.CoreUtils
 
 Partial Public Class MeshFV2D
     Inherits Feature
-
-    Public Const DefaultMannN As Single = 0.06
 
     Public Sub SaveMesh(ByVal hw As H5Writer, ByVal meshName As String, ByVal meshDate As String, Optional prog As ProgressReporter = Nothing)
 
@@ -449,14 +447,14 @@ Partial Public Class MeshFV2D
     ''' that face's normal velocity. The sums are then mapped through the coefficients produced by
     ''' Complete.
     ''' </summary>
-    Public Function ComputeCellValue_FacePerpLeastSquares(c As Integer, perpendicularFaceVelocities As Single()) As Mesh.Vector2D
+    Public Function ComputeCellValue_FacePerpLeastSquares(c As Integer, perpendicularFaceVelocities As Single()) As ParticleTracking.Vector2D
         Dim velCoef As Mesh.FaceVelocityCoef = GetCellVelocityCoef(c)
 
         Dim sumPx As Single = 0.0F
         Dim sumPy As Single = 0.0F
 
         For Each f As Integer In _cells(c).Faces
-            Dim nvec As Mesh.Vector2D = FaceNormal(f)
+            Dim nvec As ParticleTracking.Vector2D = FaceNormal(f)
             Dim v As Single = perpendicularFaceVelocities(f)
             sumPx += nvec.X * v
             sumPy += nvec.Y * v
@@ -465,7 +463,7 @@ Partial Public Class MeshFV2D
         Dim vx As Single = velCoef.A22 * sumPx - velCoef.A12 * sumPy
         Dim vy As Single = velCoef.A11 * sumPy - velCoef.A12 * sumPx
 
-        Return New Mesh.Vector2D(vx, vy)
+        Return New ParticleTracking.Vector2D(vx, vy)
 
     End Function
 
@@ -485,7 +483,7 @@ Partial Public Class MeshFV2D
 
     End Function
 
-    Public Function ComputeCellValue_FacePerpLeastSquares_Local(c As Integer, localFaceVelocities As Single()) As Mesh.Vector2D
+    Public Function ComputeCellValue_FacePerpLeastSquares_Local(c As Integer, localFaceVelocities As Single()) As ParticleTracking.Vector2D
         Dim velCoef As Mesh.FaceVelocityCoef = GetCellVelocityCoef(c)
 
         Dim sumPx As Single = 0.0F
@@ -494,7 +492,7 @@ Partial Public Class MeshFV2D
 
         For fidx As Integer = 0 To cel.Faces.Count - 1
             Dim faceIdx As Integer = cel.Faces(fidx)
-            Dim nvec As Mesh.Vector2D = FaceNormal(faceIdx)
+            Dim nvec As ParticleTracking.Vector2D = FaceNormal(faceIdx)
             Dim v As Single = localFaceVelocities(c)
             sumPx += nvec.X * v
             sumPy += nvec.Y * v
@@ -503,26 +501,26 @@ Partial Public Class MeshFV2D
         Dim vx As Single = velCoef.A22 * sumPx - velCoef.A12 * sumPy
         Dim vy As Single = velCoef.A11 * sumPy - velCoef.A12 * sumPx
 
-        Return New Mesh.Vector2D(vx, vy)
+        Return New ParticleTracking.Vector2D(vx, vy)
     End Function
 
-    Public Function ComputeCellVelocityTimeSeries(cIdx As Integer, faceVelocities As Dictionary(Of Integer, Single())) As Mesh.Vector2D()
+    Public Function ComputeCellVelocityTimeSeries(cIdx As Integer, faceVelocities As Dictionary(Of Integer, Single())) As ParticleTracking.Vector2D()
 
         ' Every series is assumed to have the length of the first entry, and an empty dictionary
         ' throws here.
         Dim fv0 As Single() = faceVelocities.ElementAt(0).Value
         Dim nTime As Integer = fv0.Length
-        Dim vels(nTime - 1) As Mesh.Vector2D
+        Dim vels(nTime - 1) As ParticleTracking.Vector2D
 
         Dim velCoef As Mesh.FaceVelocityCoef = GetCellVelocityCoef(cIdx)
 
         Dim sumPx, sumPy As Single
-        Dim vel As Mesh.Vector2D
+        Dim vel As ParticleTracking.Vector2D
 
         For iTime As Integer = 0 To nTime - 1
             sumPx = 0.0F : sumPy = 0.0F
             For Each f As Integer In _cells(cIdx).Faces
-                Dim nvec As Mesh.Vector2D = FaceNormal(f)
+                Dim nvec As ParticleTracking.Vector2D = FaceNormal(f)
                 ' Every face of the cell must be a key in faceVelocities.
                 Dim v As Single = faceVelocities(f)(iTime)
                 sumPx += nvec.X * v
@@ -543,7 +541,7 @@ Partial Public Class MeshFV2D
         ' Returns the largest absolute face value, or -9999 when the cell has no faces.
         Dim v As Single = -9999.0F
         For Each f As Integer In _cells(c).Faces
-            v = Math.Max(v, Math.Abs(faceValues(f)))
+            v = System.Math.Max(v, System.Math.Abs(faceValues(f)))
         Next
         Return v
     End Function
@@ -568,7 +566,7 @@ Partial Public Class MeshFV2D
 
                                                                           For i As Integer = 0 To fcount - 1
                                                                               Dim ifc As Integer = FacePoints(fp).Faces(i)
-                                                                              Dim fvn As Mesh.Vector2D = FaceNormal(ifc)
+                                                                              Dim fvn As ParticleTracking.Vector2D = FaceNormal(ifc)
                                                                               ' Normals are weighted by inverse face length, so
                                                                               ' shorter faces count more in the fit.
                                                                               sumP11 += fvn.X * fvn.X * FaceInvLengths(ifc)
@@ -595,7 +593,7 @@ Partial Public Class MeshFV2D
 
         'Use faces connected to this face point to compute velocities in the opposing cells
         Dim facepointObj As Mesh.FacePoint = FacePoints(fp)
-        Dim vels(facepointObj.Faces.Count - 1) As Mesh.Vector2D
+        Dim vels(facepointObj.Faces.Count - 1) As ParticleTracking.Vector2D
 
         'Verify that there's at least one face passes the WSE test
         Dim all_dry As Boolean = True
@@ -636,7 +634,7 @@ Partial Public Class MeshFV2D
                 'Sum the contributions from all faces around this facepoint. Do this for the case of inverted topography
                 'For other mesh interpolations (ex: pyramid), would need to use different logic and loop over all faces here
                 Dim ifcG As Integer = facepointObj.Faces(ifc)
-                Dim fnorm As Mesh.Vector2D = FaceNormal(ifcG)
+                Dim fnorm As ParticleTracking.Vector2D = FaceNormal(ifcG)
                 Dim v As Single = perpendicularFaceVelocities(ifcG)
                 sumPx += fnorm.X * v * FaceInvLengths(ifcG)
                 sumPy += fnorm.Y * v * FaceInvLengths(ifcG)
@@ -649,7 +647,7 @@ Partial Public Class MeshFV2D
             ' counted.
             Dim vArcCCWG As Integer = facepointObj.Faces(vArcCW)
             If Not faceWSs(vArcCCWG).IsHydraulicallyConnected Then
-                Dim fnorm As Mesh.Vector2D = FaceNormal(vArcCCWG)
+                Dim fnorm As ParticleTracking.Vector2D = FaceNormal(vArcCCWG)
                 Dim v As Single = perpendicularFaceVelocities(vArcCCWG)
                 sumPx += fnorm.X * v * FaceInvLengths(vArcCCWG)
                 sumPy += fnorm.Y * v * FaceInvLengths(vArcCCWG)
@@ -661,7 +659,7 @@ Partial Public Class MeshFV2D
             'Velocities transformed from perpendicular face velocities to x-y velocities. 
             'The calculation uses the inverse of the Jacobian of the least squares problem
 
-            Dim vel As Mesh.Vector2D
+            Dim vel As ParticleTracking.Vector2D
             vel.X = velCoef.A22 * sumPx - velCoef.A12 * sumPy
             vel.Y = velCoef.A11 * sumPy - velCoef.A12 * sumPx
             vels(i) = vel

@@ -7,8 +7,6 @@ Imports System.Drawing
 Partial Public Class MeshFV2D
     Inherits Feature
 
-    Const siGamma As Single = 9810.0 '9.81 * 1000.0
-
     ''' <summary>
     ''' For each face of a facepoint, averages the true velocities of the faces on its hydraulically connected arc,
     ''' weighted by the inverse face lengths.

@@ -1,7 +1,7 @@
 Option Strict On
 
 Imports HdfRas.RAS2D
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports System.Drawing
 Imports RasMapperLib.Mesh
 Imports RasMapperLib.Executables
@@ -534,7 +534,7 @@ Partial Public Class MeshFV2D
 
         Dim groupName As String = MakeMeshGroupName(meshName)
 
-        Using hdf5 As New HDFPInvokeDotNet.H5Reader(hdfFilename)
+        Using hdf5 As New H5Assist.H5Reader(hdfFilename)
             Dim dataName As String = groupName & "/Faces Low Elevation Centroid"
             ' Returns False with the cache still Nothing, so a later call tries again. The Using
             ' block still disposes the reader on this early return.
@@ -615,7 +615,7 @@ Partial Public Class MeshFV2D
         If FacePoints.Count = 0 Then Exit Sub
         Dim raster As RasterM = plot.Raster ' Careful not to modify the raster properties directly.  It is used for everything below.
 
-        Dim pLoc() As Point
+        Dim pLoc() As System.Drawing.Point
 
         ' Zero means the average area is unknown, so edges are always drawn then. Otherwise faces
         ' are drawn only when the average cell covers more than 16 raster cells. Example: raster
@@ -650,8 +650,8 @@ Partial Public Class MeshFV2D
                             Else
                                 Dim clipped As SegmentM = FaceSegment(f)
                                 If clipped.ClipToExtent(raster) Then
-                                    Dim a As Point = raster.CreatePixelPoint(clipped.A)
-                                    Dim b As Point = raster.CreatePixelPoint(clipped.B)
+                                    Dim a As System.Drawing.Point = raster.CreatePixelPoint(clipped.A)
+                                    Dim b As System.Drawing.Point = raster.CreatePixelPoint(clipped.B)
                                     path.AddLine(a, b)
                                     path.CloseFigure()
                                 End If
@@ -673,8 +673,8 @@ Partial Public Class MeshFV2D
                                     segment.B = face.InternalPoints(i)
                                 End If
                                 If segment.ClipToExtent(raster) Then
-                                    Dim a As Point = raster.CreatePixelPoint(segment.A)
-                                    Dim b As Point = raster.CreatePixelPoint(segment.B)
+                                    Dim a As System.Drawing.Point = raster.CreatePixelPoint(segment.A)
+                                    Dim b As System.Drawing.Point = raster.CreatePixelPoint(segment.B)
                                     path.AddLine(a, b)
                                     path.CloseFigure()
                                 End If
@@ -844,7 +844,7 @@ Partial Public Class MeshFV2D
             ' The same mask is passed to every label call below, across cell, face point and face
             ' labels.
             Dim mask() As Byte = plot.BufferMask()
-            Dim pixel As Point
+            Dim pixel As System.Drawing.Point
             Dim dotSize As Integer = 8
             Dim halfDot As Integer = dotSize \ 2
 

@@ -9,7 +9,13 @@ Imports Tri = RasMapperLib.TinHelpers.DevelopmentTriangle
 Partial Public Class MeshFV2D
     Inherits Feature
 
+    ''' <summary>
+    ''' FacePoints of the mesh.
+    ''' </summary>
     Public FacePoints As List(Of RasMapperLib.Mesh.FacePoint) = New List(Of RasMapperLib.Mesh.FacePoint)()
+    ''' <summary>
+    ''' Faces of the mesh.
+    ''' </summary>
     Public Faces As List(Of RasMapperLib.Mesh.Face) = New List(Of RasMapperLib.Mesh.Face)()
 
     ''' <summary>
@@ -245,7 +251,7 @@ Partial Public Class MeshFV2D
     ''' The caller must size cellMinimum to the cell count beforehand; Nothing returns False. When
     ''' False is returned, the array is left as passed in.
     ''' </summary>
-    Public Shared Function GetCellMinimum(hr As HDFPInvokeDotNet.H5Reader, meshgroup As String, ByRef cellMinimum As Single()) As Boolean
+    Public Shared Function GetCellMinimum(hr As H5Assist.H5Reader, meshgroup As String, ByRef cellMinimum As Single()) As Boolean
         If cellMinimum Is Nothing Then Return False
 
         Dim readMinElevValues As Boolean = False

@@ -1,6 +1,6 @@
 Imports System.Drawing
 Imports RasMapperLib.Mesh
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports Utility.Progress
 
 <System.Runtime.InteropServices.ComVisible(False)>
@@ -21,16 +21,6 @@ Partial Public Class MeshFV2D
     Private Const sCellCount As String = "Cell Count"
     Public Const sCellVolumeElevation As String = "Cells Volume Elevation"
     Public Const sFacesAreaElevation As String = "Faces Area Elevation"
-
-    ''' <summary>
-    ''' FacePoints of the mesh.
-    ''' </summary>
-    Public FacePoints As New List(Of FacePoint)
-
-    ''' <summary>
-    ''' Faces of the mesh.
-    ''' </summary>
-    Public Faces As New List(Of Face)
 
     ''' <summary>
     ''' Gets all the plot options available for MeshFV2D
@@ -179,7 +169,7 @@ Partial Public Class MeshFV2D
     ''' </summary>
     ''' <param name="filename">HDF file name which contains the jumbled geometry</param>
     ''' <param name="meshname">the esri-safe mesh name which identifies the mesh group in a geom file</param>
-    Public Sub New(filename As String, meshname As String, Optional reporter As ProgressReporterBase = Nothing)
+    Public Sub New(filename As String, meshname As String, Optional reporter As ProgressReporter = Nothing)
         ' The reader is disposed after loading. Unlike the overload that takes a reader, this one
         ' does not cache the mesh.
         Using hr As New H5Reader(filename)
@@ -187,17 +177,17 @@ Partial Public Class MeshFV2D
         End Using
     End Sub
 
-    Public Sub New(hr As H5Reader, meshname As String, Optional reporter As ProgressReporterBase = Nothing)
+    Public Sub New(hr As H5Reader, meshname As String, Optional reporter As ProgressReporter = Nothing)
         ConstructFromHDF5(hr, meshname, reporter)
         ' Runs after a failed load as well. ConstructFromHDF5 reports failure through the status
         ' and returns normally, so a mesh with an error status is still cached.
         SharedData.SetCachedMesh(hr.Filename, meshname, Me)
     End Sub
 
-    Private Sub ConstructFromHDF5(hr As H5Reader, meshname As String, Optional reporter As ProgressReporterBase = Nothing)
+    Private Sub ConstructFromHDF5(hr As H5Reader, meshname As String, Optional reporter As ProgressReporter = Nothing)
 
         ' Substitutes a reporter that does nothing, so progress calls need no null checks.
-        If reporter Is Nothing Then reporter = ProgressReporterBase.None
+        If reporter Is Nothing Then reporter = ProgressReporter.None
         Dim sw = Stopwatch.StartNew()
         Dim meshGroupName = MakeMeshGroupName(meshname)
         ' A missing group ends the load with an error status instead of an exception. The fields
@@ -396,8 +386,8 @@ Partial Public Class MeshFV2D
 
     End Sub
 
-    Public Sub New(perimeter As Polygon, cellCenters As IPoints, Optional breakline As Polyline = Nothing, Optional reporter As ProgressReporterBase = Nothing)
-        If reporter Is Nothing Then reporter = ProgressReporterBase.None
+    Public Sub New(perimeter As Polygon, cellCenters As IPoints, Optional breakline As Polyline = Nothing, Optional reporter As ProgressReporter = Nothing)
+        If reporter Is Nothing Then reporter = ProgressReporter.None
         Dim sw = Stopwatch.StartNew()
         Try
             reporter.ReportMessage("Validating input data...", CType(3, MessageType))

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.EditLayers
 Imports System.Drawing.Drawing2D
 
@@ -56,7 +56,7 @@ Public Class MeshPerimeterLayer
         AddAttributeColumn(sPerimeter, GetType(Polygon), Nothing, DataColumnViewState.FreeRange)
     End Sub
 
-    Public Overrides Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer)
+    Public Overrides Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
         ' Saving always uses the base layer's 503 writer.
         HDFSaveFeatureTable_503(hw)
     End Sub

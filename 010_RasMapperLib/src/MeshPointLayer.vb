@@ -187,7 +187,7 @@ Public Class MeshPointLayer
         Return
     End Sub
 
-    Public Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         HDF5Storage.ReadMultipointFeatures(Me, hr, Me.HDFGroupName & "/Cell")
     End Sub
 
@@ -197,7 +197,7 @@ Public Class MeshPointLayer
     ''' is written twice, and a perimeter with no points gets an empty feature. The stored set
     ''' therefore does not follow the in-memory feature split.
     ''' </summary>
-    Public Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         hw.CreateGroup(HDFGroupName)
 
         Dim sw = System.Diagnostics.Stopwatch.StartNew

@@ -49,7 +49,7 @@ Public MustInherit Class MeshPolygonLayer
     ''' attributes are read. After loading, every feature has the default-name and hexagon flags set
     ''' to False.
     ''' </summary>
-    Public Overridable Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Public Overridable Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(Me.HDFGroupName) Then
             HDF5Storage.ReadPolyFeatures(Me, hr, Me.HDFGroupName & "/Polygon", False, False)
             EnsurePositivePolygonOrientations()
@@ -65,7 +65,7 @@ Public MustInherit Class MeshPolygonLayer
         End If
     End Sub
 
-    Public Overridable Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Public Overridable Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer removes the group, so regions from an earlier save do not remain in the
         ' file.
         If Me.FeatureCount = 0 Then
@@ -81,7 +81,7 @@ Public MustInherit Class MeshPolygonLayer
     ''' <summary>
     ''' Writes the polygons only, without the attribute table.
     ''' </summary>
-    Public Sub HDFSaveFeatureTable_503(hw As HDFPInvokeDotNet.H5Writer)
+    Public Sub HDFSaveFeatureTable_503(hw As H5Assist.H5Writer)
         If Me.FeatureCount = 0 Then
             hw.Delete(Me.HDFGroupName)
             Return

@@ -110,7 +110,7 @@ Public Class MeshRegionLayer
     ''' Replaces any existing refinement group in the target with the source's. If the source has
     ''' none, the target is left as it is.
     ''' </summary>
-    Public Shared Sub Migrate(h5r As HDFPInvokeDotNet.H5Reader, h5w As HDFPInvokeDotNet.H5Writer)
+    Public Shared Sub Migrate(h5r As H5Assist.H5Reader, h5w As H5Assist.H5Writer)
         If h5r.ExistsAsGroup(DefaultHDFGroupName) Then
             If h5w.ExistsAsGroup(DefaultHDFGroupName) Then h5w.Delete(DefaultHDFGroupName)
             h5r.CopyTo(h5w, DefaultHDFGroupName, DefaultHDFGroupName)

@@ -171,7 +171,7 @@ Public Class MetParser
             'Parse attributes for time interval and increment    "Time Series Time Interval" "Time Series Time Increment"
             'use this to create RTS irregular dataset
             Dim intStr As String = hr.TryReadStringAttributeScalar(ds, "Time Series Time Interval", "")
-            Dim rtsunits As Utility.Units.Time = Utility.Units.Time.TryParse(intStr)
+            Dim rtsunits As Global.Utility.Units.Time = Global.Utility.Units.Time.TryParse(intStr)
             If rtsunits Is Nothing Then
                 prog.ReportError($"Could not parse RTS units: {intStr.InDoubleQuotes}" & loc)
                 Return Nothing
@@ -222,16 +222,16 @@ Public Class MetParser
         ElseIf mode = "Irregular Floating" Then
             'Need to grab simulation time delta units
             Dim timeUnit As String = hr.TryReadStringAttributeScalar(ds, "Simulation Time Units", "")
-            Dim units2 As Utility.Units.Time = Utility.Units.Time.TryParse(timeUnit)
+            Dim units2 As Global.Utility.Units.Time = Global.Utility.Units.Time.TryParse(timeUnit)
             If units2 Is Nothing Then
                 prog.ReportError($"Could not parse simulation time units: {timeUnit.InDoubleQuotes}" & loc)
                 Return Nothing
-            ElseIf units2.Equals(Utility.Units.Time.Days) Then
+            ElseIf units2.Equals(Global.Utility.Units.Time.Days) Then
                 Return New MetTimeSeries(floatVals, simtimeVals, units, dataType)
             Else
                 ' fac is the number of days in one source unit. With hours, fac is 1/24, so an
                 ' offset of 36 becomes 1.5 days.
-                Dim fac As Double = units2.ConvertTo(Utility.Units.Time.Days, 1) 'Units2 we found on the attribute above.
+                Dim fac As Double = units2.ConvertTo(Global.Utility.Units.Time.Days, 1) 'Units2 we found on the attribute above.
                 Dim newSimtimeVals(numValues - 1) As Double
                 For j As Integer = 0 To numValues - 1
                     Dim tv As Double = simtimeVals(j)

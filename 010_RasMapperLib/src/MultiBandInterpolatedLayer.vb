@@ -170,7 +170,7 @@ Public Class MultiBandInterpolatedLayer
         End If
         ' When the file is missing, the bare filename is returned rather than the sub-dataset
         ' name.
-        If Not Utility.Files.Paths.FileExistsLong(srcFilename) Then Return srcFilename
+        If Not Global.Utility.Files.Paths.FileExistsLong(srcFilename) Then Return srcFilename
         Try
             Using gdr = New GDALRaster(srcFilename)
                 Dim subs As Dictionary(Of String, String) = gdr.GetSubDatasets
@@ -263,7 +263,7 @@ Public Class MultiBandInterpolatedLayer
             If region.IsNull OrElse region.Width = 0 OrElse region.Height = 0 OrElse values.IsNullOrEmpty Then
                 Return False
             End If
-            Utility.Math.ReplaceValue(values, noData, Me.NoData)
+            Global.Utility.Math.ReplaceValue(values, noData, Me.NoData)
             Return True
         End Using
     End Function
@@ -294,7 +294,7 @@ Public Class MultiBandInterpolatedLayer
             Dim noData = CSng(gdr.GetNoData(0))
             For i = 0 To rasterData.Bands.Count - 1
                 Dim values() As Single = rasterData.Bands(i)
-                Utility.Math.ReplaceValue(values, noData, Me.NoData)
+                Global.Utility.Math.ReplaceValue(values, noData, Me.NoData)
                 _allData.Add(values)
             Next
             Return True
@@ -340,7 +340,7 @@ Public Class MultiBandInterpolatedLayer
     ''' Times are written with day, month abbreviation, four-digit year and a 24-hour time with
     ''' milliseconds.
     ''' </summary>
-    Protected Function TrySaveDateTimes(h5w As H5Assist.H5Writer, folder As String, prog As Utility.Progress.ProgressReporter) As Boolean
+    Protected Function TrySaveDateTimes(h5w As H5Assist.H5Writer, folder As String, prog As Global.Utility.Progress.ProgressReporter) As Boolean
         Dim dts = Me.TryGetDatetimes
         If dts Is Nothing OrElse dts.Count <> Me.AvailableProfiles.Count OrElse dts.Any(Function(dt) dt = Nothing) Then
             prog.ReportError("Error processing layer - could not parse timestamps.")
@@ -369,7 +369,7 @@ Public Class MultiBandInterpolatedLayer
                                                 folder As String, res As RASResults, dateTimes As List(Of DateTime),
                                                 ByRef inRangeDTs As List(Of Tuple(Of Integer, DateTime)),
                                                 timeFormat As String,
-                                                prog As Utility.Progress.ProgressReporter) As Boolean
+                                                prog As Global.Utility.Progress.ProgressReporter) As Boolean
         ' A list that is Nothing or empty also fails here, because IsConstant returns False
         ' for it.
         If dateTimes Is Nothing OrElse dateTimes.Count = 0 OrElse dateTimes.All(Function(dt) dt = Nothing OrElse dt = Date.MaxValue) Then
@@ -425,7 +425,7 @@ Public Class MultiBandInterpolatedLayer
     End Function
 
 
-    Public Shared Sub SaveMetadata(h5w As H5Assist.H5Writer, objectName As String, units As String, dataTypeName As String, raster As RasterM, proj As Projection, prog As Utility.Progress.ProgressReporter)
+    Public Shared Sub SaveMetadata(h5w As H5Assist.H5Writer, objectName As String, units As String, dataTypeName As String, raster As RasterM, proj As Projection, prog As Global.Utility.Progress.ProgressReporter)
         h5w.WriteAttribute(objectName, "Units", units)
         h5w.WriteAttribute(objectName, "Data Type", dataTypeName)
         ' The projection attribute is written only when a projection is given.

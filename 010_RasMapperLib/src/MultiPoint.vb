@@ -180,7 +180,7 @@ Public Class MultiPoint
                               sumY / _pointM.Count)
     End Function
 
-    Public Overrides Sub MD5HashAppend(hash As Utilities.Hash)
+    Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
         hash.Add(_pointM)
     End Sub
 #End Region
@@ -1533,7 +1533,7 @@ Public Class MultiPoint
         Return ToSString(vbTab, vbNewLine, "", "")
     End Function
     Protected Overridable Function ToSString(ByVal separatorCharacter As String, ByVal pointSeparatorCharacter As String, ByVal xyFormat As String, ByVal zmFormat As String) As String
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         For i As Integer = 0 To Count - 1
             sb.Append(_pointM(i).ToSString(separatorCharacter, xyFormat, zmFormat, True, True))
             If i < Count - 1 Then

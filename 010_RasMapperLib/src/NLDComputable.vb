@@ -1,4 +1,4 @@
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 
 ''' <summary>
 ''' Downloads each NLD table separately and collects its layers by kind, then Complete merges each

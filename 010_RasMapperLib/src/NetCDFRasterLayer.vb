@@ -245,7 +245,7 @@ Public Class NetCDFDescription
     Private Sub LoadFileInfo()
         ' On a missing file or empty name, every field keeps its default. The arrays and delegates
         ' stay Nothing, and Offset, ScaleFactor and NoData are 0, not NaN.
-        If String.IsNullOrEmpty(SourceFilename) OrElse Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Exit Sub
+        If String.IsNullOrEmpty(SourceFilename) OrElse Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Exit Sub
         ' Any exception while reading is swallowed. Fields already set before the failure stay
         ' set, and the rest keep their defaults.
         Try

@@ -267,7 +267,7 @@ Public Class ObservedDataLayer
 								hw.Delete(entry.Dataset)
 								Continue For
 							End If
-							Dim strTimes() As String = times.Select(Function(dt) Utilities.DSS.ConvertToDSSDateTime(dt)).ToArray
+							Dim strTimes() As String = times.Select(Function(dt) Utility.DSS.ConvertToDSSDateTime(dt)).ToArray
 							' Simulation Time is measured in days from the plan start. A
 							' sample 36 hours after start gives 1.5.
 							Dim dblTimes() As Double = times.Select(Function(dt) dt.Subtract(startTime).TotalDays).ToArray

@@ -1,7 +1,7 @@
 Imports H5Assist
 
 Partial Public Class OutputBlockCollection
-  Implements Utility.Systems.IStreamableObject
+  Implements Global.Utility.Systems.IStreamableObject
 
   Public Const sBaseOutput As String = "Base Output"
   Public Const sDssHydrographOutput As String = "DSS Hydrograph Output"
@@ -75,7 +75,7 @@ Partial Public Class OutputBlockCollection
   ''' Reads five profiles in a fixed order: base, DSS hydrograph, DSS profile, sediment, sediment
   ''' XS. This must stay in step with StreamOut.
   ''' </summary>
-  Public Sub StreamIn(br As IO.BinaryReader) Implements Utility.Systems.IStreamableObject.StreamIn
+  Public Sub StreamIn(br As IO.BinaryReader) Implements Global.Utility.Systems.IStreamableObject.StreamIn
     Dim tp As New TimeProfile
     tp.StreamIn(br)
 
@@ -97,7 +97,7 @@ Partial Public Class OutputBlockCollection
     Me.SedimentXSProfiles = tp
   End Sub
 
-  Public Sub StreamOut(bw As IO.BinaryWriter) Implements Utility.Systems.IStreamableObject.StreamOut
+  Public Sub StreamOut(bw As IO.BinaryWriter) Implements Global.Utility.Systems.IStreamableObject.StreamOut
     ' A missing profile is written as an empty TimeProfile, so StreamIn always finds five
     ' records in the same order.
     Dim nullTP As New TimeProfile

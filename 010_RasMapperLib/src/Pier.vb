@@ -279,7 +279,7 @@ Public Class Pier
                                 topRad, If(_topCap IsNot Nothing, _topCap.GetType(), Nothing),
                                 bottomRad, If(_bottomCap IsNot Nothing, _bottomCap.GetType(), Nothing))
     End Sub
-    Public Overrides Sub MD5HashAppend(hash As Hash)
+    Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
         Dim hasBody As Boolean = CBool(_body IsNot Nothing)
         Dim hasTopCap As Boolean = CBool(_topCap IsNot Nothing)
         Dim hasBottomCap As Boolean = CBool(_bottomCap IsNot Nothing)

@@ -66,7 +66,7 @@ Public Class PierEditor
             If Not layer.Pier(fid).TopCap Is Nothing Then
                 chbTopCap.Checked = True
                 If TypeOf (layer.Pier(fid).TopCap) Is Ellipse Then
-                    Dim topEllipse As Geometries.Ellipse = layer.Pier(fid).TopCap
+                    Dim topEllipse As Ellipse = layer.Pier(fid).TopCap
                     ' The width box is overwritten by each shape part that exists, so the bottom
                     ' nose wins, then the top nose, then the body. An ellipse nose with RadiusX
                     ' 1.5 shows a width of 3.
@@ -75,7 +75,7 @@ Public Class PierEditor
                     cbTopCap.SelectedIndex = Pier.CapTypeToInt(GetType(Ellipse))
                 End If
                 If TypeOf (layer.Pier(fid).TopCap) Is Triangle Then
-                    Dim topTriangle As Geometries.Triangle = layer.Pier(fid).TopCap
+                    Dim topTriangle As Triangle = layer.Pier(fid).TopCap
                     tbWidth.Text = (topTriangle.Width).ToString
                     tbTCRadiusY.Text = (topTriangle.Height).ToString
                     cbTopCap.SelectedIndex = Pier.CapTypeToInt(GetType(Triangle))
@@ -87,13 +87,13 @@ Public Class PierEditor
             If Not layer.Pier(fid).BottomCap Is Nothing Then
                 chbBotCap.Checked = True
                 If TypeOf (layer.Pier(fid).BottomCap) Is Ellipse Then
-                    Dim botEllipse As Geometries.Ellipse = layer.Pier(fid).BottomCap
+                    Dim botEllipse As Ellipse = layer.Pier(fid).BottomCap
                     tbWidth.Text = (botEllipse.RadiusX * 2D).ToString
                     tbBCRadiusY.Text = botEllipse.RadiusY.ToString
                     cbBotCap.SelectedIndex = Pier.CapTypeToInt(GetType(Ellipse))
                 End If
                 If TypeOf (layer.Pier(fid).BottomCap) Is Triangle Then
-                    Dim botTriangle As Geometries.Triangle = layer.Pier(fid).BottomCap
+                    Dim botTriangle As Triangle = layer.Pier(fid).BottomCap
                     tbWidth.Text = (botTriangle.Width).ToString
                     tbBCRadiusY.Text = (botTriangle.Height).ToString
                     cbBotCap.SelectedIndex = Pier.CapTypeToInt(GetType(Triangle))
@@ -116,14 +116,14 @@ Public Class PierEditor
             End If
             If Not layer.Pier(0).TopCap Is Nothing Then
                 chbTopCap.Checked = True
-                If TypeOf (layer.Pier(0).TopCap) Is Geometries.Ellipse Then
-                    Dim topEllipse As Geometries.Ellipse = layer.Pier(0).TopCap
+                If TypeOf (layer.Pier(0).TopCap) Is Ellipse Then
+                    Dim topEllipse As Ellipse = layer.Pier(0).TopCap
                     tbWidth.Text = (topEllipse.RadiusX * 2D).ToString
                     tbTCRadiusY.Text = topEllipse.RadiusY.ToString
                     cbTopCap.SelectedIndex = Pier.CapTypeToInt(GetType(Ellipse))
                 End If
                 If TypeOf (layer.Pier(0).TopCap) Is Triangle Then
-                    Dim topTriangle As Geometries.Triangle = layer.Pier(0).TopCap
+                    Dim topTriangle As Triangle = layer.Pier(0).TopCap
                     tbWidth.Text = (topTriangle.Width).ToString
                     tbTCRadiusY.Text = (topTriangle.Height).ToString
                     cbTopCap.SelectedIndex = Pier.CapTypeToInt(GetType(Triangle))
@@ -134,14 +134,14 @@ Public Class PierEditor
             End If
             If Not layer.Pier(0).BottomCap Is Nothing Then
                 chbBotCap.Checked = True
-                If TypeOf (layer.Pier(0).BottomCap) Is Geometries.Ellipse Then
-                    Dim botEllipse As Geometries.Ellipse = layer.Pier(0).BottomCap
+                If TypeOf (layer.Pier(0).BottomCap) Is Ellipse Then
+                    Dim botEllipse As Ellipse = layer.Pier(0).BottomCap
                     tbWidth.Text = (botEllipse.RadiusX * 2D).ToString
                     tbBCRadiusY.Text = botEllipse.RadiusY.ToString
                     cbBotCap.SelectedIndex = Pier.CapTypeToInt(GetType(Ellipse))
                 End If
                 If TypeOf (layer.Pier(0).BottomCap) Is Triangle Then
-                    Dim botTriangle As Geometries.Triangle = layer.Pier(0).BottomCap
+                    Dim botTriangle As Triangle = layer.Pier(0).BottomCap
                     tbWidth.Text = (botTriangle.Width).ToString
                     tbBCRadiusY.Text = (botTriangle.Height).ToString
                     cbBotCap.SelectedIndex = Pier.CapTypeToInt(GetType(Triangle))

@@ -5,7 +5,7 @@ Imports Utility.Extensions
 ''' must keep the same field order and types.
 ''' </summary>
 Public Class PlanAttributes
-    Implements Utility.Systems.IStreamableObject
+    Implements Global.Utility.Systems.IStreamableObject
 
     Public PlanFilename As String = ""
     Public PlanTitle As String = ""
@@ -27,7 +27,7 @@ Public Class PlanAttributes
     ''' The write order here is the stream format. StreamIn reads in exactly this order, so adding,
     ''' removing or reordering a field means changing both methods together.
     ''' </summary>
-    Public Sub StreamOut(bw As System.IO.BinaryWriter) Implements Utility.Systems.IStreamableObject.StreamOut
+    Public Sub StreamOut(bw As System.IO.BinaryWriter) Implements Global.Utility.Systems.IStreamableObject.StreamOut
         bw.WriteStringA(PlanFilename)
         bw.WriteStringA(PlanTitle)
         bw.WriteStringA(PlanShortID)
@@ -51,7 +51,7 @@ Public Class PlanAttributes
     ''' Reads fields back in StreamOut's order. If the orders ever differ, every field after the
     ''' first mismatch is misread.
     ''' </summary>
-    Public Sub StreamIn(br As System.IO.BinaryReader) Implements Utility.Systems.IStreamableObject.StreamIn
+    Public Sub StreamIn(br As System.IO.BinaryReader) Implements Global.Utility.Systems.IStreamableObject.StreamIn
         PlanFilename = br.ReadStringA()
         PlanTitle = br.ReadStringA()
         PlanShortID = br.ReadStringA()

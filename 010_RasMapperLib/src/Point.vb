@@ -1,6 +1,5 @@
 Option Strict On
 Imports System.Drawing
-Imports Utility = RasMapperLib.Utility
 
 ''' <summary>
 ''' Represents a point feature

@@ -63,6 +63,15 @@ Public Structure PointM
         M = pm
     End Sub
 
+    Public Sub Assign(ByVal pointFeature As Point)
+        Assign(pointFeature.X, pointFeature.Y, pointFeature.Z, pointFeature.M)
+    End Sub
+
+    ''' <summary>The point as a Point feature.</summary>
+    Public Function Point() As Point
+        Return New Point(Me)
+    End Function
+
     ''' <summary>
     ''' Unlike TryParse, this throws on bad input: fewer than two fields, or an empty or non-numeric
     ''' field. Parsing uses the current culture, and fields past the fourth are ignored.

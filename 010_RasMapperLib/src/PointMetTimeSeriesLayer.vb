@@ -394,7 +394,7 @@ Public Class PointMetTimeSeriesLayer
         values = ts.Values.Select(Function(d) CSng(d)).ToArray()
         ' Ratio scales point queries only; the gridded profiles and saved rows are not scaled.
         If Me.Ratio <> 1.0F Then
-            Utility.Math.ArrayMultiplyAll(values, Me.Ratio)
+            Global.Utility.Math.ArrayMultiplyAll(values, Me.Ratio)
         End If
         times = ts.Times.ToArray()
         Return True

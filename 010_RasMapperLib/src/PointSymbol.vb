@@ -114,7 +114,7 @@ Public Class PointSymbol
         ' mask. Size 6 gives radius 3, so a 7 by 7 block is marked, one row and column wider
         ' than the sprite.
         Dim pointDia As Integer = Me.Size
-        Dim pointRadius As Integer = CInt(Math.Floor(pointDia / 2))
+        Dim pointRadius As Integer = CInt(System.Math.Floor(pointDia / 2))
         Dim y1 As Integer = CInt(y - pointRadius)
         Dim y2 As Integer = CInt(y + pointRadius)
         For yy As Integer = y1 To y2

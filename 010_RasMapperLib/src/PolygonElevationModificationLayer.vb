@@ -410,7 +410,7 @@ Public Class PolygonElevationModificationLayer
             If elevMatches AndAlso
                 Me.UseBoundaryElevs = useBoundaryElevs AndAlso
                 Me.UseShapeZ = useShapeZ AndAlso
-                Utilities.Hash.HashEquals(ControlPointHash, ctrlPtHash) AndAlso
+                Utility.Hash.HashEquals(ControlPointHash, ctrlPtHash) AndAlso
                 pfMatches <> False Then
                 Return True
             Else
@@ -978,14 +978,14 @@ Public Class PolygonElevationModificationLayer
         Dim pgs As List(Of Feature) = Nothing
         ' Polygons are built in a progress window and added to the layer only after it
         ' finishes.
-        SimpleComputeWindow.Compute(Sub(reporter As Utility.Progress.ProgressReporter)
+        SimpleComputeWindow.Compute(Sub(reporter As Global.Utility.Progress.ProgressReporter)
                                         pgs = AutoFillPolygonsInternal(terrainLayer, reporter)
                                     End Sub, "Generating Polygons..", SharedData.RasMapper, True)
         AddFeatureRange(pgs)
     End Sub
 
-    Private Function AutoFillPolygonsInternal(terrainLayer As TerrainLayer, Optional progressReporter As Utility.Progress.ProgressReporter = Nothing) As List(Of Feature)
-        If progressReporter Is Nothing Then progressReporter = Utility.Progress.ProgressReporter.None
+    Private Function AutoFillPolygonsInternal(terrainLayer As TerrainLayer, Optional progressReporter As Global.Utility.Progress.ProgressReporter = Nothing) As List(Of Feature)
+        If progressReporter Is Nothing Then progressReporter = Global.Utility.Progress.ProgressReporter.None
         Dim stitches = terrainLayer.Level0Stitches
         Dim lst = MakePolygonsWithSegmentList(terrainLayer.Extent, stitches, progressReporter)
 

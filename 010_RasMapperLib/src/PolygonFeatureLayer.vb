@@ -1,7 +1,7 @@
 Imports System.ComponentModel, System.IO
 Imports System.Globalization
 Imports ClipperLib
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports RasMapperLib.EditLayers
 Imports TiffAssist
 

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.ArrivalTime
 Imports RasMapperLib.Mesh
 Imports RasMapperLib.Render
@@ -44,26 +44,30 @@ Public Class PostProcessor
 
     End Sub
 
-    Public Sub EnsurePostProcess(Optional reporter As ProgressReporterBase = Nothing)
+    ''' <summary>
+    ''' Returns the post-processing file name.
+    ''' </summary>
+    Public Function EnsurePostProcess(Optional reporter As ProgressReporter = Nothing) As String
 
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None
+            reporter = ProgressReporter.None
         End If
 
         If NeedsBaseFileUpdate() Then
             CreatePostProcessBase(reporter)
         End If
 
-    End Sub
+        Return _filename
+    End Function
 
 #Region "Maximum Depth-Velocity"
     Public Sub EnsureMaxMinDVPopup()
         EnsureIfPredicatePopup(Function() _result.UnsteadyHydraulics AndAlso NeedsMaxMinDVorDVSq(True),
                                AddressOf EnsureDV)
     End Sub
-    Public Sub EnsureDV(Optional reporter As ProgressReporterBase = Nothing)
+    Public Sub EnsureDV(Optional reporter As ProgressReporter = Nothing)
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None()
+            reporter = ProgressReporter.None()
         End If
 
         ' Only unsteady results have the time series these maxima are taken from.
@@ -81,9 +85,9 @@ Public Class PostProcessor
                    AddressOf EnsureDVSquared)
     End Sub
 
-    Public Sub EnsureDVSquared(Optional reporter As ProgressReporterBase = Nothing)
+    Public Sub EnsureDVSquared(Optional reporter As ProgressReporter = Nothing)
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None()
+            reporter = ProgressReporter.None()
         End If
         If _result.UnsteadyHydraulics = True Then
             EnsureMaxMinDVorDVSq1D(False, reporter)
@@ -98,9 +102,9 @@ Public Class PostProcessor
         EnsureIfPredicatePopup(Function() _result.UnsteadyHydraulics AndAlso NeedsMaxMinShear(),
                                AddressOf EnsureShear)
     End Sub
-    Public Sub EnsureShear(Optional reporter As ProgressReporterBase = Nothing)
+    Public Sub EnsureShear(Optional reporter As ProgressReporter = Nothing)
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None()
+            reporter = ProgressReporter.None()
         End If
         If _result.UnsteadyHydraulics = True Then
             EnsureMaxShear1D(reporter)
@@ -116,9 +120,9 @@ Public Class PostProcessor
 
     End Sub
 
-    Public Sub EnsureHydraulicFaceProperties(Optional reporter As ProgressReporterBase = Nothing)
+    Public Sub EnsureHydraulicFaceProperties(Optional reporter As ProgressReporter = Nothing)
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None()
+            reporter = ProgressReporter.None()
         End If
         Dim d2 = _geometry.D2FlowArea
         If d2 Is Nothing Then Return
@@ -143,7 +147,7 @@ Public Class PostProcessor
     ''' The predicate runs first, so no window appears when everything is current. In headless mode
     ''' the work runs inline with a no-op reporter.
     ''' </summary>
-    Private Sub EnsureIfPredicatePopup(predicate As Func(Of Boolean), compute As Action(Of ProgressReporterBase))
+    Private Sub EnsureIfPredicatePopup(predicate As Func(Of Boolean), compute As Action(Of ProgressReporter))
         If predicate.Invoke Then
             If Not SharedData.IsHeadless Then 'If we are in headless mode, don't show the progress
                 SimpleComputeWindow.Compute(compute,
@@ -151,7 +155,7 @@ Public Class PostProcessor
                                         SharedData.RasMapper,
                                         False)
             Else
-                compute.Invoke(ProgressReporterBase.None)
+                compute.Invoke(ProgressReporter.None)
             End If
 
         End If
@@ -201,7 +205,7 @@ Public Class PostProcessor
     End Function
 
 
-    Private Sub CreatePostProcessBase(reporter As ProgressReporterBase)
+    Private Sub CreatePostProcessBase(reporter As ProgressReporter)
 
         Dim outputFolder As String = IO.Path.GetDirectoryName(_filename)
         If Not Directory.Exists(outputFolder) Then
@@ -336,7 +340,7 @@ Public Class PostProcessor
         Return result
 
     End Function
-    Private Sub ComputePostProcessHydraulicFaceProperties(d2f As RASD2FlowArea, meshIdx As Integer, reporter As ProgressReporterBase)
+    Private Sub ComputePostProcessHydraulicFaceProperties(d2f As RASD2FlowArea, meshIdx As Integer, reporter As ProgressReporter)
         Dim mesh As MeshFV2D = d2f.Meshes(meshIdx)
         Dim meshName = d2f.GetFeatureName(meshIdx)
 
@@ -444,7 +448,7 @@ Public Class PostProcessor
         Return False
     End Function
 
-    Private Sub EnsureMaxMinDVorDVSq1D(isDV As Boolean, reporter As ProgressReporterBase)
+    Private Sub EnsureMaxMinDVorDVSq1D(isDV As Boolean, reporter As ProgressReporter)
         If NeedsBaseFileUpdate() Then
             CreatePostProcessBase(reporter)
         End If
@@ -482,7 +486,7 @@ Public Class PostProcessor
 
     End Function
 
-    Private Sub ComputePostProcessMaxMinDVorDVSq1D(isDV As Boolean, reporter As ProgressReporterBase)
+    Private Sub ComputePostProcessMaxMinDVorDVSq1D(isDV As Boolean, reporter As ProgressReporter)
 
         Dim text As String = ""
 
@@ -600,7 +604,7 @@ Public Class PostProcessor
         Return
     End Sub
 
-    Private Sub EnsureMaxMinDVorDVSq2D(doDV As Boolean, reporter As ProgressReporterBase)
+    Private Sub EnsureMaxMinDVorDVSq2D(doDV As Boolean, reporter As ProgressReporter)
         Dim d2fa As RASD2FlowArea = _geometry.D2FlowArea
         If d2fa Is Nothing Then Return
         If d2fa.Meshes.Count = 0 Then Return
@@ -676,7 +680,7 @@ Public Class PostProcessor
     End Function
 
 
-    Private Sub ComputeMaxMinDVorSq(d2f As RASD2FlowArea, meshIdx As Integer, doDV As Boolean, reporter As ProgressReporterBase)
+    Private Sub ComputeMaxMinDVorSq(d2f As RASD2FlowArea, meshIdx As Integer, doDV As Boolean, reporter As ProgressReporter)
         Dim mesh As MeshFV2D = d2f.Meshes(meshIdx)
         Dim meshName = d2f.GetFeatureName(meshIdx)
         mesh.EnsureVelocityComputesReady()
@@ -807,7 +811,7 @@ Public Class PostProcessor
 
     End Function
 #Region "Shear"
-    Private Sub EnsureMaxShear1D(reporter As ProgressReporterBase)
+    Private Sub EnsureMaxShear1D(reporter As ProgressReporter)
         If NeedsBaseFileUpdate() Then
             'Ensure Computation of the base data needed for this step 
             CreatePostProcessBase(reporter)
@@ -843,7 +847,7 @@ Public Class PostProcessor
 
     End Function
 
-    Private Sub ComputeMaxMinShear1D(reporter As ProgressReporterBase)
+    Private Sub ComputeMaxMinShear1D(reporter As ProgressReporter)
 
         Dim xs As RASXS = _result.Geometry.XS
         Dim xsInterp As XSInterpolationSurface = _result.Geometry.XSInterpolationSurface
@@ -963,7 +967,7 @@ Public Class PostProcessor
     End Function
 
 
-    Private Sub EnsureMaxMinShear2D(reporter As ProgressReporterBase)
+    Private Sub EnsureMaxMinShear2D(reporter As ProgressReporter)
 
         Dim d2fa As RASD2FlowArea = _geometry.D2FlowArea
         If d2fa Is Nothing Then Return
@@ -982,7 +986,7 @@ Public Class PostProcessor
 
     End Sub
 
-    Private Sub ComputeMaxMinShear2D(d2f As RASD2FlowArea, meshIdx As Integer, reporter As ProgressReporterBase)
+    Private Sub ComputeMaxMinShear2D(d2f As RASD2FlowArea, meshIdx As Integer, reporter As ProgressReporter)
 
 
         Dim mesh As MeshFV2D = d2f.Mesh(meshIdx)
@@ -1139,8 +1143,8 @@ Public Class PostProcessor
 
     Public Function PostProcessWithVerticalChunking(dataset As String,
                                                     storeLocalExtrema As Boolean,
-                                                    Optional reporter As ProgressReporterBase = Nothing) As Boolean
-        If reporter Is Nothing Then reporter = ProgressReporterBase.None
+                                                    Optional reporter As ProgressReporter = Nothing) As Boolean
+        If reporter Is Nothing Then reporter = ProgressReporter.None
 
         ' The base file is brought up to date before this dataset is written into it.
         EnsurePostProcess(reporter)
@@ -1148,8 +1152,8 @@ Public Class PostProcessor
     End Function
     Private Function PostProcessWithVerticalChunkingInternal(dataset As String,
                                                     storeLocalExtrema As Boolean,
-                                                    Optional reporter As ProgressReporterBase = Nothing) As Boolean
-        If reporter Is Nothing Then reporter = ProgressReporterBase.None
+                                                    Optional reporter As ProgressReporter = Nothing) As Boolean
+        If reporter Is Nothing Then reporter = ProgressReporter.None
 
 
         Using readerPreprocess As New H5Reader(_resName)

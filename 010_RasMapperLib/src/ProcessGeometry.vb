@@ -192,12 +192,12 @@ Public MustInherit Class ProcessGeometry
                     ' A's end touching B's start means A flows into B. Every such ordered pair
                     ' adds one reference, so two inflows meeting one outflow give two pairs
                     ' sharing the same downstream section.
-                    If LinesA.LastPoint.EqualXY(LinesB.FirstPoint) Then
+                    If LinesA.LastPointM.EqualXY(LinesB.FirstPointM) Then
                         ' Reuses an existing junction point at this location, so several reaches
                         ' meeting in one place share a row.
-                        Dim jrow As DataRow = dataLayer.FindFeatureXY(LinesA.LastPoint)
+                        Dim jrow As DataRow = dataLayer.FindFeatureXY(LinesA.LastPointM)
                         If jrow Is Nothing Then
-                            jrow = dataLayer.AddFeatureRow(LinesA.LastPoint)
+                            jrow = dataLayer.AddFeatureRow(LinesA.LastPointM)
                         End If
 
                         'A runs to B
@@ -265,8 +265,8 @@ Public MustInherit Class ProcessGeometry
             ' counts. For a 500-unit section the limit is 50. The crossing is then snapped to the
             ' nearest point on the section.
             If intersectpoint Is Nothing Then
-                Dim distToXsFirst As Double = xspolyline.DistanceToPoint(rivpolyline.FirstPoint)
-                Dim distToXsLast As Double = xspolyline.DistanceToPoint(rivpolyline.LastPoint)
+                Dim distToXsFirst As Double = xspolyline.DistanceToPoint(rivpolyline.FirstPointM)
+                Dim distToXsLast As Double = xspolyline.DistanceToPoint(rivpolyline.LastPointM)
                 Dim maxDist As Double = xspolyline.Length * offset_inches
 
                 If distToXsFirst > maxDist And distToXsLast > maxDist Then
@@ -280,13 +280,13 @@ Public MustInherit Class ProcessGeometry
                     Return Nothing
                 Else
                     If distToXsFirst < distToXsLast Then
-                        Dim nearest As PointOnPolyline = xspolyline.NearestPoint(rivpolyline.FirstPoint)
+                        Dim nearest As PointOnPolyline = xspolyline.NearestPointOnPolyline(rivpolyline.FirstPointM)
                         ' The last two arguments place the point at the start of the stream,
                         ' segment 0 fraction 0. The other branch uses the last segment at fraction
                         ' 1.
                         intersectpoint = New PointIntersect(nearest.X, nearest.Y, nearest.SegIndex, nearest.Fraction, 0, 0.0)
                     Else
-                        Dim nearest As PointOnPolyline = xspolyline.NearestPoint(rivpolyline.LastPoint)
+                        Dim nearest As PointOnPolyline = xspolyline.NearestPointOnPolyline(rivpolyline.LastPointM)
                         intersectpoint = New PointIntersect(nearest.X, nearest.Y, nearest.SegIndex, nearest.Fraction, rivpolyline.SegmentCount - 1, 1.0)
                     End If
                 End If
@@ -389,8 +389,8 @@ Public MustInherit Class ProcessGeometry
             Dim rb As Polyline = sectionline.Transform(txform_RB)
 
             'Transform xs to Extremities
-            Dim txform_FT As New Affine(stlxf, New Segment(xsPolyUS.FirstPoint, xsPolyDN.FirstPoint))
-            Dim txform_LT As New Affine(stlxf, New Segment(xsPolyUS.LastPoint, xsPolyDN.LastPoint))
+            Dim txform_FT As New Affine(stlxf, New Segment(xsPolyUS.FirstPointM, xsPolyDN.FirstPointM))
+            Dim txform_LT As New Affine(stlxf, New Segment(xsPolyUS.LastPointM, xsPolyDN.LastPointM))
             Dim ft As Polyline = sectionline.Transform(txform_FT)
             Dim lt As Polyline = sectionline.Transform(txform_LT)
 
@@ -525,16 +525,16 @@ Public MustInherit Class ProcessGeometry
                         tl_LT IsNot Nothing AndAlso _
                         tl_RightLT IsNot Nothing Then
                         'Edge Points
-                        Dim us_PB_RightLT As PointOnPolyline = polylineXSUS.NearestPoint(tl_LT.FirstPoint)
+                        Dim us_PB_RightLT As PointOnPolyline = polylineXSUS.NearestPointOnPolyline(tl_LT.FirstPointM)
                         ' Nearest points on the upstream section to the starts of the LB, channel
                         ' and RB lines split it into four pieces. These run from start to left
                         ' bank, left bank to stream, stream to right bank, and right bank to end.
                         ' The downstream section is split the same way at the lines' ends.
-                        Dim us_PB_LT As PointOnPolyline = polylineXSUS.NearestPoint(tl_ch.FirstPoint)
-                        Dim us_PB_ch As PointOnPolyline = polylineXSUS.NearestPoint(tl_RT.FirstPoint)
-                        Dim ds_PB_RightLT As PointOnPolyline = polylineXSDN.NearestPoint(tl_LT.LastPoint)
-                        Dim ds_PB_LT As PointOnPolyline = polylineXSDN.NearestPoint(tl_ch.LastPoint)
-                        Dim ds_PB_ch As PointOnPolyline = polylineXSDN.NearestPoint(tl_RT.LastPoint)
+                        Dim us_PB_LT As PointOnPolyline = polylineXSUS.NearestPointOnPolyline(tl_ch.FirstPointM)
+                        Dim us_PB_ch As PointOnPolyline = polylineXSUS.NearestPointOnPolyline(tl_RT.FirstPointM)
+                        Dim ds_PB_RightLT As PointOnPolyline = polylineXSDN.NearestPointOnPolyline(tl_LT.LastPointM)
+                        Dim ds_PB_LT As PointOnPolyline = polylineXSDN.NearestPointOnPolyline(tl_ch.LastPointM)
+                        Dim ds_PB_ch As PointOnPolyline = polylineXSDN.NearestPointOnPolyline(tl_RT.LastPointM)
 
                         'Links
                         Dim LINK_LT As Polyline = polylineXSUS.LineSection_Start(us_PB_RightLT)

@@ -93,6 +93,15 @@ Public Class Profile
         MyBase.New(capacity)
     End Sub
 
+    ''' <summary>Station of the first point (in stored order).</summary>
+    Public Function FirstStation() As Single
+        Return Me(0).X
+    End Function
+    ''' <summary>Station of the last point (in stored order).</summary>
+    Public Function LastStation() As Single
+        Return Me(Count - 1).X
+    End Function
+
     Public Function MinElevation() As Single
         Return MyBase.MinY()
     End Function

@@ -333,7 +333,7 @@ Public Class ProfileHydraulicPropertiesTable
             If (i > 0) AndAlso (Abs(profile(i).Y - profile(i - 1).Y) <= elevTol) Then
                 ' Two consecutive points within elevTol of each other give a sample just above the
                 ' higher one, so the area across the near-vertical step is captured.
-                elevations.Add(Math.Max(profile(i).Y, profile(i - 1).Y) + elevTol)
+                elevations.Add(System.Math.Max(profile(i).Y, profile(i - 1).Y) + elevTol)
             Else
                 elevations.Add(profile(i).Y)
             End If

@@ -144,8 +144,8 @@ Public Class PumpLayer
 
 #Region "Geometry Processing/Analysis"
 
-    Public Function EnsureConnectivity(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
-        prog = If(prog, Utility.Progress.ProgressReporter.None)
+    Public Function EnsureConnectivity(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+        prog = If(prog, Global.Utility.Progress.ProgressReporter.None)
         Using hw As New H5Assist.H5Writer(Me.SourceFilename)
             Return EnsureConnectivity(hw, prog)
         End Using
@@ -155,8 +155,8 @@ Public Class PumpLayer
     ''' cells dataset is written. The suppressor keeps the table from reloading while each pump's
     ''' cell lists are set.
     ''' </summary>
-    Public Function EnsureConnectivity(hw As H5Assist.H5Writer, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
-        prog = If(prog, Utility.Progress.ProgressReporter.None)
+    Public Function EnsureConnectivity(hw As H5Assist.H5Writer, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+        prog = If(prog, Global.Utility.Progress.ProgressReporter.None)
         Using tReload = New FeatureTableReloadSuppressor(Me)
             If Not Me.Geometry.PumpStations.ComputeSetConnectivity(Me, prog) Then
                 Return False
@@ -182,7 +182,7 @@ Public Class PumpLayer
 #End Region
 
 #Region " Associations "
-    Public Overloads Function TryGetStructureIndex(fid As Integer) As Integer Implements IStructureElementLayer.TryGetStructureIndex
+    Public Overloads Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
         Dim groupIndex As Integer = Me.TryGetGroupIndex(fid)
         ' Returns -1 for a missing group and for a group index past the group layer's filtered
         ' count, so a stale index is never passed on.
@@ -226,7 +226,7 @@ Public Class PumpLayer
         ' A pump has no width of its own. It always takes its group's width.
         Return Me.GetWidthFromGroup(fID)
     End Function
-    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements IStructureElementLayer.GetAssociatedStructureLayer
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
         Return Me.Geometry.PumpStations
     End Function
 #End Region

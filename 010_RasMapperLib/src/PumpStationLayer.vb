@@ -235,19 +235,19 @@ Public Class PumpStationLayer
     ''' Every pump is checked, even after an error, so all problems are reported in one pass. Pumps
     ''' whose station cannot be resolved (-1) keep their previous cell lists.
     ''' </summary>
-    Public Function ComputeSetConnectivity(pumps As PumpLayer, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
-        prog = If(prog, Utility.Progress.ProgressReporter.None)
+    Public Function ComputeSetConnectivity(pumps As PumpLayer, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+        prog = If(prog, Global.Utility.Progress.ProgressReporter.None)
         Dim bError As Boolean = False
         For fid As Integer = 0 To pumps.FeatureCount - 1
             Dim fidStation As Integer = pumps.TryGetStructureIndex(fid)
             If fidStation <> -1 Then
                 Dim meshU As MeshFV2D.MeshFV2D = Me.GetInletMesh(fidStation)
                 Dim meshD As MeshFV2D.MeshFV2D = Me.GetOutletMesh(fidStation)
-                Dim usCells As List(Of ProfileCellRange) = Nothing
+                Dim usCells As List(Of MeshFV2D.ProfileCellRange) = Nothing
                 ' No inlet mesh means the inlet is not a 2D area, and the upstream list stays
                 ' Nothing.
                 If meshU IsNot Nothing Then
-                    Dim segU As Utility.Geometry.SegmentM = pumps.GetUSSegment(fid)
+                    Dim segU As SegmentM = pumps.GetUSSegment(fid)
                     ' A null segment comes from an invalid polyline or width.
                     If segU.IsNull Then
                         prog.ReportError("Error generating upstream segment for pump " & pumps.GetFeatureName(fid).InDoubleQuotes & ". Invalid polyline or width.")
@@ -263,9 +263,9 @@ Public Class PumpStationLayer
                         End If
                     End If
                 End If
-                Dim dsCells As List(Of ProfileCellRange) = Nothing
+                Dim dsCells As List(Of MeshFV2D.ProfileCellRange) = Nothing
                 If meshD IsNot Nothing Then
-                    Dim segD As Utility.Geometry.SegmentM = pumps.GetDSSegment(fid)
+                    Dim segD As SegmentM = pumps.GetDSSegment(fid)
                     If segD.IsNull Then
                         prog.ReportError("Error generating downstream segment for pump " & pumps.GetFeatureName(fid).InDoubleQuotes & ". Invalid polyline or width.")
                         bError = True

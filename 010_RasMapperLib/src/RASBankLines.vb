@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.EditLayers
 
 Public Class RASBankLines
@@ -25,7 +25,7 @@ Public Class RASBankLines
         _Geometry = geometry
     End Sub
 
-    Protected Shadows Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Shadows Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
             ' The "Polyline Info" dataset marks the current layout. Without it, the lines are read
             ' from the older "Bank Lines" path under the same group.
@@ -37,7 +37,7 @@ Public Class RASBankLines
         End If
     End Sub
 
-    Protected Sub HDFLoadFeatureTable_503(hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable_503(hr As H5Assist.H5Reader)
         HDF5Storage.ReadPolyFeatures(Me, hr, HDFGroupName & "/Bank Lines", False, False)
     End Sub
 

@@ -60,7 +60,7 @@ Public Class RASBoundaryConditionLines
 
     End Sub
 
-    Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
 
         If (hr.ExistsAsGroup(HDFGroupName)) Then
 
@@ -84,7 +84,7 @@ Public Class RASBoundaryConditionLines
 
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
 
         ' Both connectivity datasets are dropped on every save; only ComputeConnectivity writes
         ' them back, so saving without recomputing leaves no connectivity on disk.
@@ -112,7 +112,7 @@ Public Class RASBoundaryConditionLines
     ''' missing field name making First throw, is swallowed, so lists loaded before the failure stay
     ''' set and the rest stay empty.
     ''' </summary>
-    Private Sub HDFLoadConnectivityMetadata(ByVal hr As HDFPInvokeDotNet.H5Reader)
+    Private Sub HDFLoadConnectivityMetadata(ByVal hr As H5Assist.H5Reader)
 
         'FEAT: Populate Non-Geometric Data in Feature Table
         Try
@@ -124,22 +124,22 @@ Public Class RASBoundaryConditionLines
                 ' same length.
                 Dim length As Integer = kvp.Value.Length
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "BC Line ID"
                                    End Function)
                 Dim BCLineIDs = DirectCast(kvp.Value, Integer())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "Cell Index"
                                    End Function)
                 Dim cellIDs = DirectCast(kvp.Value, Integer())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "Station Start"
                                    End Function)
                 Dim cellStart = DirectCast(kvp.Value, Single())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "Station End"
                                    End Function)
                 Dim cellEnd = DirectCast(kvp.Value, Single())
@@ -172,32 +172,32 @@ Public Class RASBoundaryConditionLines
                 Dim kvp = fields.First
                 Dim length As Integer = kvp.Value.Length
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "BC Line ID"
                                    End Function)
                 Dim BCLineIDs = DirectCast(kvp.Value, Integer())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "Face Index"
                                    End Function)
                 Dim faceIDs = DirectCast(kvp.Value, Integer())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "FP Start Index"
                                    End Function)
                 Dim fpStart = DirectCast(kvp.Value, Integer())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "FP End Index"
                                    End Function)
                 Dim fpEnd = DirectCast(kvp.Value, Integer())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "Station Start"
                                    End Function)
                 Dim faceStart = DirectCast(kvp.Value, Single())
 
-                kvp = fields.First(Function(kvp_ As KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition, Array))
+                kvp = fields.First(Function(kvp_ As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array))
                                        Return kvp_.Key.Name = "Station End"
                                    End Function)
                 Dim faceEnd = DirectCast(kvp.Value, Single())
@@ -460,8 +460,8 @@ Public Class RASBoundaryConditionLines
         Return Geometry.D2FlowArea.Mesh(faIdx)
     End Function
 
-    Public Function EnsureConnectivity(Optional ByVal prog As Global.Utility.Progress.ProgressReporterBase = Nothing) As Boolean
-        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporterBase.None
+    Public Function EnsureConnectivity(Optional ByVal prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
         If NeedToRecompute() Then
             Return ComputeConnectivity(prog)
@@ -492,7 +492,7 @@ Public Class RASBoundaryConditionLines
         ' On non-result files, and when the dataset is absent, data and cells stay as passed in.
         If Not Geometry.IsResultFile Then Return
 
-        Using hr As New HDFPInvokeDotNet.H5Reader(Geometry.Results.SourceFilename)
+        Using hr As New H5Assist.H5Reader(Geometry.Results.SourceFilename)
 
             Dim pth As String = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FlowBoundaryCondition(GetSA2DName(fid),
                                                                                                                 GetFeatureName(fid))
@@ -518,7 +518,7 @@ Public Class RASBoundaryConditionLines
 
         If Not Geometry.IsResultFile Then Return
 
-        Using hr As New HDFPInvokeDotNet.H5Reader(Geometry.Results.SourceFilename)
+        Using hr As New H5Assist.H5Reader(Geometry.Results.SourceFilename)
 
             Dim pth As String = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.StageBoundaryCondition(GetSA2DName(fid),
                                                                                                                  GetFeatureName(fid))
@@ -639,7 +639,7 @@ Public Class RASBoundaryConditionLines
     Private Sub ComputeConnectivity(sender As Object,
                                     e As EventArgs)
         Using wc As New WaitCursor(SharedData.RasMapper)
-            ComputeConnectivity(Global.Utility.Progress.ProgressReporterBase.DebugPrint)
+            ComputeConnectivity(Global.Utility.Progress.ProgressReporter.DebugPrint)
         End Using
         SharedData.RASMapperReplot(Nothing)
     End Sub
@@ -648,10 +648,10 @@ Public Class RASBoundaryConditionLines
     ''' Checks every line first and reports each problem. Nothing is written unless all lines pass.
     ''' Any exception is reported and returns False.
     ''' </summary>
-    Public Function ComputeConnectivity(Optional ByVal prog As Global.Utility.Progress.ProgressReporterBase = Nothing) As Boolean
+    Public Function ComputeConnectivity(Optional ByVal prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
 
         Try
-            If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporterBase.None
+            If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
             If (Me.FeatureCount = 0) Then
                 Return True
@@ -791,7 +791,7 @@ Public Class RASBoundaryConditionLines
             If Not isGood Then Return False
 
             Using suppressor As New FeatureTableReloadSuppressor(Me)
-                Using hw As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+                Using hw As New H5Assist.H5Writer(SourceFilename, True, False)
                     ' Lists are derived again just before writing, so the datasets always match
                     ' the lines that passed validation.
                     ComputeSetMeshConnectionElements()
@@ -886,7 +886,7 @@ Public Class RASBoundaryConditionLines
     ''' Writes one row per crossed cell range, counting the rows first and then filling them. When
     ''' no line has any cells the dataset is removed.
     ''' </summary>
-    Private Sub WriteCellsConnectivity(ByVal hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub WriteCellsConnectivity(ByVal hw As H5Assist.H5Writer)
 
         Dim ds As String = HDFCellListDataset
         Dim listCount As Integer = 0
@@ -925,7 +925,7 @@ Public Class RASBoundaryConditionLines
         Next
 
         ' These field names must match those looked up in HDFLoadConnectivityMetadata.
-        Dim fields As New HDFPInvokeDotNet.CompoundTypeDefinition
+        Dim fields As New H5Assist.Identifiers.CompoundTypeDefinition
         fields.AddField(Of Integer)("BC Line ID")
         fields.AddField(Of Integer)("Cell Index")
         fields.AddField(Of Single)("Station Start")
@@ -935,7 +935,7 @@ Public Class RASBoundaryConditionLines
                                    listCount,
                                    fields)
 
-        Using cWriter As New HDFPInvokeDotNet.CompoundWriter(hw,
+        Using cWriter As New H5Assist.Identifiers.CompoundWriter(hw,
                                                              ds,
                                                              listCount)
             ' Column indices follow the AddField order above.
@@ -951,7 +951,7 @@ Public Class RASBoundaryConditionLines
     ''' Same layout as the cell dataset, with one row per perimeter face range of each external
     ''' line.
     ''' </summary>
-    Private Sub WriteFacesConnectivity(ByVal hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub WriteFacesConnectivity(ByVal hw As H5Assist.H5Writer)
 
         Dim ds As String = HDFFaceListDataset
         Dim listCount As Integer = 0
@@ -995,7 +995,7 @@ Public Class RASBoundaryConditionLines
 
 
         ' These field names must match those looked up in HDFLoadConnectivityMetadata.
-        Dim fields As New HDFPInvokeDotNet.CompoundTypeDefinition
+        Dim fields As New H5Assist.Identifiers.CompoundTypeDefinition
         fields.AddField(Of Integer)("BC Line ID")
         fields.AddField(Of Integer)("Face Index")
         fields.AddField(Of Integer)("FP Start Index")
@@ -1007,7 +1007,7 @@ Public Class RASBoundaryConditionLines
                                    listCount,
                                    fields)
 
-        Using cWriter As New HDFPInvokeDotNet.CompoundWriter(hw,
+        Using cWriter As New H5Assist.Identifiers.CompoundWriter(hw,
                                                              ds,
                                                              listCount)
             ' Column indices follow the AddField order above.
@@ -1026,7 +1026,7 @@ Public Class RASBoundaryConditionLines
     ''' polyline's length when valid, otherwise the drawn line's. The saved rows must hold the
     ''' current lines in the same order.
     ''' </summary>
-    Private Sub AppendLengthsToAttributeTable(ByVal hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub AppendLengthsToAttributeTable(ByVal hw As H5Assist.H5Writer)
 
         Dim ds As String = "Geometry/Boundary Condition Lines/Attributes"
 
@@ -1039,9 +1039,9 @@ Public Class RASBoundaryConditionLines
             fLengths(fid) = CSng(pline.Length)
         Next
 
-        Dim fields As Dictionary(Of HDFPInvokeDotNet.CompoundFieldDefinition,
+        Dim fields As Dictionary(Of H5Assist.Identifiers.CompoundFieldDefinition,
                                 System.Array) = hw.ReadCompoundElements(ds)
-        Dim attributeFields As New List(Of KeyValuePair(Of HDFPInvokeDotNet.CompoundFieldDefinition,
+        Dim attributeFields As New List(Of KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition,
                                                            System.Array))
         For Each kvp In fields
             ' Any existing Length column is dropped so that the column added below is the only
@@ -1054,7 +1054,7 @@ Public Class RASBoundaryConditionLines
         attributeFields = (From kvp In attributeFields
                            Order By kvp.Key.Offset).ToList
 
-        Dim tDef As New HDFPInvokeDotNet.CompoundTypeDefinition
+        Dim tDef As New H5Assist.Identifiers.CompoundTypeDefinition
         For Each kvp In attributeFields
             tDef.AddField(kvp.Key)
         Next
@@ -1065,7 +1065,7 @@ Public Class RASBoundaryConditionLines
         ' updated.
         hw.Delete(ds)
         hw.Create1DCompoundDataset(ds, 1024, tDef)
-        Using cw As New HDFPInvokeDotNet.CompoundWriter(hw, ds, FeatureCount)
+        Using cw As New H5Assist.Identifiers.CompoundWriter(hw, ds, FeatureCount)
 
             Dim activeCol As Integer = 0
 

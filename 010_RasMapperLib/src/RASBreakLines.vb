@@ -63,7 +63,7 @@ Public Class RASBreakLines
 #End Region
 
 #Region "HDF Storage and Loading Methods"
-    Protected Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
             Dim attributesPath As String = HDFGroupName & "/Attributes"
 
@@ -82,14 +82,14 @@ Public Class RASBreakLines
         End If
     End Sub
 
-    Private Sub HDFLoadFeatureTable_503(hr As HDFPInvokeDotNet.H5Reader)
+    Private Sub HDFLoadFeatureTable_503(hr As H5Assist.H5Reader)
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName & "/Names", "Name", Nothing)
         ' The Cell Spacing dataset's columns are read in order as near spacing, then far
         ' spacing.
         HDF5Storage.ReadColumns(Me, hr, HDFGroupName & "/Cell Spacing", New String() {"Near Spacing", "Far Spacing"})
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer removes its group instead of writing an empty one. Loading then finds
         ' no group and leaves the table empty.
         If Me.FeatureCount = 0 Then

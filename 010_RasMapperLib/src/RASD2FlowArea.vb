@@ -164,7 +164,7 @@ Public Class RASD2FlowArea
 
 #Region "Geometry I/O"
 
-    Protected Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         Try
             If Not hr.ExistsAsGroup(HDFGroupName) Then Return
             Dim locAttributes = HDFGroupName & "/Attributes"
@@ -210,7 +210,7 @@ Public Class RASD2FlowArea
         End Try
     End Sub
 
-    Protected Sub HDFLoadFeatureTable_503(hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable_503(hr As H5Assist.H5Reader)
         Dim locNames = HDFGroupName & "/Names"
 
         If hr.ExistsAsDataset(locNames) Then
@@ -239,7 +239,7 @@ Public Class RASD2FlowArea
         End If
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' With no areas, the whole 2D group is removed from the file, tables included.
         If Me.FeatureCount = 0 Then
             hw.Delete(HDFGroupName)
@@ -314,7 +314,7 @@ Public Class RASD2FlowArea
     End Function
 
     Public Sub SetPinnedPropertyTables(value As Boolean)
-        Using hw As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+        Using hw As New H5Assist.H5Writer(SourceFilename, True, False)
             If Not hw.ExistsAsGroup(HDFGroupName) Then hw.CreateGroup(HDFGroupName)
             Dim i As Integer = 0
             If value Then
@@ -330,7 +330,7 @@ Public Class RASD2FlowArea
     Public Function GetPinnedPropertyTables() As Boolean
         If Not IO.File.Exists(SourceFilename) Then Return False
         Try
-            Using hr As New HDFPInvokeDotNet.H5Reader(SourceFilename)
+            Using hr As New H5Assist.H5Reader(SourceFilename)
                 If Not hr.ExistsAsGroup(HDFGroupName) Then Return False
                 Dim attPinnedPropertyTables As Integer = 0
                 ' Any nonzero value means pinned. A missing file, group or attribute, or any read
@@ -599,7 +599,7 @@ Public Class RASD2FlowArea
     End Function
 
     Private Function ShouldRecomputePropertiesFromFilterToleranceChanges(
-        hr As HDFPInvokeDotNet.H5Reader, meshIdx As Integer, ByRef msg As String) As Boolean
+        hr As H5Assist.H5Reader, meshIdx As Integer, ByRef msg As String) As Boolean
 
         Dim meshName As String = GetFeatureName(meshIdx)
         Dim meshgroupname As String = MeshFV2D.MakeMeshGroupName(meshName)
@@ -642,7 +642,7 @@ Public Class RASD2FlowArea
             Return New PropertyTablesState(TablesStatus.OutOfDate, "HDF geometry file does not exist.")
         End If
 
-        Using hr As New HDFPInvokeDotNet.H5Reader(SourceFilename)
+        Using hr As New H5Assist.H5Reader(SourceFilename)
             Dim meshgroupname As String = MeshFV2D.MakeMeshGroupName(meshName)
 
             ' First check that hdf file contains cell volume - area tables.
@@ -669,7 +669,7 @@ Public Class RASD2FlowArea
             End If
 
             ' Doing some backwards-compatible namechecking here.
-            If prevTerrainFilename <> Utility.Path.MakeRelative(terrain.SourceFilename, Me.SourceFilename) AndAlso
+            If prevTerrainFilename <> Utilities.Path.MakeRelative(terrain.SourceFilename, Me.SourceFilename) AndAlso
                 prevTerrainFilename <> IO.Path.GetFileName(terrainFileName) Then
                 Return New PropertyTablesState(TablesStatus.OutOfDate, "Associated terrain has been changed.")
             End If
@@ -703,7 +703,7 @@ Public Class RASD2FlowArea
 
             ElseIf IO.File.Exists(landCoverFilename) AndAlso landCover IsNot Nothing Then
                 'Check filename compare and check date 
-                If Utility.Path.MakeRelative(
+                If Utilities.Path.MakeRelative(
                         landCover.SourceFilename, Me.SourceFilename) <> landCoverPrevFilename Then
 
                     ' Note that this comparison would not catch the case where landCoverFilename was changed from
@@ -721,7 +721,7 @@ Public Class RASD2FlowArea
 
             Else
                 'Check filename compare and check for hash change
-                If Utility.Path.MakeRelative(landCoverFilename, SharedData.RasMapFilename) <> landCoverPrevFilename Then
+                If Utilities.Path.MakeRelative(landCoverFilename, SharedData.RasMapFilename) <> landCoverPrevFilename Then
                     ' Reached when a land cover name is set but its file is missing or the layer
                     ' is not loaded. Only the name is compared, made relative to the RasMap file.
                     Return New PropertyTablesState(TablesStatus.OutOfDate, "Associated Manning's n layer has changed.")
@@ -777,10 +777,10 @@ Public Class RASD2FlowArea
     ''' </summary>
     Private Sub CreatePropertyTables(meshIdx As Integer, progressType As Global.Utility.Progress.ProgressReportingType, Optional simpleTables As Boolean = False)
         Dim meshName As String = GetFeatureName(meshIdx)
-        Dim progress As Global.Utility.Progress.ProgressReporterBase = Global.Utility.Progress.ProgressReporterBase.None
+        Dim progress As Global.Utility.Progress.ProgressReporter = Global.Utility.Progress.ProgressReporter.None
 
         If progressType = Global.Utility.Progress.ProgressReportingType.None Then
-            progress = Global.Utility.Progress.ProgressReporterBase.ConsoleWriteRasParseable.WithMessageModifier("", InParentheses(meshName))
+            progress = Global.Utility.Progress.ProgressReporter.ConsoleWriteRasParseable.WithMessageModifier("", InParentheses(meshName))
         ElseIf progressType = Global.Utility.Progress.ProgressReportingType.SharedData Then
             progress = New Progress.SharedDataProgressReporter().WithMessageModifier("", InParentheses(meshName))
         ElseIf progressType = Global.Utility.Progress.ProgressReportingType.WinForms Then
@@ -801,19 +801,19 @@ Public Class RASD2FlowArea
     ''' <summary>
     ''' Assumes that the tables do not exist and performs the creation of all 2D Flow Area property tables on the grids.
     ''' </summary>
-    Public Sub CreatePropertyTables(meshIdx As Integer, Optional reporter As Global.Utility.Progress.ProgressReporterBase = Nothing,
+    Public Sub CreatePropertyTables(meshIdx As Integer, Optional reporter As Global.Utility.Progress.ProgressReporter = Nothing,
                                     Optional simpleTables As Boolean = False)
         Dim meshName As String = GetFeatureName(meshIdx)
         Dim meshFV = Me.Mesh(meshIdx)
 
         If reporter Is Nothing Then
-            reporter = Global.Utility.Progress.ProgressReporterBase.None
+            reporter = Global.Utility.Progress.ProgressReporter.None
         End If
 
         Dim terrain = Geometry.Terrain
         Dim landCover = Geometry.LandCover
 
-        HDFPInvokeDotNet.H5Reader.SetLogging(False)
+        H5Assist.H5Reader.SetLogging(False)
 
         Dim cellVolCompTol As Single = GetFilterTolCellVol(meshIdx)
         Dim cellMinAreaFrac As Single = GetFilterCellMinAreaFrac(meshIdx)
@@ -823,7 +823,7 @@ Public Class RASD2FlowArea
 
         Dim laminarDepth As Single = GetFaceLaminarDepth(meshIdx)
 
-        Using hw As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+        Using hw As New H5Assist.H5Writer(SourceFilename, True, False)
             Dim meshgroupname As String = MeshFV2D.MakeMeshGroupName(meshName)
 
             '' Land cover attributes are only written again when a land cover is used below.
@@ -834,7 +834,7 @@ Public Class RASD2FlowArea
             ' The terrain name is stored relative to the geometry file.
             ' CheckPropertyTablesVerifiableStates accepts this form or just the file name.
             hw.WriteAttribute(meshgroupname, "Terrain Filename",
-                                   Utility.Path.MakeRelative(terrain.SourceFilename, Me.SourceFilename))
+                                   Utilities.Path.MakeRelative(terrain.SourceFilename, Me.SourceFilename))
 
             hw.WriteAttribute(meshgroupname, "Terrain File Date", terrain.SourceFileDateString)
 
@@ -893,7 +893,7 @@ Public Class RASD2FlowArea
                 manningsNTables.EnsureCurrentData()
 
                 hw.WriteAttribute(meshgroupname, "Land Cover Filename",
-                                   Utility.Path.MakeRelative(landCover.SourceFilename, Me.SourceFilename))
+                                   Utilities.Path.MakeRelative(landCover.SourceFilename, Me.SourceFilename))
 
                 hw.WriteAttribute(meshgroupname, "Land Cover File Date", landCover.SourceFileDateString)
 
@@ -1110,7 +1110,7 @@ Public Class RASD2FlowArea
 
             Dim cellHistoCorrected As New Point2DCollection
 
-            Using trr As New HDFPInvokeDotNet.H5Reader(terrain.SourceFilename)
+            Using trr As New H5Assist.H5Reader(terrain.SourceFilename)
 
                 ' Create a terrain cache for the raster files.
 
@@ -1595,7 +1595,7 @@ Public Class RASD2FlowArea
         Dim infoName As String = String.Concat(meshgroupname, "/", groupPrefix, " ", "Info")
         Dim valueName As String = String.Concat(meshgroupname, "/", groupPrefix, " ", "Values")
 
-        Using hr As New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+        Using hr As New H5Assist.H5Reader(Me.SourceFilename)
 
             If Not hr.ExistsAsGroup(meshgroupname) Then Return Nothing
 
@@ -2841,7 +2841,7 @@ Public Class RASD2FlowArea
         Dim faceFlow_All(,) As Single = Nothing
 
         With Me.Geometry.Results
-            Using hr As New HDFPInvokeDotNet.H5Reader(.SourceFilename)
+            Using hr As New H5Assist.H5Reader(.SourceFilename)
                 Dim dset = TimeSeriesOutput.FlowAreas.FaceFlow(Me.GetFeatureName(meshIdx))
                 ' With no face flow dataset the flow result is Nothing, while volume_aggregation
                 ' has already been set to zeros.

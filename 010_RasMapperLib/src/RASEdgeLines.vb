@@ -1,9 +1,9 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports ClipperLib
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 
-Imports H5Reader = HDFPInvokeDotNet.H5Reader
-Imports H5Writer = HDFPInvokeDotNet.H5Writer
+Imports H5Reader = H5Assist.H5Reader
+Imports H5Writer = H5Assist.H5Writer
 
 ''' <summary>
 ''' Edge line layer: for each river, one left and one right polyline built reach by reach

@@ -48,23 +48,23 @@ Public Class RASErrors
 
     End Sub
 
-    Protected Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
         ' These paths must match the ones used in HDFSaveFeatureTable, or saved errors will not
         ' load back.
         HDF5Storage.ReadPolyFeatures(Me, hr, HDFGroupName + "/Polyline", False, False)
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName + "/" + sDescription, sDescription, Nothing)
     End Sub
 
-    Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         HDFLoadFeatureTable(hr)
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer)
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
         HDF5Storage.WritePolylineFeatures(Me, hw, HDFGroupName + "/Polyline")
         HDF5Storage.WriteStringColumn(Me, hw, HDFGroupName + "/" + sDescription, sDescription)
     End Sub
 
-    Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         HDFSaveFeatureTable(hw)
     End Sub
 

@@ -480,7 +480,7 @@ Public Class RASEventConditions
                     hdf5_reader.ReadAttributeScalar(sEventConditions, sEventCompletedAttribute, CompletedBool)
                 End If
             End Using
-            Return General.StringToBoolean(CompletedBool)
+            Return Utility.General.StringToBoolean(CompletedBool)
         Catch ex As Exception
             Return False
         End Try
@@ -489,7 +489,7 @@ Public Class RASEventConditions
 
     Private Sub WriteMetaAttributes(complete As Boolean)
         Using hdf5_writer As New H5Writer(SourceFilename)
-            hdf5_writer.WriteAttribute(sEventConditions, sEventCompletedAttribute, General.BooleanToString(complete))
+            hdf5_writer.WriteAttribute(sEventConditions, sEventCompletedAttribute, Utility.General.BooleanToString(complete))
             ' The time is local and uses the current culture's default format, not
             ' DefaultTimeFormat.
             hdf5_writer.WriteAttribute(sEventConditions, sEventProcessedTimestamp, System.DateTime.Now.ToString)

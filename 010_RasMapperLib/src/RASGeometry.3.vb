@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
 Imports System.Xml
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.EditLayers
 Imports RasMapperLib.Utility
 
@@ -209,7 +209,7 @@ Partial Public Class RASGeometry
                 If Double.IsNaN(nominalLen) OrElse nominalLen = 0 Then
                     _filterToleranceXY = absoluteMaximum
                 Else
-                    _filterToleranceXY = Math.Min(absoluteMaximum, nominalLen * 0.0001)
+                    _filterToleranceXY = System.Math.Min(absoluteMaximum, nominalLen * 0.0001)
                 End If
             End If
             Return _filterToleranceXY
@@ -472,7 +472,7 @@ Partial Public Class RASGeometry
         End Try
     End Sub
 
-    Protected Overrides Sub StopEditing(save As Boolean)
+    Public Overrides Sub StopEditing(save As Boolean)
         If IsResultFile Then Exit Sub
 
         ' DirectCast throws if the editor is some other type. A Nothing editor skips the structure
@@ -725,7 +725,7 @@ Partial Public Class RASGeometry
 
                 If atts.Contains(sTerrainFilename) Then
                     Reader.ReadAttributeScalar(Of String)(grouppath, sTerrainFilename, Terr)
-                    Return Utility.Path.MakeAbsolute(Terr, geoHDFFilename)
+                    Return Utilities.Path.MakeAbsolute(Terr, geoHDFFilename)
                 End If
             End If
         End Using
@@ -797,7 +797,7 @@ Partial Public Class RASGeometry
         ' The stored path is resolved against the old file's location and then made relative to
         ' the new file. For example, a terrain sitting next to the old file becomes a path that
         ' climbs out of the new file's folder and back into the old one.
-        s = Utility.Path.MakeRelative(Utility.Path.MakeAbsolute(s, prevFilename), newFilename)
+        s = Utilities.Path.MakeRelative(Utilities.Path.MakeAbsolute(s, prevFilename), newFilename)
         hw.WriteAttribute(groupname, attrname, s)
 
     End Sub

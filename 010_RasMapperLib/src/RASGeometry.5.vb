@@ -4,7 +4,7 @@ Imports System.IO.MemoryMappedFiles
 Imports System.Runtime.InteropServices
 
 Imports RasMapperLib.HECWCFServices
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports RasMapperLib.Mapping
 
 Partial Public Class RASGeometry : Inherits Layer

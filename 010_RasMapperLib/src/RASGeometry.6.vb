@@ -699,7 +699,7 @@ Partial Public Class RASGeometry
     End Sub
 
     Private Sub WriteXSVegetationRegionsData(layer As FeatureLayer)
-        Using writer As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+        Using writer As New H5Assist.H5Writer(SourceFilename, True, False)
             Dim xsVegPrefix As String = "Geometry/Cross Sections/Vegetation Regions"
             ' The group is deleted and recreated, so each export fully replaces earlier vegetation
             ' data in the geometry file.

@@ -329,14 +329,14 @@ Partial Public Class RASGeometry
         Dim sGeomID = sGeometry
         Try
             If System.IO.File.Exists(hdfFilename) Then
-                If HDFPInvokeDotNet.H5Reader.IsValid(hdfFilename) Then
-                    Using fh5 = New HDFPInvokeDotNet.H5Reader(hdfFilename)
+                If H5Assist.H5Reader.IsValid(hdfFilename) Then
+                    Using fh5 = New H5Assist.H5Reader(hdfFilename)
                         If fh5.ExistsAsGroup(sGeometry) Then
                             fh5.ReadAttributeScalar(sGeometry, "Title", sGeomID)
                         End If
                     End Using
                     ' The title is made usable as part of a file name.
-                    sGeomID = RasMapperLib.Utility.Path.EnsureFileCharacters(sGeomID)
+                    sGeomID = RasMapperLib.Utilities.Path.EnsureFileCharacters(sGeomID)
                 End If
             End If
         Catch ex As Exception

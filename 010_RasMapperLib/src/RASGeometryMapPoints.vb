@@ -958,7 +958,7 @@ Public Class RASGeometryMapPoints
     ''' after, and Donate fills it.
     ''' </summary>
     Private Sub BensWeights(point As PointM, mesh As MeshFV2D, cIdx As Integer, areaTolerance As Single, buf As PixelComputeBuffer, ByRef fpWeights As Single(), ByRef velocityWeights As Single())
-        Dim c As Cell = mesh.Cell(cIdx)
+        Dim c As Mesh.Cell = mesh.Cell(cIdx)
         Dim nFace As Integer = c.Faces.Count
         Dim nFacePts As Integer = nFace
         ' First compute the x products
@@ -1010,7 +1010,7 @@ Public Class RASGeometryMapPoints
             Dim p1 As Point2Double = mesh.FacePoints(fpp).Point
             Dim p2 As Point2Double = mesh.FacePoints(fpn).Point
             Dim p3 As Point2Double = mesh.FacePoints(fpc).Point
-            Dim wi As Double = product * Utility.Vector.CrossProduct(p2, p3, p1)
+            Dim wi As Double = product * Utilities.Vector.CrossProduct(p2, p3, p1)
             rawWeights(i) = wi
             sumW += wi
 
@@ -1122,7 +1122,7 @@ Public Class RASGeometryMapPoints
     ''' buffer overwrites it.
     ''' </summary>
     Private Function GetPixelXProducts(mesh As MeshFV2D, cIdx As Integer, p As PointM, buf As PixelComputeBuffer) As Single()
-        Dim c As Cell = mesh.Cell(cIdx)
+        Dim c As Mesh.Cell = mesh.Cell(cIdx)
         Dim nFace As Integer = c.Faces.Count
         Dim xProducts = buf.XProducts
 
@@ -1136,13 +1136,13 @@ Public Class RASGeometryMapPoints
             Dim fpPrev As Point2Double = mesh.FacePoints(fpPrevIdx).Point
             Dim fpNext As Point2Double = mesh.FacePoints(fpNextIdx).Point
 
-            xProducts(i) = CSng(Utility.Vector.CrossProduct(pt, fpPrev, fpNext))
+            xProducts(i) = CSng(Utilities.Vector.CrossProduct(pt, fpPrev, fpNext))
         Next
         Return xProducts
     End Function
 
     Private Function GetPixelXProducts(mesh As MeshFV2D, cIdx As Integer, points As List(Of PointM), buf As PixelComputeBuffer()) As Single()
-        Dim c As Cell = mesh.Cell(cIdx)
+        Dim c As Mesh.Cell = mesh.Cell(cIdx)
         Dim nFace As Integer = c.Faces.Count
         Dim xProducts = buf(0).XProducts
 
@@ -1157,7 +1157,7 @@ Public Class RASGeometryMapPoints
             Dim fpPrev As Point2Double = mesh.FacePoints(fpPrevIdx).Point
             Dim fpNext As Point2Double = mesh.FacePoints(fpNextIdx).Point
 
-            xProducts(i) = CSng(Utility.Vector.CrossProduct(pt, fpPrev, fpNext))
+            xProducts(i) = CSng(Utilities.Vector.CrossProduct(pt, fpPrev, fpNext))
         Next
         Return xProducts
     End Function
@@ -1335,8 +1335,8 @@ Public Class RASGeometryMapPoints
     ''' taken. Only points inside the geometry extent are indexed, and with no overlap nothing is
     ''' mapped.
     ''' </summary>
-    Sub ComputeForPoints(points As IPoints, Optional reportTime As Boolean = False, Optional reporter As Global.Utility.Progress.ProgressReporterBase = Nothing)
-        If reporter Is Nothing Then reporter = Global.Utility.Progress.ProgressReporterBase.None()
+    Sub ComputeForPoints(points As IPoints, Optional reportTime As Boolean = False, Optional reporter As Global.Utility.Progress.ProgressReporter = Nothing)
+        If reporter Is Nothing Then reporter = Global.Utility.Progress.ProgressReporter.None()
 
         _queryType = QueryType.Points
         _raster = Nothing
@@ -1404,10 +1404,10 @@ Public Class RASGeometryMapPoints
     ''' shared edge lands in only one cell. Point queries always produce sloping maps with weights,
     ''' never flat ones.
     ''' </summary>
-    Private Sub Compute2DPointsSloped(ipts As IPoints, spatialExtent As DistinctSpatialIndex, mask As BitArray, reportTime As Boolean, Optional reporter As Global.Utility.Progress.ProgressReporterBase = Nothing)
+    Private Sub Compute2DPointsSloped(ipts As IPoints, spatialExtent As DistinctSpatialIndex, mask As BitArray, reportTime As Boolean, Optional reporter As Global.Utility.Progress.ProgressReporter = Nothing)
         If reportTime Then MeasureTimeStart()
 
-        If reporter Is Nothing Then reporter = Global.Utility.Progress.ProgressReporterBase.None()
+        If reporter Is Nothing Then reporter = Global.Utility.Progress.ProgressReporter.None()
 
         If _D2.Extent Is Nothing OrElse Not _D2.Extent.MBROverlaps(spatialExtent.Extent) Then Return
 
@@ -1425,7 +1425,7 @@ Public Class RASGeometryMapPoints
                 Dim pt As PointM = ipts.PointM(iPt)
                 Dim ptCellList As List(Of Integer) = cellMasterSpatialIndex.GetElements(pt.X, pt.Y)
                 For Each cIdx In ptCellList
-                    Dim mCell As Cell = mesh.Cell(cIdx)
+                    Dim mCell As Mesh.Cell = mesh.Cell(cIdx)
                     Dim poly = mesh.CellPolygon(cIdx)
                     If poly IsNot Nothing AndAlso poly.ContainsFuzzy(pt.X, pt.Y, 0.00001) Then
                         If sloppedCellIdxMaps.ContainsKey(cIdx) Then
@@ -1498,7 +1498,7 @@ Public Class RASGeometryMapPoints
                 Dim pt As PointM = ipts.PointM(iPt)
                 Dim ptList As List(Of Integer) = cellIndex.GetElements(pt.X, pt.Y)
                 For Each cIdx In ptList
-                    Dim mCell As Cell = mesh.Cell(cIdx)
+                    Dim mCell As Mesh.Cell = mesh.Cell(cIdx)
                     Dim poly = mesh.CellPolygon(cIdx)
                     If poly IsNot Nothing AndAlso poly.Contains(pt) Then
                         If flatCellIdxMaps.ContainsKey(cIdx) Then flatCellIdxMaps(cIdx).MapPoints.Add(iPt) Else flatCellIdxMaps.Add(cIdx, New FlatCellMap(cIdx, New List(Of Integer)({iPt})))

@@ -43,25 +43,25 @@ Public Class RASInitialConditionPoints
         AddAttributeColumn("Name", GetType(String), Nothing, DataColumnViewState.FreeRange)
     End Sub
 
-    Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader)
         ' Point geometry is read first, and the names are then filled into the "Name" column of
         ' the same rows.
         HDF5Storage.ReadPointFeatures(Me, hr, HDFGroupName + "/Points")
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName + "/Names", "Name", Nothing)
     End Sub
 
-    Private Sub IGeometryLayer_HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements RasMapperLib.IGeometryLayer.HDFLoadFeatureTable
+    Private Sub IGeometryLayer_HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements RasMapperLib.IGeometryLayer.HDFLoadFeatureTable
         HDFLoadFeatureTable(hr)
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer)
+    Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer)
         ' The group must exist before the Points and Names datasets are written inside it.
         hw.CreateGroup(HDFGroupName)
         HDF5Storage.WritePointFeatures(Me, hw, HDFGroupName + "/Points")
         HDF5Storage.WriteStringColumn(Me, hw, HDFGroupName + "/Names", "Name")
     End Sub
 
-    Private Sub IGeometryLayer_HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements RasMapperLib.IGeometryLayer.HDFSaveFeatureTable
+    Private Sub IGeometryLayer_HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements RasMapperLib.IGeometryLayer.HDFSaveFeatureTable
         HDFSaveFeatureTable(hw)
     End Sub
 
@@ -111,7 +111,7 @@ Public Class RASInitialConditionPoints
 
             Using New FeatureTableReloadSuppressor(Me)
                 ResetFeatureTable()
-                Using hw As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+                Using hw As New H5Assist.H5Writer(SourceFilename, True, False)
                     Dim p As String = "Event Conditions\Unsteady\Initial Conditions\"
                     ' When the group is absent, nothing is written and the result is still True.
                     If hw.ExistsAsGroup(p) Then

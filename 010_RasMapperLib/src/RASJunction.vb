@@ -79,7 +79,7 @@ Public Class RASJunction
     ''' has a singular "Point" dataset plus Names. If the group is missing, the layer is left as it
     ''' is.
     ''' </summary>
-    Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader)
         If hr.ExistsAsGroup(HDFGroupName) Then
             Dim attrPath As String = HDFGroupName + "/Attributes"
             If hr.ExistsAsDataset(attrPath) Then
@@ -92,11 +92,11 @@ Public Class RASJunction
         End If
     End Sub
 
-    Private Sub IGeometryLayer_HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements RasMapperLib.IGeometryLayer.HDFLoadFeatureTable
+    Private Sub IGeometryLayer_HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements RasMapperLib.IGeometryLayer.HDFLoadFeatureTable
         HDFLoadFeatureTable(hr)
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer)
+    Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer)
         ' An empty layer removes the group instead of leaving it empty. Saving always writes the
         ' current layout, so an older file changes layout the next time it is saved.
         If FeatureTable.Rows.Count = 0 Then
@@ -108,11 +108,11 @@ Public Class RASJunction
         End If
     End Sub
 
-    Private Sub IGeometryLayer_HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements RasMapperLib.IGeometryLayer.HDFSaveFeatureTable
+    Private Sub IGeometryLayer_HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements RasMapperLib.IGeometryLayer.HDFSaveFeatureTable
         HDFSaveFeatureTable(hw)
     End Sub
 
-    Private Sub HDFLoadFeatureTable_504(ByVal hr As HDFPInvokeDotNet.H5Reader)
+    Private Sub HDFLoadFeatureTable_504(ByVal hr As H5Assist.H5Reader)
         HDF5Storage.ReadStringColumn(Me, hr, "Geometry/Junctions/Names", "Name", Nothing)
     End Sub
 

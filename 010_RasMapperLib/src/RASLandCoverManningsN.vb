@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports RasMapperLib.Utility
 Imports TiffAssist
 
@@ -59,10 +59,10 @@ Public Class RASLandCoverManningsN
         End Get
     End Property
 
-    Public Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Public Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
     End Sub
 
-    Public Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Public Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
     End Sub
 
     Protected Overrides Sub LoadContextMenuItems(ByVal sender As Object, ByVal e As CancelEventArgs)
@@ -133,7 +133,7 @@ Public Class RASLandCoverManningsN
         Dim w As Integer = CInt(ext.Width / cellSize)
         Dim h As Integer = CInt(ext.Height / cellSize)
         Using lcds As New GDALRaster(landCover.SourceFilename)
-            Dim tm As New TiffMetadata(Of Single)(-9999, RoundTo.Nothing)
+            Dim tm As New TiffMetadata(Of Single)(-9999, RoundTo.None)
             Using tw As New FloatTiffWriter(tiffFilename, w, h, True, tm, "", True)
                 Dim ntx As Integer = tw.GetNumTilesWide
                 For ty As Integer = 0 To tw.GetNumTilesTall - 1

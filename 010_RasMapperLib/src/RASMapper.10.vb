@@ -128,7 +128,7 @@ Partial Public Class RASMapper
             cms.Items.Clear()
             ' Targets the row under the pointer rather than the current selection, so a
             ' right-click on an unselected row acts on that row.
-            Dim pt As Point = lbFeatureNames.PointToClient(Cursor.Position)
+            Dim pt As System.Drawing.Point = lbFeatureNames.PointToClient(Cursor.Position)
             Dim idx As Integer = lbFeatureNames.IndexFromPoint(pt)
             If idx >= 0 AndAlso idx < flyr.FeatureCount() Then
                 ' Selecting the row raises SelectedValueChanged first, so the map selection
@@ -222,7 +222,7 @@ Partial Public Class RASMapper
             ' Suppress WM_LBUTTONDBLCLK
             If m.Msg = &H203 Then
                 ' Test for checkbox
-                Dim p As Point = PointToClient(Cursor.Position)
+                Dim p As System.Drawing.Point = PointToClient(Cursor.Position)
                 Dim info As TreeViewHitTestInfo = HitTest(p)
                 If info.Location = TreeViewHitTestLocations.StateImage Then
                     m.Result = IntPtr.Zero

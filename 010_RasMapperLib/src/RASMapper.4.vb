@@ -19,7 +19,6 @@ Partial Public Class RASMapper
     Private _mousewheelStretchRatio As Double = 1.0
     Private _closingProject As Boolean = False
     Private _wasParticleTracing As Boolean = False
-    Public DisablePlotLayers As Boolean = False
     Private _measureCheat As Boolean = False
     Private _treeNodesToExpand As New Stack(Of TreeNode)()
     Private _insertHere As String = ""
@@ -33,16 +32,15 @@ Partial Public Class RASMapper
     ''' Sentinel for "no point yet": Integer.MaxValue in both coordinates cannot be a real pixel
     ''' position in the picture box.
     ''' </summary>
-    Private _undefinedPoint As New Point(Integer.MaxValue, Integer.MaxValue)
+    Private _undefinedPoint As New System.Drawing.Point(Integer.MaxValue, Integer.MaxValue)
     Private _zoomPreviousStack As New Stack(Of Extent)()
     Private _zoomNextStack As New Stack(Of Extent)()
     Private _toolMode As ToolMode = ToolMode.Pan
     Private _actionMode As ActionMode = ActionMode.None
-    Private _toolStart As Point = _undefinedPoint
+    Private _toolStart As System.Drawing.Point = _undefinedPoint
     Private _views As New List(Of KeyValuePair(Of String, Extent))()
     Private _wasAnimating As Boolean = False
     Private _animationIsPlaying As Boolean = False
-    Public AnimationDelayMS As Integer = 0
     Private _recordingVideo As Boolean = False
     Private _ffmpegEXE As String = "C:\Programs\ffmpeg\bin\ffmpeg.exe"
     Private _saveRecordedPNGTo As String = "C:\RASRecordedVideos\"
@@ -415,7 +413,7 @@ Partial Public Class RASMapper
 
             'Test for bounds
             Dim cursorInBounds As Boolean = False
-            Dim p As Point = CursorRelativePosition(pic, cursorInBounds)
+            Dim p As System.Drawing.Point = CursorRelativePosition(pic, cursorInBounds)
 
             'Get the basic map stuff from the part not animated
             g.DrawImageUnscaled(frame.BitmapSnapshot, 0, 0)
@@ -732,7 +730,7 @@ Partial Public Class RASMapper
         _onscreenFrame = Not _onscreenFrame
     End Sub
 
-    Private Function CursorRelativePosition(relativeTo As Control, Optional ByRef isInControlBounds As Boolean = False) As Point
+    Private Function CursorRelativePosition(relativeTo As Control, Optional ByRef isInControlBounds As Boolean = False) As System.Drawing.Point
         Dim p = relativeTo.PointToClient(Cursor.Position)
         ' The point is returned even when it lies outside the control; callers check the flag
         ' before using it as a hover position.

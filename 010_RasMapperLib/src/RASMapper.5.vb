@@ -1,8 +1,8 @@
 Option Strict On
 Option Explicit On
 
-Imports GDALAssist
-Imports GDALAssist.Render
+Imports Geospatial.GDALAssist
+Imports Geospatial.GDALAssist.Render
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.SelectMapTypes
 Imports RASMapperLib.RASGeneral
@@ -284,14 +284,14 @@ Partial Public Class RASMapper
             'values required to generate the strings necessary for drawing to
             'legend
             If sf.MaxValue <= 1 Then
-                printMaxText = Math.Round(sf.MaxValue, 3).ToString("0.000") + "0"
-                printMinText = Math.Round(sf.MinValue, 3).ToString("0.000") + "0"
+                printMaxText = System.Math.Round(sf.MaxValue, 3).ToString("0.000") + "0"
+                printMinText = System.Math.Round(sf.MinValue, 3).ToString("0.000") + "0"
             ElseIf sf.MaxValue < 10 Then
-                printMaxText = Math.Round(sf.MaxValue, 2).ToString("0.00") + "0"
-                printMinText = Math.Round(sf.MinValue, 2).ToString("0.00") + "0"
+                printMaxText = System.Math.Round(sf.MaxValue, 2).ToString("0.00") + "0"
+                printMinText = System.Math.Round(sf.MinValue, 2).ToString("0.00") + "0"
             Else
-                printMaxText = Math.Round(sf.MaxValue, 1).ToString("0.0") + "0"
-                printMinText = Math.Round(sf.MinValue, 1).ToString("0.0") + "0"
+                printMaxText = System.Math.Round(sf.MaxValue, 1).ToString("0.0") + "0"
+                printMinText = System.Math.Round(sf.MinValue, 1).ToString("0.0") + "0"
             End If
             Dim formatter As Func(Of Double, String) = Nothing
             If TypeOf selLay Is RASResultsMap Then
@@ -776,7 +776,7 @@ Partial Public Class RASMapper
     Private Sub _bwAnimation_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
         ' The worker only waits, never less than 10 ms. The step itself happens in the completed
         ' handler.
-        System.Threading.Thread.Sleep(Math.Max(10, AnimationDelayMS))
+        System.Threading.Thread.Sleep(System.Math.Max(10, AnimationDelayMS))
 
     End Sub
     Private Sub _bwAnimation_Completed(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)

@@ -10,6 +10,7 @@ Imports System.Xml
 
 Partial Public Class RASMapper
     Inherits System.Windows.Forms.Form
+    Implements IRASMapper
 
     Public Sub RenderParticleOverlay(particleBitmap As Bitmap)
         Try 'for some reason this bitmap render can throw during some of the properties here while hovering

@@ -4,7 +4,7 @@ Imports System.Drawing
 Imports RasMapperLib.Utilities
 
 Partial Public Class RASMapper
-    Inherits Form
+    Inherits System.Windows.Forms.Form
 
 #Region "Graphics"
 
@@ -405,8 +405,8 @@ Partial Public Class RASMapper
             Dim destMaxX As Double = frameRaster.CellMaxX(visibleSourceRCRange.MaxCol)
             Dim destMinY As Double = frameRaster.CellMinY(visibleSourceRCRange.MaxRow)
 
-            Dim destTopLeft As Point = testRaster.PixelPoint(New PointM(destMinX, destMaxY))
-            Dim destBottomRight As Point = testRaster.PixelPoint(New PointM(destMaxX, destMinY))
+            Dim destTopLeft As System.Drawing.Point = testRaster.PixelPoint(New PointM(destMinX, destMaxY))
+            Dim destBottomRight As System.Drawing.Point = testRaster.PixelPoint(New PointM(destMaxX, destMinY))
 
             ' Pixel corners are inclusive at both ends, hence the +1 on width and height.
             Dim destRectangle As New Rectangle(destTopLeft.X, destTopLeft.Y, destBottomRight.X - destTopLeft.X + 1, destBottomRight.Y - destTopLeft.Y + 1)
@@ -497,8 +497,8 @@ Partial Public Class RASMapper
     ''' Any two opposite corners, in any order, give the same rectangle.
     ''' </summary>
     Public Function PositiveRectangle(maintainDeviceAspect As Boolean,
-                                      point1 As Point,
-                                      point2 As Point) As Rectangle
+                                      point1 As System.Drawing.Point,
+                                      point2 As System.Drawing.Point) As Rectangle
 
 
         Dim left As Integer = Math.Min(point1.X, point2.X)
@@ -532,14 +532,14 @@ Partial Public Class RASMapper
 
     End Sub
 
-    Private Sub SetContextMenu(pos As Point)
+    Private Sub SetContextMenu(pos As System.Drawing.Point)
 
         Dim point As PointM = Me.Raster.CellCenter(pos.Y, pos.X)
         SetContextMenu(Me.tvw.Nodes, point, Me.HitTestTolerance, pos)
 
     End Sub
 
-    Private Sub SetContextMenu(ByVal nodes As TreeNodeCollection, ByVal point As PointM, ByVal nearDist As Double, ByVal position As Point)
+    Private Sub SetContextMenu(ByVal nodes As TreeNodeCollection, ByVal point As PointM, ByVal nearDist As Double, ByVal position As System.Drawing.Point)
 
         ' Pixel Y is the row and pixel X is the column.
         Dim row As Integer = position.Y

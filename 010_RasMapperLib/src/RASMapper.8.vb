@@ -326,7 +326,7 @@ Partial Public Class RASMapper
         UpdateActiveCursor()
     End Sub
 
-    Private Sub FinishPanOperation(pos As Point)
+    Private Sub FinishPanOperation(pos As System.Drawing.Point)
         ActionModeUnset(ActionMode.Pan)
         UpdateActiveCursor()
 
@@ -344,14 +344,14 @@ Partial Public Class RASMapper
         pic.Refresh()
         Pan(pos.X, pos.Y)
     End Sub
-    Private Sub SelectionBoxFinish(startPos As Point, endPos As Point)
+    Private Sub SelectionBoxFinish(startPos As System.Drawing.Point, endPos As System.Drawing.Point)
 
         Dim selectBox As Rectangle = PositiveRectangle(False, startPos.X, startPos.Y, endPos.X - startPos.X, endPos.Y - startPos.Y)
 
         'Convert from pixels to map coordinates.
         Dim mapRaster = Me.Raster
-        Dim ul = mapRaster.CellCenter(New Point(selectBox.Left, selectBox.Top))
-        Dim lr = mapRaster.CellCenter(New Point(selectBox.Right, selectBox.Bottom))
+        Dim ul = mapRaster.CellCenter(New System.Drawing.Point(selectBox.Left, selectBox.Top))
+        Dim lr = mapRaster.CellCenter(New System.Drawing.Point(selectBox.Right, selectBox.Bottom))
 
         Dim ctrlpushed As Boolean = GetControlKeyState()
         Dim shiftPushed As Boolean = GetShiftKeyState()
@@ -393,18 +393,18 @@ Partial Public Class RASMapper
         Next
     End Sub
 
-    Private Function GetSelectionRectangle(startPos As Point, curPos As Point) As Rectangle
+    Private Function GetSelectionRectangle(startPos As System.Drawing.Point, curPos As System.Drawing.Point) As Rectangle
         Return PositiveRectangle(False, startPos, curPos)
     End Function
-    Private Sub RecenterAndRedraw(pos As Point)
+    Private Sub RecenterAndRedraw(pos As System.Drawing.Point)
         Dim mapRaster = Me.Raster
         Dim ex = mapRaster.ComputeExtent.CenterAtPoint(mapRaster.CellCenter(pos.Y, pos.X))
         TransitionViewExtent(ex, 16)
     End Sub
-    Private Sub ZoomToBoxIso(corner1 As Point, corner2 As Point)
+    Private Sub ZoomToBoxIso(corner1 As System.Drawing.Point, corner2 As System.Drawing.Point)
         Dim r As Rectangle = PositiveRectangle(False, corner1.X, corner1.Y, corner2.X - corner1.X, corner2.Y - corner1.Y)
-        corner1 = New Point(r.Left, r.Top)
-        corner2 = New Point(r.Right, r.Bottom)
+        corner1 = New System.Drawing.Point(r.Left, r.Top)
+        corner2 = New System.Drawing.Point(r.Right, r.Bottom)
         Dim mapRaster = Me.Raster
         Dim c1 As PointM = mapRaster.CellCenter(corner1)
         Dim c2 As PointM = mapRaster.CellCenter(corner2)

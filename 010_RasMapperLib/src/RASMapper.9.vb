@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.Xml
-Imports XML = RasMapperLib.Utility.XML
+Imports XML = RasMapperLib.Utilities.XML
 Imports RasMapperLib.Utility.Form
 Imports RasMapperLib.Utility.Drawing
 Imports System.IO
@@ -521,7 +521,7 @@ Partial Public Class RASMapper
         Dim cms As ContextMenuStrip = DirectCast(sender, ContextMenuStrip)
         cms.Items.Clear()
 
-        Dim cpt As Point = lstProfileLines.PointToClient(Cursor.Position)
+        Dim cpt As System.Drawing.Point = lstProfileLines.PointToClient(Cursor.Position)
         Dim idx As Integer = lstProfileLines.IndexFromPoint(cpt)
 
         If (idx >= 0) Then

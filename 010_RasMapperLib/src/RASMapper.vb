@@ -188,7 +188,7 @@ Partial Class RASMapper
 
     Private _cmsPlot As System.Windows.Forms.ContextMenuStrip
 
-    Private _prevMouseMoveLoc As Point
+    Private _prevMouseMoveLoc As System.Drawing.Point
 
 #End Region
 

@@ -5,7 +5,7 @@ Imports System.ComponentModel
 Imports System.Xml
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.Mesh
 Imports Utility.Processes
 
@@ -210,19 +210,19 @@ Public Class RASMapperCom
         Else 'We are in 64 bit rasmapper, or 32 bit rasmapper was launched by the user.
 
             ' Any value other than exactly "SI Units" selects US customary.
-            If RasMapperLib.Utility.XML.StringTextElement(doc.DocumentElement, "Options/Units") = "SI Units" Then
+            If RasMapperLib.Utilities.XML.StringTextElement(doc.DocumentElement, "Options/Units") = "SI Units" Then
                 SharedData.Units = SharedData.EnumUnits.SIUnits
             Else
                 SharedData.Units = SharedData.EnumUnits.USCustomary
             End If
 
-            If RasMapperLib.Utility.XML.StringTextElement(doc.DocumentElement, "Options/DebugMode") = "True" Then
+            If RasMapperLib.Utilities.XML.StringTextElement(doc.DocumentElement, "Options/DebugMode") = "True" Then
                 ' DebugMode is only switched on here, never off.
                 SharedData.DebugMode = True
             End If
 
             ' TryParse sets HWNDRas to 0 when the value is missing or not a number.
-            Integer.TryParse(RasMapperLib.Utility.XML.StringTextElement(doc.DocumentElement, "Options/NotificationHwnd"), SharedData.HWNDRas)
+            Integer.TryParse(RasMapperLib.Utilities.XML.StringTextElement(doc.DocumentElement, "Options/NotificationHwnd"), SharedData.HWNDRas)
 
             If SharedData.RasMapper Is Nothing Then SharedData.RasMapper = New RASMapper
             Dim fRasMapper = SharedData.RasMapper
@@ -264,13 +264,13 @@ Public Class RASMapperCom
                 For Each geomNode As XmlNode In doc.SelectNodes("/RAS/Geometries/Geometry")
                     ' Filename is stored without its extension. A missing attribute gives
                     ' ".hdf", which fails the existence test and is skipped.
-                    Dim geomFilename As String = RasMapperLib.Utility.XML.StringAttribute(geomNode, "Filename", "") + ".hdf"
-                    Dim geomTitle As String = RasMapperLib.Utility.XML.StringAttribute(geomNode, "Title", "")
+                    Dim geomFilename As String = RasMapperLib.Utilities.XML.StringAttribute(geomNode, "Filename", "") + ".hdf"
+                    Dim geomTitle As String = RasMapperLib.Utilities.XML.StringAttribute(geomNode, "Title", "")
                     If File.Exists(geomFilename) Then
-                        Dim geomName As String = RasMapperLib.Utility.Path.EnsureFileCharacters(geomTitle)
+                        Dim geomName As String = RasMapperLib.Utilities.Path.EnsureFileCharacters(geomTitle)
                         Dim fgeom As RASGeometry = fRasMapper.GeometriesGroup.EnsureGeometry(geomName, geomFilename)
                         ' When several geometries are marked Current, the last one wins.
-                        If RasMapperLib.Utility.XML.BooleanAttribute(geomNode, "Current", False) Then geom = fgeom
+                        If RasMapperLib.Utilities.XML.BooleanAttribute(geomNode, "Current", False) Then geom = fgeom
                     End If
                 Next
 
@@ -278,9 +278,9 @@ Public Class RASMapperCom
                 Dim res As RASResults = Nothing
                 ' Resolved from the document node, so this matches "/RAS/Plans/Plan".
                 For Each resultsNode As XmlNode In doc.SelectNodes("RAS/Plans/Plan")
-                    Dim resultsFilename As String = RasMapperLib.Utility.XML.StringAttribute(resultsNode, "Filename", "") + ".hdf"
-                    Dim resultsTitle As String = RasMapperLib.Utility.XML.StringAttribute(resultsNode, "Title", "")
-                    Dim resultsAccepted As Boolean = RasMapperLib.Utility.XML.BooleanAttribute(resultsNode, "TestingAcceptedResult", False)
+                    Dim resultsFilename As String = RasMapperLib.Utilities.XML.StringAttribute(resultsNode, "Filename", "") + ".hdf"
+                    Dim resultsTitle As String = RasMapperLib.Utilities.XML.StringAttribute(resultsNode, "Title", "")
+                    Dim resultsAccepted As Boolean = RasMapperLib.Utilities.XML.BooleanAttribute(resultsNode, "TestingAcceptedResult", False)
                     If File.Exists(resultsFilename) Then
                         Try
                             Dim fres As RASResults = fRasMapper.ResultsGroup.EnsureResult(resultsFilename)
@@ -291,7 +291,7 @@ Public Class RASMapperCom
                                 fres.Name &= "[Accepted]"
                                 fres.Text = fres.Name
                             End If
-                            If RasMapperLib.Utility.XML.BooleanAttribute(resultsNode, "Current", False) Then
+                            If RasMapperLib.Utilities.XML.BooleanAttribute(resultsNode, "Current", False) Then
                                 res = fres
                             End If
                         Catch ex As Exception
@@ -390,8 +390,8 @@ Public Class RASMapperCom
                 If resMapParams IsNot Nothing Then
                     Dim resultsMapType As String = ""
                     Dim resultsStoredFilename As String = ""
-                    resultsMapType = RasMapperLib.Utility.XML.StringAttribute(resMapParams, "MapType", "")
-                    resultsStoredFilename = RasMapperLib.Utility.XML.StringAttribute(resMapParams, "StoredFilename", "")
+                    resultsMapType = RasMapperLib.Utilities.XML.StringAttribute(resMapParams, "MapType", "")
+                    resultsStoredFilename = RasMapperLib.Utilities.XML.StringAttribute(resMapParams, "StoredFilename", "")
                     ' Maps without a StoredFilename are left out.
                     If resultsStoredFilename <> "" Then
                         Dim resultEle As XmlElement = fnewDoc.CreateElement("ResultMap")
@@ -404,10 +404,10 @@ Public Class RASMapperCom
                         ' "|SimulationName|Depth.vrt".
                         Dim testWCF As String = resultsStoredFilename.Substring(0, end0 + 1) + "|SimulationName|" + resultsStoredFilename.Substring(end0 + 1)
 
-                        RasMapperLib.Utility.XML.AddTextElement(fnewDoc, resultEle, "Name", layerName)
-                        RasMapperLib.Utility.XML.AddTextElement(fnewDoc, resultEle, "Type", resultsMapType)
-                        RasMapperLib.Utility.XML.AddTextElement(fnewDoc, resultEle, "Filename", resultsStoredFilename)
-                        RasMapperLib.Utility.XML.AddTextElement(fnewDoc, resultEle, "WCFFilename", testWCF)
+                        RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "Name", layerName)
+                        RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "Type", resultsMapType)
+                        RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "Filename", resultsStoredFilename)
+                        RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "WCFFilename", testWCF)
                     End If
                 End If
             Next
@@ -463,8 +463,8 @@ Public Class RASMapperCom
                                 If typeAtt Is Nothing OrElse typeAtt.Value <> "WMSLayer" Then
 
                                     ' get absolute filename
-                                    Dim absoluteFilename = RasMapperLib.Utility.Path.MakeAbsolute(filenameAtt.Value, curFilename)
-                                    Dim relativeFilename = RasMapperLib.Utility.Path.MakeRelative(absoluteFilename, newFilename)
+                                    Dim absoluteFilename = RasMapperLib.Utilities.Path.MakeAbsolute(filenameAtt.Value, curFilename)
+                                    Dim relativeFilename = RasMapperLib.Utilities.Path.MakeRelative(absoluteFilename, newFilename)
                                     filenameAtt.Value = relativeFilename
 
                                 End If
@@ -542,7 +542,7 @@ Public Class RASMapperCom
 
         ' The stored Filename is relative to the project file and is returned as an absolute
         ' path. A missing node gives "".
-        Return RasMapperLib.Utility.Path.MakeAbsolute(RasMapperLib.Utility.XML.StringAttribute(srsNOde, "Filename", ""), baseFilename)
+        Return RasMapperLib.Utilities.Path.MakeAbsolute(RasMapperLib.Utilities.XML.StringAttribute(srsNOde, "Filename", ""), baseFilename)
     End Function
 
     Private Shared Function GetSRSXMLNOde(ByVal doc As XmlDocument) As XmlNode
@@ -564,7 +564,7 @@ Public Class RASMapperCom
         If srsNOde Is Nothing Then Return
 
         ' Stored relative to the project file, matching how GetSRSFromRasmapDoc resolves it.
-        Dim relSRSPath As String = RasMapperLib.Utility.Path.MakeRelative(SRSFilename, rasmapfilename)
+        Dim relSRSPath As String = RasMapperLib.Utilities.Path.MakeRelative(SRSFilename, rasmapfilename)
         srsNOde.SetAttribute("Filename", relSRSPath)
 
         doc.Save(rasmapfilename)
@@ -644,7 +644,7 @@ Public Class RASMapperCom
     ''' Keeps the text between the first "{" and the last "}". "{\rtf1 abc}" appends "\rtf1
     ''' abc". Both braces must be present, with "{" before "}".
     ''' </summary>
-    Private Sub InsertRTF(ByVal sb As Text.StringBuilder, ByVal rtfText As String)
+    Private Sub InsertRTF(ByVal sb As System.Text.StringBuilder, ByVal rtfText As String)
         Dim start As Integer = rtfText.IndexOf("{"c)
         Dim [end] As Integer = rtfText.LastIndexOf("}"c)
         sb.Append(rtfText.Substring(start + 1, [end] - start - 1))
@@ -1567,7 +1567,7 @@ Public Class RASMapperCom
             If geomFilename <> "" Then
                 Dim fHDFFilename As String = geomFilename + ".hdf"
                 If File.Exists(fHDFFilename) Then
-                    Using fh5 As HDFPInvokeDotNet.H5Reader = New HDFPInvokeDotNet.H5Reader(fHDFFilename)
+                    Using fh5 As H5Assist.H5Reader = New H5Assist.H5Reader(fHDFFilename)
                         If MeshFV2D.ExistsAndIsCurrent(fh5, meshname, meshDate) Then
                             Dim mgn As String = MeshFV2D.MakeMeshGroupName(meshname)
                             Get2DFlowAreaCellMinimum = MeshFV2D.GetCellMinimum(fh5, mgn, cellMinimum)
@@ -1685,7 +1685,7 @@ Public Class RASMapperCom
                 'File can still be absent from folder - MeshFV2D failure or simultaneous deletion.
 
                 If File.Exists(fHDFFilename) Then
-                    Using fh5 = New HDFPInvokeDotNet.H5Reader(fHDFFilename)
+                    Using fh5 = New H5Assist.H5Reader(fHDFFilename)
                         ' A stored mesh is reused only when ExistsAndIsCurrent accepts its
                         ' name and meshDate. Otherwise the mesh is built again from the
                         ' inputs.
@@ -1714,17 +1714,17 @@ Public Class RASMapperCom
                         If useProgressBar Then
                             SimpleComputeWindow.Compute(Sub(reporter)
                                                             reporter.ReportMessage("Writing '" & fMeshname & "' (" & CInt(m.CellCount / 1000).ToString & "k cells)", CType(3, Global.Utility.Progress.MessageType))
-                                                            Using writer = New HDFPInvokeDotNet.H5Writer(fHDFFilename, True, False)
+                                                            Using writer = New H5Assist.H5Writer(fHDFFilename, True, False)
                                                                 m.SaveMesh(writer, fMeshname, fMeshDate, reporter)
                                                             End Using
                                                         End Sub, "Writing Mesh", location, False)
                         Else
-                            Using fh5 = New HDFPInvokeDotNet.H5Writer(fHDFFilename, True, False)
+                            Using fh5 = New H5Assist.H5Writer(fHDFFilename, True, False)
                                 m.SaveMesh(fh5, fMeshname, fMeshDate, Nothing)
                             End Using
                         End If
                     Else
-                        Using fh5 = New HDFPInvokeDotNet.H5Writer(fHDFFilename, True, False)
+                        Using fh5 = New H5Assist.H5Writer(fHDFFilename, True, False)
                             Dim mgn = MeshFV2D.MakeMeshGroupName(fMeshname)
                             If fh5.ExistsAsGroup(mgn) Then fh5.Delete(mgn)
                         End Using
@@ -2270,7 +2270,7 @@ Public Class RASMapperCom
             If geomFilename <> "" Then
                 Dim fHDFFilename As String = geomFilename + ".hdf"
                 If File.Exists(fHDFFilename) Then
-                    Using fh5 As HDFPInvokeDotNet.H5Reader = New HDFPInvokeDotNet.H5Reader(fHDFFilename)
+                    Using fh5 As H5Assist.H5Reader = New H5Assist.H5Reader(fHDFFilename)
                         If MeshFV2D.ExistsAndIsCurrent(fh5, meshname, meshDate) Then
 
                             'Return Mesh features arrays 
@@ -2314,9 +2314,9 @@ Public Class RASMapperCom
         If doc IsNot Nothing AndAlso doc.DocumentElement IsNot Nothing Then
             Dim terrainlayernodes As XmlNodeList = doc.DocumentElement.SelectNodes("Terrains/Layer")
             For Each n As Object In terrainlayernodes
-                Dim filename As String = RasMapperLib.Utility.XML.StringAttribute(n, "Filename", "")
+                Dim filename As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Filename", "")
                 If filename <> "" Then
-                    Dim absfilename As String = RasMapperLib.Utility.Path.MakeAbsolute(filename, SharedData.RasMapFilename)
+                    Dim absfilename As String = RasMapperLib.Utilities.Path.MakeAbsolute(filename, SharedData.RasMapFilename)
                     list.Add(absfilename)
                 End If
             Next
@@ -2329,9 +2329,9 @@ Public Class RASMapperCom
         If doc IsNot Nothing AndAlso doc.DocumentElement IsNot Nothing Then
             Dim terrainlayernodes As XmlNodeList = doc.DocumentElement.SelectNodes("Terrains/Layer")
             For Each n As Object In terrainlayernodes
-                Dim filename As String = RasMapperLib.Utility.XML.StringAttribute(n, "Filename", "")
+                Dim filename As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Filename", "")
                 If filename <> "" Then
-                    Dim absfilename As String = RasMapperLib.Utility.Path.MakeAbsolute(filename, SharedData.RasMapFilename)
+                    Dim absfilename As String = RasMapperLib.Utilities.Path.MakeAbsolute(filename, SharedData.RasMapFilename)
                     ' The path comparison ignores case.
                     If absfilename.ToLower = terrainFilename.ToLower Then
                         Return n
@@ -2351,7 +2351,7 @@ Public Class RASMapperCom
         ' apostrophe makes the expression invalid and SelectSingleNode throws.
         Dim terrainNode As XmlNode = doc.SelectSingleNode("RASMapper/Terrains/Layer[@Name='" & layername & "']")
         If terrainNode Is Nothing Then Return Nothing
-        Dim terrainType As String = RasMapperLib.Utility.XML.StringAttribute(terrainNode, "Type", "")
+        Dim terrainType As String = RasMapperLib.Utilities.XML.StringAttribute(terrainNode, "Type", "")
         If terrainType = "TerrainLayer" Then
             Dim t As TerrainLayer = New TerrainLayer(layername)
             t.XMLLoad(terrainNode)
@@ -2582,8 +2582,8 @@ Public Class RASMapperCom
         ' "Model.p01.hdf" compares "p01.hdf". Names of 7 characters or fewer give "". Any
         ' layer whose own suffix is also "" then matches.
         If hdfPlanFilename <> "" AndAlso hdfPlanFilename.Length > 7 Then resultsFilename = (hdfPlanFilename.Substring(hdfPlanFilename.Length - 7)).ToLower
-        planTitle = RasMapperLib.Utility.Path.EnsureFileCharacters(planTitle).Trim
-        planShortID = RasMapperLib.Utility.Path.EnsureFileCharacters(planShortID).Trim
+        planTitle = RasMapperLib.Utilities.Path.EnsureFileCharacters(planTitle).Trim
+        planShortID = RasMapperLib.Utilities.Path.EnsureFileCharacters(planShortID).Trim
 
         Dim docNode As XmlNode = doc.SelectSingleNode("RASMapper")
         If docNode Is Nothing Then Return output
@@ -2599,12 +2599,12 @@ Public Class RASMapperCom
         For Each n As XmlNode In resultnodes
 
             'Test if the plan title or shortID matches the layer title or filename
-            Dim rType As String = RasMapperLib.Utility.XML.StringAttribute(n, "Type", "")
+            Dim rType As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Type", "")
             If rType <> "RASResults" Then Continue For
 
-            Dim rTitle As String = RasMapperLib.Utility.XML.StringAttribute(n, "Name", "")
+            Dim rTitle As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Name", "")
 
-            Dim rFilename As String = RasMapperLib.Utility.XML.StringAttribute(n, "Filename", "")
+            Dim rFilename As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Filename", "")
             Dim rFlen As String = ""
             If rFilename <> "" AndAlso rFilename.Length > 7 Then rFlen = (rFilename.Substring(rFilename.Length - 7)).ToLower
 
@@ -2627,7 +2627,7 @@ Public Class RASMapperCom
     ''' Collects RASResultsMap layers depth-first, parent before children, at any nesting depth.
     ''' </summary>
     Private Shared Sub GetResultMapXMLsLayers(ByVal xmlLayer As XmlNode, ByVal list As List(Of XmlNode))
-        If RasMapperLib.Utility.XML.StringAttribute(xmlLayer, "Type", "") = "RASResultsMap" Then
+        If RasMapperLib.Utilities.XML.StringAttribute(xmlLayer, "Type", "") = "RASResultsMap" Then
             list.Add(xmlLayer)
         End If
 
@@ -2647,7 +2647,7 @@ Public Class RASMapperCom
         Dim terrainNode As XmlNode = doc.SelectSingleNode("RASMapper/MapLayers/Layer[@Name='" & layername & "']")
         If terrainNode Is Nothing Then Return Nothing
 
-        Dim layerType As String = RasMapperLib.Utility.XML.StringAttribute(terrainNode, "Type", "")
+        Dim layerType As String = RasMapperLib.Utilities.XML.StringAttribute(terrainNode, "Type", "")
 
         Dim filename As String = Layer.XMLLoadFilename(terrainNode, "")
 
@@ -2676,7 +2676,7 @@ Public Class RASMapperCom
             If doc IsNot Nothing AndAlso doc.DocumentElement IsNot Nothing Then
                 Dim maplayernodes As XmlNodeList = doc.DocumentElement.SelectNodes("MapLayers/Layer")
                 For Each n As Object In maplayernodes
-                    mapLayerNames.Add(RasMapperLib.Utility.XML.StringAttribute(n, "Name", ""))
+                    mapLayerNames.Add(RasMapperLib.Utilities.XML.StringAttribute(n, "Name", ""))
                 Next
             End If
         End If
@@ -2710,7 +2710,7 @@ Public Class RASMapperCom
                                 maplayernodes = doc.DocumentElement.SelectNodes("MapLayers/Layer")
                             End If
                             For Each n As Object In maplayernodes
-                                If RasMapperLib.Utility.XML.StringAttribute(n, "Name", "") = maplayername Then
+                                If RasMapperLib.Utilities.XML.StringAttribute(n, "Name", "") = maplayername Then
                                     Try
                                         Dim ml As Layer = Layer.LoadLayerNew(n)
                                         If ml IsNot Nothing Then list.Add(ml)

@@ -293,7 +293,7 @@ Public Class RASPipeLinks
                                       {SharedData.ShortLengthUnits, SharedData.ShortAreaUnitsHDFSafe, SharedData.ShortLengthUnits, SharedData.ShortManningsNUnits})
 
                     For i = 0 To FeatureCount() - 1
-                        Utilities.Math.ProgressMod(FeatureCount())
+                        Utility.Math.ProgressMod(FeatureCount())
                         ' Shape_1, Dia_Height and Roughness are converted with CInt/CDbl/CSng.
                         ' A blank or non-numeric cell throws here, and the presence of the
                         ' columns is checked in HasFatalPropertyTableStates.
@@ -384,7 +384,7 @@ Public Class RASPipeLinks
             ' The tolerance is stored with the tables so a later check can compare it with the
             ' current default and decide whether to recompute.
             h5.WriteAttribute(Of Single)(pltGroupName, sAreaDepthTol, filterTol)
-            Dim p = DSS.ConvertToDSSDateTime(DateTime.Now)
+            Dim p = Utility.DSS.ConvertToDSSDateTime(DateTime.Now)
             h5.WriteAttribute(Of String)(pltGroupName, "Property Tables Last Computed", p)
 
         End Using
@@ -655,8 +655,8 @@ Public Class RASPipeLinks
             ' against the same time axis as the other series.
             Dim usInv(depthUsValues.Length - 1) As Single
             Dim dsInv(depthDsValues.Length - 1) As Single
-            Utility.Math.ArraySetAllVB(usInv, CSng(invertUs))
-            Utility.Math.ArraySetAllVB(dsInv, CSng(invertDs))
+            Global.Utility.Math.ArraySetAllVB(usInv, CSng(invertUs))
+            Global.Utility.Math.ArraySetAllVB(dsInv, CSng(invertDs))
 
             result.Add(New TimeSeriesVariable("Invert US", xUnits, usInv))
             result.Add(New TimeSeriesVariable("Invert DS", xUnits, dsInv))

@@ -1,6 +1,6 @@
 Imports RasMapperLib.Names
 Imports RasMapperLib.Utilities
-Imports RasMapperLib.Utilities.DSS
+Imports RasMapperLib.Utility.DSS
 Imports System.Text
 Imports H5Assist
 Imports Utility.Extensions
@@ -109,11 +109,11 @@ Public Class RASPipeNodes
         ContextMenuStrip.Items.Add("Compute Pipe Node Property Tables", Nothing, Sub(ob, ev) EnsurePropertyTables(True))
     End Sub
 
-    Public Function EnsurePropertyTables(Optional forceRecompute As Boolean = False, Optional verboseMessages As Boolean = True, Optional simpleTables As Boolean = False, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+    Public Function EnsurePropertyTables(Optional forceRecompute As Boolean = False, Optional verboseMessages As Boolean = True, Optional simpleTables As Boolean = False, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
 
         ' Outside debug mode this reports success without checking or computing anything.
         If Not SharedData.DebugMode Then Return True
-        If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
         If FeatureCount() = 0 Then
             Return True
         End If
@@ -170,15 +170,15 @@ Public Class RASPipeNodes
                     ' progress window when it is visible, and to the status bar when it is
                     ' hidden.
                     If SharedData.RasMapper Is Nothing Then
-                        If Not CreatePropertyTables(sublayer, Utility.Progress.ProgressReportingType.ConsoleWrite, simpleTables) Then
+                        If Not CreatePropertyTables(sublayer, Global.Utility.Progress.ProgressReportingType.ConsoleWrite, simpleTables) Then
                             Return False
                         End If
                     ElseIf SharedData.RasMapper.Visible Then
-                        If Not CreatePropertyTables(sublayer, Utility.Progress.ProgressReportingType.ProgressWindow, simpleTables) Then
+                        If Not CreatePropertyTables(sublayer, Global.Utility.Progress.ProgressReportingType.ProgressWindow, simpleTables) Then
                             Return False
                         End If
                     Else
-                        If Not CreatePropertyTables(sublayer, Utility.Progress.ProgressReportingType.StatusBar, simpleTables) Then
+                        If Not CreatePropertyTables(sublayer, Global.Utility.Progress.ProgressReportingType.StatusBar, simpleTables) Then
                             Return False
                         End If
                     End If
@@ -191,20 +191,20 @@ Public Class RASPipeNodes
         Return True
     End Function
 
-    Private Function CreatePropertyTables(subLayerIdx As Integer, progressType As Utility.Progress.ProgressReportingType, Optional simpleTables As Boolean = False) As Boolean
+    Private Function CreatePropertyTables(subLayerIdx As Integer, progressType As Global.Utility.Progress.ProgressReportingType, Optional simpleTables As Boolean = False) As Boolean
         Dim subLayerName As String = sBaseSystem
-        Dim reporter As Utility.Progress.ProgressReporter = Utility.Progress.ProgressReporter.None
-        If progressType = Utility.Progress.ProgressReportingType.ConsoleWrite Then
-            reporter = Utility.Progress.ProgressReporter.ConsoleWriteRasParseable.WithMessageModifier("", subLayerName.InParentheses)
-        ElseIf progressType = Utility.Progress.ProgressReportingType.StatusBar Then
+        Dim reporter As Global.Utility.Progress.ProgressReporter = Global.Utility.Progress.ProgressReporter.None
+        If progressType = Global.Utility.Progress.ProgressReportingType.ConsoleWrite Then
+            reporter = Global.Utility.Progress.ProgressReporter.ConsoleWriteRasParseable.WithMessageModifier("", subLayerName.InParentheses)
+        ElseIf progressType = Global.Utility.Progress.ProgressReportingType.StatusBar Then
             reporter = New Progress.SharedDataProgressReporter().WithMessageModifier("", subLayerName.InParentheses)
-        ElseIf progressType = Utility.Progress.ProgressReportingType.ProgressWindow Then
+        ElseIf progressType = Global.Utility.Progress.ProgressReportingType.ProgressWindow Then
             ' The compute runs inside the window's callback. Its result is captured here
             ' because the callback returns nothing. Each message goes to both the window and
             ' the shared message log.
             Dim result As Boolean
             SimpleComputeWindow.Compute(Sub(rep)
-                                            Dim wrep As New Utility.Progress.ActionProgressReporter(
+                                            Dim wrep As New Global.Utility.Progress.ActionProgressReporter(
                                                 Sub(i)
                                                     rep.ReportProgress(i)
                                                 End Sub,
@@ -225,10 +225,10 @@ Public Class RASPipeNodes
     ''' the compute time. It returns False only through the wrapper paths; this method itself
     ''' always returns True or throws.
     ''' </summary>
-    Public Function CreatePropertyTables(subLayerIdx As Integer, Optional reporter As Utility.Progress.ProgressReporter = Nothing, Optional simpleTables As Boolean = False) As Boolean
+    Public Function CreatePropertyTables(subLayerIdx As Integer, Optional reporter As Global.Utility.Progress.ProgressReporter = Nothing, Optional simpleTables As Boolean = False) As Boolean
         Dim subLayerName As String = sBaseSystem
 
-        If reporter Is Nothing Then reporter = Utility.Progress.ProgressReporter.None
+        If reporter Is Nothing Then reporter = Global.Utility.Progress.ProgressReporter.None
 
         H5Reader.SetLogging(False)
         Using h5w As New H5Writer(Me.SourceFilename)
@@ -255,7 +255,7 @@ Public Class RASPipeNodes
                 )
 
                 For PointIdx As Integer = 0 To Me.FeatureCount - 1
-                    Utilities.Math.ProgressMod(FeatureCount)
+                    Utility.Math.ProgressMod(FeatureCount)
 
                     ' A return of -1 means the point lies in no mesh perimeter. A hit indexes
                     ' D2FlowArea.Mesh directly, so perimeter FIDs must line up with flow area
@@ -322,7 +322,7 @@ Public Class RASPipeNodes
 
         ' A missing file counts as out of date, not fatal, so a compute can go ahead and
         ' create the tables.
-        If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return New PropertyTablesState(TablesStatus.OutOfDate, "HDF geometry file does not exist.")
+        If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return New PropertyTablesState(TablesStatus.OutOfDate, "HDF geometry file does not exist.")
 
         Using hr As New H5Reader(SourceFilename)
             Dim groupName As String = MakeGroupName(subLayerName)
@@ -401,7 +401,7 @@ Public Class RASPipeNodes
     End Function
 
     Public Function GetPinnedPropertyTables() As Boolean
-        If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return False
+        If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return False
 
         Try
             Using hr As New H5Reader(SourceFilename)
@@ -481,8 +481,8 @@ Public Class RASPipeNodes
             Dim grounds As Single() = New Single(depths.Length - 1) {}
             ' Invert and ground are constant series, the same length as depth, so they can be
             ' plotted on the same time axis.
-            Utility.Math.ArraySetAllVB(inverts, CSng(invert))
-            Utility.Math.ArraySetAllVB(grounds, CSng(ground))
+            Global.Utility.Math.ArraySetAllVB(inverts, CSng(invert))
+            Global.Utility.Math.ArraySetAllVB(grounds, CSng(ground))
 
             variables.Add(New TimeSeriesVariable("Invert", depthUnits, inverts))
             variables.Add(New TimeSeriesVariable("Ground", depthUnits, grounds))
@@ -520,7 +520,7 @@ Public Class RASPipeNodes
     ''' column 0 as the y value against that column as x.
     ''' </summary>
     Public Function ReadTable(layerName As String, propertyTableName As String, ByRef columnNames As List(Of String), ByRef columnUnits As List(Of String), Optional nodeIndexes As Integer() = Nothing) As List(Of List(Of Point2DCollection))
-        If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return Nothing
+        If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return Nothing
         Dim result As New List(Of List(Of Point2DCollection))
         Using hr As New H5Reader(SourceFilename)
             Dim groupName As String = $"Geometry/Pipe Nodes/{layerName}"
@@ -565,7 +565,7 @@ Public Class RASPipeNodes
     End Function
 
     Private Function ReadTable(layerName As String, groupPrefix As String, xcol As Integer, ycol As Integer, Optional linkIndexes As Integer() = Nothing) As List(Of Point2DCollection)
-        If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return Nothing
+        If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return Nothing
 
         Using hr As New H5Reader(SourceFilename)
             Return ReadTable(hr, layerName, groupPrefix, xcol, ycol, linkIndexes)

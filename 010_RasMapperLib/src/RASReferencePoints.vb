@@ -77,7 +77,7 @@ Public Class RASReferencePoints
         End If
     End Sub
 
-    Public Function ComputeConnectivity(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+    Public Function ComputeConnectivity(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
         Return False
     End Function
 

@@ -1,6 +1,6 @@
 Imports System.IO
-Imports GDALAssist
-Imports HDFPInvokeDotNet
+Imports Geospatial.GDALAssist
+Imports H5Assist
 Imports Utility.Extensions.LINQ
 Imports RasMapperLib.Extensions
 Imports RasMapperLib.Render
@@ -9,7 +9,7 @@ Imports RasMapperLib.Utility
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Names.ResultsDatasets.Unsteady
 
-Public Class RASResults
+Partial Public Class RASResults
     Inherits RasMapperLib.Layer
 
 #Region " Results/Attributes and Dataset Names "
@@ -816,7 +816,7 @@ Public Class RASResults
                     ' The parent path ends in "/", so Path.Combine joins without adding a
                     ' backslash and the result stays a valid HDF5 path such as ".../Cross
                     ' Sections/Flow".
-                    dsetName = Path.Combine(parentGrpName, dsetName)
+                    dsetName = System.IO.Path.Combine(parentGrpName, dsetName)
                     Dim dims = hr.GetDatasetDimensions(dsetName)
                     ' Only datasets shaped [profile count, cross section count] are listed, so
                     ' per-time-step values for every cross section pass and anything with another
@@ -886,7 +886,7 @@ Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRows(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        aG = Math.Max(aG, hdfValues2(0, i))
+                        aG = System.Math.Max(aG, hdfValues2(0, i))
                     Next
                 End If
 
@@ -896,7 +896,7 @@ Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRows(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        iG = Math.Min(iG, hdfValues2(0, i))
+                        iG = System.Math.Min(iG, hdfValues2(0, i))
                     Next
                 End If
             End If
@@ -907,7 +907,7 @@ Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRows(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        aG = Math.Max(aG, hdfValues2(0, i))
+                        aG = System.Math.Max(aG, hdfValues2(0, i))
                     Next
                 End If
                 name = sUnsteadySummarySAMinWaterSurface
@@ -916,7 +916,7 @@ Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRows(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        iG = Math.Min(iG, hdfValues2(0, i))
+                        iG = System.Math.Min(iG, hdfValues2(0, i))
                     Next
                 End If
             End If
@@ -939,7 +939,7 @@ Public Class RASResults
                         Dim hdfValues2(,) As Single = Nothing
                         hr.ReadRows(name, profile, hdfValues2)
                         For i = 0 To hdfValues2.GetLength(1) - 1
-                            aG = Math.Max(aG, hdfValues2(0, i))
+                            aG = System.Math.Max(aG, hdfValues2(0, i))
                         Next
                     End If
                 Next
@@ -950,7 +950,7 @@ Public Class RASResults
                         Dim hdfValues2(,) As Single = Nothing
                         hr.ReadRows(name, profile, hdfValues2)
                         For i = 0 To hdfValues2.GetLength(1) - 1
-                            iG = Math.Min(iG, hdfValues2(0, i))
+                            iG = System.Math.Min(iG, hdfValues2(0, i))
                         Next
                     End If
                 Next
@@ -971,7 +971,7 @@ Public Class RASResults
     Private Shared Sub CapMinimumDataValuesTo(values As Single(), val As Single)
         If values IsNot Nothing Then
             For i = 0 To values.Length - 1
-                If values(i) <> -9999 Then values(i) = Math.Max(values(i), val)
+                If values(i) <> -9999 Then values(i) = System.Math.Max(values(i), val)
             Next
         End If
     End Sub
@@ -1354,7 +1354,7 @@ Public Class RASResults
             End Using
             ' The short ID is run through EnsureFileCharacters because it also names the output
             ' folder. If that or the read throws, the raw attribute value is returned instead.
-            Return Utility.Path.EnsureFileCharacters(res)
+            Return Utilities.Path.EnsureFileCharacters(res)
         Catch ex As Exception
             Return res
         End Try
@@ -1874,7 +1874,7 @@ Public Class RASResults
                     If File.Exists(SourceFilename) Then
                         _flowDistribution = New FlowDistributionData(Me)
                     Else
-                        Throw New Exception("Results file '" + Path.GetFileName(SourceFilename) + "' doesn't exist.")
+                        Throw New Exception("Results file '" + System.IO.Path.GetFileName(SourceFilename) + "' doesn't exist.")
                     End If
                 End If
                 Return _flowDistribution

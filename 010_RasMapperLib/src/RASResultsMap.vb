@@ -2,8 +2,8 @@
 Imports System.ComponentModel
 Imports System.Drawing.Drawing2D
 Imports System.Threading
-Imports GDALAssist
-Imports HDFPInvokeDotNet
+Imports Geospatial.GDALAssist
+Imports H5Assist
 Imports System.IO
 Imports System.Xml
 Imports TiffAssist
@@ -191,13 +191,13 @@ Public Class RASResultsMap
             If IO.File.Exists(SHPFilename) Then
                 retn.Add(SHPFilename)
 
-                Dim DBF As String = IO.Path.ChangeExtension(SHPFilename, "dbf")
+                Dim DBF As String = System.IO.Path.ChangeExtension(SHPFilename, "dbf")
                 If IO.File.Exists(DBF) Then retn.Add(DBF)
 
-                Dim SHX As String = IO.Path.ChangeExtension(SHPFilename, "shx")
+                Dim SHX As String = System.IO.Path.ChangeExtension(SHPFilename, "shx")
                 If IO.File.Exists(SHX) Then retn.Add(SHX)
 
-                Dim PRJ As String = IO.Path.ChangeExtension(SHPFilename, "prj")
+                Dim PRJ As String = System.IO.Path.ChangeExtension(SHPFilename, "prj")
                 If IO.File.Exists(PRJ) Then retn.Add(PRJ)
             End If
         End If
@@ -697,7 +697,7 @@ Public Class RASResultsMap
             ElseIf _outputMode.Equals(OutputModes.DynamicPoint) Then
                 ' Point values are recomputed each plot, and the points are reloaded only when
                 ' their table is stale.
-                ComputePointMapValues(ProgressReporterBase.None(), False)
+                ComputePointMapValues(ProgressReporter.None(), False)
                 MyBase.PlotLayer(plot, g)
             End If
         End If
@@ -874,9 +874,9 @@ Public Class RASResultsMap
     '''     Writes the values to disk
     ''' </summary>
     ''' <remarks></remarks>
-    Public Function StoreMap(Optional reporter As ProgressReporterBase = Nothing) As Boolean
+    Public Function StoreMap(Optional reporter As ProgressReporter = Nothing) As Boolean
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None()
+            reporter = ProgressReporter.None()
         End If
 
         If _outputMode.IsDynamic Then Return False
@@ -943,7 +943,7 @@ Public Class RASResultsMap
     ''' <param name="reporter"></param>
     ''' <remarks></remarks>
     ''' <exception cref="Exception"></exception>
-    Private Sub StoreMapPolygonsParallel(geometry As RASGeometry, terrain As TerrainLayer, reporter As ProgressReporterBase, Optional forceSerial As Boolean = False)
+    Private Sub StoreMapPolygonsParallel(geometry As RASGeometry, terrain As TerrainLayer, reporter As ProgressReporter, Optional forceSerial As Boolean = False)
         reporter.ReportMessage("Pre-loading Data...")
         reporter.ReportProgress(0)
 
@@ -1225,7 +1225,7 @@ Public Class RASResultsMap
     ''' </summary>
     Dim FORCE_POLYGON_SERIAL As Boolean = False
 
-    Private Sub StoreMapWritePoints(mapBaseFilename As String, reporter As ProgressReporterBase)
+    Private Sub StoreMapWritePoints(mapBaseFilename As String, reporter As ProgressReporter)
         reporter.ReportProgress(0)
 
         ' Computing takes progress 0–80, leaving the rest for writing.
@@ -1248,7 +1248,7 @@ Public Class RASResultsMap
     '''     Map the point values to the loaded PointFeatureLayer
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub ComputePointMapValues(reporter As ProgressReporterBase, Optional forceCompute As Boolean = False)
+    Private Sub ComputePointMapValues(reporter As ProgressReporter, Optional forceCompute As Boolean = False)
         reporter.ReportMessage("Querying Geometry...")
 
         reporter.ReportProgress(0)
@@ -1299,8 +1299,8 @@ Public Class RASResultsMap
     ''' Only animating map types add per-profile statistics, and the statistics of all tiles and
     ''' profiles are combined into one result.
     ''' </summary>
-    Public Function ComputeSummaryStats(nLevelsFromTop As Integer, Optional reporter As ProgressReporterBase = Nothing) As Stats
-        If reporter Is Nothing Then reporter = ProgressReporterBase.None()
+    Public Function ComputeSummaryStats(nLevelsFromTop As Integer, Optional reporter As ProgressReporter = Nothing) As Stats
+        If reporter Is Nothing Then reporter = ProgressReporter.None()
 
         Dim geo As RASGeometry = Results.Geometry
         Dim mapTerrain As TerrainLayer = Terrain
@@ -1329,7 +1329,7 @@ Public Class RASResultsMap
             cache.GetColumnCache(Of Single)(Results.GetPostProcessor.Filename).CacheSizePerDataset = 50
         End If
 
-        Dim tmpFilename As String = IO.Path.GetTempFileName()
+        Dim tmpFilename As String = System.IO.Path.GetTempFileName()
         tmpFilename = Path.ChangeExtension(tmpFilename, "hdf")
 
         Using f As New H5Writer(tmpFilename, True, True)
@@ -1663,7 +1663,7 @@ Public Class RASResultsMap
                 Dim filename As String = Description
                 filename = filename.Replace(":", " ")
                 filename = filename.Replace("*", "_")
-                Return IO.Path.Combine(Results.OutputFolder, filename)
+                Return System.IO.Path.Combine(Results.OutputFolder, filename)
             Else
                 Return Path.Combine(Results.OutputFolder, _overwriteOutputFilename)
             End If
@@ -1791,9 +1791,9 @@ Public Class RASResultsMap
             If _extent Is Nothing AndAlso Results IsNot Nothing Then
                 Dim geo As RASGeometry = Results.Geometry
 
-                _extent = Utility.Vector.MaximumExtent(_extent, geo.XSInterpolationSurface.Extent)
-                _extent = Utility.Vector.MaximumExtent(_extent, geo.StorageArea.Extent)
-                _extent = Utility.Vector.MaximumExtent(_extent, geo.D2FlowArea.Extent)
+                _extent = Utilities.Vector.MaximumExtent(_extent, geo.XSInterpolationSurface.Extent)
+                _extent = Utilities.Vector.MaximumExtent(_extent, geo.StorageArea.Extent)
+                _extent = Utilities.Vector.MaximumExtent(_extent, geo.D2FlowArea.Extent)
             End If
 
 
@@ -2173,8 +2173,8 @@ Public Class RASResultsMap
     Private _pointsZ As Single()
     Private _pointMPS As RASGeometryMapPoints = Nothing
 
-    Private Sub EnsurePointFeatureLayer(Optional reporter As ProgressReporterBase = Nothing, Optional forceCompute As Boolean = False)
-        If reporter Is Nothing Then reporter = ProgressReporterBase.None()
+    Private Sub EnsurePointFeatureLayer(Optional reporter As ProgressReporter = Nothing, Optional forceCompute As Boolean = False)
+        If reporter Is Nothing Then reporter = ProgressReporter.None()
 
         reporter.ReportProgress(0)
 
@@ -2477,7 +2477,7 @@ Public Class RASResultsMap
         End If
 
         If OutputModeIsStoredType Then
-            node.SetAttribute("StoredFilename", Utility.Path.MakeRelative(SourceFilename, SharedData.RasMapFilename))
+            node.SetAttribute("StoredFilename", Utilities.Path.MakeRelative(SourceFilename, SharedData.RasMapFilename))
         End If
 
         If _overwriteTerrainLayerName <> "" Then

@@ -56,7 +56,7 @@ Public Class RASRiver
     AddAttributeColumn(Me.sIsDefaultName, GetType(Boolean), Nothing, DataColumnViewState.Invisible)
   End Sub
 
-  Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader)
+  Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader)
     If hr.ExistsAsGroup(HDFGroupName) = False Then Exit Sub
 
     HDF5Storage.ReadPolyFeatures(Me, hr, "Geometry/River Centerlines/Polyline", False, False)
@@ -69,10 +69,10 @@ Public Class RASRiver
     End If
   End Sub
 
-  Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+  Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
     HDFLoadFeatureTable(hr)
   End Sub
-  Protected Sub HDFLoadFeatureTable_503(ByVal hr As HDFPInvokeDotNet.H5Reader)
+  Protected Sub HDFLoadFeatureTable_503(ByVal hr As H5Assist.H5Reader)
 
 
     HDF5Storage.ReadStringColumn(Me, hr, "Geometry/River Centerlines/River Names", "River", Nothing)
@@ -80,7 +80,7 @@ Public Class RASRiver
 
   End Sub
 
-  Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer)
+  Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer)
     ' An empty layer removes the whole group so that no stale centerlines are reloaded. Loading
     ' then exits early because the group is missing.
     If Me.FeatureTable.Rows.Count = 0 Then
@@ -92,7 +92,7 @@ Public Class RASRiver
     Me.WriteManagedColumns(hw, "Geometry/River Centerlines/Attributes")
   End Sub
 
-  Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+  Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
     HDFSaveFeatureTable(hw)
   End Sub
 
@@ -354,14 +354,14 @@ Public Class RASRiver
   Sub SetUpstreamXSDistance(fid As Integer, distance As Single)
     ' The value is stored rounded to the horizontal precision, so 123.456 with 2 places is kept as
     ' 123.46.
-    FeatureRow(fid).Item(sUSXSDistance) = Math.Round(distance, SharedData.HorizontalDecimalPlaces)
+    FeatureRow(fid).Item(sUSXSDistance) = System.Math.Round(distance, SharedData.HorizontalDecimalPlaces)
   End Sub
 
   Function GetDownstreamXSDistance(ByVal fid As Integer) As Single
     Return GetSingle(FeatureTable, fid, sDSXSDistance, Single.NaN)
   End Function
   Sub SetDownstreamXSDistance(fid As Integer, distance As Single)
-    FeatureRow(fid).Item(sDSXSDistance) = Math.Round(distance, SharedData.HorizontalDecimalPlaces)
+    FeatureRow(fid).Item(sDSXSDistance) = System.Math.Round(distance, SharedData.HorizontalDecimalPlaces)
   End Sub
 
   Private Function GetReachConnection(fid As Integer, USDSconnTypeColumn As String, USDSconnNameColumn As String, connTypeExpected As String) As String
@@ -476,7 +476,7 @@ Public Class RASRiver
               Dim signFlip As Single = 0.0F
               ' The sign of the cross product shows which side of the summing line the river
               ' crosses from. A value of exactly zero, as with collinear segments, falls to -1.
-              Dim cross_line As Double = Utility.Vector.CrossProduct(segA.A, segA.B, segB.B)
+              Dim cross_line As Double = Utilities.Vector.CrossProduct(segA.A, segA.B, segB.B)
               If cross_line > 0.0 Then
                 signFlip = 1.0F
               Else

@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports System.Windows.Forms
 Imports RasMapperLib.Oxy
-Imports H5Reader = HDFPInvokeDotNet.H5Reader
-Imports H5Writer = HDFPInvokeDotNet.H5Writer
+Imports H5Reader = H5Assist.H5Reader
+Imports H5Writer = H5Assist.H5Writer
 
 ''' <summary>
 ''' Storage area layer. Each polygon carries a name, compute attributes and an elevation-volume

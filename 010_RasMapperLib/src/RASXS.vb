@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports OxyPlot
 Imports RasMapperLib.EditLayers
 Imports RasMapperLib.Mapping
@@ -317,7 +317,7 @@ Public Class RASXS
     ''' path. Files without one go through HDFLoadFeatureTable_503, which uses one dataset per
     ''' column group.
     ''' </summary>
-    Protected Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         'Load polyline data.  Leave the profile property blank.  
         If hr.ExistsAsGroup(HDFGroupName) Then
             HDF5Storage.ReadPolyFeatures(Me, hr, HDFGroupName + "/Polyline", False, False)
@@ -383,7 +383,7 @@ Public Class RASXS
     ''' Older layout with a separate dataset per column group. It sets no stationing offsets, so
     ''' stations stay as stored. Deck, rating curve and obstruction data are not read here.
     ''' </summary>
-    Private Sub HDFLoadFeatureTable_503(hr As HDFPInvokeDotNet.H5Reader)
+    Private Sub HDFLoadFeatureTable_503(hr As H5Assist.H5Reader)
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName + "/River Names", "River", Nothing)
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName + "/Reach Names", "Reach", Nothing)
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName + "/River Stations", "River Station", Nothing)
@@ -522,7 +522,7 @@ Public Class RASXS
     End Sub
 
 
-    Private Sub LoadIneffectiveAreas(hr As HDFPInvokeDotNet.H5Reader)
+    Private Sub LoadIneffectiveAreas(hr As H5Assist.H5Reader)
 
         'look for the subgroup
         Dim infoSubgroup As String = HDFGroupIneffectiveInfo
@@ -594,7 +594,7 @@ Public Class RASXS
         End If
     End Sub
 
-    Private Sub LoadBlockedObstructions(hr As HDFPInvokeDotNet.H5Reader)
+    Private Sub LoadBlockedObstructions(hr As H5Assist.H5Reader)
 
         'look for the subgroup
         Dim infoSubgroup As String = HDFGroupObstructionInfo
@@ -660,7 +660,7 @@ Public Class RASXS
     ''' Loads one kind of station/elevation data and gives it to every section through the setter,
     ''' by row index.
     ''' </summary>
-    Private Sub LoadProfileMetadataFromDisk(hr As HDFPInvokeDotNet.H5Reader, hdfPrefix As String, setter As Action(Of Integer, IProfileInfo))
+    Private Sub LoadProfileMetadataFromDisk(hr As H5Assist.H5Reader, hdfPrefix As String, setter As Action(Of Integer, IProfileInfo))
 
         ' make sure all cross sections get some data (this should eventually be phased out)
         Dim pInfos As List(Of SavedProfileInfo) = HDF5Storage.ReadProfileMetadata(hr, hdfPrefix)
@@ -676,12 +676,12 @@ Public Class RASXS
 
         ' Entries are matched to sections purely by position. Extra entries beyond FeatureCount
         ' are ignored.
-        For i As Integer = 0 To Math.Min(pInfos.Count, FeatureCount()) - 1
+        For i As Integer = 0 To System.Math.Min(pInfos.Count, FeatureCount()) - 1
             setter.Invoke(i, pInfos(i))
         Next
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         'Save polyline data
         If FeatureCount() = 0 Then
             hw.Delete(HDFGroupName)
@@ -731,7 +731,7 @@ Public Class RASXS
     ''' Writes all ineffective blocks flattened into one compound table, plus an index table of
     ''' (start, count) per feature that LoadIneffectiveAreas reads back.
     ''' </summary>
-    Private Sub SaveIneffectiveAreas(hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub SaveIneffectiveAreas(hw As H5Assist.H5Writer)
 
         'store everything in these first...
         Dim subgroupInfo As String = HDFGroupIneffectiveInfo
@@ -792,7 +792,7 @@ Public Class RASXS
     ''' <summary>
     ''' Same layout as SaveIneffectiveAreas without the Permanent field.
     ''' </summary>
-    Private Sub SaveBlockedObstructions(hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub SaveBlockedObstructions(hw As H5Assist.H5Writer)
 
         'store everything in these first...
         Dim subgroupInfo As String = HDFGroupObstructionInfo
@@ -845,7 +845,7 @@ Public Class RASXS
     ''' missing, stores the result back as an in-memory profile, and writes all profiles in feature
     ''' order.
     ''' </summary>
-    Private Sub SaveProfilesInjectBankStationPoints(hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub SaveProfilesInjectBankStationPoints(hw As H5Assist.H5Writer)
         Dim pfs As List(Of Profile) = Nothing
         Dim stpw As Stopwatch = Stopwatch.StartNew()
 
@@ -902,7 +902,7 @@ Public Class RASXS
             ' point is within 1.0 of it, that last point is moved onto the bank instead of adding
             ' a second point. Example: cutline length 500.0, right bank 499.95 and last point
             ' 499.4 move the last point to 499.95.
-            If Math.Abs(rbSta - plen) < 0.1 AndAlso Math.Abs(pf.Last().X - rbSta) < 1.0 AndAlso (rbSta > pf(pf.Count - 2).X) Then
+            If System.Math.Abs(rbSta - plen) < 0.1 AndAlso System.Math.Abs(pf.Last().X - rbSta) < 1.0 AndAlso (rbSta > pf(pf.Count - 2).X) Then
                 pf(pf.Count - 1) = New Point2D(rbSta, pf(pf.Count - 1).Y)
             End If
 
@@ -916,7 +916,7 @@ Public Class RASXS
                 Dim sta As Single = pf(j).X
                 If Not lbStaSet Then
                     ' Points within 0.001 of the bank station count as already being on the bank.
-                    If Math.Abs(sta - lbSta) < 0.001 Then
+                    If System.Math.Abs(sta - lbSta) < 0.001 Then
                         lbStaSet = True
                     ElseIf sta > lbSta Then
                         lbInsert = j
@@ -926,7 +926,7 @@ Public Class RASXS
                 ' The right bank is looked for only once the left bank is resolved, and the scan
                 ' stops there. If no point lies past the right bank, nothing is inserted for it.
                 If lbStaSet AndAlso Not rbStaSet Then
-                    If Math.Abs(sta - rbSta) < 0.001 Then
+                    If System.Math.Abs(sta - rbSta) < 0.001 Then
                         rbStaSet = True
                         Exit For
                     ElseIf sta > rbSta Then
@@ -953,7 +953,7 @@ Public Class RASXS
         HDF5Storage.WritePointCollection(hw, HDFGroupStationElevation, pfs)
     End Sub
 
-    Private Sub SaveProfileData(hw As HDFPInvokeDotNet.H5Writer, hdfDatasetPrefix As String, profileInfo As IEnumerable(Of IProfileInfo))
+    Private Sub SaveProfileData(hw As H5Assist.H5Writer, hdfDatasetPrefix As String, profileInfo As IEnumerable(Of IProfileInfo))
         Try
 
             ' Sections without this kind of data are written as Nothing entries, so the file keeps
@@ -969,7 +969,7 @@ Public Class RASXS
     ''' Basic mode is always saved as exactly three change points: left overbank, channel and right
     ''' overbank. The rebuilt list is also put back on the row.
     ''' </summary>
-    Private Sub SaveManningsProfileData(hw As HDFPInvokeDotNet.H5Writer)
+    Private Sub SaveManningsProfileData(hw As H5Assist.H5Writer)
         Dim mProfiles As New List(Of List(Of Point2D))
         For i As Integer = 0 To FeatureCount() - 1
             Dim frictionMode As String = GetFrictionMode(i)
@@ -1324,7 +1324,7 @@ Public Class RASXS
             Dim p As Point2D = pro(i)
             If p.X < lb Then Continue For
             If p.X > rb Then Exit For
-            el = Math.Min(el, p.Y)
+            el = System.Math.Min(el, p.Y)
         Next
         Return el
     End Function
@@ -1343,7 +1343,7 @@ Public Class RASXS
 
         ' The sign of the cross product tells which side of the river segment the section's start
         ' point lies on. Only a negative value counts as backwards.
-        Dim tp As Double = Vector.CrossProduct(ns.A, ns.B, xs.A)
+        Dim tp As Double = Utilities.Vector.CrossProduct(ns.A, ns.B, xs.A)
         If tp >= 0 Then Return False
         Return True
     End Function
@@ -1780,7 +1780,7 @@ Public Class RASXS
             If downXS IsNot Nothing Then downRS = downXS.RiverStationUser
             'round this puppy out
             For decimals = SharedData.RiverStationDecimalPlaces To SharedData.RiverStationDecimalPlaces + 5
-                Dim proposedRS As Double = Math.Round(rs, decimals)
+                Dim proposedRS As Double = System.Math.Round(rs, decimals)
                 If proposedRS <> upRS AndAlso proposedRS <> downRS Then
                     rs = proposedRS
                     Exit For
@@ -1872,8 +1872,8 @@ Public Class RASXS
 
                 ' Each pair restarts from the configured rounding of both sections, so a value
                 ' widened for the previous pair is recomputed here.
-                upxs.RiverStationUser = Math.Round(upxs.RiverStationComputed_WithRMM, SharedData.RiverStationDecimalPlaces)
-                downxs.RiverStationUser = Math.Round(downxs.RiverStationComputed_WithRMM, SharedData.RiverStationDecimalPlaces)
+                upxs.RiverStationUser = System.Math.Round(upxs.RiverStationComputed_WithRMM, SharedData.RiverStationDecimalPlaces)
+                downxs.RiverStationUser = System.Math.Round(downxs.RiverStationComputed_WithRMM, SharedData.RiverStationDecimalPlaces)
 
                 For decimals = SharedData.RiverStationDecimalPlaces + 1 To SharedData.RiverStationDecimalPlaces + 5
                     ' More decimals are added only while the downstream station is not below the
@@ -1881,8 +1881,8 @@ Public Class RASXS
                     If downxs.RiverStationUser < upxs.RiverStationUser Then
                         Exit For
                     End If
-                    downxs.RiverStationUser = Math.Round(downxs.RiverStationComputed_WithRMM, decimals)
-                    upxs.RiverStationUser = Math.Round(upxs.RiverStationComputed_WithRMM, decimals)
+                    downxs.RiverStationUser = System.Math.Round(downxs.RiverStationComputed_WithRMM, decimals)
+                    upxs.RiverStationUser = System.Math.Round(upxs.RiverStationComputed_WithRMM, decimals)
                 Next
 
             End If
@@ -1901,7 +1901,7 @@ Public Class RASXS
     ''' </summary>
     Private Sub ReadIneffectiveBlocks(ByRef info As Integer(,), ByRef values As Single(,))
         'Open in ReadAccess to PRESERVE existing HDF file in case no Ineffective data are saved, and there is thus low value in doing save
-        Using hr As New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+        Using hr As New H5Assist.H5Reader(Me.SourceFilename)
             Dim ineffSubgroup As String = "Geometry/Cross Sections/Blocked Ineffective"
             If hr.ExistsAsDataset(ineffSubgroup) Then
                 hr.ReadDataset(ineffSubgroup & " Info", info)
@@ -1915,7 +1915,7 @@ Public Class RASXS
 
     Private Sub ReadObstructionBlocks(ByRef info As Integer(,), ByRef values As Single(,))
         'Open in ReadAccess to PRESERVE existing HDF file in case no Ineffective data are saved, and there is thus low value in doing save
-        Using hr As New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+        Using hr As New H5Assist.H5Reader(Me.SourceFilename)
             Dim ob As String = "Geometry/Cross Sections/Blocked Obstructions"
             If hr.ExistsAsDataset(ob) Then
                 hr.ReadDataset(ob & " Info", info)

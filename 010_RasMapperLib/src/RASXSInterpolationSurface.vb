@@ -56,7 +56,7 @@ Public Class RASXSInterpolationSurface
     AddAttributeColumn(sHiddenLengthForCourants, GetType(Double), Nothing, DataColumnViewState.GrayedOut)
   End Sub
 
-  Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+  Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
 
     HDF5Storage.ReadTINFeatures(Me, hr, HDFGroupName + "/TIN")
 
@@ -87,7 +87,7 @@ Public Class RASXSInterpolationSurface
     Next
   End Sub
 
-  Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+  Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
     ' With no surfaces the whole group is deleted, including the hash attribute stored on it,
     ' instead of writing empty datasets.
     If FeatureCount() = 0 Then
@@ -363,7 +363,7 @@ Public Class RASXSInterpolationSurface
 
     ' With no cross sections, any stored group is removed so no stale surfaces remain in the file.
     If Geometry.XS.FeatureCount = 0 Then
-      Using hw As New HDFPInvokeDotNet.H5Writer(Geometry.SourceFilename, True, False)
+      Using hw As New H5Assist.H5Writer(Geometry.SourceFilename, True, False)
         hw.Delete(HDFGroupName)
       End Using
     End If
@@ -415,7 +415,7 @@ Public Class RASXSInterpolationSurface
   ''' </summary>
   Private Function ReadStoredHash() As Byte()
     If Not IO.File.Exists(Me.SourceFilename) Then Return Nothing
-    Using hr As New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+    Using hr As New H5Assist.H5Reader(Me.SourceFilename)
       ' Nothing is returned unless the file, the group and the attribute all exist.
       If hr.ExistsAsGroup(HDFGroupName) AndAlso hr.ExistsAsAttribute(HDFGroupName, HashAttributeName) Then
         Dim storedHash As Byte() = Nothing
@@ -546,7 +546,7 @@ Public Class RASXSInterpolationSurface
       ' Without XSs or rivers nothing can be built, so any stored surfaces are removed from the
       ' file.
       If xs.FeatureCount = 0 OrElse river.FeatureCount = 0 Then
-        Using hw As New HDFPInvokeDotNet.H5Writer(Me.SourceFilename, True, False)
+        Using hw As New H5Assist.H5Writer(Me.SourceFilename, True, False)
           hw.Delete(HDFGroupName)
         End Using
         Return False
@@ -766,7 +766,7 @@ Public Class RASXSInterpolationSurface
           SaveFeatureTable()
           ' The hash is written only after a complete build. A run that throws never records a
           ' hash for this source data.
-          Using hw As New HDFPInvokeDotNet.H5Writer(Me.SourceFilename, True, False)
+          Using hw As New H5Assist.H5Writer(Me.SourceFilename, True, False)
             hw.WriteAttribute(HDFGroupName, HashAttributeName, ComputeSourceDataHash)
           End Using
 

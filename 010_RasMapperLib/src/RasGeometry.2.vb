@@ -282,7 +282,7 @@ Partial Public Class RASGeometry
                 Return
             End If
 
-            Using h5 As New HDFPInvokeDotNet.H5Reader(SourceFilename)
+            Using h5 As New H5Assist.H5Reader(SourceFilename)
                 ' The file date is recorded as soon as the file opens.
                 ' EnsureDataMatchesCurrentFileData compares against this value, so a read that
                 ' fails later still counts as read for this date.
@@ -311,13 +311,13 @@ Partial Public Class RASGeometry
                         Case sTerrainFilename
                             Dim tf As String = ""
                             h5.ReadAttributeScalar(geomFolder, sTerrainFilename, tf)
-                            _terrainFilename = Utility.Path.MakeAbsolute(tf, curFolder)
+                            _terrainFilename = Utilities.Path.MakeAbsolute(tf, curFolder)
                         Case sTerrainLayername
                             h5.ReadAttributeScalar(geomFolder, sTerrainLayername, _terrainLayername)
                         Case sLandCoverFilename
                             Dim lcf As String = ""
                             h5.ReadAttributeScalar(geomFolder, sLandCoverFilename, lcf)
-                            _landCoverFilename = Utility.Path.MakeAbsolute(lcf, curFolder)
+                            _landCoverFilename = Utilities.Path.MakeAbsolute(lcf, curFolder)
                         Case sLandCoverLayername
                             h5.ReadAttributeScalar(geomFolder, sLandCoverLayername, _landCoverLayername)
                         Case sExtents
@@ -390,7 +390,7 @@ Partial Public Class RASGeometry
 
     Public Sub ReadAutoUpdateParameters()
 
-        Dim h5 As HDFPInvokeDotNet.H5Reader = Nothing
+        Dim h5 As H5Assist.H5Reader = Nothing
 
         ErrorMessage = ""
 
@@ -404,7 +404,7 @@ Partial Public Class RASGeometry
                 Return
             End If
 
-            h5 = New HDFPInvokeDotNet.H5Reader(SourceFilename)
+            h5 = New H5Assist.H5Reader(SourceFilename)
 
             Dim curFolder As String = SourceFilename
 
@@ -472,7 +472,7 @@ Partial Public Class RASGeometry
         ' Opening the writer is outside the Try, so a failure to open the file propagates to
         ' the caller. Errors inside the Try only reach the status bar, and only when
         ' SharedData.RasMapper exists.
-        Using h5 As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+        Using h5 As New H5Assist.H5Writer(SourceFilename, True, False)
             Try
                 ' Write the Geometry Attributes
                 Dim saveText As String
@@ -483,7 +483,7 @@ Partial Public Class RASGeometry
 
                 ' The terrain path is stored relative to the geometry file. ReadParameters
                 ' turns it back into an absolute path with MakeAbsolute.
-                saveText = Utility.Path.MakeRelative(_terrainFilename, SourceFilename)
+                saveText = Utilities.Path.MakeRelative(_terrainFilename, SourceFilename)
                 h5.WriteAttribute(geomFolder, sTerrainFilename, saveText)
                 h5.WriteAttribute(geomFolder, sTerrainFileDate, Me.TerrainFileDate)
                 h5.WriteAttribute(geomFolder, sTerrainLayername, _terrainLayername)
@@ -491,7 +491,7 @@ Partial Public Class RASGeometry
                 ' Null names are replaced with "" before writing, so the attribute is always
                 ' written.
                 If _landCoverFilename Is Nothing Then _landCoverFilename = ""
-                saveText = Utility.Path.MakeRelative(_landCoverFilename, SourceFilename)
+                saveText = Utilities.Path.MakeRelative(_landCoverFilename, SourceFilename)
                 h5.WriteAttribute(geomFolder, sLandCoverFilename, saveText)
                 h5.WriteAttribute(geomFolder, sLandCoverFileDate, Me.LandCoverFileDate)
                 If _landCoverLayername Is Nothing Then _landCoverLayername = ""
@@ -504,7 +504,7 @@ Partial Public Class RASGeometry
                 ' n table.
                 h5.Delete(s)
                 If _lcOverrideValues.Count > 0 Then
-                    Dim tDef As New HDFPInvokeDotNet.CompoundTypeDefinition
+                    Dim tDef As New H5Assist.Identifiers.CompoundTypeDefinition
                     ' The string field width is the longest key's length. For example, "Grass"
                     ' and "Forest" give a width of 6. Max is safe here because Count > 0 was
                     ' checked.
@@ -525,7 +525,7 @@ Partial Public Class RASGeometry
 
     Public Sub WriteAutoUpdateParameters()
 
-        Using h5 As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+        Using h5 As New H5Assist.H5Writer(SourceFilename, True, False)
             Try
                 ' Write the Geometry Attributes
                 Dim geomFolder = sGeometry
@@ -548,7 +548,7 @@ Partial Public Class RASGeometry
 
         ' A missing file, a missing attribute or an unrecognised name all give US Customary.
         If Not SourceFileExists Then Return SharedData.EnumUnits.USCustomary
-        Using h5 As New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+        Using h5 As New H5Assist.H5Reader(Me.SourceFilename)
             Dim allAttributes = h5.ReadAllAttributes("/")
             Dim attr As Object = Nothing
             If allAttributes.TryGetValue("Units System", attr) Then

@@ -3,10 +3,10 @@ Imports RasMapperLib.Utility
 Imports Utility
 Imports Utility.Progress
 Imports System.Diagnostics
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.Mapping
 Imports TiffAssist
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports System.Runtime.InteropServices
 
 Partial Public Class RASGeometry
@@ -58,7 +58,7 @@ Partial Public Class RASGeometry
         Dim newFilename As String = Nothing
         If PromptUserXSGeotiffParams(cellSize, newFilename) Then
             SimpleComputeWindow.Compute(Sub(prog) CreateXSGeoTiff(True, cellSize, newFilename, AddressOf prog.ReportProgress), "Exporting Channel & Overbank Terrain data", SharedData.RasMapper, False)
-            SharedData.ReportMessage("'" & IO.Path.GetFileName(newFilename) & "' export completed", False, False)
+            SharedData.ReportMessage("'" & System.IO.Path.GetFileName(newFilename) & "' export completed", False, False)
         End If
     End Sub
 
@@ -70,7 +70,7 @@ Partial Public Class RASGeometry
         Dim newFilename As String = Nothing
         If PromptUserXSGeotiffParams(cellSize, newFilename) Then
             SimpleComputeWindow.Compute(Sub(prog) CreateXSGeoTiff(False, cellSize, newFilename, AddressOf prog.ReportProgress), "Exporting Channel Terrain data", SharedData.RasMapper, False)
-            SharedData.ReportMessage("'" & IO.Path.GetFileName(newFilename) & "' export completed", False, False)
+            SharedData.ReportMessage("'" & System.IO.Path.GetFileName(newFilename) & "' export completed", False, False)
         End If
     End Sub
 
@@ -367,9 +367,9 @@ Partial Public Class RASGeometry
         End Using
     End Function
 
-    Public Function CompleteForComputations(Optional ByVal prog As ProgressReporterBase = Nothing) As Boolean
+    Public Function CompleteForComputations(Optional ByVal prog As ProgressReporter = Nothing) As Boolean
         Try
-            If prog Is Nothing Then prog = ProgressReporterBase.ConsoleWriteFraction()
+            If prog Is Nothing Then prog = ProgressReporter.ConsoleWriteFraction()
 
             'ensure all the parts of the river geometry are valid:
             If Not Me.BankLines.EnsureBankLines() Then
@@ -433,7 +433,7 @@ Partial Public Class RASGeometry
         End Try
     End Function
 
-    Private Sub GeometryCompletionProblem(ByVal prog As ProgressReporterBase)
+    Private Sub GeometryCompletionProblem(ByVal prog As ProgressReporter)
         WriteMetaAttributes(False)
         prog.ReportMessage("LAYER=Error", MessageType.MetaData)
         prog.ReportProgress(0) 'I put this in there because I don't think that progress can go backwards and without this line the progress counter never shows a value 
@@ -452,7 +452,7 @@ Partial Public Class RASGeometry
             ' SRS above are still written.
             Try
                 Dim rasGeomVersionFile = Assembly.GetExecutingAssembly.Location
-                Dim rasVersionDirectory = IO.Path.GetDirectoryName(rasGeomVersionFile)
+                Dim rasVersionDirectory = System.IO.Path.GetDirectoryName(rasGeomVersionFile)
                 ' In a 64-bit process the executables are looked up one directory above this
                 ' assembly's folder.
                 If Environment.Is64BitProcess Then
@@ -460,13 +460,13 @@ Partial Public Class RASGeometry
                     rasVersionDirectory = Directory.GetParent(rasVersionDirectory).FullName
                 End If
                 Dim updateExternalFileReference As Action(Of String) = Sub(externalFile As String)
-                                                                           Dim externalFilename As String = IO.Path.Combine(rasVersionDirectory, externalFile)
+                                                                           Dim externalFilename As String = System.IO.Path.Combine(rasVersionDirectory, externalFile)
                                                                            If IO.File.Exists(externalFilename) Then
                                                                                Dim finfo = New FileInfo(externalFilename)
                                                                                ' Each executable found gets an "<name> Date"
                                                                                ' attribute holding its local last-write time;
                                                                                ' missing executables are skipped.
-                                                                               h5.WriteAttribute(sGeometry, IO.Path.GetFileName(externalFilename) & " Date", finfo.LastWriteTime.ToString())
+                                                                               h5.WriteAttribute(sGeometry, System.IO.Path.GetFileName(externalFilename) & " Date", finfo.LastWriteTime.ToString())
                                                                            End If
                                                                        End Sub
                 updateExternalFileReference("RasUnsteady64.exe")
@@ -476,12 +476,12 @@ Partial Public Class RASGeometry
                 updateExternalFileReference("RasUnsteadySediment64.exe") ' rasUnsteadySediment64 version will propogate to unsteady plan file as last run version, not unsteady64 or unsteady
                 If File.Exists(rasGeomVersionFile) Then
                     Dim finf = New FileInfo(rasGeomVersionFile)
-                    h5.WriteAttribute(RASGeometry.sGeometry, IO.Path.GetFileName(rasGeomVersionFile) & " Date", finf.LastWriteTime.ToString())
+                    h5.WriteAttribute(RASGeometry.sGeometry, System.IO.Path.GetFileName(rasGeomVersionFile) & " Date", finf.LastWriteTime.ToString())
                 End If
-                Dim rasVersionFile As String = IO.Path.Combine(rasVersionDirectory, "Ras.exe")
+                Dim rasVersionFile As String = System.IO.Path.Combine(rasVersionDirectory, "Ras.exe")
                 If File.Exists(rasVersionFile) Then
                     Dim finf = New FileInfo(rasVersionFile)
-                    h5.WriteAttribute(RASGeometry.sGeometry, IO.Path.GetFileName(rasVersionFile) & " Date", finf.LastWriteTime.ToString())
+                    h5.WriteAttribute(RASGeometry.sGeometry, System.IO.Path.GetFileName(rasVersionFile) & " Date", finf.LastWriteTime.ToString())
                 End If
             Catch ex As Exception
 

@@ -53,7 +53,7 @@ Public Class RasLandCoverRegions
         Return If(values Is Nothing, Nothing, values.ToArray)
     End Function
 
-    Protected Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         ' Without the group the layer stays empty.
         If Not hr.ExistsAsGroup(HDFGroupName) Then Return
 
@@ -111,7 +111,7 @@ Public Class RasLandCoverRegions
         End If
     End Sub
 
-    Protected Sub HDFLoadFeatureTable_503(hr As HDFPInvokeDotNet.H5Reader)
+    Protected Sub HDFLoadFeatureTable_503(hr As H5Assist.H5Reader)
         HDF5Storage.ReadStringColumn(Me, hr, HDFGroupName & "/Region Names", "Name", Nothing)
     End Sub
 
@@ -119,7 +119,7 @@ Public Class RasLandCoverRegions
     Public Const sLandCoverRegions = "Override Regions"
     Public Const HDFGroupName = "Geometry/Land Cover (Manning's n)"
     Public Const CalibrationTableName = "Geometry/Land Cover (Manning's n)/Calibration Table"
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         hw.CreateGroup(HDFGroupName)
         Dim sAttributesDataset = HDFGroupName & "/Attributes"
 
@@ -157,7 +157,7 @@ Public Class RasLandCoverRegions
             hw.Delete(RasLandCoverRegions.CalibrationTableName)
         End If
 
-        Dim ctdef = New HDFPInvokeDotNet.CompoundTypeDefinition
+        Dim ctdef = New H5Assist.Identifiers.CompoundTypeDefinition
         ' The string field width is the longest land cover name. Max throws on an empty sequence,
         ' so _baseNames must be non-empty here.
         ctdef.AddStringField("Land Cover Name", _baseNames.Max(Function(str) str.Length))
@@ -172,7 +172,7 @@ Public Class RasLandCoverRegions
                                _baseNames.Count,
                                ctdef)
 
-        Using cw = New HDFPInvokeDotNet.CompoundWriter(
+        Using cw = New H5Assist.Identifiers.CompoundWriter(
             hw,
             RasLandCoverRegions.CalibrationTableName,
             _baseNames.Count)

@@ -119,11 +119,11 @@ Public Class RasReferenceLines
         End If
     End Sub
 
-    Public Function ComputeConnectivity(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+    Public Function ComputeConnectivity(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
         Try
             ' Substituting the no-op reporter lets the error paths below call prog without a null
             ' check.
-            If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+            If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
             ' An empty layer returns success without opening the file, so existing Internal Cells
             ' and Faces datasets stay as they are.
             If Me.FeatureCount = 0 Then Return True

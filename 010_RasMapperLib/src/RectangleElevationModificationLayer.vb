@@ -226,7 +226,7 @@ Public Class RectangleElevationModificationLayer
 					' replaced. Their start and end are distances along the polyline.
 					Dim modSubsegs As List(Of Tuple(Of Double, Double)) = modSub.GetContainedSubsegments(polyline)
 
-					If Utility.Extensions.IListExtensions.IsNullOrEmpty(modSubsegs) Then
+					If Global.Utility.Extensions.IListExtensions.IsNullOrEmpty(modSubsegs) Then
 						Continue For
 					End If
 

@@ -39,13 +39,13 @@ Public Class RenderBreachesOnStructure(Of T As {FeatureLayer, IVirtualFeatureLay
 		Next
 	End Sub
 
-	Private Function GetCachedPolygon(fid As Integer) As Utility.Geometry.Polygon
+	Private Function GetCachedPolygon(fid As Integer) As Polygon
 		Dim val = Layer.FeatureRow(fid)(sCachedPolygon)
 		If val Is Nothing OrElse IsDBNull(val) Then Return Nothing
-		Return TryCast(val, Utility.Geometry.Polygon)
+		Return TryCast(val, Polygon)
 	End Function
 
-	Private Sub SetCachedPolygon(fid As Integer, pgon As Utility.Geometry.Polygon)
+	Private Sub SetCachedPolygon(fid As Integer, pgon As Polygon)
 		Layer.FeatureRow(fid)(sCachedPolygon) = pgon
 	End Sub
 
@@ -64,7 +64,7 @@ Public Class RenderBreachesOnStructure(Of T As {FeatureLayer, IVirtualFeatureLay
 	''' when no breach can be read for the current profile, or when the polyline is invalid. These
 	''' results are not cached, so the checks run again on the next call.
 	''' </summary>
-	Public Function GetPolygon(fid As Integer) As Utility.Geometry.Polygon
+	Public Function GetPolygon(fid As Integer) As Polygon
 		Dim pgon = GetCachedPolygon(fid)
 		If pgon Is Nothing OrElse Not GetCachedPolygonValid(fid) Then
 			Dim width = Layer.GetWidth(fid)
@@ -87,7 +87,7 @@ Public Class RenderBreachesOnStructure(Of T As {FeatureLayer, IVirtualFeatureLay
 		Return pgon
 	End Function
 
-	Public Overrides Sub PlotLayer(plot As Geospatial.GDALAssist.Plot, g As IGraphics)
+	Public Overrides Sub PlotLayer(plot As Plot, g As Geospatial.Rendering.IGraphics)
 		' Breaches are drawn only for result files.
 		If Layer.Geometry.IsResultFile = False Then Return
 		Dim raster = plot.Raster

@@ -6,7 +6,7 @@ Public MustInherit Class RenderModifier
     ''' plot the layer using the modifier.
     ''' </summary>
     ''' <remarks></remarks>
-    Public MustOverride Sub PlotLayer(plot As Plot, g As Graphics)
+    Public MustOverride Sub PlotLayer(plot As Plot, g As Geospatial.Rendering.IGraphics)
 
 End Class
 
@@ -90,7 +90,7 @@ Public Class RenderPolylineAsPolygonModifier(Of T As {FeatureLayer, IProvidePoly
         Return pgon
     End Function
 
-    Public Overrides Sub PlotLayer(plot As Plot, g As Graphics)
+    Public Overrides Sub PlotLayer(plot As Plot, g As Geospatial.Rendering.IGraphics)
         For i As Integer = 0 To Layer.FeatureCount - 1
             Dim pgon = GetPolygon(i)
             If pgon Is Nothing Then

@@ -25,7 +25,7 @@ Public Class TimeProfile
     Return dates
   End Function
 
-  Public Shared Function ReadUnsteady(hr As HDFPInvokeDotNet.H5Reader, baseFolder As String) As TimeProfile
+  Public Shared Function ReadUnsteady(hr As H5Assist.H5Reader, baseFolder As String) As TimeProfile
     Dim tp As New TimeProfile
     ' Returns Nothing, not an empty profile, when the group is missing, so callers must check for
     ' Nothing.
@@ -74,9 +74,9 @@ Public Class TimeProfile
     Return tp
   End Function
 
-  Public Shared Function ReadSteady(hr As HDFPInvokeDotNet.H5Reader, baseFolder As String) As TimeProfile
+  Public Shared Function ReadSteady(hr As H5Assist.H5Reader, baseFolder As String) As TimeProfile
     Dim tp As New TimeProfile
-    Dim file As HDFPInvokeDotNet.H5Reader = hr
+    Dim file As H5Assist.H5Reader = hr
     Dim basePofns As String = baseFolder & "/Profile Names"
     If file.ExistsAsDataset(basePofns) Then
       H5ReadStringColumn(file, basePofns, tp.ProfileNames)
@@ -85,7 +85,7 @@ Public Class TimeProfile
     Return Nothing
   End Function
 
-  Public Shared Function ReadUncertainty(hr As HDFPInvokeDotNet.H5Reader, uncertaintyDataset As String) As TimeProfile
+  Public Shared Function ReadUncertainty(hr As H5Assist.H5Reader, uncertaintyDataset As String) As TimeProfile
     Dim tp As New TimeProfile
     If Not hr.ExistsAsDataset(uncertaintyDataset) Then Return Nothing
     Dim dims As Int64() = hr.GetDatasetDimensions(uncertaintyDataset)
@@ -101,7 +101,7 @@ Public Class TimeProfile
   ''' ByRef is needed because ReDim replaces the array. A 2-D dataset uses only its first row, and
   ''' any other rank leaves col unchanged.
   ''' </summary>
-  Private Shared Sub H5ReadStringColumn(hr As HDFPInvokeDotNet.H5Reader, ds As String, ByRef col As String())
+  Private Shared Sub H5ReadStringColumn(hr As H5Assist.H5Reader, ds As String, ByRef col As String())
     Dim nd As Integer = hr.GetDatasetNDims(ds)
     If nd = 1 Then
       ReDim col(0)

@@ -2,7 +2,7 @@ Imports System.IO
 Imports TiffAssist
 Imports RasMapperLib.Mapping
 Imports System.Xml
-Imports RasMapperLib.Utility.Vector
+Imports RasMapperLib.Utilities.Vector
 Imports System.Windows.Forms
 Imports Utility.Progress
 Imports Utility.Parallel
@@ -163,9 +163,9 @@ Public MustInherit Class ResultMapBase
         If node IsNot Nothing Then
             ' The field is assigned directly, bypassing the MapType setter, so loading does not
             ' change the display name.
-            _mapType = Mapping.MapTypes.LoadFromXMLName(Utility.XML.StringAttribute(node, "MapType", ""))
+            _mapType = Mapping.MapTypes.LoadFromXMLName(Utilities.XML.StringAttribute(node, "MapType", ""))
 
-            _baseLayerName = Utility.XML.StringAttribute(node, "LayerName", "")
+            _baseLayerName = Utilities.XML.StringAttribute(node, "LayerName", "")
 
             ' Profile is rebuilt against the current Results before loading, so Results must
             ' already be set when metadata is loaded; without a MapParameters node Profile is left
@@ -491,9 +491,9 @@ Public MustInherit Class ResultMapBase
     End Sub
 
 
-    Public Function ComputeSummaryStats(nLevelsFromTop As Integer, Optional reporter As ProgressReporterBase = Nothing) As Global.Utility.Stats
+    Public Function ComputeSummaryStats(nLevelsFromTop As Integer, Optional reporter As ProgressReporter = Nothing) As Global.Utility.Stats
         If reporter Is Nothing Then
-            reporter = ProgressReporterBase.None()
+            reporter = ProgressReporter.None()
         End If
 
         Dim geom As RASGeometry = Results.Geometry
@@ -509,7 +509,7 @@ Public MustInherit Class ResultMapBase
         If MapType.CanAnimate = False Then mnTimes = 1
 
         Dim allTerrainData As Single() = Nothing
-        Dim mapCache As HDFPInvokeDotNet.CacheCollection = SharedData.GetMapCache(Results)
+        Dim mapCache As H5Assist.Caching.CacheCollection = SharedData.GetMapCache(Results)
 
         Dim allResults = New List(Of Global.Utility.Stats)
 
@@ -528,7 +528,7 @@ Public MustInherit Class ResultMapBase
         '   files in this directory.  In terms of selecting, H5Writer doesn't care.
         Dim tempFn As String = System.IO.Path.GetTempFileName()
         tempFn = System.IO.Path.ChangeExtension(tempFn, "hdf")
-        Using h5 As New HDFPInvokeDotNet.H5Writer(tempFn, True, True)
+        Using h5 As New H5Assist.H5Writer(tempFn, True, True)
             Dim maxTimeSteps As Integer = 10
             ' This is based on terrain.  Need something to dominate the chunking.
             Dim chunkSize As Integer = 65536
@@ -585,7 +585,7 @@ Public MustInherit Class ResultMapBase
     Public Sub ComputeSummaryStatisticsPopup(nLevelsFromTop As Integer)
 
         SimpleComputeWindow.Compute(
-                        Sub(reporter As Global.Utility.Progress.ProgressReporterBase)
+                        Sub(reporter As Global.Utility.Progress.ProgressReporter)
                             ' The result is stored in _stats for reuse by mnuShowSummaryStats.
                             _stats = ComputeSummaryStats(nLevelsFromTop, reporter)
                         End Sub,

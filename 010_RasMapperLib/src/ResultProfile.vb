@@ -1,6 +1,6 @@
 Imports System.Xml
 Imports System.ComponentModel
-Imports RasMapperLib.Utility.XML
+Imports RasMapperLib.Utilities.XML
 
 ''' <summary>
 ''' Picks one profile of Results by index, or one of the Max, Min and None sentinels.

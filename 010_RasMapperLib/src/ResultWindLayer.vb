@@ -258,7 +258,7 @@ Public Class ResultWindLayer
            Return _loadedTimes.ToList()
        End Function
 
-       Public Function RasterizeSaveData(hdfFilename As String, folder As String, res As RASResults, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
+       Public Function RasterizeSaveData(hdfFilename As String, folder As String, res As RASResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
            Throw New NotImplementedException
        End Function
 

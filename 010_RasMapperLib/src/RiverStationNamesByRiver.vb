@@ -314,8 +314,8 @@ Public Class RiverStationNamesByRiver
 
                 If previousXS IsNot Nothing AndAlso xs IsNot Nothing Then
 
-                    Dim nextRS As Double = Math.Round(xsUnadjusted(previousXS), rounding)
-                    Dim nextNextRS As Double = Math.Round(xsUnadjusted(xs), rounding)
+                    Dim nextRS As Double = System.Math.Round(xsUnadjusted(previousXS), rounding)
+                    Dim nextNextRS As Double = System.Math.Round(xsUnadjusted(xs), rounding)
 
                     For j As Integer = rounding + 1 To rounding + 5
                         If nextNextRS < nextRS Then
@@ -323,8 +323,8 @@ Public Class RiverStationNamesByRiver
                         End If
                         'if there are multiple XSs sections with the same RS out to 2 decimals...
                         'This will continue ot increase the decimal to make something unique
-                        nextRS = Math.Round(xsUnadjusted(previousXS), j)
-                        nextNextRS = Math.Round(xsUnadjusted(xs), j)
+                        nextRS = System.Math.Round(xsUnadjusted(previousXS), j)
+                        nextNextRS = System.Math.Round(xsUnadjusted(xs), j)
                     Next
 
                     ' A cross section is written twice, once as the lower and then as the upper of
@@ -602,10 +602,10 @@ Public Class RiverStationNamesByRiver
 
         For Each Cell In dgvRS.SelectedCells
             Dim eCell As DataGridViewCell = CType(Cell, DataGridViewCell)
-            stRow = Math.Min(stRow, eCell.RowIndex)
-            enRow = Math.Max(enRow, eCell.RowIndex)
-            stCol = Math.Min(stCol, eCell.ColumnIndex)
-            enCol = Math.Max(enCol, eCell.ColumnIndex)
+            stRow = System.Math.Min(stRow, eCell.RowIndex)
+            enRow = System.Math.Max(enRow, eCell.RowIndex)
+            stCol = System.Math.Min(stCol, eCell.ColumnIndex)
+            enCol = System.Math.Max(enCol, eCell.ColumnIndex)
         Next
 
     End Sub
@@ -707,7 +707,7 @@ Public Class RiverStationNamesByRiver
 
                     For cNum As Integer = stCol To enCol
                         Dim v As Double = CDbl(row(cNum))
-                        v = Math.Round(v, intV)
+                        v = System.Math.Round(v, intV)
                         row(cNum) = v
                     Next
                 End If

@@ -58,14 +58,14 @@ Public Class RiverStations
     ''' Only points and the Station column are read here; River, Reach and distance are filled by
     ''' the association update that follows.
     ''' </summary>
-    Protected Sub HDFLoadFeatureTable(ByVal hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         HDF5Storage.ReadPointFeatures(Me, hr, GroupName & "/Points")
         HDF5Storage.ReadColumns(Me, hr, GroupName & "/Stations", {sStation})
         ' Runs after both reads so the points and stations it uses are already in the table.
         Geometry.UpdateRiverStationingAssociations()
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(ByVal hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' Group is created first so the Points and Stations datasets below have a parent.
         hw.CreateGroup(GroupName)
         HDF5Storage.WritePointFeatures(Me, hw, GroupName & "/Points")

@@ -135,7 +135,7 @@ Public Class SMSResultLayer
         Dim Times As Double() = Nothing
         Try
 
-            Using dss = New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+            Using dss = New H5Assist.H5Reader(Me.SourceFilename)
                 If IsWaterSurfaceFile(SourceFilename) Then
                     If Not dss.ExistsAsDataset(WaterSurfaceTimesDataset) Then
                         Return Nothing
@@ -180,7 +180,7 @@ Public Class SMSResultLayer
         Dim fort63Values As Single() = Nothing
         Dim nullValue As Single
 
-        Using dss = New HDFPInvokeDotNet.H5Reader(Me.SourceFilename)
+        Using dss = New H5Assist.H5Reader(Me.SourceFilename)
             If IsWaterSurfaceFile(Me.SourceFilename) Then 'try to read a fort 63 file
 
                 Dim wseNullValsDataset = "/Datasets/Water Surface Elevation (63)/PROPERTIES/nullvalue"
@@ -272,7 +272,7 @@ Public Class SMSResultLayer
             System.IO.File.Delete(SourceFilename)
         End If
 
-        Using dss = New HDFPInvokeDotNet.H5Writer(SourceFilename, True, True)
+        Using dss = New H5Assist.H5Writer(SourceFilename, True, True)
 
             'Write the H5's most basic properties!
             dss.WriteArray("/File Type", New String() {"Xmdf"})
@@ -320,7 +320,7 @@ Public Class SMSResultLayer
                 ' one node of the exported mesh.
                 geomMapPoints.ComputeForPoints(theMesh, False, Nothing)
 
-                Dim caches As New HDFPInvokeDotNet.CacheCollection
+                Dim caches As New H5Assist.Caching.CacheCollection
                 Dim renderer = New WaterSurfaceRenderer(correspondingResult, caches, 0.0)
                 Dim profileData As Single() = Nothing
 
@@ -443,7 +443,7 @@ Public Class SMSResultLayer
                 Dim geomMapPoints As New RASGeometryMapPoints(correspondingResult.Geometry)
                 geomMapPoints.ComputeForPoints(theMesh, False, Nothing)
 
-                Dim caches As New HDFPInvokeDotNet.CacheCollection
+                Dim caches As New H5Assist.Caching.CacheCollection
                 Dim renderer = New VelocityRenderer(correspondingResult, caches)
                 Dim magData As Single() = Nothing
                 Dim xComponentData As Single() = Nothing
@@ -544,7 +544,7 @@ Public Class SMSResultLayer
     ''' </summary>
     Private Sub WriteTheTextFile()
 
-        Using dss = New HDFPInvokeDotNet.H5Reader(SourceFilename)
+        Using dss = New H5Assist.H5Reader(SourceFilename)
 
             Dim theText = New System.Text.StringBuilder()
 

@@ -57,7 +57,7 @@ Public Class SavedProfileInfo
         End If
 
         Try
-            Using rd = New HDFPInvokeDotNet.H5Reader(_filename)
+            Using rd = New H5Assist.H5Reader(_filename)
                 Dim pfva(0, 0) As Single
                 Dim ds As String = _valuesDataset
                 If rd.ExistsAsDataset(ds) Then

@@ -3,8 +3,8 @@
 ''' copy they run on.
 ''' </summary>
 Public Structure Segment
-    Public A As pt      ' from point
-    Public B As pt      ' to point
+    Public A As PointM      ' from point
+    Public B As PointM      ' to point
     ''' <summary>
     ''' Only the three-point Assign sets Index; the other constructors and Assign overloads leave it
     ''' as it was.
@@ -16,7 +16,7 @@ Public Structure Segment
         B.Assign(PointB)
     End Sub
 
-    Public Sub New(ByVal PtA As pt, ByVal PtB As pt)
+    Public Sub New(ByVal PtA As PointM, ByVal PtB As PointM)
         A = PtA
         B = PtB
     End Sub
@@ -26,7 +26,7 @@ Public Structure Segment
         B.Assign(PointB)
     End Sub
 
-    Public Sub Assign(ByVal PtA As pt, ByVal PtB As pt)
+    Public Sub Assign(ByVal PtA As PointM, ByVal PtB As PointM)
         A = PtA
         B = PtB
     End Sub
@@ -41,14 +41,14 @@ Public Structure Segment
         B.Y = PtB.Y
     End Sub
 
-    Public Sub Assign(ByVal PtA As pt, ByVal PtB As pt, ByVal aIndex As Integer)
+    Public Sub Assign(ByVal PtA As PointM, ByVal PtB As PointM, ByVal aIndex As Integer)
         A = PtA
         B = PtB
         Index = aIndex
     End Sub
 
     Public Sub SwapAB()
-        Dim temp As pt = A
+        Dim temp As PointM = A
         A = B
         B = temp
     End Sub
@@ -178,8 +178,8 @@ Public Structure Segment
         Return New Point(px, py, pz, pm)
     End Function
 
-    Public Function PtAtFraction(ByVal t As Double) As pt
-        Dim point As pt
+    Public Function PtAtFraction(ByVal t As Double) As PointM
+        Dim point As PointM
 
         point.X = Me.A.X + t * Me.DeltaX
         point.Y = Me.A.Y + t * Me.DeltaY

@@ -1,5 +1,5 @@
 Imports System.IO
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 Imports RasMapperLib.TinHelpers
 
 Public Class ShapefileStorage

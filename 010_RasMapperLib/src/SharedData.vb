@@ -2,8 +2,8 @@ Imports System.Drawing
 Imports System.Runtime.InteropServices
 Imports RasMapperLib.Utility
 Imports RasMapperLib.Mesh
-Imports GDALAssist
-Imports GDALAssist.Vector
+Imports Geospatial.GDALAssist
+Imports Geospatial.GDALAssist.Vector
 
 Public Class SharedData
 
@@ -1007,7 +1007,7 @@ Public Class SharedData
 
 #Region "Spatial Reference System"
 
-    Public Shared Sub HDFWriteSRS(hw As HDFPInvokeDotNet.H5Writer)
+    Public Shared Sub HDFWriteSRS(hw As H5Assist.H5Writer)
         ' Nothing is written when no SRS file is set or it is missing, so the HDF file then
         ' has no Projection attribute.
         If SRSFilename <> "" AndAlso IO.File.Exists(SRSFilename) Then
@@ -1018,7 +1018,7 @@ Public Class SharedData
 #End Region
 
 #Region "File Type"
-    Public Shared Sub HDFWriteFileType(hw As HDFPInvokeDotNet.H5Writer, filetype As String)
+    Public Shared Sub HDFWriteFileType(hw As H5Assist.H5Writer, filetype As String)
         hw.WriteAttribute(Of String)("/", SharedData.sFileType, filetype)
     End Sub
 
@@ -1033,14 +1033,14 @@ Public Class SharedData
         ' Returns "" when the file is missing. The reader keeps the file open only until the
         ' Using block ends.
         If IO.File.Exists(filename) Then
-            Using hr As New HDFPInvokeDotNet.H5Reader(filename)
+            Using hr As New H5Assist.H5Reader(filename)
                 s = HDFReadFileType(hr)
             End Using
         End If
         Return s
     End Function
 
-    Public Shared Function HDFReadFileType(hr As HDFPInvokeDotNet.H5Reader) As String
+    Public Shared Function HDFReadFileType(hr As H5Assist.H5Reader) As String
         ' A file without the "File Type" root attribute gives "".
         If hr.GetAttributeNames("/").Contains(sFileType) Then
             Dim s As String = ""
@@ -1245,19 +1245,19 @@ Public Class SharedData
 
 #Region "Map Cache"
 
-    Private Shared _mapCache As New Dictionary(Of RASResults, HDFPInvokeDotNet.CacheCollection)
+    Private Shared _mapCache As New Dictionary(Of RASResults, H5Assist.Caching.CacheCollection)
 
 
-    Public Shared Function GetMapCache(map As RASResultsMap) As HDFPInvokeDotNet.CacheCollection
+    Public Shared Function GetMapCache(map As RASResultsMap) As H5Assist.Caching.CacheCollection
         Return GetMapCache(map.Results)
     End Function
 
-    Public Shared Function GetMapCache(res As RASResults) As HDFPInvokeDotNet.CacheCollection
-        Dim c As HDFPInvokeDotNet.CacheCollection = Nothing
+    Public Shared Function GetMapCache(res As RASResults) As H5Assist.Caching.CacheCollection
+        Dim c As H5Assist.Caching.CacheCollection = Nothing
         ' A new collection is created on first request. Later requests check the file date
         ' first, because cached values would be stale if the results file changed.
         If Not _mapCache.TryGetValue(res, c) Then
-            c = New HDFPInvokeDotNet.CacheCollection
+            c = New H5Assist.Caching.CacheCollection
             _mapCache.Add(res, c)
         Else
             'make sure hdf file is still the same as when caches were created
@@ -1282,7 +1282,7 @@ Public Class SharedData
     End Sub
 
     Public Shared Sub ClearMapCache(res As RASResults)
-        Dim c As HDFPInvokeDotNet.CacheCollection = Nothing
+        Dim c As H5Assist.Caching.CacheCollection = Nothing
         If _mapCache.TryGetValue(res, c) Then
             c.Clear()
             _mapCache.Remove(res)
@@ -1708,7 +1708,7 @@ Public Class SharedData
         For Each kvp In _savedFolders
             ' Folder keys become element names, so they must be valid XML names. Paths are
             ' stored relative to RasMapFilename.
-            XML.AddTextElement(doc, f, kvp.Key, Path.MakeRelative(kvp.Value, RasMapFilename))
+            XML.AddTextElement(doc, f, kvp.Key, Utilities.Path.MakeRelative(kvp.Value, RasMapFilename))
         Next
     End Sub
 
@@ -1739,7 +1739,7 @@ Public Class SharedData
                 For Each n As Xml.XmlNode In f.ChildNodes
                     Dim key = n.Name
                     Dim value = n.InnerText
-                    _savedFolders(key) = Path.MakeAbsolute(value, RasMapFilename)
+                    _savedFolders(key) = Utilities.Path.MakeAbsolute(value, RasMapFilename)
                 Next
             End If
         End If

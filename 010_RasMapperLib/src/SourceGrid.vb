@@ -502,7 +502,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
     Dim ll As LinkedListNode(Of ContourEdge)
     Dim em As ContourEdge
     Dim ii As Int32
-    Dim pnts() As pt
+    Dim pnts() As PointM
     Dim poly As Polygon
     Dim RowRead() As RowReadStruct
     Dim values(8) As Single
@@ -1008,7 +1008,7 @@ ContinueNextCell:
   ''' A point equal by EqualXY to the last kept point is skipped. This removes the repeat where
   ''' one edge ends at the next edge's start. count is the number of points kept.
   ''' </summary>
-  Private Sub ContourAddNewPt(ByVal newpt As pt, ByRef count As Int32, ByVal pt() As pt)
+  Private Sub ContourAddNewPt(ByVal newpt As PointM, ByRef count As Int32, ByVal pt() As PointM)
     If count = 0 Then
       pt(0) = newpt
       count += 1
@@ -1116,8 +1116,8 @@ ContinueNextCell:
       fraction = CSng(frac)
     End Sub
 
-    Public Function CreatePt(ByVal gs As SourceGrid) As pt
-      Dim newPt As pt
+    Public Function CreatePt(ByVal gs As SourceGrid) As PointM
+      Dim newPt As PointM
       Dim halfCell As Double = gs.CellSize * 0.5
       newPt.Z = Double.NaN
       newPt.M = Double.NaN

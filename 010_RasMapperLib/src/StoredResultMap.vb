@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports System.IO
 Imports System.Threading
 Imports System.Collections.Concurrent
@@ -42,7 +42,7 @@ Public Class StoredResultMap
 
     Protected Overrides Sub XMLSaveMapParameters(paramNode As System.Xml.XmlElement)
         ' Stored relative to the RasMap file so the project folder can be moved.
-        Dim VRTfile As String = RasMapperLib.Utility.Path.MakeRelative(Me.SourceFilename, SharedData.RasMapFilename)
+        Dim VRTfile As String = RasMapperLib.Utilities.Path.MakeRelative(Me.SourceFilename, SharedData.RasMapFilename)
         paramNode.SetAttribute("StoredFilename", VRTfile)
         ' Written only when set; loading falls back to an empty string when the attribute is
         ' absent.
@@ -51,7 +51,7 @@ Public Class StoredResultMap
     End Sub
 
     Protected Overrides Sub XMLLoadParameters(paramNode As System.Xml.XmlElement)
-        _overwriteTerrainLayerName = Utility.XML.StringAttribute(paramNode, "Terrain", "")
+        _overwriteTerrainLayerName = Utilities.XML.StringAttribute(paramNode, "Terrain", "")
     End Sub
 
 #End Region ' XML Persistence
@@ -254,9 +254,9 @@ Public Class StoredResultMap
     ''' <summary>
     ''' A null reporter is replaced by the no-op reporter, so later calls need no null checks.
     ''' </summary>
-    Public Function StoreMap(Optional reporter As Global.Utility.Progress.ProgressReporterBase = Nothing) As Boolean
+    Public Function StoreMap(Optional reporter As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
         If reporter Is Nothing Then
-            reporter = Global.Utility.Progress.ProgressReporterBase.None
+            reporter = Global.Utility.Progress.ProgressReporter.None
         End If
 
 
@@ -307,7 +307,7 @@ Public Class StoredResultMap
     Private Sub StoreMaps(geometry As RASGeometry,
                                terrain As TerrainLayer,
                                mapBaseFilename As String,
-                               reporter As Global.Utility.Progress.ProgressReporterBase)
+                               reporter As Global.Utility.Progress.ProgressReporter)
         Dim stp As Stopwatch = Stopwatch.StartNew()
         ' Held as Double so each file's tile count divides to a fraction. Example: files of 300
         ' and 100 tiles out of 400 give 0.75 and 0.25.
@@ -483,7 +483,7 @@ Public Class StoredResultMap
                                                                               sw.Stop()
                                                                               Exit Do
                                                                           ElseIf Not bufferReady.Count = 0 Then
-                                                                              writeBufferReadyCount = Math.Max(writeBufferReadyCount, bufferReady.Count)
+                                                                              writeBufferReadyCount = System.Math.Max(writeBufferReadyCount, bufferReady.Count)
                                                                               tileWriteProgressCount += 1
                                                                               ' Blank tiles still pending are counted as done.
                                                                               ' Example: 1000 tiles, 300 written, 200 blank gives

@@ -166,7 +166,7 @@ Public Class StructureLayer
 
     Public Const HDFGroupName As String = "Geometry/Structures"
 
-    Protected Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         ' Loading happens only when the group and both datasets exist. Otherwise the layer is left
         ' as it was. The centerlines are read before the attribute columns.
         If hr.ExistsAsGroup(HDFGroupName) AndAlso
@@ -177,7 +177,7 @@ Public Class StructureLayer
             ReadManagedColumns(hr, "Geometry/Structures/Attributes")
         End If
     End Sub
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer deletes the group so that structures from an earlier save do not remain
         ' in the file.
         If Me.FeatureCount = 0 Then
@@ -207,9 +207,9 @@ Public Class StructureLayer
     ''' Returns False if any segment on either side was not fully covered.
     ''' </summary>
     Public Function ComputeSetConnectivity(Of T As {PolylineFeatureLayer, IPolylineStructureElementLayer, IGeometryLayer}) _
-                    (lyr As T, Optional ByVal prog As Utility.Progress.ProgressReporterBase = Nothing) As Boolean
+                    (lyr As T, Optional ByVal prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
         ' Substituting the None reporter means the error calls below need no null checks.
-        If prog Is Nothing Then prog = Utility.Progress.ProgressReporterBase.None
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
 
         Dim bError As Boolean = False
@@ -230,7 +230,7 @@ Public Class StructureLayer
                 ' The cells found must cover the whole segment to within 0.001 units. For example,
                 ' a segment of length 100 covered by ranges 0–40 and 40–99.5 sums to 99.5, which
                 ' is 0.5 short, so an error is reported. The partial list is still stored below.
-                If Math.Abs(listUS.Sum(Function(a) a.StationEnd - a.StationStart) - seg.Length) > 0.001 Then
+                If System.Math.Abs(listUS.Sum(Function(a) a.StationEnd - a.StationStart) - seg.Length) > 0.001 Then
                     prog.ReportError(lyr.GetFeatureName(i) & " on structure " & Me.GetFeatureName(structureID) & " does not entirely intersect the upstream area " & Me.GetUSSA2DName(structureID))
                     bError = True
                 End If
@@ -247,7 +247,7 @@ Public Class StructureLayer
 
                 listDS = DSMesh.CellsUnderSegment(seg)
 
-                If Math.Abs(listDS.Sum(Function(a) a.StationEnd - a.StationStart) - seg.Length) > 0.001 Then
+                If System.Math.Abs(listDS.Sum(Function(a) a.StationEnd - a.StationStart) - seg.Length) > 0.001 Then
                     prog.ReportError(lyr.GetFeatureName(i) & " on structure " & Me.GetFeatureName(structureID) & " does not entirely intersect the downstream area " & Me.GetDSSA2DName(structureID))
                     bError = True
                 End If
@@ -375,7 +375,7 @@ Public Class StructureLayer
     Private Sub ReadFlowHydrograph(fid As Integer, ByRef data As Single(,))
 
         If Geometry.IsResultFile Then
-            Using h5r As New HDFPInvokeDotNet.H5Reader(Geometry.Results.SourceFilename)
+            Using h5r As New H5Assist.H5Reader(Geometry.Results.SourceFilename)
 
                 Dim datasetName = ""
 
@@ -488,7 +488,7 @@ Public Class StructureLayer
             breachEndStation(i) = Single.NaN
         Next
 
-        Using h5r As New HDFPInvokeDotNet.H5Reader(SourceFilename)
+        Using h5r As New H5Assist.H5Reader(SourceFilename)
 
             For iStruct = 0 To FeatureCount() - 1
 
@@ -561,7 +561,7 @@ Public Class StructureLayer
             Return False
         End If
 
-        Using h5r As New HDFPInvokeDotNet.H5Reader(SourceFilename)
+        Using h5r As New H5Assist.H5Reader(SourceFilename)
             If Not h5r.ExistsAsDataset(structurePath) Then
                 Return False
             End If
@@ -646,7 +646,7 @@ Public Class StructureLayer
         Return ReadVariableUnitDataset(Geometry.Results.SourceFilename, GetStructureVariablesDataset(fid))
     End Function
 
-    Public Function ReadBreachingVariables(fid As Integer, Optional h5r As HDFPInvokeDotNet.H5Reader = Nothing) As List(Of TimeSeriesVariable)
+    Public Function ReadBreachingVariables(fid As Integer, Optional h5r As H5Assist.H5Reader = Nothing) As List(Of TimeSeriesVariable)
         If Not Geometry.IsResultFile Then
             Return Nothing
         End If

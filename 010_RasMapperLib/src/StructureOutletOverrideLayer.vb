@@ -42,7 +42,7 @@ Public MustInherit Class StructureOutletOverrideLayer
         SetRenderOverride("Plot as Polygon", _polygonRenderModifier, FeatureLayer.RenderOverrideType.BeforeNormalRender)
     End Sub
 
-    Protected Overridable Sub HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader)
+    Protected Overridable Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
 
         ' Loading needs the group and both datasets. If any is absent, the layer stays empty
         ' without error.
@@ -54,11 +54,11 @@ Public MustInherit Class StructureOutletOverrideLayer
 
     End Sub
 
-    Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As HDFPInvokeDotNet.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         HDFLoadFeatureTable(hr)
     End Sub
 
-    Protected Sub HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer)
+    Protected Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
         ' An empty layer removes its group rather than writing empty datasets, so stale features
         ' are not reloaded.
         If FeatureCount() = 0 Then
@@ -69,7 +69,7 @@ Public MustInherit Class StructureOutletOverrideLayer
         HDF5Storage.WritePolylineFeatures(Me, hw, HDFGroupName & "/Centerline")
         WriteManagedColumns(hw, HDFGroupName & "/Attributes")
     End Sub
-    Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As HDFPInvokeDotNet.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         HDFSaveFeatureTable(hw)
     End Sub
 
@@ -96,19 +96,19 @@ Public MustInherit Class StructureOutletOverrideLayer
 
 #Region "Connectivity"
 
-    Public Function EnsureConnectivity(Optional prog As ProgressReporterBase = Nothing) As Boolean
+    Public Function EnsureConnectivity(Optional prog As ProgressReporter = Nothing) As Boolean
 
-        If prog Is Nothing Then prog = ProgressReporterBase.None
+        If prog Is Nothing Then prog = ProgressReporter.None
 
-        Using hw As New HDFPInvokeDotNet.H5Writer(SourceFilename, True, False)
+        Using hw As New H5Assist.H5Writer(SourceFilename, True, False)
             Return EnsureConnectivity(hw, prog)
         End Using
 
     End Function
 
-    Public Function EnsureConnectivity(hw As HDFPInvokeDotNet.H5Writer, Optional prog As ProgressReporterBase = Nothing) As Boolean
+    Public Function EnsureConnectivity(hw As H5Assist.H5Writer, Optional prog As ProgressReporter = Nothing) As Boolean
 
-        If prog Is Nothing Then prog = ProgressReporterBase.None
+        If prog Is Nothing Then prog = ProgressReporter.None
 
         Using firt As New FeatureTableReloadSuppressor(Me)
             ' On failure nothing is written, and both cell datasets keep their previous contents.
@@ -127,7 +127,7 @@ Public MustInherit Class StructureOutletOverrideLayer
 
     End Function
 
-    Private Sub WriteCellsConnectivity(hw As HDFPInvokeDotNet.H5Writer, datasetname As String, getCellList As Func(Of Integer, List(Of MeshFV2D.ProfileCellRange)))
+    Private Sub WriteCellsConnectivity(hw As H5Assist.H5Writer, datasetname As String, getCellList As Func(Of Integer, List(Of MeshFV2D.ProfileCellRange)))
 
         Const sCellIndex As String = "Cell Index"
         Const sStationStart As String = "Station Start"
@@ -175,7 +175,7 @@ Public MustInherit Class StructureOutletOverrideLayer
             Next
         Next
 
-        Dim t As New HDFPInvokeDotNet.CompoundTypeDefinition
+        Dim t As New H5Assist.Identifiers.CompoundTypeDefinition
         t.AddField(Of Integer)(sStructID)
         t.AddField(Of Integer)(sOutletID)
         t.AddField(Of Integer)(sCellIndex)
@@ -184,7 +184,7 @@ Public MustInherit Class StructureOutletOverrideLayer
 
         ' The column numbers passed to WriteColumn below follow the AddField order above.
         hw.Create1DCompoundDataset(datasetname, nTot, t)
-        Using hcw As New HDFPInvokeDotNet.CompoundWriter(hw, datasetname, nTot)
+        Using hcw As New H5Assist.Identifiers.CompoundWriter(hw, datasetname, nTot)
             hcw.WriteColumn(0, structID)
             hcw.WriteColumn(1, outletID)
             hcw.WriteColumn(2, cellIndex)

@@ -616,8 +616,8 @@ Public Class SurfaceFill
         Dim output As XmlElement = doc.CreateElement(SurfaceFillTag)
         output.SetAttribute(ColorsTag, Utility.Form.ArrayToCSS(Me.ColorScale.Colors.ToArray))
         output.SetAttribute(ValuesTag, Utility.Form.ArrayToCSS(Me.ColorValues))
-        output.SetAttribute(StretchedTag, CStr(Utility.XML.BooleanVal(CStr(Me.IsStretchedRamp))))
-        output.SetAttribute(RegenerateForScreenTag, CStr(Utility.XML.BooleanVal(CStr(Me.RegenerateForScreen))))
+        output.SetAttribute(StretchedTag, CStr(Utilities.XML.BooleanVal(CStr(Me.IsStretchedRamp))))
+        output.SetAttribute(RegenerateForScreenTag, CStr(Utilities.XML.BooleanVal(CStr(Me.RegenerateForScreen))))
         Return output
     End Function
 
@@ -637,16 +637,16 @@ Public Class SurfaceFill
             ' DefaultFill is one shared instance, so every fallback returns the same object.
             If node Is Nothing Then Return SurfaceFill.DefaultFill
 
-            Dim csstext = Utility.XML.StringAttribute(node, ColorsTag, "")
+            Dim csstext = Utilities.XML.StringAttribute(node, ColorsTag, "")
             If String.IsNullOrEmpty(csstext) Then Return SurfaceFill.DefaultFill
 
-            Dim valuestext = Utility.XML.StringAttribute(node, ValuesTag, "")
+            Dim valuestext = Utilities.XML.StringAttribute(node, ValuesTag, "")
             If String.IsNullOrEmpty(valuestext) Then Return SurfaceFill.DefaultFill
 
             Dim cs As New ColorScale(Utility.Form.CSSToColorArray(csstext), "")
             ' Missing flags default to stretched and to no regeneration.
-            Dim stretched As Boolean = Utility.XML.BooleanAttribute(node, StretchedTag, True)
-            Dim regenForScreen As Boolean = Utility.XML.BooleanAttribute(node, RegenerateForScreenTag, False)
+            Dim stretched As Boolean = Utilities.XML.BooleanAttribute(node, StretchedTag, True)
+            Dim regenForScreen As Boolean = Utilities.XML.BooleanAttribute(node, RegenerateForScreenTag, False)
 
             Dim values As Double() = Utility.Form.CSSToDoubleArray(valuestext)
 
@@ -680,15 +680,15 @@ Public Class SurfaceFill
             node = parentNode.SelectSingleNode(SurfaceFillTag)
             If node Is Nothing Then Return False
 
-            Dim csstext = Utility.XML.StringAttribute(node, ColorsTag, "")
+            Dim csstext = Utilities.XML.StringAttribute(node, ColorsTag, "")
             If String.IsNullOrEmpty(csstext) Then Return False
 
-            Dim valuestext = Utility.XML.StringAttribute(node, ValuesTag, "")
+            Dim valuestext = Utilities.XML.StringAttribute(node, ValuesTag, "")
             If String.IsNullOrEmpty(valuestext) Then Return False
 
             Dim cs As New ColorScale(Utility.Form.CSSToColorArray(csstext), "")
-            Dim stretched As Boolean = Utility.XML.BooleanAttribute(node, StretchedTag, True)
-            Dim regenForScreen As Boolean = Utility.XML.BooleanAttribute(node, RegenerateForScreenTag, False)
+            Dim stretched As Boolean = Utilities.XML.BooleanAttribute(node, StretchedTag, True)
+            Dim regenForScreen As Boolean = Utilities.XML.BooleanAttribute(node, RegenerateForScreenTag, False)
 
             Dim values As Double() = Utility.Form.CSSToDoubleArray(valuestext)
 

@@ -39,23 +39,23 @@ Public Class SurfaceStatistics
         statesticsNode = doc.CreateElement(XMLNodeName())
         sourceElement.AppendChild(statesticsNode)
         ' Numbers are written with current-culture ToString.
-        Utility.XML.AddTextElementSanitized(doc, statesticsNode, "Maximum", _maximum.ToString)
-        Utility.XML.AddTextElementSanitized(doc, statesticsNode, "Minimum", _minimum.ToString)
-        Utility.XML.AddTextElementSanitized(doc, statesticsNode, "Mean", _mean.ToString)
-        Utility.XML.AddTextElementSanitized(doc, statesticsNode, "StandardDeviation", _standardDeviation.ToString)
-        Utility.XML.AddTextElementSanitized(doc, statesticsNode, "Area", _area.ToString)
-        Utility.XML.AddTextElementSanitized(doc, statesticsNode, "Quantiles", Utility.Form.ArrayToCSS(_quantiles))
+        Utilities.XML.AddTextElementSanitized(doc, statesticsNode, "Maximum", _maximum.ToString)
+        Utilities.XML.AddTextElementSanitized(doc, statesticsNode, "Minimum", _minimum.ToString)
+        Utilities.XML.AddTextElementSanitized(doc, statesticsNode, "Mean", _mean.ToString)
+        Utilities.XML.AddTextElementSanitized(doc, statesticsNode, "StandardDeviation", _standardDeviation.ToString)
+        Utilities.XML.AddTextElementSanitized(doc, statesticsNode, "Area", _area.ToString)
+        Utilities.XML.AddTextElementSanitized(doc, statesticsNode, "Quantiles", Utility.Form.ArrayToCSS(_quantiles))
     End Sub
     Public Shared Function XMLLoad(statisticsNode As Xml.XmlNode) As SurfaceStatistics
         Dim dblMax, dblMin, dblMean, dblSTD, dblArea As Double
         Dim dblQuantiles() As Double
         ' Element names must match those written by XMLSave.
-        dblMax = Utility.XML.DoubleTextElement(statisticsNode, "Maximum", Nothing)
-        dblMin = Utility.XML.DoubleTextElement(statisticsNode, "Minimum", Nothing)
-        dblMean = Utility.XML.DoubleTextElement(statisticsNode, "Mean", Nothing)
-        dblSTD = Utility.XML.DoubleTextElement(statisticsNode, "StandardDeviation", Nothing)
-        dblArea = Utility.XML.DoubleTextElement(statisticsNode, "Area", Nothing)
-        dblQuantiles = Utility.Form.CSSToDoubleArray(Utility.XML.StringTextElement(statisticsNode, "Quantiles"))
+        dblMax = Utilities.XML.DoubleTextElement(statisticsNode, "Maximum", Nothing)
+        dblMin = Utilities.XML.DoubleTextElement(statisticsNode, "Minimum", Nothing)
+        dblMean = Utilities.XML.DoubleTextElement(statisticsNode, "Mean", Nothing)
+        dblSTD = Utilities.XML.DoubleTextElement(statisticsNode, "StandardDeviation", Nothing)
+        dblArea = Utilities.XML.DoubleTextElement(statisticsNode, "Area", Nothing)
+        dblQuantiles = Utility.Form.CSSToDoubleArray(Utilities.XML.StringTextElement(statisticsNode, "Quantiles"))
 
         Return New SurfaceStatistics(dblMax, dblMin, dblMean, dblSTD, dblArea, dblQuantiles)
     End Function

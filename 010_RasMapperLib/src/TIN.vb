@@ -302,7 +302,7 @@ Public Class TIN
     ''' <summary>
     ''' Only the first triangleCount triangles are taken.
     ''' </summary>
-    Public Sub New(ByVal ptCount As Integer, ByVal pt() As pt, ByVal triangleCount As Integer, ByVal triangle() As TriangleStruct)
+    Public Sub New(ByVal ptCount As Integer, ByVal pt() As PointM, ByVal triangleCount As Integer, ByVal triangle() As TriangleStruct)
         MyBase.New(ptCount, pt)
         ReDim _triangle(triangleCount - 1)
         Array.Copy(triangle, _triangle, triangleCount)
@@ -516,7 +516,7 @@ Public Class TIN
     ''' pts needs room for six points, two per edge. Points arrive in edge order, and the area
     ''' treats them as a closed ring from the last back to the first.
     ''' </summary>
-    Public Function TriangleContourArea(ByVal t As Integer, ByVal rangeHi As Double, ByVal rangeLo As Double, ByRef ptsCount As Integer, ByVal pts() As pt) As Double
+    Public Function TriangleContourArea(ByVal t As Integer, ByVal rangeHi As Double, ByVal rangeLo As Double, ByRef ptsCount As Integer, ByVal pts() As PointM) As Double
         'returns the area of the contour polygon
         'sets number of points (ptsCount) and returns those vertices (pts)
         ptsCount = 0

@@ -332,7 +332,7 @@ Public MustInherit Class TINFactory
         Dim font_normal As Font = New Font("Verdana", 10, FontStyle.Regular)
 
         Dim r As RasterM = New RasterM(w, h, ext.MaxX, ext.MinX, ext.MaxY, ext.MinY)
-        Dim wf As String = Utility.Path.CreateWorldFilename(filename)
+        Dim wf As String = Utilities.Path.CreateWorldFilename(filename)
         ' World file lines: cell size, two zero rotations, negative cell size because rows run
         ' downward, then the centre of the upper-left cell shifted by _offsetRestore back to map
         ' coordinates.

@@ -6,7 +6,7 @@
 Public Class TINWorker
     Public resizeIncrment As Integer = 100
     Dim _ptCount As Integer
-    Dim _pt() As pt
+    Dim _pt() As PointM
     Dim _ptData() As PtData 'parallel array to _pt()
     Dim _triangleCount As Integer
     Dim _triangle() As TIN.TriangleStruct
@@ -90,10 +90,10 @@ Public Class TINWorker
         ' These four corners must be the first points after Reset. Later code treats indices 0 to
         ' 3 as the enclosing frame: it skips their edges when splitting and drops every triangle
         ' that uses them.
-        AddPoint(New pt(bigExt.MinX, bigExt.MaxY, 0.0#, 0.0#))
-        AddPoint(New pt(bigExt.MaxX, bigExt.MaxY, 0.0#, 0.0#))
-        AddPoint(New pt(bigExt.MinX, bigExt.MinY, 0.0#, 0.0#))
-        AddPoint(New pt(bigExt.MaxX, bigExt.MinY, 0.0#, 0.0#))
+        AddPoint(New PointM(bigExt.MinX, bigExt.MaxY, 0.0#, 0.0#))
+        AddPoint(New PointM(bigExt.MaxX, bigExt.MaxY, 0.0#, 0.0#))
+        AddPoint(New PointM(bigExt.MinX, bigExt.MinY, 0.0#, 0.0#))
+        AddPoint(New PointM(bigExt.MaxX, bigExt.MinY, 0.0#, 0.0#))
 
         'Add two triangles to mesh. 0=top left; 1=top right, 2=bottom left, 3=bottom right
         Dim t0 As Integer = AddTriangle(0, 3, 1)
@@ -192,7 +192,7 @@ Public Class TINWorker
         Return New TIN(_ptCount, _pt, _triangleCount, _triangle)
     End Function
 
-    Private Function FindTriangleContainingPt(pt As pt) As Integer
+    Private Function FindTriangleContainingPt(pt As PointM) As Integer
         ' Static keeps the last found triangle between calls, so points inserted near each other
         ' need only short walks.
         Static currentTriangle As Integer = 0
@@ -216,7 +216,7 @@ Public Class TINWorker
         Loop Until currentTriangle = -1 Or i = _triangleCount
         Return -1
     End Function
-    Private Function CrossProduct(a As pt, b As pt, c As pt) As Double
+    Private Function CrossProduct(a As PointM, b As PointM, c As PointM) As Double
         Dim vx = b.X - a.X
         Dim vy = b.Y - a.Y
         Dim wx = c.X - a.X
@@ -267,7 +267,7 @@ Public Class TINWorker
         'if we get here the pts are not connected by a triangle side.
         Return -1
     End Function
-    Private Function DelaunayInsertPoint(pt As pt, Optional ByRef ptIndex As Integer = 0) As Boolean
+    Private Function DelaunayInsertPoint(pt As PointM, Optional ByRef ptIndex As Integer = 0) As Boolean
         Dim p0, p1 As Integer
         Dim triangle As Integer = FindTriangleContainingPt(pt)
         ptIndex = -1
@@ -347,7 +347,7 @@ Public Class TINWorker
         Return True
 
     End Function
-    Private Sub CheckTriangle(at As Integer, pt As pt)
+    Private Sub CheckTriangle(at As Integer, pt As PointM)
         If at = -1 Then Return
         If _triangleData(at).deleted Then Return
         If _triangleData(at).circumcircle.ContainsPoint(pt) Then
@@ -368,7 +368,7 @@ Public Class TINWorker
     ''' <summary>
     ''' _ptData grows together with _pt so the two stay parallel.
     ''' </summary>
-    Private Function AddPoint(pt As pt) As Integer
+    Private Function AddPoint(pt As PointM) As Integer
         If _ptCount = _pt.Count Then
             ReDim Preserve _pt(_ptCount + resizeIncrment)
             ReDim Preserve _ptData(_ptCount + resizeIncrment)
@@ -508,7 +508,7 @@ Public Class TINWorker
 
         'Put the 0-based polygon points in array to _pt() array.
         'keep indexes in the linked list
-        Dim pt As pt
+        Dim pt As PointM
         ' The last polygon vertex is left out; LLNext and LLPrevious wrap around the list ends to
         ' close the ring.
         For n As Integer = 0 To polygon.Count - 2
@@ -577,7 +577,7 @@ Public Class TINWorker
         Dim wy = _pt(c).Y - _pt(a).Y
         Return vx * wy - vy * wx > 0.0#    'left of line AB when Z(cross product) > 0
     End Function
-    Private Function PointInTriangle(pt As pt, p0 As Integer, p1 As Integer, p2 As Integer) As Boolean
+    Private Function PointInTriangle(pt As PointM, p0 As Integer, p1 As Integer, p2 As Integer) As Boolean
         Dim v0x = _pt(p1).X - _pt(p0).X
         Dim v0y = _pt(p1).Y - _pt(p0).Y
         Dim v1x = _pt(p2).X - _pt(p0).X

@@ -292,8 +292,8 @@ Inherits InterpolatedLayer
     ''' metadata. Returns False on sampling failure or on any exception, which is reported
     ''' through prog.
     ''' </summary>
-    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RASResults, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
-        If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RASResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
         Dim geom As RASGeometry = res.Geometry
         Try
             Using hdfOut = New H5Writer(hdfFilename)
@@ -318,7 +318,7 @@ Inherits InterpolatedLayer
                 MultiBandInterpolatedLayer.SaveMetadata(hdfOut, windFolder, RasMapperLib.SharedData.VelocityUnits, "Wind", _raster, Nothing, prog)
             End Using
         Catch ex As Exception
-            prog.ReportMessage("Error processing wind data: " & ex.Message, Utility.Progress.MessageType.Error)
+            prog.ReportMessage("Error processing wind data: " & ex.Message, Global.Utility.Progress.MessageType.Error)
             Return False
         End Try
         Return True

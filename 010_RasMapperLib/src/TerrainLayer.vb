@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Xml
 
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.TinHelpers
 Imports RasMapperLib.Terrain
 Imports TiffAssist
@@ -405,7 +405,7 @@ Public Class TerrainLayer
                 For i = 0 To groupnames.Count - 1
                     _rasterFilesInfo(i) = New RasterFileInfo(hr, folder, baseNameWOExt, groupnames(i))
 
-                    _extent = Utility.Vector.MaximumExtent(_extent, _rasterFilesInfo(i).Extent)
+                    _extent = Utilities.Vector.MaximumExtent(_extent, _rasterFilesInfo(i).Extent)
                 Next
 
                 If (Not File.Exists(VRTFilename)) AndAlso (groupnames.Count > 0) Then
@@ -1516,12 +1516,24 @@ Public Class TerrainLayer
         ComputePointElevations(ext, points, z)
         Return z
     End Function
+    ''' <summary>
+    ''' With useObstructions, each tile read gets the obstructions drawn on it first, as when
+    ''' profiles are computed.
+    ''' </summary>
+    Public Function ComputePointElevations(points As IEnumerable(Of PointM), useObstructions As Boolean) As Single()
+        Dim pts As PointMs = TryCast(points, PointMs)
+        If pts Is Nothing Then pts = New PointMs(points)
+        Dim z(pts.PointMCount - 1) As Single
+        Utility.Math.ArraySetAll(z, NoData)
+        ComputePointElevations(pts.ComputeExtent, pts, z, useObstructions)
+        Return z
+    End Function
 
     ''' <summary>
     ''' Writes only into z. Points outside every tile with data keep whatever the caller put there.
     ''' A later raster file overwrites a value set by an earlier one.
     ''' </summary>
-    Public Sub ComputePointElevations(ext As Extent, points As IPoints, z() As Single)
+    Public Sub ComputePointElevations(ext As Extent, points As IPoints, z() As Single, Optional useObstructions As Boolean = False)
 
         ' Nothing is read when the requested extent misses the terrain.
         If Not ext.Overlaps(Me.Extent) Then
@@ -1583,6 +1595,7 @@ Public Class TerrainLayer
                                             ftr.GetTile(0, index, tileValues)
                                             hr.ReadRows(Of Single)(rfi.Groupname & "/" & Format(0) & "/" & "Perimeter", index, 1, perimeterValues)
                                             hr.ReadRows(Of Byte)(rfi.Groupname & "/" & Format(0) & "/" & "Mask", index, 1, maskValues)
+                                            If useObstructions Then ObstructTileALPHA(tile, tileValues, perimeterValues)
                                             rb.SetTile(tile, tileValues, perimeterValues, maskValues, stitchSegs)
                                             tileHasPoints = True
 
@@ -2677,9 +2690,9 @@ Public Class TerrainLayer
             md.DataUnits = DataUnits
             ' Rounding is 0.001 for SI units and 0.01 otherwise.
             If SharedData.Units = SharedData.EnumUnits.SIUnits Then
-                md.Rounding = RoundTo.OneThousandth
+                md.Rounding = RoundTo.Thousandths
             Else
-                md.Rounding = RoundTo.OneHundredth
+                md.Rounding = RoundTo.Hundredths
             End If
             md.TileHeight = tileSize
             md.TileWidth = tileSize
@@ -2715,9 +2728,9 @@ Public Class TerrainLayer
     ''' <summary>
     ''' Same as mnuResampleToSingleFile, but takes the cell size directly and reports through prog.
     ''' </summary>
-    Public Sub ExportResampleToSingleFile(newFilename As String, cellSize As Double, Optional md As TiffMetadata(Of Single) = Nothing, Optional prog As ProgressReporterBase = Nothing)
+    Public Sub ExportResampleToSingleFile(newFilename As String, cellSize As Double, Optional md As TiffMetadata(Of Single) = Nothing, Optional prog As ProgressReporter = Nothing)
         If prog Is Nothing Then
-            prog = ProgressReporterBase.None()
+            prog = ProgressReporter.None()
         End If
         Dim ext = Me.Extent
         ' Rounded up so the extent is fully covered. For example, width 1000.5 at cell size 2
@@ -2733,9 +2746,9 @@ Public Class TerrainLayer
             md.DataType = DataType
             md.DataUnits = DataUnits
             If SharedData.Units = SharedData.EnumUnits.SIUnits Then
-                md.Rounding = RoundTo.OneThousandth
+                md.Rounding = RoundTo.Thousandths
             Else
-                md.Rounding = RoundTo.OneHundredth
+                md.Rounding = RoundTo.Hundredths
             End If
             md.TileHeight = tileSize
             md.TileWidth = tileSize

@@ -1,7 +1,7 @@
 Imports System.Drawing.Imaging
 Imports System.IO
-Imports GDALAssist
-Imports HDFPInvokeDotNet
+Imports Geospatial.GDALAssist
+Imports H5Assist
 Imports RasMapperLib.Progress
 
 ''' <summary>

@@ -12,7 +12,7 @@ Public Class TileProcessingEngine
     Private _stopRequested As Boolean = False
     Private _numTiles As Integer
     Private _tileProcessingTask As Task
-    Private _reporter As Progress.ProgressReporter
+    Private _reporter As Global.Utility.Progress.ProgressReporter
     Private _bufferWritten As Action(Of Single())
 
     ReadOnly Property QueuedTileCount As Integer
@@ -21,7 +21,7 @@ Public Class TileProcessingEngine
         End Get
     End Property
 
-    Public Sub New(tw As FloatTiffWriter, bufferFlushed As Action(Of Single()), prog As Progress.ProgressReporter)
+    Public Sub New(tw As FloatTiffWriter, bufferFlushed As Action(Of Single()), prog As Global.Utility.Progress.ProgressReporter)
         _tw = tw
         _numTiles = _tw.GetNumTiles()
         _reporter = prog
@@ -70,7 +70,7 @@ Public Class TileProcessingEngine
                                 If _tileBag.Count = 0 Then
                                     Threading.Thread.Sleep(50)
                                 Else
-                                    maxTileBufferCount = Math.Max(maxTileBufferCount, _tileBag.Count)
+                                    maxTileBufferCount = System.Math.Max(maxTileBufferCount, _tileBag.Count)
                                     counter += 1
                                     ' Progress counts written data tiles plus queued no-data
                                     ' tiles: 40 written, 10 no-data and 200 tiles gives 25.

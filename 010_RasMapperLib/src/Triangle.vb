@@ -209,7 +209,7 @@ Public Class Triangle
     ''' Adds the unrotated corners and then the angle, in this order. Reordering the values changes
     ''' the hash.
     ''' </summary>
-    Public Overrides Sub MD5HashAppend(hash As Utilities.Hash)
+    Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
         hash.Add(_ptA.x, _ptA.y, _ptB.x, _ptB.y, _ptC.x, _ptC.y, AngleRotation)
     End Sub
 
@@ -303,7 +303,7 @@ Public Class Triangle
     ''' Draws only when the triangle overlaps the raster's extent, and reports whether anything was
     ''' drawn.
     ''' </summary>
-    Public Overrides Function PlotFeature(raster As RasterM, g As Drawing.IGraphics, symbology As Symbology, Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
+    Public Overrides Function PlotFeature(raster As RasterM, g As Geospatial.Rendering.IGraphics, symbology As Symbology, Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
         If Intersects(raster.ComputeExtent()) Then
             Dim pts = {
                 raster.CreatePixelPoint(_ptARotated),
@@ -347,7 +347,7 @@ Public Class Triangle
     ''' Transforms the unrotated corners and the centre, then plots a temporary triangle with the
     ''' same angle. Rotation is therefore applied after the transform, about the moved centre.
     ''' </summary>
-    Public Overrides Function PlotFeatureWithTransform(raster As RasterM, g As Drawing.IGraphics, symbology As Symbology, transform As Transform) As Boolean
+    Public Overrides Function PlotFeatureWithTransform(raster As RasterM, g As Geospatial.Rendering.IGraphics, symbology As Symbology, transform As Transform) As Boolean
         Dim ptAxy = New PointM(_ptA.X, _ptA.Y)
         Dim ptBxy = New PointM(_ptB.X, _ptB.Y)
         Dim ptCxy = New PointM(_ptC.X, _ptC.Y)
@@ -593,7 +593,7 @@ Public Class Triangle
         Dim dista = _segA.DistanceToPoint(pt)
         Dim distb = _segB.DistanceToPoint(pt)
         Dim distc = _segC.DistanceToPoint(pt)
-        Return Utilities.Math.Min3(dista, distb, distc)
+        Return Utility.Math.Min3(dista, distb, distc)
     End Function
 
     Public Overrides Function DiscretizeToPolygon() As Polygon

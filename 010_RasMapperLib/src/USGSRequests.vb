@@ -438,12 +438,12 @@ Partial Public Class USGSRequests
                 ' The progress window opens only when the first response held fewer items than the
                 ' reported total.
                 If results.Products.Count < results.TotalResults Then
-                    Await SimpleComputeWindow.ComputeAsync(Sub(prog As Utility.Progress.ProgressReporter)
+                    Await SimpleComputeWindow.ComputeAsync(Sub(prog As Global.Utility.Progress.ProgressReporter)
                                                                Dim ct As Integer = results.Products.Count
                                                                ' For example, 1000 of 2500 items reports 40
                                                                ' percent.
                                                                prog.ReportProgress(CInt(100.0 * (CType(ct, Double) / results.TotalResults)))
-                                                               prog.ReportMessage(ct.ToString() + " / " + results.TotalResults.ToString(), Utility.Progress.MessageType.Debug)
+                                                               prog.ReportMessage(ct.ToString() + " / " + results.TotalResults.ToString(), Global.Utility.Progress.MessageType.Debug)
 
                                                                ' Each pass asks for the page that starts at the
                                                                ' number of products already held. A failed request
@@ -464,7 +464,7 @@ Partial Public Class USGSRequests
                                                                        ct += results.CombineProductQuery(productQuery, dataType)
                                                                    End If
                                                                    prog.ReportProgress(CInt(100.0 * (CType(ct, Double) / results.TotalResults)))
-                                                                   prog.ReportMessage(ct.ToString() + " / " + results.TotalResults.ToString(), Utility.Progress.MessageType.Debug)
+                                                                   prog.ReportMessage(ct.ToString() + " / " + results.TotalResults.ToString(), Global.Utility.Progress.MessageType.Debug)
                                                                Loop
                                                            End Sub, "Querying USGS", parentWindow, True)
                 End If

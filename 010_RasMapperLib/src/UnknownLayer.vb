@@ -34,7 +34,7 @@ Public Class UnknownLayer
     Protected Overrides Sub XMLLoadMetadata(ByVal xmlLayer As System.Xml.XmlElement)
         ' If the Name attribute is missing, DefaultLayerName is used. An empty name leaves the
         ' display name as it was.
-        Dim newName As String = Utility.XML.StringAttribute(xmlLayer, "Name", DefaultLayerName)
+        Dim newName As String = Utilities.XML.StringAttribute(xmlLayer, "Name", DefaultLayerName)
         If Not String.IsNullOrEmpty(newName) Then
             SetDisplayName(newName)
         End If

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Data.Common
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 
 Public Class WMSLayer
 	Inherits ImageLayer

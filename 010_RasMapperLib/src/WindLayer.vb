@@ -206,7 +206,7 @@ Public Class WindLayer
         ' _profiles stay Nothing, ProfileCount is 0, and the layer acts as a null profile.
         Me._dateTimes = _spd.Times.ToList()
         ' There is one profile name per time step, at the same index as _dateTimes.
-        Me._profiles = _dateTimes.Select(Function(dt) DSS.ConvertToDSSDateTime(dt)).ToList()
+        Me._profiles = _dateTimes.Select(Function(dt) Utility.DSS.ConvertToDSSDateTime(dt)).ToList()
     End Sub
 
     Private _xformer As ReprojectionTransformer
@@ -246,7 +246,7 @@ Public Class WindLayer
 
         ' cache out the values
         _lastPlottedRaster = plot.Raster
-        Utility.Math.EnsureArraySize(_lastPlottedValues, numValues.Count)
+        Global.Utility.Math.EnsureArraySize(_lastPlottedValues, numValues.Count)
         ' The byte count is the value count times 4 because Single is 4 bytes.
         ' HighlightMouseMove and HighlightPaint read these values by row and column of
         ' _lastPlottedRaster, so both must come from the same plot.
@@ -304,7 +304,7 @@ Public Class WindLayer
         If Ratio <> 1.0F Then
             ' velMag is scaled in place, so the caller receives the magnified speeds. Cells
             ' holding -9999 are passed to the call as the value to skip.
-            Utility.Math.ArrayMultiplyAll(velMag, Ratio, -9999.0F)
+            Global.Utility.Math.ArrayMultiplyAll(velMag, Ratio, -9999.0F)
         End If
 
         ConvertToVxVy(velMag, dir, vx, vy)
@@ -455,7 +455,7 @@ Public Class WindLayer
         ' A missing Ratio attribute reads back as NaN and means no magnification.
         If Single.IsNaN(windRatio) Then windRatio = 1.0F
         If Not windRatio = 1.0F Then
-            prog.ReportMessage("Wind Speed being magnified by a factor of " & windRatio.ToString(), Utility.Progress.MessageType.Info)
+            prog.ReportMessage("Wind Speed being magnified by a factor of " & windRatio.ToString(), Global.Utility.Progress.MessageType.Info)
         End If
 
         ' An empty Mode string goes to the parser, and anything it does not map to a known
@@ -485,7 +485,7 @@ Public Class WindLayer
                 Else
 
 
-                    Dim parsedunit = Utility.Units.WindSpeed.TryParse(windSpeedUnit)
+                    Dim parsedunit = Global.Utility.Units.WindSpeed.TryParse(windSpeedUnit)
                     If parsedunit Is Nothing Then
                         prog.ReportWarning("Wind layer could not parse unit string " & windSpeedUnit.InDoubleQuotes() & ". Length/Second will be assumed based on project USC/SI settings.")
                     ElseIf Not parsedunit.Equals(SharedData.WindSpeedUnits) Then
@@ -521,7 +521,7 @@ Public Class WindLayer
                 Dim overrideProj As ESRIProjection = Nothing
 
                 If Not String.IsNullOrEmpty(overrideWindProj) Then
-                    If Utility.Files.Paths.FileExistsLong(overrideWindProj) Then
+                    If Global.Utility.Files.Paths.FileExistsLong(overrideWindProj) Then
                         Try
                             overrideProj = New ESRIProjection(overrideWindProj)
                             prog.ReportMessage("Override projection for Wind layer detected, using " & overrideWindProj, MessageType.Info)
@@ -553,7 +553,7 @@ Public Class WindLayer
                     Case MeteorologyGriddedSource.DSSFile
                         dssFilename = h5r.TryReadStringAttributeScalar(HDFWindDirectionGroupName, "DSS Filename", "")
                         dssFilename = Path.MakeAbsolute(dssFilename, SharedData.RasMapFilename)
-                        If Not Utility.Files.Paths.FileExistsLong(dssFilename) Then
+                        If Not Global.Utility.Files.Paths.FileExistsLong(dssFilename) Then
                             prog.ReportError("Wind filename " & dssFilename.InDoubleQuotes() & " not found.")
                             Return False
                         End If
@@ -680,7 +680,7 @@ Public Class WindLayer
         Catch ex As Exception
             ' Any exception, including one from opening the file, is reported at Info level
             ' and turns into a False result.
-            prog.ReportMessage("Error processing wind data: " & ex.Message, Utility.Progress.MessageType.Info)
+            prog.ReportMessage("Error processing wind data: " & ex.Message, Global.Utility.Progress.MessageType.Info)
             Return False
         End Try
 
@@ -704,7 +704,7 @@ Public Class WindLayer
         _dir.GetProfile(profileIndex, dir)
         If Not Me.Ratio = 1.0F Then
             'If a magnification ratio is set, apply it
-            Utility.Math.ArrayMultiplyAll(mag, Me.Ratio, -9999.0F)
+            Global.Utility.Math.ArrayMultiplyAll(mag, Me.Ratio, -9999.0F)
         End If
 
         ConvertToVxVy(mag, dir, vx, vy)

@@ -210,7 +210,7 @@ Public Class WindLayerNew
         _dateTimes = wind.Times.ToList
         ' One profile name per band, in band order: each time in DSS date format.
         ' TrySetProfile matches against these names.
-        _profiles = _dateTimes.Select(Function(dt) Utilities.DSS.ConvertToDSSDateTime(dt)).ToList
+        _profiles = _dateTimes.Select(Function(dt) Utility.DSS.ConvertToDSSDateTime(dt)).ToList
     End Sub
 
     ''' <summary>
@@ -254,7 +254,7 @@ Public Class WindLayerNew
         plot.WriteColorsToGraphics(g)
 
         _lastPlottedRaster = plot.Raster
-        Utility.Math.EnsureArraySize(_lastPlottedValues, values.Count)
+        Global.Utility.Math.EnsureArraySize(_lastPlottedValues, values.Count)
         ' BlockCopy counts bytes and a Single is 4 bytes, so 1000 cells copy 4000 bytes. The
         ' highlight methods read this copy.
         Buffer.BlockCopy(values, 0, _lastPlottedValues, 0, values.Count * 4)
@@ -315,7 +315,7 @@ Public Class WindLayerNew
         If velMag.IsNullOrEmpty Then Exit Sub
 
         If Ratio <> 1.0F Then
-            Utility.Math.ArrayMultiplyAll(velMag, Ratio, -9999)
+            Global.Utility.Math.ArrayMultiplyAll(velMag, Ratio, -9999)
             VelocityMath.ChangeMagnitude(vx, vy, velMag)
         End If
     End Sub
@@ -408,7 +408,7 @@ Public Class WindLayerNew
     End Function
 
     Public Shared Function TryParseWindLayer(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer,
-                                             ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                             ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
         ' Delegates to the nested Parser.
         Return Parser.TryParseWindLayer(h5r, res, metLayer, lyr, prog)
     End Function
@@ -423,8 +423,8 @@ Public Class WindLayerNew
         Return dts
     End Function
 
-    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RasResults, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
-        If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RasResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
+        If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
         Dim geo = res.Geometry
         If res Is Nothing OrElse geo Is Nothing Then
@@ -490,10 +490,10 @@ Public Class WindLayerNew
                         ReadNativeRaster(dtIndices(i).Item1, vx, vy)
 
                         ' Sanitize NoData handling (replace NoData with 0-directional or 0.0-magnitude)
-                        Utility.Math.ReplaceValue(vx, -9999.0F, 0.0F)
+                        Global.Utility.Math.ReplaceValue(vx, -9999.0F, 0.0F)
                         ' Written grids never contain -9999. A NoData cell is stored as zero
                         ' in that component.
-                        Utility.Math.ReplaceValue(vy, -9999.0F, 0.0F)
+                        Global.Utility.Math.ReplaceValue(vy, -9999.0F, 0.0F)
 
                         ' Save to HDF
                         h5w.AddRow(dsD, vx)
@@ -528,7 +528,7 @@ Public Class WindLayerNew
         ' Ratio scales the magnitudes, and vx/vy are rescaled to match, so direction is kept.
         ' A ratio of 2 turns vx 3, vy 4 into vx 6, vy 8.
         If Ratio <> 1.0 Then
-            Utility.Math.ArrayMultiplyAll(vm, Ratio, -9999)
+            Global.Utility.Math.ArrayMultiplyAll(vm, Ratio, -9999)
             VelocityMath.ChangeMagnitude(vx, vy, vm)
         End If
 
@@ -568,8 +568,8 @@ Public Class WindLayerNew
         Private Const LoadConstantAsWindLayerNew As Boolean = True
 
         Public Shared Function TryParseWindLayer(h5r As H5Reader, res As RasResults, metLayer As MeteorologicalStationLayer,
-                                                 ByRef lyr As IWindLayer, Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
-            If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+                                                 ByRef lyr As IWindLayer, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+            If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
             ' Once the plan has been run, the results layer is used and the input groups are
             ' not read.
@@ -599,7 +599,7 @@ Public Class WindLayerNew
         End Function
 
         Private Shared Function TryParseWindLayer_VxVy(h5r As H5Reader, res As RasResults, metLayer As MeteorologicalStationLayer,
-                                                       ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                       ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Wind Vx/Vy data detected, parsing...")
 
             Dim ratioVx = WindLayerNew.ReadSanitizeRatio(h5r, WindLayerNew.HDFWindVxGroupName)
@@ -631,7 +631,7 @@ Public Class WindLayerNew
         End Function
 
         Private Shared Function TryParseWindLayer_MagDir(h5r As H5Reader, res As RasResults, metLayer As MeteorologicalStationLayer,
-                                                         ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                         ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Wind Speed/Direction data detected, parsing...")
 
             Dim ratioMag = WindLayerNew.ReadSanitizeRatio(h5r, WindLayerNew.HDFWindSpeedGroupName)
@@ -660,7 +660,7 @@ Public Class WindLayerNew
 
 #Region " Constant "
 
-        Private Shared Function TryParseWindLayer_VxVy_Constant(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy_Constant(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Constant Vx/Vy Wind data detected.")
 
             Dim vx As Single, vy As Single
@@ -687,7 +687,7 @@ Public Class WindLayerNew
             Return True
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir_Constant(h5r As H5Reader, ratioMag As Single, ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir_Constant(h5r As H5Reader, ratioMag As Single, ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Constant Mag/Dir Wind data detected.")
 
             Dim mag As Single, dir As Single
@@ -711,7 +711,7 @@ Public Class WindLayerNew
 #Region " Gridded "
 
         Private Shared Function TryParseWindLayer_VxVy_Gridded(h5r As H5Reader, ratioVx As Single, ratioVy As Single,
-                                                               ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                               ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind data detected")
 
             Dim ovride = TryGetOverrideProjection(h5r, WindLayerNew.HDFWindVxGroupName, prog)
@@ -737,7 +737,7 @@ Public Class WindLayerNew
         End Function
 
         Private Shared Function TryParseWindLayer_MagDir_Gridded(h5r As H5Reader, magRatio As Single,
-                                                                 ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                                 ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind data detected")
 
             Dim ovride = TryGetOverrideProjection(h5r, WindLayerNew.HDFWindSpeedGroupName, prog)
@@ -763,7 +763,7 @@ Public Class WindLayerNew
 
         Private Shared Function TryParseWindLayer_VxVy_Gridded_Dss(h5r As H5Reader,
                                                                    ratioVx As Single, ratioVy As Single,
-                                                                   ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                                   ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is DSS.")
 
             Dim vxDssFilename As String = "", vxPath As String = ""
@@ -825,10 +825,10 @@ Public Class WindLayerNew
         End Function
 
         Private Shared Function TryParseWindLayer_VxVy_Gridded_Imported(h5r As H5Reader, ratioVx As Single, ratioVy As Single,
-                                                                        ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                                        ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is Imported/HDF5.")
 
-            Dim pr = Utility.Progress.ProgressReporter.DebugPrint
+            Dim pr = Global.Utility.Progress.ProgressReporter.DebugPrint
             Dim tsVx As H5TimeSeriesRasterDataSource(Of Single) = H5RasterWriter.TryReadTimeSeriesRaster(Of Single)(h5r.Filename, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindVx), False, pr)
             Dim tsVy As H5TimeSeriesRasterDataSource(Of Single) = H5RasterWriter.TryReadTimeSeriesRaster(Of Single)(h5r.Filename, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindVy), False, pr)
             If tsVx Is Nothing OrElse tsVy Is Nothing Then
@@ -861,7 +861,7 @@ Public Class WindLayerNew
             Return True
         End Function
 
-        Private Shared Function LoadProjection(h5r As H5Reader, folder As String, prog As Utility.Progress.ProgressReporter) As Projection
+        Private Shared Function LoadProjection(h5r As H5Reader, folder As String, prog As Global.Utility.Progress.ProgressReporter) As Projection
             Dim projStr = h5r.TryReadStringAttributeScalar(folder, "Projection", "")
             If Not String.IsNullOrEmpty(projStr) Then
                 Try
@@ -885,7 +885,7 @@ Public Class WindLayerNew
         End Function
 
         Private Shared Function TryParseWindLayer_MagDir_Gridded_Dss(h5r As H5Reader, magRatio As Single,
-                                                                     ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                                     ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is DSS.")
 
             Dim spdDssFilename As String = "", spdPath As String = ""
@@ -949,12 +949,12 @@ Public Class WindLayerNew
 
         Private Shared Function TryParseDssFilePath(h5r As H5Reader, groupname As String,
                                                     ByRef dssFilename As String, ByRef dssPath As String,
-                                                    prog As Utility.Progress.ProgressReporter) As Boolean
+                                                    prog As Global.Utility.Progress.ProgressReporter) As Boolean
             dssFilename = h5r.TryReadStringAttributeScalar(groupname, "DSS Filename", "")
             ' A relative DSS filename is resolved against the RasMap file. A missing file
             ' fails before the pathname is read.
             dssFilename = Utilities.Path.MakeAbsolute(dssFilename, SharedData.RasMapFilename)
-            If Not Utility.Files.Paths.FileExistsLong(dssFilename) Then
+            If Not Global.Utility.Files.Paths.FileExistsLong(dssFilename) Then
                 prog.ReportError("DSS File " & dssFilename.InDoubleQuotes & " not found.")
                 Return False
             End If
@@ -968,10 +968,10 @@ Public Class WindLayerNew
         End Function
 
         Private Shared Function TryParseWindLayer_MagDir_Gridded_Imported(h5r As H5Reader, magRatio As Single,
-                                                                          ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                                          ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is Imported/HDF5.")
 
-            Dim pr = Utility.Progress.ProgressReporter.DebugPrint
+            Dim pr = Global.Utility.Progress.ProgressReporter.DebugPrint
             Dim tsSpd As H5TimeSeriesRasterDataSource(Of Single) = H5RasterWriter.TryReadTimeSeriesRaster(Of Single)(h5r.Filename, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindSpeed), False, pr)
             Dim tsDir As H5TimeSeriesRasterDataSource(Of Single) = H5RasterWriter.TryReadTimeSeriesRaster(Of Single)(h5r.Filename, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindDirection), False, pr)
             If tsSpd Is Nothing OrElse tsDir Is Nothing Then
@@ -1004,13 +1004,13 @@ Public Class WindLayerNew
 
         Private Shared Function TryParseWindLayer_VxVy_Point(h5r As H5Reader, res As RasResults, metLayer As MeteorologicalStationLayer,
                                                     vxRatio As Single, vyRatio As Single,
-                                                    ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                    ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             Return TryParseWindLayer_VxVyMagDir_Point(h5r, res, metLayer, vxRatio, vyRatio, True, lyr, prog)
         End Function
 
         Private Shared Function TryParseWindLayer_MagDir_Point(h5r As H5Reader, res As RasResults, metLayer As MeteorologicalStationLayer,
                                                         magRatio As Single,
-                                                        ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                        ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             Return TryParseWindLayer_VxVyMagDir_Point(h5r, res, metLayer, magRatio, 1.0!, False, lyr, prog)
         End Function
 
@@ -1020,7 +1020,7 @@ Public Class WindLayerNew
         ''' </summary>
         Private Shared Function TryParseWindLayer_VxVyMagDir_Point(h5r As H5Reader, res As RasResults, metLayer As MeteorologicalStationLayer,
                                                                    aRatio As Single, bRatio As Single, isVxVy As Boolean,
-                                                                   ByRef lyr As IWindLayer, prog As Utility.Progress.ProgressReporter) As Boolean
+                                                                   ByRef lyr As IWindLayer, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             'HACK: Convert to Vx/Vy so we don't have accuracy issues with direction at low velocities
             '      Then we CAN just sample to get the Vx/Vy at a point and convert it back if needed
 
@@ -1173,7 +1173,7 @@ Public Class WindLayerNew
 
 #Region " Utility "
 
-        Private Shared Function TryReadConstantAttributes(h5r As H5Reader, group As String, ByRef units As String, ByRef value As Single, prog As Utility.Progress.ProgressReporter) As Boolean
+        Private Shared Function TryReadConstantAttributes(h5r As H5Reader, group As String, ByRef units As String, ByRef value As Single, prog As Global.Utility.Progress.ProgressReporter) As Boolean
             ' Both "Constant Value" and "Constant Units" are required, and either one missing
             ' fails the parse.
             If Not h5r.TryReadAttributeScalar(Of Single)(group, "Constant Value", value) OrElse
@@ -1185,7 +1185,7 @@ Public Class WindLayerNew
             Return True
         End Function
 
-        Private Shared Function ConvertToNative(vxUnits As String, vxValue As Single, prog As Utility.Progress.ProgressReporter) As Single
+        Private Shared Function ConvertToNative(vxUnits As String, vxValue As Single, prog As Global.Utility.Progress.ProgressReporter) As Single
             ' An unparseable unit string is reported and the value comes back unchanged, so it
             ' is treated as native. Matching units also leave the value unchanged.
             Dim newUnit = WindSpeed.TryParse(vxUnits)
@@ -1274,7 +1274,7 @@ Public Class WindLayerNew
             Return True
         End Function
 
-        Private Shared Function TryGetOverrideProjection(h5r As H5Reader, group As String, prog As Utility.Progress.ProgressReporter) As Projection
+        Private Shared Function TryGetOverrideProjection(h5r As H5Reader, group As String, prog As Global.Utility.Progress.ProgressReporter) As Projection
             Dim ovrideStr As String = h5r.TryReadStringAttributeScalar(group, "Projection Override", "")
             ' The string names a projection file. A missing file or a load error is reported,
             ' Nothing is returned, and the parse continues.
@@ -1282,7 +1282,7 @@ Public Class WindLayerNew
 
             Dim proj As ESRIProjection = Nothing
             If Not String.IsNullOrEmpty(ovrideStr) Then
-                If Utility.Files.Paths.FileExistsLong(ovrideStr) Then
+                If Global.Utility.Files.Paths.FileExistsLong(ovrideStr) Then
                     Try
                         proj = New ESRIProjection(ovrideStr)
                         prog.ReportMessage("Override projection for Wind layer detected, using " & ovrideStr)

@@ -58,9 +58,9 @@ Namespace ArrivalTime
                         Next
                     Next
                 Next
-                Dim increasingStreaks As List(Of Utility.ListExtensionMethods.Streak) = Utility.ListExtensionMethods.MutuallyExclusiveStreaks(overallSlopes, Function(sl As Slope) sl = Slope.Increasing)
-                Dim decreasingStreaks As List(Of Utility.ListExtensionMethods.Streak) = Utility.ListExtensionMethods.MutuallyExclusiveStreaks(overallSlopes, Function(sl As Slope) sl = Slope.Decreasing)
-                Dim indeterminateStreaks As List(Of Utility.ListExtensionMethods.Streak) = Utility.ListExtensionMethods.MutuallyExclusiveStreaks(overallSlopes, Function(sl As Slope) sl = Slope.Indeterminate)
+                Dim increasingStreaks As List(Of ListExtensionMethods.Streak) = ListExtensionMethods.MutuallyExclusiveStreaks(overallSlopes, Function(sl As Slope) sl = Slope.Increasing)
+                Dim decreasingStreaks As List(Of ListExtensionMethods.Streak) = ListExtensionMethods.MutuallyExclusiveStreaks(overallSlopes, Function(sl As Slope) sl = Slope.Decreasing)
+                Dim indeterminateStreaks As List(Of ListExtensionMethods.Streak) = ListExtensionMethods.MutuallyExclusiveStreaks(overallSlopes, Function(sl As Slope) sl = Slope.Indeterminate)
                 ' The range is inclusive at both ends and covers envelope points, not intervals.
                 Dim minimum = Function(startTime As Integer, stopTime As Integer) As Single
                                   Dim value As Single = Single.MaxValue
@@ -77,7 +77,7 @@ Namespace ArrivalTime
                                   Return value
                               End Function
                 Dim windowSeries As New WindowSeries()
-                For Each Streak As Utility.ListExtensionMethods.Streak In increasingStreaks
+                For Each Streak As ListExtensionMethods.Streak In increasingStreaks
                     Dim startTime As Integer = Streak.StartIndex
                     ' A streak of intervals 3 to 5 becomes the window 3 to 6, so the point that
                     ' closes the last interval is included.
@@ -88,7 +88,7 @@ Namespace ArrivalTime
                         windowSeries.Add(New Window(startTime, envelopeEndTime, environmentMinimum, environmentMaximum, Slope.Increasing))
                     End If
                 Next
-                For Each Streak As Utility.ListExtensionMethods.Streak In decreasingStreaks
+                For Each Streak As ListExtensionMethods.Streak In decreasingStreaks
                     Dim startTime As Integer = Streak.StartIndex
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
@@ -97,7 +97,7 @@ Namespace ArrivalTime
                         windowSeries.Add(New Window(startTime, envelopeEndTime, environmentMinimum, environmentMaximum, Slope.Decreasing))
                     End If
                 Next
-                For Each Streak As Utility.ListExtensionMethods.Streak In indeterminateStreaks
+                For Each Streak As ListExtensionMethods.Streak In indeterminateStreaks
                     Dim startTime As Integer = Streak.StartIndex
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then

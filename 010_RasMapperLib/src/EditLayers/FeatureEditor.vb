@@ -58,9 +58,26 @@ Namespace EditLayers
 
 #Region " Methods to override "
 
-        Protected MustOverride Overloads Sub RenderInsertionOverlay(raster As RasterM, g As System.Drawing.Graphics)
-        Protected MustOverride Overloads Sub RenderMovementOverlay(raster As RasterM, g As System.Drawing.Graphics)
-        Protected MustOverride Overloads Sub RenderAddNewOverlay(raster As RasterM, g As System.Drawing.Graphics)
+        ' Editors are written against a Graphics or an IGraphics; each form hands on to the other,
+        ' so every concrete editor overrides one form of each overlay.
+        Protected Overridable Overloads Sub RenderInsertionOverlay(raster As RasterM, g As System.Drawing.Graphics)
+            RenderInsertionOverlay(raster, CType(g, Geospatial.Rendering.IGraphics))
+        End Sub
+        Protected Overridable Overloads Sub RenderInsertionOverlay(raster As RasterM, g As Geospatial.Rendering.IGraphics)
+            RenderInsertionOverlay(raster, CType(g, System.Drawing.Graphics))
+        End Sub
+        Protected Overridable Overloads Sub RenderMovementOverlay(raster As RasterM, g As System.Drawing.Graphics)
+            RenderMovementOverlay(raster, CType(g, Geospatial.Rendering.IGraphics))
+        End Sub
+        Protected Overridable Overloads Sub RenderMovementOverlay(raster As RasterM, g As Geospatial.Rendering.IGraphics)
+            RenderMovementOverlay(raster, CType(g, System.Drawing.Graphics))
+        End Sub
+        Protected Overridable Overloads Sub RenderAddNewOverlay(raster As RasterM, g As System.Drawing.Graphics)
+            RenderAddNewOverlay(raster, CType(g, Geospatial.Rendering.IGraphics))
+        End Sub
+        Protected Overridable Overloads Sub RenderAddNewOverlay(raster As RasterM, g As Geospatial.Rendering.IGraphics)
+            RenderAddNewOverlay(raster, CType(g, System.Drawing.Graphics))
+        End Sub
 
 #End Region
 
@@ -1249,11 +1266,11 @@ Namespace EditLayers
             ' In practice a point counts as too close when |dC| + |dR| is at most
             ' NearPointTolerance cells. With a tolerance of 5, an offset of 3 columns and 4 rows
             ' sums to 7, so the point is accepted.
-            If Math.Abs(dC) + Math.Abs(dR) > SharedData.NearPointTolerance Then
+            If System.Math.Abs(dC) + System.Math.Abs(dR) > SharedData.NearPointTolerance Then
                 Return False
             End If
 
-            Dim actualDist As Single = CSng(Math.Sqrt(dC * dC + dR * dR))
+            Dim actualDist As Single = CSng(System.Math.Sqrt(dC * dC + dR * dR))
 
             '' It's possible that the distance is greater away in x/y direction
             '' but the actual distance is less than the nearpointtolerance. So double check here

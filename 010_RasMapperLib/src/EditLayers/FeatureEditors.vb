@@ -32,7 +32,7 @@ Namespace EditLayers
             optionsForm.Show()
         End Sub
 
-        Public Overrides Sub OnFeatureRightClicked(ByVal fid As Integer, ByVal hitPt As Geometry.PointM, ByVal cms As System.Windows.Forms.ContextMenuStrip)
+        Public Overrides Sub OnFeatureRightClicked(ByVal fid As Integer, ByVal hitPt As PointM, ByVal cms As System.Windows.Forms.ContextMenuStrip)
             MyBase.OnFeatureRightClicked(fid, hitPt, cms)
 
             ' New items go directly below the header whose text contains "<type name>:". If no
@@ -143,7 +143,7 @@ Namespace EditLayers
             _river.Geometry.XS.Checked = True
 
         End Sub
-        Protected Overrides Sub RenderMovementOverlay(ByVal raster As Raster.RasterM, ByVal g As System.Drawing.Graphics)
+        Protected Overrides Sub RenderMovementOverlay(ByVal raster As RasterM, ByVal g As System.Drawing.Graphics)
 
             'Draw junction radius at endpoint connections
             MyBase.RenderMovementOverlay(raster, g)
@@ -184,7 +184,7 @@ Namespace EditLayers
 
         End Sub
 
-        Public Overrides Sub RenderSelectedFeatureOptions(ByVal raster As Raster.RasterM, ByVal g As System.Drawing.Graphics)
+        Public Overrides Sub RenderSelectedFeatureOptions(ByVal raster As RasterM, ByVal g As System.Drawing.Graphics)
             MyBase.RenderSelectedFeatureOptions(raster, g)
             For Each sf As SelectedFeature In _river.SelectedFeatures
                 If sf.FID >= 0 AndAlso _
@@ -206,9 +206,9 @@ Namespace EditLayers
                 End If
             Next
         End Sub
-        Private Sub DrawJunctionConnecting(ByVal g As System.Drawing.Graphics, ByVal raster As Raster.RasterM, ByVal junction As RasMapperLib.RASJunction)
+        Private Sub DrawJunctionConnecting(ByVal g As System.Drawing.Graphics, ByVal raster As RasterM, ByVal junction As RasMapperLib.RASJunction)
         End Sub
-        Private Sub DrawJunctionRadius(ByVal g As System.Drawing.Graphics, ByVal raster As Raster.RasterM, ByVal center As PointM)
+        Private Sub DrawJunctionRadius(ByVal g As System.Drawing.Graphics, ByVal raster As RasterM, ByVal center As PointM)
             Dim selPen As Pen = DefaultSettings.Symbologies.Junctions.Pen
             Dim centerPt As Point = raster.PixelPoint(center)
             ' Turns 30 map units into a pixel radius. Example: cell size 0.5 gives 60 px, and cell
@@ -560,7 +560,7 @@ Namespace EditLayers
             _riverStations.Geometry.XS.ComputeSetRRRSAll(Nothing)
         End Sub
 
-        Public Overrides Function ModifyMouseUpPosition(mousePt As Geometry.PointM, raster As Raster.RasterM) As Geometry.PointM
+        Public Overrides Function ModifyMouseUpPosition(mousePt As PointM, raster As RasterM) As PointM
             'Snap to nearest point on river
             Dim rivLayer As RasMapperLib.RASRiver = _riverStations.Geometry.River
             Dim returnedPoint As PointM
@@ -614,7 +614,7 @@ Namespace EditLayers
             ' Disabled when the layer has no storage areas.
             menuItemComputeElevVolCurv.Enabled = enableCms
         End Sub
-        Public Overrides Sub OnFeatureRightClicked(ByVal fid As Integer, ByVal hitPt As Geometry.PointM, ByVal cms As System.Windows.Forms.ContextMenuStrip)
+        Public Overrides Sub OnFeatureRightClicked(ByVal fid As Integer, ByVal hitPt As PointM, ByVal cms As System.Windows.Forms.ContextMenuStrip)
             MyBase.OnFeatureRightClicked(fid, hitPt, cms)
             cms.Items.Add("  Compute Elevation-Volume Data", My.Resources.PlotCurve_16,
                           Sub(ob, ev)

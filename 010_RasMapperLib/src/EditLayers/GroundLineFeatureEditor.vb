@@ -292,7 +292,7 @@ Public Class GroundLineFeatureEditor
                                                     _groundLineLayer.ControlPoints.DeleteFeatureRange(newFids)
                                                     Exit Sub
                                                 End If
-                                                reporter.ReportMessage("Working on point " & (i + 1).ToString & "/" & controlPoints.Count.ToString, Utility.Progress.MessageType.PlainText)
+                                                reporter.ReportMessage("Working on point " & (i + 1).ToString & "/" & controlPoints.Count.ToString, Global.Utility.Progress.MessageType.PlainText)
                                                 _groundLineLayer.ControlPoints.AddFeature(New Point(pt))
                                                 newFids.Add(_groundLineLayer.ControlPoints.FeatureCount - 1)
                                                 i += 1

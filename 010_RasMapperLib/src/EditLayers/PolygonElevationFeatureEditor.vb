@@ -365,7 +365,7 @@ Namespace EditLayers
 
             Dim newFeatures = New List(Of Feature)
             Using plc As New PlotLayerConsolidator(SharedData.RasMapper)
-                SimpleComputeWindow.Compute(Sub(reporter As Utility.Progress.ProgressReporter)
+                SimpleComputeWindow.Compute(Sub(reporter As Global.Utility.Progress.ProgressReporter)
                                                 Dim feno As Integer = 0
 
                                                 Dim addedFIDs As New List(Of Integer)

@@ -29,7 +29,7 @@ Namespace EditLayers
 
                 Return True
             Else
-                System.Windows.Forms.MessageBox.Show(_errorMessage, "Error Adding Pump", Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+                System.Windows.Forms.MessageBox.Show(_errorMessage, "Error Adding Pump", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
                 Return False
             End If
         End Function
@@ -80,7 +80,7 @@ Namespace EditLayers
             ' full list.
             If closest = -1 OrElse tooCloseToTwoStations Then
                 Dim ddl = New SelectFromDropdown(Of String)(ptList, 0) With {.Text = "Select a Pump Station"}
-                If ddl.ShowDialog() = Windows.Forms.DialogResult.Cancel Then
+                If ddl.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then
                     ' Cancelling removes the pump but still returns True, leaving the station ID
                     ' at -1.
                     CancelLastFeatureAdded()

@@ -173,7 +173,7 @@ Namespace EditLayers
         ''' <param name="allowToleranceRejections"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Protected Overrides Function MoveEntireFeatures(raster As Geospatial.IO.RasterM, delta As Geospatial.IO.PointM, selFts As SelectedFeatureCollection, Optional allowToleranceRejections As Boolean = True) As Boolean
+        Protected Overrides Function MoveEntireFeatures(raster As RasterM, delta As PointM, selFts As SelectedFeatureCollection, Optional allowToleranceRejections As Boolean = True) As Boolean
 
             If Not MyBase.MoveEntireFeatures(raster, delta, selFts, allowToleranceRejections) Then
                 Return False
@@ -201,7 +201,7 @@ Namespace EditLayers
         ''' <param name="allowToleranceRejections"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Protected Overrides Function MovePointsOnFeature(raster As Geospatial.IO.RasterM, delta As Geospatial.IO.PointM, selFt As SelectedFeature, Optional acknowledgeFeatureNotOpen As Boolean = False, Optional allowToleranceRejections As Boolean = True) As Boolean
+        Protected Overrides Function MovePointsOnFeature(raster As RasterM, delta As PointM, selFt As SelectedFeature, Optional acknowledgeFeatureNotOpen As Boolean = False, Optional allowToleranceRejections As Boolean = True) As Boolean
 
             If Not MyBase.MovePointsOnFeature(raster, delta, selFt, acknowledgeFeatureNotOpen, allowToleranceRejections) Then
                 Return False

@@ -162,6 +162,30 @@ Namespace My
                 Me("RasMapperIsFullscreen") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("100, 100")>  _
+        Public Property RasInundationPosition() As Global.System.Drawing.Point
+            Get
+                Return CType(Me("RasInundationPosition"),Global.System.Drawing.Point)
+            End Get
+            Set
+                Me("RasInundationPosition") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("512, 605")>  _
+        Public Property RasInundatiaonSize() As Global.System.Drawing.Size
+            Get
+                Return CType(Me("RasInundatiaonSize"),Global.System.Drawing.Size)
+            End Get
+            Set
+                Me("RasInundatiaonSize") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

@@ -2,7 +2,7 @@ Imports RasMapperLib.ArrivalTime
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Mesh
 Imports RasMapperLib.Utility
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 Namespace Render
 ''' <summary>

@@ -9,7 +9,7 @@ Public Class AuxillaryRenderer
 
     Private _wsNames As Names
     Private _auxNames As Names
-    Private _rowCache As HDFPInvokeDotNet.H5RowCache(Of Single)
+    Private _rowCache As H5Assist.Caching.H5RowCache(Of Single)
     Private _dr As DepthRenderer
 
     ''' <summary>
@@ -21,13 +21,13 @@ Public Class AuxillaryRenderer
           ByVal datasetBaseName As String, ByVal profile As Integer,
           ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(),
           ByRef values As Single(),
-          Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+          Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
 
         Dim r As New RasMapperLib.Render.AuxillaryRenderer(res, datasetBaseName, cache)
         r.ComputeVariable(profile, mps, terrain, values)
     End Sub
 
-    Public Sub New(ByVal res As RASResults, ByVal datasetBaseName As String, Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, ByVal datasetBaseName As String, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache, True, False)
 
         _wsNames = GetWaterSurfaceDatasetNames()
@@ -78,7 +78,7 @@ Public Class AuxillaryRenderer
         If _auxNames.Profile2D.IsNullOrEmpty() OrElse _wsNames.Profile2D.IsNullOrEmpty() OrElse Not mps.HasMapped2DCells Then Return
         Dim flowPerpValuesCells As Boolean = False
         Dim flowPerpValuesFaces As Boolean = False
-        Using reader As New HDFPInvokeDotNet.H5Reader(_hdfFilename)
+        Using reader As New H5Assist.H5Reader(_hdfFilename)
             ' The layout of the 2D dataset is inferred from its second dimension, checked against
             ' the first mesh only. A match with the cell count marks per-cell values; a match with
             ' the face count marks per-face values.
@@ -115,7 +115,7 @@ Public Class AuxillaryRenderer
     ''' values. mp.Z weights the upstream value. For example, upstream 10, downstream 4 and Z = 0.25
     ''' give 10*0.25 + 4*0.75 = 5.5.
     ''' </summary>
-    Private Sub ComputeVariableInternal1D(ByVal crossSectionDataset As String, ByVal readRow As Integer, ByVal mps As RASGeometryMapPoints, ByVal cache As HDFPInvokeDotNet.H5RowCache(Of Single), ByVal depths As Single(), ByVal values As Single())
+    Private Sub ComputeVariableInternal1D(ByVal crossSectionDataset As String, ByVal readRow As Integer, ByVal mps As RASGeometryMapPoints, ByVal cache As H5Assist.Caching.H5RowCache(Of Single), ByVal depths As Single(), ByVal values As Single())
         ' readRow is the profile index, so one row holds every cross section's value for that time
         ' step, indexed by cross-section ID.
         Dim xsValues As Single() = cache.EnsureGetRow(crossSectionDataset, readRow)
@@ -137,7 +137,7 @@ Public Class AuxillaryRenderer
     ''' Every wet point in a storage area takes that storage area's single value. No spatial
     ''' variation is applied.
     ''' </summary>
-    Private Sub ComputeVariableInternalSA(ByVal storageAreaDataset As String, ByVal readRow As Integer, ByVal mps As RASGeometryMapPoints, ByVal cache As HDFPInvokeDotNet.H5RowCache(Of Single), ByVal depths As Single(), ByVal values As Single())
+    Private Sub ComputeVariableInternalSA(ByVal storageAreaDataset As String, ByVal readRow As Integer, ByVal mps As RASGeometryMapPoints, ByVal cache As H5Assist.Caching.H5RowCache(Of Single), ByVal depths As Single(), ByVal values As Single())
         Dim saValues As Single() = cache.EnsureGetRow(storageAreaDataset, readRow)
 
 

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 Namespace Render
 ''' <summary>
@@ -14,12 +14,12 @@ Public Class CourantRenderer
     Private ReadOnly _vel1DTotalNames As Names
     Private ReadOnly _wsNames As Names
 
-    Private ReadOnly _rowCache As HDFPInvokeDotNet.H5RowCache(Of Single)
+    Private ReadOnly _rowCache As H5Assist.Caching.H5RowCache(Of Single)
     Private ReadOnly _depthRenderer As RasMapperLib.Render.DepthRenderer
 
     Dim _useGarysMethod As Boolean
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef courantValues As Single(), Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef courantValues As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
 
         Dim r As New RasMapperLib.Render.CourantRenderer(res, True, cache)
         r.Compute(profile, mps, terrain, courantValues)
@@ -29,14 +29,14 @@ Public Class CourantRenderer
     ''' Passes False for the method flag, so 2D meshes use the volume-delta method rather than the
     ''' face-length method.
     ''' </summary>
-    Public Shared Sub ComputeResidenceTime(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef courantValues As Single(), Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Shared Sub ComputeResidenceTime(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef courantValues As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
 
         Dim r As New RasMapperLib.Render.CourantRenderer(res, False, cache)
         r.Compute(profile, mps, terrain, courantValues)
     End Sub
 
 
-    Public Sub New(ByVal res As RASResults, ByVal useGarysMethod As Boolean, Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, ByVal useGarysMethod As Boolean, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache, True, False)
 
         _useGarysMethod = useGarysMethod

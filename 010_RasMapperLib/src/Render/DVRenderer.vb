@@ -1,5 +1,4 @@
 Imports RasMapperLib.Utility
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 
@@ -10,12 +9,12 @@ Namespace Render
   Public Class DVRenderer
     Inherits DepthAndVelocityRenderer
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocity As Single(), Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocity As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       Dim dr As New DVRenderer(res, cache)
       dr.Compute(profile, mps, terrain, outDepthTimesVelocity)
     End Sub
 
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       MyBase.New(res, cache, DepthVelocityMethod.DepthTimesVelocity)
     End Sub
 

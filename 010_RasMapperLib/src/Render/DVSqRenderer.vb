@@ -1,5 +1,4 @@
 Imports RasMapperLib.Utility
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 
@@ -10,12 +9,12 @@ Namespace Render
   Public Class DVSqRenderer
     Inherits DepthAndVelocityRenderer
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocitySquared As Single(), Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocitySquared As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       Dim dr As New DVSqRenderer(res, cache)
       dr.Compute(profile, mps, terrain, outDepthTimesVelocitySquared)
     End Sub
 
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       MyBase.New(res, cache, DepthVelocityMethod.DepthTimesVelocitySquared)
     End Sub
 

@@ -1,4 +1,3 @@
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 
@@ -10,12 +9,12 @@ Namespace Render
     Private _flowNames As Names
 
     Private _dts As DepthTimeSeries
-    Private _colCache As HDF.H5ColumnCache(Of Single)
+    Private _colCache As H5Assist.Caching.H5ColumnCache(Of Single)
 
     ''' <summary>
     ''' Both base flags are True here, whereas DepthTimeSeries passes False, True.
     ''' </summary>
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       MyBase.New(res, cache, True, True)
     End Sub
 

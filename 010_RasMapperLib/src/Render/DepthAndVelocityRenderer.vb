@@ -1,6 +1,6 @@
 Option Explicit On
 Option Strict On
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.Mesh
 Imports RasMapperLib.Mapping
 Imports System.Threading.Tasks
@@ -271,7 +271,7 @@ ByVal output() As Single)
                                                     ' face velocities. Depth comes from a plane through
                                                     ' the face depths. The painted value is their
                                                     ' product.
-                                                    Dim pfcv As Mesh.Vector2D = flowMesh.ComputeCellValue_FacePerpLeastSquares(flatCell.Index, meshFlatFaceVels)
+                                                    Dim pfcv As ParticleTracking.Vector2D = flowMesh.ComputeCellValue_FacePerpLeastSquares(flatCell.Index, meshFlatFaceVels)
                                                     Dim pfeDepth As Single = flowMesh.ComputeCellValue_FacePlanarZ(flatCell.Index, meshSlopFaceDepths, facepointLocationFunc)
                                                     Dim vel As Single = pfcv.Magnitude
                                                     If _dvMethod = DepthVelocityMethod.Depth Then

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.Mesh
 Imports RasMapperLib.Mapping
 Imports System.Threading.Tasks

@@ -1,6 +1,6 @@
 Option Strict On
 Option Explicit On
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Mesh
 Imports System.Collections.Concurrent

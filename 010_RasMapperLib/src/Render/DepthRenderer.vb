@@ -1,5 +1,4 @@
 Imports RasMapperLib.Utility
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 
@@ -14,14 +13,14 @@ Namespace Render
     ''' Builds a single-use renderer. depths is ByRef so that the filled array is handed back to the
     ''' caller.
     ''' </summary>
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef depths As Single(), Optional ByVal cache As HDF.CacheCollection = Nothing, Optional allowNegativeDepths As Boolean = False, Optional wsDepthThreshold As Double = 0)
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef depths As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing, Optional allowNegativeDepths As Boolean = False, Optional wsDepthThreshold As Double = 0)
       Dim dr As New DepthRenderer(res, cache, wsDepthThreshold)
       dr.Compute(profile, mps, terrain, depths, allowNegativeDepths)
     End Sub
 
     Private _wsr As WaterSurfaceRenderer
 
-    Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing, Optional ByVal wsDepthThreshold As Double = 0)
+    Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing, Optional ByVal wsDepthThreshold As Double = 0)
       _wsr = New WaterSurfaceRenderer(res, cache, wsDepthThreshold)
     End Sub
     ''' <summary>
@@ -33,7 +32,7 @@ Namespace Render
     ''' <param name="GetReusableBuffer">A function that reuses memory allocations.</param>
     ''' <param name="ReturnReusableBuffer">This callback gets called one time for each allocation to indicate that the current computation maxed out that allocation (so the caller has a last opportunity to do something with that array). This callback may be NULL, in which case the caller should have access to the arrays produced by GetReusableBuffer.</param>
     ''' <param name="AllowNegativeDepths">If true, negative depths will be passed through to the result array. If false (the default), negative depths will be converted to -9999 (no data).</param>
-    Public Shared Function GetComputer(res As RASResults, profile As Integer, cache As HDF.CacheCollection, GetReusableBuffer As Func(Of Single()), ReturnReusableBuffer As Action(Of Single()), Optional ByVal AllowNegativeDepths As Boolean = False) As Func(Of RASGeometryMapPoints, Single(), Single())
+    Public Shared Function GetComputer(res As RASResults, profile As Integer, cache As H5Assist.Caching.CacheCollection, GetReusableBuffer As Func(Of Single()), ReturnReusableBuffer As Action(Of Single()), Optional ByVal AllowNegativeDepths As Boolean = False) As Func(Of RASGeometryMapPoints, Single(), Single())
       Return (New DepthRenderer(res, cache)).GetComputer(profile, GetReusableBuffer, ReturnReusableBuffer, AllowNegativeDepths)
     End Function
 
@@ -146,7 +145,7 @@ Namespace Render
 
     End Sub
 
-    Public Shared Sub Compute1D(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef depths As Single(), Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Shared Sub Compute1D(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef depths As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       Dim dr As New DepthRenderer(res, cache)
       dr.Compute1D(profile, mps, terrain, depths)
     End Sub

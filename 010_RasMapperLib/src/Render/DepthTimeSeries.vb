@@ -1,4 +1,3 @@
-Imports HDF = HDFPInvokeDotNet
 Imports RasMapperLib.Utility
 
 Namespace Render
@@ -10,13 +9,13 @@ Namespace Render
   Public Class DepthTimeSeries
     Inherits Render.Renderer
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef depths As Single()(), Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef depths As Single()(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       Dim ts As New DepthTimeSeries(res, cache)
       ts.Compute(mps, terrain, depths)
     End Sub
 
     Private _wsTS As WaterSurfaceTimeSeries
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       MyBase.New(res, cache, False, True)
       _wsTS = New WaterSurfaceTimeSeries(res, cache)
     End Sub

@@ -1,4 +1,3 @@
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 
@@ -67,7 +66,7 @@ Namespace Render
 
       Dim geom As RASGeometry = results.Geometry
 
-      Using hdf As New HDF.H5Reader(results.SourceFilename)
+      Using hdf As New H5Assist.H5Reader(results.SourceFilename)
         ' All five datasets are required. If any is missing, the constructor throws before
         ' anything is read.
         If Not (hdf.ExistsAsDataset(sInfoDataset) AndAlso

@@ -1,4 +1,4 @@
-Imports HDFPInvokeDotNet
+Imports H5Assist
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Mesh
 

@@ -1,5 +1,5 @@
 Imports System.IO
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 Namespace Render
 ''' <summary>

@@ -21,7 +21,7 @@ Namespace Render
         ''' <summary>
         ''' HDF Cache for the rendering
         ''' </summary>
-        Protected _cache As HDFPInvokeDotNet.CacheCollection
+        Protected _cache As H5Assist.Caching.CacheCollection
 
         Protected _result As RASResults
         Protected _geometry As RASGeometry
@@ -42,11 +42,11 @@ Namespace Render
         Protected MinWSPlotTolerance As Single
         Protected _postProcessor As PostProcessor
 
-        Protected Sub New(res As RASResults, cache As HDFPInvokeDotNet.CacheCollection, needsVelocityFlowData As Boolean, needsPostProcessFile As Boolean)
+        Protected Sub New(res As RASResults, cache As H5Assist.Caching.CacheCollection, needsVelocityFlowData As Boolean, needsPostProcessFile As Boolean)
             ' A passed cache is shared with the caller, so renderers built on it reuse the same
             ' HDF reads. Nothing gives this renderer its own cache.
-            Me._cache = If(cache Is Nothing, New HDFPInvokeDotNet.CacheCollection(), cache)
-            HDFPInvokeDotNet.H5Reader.SetLogging(False)
+            Me._cache = If(cache Is Nothing, New H5Assist.Caching.CacheCollection(), cache)
+            H5Assist.H5Reader.SetLogging(False)
 
             Me._result = res
             Me._geometry = Me._result.Geometry
@@ -110,7 +110,7 @@ Namespace Render
         ''' Returns Nothing for map types without a simplified computer, so callers must check the
         ''' result. The buffer delegates are passed on to the chosen computer.
         ''' </summary>
-        Public Shared Function GetSimplifiedComputer(cache As HDFPInvokeDotNet.CacheCollection,
+        Public Shared Function GetSimplifiedComputer(cache As H5Assist.Caching.CacheCollection,
                                                      pfIndex As Integer,
                                                      mapType As Mapping.MapTypes,
                                                      results As RASResults,
@@ -1470,7 +1470,7 @@ Namespace Render
         ''' <summary>
         ''' Returns one row per mesh, indexed by mesh index, or Nothing when no datasets are given.
         ''' </summary>
-        Protected Function ReadMappedMeshProfile(meshDatasets As List(Of String), readRow As Integer, rowCache As HDFPInvokeDotNet.H5RowCache(Of Single), Optional mps As RASGeometryMapPoints = Nothing) As Single()()
+        Protected Function ReadMappedMeshProfile(meshDatasets As List(Of String), readRow As Integer, rowCache As H5Assist.Caching.H5RowCache(Of Single), Optional mps As RASGeometryMapPoints = Nothing) As Single()()
             If meshDatasets Is Nothing OrElse meshDatasets.Count = 0 Then Return Nothing
 
             ' The array is sized by dataset count and indexed by mesh index, so meshDatasets must
@@ -1494,7 +1494,7 @@ Namespace Render
         ''' Reads one profile row per cross section that bounds a mapped interpolation surface,
         ''' keyed by cross-section ID.
         ''' </summary>
-        Protected Function ReadMappedXSProfile(mps As RASGeometryMapPoints, dataset As String, rowCache As HDFPInvokeDotNet.H5RowCache(Of Single)) As Dictionary(Of Integer, Single())
+        Protected Function ReadMappedXSProfile(mps As RASGeometryMapPoints, dataset As String, rowCache As H5Assist.Caching.H5RowCache(Of Single)) As Dictionary(Of Integer, Single())
             Dim xsProfiles As New Dictionary(Of Integer, Single())
             For Each interpSurface In mps.MappedXSISs
                 Dim xisId = interpSurface.ID
@@ -1508,7 +1508,7 @@ Namespace Render
             Return xsProfiles
         End Function
 
-        Protected Function ReadMappedXSProfile(dataset As String, rowCache As HDFPInvokeDotNet.H5RowCache(Of Single)) As Dictionary(Of Integer, Single())
+        Protected Function ReadMappedXSProfile(dataset As String, rowCache As H5Assist.Caching.H5RowCache(Of Single)) As Dictionary(Of Integer, Single())
             Dim xsProfiles As New Dictionary(Of Integer, Single())
             ' Reads every cross section, whether it is mapped or not.
             For xsId = 0 To Me._XS.FeatureCount - 1
@@ -1517,7 +1517,7 @@ Namespace Render
             Return xsProfiles
         End Function
 
-        Protected Function ReadMappedXSTimeseries(mps As RASGeometryMapPoints, dataset As String, colCache As HDFPInvokeDotNet.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Single())
+        Protected Function ReadMappedXSTimeseries(mps As RASGeometryMapPoints, dataset As String, colCache As H5Assist.Caching.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Single())
             Dim XSTimeSeries As New Dictionary(Of Integer, Single())
             For Each interpSurface In mps.MappedXSISs
                 Dim xisId = interpSurface.ID
@@ -1531,10 +1531,10 @@ Namespace Render
             Return XSTimeSeries
         End Function
 
-        Public Function ReadTimeSeries(Of T As Structure)(dataset As String, columns As IEnumerable(Of Integer), Optional colCache As HDFPInvokeDotNet.H5ColumnCache(Of T) = Nothing) As Dictionary(Of Integer, T())
+        Public Function ReadTimeSeries(Of T As Structure)(dataset As String, columns As IEnumerable(Of Integer), Optional colCache As H5Assist.Caching.H5ColumnCache(Of T) = Nothing) As Dictionary(Of Integer, T())
             ' Without a cache, a new one is opened on the post-processing file, not the results
             ' file, and it is dropped after this call. Pass a cache to reuse reads across calls.
-            If colCache Is Nothing Then colCache = New HDFPInvokeDotNet.H5ColumnCache(Of T)(Me._postProcessFilename)
+            If colCache Is Nothing Then colCache = New H5Assist.Caching.H5ColumnCache(Of T)(Me._postProcessFilename)
             Dim timeSeries As New Dictionary(Of Integer, T())
             ' A repeated column maps to the same key, so the result has one entry per distinct
             ' column.
@@ -1544,14 +1544,14 @@ Namespace Render
             Return timeSeries
         End Function
 
-        Public Function ReadTimeSeries(Of T As Structure)(dataset As String, column As Integer, Optional colCache As HDFPInvokeDotNet.H5ColumnCache(Of T) = Nothing) As T()
+        Public Function ReadTimeSeries(Of T As Structure)(dataset As String, column As Integer, Optional colCache As H5Assist.Caching.H5ColumnCache(Of T) = Nothing) As T()
             ' Reads from the post-processing file when no cache is given, as the multi-column
             ' overload does.
-            If colCache Is Nothing Then colCache = New HDFPInvokeDotNet.H5ColumnCache(Of T)(Me._postProcessFilename)
+            If colCache Is Nothing Then colCache = New H5Assist.Caching.H5ColumnCache(Of T)(Me._postProcessFilename)
             Return colCache.EnsureGetColumn(dataset, column)
         End Function
 
-        Protected Function ReadMappedSATimeseries(mps As RASGeometryMapPoints, dataset As String, colCache As HDFPInvokeDotNet.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Single())
+        Protected Function ReadMappedSATimeseries(mps As RASGeometryMapPoints, dataset As String, colCache As H5Assist.Caching.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Single())
             Dim SATimeSeries As New Dictionary(Of Integer, Single())
             For Each saMap In mps.MappedSAs
                 ' The storage area ID is both the dictionary key and the column that is read.
@@ -1567,7 +1567,7 @@ Namespace Render
         ''' dictionary is the cell index and the xyz index for the 
         ''' 3D time series.
         ''' </summary>
-        Protected Function ReadMapped2DCellTimeseries(mps As RASGeometryMapPoints, meshDatasets As List(Of String), colCache As HDFPInvokeDotNet.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Dictionary(Of Integer, Single()))
+        Protected Function ReadMapped2DCellTimeseries(mps As RASGeometryMapPoints, meshDatasets As List(Of String), colCache As H5Assist.Caching.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Dictionary(Of Integer, Single()))
 
             Dim timeSeries As New Dictionary(Of Integer, Dictionary(Of Integer, Single()))
 
@@ -1586,7 +1586,7 @@ Namespace Render
         ''' <summary>
         ''' Read the cells and their neighboring facepoint bound faces.
         ''' </summary>
-        Protected Function ReadMappedAndConnected2DCellTimeseries(mps As RASGeometryMapPoints, meshDatasets As List(Of String), colCache As HDFPInvokeDotNet.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Dictionary(Of Integer, Single()))
+        Protected Function ReadMappedAndConnected2DCellTimeseries(mps As RASGeometryMapPoints, meshDatasets As List(Of String), colCache As H5Assist.Caching.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Dictionary(Of Integer, Single()))
             ' Besides the mapped cells, reads the cells across the faces that meet at each of
             ' their facepoints, as the sloping interpolation needs.
             Dim timeSeries As New Dictionary(Of Integer, Dictionary(Of Integer, Single()))
@@ -1628,7 +1628,7 @@ Namespace Render
         ''' <summary>
         ''' Read the cells and their neighboring facepoint bound faces.
         ''' </summary>
-        Protected Function ReadMappedAndConnected2DFaceTimeseries(mps As RASGeometryMapPoints, meshDatasets As List(Of String), colCache As HDFPInvokeDotNet.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Dictionary(Of Integer, Single()))
+        Protected Function ReadMappedAndConnected2DFaceTimeseries(mps As RASGeometryMapPoints, meshDatasets As List(Of String), colCache As H5Assist.Caching.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Dictionary(Of Integer, Single()))
             Dim timeSeries As New Dictionary(Of Integer, Dictionary(Of Integer, Single()))
             For Each meshIdx In mps.AllMappedMeshIndexes
                 Dim mesh = Me._d2FlowArea.Meshes(meshIdx)
@@ -1655,7 +1655,7 @@ Namespace Render
             Return timeSeries
         End Function
 
-        Protected Function Read2DColumns(columns As List(Of Integer), dataset As String, colCache As HDFPInvokeDotNet.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Single())
+        Protected Function Read2DColumns(columns As List(Of Integer), dataset As String, colCache As H5Assist.Caching.H5ColumnCache(Of Single)) As Dictionary(Of Integer, Single())
             Dim columnData As New Dictionary(Of Integer, Single())
             For Each columnIdx In columns
                 ' Duplicate column indexes are read once.

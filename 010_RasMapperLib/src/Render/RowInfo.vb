@@ -48,14 +48,14 @@ Namespace Render
         ''' <summary>
         ''' Holds one tuple of two vectors per face.
         ''' </summary>
-        <Index(5)> Public MeshFaceTrueVelocities()() As Tuple(Of RasMapperLib.Mesh.Vector2D, RasMapperLib.Mesh.Vector2D)
+        <Index(5)> Public MeshFaceTrueVelocities()() As Tuple(Of ParticleTracking.Vector2D, ParticleTracking.Vector2D)
         <Index(6)> Public MeshFaceWSValues()() As RasMapperLib.Mesh.FaceValues
         <Index(7)> Public MeshFPVels()() As RasMapperLib.Mesh.FacePointVels
 
         ''' <summary>
         ''' This overload leaves MeshFaceWSValues and MeshFPVels as Nothing.
         ''' </summary>
-        Public Sub New(xsSubVels()() As Single, flowCrossSection() As Single, wsXS() As Single, meshFaceVels()() As Single, meshCellWS()() As Single, meshFaceTrueVels()() As Tuple(Of RasMapperLib.Mesh.Vector2D, RasMapperLib.Mesh.Vector2D))
+        Public Sub New(xsSubVels()() As Single, flowCrossSection() As Single, wsXS() As Single, meshFaceVels()() As Single, meshCellWS()() As Single, meshFaceTrueVels()() As Tuple(Of ParticleTracking.Vector2D, ParticleTracking.Vector2D))
             Me.XSSubsectionVels = xsSubVels
             Me.FlowXS = flowCrossSection
             Me.WaterSurfaceXS = wsXS
@@ -64,7 +64,7 @@ Namespace Render
             Me.MeshFaceTrueVelocities = meshFaceTrueVels
         End Sub
 
-        Public Sub New(xsSubVels()() As Single, flowCrossSection() As Single, wsXS() As Single, meshFaceVels()() As Single, meshCellWS()() As Single, meshFaceTrueVels()() As Tuple(Of RasMapperLib.Mesh.Vector2D, RasMapperLib.Mesh.Vector2D), meshFaceWSVals()() As RasMapperLib.Mesh.FaceValues, meshFPVels()() As RasMapperLib.Mesh.FacePointVels)
+        Public Sub New(xsSubVels()() As Single, flowCrossSection() As Single, wsXS() As Single, meshFaceVels()() As Single, meshCellWS()() As Single, meshFaceTrueVels()() As Tuple(Of ParticleTracking.Vector2D, ParticleTracking.Vector2D), meshFaceWSVals()() As RasMapperLib.Mesh.FaceValues, meshFPVels()() As RasMapperLib.Mesh.FacePointVels)
             Me.XSSubsectionVels = xsSubVels
             Me.FlowXS = flowCrossSection
             Me.WaterSurfaceXS = wsXS

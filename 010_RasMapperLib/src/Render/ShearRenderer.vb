@@ -6,7 +6,7 @@ Imports RasMapperLib.Mesh
 Imports RasMapperLib.Utility
 Imports RasMapperLib.Utility.Math.GeoMath
 Imports HDF.PInvoke
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 Namespace Render
     ''' <summary>

@@ -16,7 +16,7 @@ Public Class StreamPowerRenderer
     ''' <param name="outStreamPower">The resulting stream power values will be placed in this array.</param>
     ''' <param name="cache">An optional cache for HDF input/output.</param>
     Public Shared Sub Compute(res As RASResults, profile As Integer, mps As RASGeometryMapPoints, terrain() As Single,
-                              ByRef outStreamPower() As Single, Optional cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+                              ByRef outStreamPower() As Single, Optional cache As H5Assist.Caching.CacheCollection = Nothing)
         Dim sr As New StreamPowerRenderer(res, cache)
         sr.Compute(profile, mps, terrain, outStreamPower)
     End Sub
@@ -24,7 +24,7 @@ Public Class StreamPowerRenderer
     Private _velR As VelocityRenderer
     Private _shearR As ShearRenderer
     ' Constructor
-    Public Sub New(res As RASResults, Optional cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Sub New(res As RASResults, Optional cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache, True, False)
         _velR = New VelocityRenderer(res, cache)
         _shearR = New ShearRenderer(res, cache)

@@ -7,11 +7,11 @@ Public Class VelocityMC
 
     Dim _wsMC As WaterSurfaceMC
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, terrain As Single(), ByRef velocityDeltas As Single(), Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, terrain As Single(), ByRef velocityDeltas As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         Dim VelMC = New VelocityMC(res, cache)
         VelMC.ComputeVelocityRange(profile, mps, terrain, velocityDeltas)
     End Sub
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache)
         _wsMC = New WaterSurfaceMC(res, cache)
     End Sub

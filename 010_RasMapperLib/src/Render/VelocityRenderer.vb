@@ -1,7 +1,7 @@
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Mesh
 Imports RasMapperLib.Utility
-Imports HDFPInvokeDotNet
+Imports H5Assist
 
 Namespace Render
 

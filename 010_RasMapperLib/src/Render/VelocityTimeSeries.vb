@@ -1,7 +1,6 @@
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Mesh
 
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 ''' <summary>
@@ -12,11 +11,11 @@ Namespace Render
 Public Class VelocityTimeSeries
     Inherits Renderer
 
-    Private ReadOnly _velNames As Renderer.Names
-    Private ReadOnly _wsNames As Renderer.Names
-    Private ReadOnly _flowNames As Renderer.Names
+    Private ReadOnly _velNames As Names
+    Private ReadOnly _wsNames As Names
+    Private ReadOnly _flowNames As Names
     Private ReadOnly _dts As DepthTimeSeries
-    Private ReadOnly _colCache As HDF.H5ColumnCache(Of Single)
+    Private ReadOnly _colCache As H5Assist.Caching.H5ColumnCache(Of Single)
 
     ''' <summary>
     ''' Builds a one-off instance. outDepths receives the depth time series that was used to decide
@@ -28,13 +27,13 @@ Public Class VelocityTimeSeries
                               , ByRef outVelocityMag As Single()() _
                               , ByRef outVelocityX As Single()() _
                               , ByRef outVelocityY As Single()() _
-                              , Optional cache As HDF.CacheCollection = Nothing _
+                              , Optional cache As H5Assist.Caching.CacheCollection = Nothing _
                               , Optional ByRef outDepths As Single()() = Nothing)
         Dim vts As VelocityTimeSeries = New VelocityTimeSeries(res, cache)
         vts.Compute(mps, terrain, outVelocityMag, outVelocityX, outVelocityY, outDepths)
     End Sub
 
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache, True, True)
         GetVelocityDatasetNames(_velNames, _flowNames, _wsNames)
         _velNames.Validate(_postProcessFilename)

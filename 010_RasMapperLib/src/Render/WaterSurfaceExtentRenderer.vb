@@ -1,7 +1,6 @@
 Imports RasMapperLib.Mapping
 Imports RasMapperLib.Utility.Math
 
-Imports HDF = HDFPInvokeDotNet
 
 Namespace Render
 ''' <summary>
@@ -16,12 +15,12 @@ Public Class WaterSurfaceExtentRenderer
                               , ByVal mps As RASGeometryMapPoints _
                               , ByRef waterSurfaces As Single() _
                               , Optional ByVal clipTerrain As Single() = Nothing _
-                              , Optional cache As HDF.CacheCollection = Nothing)
+                              , Optional cache As H5Assist.Caching.CacheCollection = Nothing)
         Dim wsr As WaterSurfaceExtentRenderer = New WaterSurfaceExtentRenderer(res, cache)
         wsr.Compute(profile, mps, waterSurfaces, clipTerrain)
     End Sub
 
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDF.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache)
     End Sub
 

@@ -7,7 +7,7 @@ Namespace Render
 Public Class WaterSurfaceMC
     Inherits MCRenderer
 
-    Public Sub New(ByVal res As RASResults, Optional ByVal cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
         MyBase.New(res, cache)
     End Sub
 

@@ -12,7 +12,7 @@ Public Class WaterSurfaceRenderer
     Inherits Renderer
 
     Protected _names As Names
-    Protected _rowCache As HDFPInvokeDotNet.H5RowCache(Of Single)
+    Protected _rowCache As H5Assist.Caching.H5RowCache(Of Single)
 
     ''' <summary>
     ''' Fills times alongside water surfaces. Because Compute checks the profile, this works only
@@ -21,7 +21,7 @@ Public Class WaterSurfaceRenderer
     Public Shared Sub ComputeTimeAtWaterSurface(res As RASResults, profile As Integer, mps As RASGeometryMapPoints, ByRef waterSurfaces() As Single, _
                                                 ByRef times As Single(), _
                                         Optional ByVal clipTerrain As Single() = Nothing, _
-                                        Optional cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+                                        Optional cache As H5Assist.Caching.CacheCollection = Nothing)
         ' A Nothing depth threshold becomes 0.0, which leaves the threshold off.
         Dim wsr As New Render.WaterSurfaceRenderer(res, cache, Nothing)
         wsr.ReportTimeAtWaterSurface = True
@@ -30,7 +30,7 @@ Public Class WaterSurfaceRenderer
 
     Public Shared Sub Compute(res As RASResults, profile As Integer, mps As RASGeometryMapPoints, ByRef waterSurfaces() As Single, _
                                         Optional ByVal clipTerrain As Single() = Nothing, _
-                                        Optional cache As HDFPInvokeDotNet.CacheCollection = Nothing)
+                                        Optional cache As H5Assist.Caching.CacheCollection = Nothing)
         Dim wsr As New Render.WaterSurfaceRenderer(res, cache, Nothing)
         wsr.Compute(profile, mps, waterSurfaces, clipTerrain)
     End Sub
@@ -39,7 +39,7 @@ Public Class WaterSurfaceRenderer
     ''' The depth threshold is applied only when greater than 0. Nothing for a Double is 0.0, so by
     ''' default it is off.
     ''' </summary>
-    Public Sub New(ByVal res As RASResults, Optional cache As HDFPInvokeDotNet.CacheCollection = Nothing, Optional ByVal depthThreshold As Double = Nothing)
+    Public Sub New(ByVal res As RASResults, Optional cache As H5Assist.Caching.CacheCollection = Nothing, Optional ByVal depthThreshold As Double = Nothing)
         MyBase.New(res, cache, False, False)
         _names = Me.GetWaterSurfaceDatasetNames()
 
@@ -51,7 +51,7 @@ Public Class WaterSurfaceRenderer
         _rowCache = _cache.GetRowCache(Of Single)(_hdfFilename)
     End Sub
 
-    Public Shared Function GetComputer(res As RASResults, profile As Integer, cache As HDFPInvokeDotNet.CacheCollection, _
+    Public Shared Function GetComputer(res As RASResults, profile As Integer, cache As H5Assist.Caching.CacheCollection, _
                                        GetReusableBuffer As Func(Of Single()), ReturnReusableBuffer As Action(Of Single()), _
                                        Optional allowNegativeValues As Boolean = False) As Func(Of RASGeometryMapPoints, Single(), Single())
         Dim wse As New WaterSurfaceRenderer(res, cache, Nothing)
@@ -392,7 +392,7 @@ Public Class WaterSurfaceRenderer
         Dim xis_dsn As String = Nothing
         Dim num As Integer
         _names.Get1D(profile, xis_dsn, num)
-        Dim rowCache As HDFPInvokeDotNet.H5RowCache(Of Single) = _cache.GetRowCache(Of Single)(_hdfFilename)
+        Dim rowCache As H5Assist.Caching.H5RowCache(Of Single) = _cache.GetRowCache(Of Single)(_hdfFilename)
 
         If Not String.IsNullOrEmpty(xis_dsn) AndAlso mps.MappedXSISs.Count > 0 Then
             Dim wses As Single() = rowCache.EnsureGetRow(xis_dsn, num)
@@ -411,7 +411,7 @@ Public Class WaterSurfaceRenderer
         Dim mesh_dsn_arr As List(Of String) = Nothing
         Dim num_2d As Integer
         _names.Get2D(profile, mesh_dsn_arr, num_2d)
-        Dim rowCache As HDFPInvokeDotNet.H5RowCache(Of Single) = _cache.GetRowCache(Of Single)(_hdfFilename)
+        Dim rowCache As H5Assist.Caching.H5RowCache(Of Single) = _cache.GetRowCache(Of Single)(_hdfFilename)
 
         Dim meshWSEs As Single()() = ReadMappedMeshProfile(mesh_dsn_arr, num_2d, rowCache, mps)
         Dim tasks = ComputeWaterSurfaceInternal2D(mps, meshWSEs, outWSEL)

@@ -99,7 +99,7 @@ Public MustInherit Class Command
     ''' <remarks>
     ''' At debug time, this would be nice to run in a loop.
     ''' </remarks>
-    Public Sub ExecuteOutOfProcess(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Sub ExecuteOutOfProcess(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         ' Serialize first. Only what XMLSaveTags writes reaches the other process.
         Dim xstore As XElement = XMLSave()
 
@@ -109,7 +109,7 @@ Public MustInherit Class Command
         xstore.Save(xmlCommandFile)
 
         ' Kick off another copy of the EXE. Pray that just works.
-        ProcessHelper.Run(RASProcessEXE, MakeCommandFileArgs(xmlCommandFile), prog?.ListenToConsole)
+        ProcessHelper.Run(RASProcessEXE, MakeCommandFileArgs(xmlCommandFile), reporter:=prog?.ListenToConsole)
 
         ' Delete the temporary file
         Try
@@ -134,7 +134,7 @@ Public MustInherit Class Command
     ''' pending when the caller sees completion. ContinueWith with no options runs whether the task
     ''' succeeds or faults.
     ''' </summary>
-    Public Function ExecuteOutOfProcessAsync(Optional prog As Progress.ProgressReporterBase = Nothing) As Task
+    Public Function ExecuteOutOfProcessAsync(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Task
         Dim xstore As XElement = XMLSave()
 
         ' Create a temporary file 
@@ -214,6 +214,9 @@ Public MustInherit Class Command
         _commandNameMap = New Dictionary(Of String, Type)
 
         Dim types As Type() = System.Reflection.Assembly.GetExecutingAssembly.GetTypes()
+        ' The program that hosts this library (RasProcess) may hold commands of its own.
+        Dim host As Assembly = Assembly.GetEntryAssembly()
+        If host IsNot Nothing AndAlso host.GetReferencedAssemblies().Any(Function(a) a.Name = Assembly.GetExecutingAssembly.GetName.Name) Then types = types.Concat(host.GetTypes()).ToArray()
         Dim cmds As List(Of Type) = (From t In types Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(GetType(Command))).ToList
 
         ' we want to know what the name of the Command is,
@@ -241,12 +244,47 @@ Public MustInherit Class Command
         Return obj
     End Function
 
-    Public MustOverride Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public MustOverride Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
 
     ''' <summary>
-    ''' Validate that the command is OK to run
+    ''' Finds the command by name, as XMLLoad does, and runs it with its arguments.
     ''' </summary>
-    Public MustOverride Function IsValid(errorMessages As List(Of String)) As Boolean
+    Public Shared Sub ExecuteWith(cmdName As String, kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
+        Dim cmdType As Type = Nothing
+        If Not _commandNameMap.TryGetValue(cmdName.ToLowerInvariant(), cmdType) Then
+            prog?.ReportError("Unknown command: " & cmdName)
+            Return
+        End If
+        ConstructEmpty(cmdType).ExecuteWith(kvpArgs, otherArgs, prog)
+    End Sub
+
+    ''' <summary>
+    ''' Commands with no argument parser of their own take each key=value argument as one of
+    ''' their XML tags.
+    ''' </summary>
+    Public Overridable Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
+        XMLLoadTags(New XElement(XMLTag, From kvp In kvpArgs Select New XElement(kvp.Key, kvp.Value)))
+        If ValidateArguments(prog) Then Execute(prog)
+    End Sub
+
+    ''' <summary>
+    ''' Validate that the command is OK to run, reporting why not
+    ''' </summary>
+    Public Overridable Function ValidateArguments(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
+        Dim errorMessages As New List(Of String)
+        Dim ok As Boolean = IsValid(errorMessages)
+        For Each msg In errorMessages
+            prog?.ReportError(msg)
+        Next
+        Return ok
+    End Function
+
+    ''' <summary>
+    ''' Validate that the command is OK to run. A command overrides this or ValidateArguments.
+    ''' </summary>
+    Public Overridable Function IsValid(errorMessages As List(Of String)) As Boolean
+        Return ValidateArguments()
+    End Function
 
 
 End Class

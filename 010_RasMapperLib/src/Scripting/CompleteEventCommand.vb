@@ -56,7 +56,7 @@ Public Class CompleteEventCommand
             If resFname.RoughlyEndsWith(".tmp") Then resFname = Path.GetFileNameWithoutExtension(resFname)
 
             Dim rasmapFname = Path.Combine(Path.GetDirectoryName(ResultFilename), Path.ChangeExtension(resFname, ".rasmap"))
-            If Utility.Files.Paths.FileExistsLong(rasmapFname) Then
+            If Global.Utility.Files.Paths.FileExistsLong(rasmapFname) Then
                 SharedData.RasMapFilename = rasmapFname
                 SharedData.SRSFilename = RASMapperCom.GetSRSFromRasmapDoc(SharedData.RasMapDoc, rasmapFname)
             End If
@@ -98,7 +98,7 @@ Public Class CompleteEventCommand
             Return False
         End If
 
-        If Not Utility.Files.Paths.FileExistsLong(ResultFilename) Then
+        If Not Global.Utility.Files.Paths.FileExistsLong(ResultFilename) Then
             prog?.ReportError("Result Filename does not exist: " & ResultFilename.InDoubleQuotes)
             Return False
         End If
@@ -120,7 +120,7 @@ Public Class CompleteEventCommand
         ' first existing .hdf or .h5 path.
         If String.IsNullOrEmpty(resFIlename) Then
             For Each arg In otherArgs
-                If Utility.Files.Paths.FileExistsLong(arg) Then
+                If Global.Utility.Files.Paths.FileExistsLong(arg) Then
                     If arg.RoughlyEndsWith(".hdf") OrElse arg.RoughlyEndsWith(".h5") Then
                         resFIlename = arg
                         Exit For

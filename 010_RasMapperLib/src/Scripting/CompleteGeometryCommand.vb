@@ -39,9 +39,9 @@ Public Class CompleteGeometryCommand
     ''' Problems are reported through prog instead of thrown. A missing geometry file ends the run
     ''' after a single error message.
     ''' </summary>
-    Public Overrides Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         If prog Is Nothing Then
-            prog = Progress.ProgressReporterBase.None()
+            prog = Global.Utility.Progress.ProgressReporter.None()
         End If
 
         prog.ReportMessage("Writing Geometry...")

@@ -33,7 +33,7 @@ Public Class ComputePropertyTablesCommand
     ''' <summary>
     ''' No existence check and no progress reporting. Exceptions from RASGeometry reach the caller.
     ''' </summary>
-    Public Overrides Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         Dim rGeom As RASGeometry = New RASGeometry(Geometry)
         rGeom.D2FlowArea.EnsurePropertyTables(True, True, False)
     End Sub

@@ -100,7 +100,7 @@ Public Class CreateGeometryCommand
         End If
 
         ' An existing file is never overwritten, and the caller must delete it first.
-        If Utility.Files.Paths.FileExistsLong(GeometryFilename) Then
+        If Global.Utility.Files.Paths.FileExistsLong(GeometryFilename) Then
             prog.ReportError(GeometryFilename.InSingleQuotes() & " already exists - please delete the file if you intend to overwrite it.")
             Return False
         End If

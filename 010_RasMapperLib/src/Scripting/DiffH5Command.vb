@@ -107,11 +107,11 @@ Public Class DiffH5Command
 
     Public Overrides Function ValidateArguments(Optional prog As ProgressReporter = Nothing) As Boolean
         If prog Is Nothing Then prog = ProgressReporter.None
-        If Not Utility.Files.Paths.FileExistsLong(BaseFilename) Then
+        If Not Global.Utility.Files.Paths.FileExistsLong(BaseFilename) Then
             prog.ReportMessage(BaseFilename.InDoubleQuotes & " does not exist.")
             Return False
         End If
-        If Not Utility.Files.Paths.FileExistsLong(NewFilename) Then
+        If Not Global.Utility.Files.Paths.FileExistsLong(NewFilename) Then
             prog.ReportMessage(NewFilename.InDoubleQuotes & " does not exist.")
             Return False
         End If

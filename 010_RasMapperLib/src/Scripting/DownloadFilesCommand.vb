@@ -43,13 +43,13 @@ Namespace Scripting
 
         Private _openInComputeWindowOutOfProcess As Boolean = False
 
-        Public Sub ExecuteOutOfProcessShowComputeWindow(Optional prog As Utility.Progress.ProgressReporter = Nothing, Optional filesAlreadyValidated As Boolean = False)
+        Public Sub ExecuteOutOfProcessShowComputeWindow(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing, Optional filesAlreadyValidated As Boolean = False)
             _filesAlreadyValidated = filesAlreadyValidated
             _openInComputeWindowOutOfProcess = True
             ExecuteOutOfProcessAsync(prog)
         End Sub
 
-        Public Function TryGetValidatedURLs(ByRef validatedURLs As String(), Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+        Public Function TryGetValidatedURLs(ByRef validatedURLs As String(), Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
             If _requestURIs IsNot Nothing Then
                 If ValidateArguments(prog) = False Then
                     Return False
@@ -67,7 +67,7 @@ Namespace Scripting
         End Function
 
 
-        Public Overrides Sub Execute(Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
 
             If _openInComputeWindowOutOfProcess Then
                 Dim validatedURLs As String() = Nothing
@@ -76,7 +76,7 @@ Namespace Scripting
                     For i As Integer = 0 To filenames.Length - 1
                         filenames(i) = System.IO.Path.GetFileName(validatedURLs(i))
                     Next
-                    ComputeWindowMultipleProgress.Compute(Sub(progInner As Utility.Progress.ProgressReporter, subProg As Utility.Progress.ProgressReporter())
+                    ComputeWindowMultipleProgress.Compute(Sub(progInner As Global.Utility.Progress.ProgressReporter, subProg As Global.Utility.Progress.ProgressReporter())
                                                               ExecuteMultiProgress(progInner, subProg, _filesAlreadyValidated)
                                                           End Sub,
                                       filenames, "Downloading Files", Nothing, True)
@@ -89,17 +89,17 @@ Namespace Scripting
             ExecuteInternal(prog)
         End Sub
 
-        Public Overloads Sub ExecuteMultiProgress(ByVal prog As Utility.Progress.ProgressReporter, ByVal progPerFile() As Utility.Progress.ProgressReporter, Optional filesAlreadyValidated As Boolean = False)
+        Public Overloads Sub ExecuteMultiProgress(ByVal prog As Global.Utility.Progress.ProgressReporter, ByVal progPerFile() As Global.Utility.Progress.ProgressReporter, Optional filesAlreadyValidated As Boolean = False)
             _filesAlreadyValidated = filesAlreadyValidated
             ExecuteInternal(prog, progPerFile)
         End Sub
 
-        Private Overloads Sub ExecuteInternal(ByRef prog As Utility.Progress.ProgressReporter, Optional ByVal progPerFile() As Utility.Progress.ProgressReporter = Nothing)
+        Private Overloads Sub ExecuteInternal(ByRef prog As Global.Utility.Progress.ProgressReporter, Optional ByVal progPerFile() As Global.Utility.Progress.ProgressReporter = Nothing)
 
             If prog Is Nothing Then
-                prog = Utility.Progress.ProgressReporter.None
+                prog = Global.Utility.Progress.ProgressReporter.None
             End If
-            Dim mainProg As Utility.Progress.ProgressReporter = prog
+            Dim mainProg As Global.Utility.Progress.ProgressReporter = prog
 
             If ValidateArguments(prog) Then
 
@@ -108,7 +108,7 @@ Namespace Scripting
                 End If
                 For i As Integer = 0 To progPerFile.Length - 1
                     If progPerFile(i) Is Nothing Then
-                        progPerFile(i) = Utility.Progress.ProgressReporter.None
+                        progPerFile(i) = Global.Utility.Progress.ProgressReporter.None
                     End If
                 Next
 
@@ -148,10 +148,10 @@ Namespace Scripting
                                          If progPerFile IsNot Nothing Then
                                              If _bytesRecievedPerClient(indClient) = _totalBytesToDownloadPerClient(indClient) Then
                                                  progPerFile(indClient).ReportProgress(100)
-                                                 progPerFile(indClient).ReportMessage("Finished", Utility.Progress.MessageType.Information)
+                                                 progPerFile(indClient).ReportMessage("Finished", Global.Utility.Progress.MessageType.Information)
                                              Else
                                                  progPerFile(indClient).ReportProgress(CInt(100 * (_bytesRecievedPerClient(indClient) / _totalBytesToDownloadPerClient(indClient))))
-                                                 progPerFile(indClient).ReportMessage(StringHelpers.FormatBytes(_bytesRecievedPerClient(indClient)) & " / " & StringHelpers.FormatBytes(_totalBytesToDownloadPerClient(indClient)) & ", " & StringHelpers.FormatBytes(CLng(_bytesPerSecondPerClient(indClient))) & "/s", Utility.Progress.MessageType.Information)
+                                                 progPerFile(indClient).ReportMessage(StringHelpers.FormatBytes(_bytesRecievedPerClient(indClient)) & " / " & StringHelpers.FormatBytes(_totalBytesToDownloadPerClient(indClient)) & ", " & StringHelpers.FormatBytes(CLng(_bytesPerSecondPerClient(indClient))) & "/s", Global.Utility.Progress.MessageType.Information)
                                              End If
                                          End If
                                      End If
@@ -159,16 +159,16 @@ Namespace Scripting
 
                                  If totalBytesToDownload <> Nothing AndAlso isCompletedAllClients = False Then
                                      mainProg.ReportProgress(CInt(100 * (totalBytesRecieved / totalBytesToDownload)))
-                                     mainProg.ReportMessage(StringHelpers.FormatBytes(totalBytesRecieved) & " / " & StringHelpers.FormatBytes(totalBytesToDownload) & ", " & StringHelpers.FormatBytes(CLng(totalBPS)) & "/s", Utility.Progress.MessageType.Information)
+                                     mainProg.ReportMessage(StringHelpers.FormatBytes(totalBytesRecieved) & " / " & StringHelpers.FormatBytes(totalBytesToDownload) & ", " & StringHelpers.FormatBytes(CLng(totalBPS)) & "/s", Global.Utility.Progress.MessageType.Information)
                                  End If
 
                                  If mainProg.CancelRequested = True Then
                                      mainProg.ReportProgress(100)
-                                     mainProg.ReportMessage("Finished", Utility.Progress.MessageType.Information)
+                                     mainProg.ReportMessage("Finished", Global.Utility.Progress.MessageType.Information)
                                      For indTokens As Integer = 0 To _cancellationTokenArr.Length - 1
                                          _cancellationTokenArr(indTokens).Cancel()
                                          progPerFile(indTokens).ReportProgress(100)
-                                         progPerFile(indTokens).ReportMessage("Finished", Utility.Progress.MessageType.Information)
+                                         progPerFile(indTokens).ReportMessage("Finished", Global.Utility.Progress.MessageType.Information)
                                          progPerFile(indTokens).ClearCancellationRequest()
                                          _finishedClients(indTokens) = True
                                      Next
@@ -178,7 +178,7 @@ Namespace Scripting
                                          If progPerFile(indTokens).CancelRequested Then
                                              _cancellationTokenArr(indTokens).Cancel()
                                              progPerFile(indTokens).ReportProgress(100)
-                                             progPerFile(indTokens).ReportMessage("Finished", Utility.Progress.MessageType.Information)
+                                             progPerFile(indTokens).ReportMessage("Finished", Global.Utility.Progress.MessageType.Information)
                                              progPerFile(indTokens).ClearCancellationRequest()
                                              _finishedClients(indTokens) = True
                                          End If
@@ -305,13 +305,13 @@ Namespace Scripting
             _finishedClients(index) = True
         End Sub
 
-        Public Overrides Function ValidateArguments(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+        Public Overrides Function ValidateArguments(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
             If _requestURIs Is Nothing Then Return False
             If String.IsNullOrEmpty(_downloadDirectory) Then Return False
 
             If _filesAlreadyValidated Then Return True
 
-            If prog Is Nothing Then prog = Utility.Progress.ProgressReporter.None
+            If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
             Try
                 Dim acl As System.Security.AccessControl.FileSystemSecurity = System.IO.Directory.GetAccessControl(_downloadDirectory)
             Catch ex As Exception
@@ -359,7 +359,7 @@ Namespace Scripting
                     _requestURIs.RemoveAt(ind)
                 End Try
                 prog.ReportProgress(CInt(100 * (1 - (ind) / (totalFiles))))
-                prog.ReportMessage("Retrieving files " & (totalFiles - ind).ToString & " / " & totalFiles.ToString, Utility.Progress.MessageType.Information)
+                prog.ReportMessage("Retrieving files " & (totalFiles - ind).ToString & " / " & totalFiles.ToString, Global.Utility.Progress.MessageType.Information)
             Next
 
             If failedFiles.Count > 0 Then
@@ -386,7 +386,7 @@ Namespace Scripting
                 Dim outFileProposed As String = System.IO.Path.GetFileName(_requestURIs(i))
                 If remoteFilenames.ContainsKey(_requestURIs(i)) Then outFileProposed = remoteFilenames(_requestURIs(i))
                 Dim outFilePath As String = _downloadDirectory & System.IO.Path.DirectorySeparatorChar & outFileProposed
-                If Utility.Files.FileExistsLong(outFilePath) Then
+                If Global.Utility.Files.FileExistsLong(outFilePath) Then
                     Dim fileSize As Int64 = fileSizes(_requestURIs(i))
                     Dim confirmFileReplace As New ConfirmFileReplaceForm(outFilePath, fileSize)
                     If resultPrev = ConfirmFileReplaceForm.DialogResult.NotSet OrElse

@@ -31,21 +31,21 @@ Namespace Scripting
         ''' without a null check. Any exception from the post-processor is reported as error
         ''' messages (text and stack trace) and is not rethrown, so a calling script carries on.
         ''' </summary>
-        Public Overrides Sub Execute(Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             If prog Is Nothing Then
-                prog = Utility.Progress.ProgressReporter.None
+                prog = Global.Utility.Progress.ProgressReporter.None
             End If
             If ValidateArguments(prog) = False Then
-                prog.ReportMessage("Error executing: " & CommandName, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("Error executing: " & CommandName, Global.Utility.Progress.MessageType.Error_)
                 Return
             End If
             Try
                 Dim results As New RASResults(ResultFilename)
                 Dim fn As String = results.GetPostProcessor.EnsurePostProcess(prog)
             Catch ex As Exception
-                prog.ReportMessage("Error Generating Time Series Post Process file.", Utility.Progress.MessageType.Error_)
-                prog.ReportMessage(ex.Message, Utility.Progress.MessageType.Error_)
-                prog.ReportMessage(ex.StackTrace, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("Error Generating Time Series Post Process file.", Global.Utility.Progress.MessageType.Error_)
+                prog.ReportMessage(ex.Message, Global.Utility.Progress.MessageType.Error_)
+                prog.ReportMessage(ex.StackTrace, Global.Utility.Progress.MessageType.Error_)
             End Try
         End Sub
 
@@ -54,7 +54,7 @@ Namespace Scripting
         ''' exists on disk and ends in .hdf or .h5 is used. If neither gives a path, the result is
         ''' empty and validation reports it.
         ''' </summary>
-        Public Overrides Sub ExecuteWith(kvpArgs As System.Collections.Generic.Dictionary(Of String, String), otherArgs As System.Collections.Generic.List(Of String), Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub ExecuteWith(kvpArgs As System.Collections.Generic.Dictionary(Of String, String), otherArgs As System.Collections.Generic.List(Of String), Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             Dim resultsFile As String = ""
             For Each kvp In kvpArgs
                 If kvp.Key.RoughlyEquals(sResultFilename) Then
@@ -63,7 +63,7 @@ Namespace Scripting
             Next
             If String.IsNullOrEmpty(resultsFile) Then
                 For Each arg In otherArgs
-                    If Utility.Files.Paths.FileExistsLong(arg) Then
+                    If Global.Utility.Files.Paths.FileExistsLong(arg) Then
                         If arg.RoughlyEndsWith(".hdf") OrElse arg.RoughlyEndsWith(".h5") Then
                             resultsFile = arg
                             Exit For
@@ -95,12 +95,12 @@ Namespace Scripting
         ''' Expects a non-null reporter, which Execute always supplies. Only presence and existence
         ''' are checked here, not the extension.
         ''' </summary>
-        Public Overrides Function ValidateArguments(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+        Public Overrides Function ValidateArguments(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
             If String.IsNullOrEmpty(ResultFilename) Then
                 prog.ReportError("Error: Results Filename was not specified.")
                 Return False
             End If
-            If Utility.Files.Paths.FileExistsLong(ResultFilename) Then
+            If Global.Utility.Files.Paths.FileExistsLong(ResultFilename) Then
                 Return True
             Else
                 prog.ReportError("Error: Results Filename " & ResultFilename.InDoubleQuotes & " does not exist.")

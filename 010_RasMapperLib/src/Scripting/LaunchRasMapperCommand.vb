@@ -31,7 +31,7 @@ Public Class LaunchRasMapperCommand
     ''' Starts the process with no window and returns at once without waiting for it or reading its
     ''' exit code.
     ''' </summary>
-    Public Overrides Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         Dim p As Process = New Process()
 
         Dim exe As String = "C:\Programs\5.x Development\rasmapper.exe"

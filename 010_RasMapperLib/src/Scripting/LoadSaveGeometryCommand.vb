@@ -26,7 +26,7 @@ Public Class LoadSaveGeometryCommand
     ''' </summary>
     Public GeometryFilename As String
 
-    Public Overrides Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         Dim rg As New RASGeometry(GeometryFilename)
         rg.LoadSaveAllLayers()
     End Sub

@@ -25,7 +25,7 @@ Public Class MergePolygonCommand
     ''' <summary>
     ''' prog is not passed on to the merge.
     ''' </summary>
-    Public Overrides Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         ' Execute the merge.
         ContourBandRaster.ExternalProcessMerge(PolygonBinaryFile)
     End Sub
@@ -33,7 +33,7 @@ Public Class MergePolygonCommand
     ''' <summary>
     ''' Shared shortcut: builds a command for the file and runs it in this process.
     ''' </summary>
-    Public Overloads Shared Sub Execute(xyBinFile As String, Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overloads Shared Sub Execute(xyBinFile As String, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         Dim c As New MergePolygonCommand(xyBinFile)
         c.Execute(prog)
     End Sub

@@ -29,17 +29,17 @@ Namespace Scripting
 
         Public Property DestinationFilename As String
 
-        Public Overrides Sub Execute(Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             If prog Is Nothing Then
-                prog = Utility.Progress.ProgressReporter.None
+                prog = Global.Utility.Progress.ProgressReporter.None
             End If
             If ValidateArguments(prog) = False Then
-                prog.ReportMessage("Error executing: " & CommandName, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("Error executing: " & CommandName, Global.Utility.Progress.MessageType.Error_)
                 Return
             End If
 
             'Else execute
-            prog.ReportMessage("Removing Results from file ...", Utility.Progress.MessageType.Error_)
+            prog.ReportMessage("Removing Results from file ...", Global.Utility.Progress.MessageType.Error_)
             Try
                 Dim groups As List(Of String)
                 ' Only root-level groups are listed. Each is copied whole under the same name, and
@@ -79,7 +79,7 @@ Namespace Scripting
         ''' exactly two plain arguments are given, they become source and destination in that order,
         ''' replacing a named one as well.
         ''' </summary>
-        Public Overrides Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             For Each kvp In kvpArgs
                 If kvp.Key.RoughlyEquals(sSource) Then
                     SourceFilename = kvp.Value
@@ -117,15 +117,15 @@ Namespace Scripting
             End If
         End Sub
 
-        Public Overrides Function ValidateArguments(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+        Public Overrides Function ValidateArguments(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
             ' Every check returns False without a message, so Execute reports only its generic
             ' error. The destination must differ from the source ignoring case. An existing
             ' destination is not rejected.
             If String.IsNullOrEmpty(SourceFilename) Then Return False
-            If Not Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return False
+            If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then Return False
             If String.IsNullOrEmpty(DestinationFilename) Then Return False
             If SourceFilename.ToLower = DestinationFilename.ToLower Then Return False
-            If Utility.Files.Paths.IsValidPath(DestinationFilename) = False Then Return False
+            If Global.Utility.Files.Paths.IsValidPath(DestinationFilename) = False Then Return False
 
             Return True
         End Function

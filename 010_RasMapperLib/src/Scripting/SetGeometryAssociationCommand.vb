@@ -37,9 +37,9 @@ Namespace Scripting
         ''' <summary>
         ''' A validation failure returns with only the message that validation itself reported.
         ''' </summary>
-        Public Overrides Sub Execute(Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             If prog Is Nothing Then
-                prog = Utility.Progress.ProgressReporter.None
+                prog = Global.Utility.Progress.ProgressReporter.None
             End If
 
             If ValidateArguments(prog) = False Then Return
@@ -57,9 +57,9 @@ Namespace Scripting
         ''' Properties whose keys are absent keep any earlier value. Exceptions are reported as
         ''' errors and not rethrown.
         ''' </summary>
-        Public Overrides Sub ExecuteWith(kvpArgs As System.Collections.Generic.Dictionary(Of String, String), otherArgs As System.Collections.Generic.List(Of String), Optional prog As Utility.Progress.ProgressReporter = Nothing)
+        Public Overrides Sub ExecuteWith(kvpArgs As System.Collections.Generic.Dictionary(Of String, String), otherArgs As System.Collections.Generic.List(Of String), Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             If prog Is Nothing Then
-                prog = Utility.Progress.ProgressReporter.None
+                prog = Global.Utility.Progress.ProgressReporter.None
             End If
             ParseImportArgs(kvpArgs)
 
@@ -78,7 +78,7 @@ Namespace Scripting
         ''' one assignment throws, the layers after it are not set. All three land-cover layers are
         ''' built with LandCoverType.LandCover.
         ''' </summary>
-        Private Sub ExecuteInternal(prog As Utility.Progress.ProgressReporter)
+        Private Sub ExecuteInternal(prog As Global.Utility.Progress.ProgressReporter)
             Dim rasgeo As New RASGeometry(GeometryFilename)
 
             If Not String.IsNullOrEmpty(TerrainFilename) Then
@@ -86,22 +86,22 @@ Namespace Scripting
                 ' example, C:\t\Terrain50.hdf gives "Terrain50".
                 Dim tlayer As New TerrainLayer(IO.Path.GetFileNameWithoutExtension(TerrainFilename), TerrainFilename)
                 rasgeo.Terrain = tlayer
-                prog.ReportMessage("Terrain association set to " & TerrainFilename.InSingleQuotes, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("Terrain association set to " & TerrainFilename.InSingleQuotes, Global.Utility.Progress.MessageType.Error_)
             End If
             If Not String.IsNullOrEmpty(NValueFilename) Then
                 Dim lclayer As New LandCoverLayer(NValueFilename, LandCoverLayer.LandCoverType.LandCover)
                 rasgeo.NValueLayer = lclayer
-                prog.ReportMessage("N-Value association set to " & NValueFilename.InSingleQuotes, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("N-Value association set to " & NValueFilename.InSingleQuotes, Global.Utility.Progress.MessageType.Error_)
             End If
             If Not String.IsNullOrEmpty(InfiltrationFilename) Then
                 Dim lclayer As New LandCoverLayer(InfiltrationFilename, LandCoverLayer.LandCoverType.LandCover)
                 rasgeo.InfiltrationLayer = lclayer
-                prog.ReportMessage("Infiltration association set to " & InfiltrationFilename.InSingleQuotes, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("Infiltration association set to " & InfiltrationFilename.InSingleQuotes, Global.Utility.Progress.MessageType.Error_)
             End If
             If Not String.IsNullOrEmpty(SedimentSoilsFilename) Then
                 Dim lclayer As New LandCoverLayer(SedimentSoilsFilename, LandCoverLayer.LandCoverType.LandCover)
                 rasgeo.SedimentSoilsLayer = lclayer
-                prog.ReportMessage("Sediment-soils association set to " & SedimentSoilsFilename.InSingleQuotes, Utility.Progress.MessageType.Error_)
+                prog.ReportMessage("Sediment-soils association set to " & SedimentSoilsFilename.InSingleQuotes, Global.Utility.Progress.MessageType.Error_)
             End If
         End Sub
 
@@ -136,9 +136,9 @@ Namespace Scripting
         ''' geometry file is required and must exist. Each layer file is optional, but when given it
         ''' must exist. The first failure is reported and stops the checks.
         ''' </summary>
-        Public Overrides Function ValidateArguments(Optional prog As Utility.Progress.ProgressReporter = Nothing) As Boolean
+        Public Overrides Function ValidateArguments(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean
             If prog Is Nothing Then
-                prog = Utility.Progress.ProgressReporter.None
+                prog = Global.Utility.Progress.ProgressReporter.None
             End If
 
             If String.IsNullOrEmpty(GeometryFilename) Then

@@ -1,4 +1,4 @@
-Imports GDALAssist
+Imports Geospatial.GDALAssist
 
 Namespace Scripting
 ''' <summary>

@@ -37,9 +37,9 @@ Public Class StoreAllMapsCommand
         Me.ResultFilename = resFilename
     End Sub
 
-    Public Overrides Sub Execute(Optional prog As Progress.ProgressReporterBase = Nothing)
+    Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         If prog Is Nothing Then
-            prog = Progress.ProgressReporterBase.None()
+            prog = Global.Utility.Progress.ProgressReporter.None()
         End If
         prog.ReportMessage("Computing Stored Results Maps")
         ' Missing input files are reported through prog and end the run without throwing.
@@ -86,7 +86,7 @@ Public Class StoreAllMapsCommand
                 End If
                 Dim resFile As String = xAttr.Value
                 If Matches(resFile) Then
-                    resFile = Utility.Path.MakeAbsolute(resFile, RasMapFilename)
+                    resFile = Utilities.Path.MakeAbsolute(resFile, RasMapFilename)
                 Else
                     Continue For
                 End If

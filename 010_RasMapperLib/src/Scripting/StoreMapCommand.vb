@@ -39,7 +39,7 @@ Namespace Scripting
         ''' throw, while a failed store only leaves ComputeSuccessful and ActualOutputFilename
         ''' unchanged.
         ''' </summary>
-        Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporterBase = Nothing)
+        Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
             ' Result is an identifier that must resolve to a results file; nothing below runs when
             ' it does not.
             Dim res = RASResults.TryIdentifyResultsFile(Result)

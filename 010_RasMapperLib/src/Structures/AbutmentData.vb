@@ -158,7 +158,7 @@ Public Class AbutmentData
 		Dim pfIndex As Integer = 0
 		For structID As Integer = 0 To abutmentMap.Length - 1
 			abList = abutmentMap(structID)
-			If Utility.Extensions.IListExtensions.IsNullOrEmpty(abList) Then Continue For
+			If Global.Utility.Extensions.IListExtensions.IsNullOrEmpty(abList) Then Continue For
 			For i As Integer = 0 To abList.Count - 1
 				Dim abd As AbutmentData = abList(i)
 				hw.AddCompoundElement(attsDs, {structID, usIndexes(pfIndex), usCounts(pfIndex), dsIndexes(pfIndex), dsCounts(pfIndex)})

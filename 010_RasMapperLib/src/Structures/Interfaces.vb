@@ -4,6 +4,7 @@ Namespace Structures
     ''' The base interface that all structure elements implement.
     ''' </summary>
     Public Interface IStructureElementLayer
+        Inherits INodeConnectionLayer
 
         ''' <summary>
         ''' <para>Given the <paramref name="fid"/> of a StructureElement feature, returns the StructureIndex feature index that 

@@ -1,5 +1,5 @@
-Imports HDFPInvokeDotNet
-Imports GDALAssist
+Imports H5Assist
+Imports Geospatial.GDALAssist
 Imports TiffAssist
 Imports HECTerrain
 

@@ -371,7 +371,7 @@ Public MustInherit Class Form
         Return ""
     End Function
 
-    Public Shared Function ArrayToCSS(ByVal a() As Drawing.Color) As String
+    Public Shared Function ArrayToCSS(ByVal a() As System.Drawing.Color) As String
         If a.Count > 0 Then
             Dim sb As New Text.StringBuilder
             For i As Integer = 0 To a.Count - 1
@@ -383,7 +383,7 @@ Public MustInherit Class Form
         Return ""
     End Function
 
-    Public Shared Function ArrayToCSS(ByVal a As ICollection(Of Drawing.Color)) As String
+    Public Shared Function ArrayToCSS(ByVal a As ICollection(Of System.Drawing.Color)) As String
         If a.Count > 0 Then
             Dim sb As New Text.StringBuilder
             For i As Integer = 0 To a.Count - 1

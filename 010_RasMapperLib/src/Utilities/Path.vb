@@ -47,7 +47,7 @@ Public MustInherit Class Path
     ''' <summary>Rename a file, deleting the target if it exists. Returns non-empty string if error.</summary>
     Public Shared Function RenameFile(ByVal currentFilename As String, ByVal newfilename As String) As String
         ' The target is deleted first because File.Move fails when the destination exists.
-        If Utility.Files.Paths.FileExistsLong(newfilename) Then
+        If Global.Utility.Files.Paths.FileExistsLong(newfilename) Then
             Try
                 File.Delete(newfilename)
             Catch ex As Exception
@@ -65,9 +65,9 @@ Public MustInherit Class Path
     ''' <summary>Return true if newer file should be created or updated based on dates of existing files or whether file exists at all.</summary>
     Public Shared Function CreateOrUpdate(ByVal olderFile As String, ByVal newerFile As String) As Boolean
         ' If newer file of the pair does not exist, then create.
-        If Not Utility.Files.Paths.FileExistsLong(newerFile) Then Return True
+        If Not Global.Utility.Files.Paths.FileExistsLong(newerFile) Then Return True
         ' If older file does not exist, then create.
-        If Not Utility.Files.Paths.FileExistsLong(olderFile) Then Return True
+        If Not Global.Utility.Files.Paths.FileExistsLong(olderFile) Then Return True
         ' If older file is newer than newer file, update.
         If File.GetLastWriteTime(olderFile) > File.GetLastWriteTime(newerFile) Then Return True
         ' Equal write times count as up to date; only a strictly later older file triggers an

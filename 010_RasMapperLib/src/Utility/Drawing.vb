@@ -145,7 +145,7 @@ Public Class Drawing
         DrawArrow(plot.Raster, g, pen, tailPointX, tailPointY, headPointX, headPointY)
     End Sub
     Public Shared Sub DrawArrow(raster As RasterM, g As Graphics, pen As Pen, tailPointX As Double, tailPointY As Double, headPointX As Double, headPointY As Double, Optional skipTailLine As Boolean = False)
-        If Not raster.Overlaps(Math.Min(tailPointX, headPointX), Math.Max(tailPointX, headPointX), Math.Min(tailPointY, headPointY), Math.Max(tailPointY, headPointY)) Then Exit Sub
+        If Not raster.Overlaps(System.Math.Min(tailPointX, headPointX), System.Math.Max(tailPointX, headPointX), System.Math.Min(tailPointY, headPointY), System.Math.Max(tailPointY, headPointY)) Then Exit Sub
         Dim tailPt As System.Drawing.Point = raster.CreatePixelPoint(tailPointX, tailPointY)
         Dim headPt As System.Drawing.Point = raster.CreatePixelPoint(headPointX, headPointY)
 
@@ -155,7 +155,7 @@ Public Class Drawing
         ' head collapses onto the tip.
         Dim dx As Integer = (headPt.X - tailPt.X) \ 10
         Dim dy As Integer = (headPt.Y - tailPt.Y) \ 10
-        Dim size As Integer = CInt(Math.Min(Math.Sqrt(dx * dx + dy * dy), 35)) '//personally i think 35 pixels is as big as an arrow ever needs to be (reguardless of how far zoomed out it is). 
+        Dim size As Integer = CInt(System.Math.Min(System.Math.Sqrt(dx * dx + dy * dy), 35)) '//personally i think 35 pixels is as big as an arrow ever needs to be (reguardless of how far zoomed out it is). 
         DrawArrowHead(g, pen, headPt.X, headPt.Y, tailPt.X, tailPt.Y, size)
     End Sub
 
@@ -169,21 +169,21 @@ Public Class Drawing
         Dim dy As Integer = headY - tailY
         Dim asq As Double = CDbl(dx) * CDbl(dx)
         Dim bsq As Double = CDbl(dy) * CDbl(dy)
-        Dim c As Double = Math.Sqrt(asq + bsq)
+        Dim c As Double = System.Math.Sqrt(asq + bsq)
         Dim nby As Integer = 0
         Dim nbx As Integer = 0
         If dy = 0 Then
             nbx = normalizeLengthToPx
             nby = 0
         Else
-            Dim r As Double = Math.Sqrt((normalizeLengthToPx * normalizeLengthToPx) / (asq / bsq + 1))
+            Dim r As Double = System.Math.Sqrt((normalizeLengthToPx * normalizeLengthToPx) / (asq / bsq + 1))
             nby = CInt(r)
             nbx = CInt(r * dx / dy)
         End If
         ' r is never negative, so the components are flipped back to the signs of dx and dy.
         ' Without this, arrows pointing up or left would get heads facing backwards.
-        If Math.Sign(nbx) <> Math.Sign(dx) Then nbx *= -1
-        If Math.Sign(nby) <> Math.Sign(dy) Then nby *= -1
+        If System.Math.Sign(nbx) <> System.Math.Sign(dx) Then nbx *= -1
+        If System.Math.Sign(nby) <> System.Math.Sign(dy) Then nby *= -1
 
         ' The base centre of the head sits two lengths back from the tip. The wings are offset
         ' perpendicular by (±nby, ∓nbx). With head (100,100) and vector (6,8), the base centre is
@@ -270,7 +270,7 @@ Public Class Drawing
         Dim slope As Double = labelSeg.Slope
         ' A NaN slope is treated as steep.
         If Double.IsNaN(slope) Then slope = 99999
-        Dim dfabs As Double = Math.Abs(slope)
+        Dim dfabs As Double = System.Math.Abs(slope)
         Dim sa As StringPosition
         If dfabs > 3 Then
             '//draw below
@@ -282,7 +282,7 @@ Public Class Drawing
             sa = StringPosition.Right
         Else
             Dim dx As Double = labelSeg.DeltaX
-            If Math.Abs(labelSeg.DeltaY) > Math.Abs(dx) Then
+            If System.Math.Abs(labelSeg.DeltaY) > System.Math.Abs(dx) Then
                 'below right drawn lower
                 renderToPt = raster.PixelPoint(labelSeg.LowerPoint)
             Else
@@ -377,7 +377,7 @@ Public Class Drawing
             For r As Integer = 0 To mxR
                 If labels(c, r) <> "" Then
                     sz(c, r) = g.MeasureString(labels(c, r), font)
-                    ht = Math.Max(ht, sz(c, r).Height)
+                    ht = System.Math.Max(ht, sz(c, r).Height)
                 End If
             Next
         Next
@@ -390,7 +390,7 @@ Public Class Drawing
         For r As Integer = 0 To mxR
             width(r) = sz(0, r).Width
             For c As Integer = 1 To mxC
-                width(r) = Math.Max(width(r), sz(c, r).Width)
+                width(r) = System.Math.Max(width(r), sz(c, r).Width)
             Next
             totalWidth += width(r) + columnSpace
         Next
@@ -411,10 +411,10 @@ Public Class Drawing
         Dim bottom As Integer = CInt(top + totalHeight)
         If left > raster.Cols - 1 OrElse right < 0 OrElse top > raster.Rows - 1 OrElse bottom < 0 Then Exit Sub
 
-        Dim t As Integer = Math.Max(top, 0)
-        Dim b As Integer = Math.Min(bottom, raster.Rows - 1)
-        Dim l As Integer = Math.Max(left, 0)
-        Dim rEnd As Integer = Math.Min(right, raster.Cols - 1)
+        Dim t As Integer = System.Math.Max(top, 0)
+        Dim b As Integer = System.Math.Min(bottom, raster.Rows - 1)
+        Dim l As Integer = System.Math.Max(left, 0)
+        Dim rEnd As Integer = System.Math.Min(right, raster.Cols - 1)
         ' mask must not be Nothing here, because it is indexed without a check. The whole clipped
         ' box is tested before anything is drawn.
         For j As Integer = t To b
@@ -426,13 +426,13 @@ Public Class Drawing
         Dim yy As Integer = top
         For c As Integer = 0 To mxC
             Dim xx As Integer = left
-            Dim t1 As Integer = Math.Max(yy, 0)
-            Dim t2 As Integer = CInt(Math.Min(yy + ht, raster.Rows - 1))
+            Dim t1 As Integer = System.Math.Max(yy, 0)
+            Dim t2 As Integer = CInt(System.Math.Min(yy + ht, raster.Rows - 1))
             If t1 < raster.Rows AndAlso t2 > 0 Then
                 For r As Integer = 0 To mxR
                     If labels(c, r) <> "" Then
-                        Dim l1 As Integer = Math.Max(xx, 0)
-                        Dim l2 As Integer = CInt(Math.Min(xx + width(r), raster.Cols - 1))
+                        Dim l1 As Integer = System.Math.Max(xx, 0)
+                        Dim l2 As Integer = CInt(System.Math.Min(xx + width(r), raster.Cols - 1))
                         If l1 < raster.Cols AndAlso l2 > 0 Then
                             g.FillRectangle(OverlayTextBrush, l1, t1, l2 - l1, t2 - t1)
                             g.DrawString(labels(c, r), font, brush, xx, yy)

@@ -156,7 +156,7 @@ Public MustInherit Class Form
     Public Shared Function ElapsedTimeToString(ByVal ts As TimeSpan) As String
         ' Hours come from TotalHours rather than Hours, so spans over a day do not wrap: 1 day 2 h
         ' 3 min formats as "26:03:00.000".
-        Return String.Format("{0:00}:{1:00}:{2:00}.{3:000}", Math.Floor(ts.TotalHours), ts.Minutes, ts.Seconds, ts.Milliseconds)
+        Return String.Format("{0:00}:{1:00}:{2:00}.{3:000}", System.Math.Floor(ts.TotalHours), ts.Minutes, ts.Seconds, ts.Milliseconds)
     End Function
 
     Public Shared Sub RichTextBoxAppendTextColor(ByVal rtb As RichTextBox, ByVal text As String, ByVal color As Color)
@@ -471,10 +471,10 @@ Public MustInherit Class Form
     End Sub
 
     'Great for making sure forms show back up if monitors have changed
-    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As Drawing.Point)
+    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As System.Drawing.Point)
         PositionForm(form, location, form.Size)
     End Sub
-    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As Drawing.Point, ByVal size As System.Drawing.Size)
+    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As System.Drawing.Point, ByVal size As System.Drawing.Size)
         '
         ' set size
         '
@@ -492,8 +492,8 @@ Public MustInherit Class Form
         ' Size is clamped to the working area first so the position clamp below can fit the whole
         ' form.
         If (size.Width > scr.WorkingArea.Width) OrElse (size.Height > scr.WorkingArea.Height) Then
-            size.Width = Math.Min(size.Width, scr.WorkingArea.Width)
-            size.Height = Math.Min(size.Height, scr.WorkingArea.Height)
+            size.Width = System.Math.Min(size.Width, scr.WorkingArea.Width)
+            size.Height = System.Math.Min(size.Height, scr.WorkingArea.Height)
         End If
         'For short term positional messages, < 10 pixels it doesn't make any sense to run
         If (size.Width > 10) And (size.Height > 10) Then form.Size = size
@@ -501,12 +501,12 @@ Public MustInherit Class Form
         '
         ' set position
         '
-        location.X = Math.Max(location.X, scr.WorkingArea.Left)
+        location.X = System.Math.Max(location.X, scr.WorkingArea.Left)
         ' Min is applied after Max so the right and bottom edges win: with a working area from 0
         ' to 1920, width 800 and requested X 1500, X becomes 1120.
-        location.X = Math.Min(location.X, (scr.WorkingArea.Right - size.Width))
-        location.Y = Math.Max(location.Y, scr.WorkingArea.Top)
-        location.Y = Math.Min(location.Y, (scr.WorkingArea.Bottom - size.Height))
+        location.X = System.Math.Min(location.X, (scr.WorkingArea.Right - size.Width))
+        location.Y = System.Math.Max(location.Y, scr.WorkingArea.Top)
+        location.Y = System.Math.Min(location.Y, (scr.WorkingArea.Bottom - size.Height))
         ' Location is only honoured when the form is shown if StartPosition is Manual.
         form.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         form.Location = location
@@ -800,10 +800,10 @@ Public MustInherit Class Form
         stRow = Int32.MaxValue : enRow = Int32.MinValue : stCol = Int32.MaxValue : enCol = Int32.MinValue
         Dim c As DataGridViewCell
         For Each c In dgv.SelectedCells
-            stRow = Math.Min(stRow, c.RowIndex)
-            enRow = Math.Max(enRow, c.RowIndex)
-            stCol = Math.Min(stCol, c.ColumnIndex)
-            enCol = Math.Max(enCol, c.ColumnIndex)
+            stRow = System.Math.Min(stRow, c.RowIndex)
+            enRow = System.Math.Max(enRow, c.RowIndex)
+            stCol = System.Math.Min(stCol, c.ColumnIndex)
+            enCol = System.Math.Max(enCol, c.ColumnIndex)
         Next
     End Sub
 
