@@ -10,17 +10,20 @@ using System;
 namespace ParticleTracking
 {   // VECTOR CLASS /////////////////////////////////////////////////////////////
     /// <summary>
-    /// Reference type that is mutable only through Normalize. Sharing an instance, such as
-    /// NullVelocity, and normalising it changes it for every holder.
+    /// Reference type; X, Y and Normalize change it in place. Sharing an instance, such as
+    /// NullVelocity (also named NoData), and changing it changes it for every holder.
     /// </summary>
     public class Vector2D 
     {
         // FIELDS ////////////////////////////////////////////////////////////////
         public static readonly Vector2D NullVelocity = new Vector2D(float.MaxValue, float.MaxValue);
-        public float X { get; private set; }
-        public float Y { get; private set; }
+        public static readonly Vector2D NoData = NullVelocity;
+        public float X { get; set; }
+        public float Y { get; set; }
+        public float Magnitude { get { return Length(); } }
 
         // CONSTRUCTORS //////////////////////////////////////////////////////////
+        public Vector2D() { }
         public Vector2D(float x, float y) 
         {
             X = x;
@@ -91,6 +94,8 @@ namespace ParticleTracking
 
 
         public static Vector2D operator +(Vector2D v1, Vector2D v2) { return new Vector2D(v1.X + v2.X, v1.Y + v2.Y); }
+        public static Vector2D operator -(Vector2D v1, Vector2D v2) { return new Vector2D(v1.X - v2.X, v1.Y - v2.Y); }
+        public static float operator *(Vector2D v1, Vector2D v2) { return v1.X * v2.X + v1.Y * v2.Y; } // dot product
         public static Vector2D operator /(Vector2D v, float val) { return new Vector2D(v.X / val, v.Y / val); }
 
         // OVERRIDES //////////////////////////////////////////////////////////

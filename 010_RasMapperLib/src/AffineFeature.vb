@@ -18,6 +18,15 @@ Implements IAreaGeometry
     Public MustOverride Function Contains(pline As Polyline) As Boolean Implements IAreaGeometry.Contains
     Public MustOverride Function GetContainedSubsegments(polyline As Polyline) As List(Of Tuple(Of Double, Double)) Implements IAreaGeometry.GetContainedSubsegments
     Public MustOverride Function Contains(ptm As PointM) As Boolean Implements IAreaGeometry.Contains
+
+    ''' <summary>Selection by a point uses each shape's own Intersects test.</summary>
+    Public Overrides Function SpatialSelect(PointM As PointM, nearDistance As Double) As Boolean
+        Return Intersects(PointM, nearDistance)
+    End Function
+
+    Public Overrides Function PlotGraphic(raster As RasterM, g As Graphics, symbology As Symbology) As Boolean
+        Return PlotFeature(raster, CType(g, IGraphics), symbology, Nothing)
+    End Function
 #End Region
 
 #Region "Fields"

@@ -102,13 +102,13 @@ Public Class ArrivalTimeParameters
     ''' </summary>
     Public Sub XMLLoad(mapParametersNode As System.Xml.XmlElement)
 
-        DepthThreshold = XML.SingleAttribute(mapParametersNode, "ArrivalDepth", Single.NaN)
-        StartMode = XML.IntegerAttribute(mapParametersNode, "ArrivalStartMode", 0)
-        ArrivalSimDays = XML.SingleAttribute(mapParametersNode, "ArrivalSimDays", Single.NaN)
-        ArrivalSimHours = XML.SingleAttribute(mapParametersNode, "ArrivalSimHours", Single.NaN)
-        ArrivalSimMinutes = XML.SingleAttribute(mapParametersNode, "ArrivalSimMinutes", Single.NaN)
-        ArrivalAbsDateTime = XML.StringAttribute(mapParametersNode, "ArrivalAbsDateTime", "")
-        OutputUseHours = XML.BooleanAttribute(mapParametersNode, "Hours", True)
+        DepthThreshold = Global.RasMapperLib.Utilities.XML.SingleAttribute(mapParametersNode, "ArrivalDepth", Single.NaN)
+        StartMode = Global.RasMapperLib.Utilities.XML.IntegerAttribute(mapParametersNode, "ArrivalStartMode", 0)
+        ArrivalSimDays = Global.RasMapperLib.Utilities.XML.SingleAttribute(mapParametersNode, "ArrivalSimDays", Single.NaN)
+        ArrivalSimHours = Global.RasMapperLib.Utilities.XML.SingleAttribute(mapParametersNode, "ArrivalSimHours", Single.NaN)
+        ArrivalSimMinutes = Global.RasMapperLib.Utilities.XML.SingleAttribute(mapParametersNode, "ArrivalSimMinutes", Single.NaN)
+        ArrivalAbsDateTime = Global.RasMapperLib.Utilities.XML.StringAttribute(mapParametersNode, "ArrivalAbsDateTime", "")
+        OutputUseHours = Global.RasMapperLib.Utilities.XML.BooleanAttribute(mapParametersNode, "Hours", True)
 
     End Sub
 

@@ -25,6 +25,15 @@ Public Class BankStationLayer
         End Get
     End Property
 
+    ''' <summary>
+    ''' Nothing is written for this layer; its points come from the cross sections' group.
+    ''' </summary>
+    Private ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return RASXS.HDFGroupName
+        End Get
+    End Property
+
     Public Sub New(xsLayer As RASXS)
         MyBase.New("Bank Stations")
         _xs = xsLayer

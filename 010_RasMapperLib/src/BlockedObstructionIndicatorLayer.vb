@@ -46,7 +46,7 @@ Public Class BlockedObstructionIndicatorLayer
     End Property
 
 
-    Public ReadOnly Property Layer As FeatureLayer Implements IVirtualFeatureLayer.Layer
+    Public ReadOnly Property Layer As FeatureLayer
         Get
             Return Me
         End Get
@@ -58,13 +58,13 @@ Public Class BlockedObstructionIndicatorLayer
         End Get
     End Property
 
-    Public ReadOnly Property HDFGroupName As String Implements IVirtualFeatureLayer.HDFGroupName
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return ""
         End Get
     End Property
 
-    Public ReadOnly Property CountAttributeName As String Implements IVirtualFeatureLayer.CountAttributeName
+    Public ReadOnly Property CountAttributeName As String
         Get
             Return ""
         End Get
@@ -98,10 +98,10 @@ Public Class BlockedObstructionIndicatorLayer
     End Sub
 
 #Region " VirtualGeometryLayer "
-    Public Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IVirtualFeatureLayer.HDFLoadFeatureTable
+    Public Sub HDFLoadFeatureTable(ByVal hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
     End Sub
 
-    Public Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IVirtualFeatureLayer.HDFSaveFeatureTable
+    Public Sub HDFSaveFeatureTable(ByVal hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
     End Sub
 #End Region
 

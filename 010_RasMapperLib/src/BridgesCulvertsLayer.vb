@@ -85,13 +85,13 @@ Public Class BridgesCulvertsLayer
         End Get
     End Property
 
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _structLayer?.Geometry
         End Get
     End Property
 
-    Public ReadOnly Property Layer As FeatureLayer Implements IGeometryLayer.Layer
+    Public ReadOnly Property Layer As FeatureLayer
         Get
             Return Me
         End Get
@@ -108,7 +108,7 @@ Public Class BridgesCulvertsLayer
         End Get
     End Property
 
-    Public ReadOnly Property CountAttributeName As String Implements IGeometryLayer.CountAttributeName
+    Public ReadOnly Property CountAttributeName As String
         Get
             Return "Bridge/Culvert Count"
         End Get
@@ -285,11 +285,11 @@ Public Class BridgesCulvertsLayer
         Return fid
     End Function
 
-    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
+    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
 
     End Sub
 
-    Public Sub HDFSaveFeatureTable(hw As H5Writer)
+    Public Sub HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
 
     End Sub
 

@@ -72,7 +72,7 @@ Public Class ClassificationOverrideLayer
     End Property
 
     Private _Geometry As RASGeometry
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get
@@ -92,7 +92,7 @@ Public Class ClassificationOverrideLayer
         AddManagedAttributeColumn(sClassification, sClassification, GetType(String), Nothing, DataColumnViewState.FreeRange, False)
     End Sub
 
-    Public Sub HDFLoadFeatureTable(hr As H5Reader)
+    Public Sub HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         Dim xGeomPath As String = HDFGroupName
         ' A file without this group leaves the layer empty without error; the attributes dataset
         ' is optional too.
@@ -109,7 +109,7 @@ Public Class ClassificationOverrideLayer
 
     End Sub
 
-    Public Sub HDFSaveFeatureTable(hw As H5Writer)
+    Public Sub HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer removes its group instead of writing empty datasets, so a later load
         ' finds nothing.
         If FeatureCount = 0 Then

@@ -59,7 +59,18 @@ Public Class ComputeWindow
             Sub()
                 Dim ok As Boolean = True
                 Try
-                    _computable.Run(AddressOf PercentProgress, Function() _cancelRequested)
+                    Dim wrapped = TryCast(_computable, Computable)
+                    If wrapped IsNot Nothing Then
+                        ' A wrapped action gets a ProgressReporter whose progress drives the bar;
+                        ' its callers hook the reporter's messages to AddLine themselves.
+                        wrapped.Run(New Global.Utility.Progress.ActionProgressReporter(
+                                        AddressOf PercentProgress,
+                                        Sub(msg As String, msgType As Global.Utility.Progress.MessageType)
+                                        End Sub,
+                                        Function() _cancelRequested))
+                    Else
+                        _computable.Run(AddressOf PercentProgress, Function() _cancelRequested)
+                    End If
                 Catch ex As Exception
                     ok = False
                     AddLine("Error: " & ex.Message, Color.Red)

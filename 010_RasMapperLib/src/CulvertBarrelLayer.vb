@@ -20,6 +20,11 @@ Public Class CulvertBarrelLayer
     Public Const sDSStation = "DS Station"
 
     Public Const HDFGroupName = "Geometry/Structures/Culvert Groups/Barrels"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Public Overrides Property SimpleFeatureTypeName As String = "Barrel"
 
@@ -505,4 +510,20 @@ Public Class CulvertBarrelLayer
         lyr.SourceFilename = Path.Combine(SharedData.RasMapFolder, filename)
         lyr.Save()
     End Sub
+
+#Region " Structure Association "
+    ''' <summary>
+    ''' The structure is found through the River, Reach, RS and Connection columns. Returns -1 when
+    ''' no structure in the geometry matches.
+    ''' </summary>
+    Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
+        If Geometry.Structures Is Nothing Then Return -1
+        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+    End Function
+
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
+        Return Geometry.Structures
+    End Function
+#End Region
+
 End Class

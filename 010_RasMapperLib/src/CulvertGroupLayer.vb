@@ -9,6 +9,11 @@ Public Class CulvertGroupLayer
 #Region " Layer and HDF Strings "
     Public Const sCulvertGroups = "Culvert Groups"
     Public Const HDFGroupName As String = "Geometry/Structures/Culvert Groups"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
     Public Const sShapeID = "Shape ID"
     Public Const sChartID = "Chart ID"
     Public Const sScaleID = "Scale ID"
@@ -352,5 +357,21 @@ Public Class CulvertGroupLayer
     Protected Overrides Function RecomputePolygon(fid As Integer) As Polygon
         Return StructureElementLayerExtensions.RecomputePolygon(Of CulvertGroupLayer, CulvertBarrelLayer)(Me, Me.Geometry.CulvertBarrels, fid)
     End Function
+
+
+#Region " Structure Association "
+    ''' <summary>
+    ''' The structure is found through the River, Reach, RS and Connection columns. Returns -1 when
+    ''' no structure in the geometry matches.
+    ''' </summary>
+    Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
+        If Geometry.Structures Is Nothing Then Return -1
+        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+    End Function
+
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
+        Return Geometry.Structures
+    End Function
+#End Region
 
 End Class

@@ -19,7 +19,7 @@ Public Class DSSRasterLayer
     Public Overrides ReadOnly Property Extent As Extent
         Get
             EnsureMetadataLoaded()
-            Return bkn
+            Return _extent
         End Get
     End Property
 
@@ -61,7 +61,7 @@ Public Class DSSRasterLayer
         If _availableProfiles IsNot Nothing Then Exit Sub
         If Not SourceFileExists Then
             _availableProfiles = New List(Of String)
-            bkn = RasMapperLib.Extent.NullExtent
+            _extent = RasMapperLib.Extent.NullExtent
             Exit Sub
         End If
         Try
@@ -124,7 +124,7 @@ Public Class DSSRasterLayer
                 paths.Add(dssPath)
                 ' Every matching grid is read here to build the union extent, so loading costs
                 ' one grid read per catalog path.
-                Dim sampleGrid As Grid = dssr.GetGrid(dssPath, False)
+                Dim sampleGrid As Hec.Dss.Grid = dssr.GetGrid(dssPath, False)
                 Dim gridExtent As Extent = GetNativeExtent(sampleGrid)
                 If fullExtent Is Nothing Then
                     fullExtent = gridExtent
@@ -144,9 +144,9 @@ Public Class DSSRasterLayer
             If _localProj Is Nothing Then _localProj = _albersProj
 
             If RasMapperLib.Extent.IsValid(fullExtent) AndAlso SharedData.SRSProjection IsNot Nothing Then ' SHARED_SRS
-                Me.bkn = Converter.Convert(Projector.GetBoundingBox(Converter.Convert(fullExtent), _localProj, SharedData.SRSProjection, 6)) ' SHARED_SRS
+                Me._extent = Converter.Convert(Projector.GetBoundingBox(Converter.Convert(fullExtent), _localProj, SharedData.SRSProjection, 6)) ' SHARED_SRS
             Else
-                Me.bkn = fullExtent
+                Me._extent = fullExtent
             End If
 
             If datasets.Count > 0 Then ' it will be -1 for no paths, 0 for all >0 are indexes.
@@ -212,7 +212,7 @@ Public Class DSSRasterLayer
             Dim tmpValues() As Single = Nothing
             ' Each dataset for the date is resampled into the same values array in turn.
             For Each dataset As String In datasets
-                Dim grid As Grid = dssr.GetGrid(dataset, True)
+                Dim grid As Hec.Dss.Grid = dssr.GetGrid(dataset, True)
                 Dim units = grid.DataUnits
                 Dim nRas As RasterM = GetNativeRaster(grid)
                 ' Subclasses can scale each grid through GetConversionFactor. The base factor
@@ -223,9 +223,9 @@ Public Class DSSRasterLayer
                 ' known. Otherwise grid coordinates are treated as map coordinates.
                 If _localProj IsNot Nothing AndAlso SharedData.SRSProjection IsNot Nothing Then ' SHARED_SRS
                     Dim projectionTransformer As New ReprojectionTransformer(SharedData.SRSProjection, _localProj) ' SHARED_SRS
-                    RasterOperations.WarpData(Converter.Convert(nRas), tmpValues, Converter.Convert(raster), values, projectionTransformer)
+                    Geospatial.Rasters.RasterOperations.WarpData(Converter.Convert(nRas), tmpValues, Converter.Convert(raster), values, projectionTransformer)
                 Else
-                    RasterOperations.Resample(Converter.Convert(nRas), tmpValues, New ResampleArgs(Converter.Convert(raster)), values)
+                    Geospatial.Rasters.RasterOperations.Resample(Converter.Convert(nRas), tmpValues, New ResampleArgs(Converter.Convert(raster)), values)
                 End If
             Next
 
@@ -304,7 +304,7 @@ Public Class DSSRasterLayer
     ''' source indices 8-11. Cells equal to -9999 or Single.MinValue become -9999 and are never
     ''' scaled; every other cell is multiplied by ratio.
     ''' </summary>
-    Public Shared Sub ReadInvertRatioDSSGrid(grid As Grid, ByRef values As Single(), ratio As Single)
+    Public Shared Sub ReadInvertRatioDSSGrid(grid As Hec.Dss.Grid, ByRef values As Single(), ratio As Single)
         Dim gValues = grid.Data
         Global.Utility.Math.EnsureArraySize(values, gValues.Length)
 
@@ -324,7 +324,7 @@ Public Class DSSRasterLayer
 
     End Sub
 
-    Protected Overridable Function GetConversionFactor(sampleGrid As Grid) As Single
+    Protected Overridable Function GetConversionFactor(sampleGrid As Hec.Dss.Grid) As Single
         Return 1
     End Function
 
@@ -337,7 +337,7 @@ Public Class DSSRasterLayer
     ''' Coordinates are lower-left cell indices times cell size. With LowerLeftCellX = 10, 5
     ''' columns and cell size 2000, X runs from 20000 to 30000.
     ''' </summary>
-    Public Shared Function GetNativeExtent(grid As Grid) As Extent
+    Public Shared Function GetNativeExtent(grid As Hec.Dss.Grid) As Extent
         ' Compute the native extent of the grid from its lower left cell, cell counts and cell size.
         Dim cellSize As Single = grid.CellSize
         Dim numCols As Integer = grid.NumberOfCellsX
@@ -351,7 +351,7 @@ Public Class DSSRasterLayer
         Return New Extent(maxX, minX, maxY, minY)
     End Function
 
-    Public Shared Function GetNativeRaster(grid As Grid) As RasterM
+    Public Shared Function GetNativeRaster(grid As Hec.Dss.Grid) As RasterM
 
         Dim numCols As Integer = grid.NumberOfCellsX
         Dim numRows As Integer = grid.NumberOfCellsY

@@ -1138,7 +1138,7 @@ Public Class DelaunayTINFactory
                     Dim edgeIdx As Integer = 0
                     Do
                         If Not IsSuperPoint(EdgeFirstPoint(t, edgeIdx)) AndAlso Not IsSuperPoint(EdgeLastPoint(t, edgeIdx)) Then
-                            Dim edge As SegmentM = Edge(t, edgeIdx)
+                            Dim edge As SegmentM = Me.Edge(t, edgeIdx)
                             If edge.Length > _maxEdgeLen Then
                                 Dim midPoint As PointM = edge.MidPointXY()
                                 Dim success As Boolean = DelaunayInsertPoint(midPoint, False)

@@ -11,6 +11,13 @@ Public Class Ellipse
     'Max and min x and y points in _maxX, _maxY, _minX, _minY.  These are the points when the ellipse is unrotated.  They define the mbrUnrotated.
     'mbrRotated is stored in _modificationBoundingBox
     'EllpiseSection is stored in _ellipseSection
+    Private _radiusX As Double
+    Private _radiusY As Double
+    Private _maxX As Double
+    Private _minX As Double
+    Private _maxY As Double
+    Private _minY As Double
+    Private _ellipseSection As EllipseSection
 
     Public ReadOnly Property IsCircle As Boolean
         Get
@@ -695,7 +702,7 @@ Public Class Ellipse
     ''' <summary>
     ''' Tests This circle with the Specified Extents for any intersection.
     ''' </summary>
-    Public Shared Function Intersects(ByVal centerCircle As PointM, radius As Double, ByVal extent As Extent) As Boolean
+    Public Overloads Shared Function Intersects(ByVal centerCircle As PointM, radius As Double, ByVal extent As Extent) As Boolean
         Return New Ellipse(centerCircle, radius).Intersects(extent)
     End Function
 
@@ -780,7 +787,7 @@ Public Class Ellipse
         If AffineFeature.IsCornerIndex(index) Then
             centerPt.X = Me.Center.X + (deltaX / 2 * cosAngle) + (deltaY / 2 * sinAngle)
             centerPt.Y = Me.Center.Y - (deltaX / 2 * sinAngle) + (deltaY / 2 * cosAngle)
-            If index = ModificationBoundingBoxIndices.UpperLeft OrElse index = ModificationBoundingBoxIndices.UpperLeftTwo Then
+            If index = ModificationBoundingBoxIndices.UpperLeftOne OrElse index = ModificationBoundingBoxIndices.UpperLeftTwo Then
                 newRadiusX -= deltaX / 2
                 newRadiusY += deltaY / 2
             ElseIf index = ModificationBoundingBoxIndices.UpperRight Then
@@ -1123,7 +1130,7 @@ Public Class Ellipse
     End Function
 
 
-    Public Function DiscretizeToPolygon(degree As Integer) As Polygon
+    Public Overloads Function DiscretizeToPolygon(degree As Integer) As Polygon
         'Generate the radials
 
         Dim degreeStep As Single = CSng(2 * PI / degree)

@@ -11,6 +11,7 @@ Imports RasMapperLib.Utility.Drawing
 ''' <remarks></remarks>
 Public Class FeatureLayer
     Inherits Layer
+    Implements IFeatureLayer
 
 #Region "Variables"
     Public Event FeatureChanged As EventHandler(Of FeatureChangedEventArgs)
@@ -349,7 +350,7 @@ Public Class FeatureLayer
 #Region "Load/Save Features"
 
     'Please make sure to implement LoadFeatureTable in derived classes.  Don't call FeatureTable.
-    Public Overridable Function FeatureTable() As DataTable
+    Public Overridable Function FeatureTable() As DataTable Implements IFeatureLayer.FeatureTable
         ' Virtual layers never load from a file of their own; they rebind to their source layer's
         ' table.
         If TypeOf Me Is IVirtualFeatureLayer Then
@@ -503,7 +504,7 @@ Public Class FeatureLayer
         InitializeEmptyFeatureTable()
     End Sub
 
-    Private Sub InitializeEmptyFeatureTable()
+    Protected Sub InitializeEmptyFeatureTable()
         _dt = New DataTable
 
         ' Loading default columns can cause the SuppressFeatureChanged to get reset for some reason...
@@ -852,7 +853,7 @@ Public Class FeatureLayer
     End Function
 #End Region
 
-    Public Function GetUniqueColumnGroups() As List(Of DataColumnGroup)
+    Public Overridable Function GetUniqueColumnGroups() As List(Of DataColumnGroup)
         Dim hs As New HashSet(Of DataColumnGroup)
         For Each col As DataColumn In FeatureTable.Columns
             Dim dc As CustomDataColumn = TryCast(col, CustomDataColumn)
@@ -860,6 +861,14 @@ Public Class FeatureLayer
             hs.Add(dc.Group)
         Next
         Return hs.ToList
+    End Function
+
+    ''' <summary>
+    ''' New groups with the names and visibility of GetUniqueColumnGroups, so that a caller can
+    ''' change their visibility without touching this layer's columns.
+    ''' </summary>
+    Public Overridable Function GetUniqueColumnGroupCopies() As List(Of DataColumnGroup)
+        Return GetUniqueColumnGroups().Select(Function(grp) New DataColumnGroup(grp.DisplayName, grp.IsVisible)).ToList
     End Function
 
 #Region " Feature Manipulation "
@@ -1061,6 +1070,19 @@ Public Class FeatureLayer
         FeatureChangedInternal(ftce)
     End Sub
 
+    ''' <summary>
+    ''' Raises the change even while FeatureChanged is suppressed, and replots the map when
+    ''' replot is True.
+    ''' </summary>
+    Public Sub ForceFeatureChange(args As FeatureChangedEventArgs, replot As Boolean)
+        OnFeatureChanged(args)
+        RaiseEvent FeatureChanged(Me, args)
+        If TypeOf Me Is IVirtualFeatureLayer Then
+            CType(Me, IVirtualFeatureLayer).SourceLayer.FeatureChangedInternal(args)
+        End If
+        If replot AndAlso SharedData.RasMapper IsNot Nothing Then SharedData.RasMapper.PlotLayers(Nothing)
+    End Sub
+
     Private Sub FeatureChangedInternal(ByVal args As FeatureChangedEventArgs)
         If _suppressFeatureChanged <= 0 Then
             OnFeatureChanged(args)
@@ -1131,6 +1153,32 @@ Public Class FeatureLayer
         ' Every call passes through FeatureTable, so a loop that tests FeatureCount repeats the
         ' reload check on each pass.
         Return FeatureTable.Rows.Count
+    End Function
+
+    ''' <summary>
+    ''' A layer that shows only some rows of its table (a filtered view of a source layer) returns
+    ''' the test a row must pass to belong to it. Nothing means every row belongs.
+    ''' </summary>
+    Public Overridable ReadOnly Property FeatureRowFilter As Predicate(Of DataRow)
+        Get
+            Return Nothing
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Indices of the rows that pass FeatureRowFilter, in table order.
+    ''' </summary>
+    Public Function FilteredFIDS() As List(Of Integer)
+        Dim filter As Predicate(Of DataRow) = FeatureRowFilter
+        Dim fids As New List(Of Integer)
+        For fid As Integer = 0 To FeatureCount() - 1
+            If filter Is Nothing OrElse filter(FeatureRow(fid)) Then fids.Add(fid)
+        Next
+        Return fids
+    End Function
+
+    Public Function FilteredFeatureCount() As Integer
+        Return FilteredFIDS().Count
     End Function
 
     ''' <summary>
@@ -1751,7 +1799,7 @@ Public Class FeatureLayer
         SharedData.RASMapperHighlight(Feature(fid))
     End Sub
 
-    Protected Overridable Function GetCMSTitle(fid As Integer) As String
+    Protected Friend Overridable Function GetCMSTitle(fid As Integer) As String
         Return SimpleFeatureTypeName & ": " & GetFeatureName(fid)
     End Function
 
@@ -2000,7 +2048,7 @@ Public Class FeatureLayer
         Return True
     End Function
 
-    Private Function EnsureValidName(fid As Integer, newName As String) As String
+    Public Function EnsureValidName(fid As Integer, newName As String) As String
         ' An empty name, or one equal after trimming to another feature's name, gets a generated
         ' name. Unlike GetFeatureByName, this check is case-sensitive, and the feature's own name
         ' is excluded.

@@ -9,6 +9,11 @@ Public Class FlowPaths
     Implements IGeometryLayer
 
     Public Const HDFGroupName = "Geometry/River Flow Paths"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Public Overrides Property SimpleFeatureTypeName As String = "Flow Path"
 

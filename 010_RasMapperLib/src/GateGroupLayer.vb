@@ -18,6 +18,11 @@ Public Class GateGroupLayer
     Public Const sGateGroups As String = "Gate Groups"
 
     Public Const HDFGroupName As String = "Geometry/Structures/Gate Groups"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
     Public Const sWidth As String = "Width"
     Public Const sHeight As String = "Height"
     Public Const sInvert As String = "Invert"
@@ -46,7 +51,7 @@ Public Class GateGroupLayer
     Public Overrides Property SimpleFeatureTypeName As String = "Gate Group"
 
     Private _Geometry As RASGeometry
-    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry, IGroupStructureElementLayer.Geometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get
@@ -255,4 +260,20 @@ Public Class GateGroupLayer
 
 
 #End Region
+
+#Region " Structure Association "
+    ''' <summary>
+    ''' The structure is found through the River, Reach, RS and Connection columns. Returns -1 when
+    ''' no structure in the geometry matches.
+    ''' </summary>
+    Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
+        If Geometry.Structures Is Nothing Then Return -1
+        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+    End Function
+
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
+        Return Geometry.Structures
+    End Function
+#End Region
+
 End Class

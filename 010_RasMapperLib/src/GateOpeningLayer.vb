@@ -19,11 +19,16 @@ Public Class GateOpeningLayer
     Private Const sPoints As String = "Points"
 
     Public Const HDFGroupName As String = "Geometry/Structures/Gate Groups/Openings"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Public Overrides Property SimpleFeatureTypeName As String = "Opening"
 
     Private _Geometry As RASGeometry
-    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry, IPolylineStructureElementLayer.Geometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get
@@ -275,5 +280,21 @@ Public Class GateOpeningLayer
         If groupIndex = -1 Then Return Single.NaN
         Return gateGroups.GetWidth(groupIndex)
     End Function
+
+
+#Region " Structure Association "
+    ''' <summary>
+    ''' The structure is found through the River, Reach, RS and Connection columns. Returns -1 when
+    ''' no structure in the geometry matches.
+    ''' </summary>
+    Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
+        If Geometry.Structures Is Nothing Then Return -1
+        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+    End Function
+
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
+        Return Geometry.Structures
+    End Function
+#End Region
 
 End Class

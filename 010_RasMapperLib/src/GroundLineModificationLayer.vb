@@ -1506,7 +1506,7 @@ Public Class GroundLineModificationLayer
     Public Sub PlotCross(plot As Plot, g As IGraphics, points As Dictionary(Of Integer, PointM), sym As Symbology) Implements IContainsControlPointsLayer.PlotCross
         For Each value In points
             Dim crossPt As New Point(value.Value.X, value.Value.Y)
-            crossPt.PlotHighlightedFeature(plot.Raster, g, sym)
+            crossPt.PlotHighlightedFeature(plot, g, sym)
         Next
     End Sub
 

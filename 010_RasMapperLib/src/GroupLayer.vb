@@ -40,6 +40,15 @@ Public Class GroupLayer
         End Get
     End Property
 
+    ''' <summary>
+    ''' A group layer writes nothing to the geometry file, so it has no HDF group of its own.
+    ''' </summary>
+    Private ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return Nothing
+        End Get
+    End Property
+
     Public Sub New(ByVal geometry As RASGeometry, lyrName As String)
         ' Unlike the other geometry layers, no source filename is passed to the base layer.
         MyBase.New(lyrName)

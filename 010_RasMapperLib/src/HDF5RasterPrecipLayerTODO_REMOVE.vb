@@ -209,7 +209,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
             ' PeriodCumulative and TotalAccumulation is parsed as a period average.
             If _precipType = PrecipitationDataType.PeriodCumulative Then
                 _units = PeriodCumulativePrecipitation.TryParse(_unitStr)
-            ElseIf _precipType = PrecipitationDataType.TotalAccumulation Then
+            ElseIf _precipType = PrecipitationDataType.Cumulative Then
                 _units = CumulativePrecipitation.TryParse(_unitStr)
             Else
                 _units = PeriodAveragePrecipitation.TryParse(_unitStr)
@@ -220,7 +220,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
                 Return
             End If
 
-            Dim sb = Global.Utility.Progress.ProgressReporter.BuildString(New StringBuilder())
+            Dim sb = New StringBuilder()
             _nativeAccumulator = H5RasterWriter.TryReadAccumulatedRaster(srcFilename, datasetName, sb)
 
             If _nativeAccumulator Is Nothing Then
@@ -232,9 +232,9 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
             ' is made, so drawing uses the native grid.
             If _localProj Is Nothing OrElse SharedData.SRSProjection Is Nothing Then
                 '' We don't have enough info to reproject
-                _subProjection = Converter.Convert(_nativeAccumulator.ValidExtent)
+                _extent = Converter.Convert(_nativeAccumulator.ValidExtent)
             Else
-                _subProjection = Converter.Convert(Geospatial.GDALAssist.Projector.GetBoundingBox(_nativeAccumulator.ValidExtent, _localProj, SharedData.SRSProjection, 6))
+                _extent = Converter.Convert(Geospatial.GDALAssist.Projector.GetBoundingBox(_nativeAccumulator.ValidExtent, _localProj, SharedData.SRSProjection, 6))
                 _gdTransformer = New ReprojectionTransformer(_localProj, SharedData.SRSProjection)
             End If
 
@@ -300,7 +300,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
                         ' from, so it is all zeros.
                         If prevBandIdx = 0 OrElse b = 0 Then
                             ''If previous band or current band is the first, then there is no precip, so use 0
-                            ArraySetAll(vals, 0.0F, _nativeAccumulator.RasterDefinition.CellCount)
+                            Global.Utility.Math.ArraySetAll(vals, 0.0F, _nativeAccumulator.RasterDefinition.CellCount)
                         Else
                             ' Accumulates from the previous source band to this one, which may lie
                             ' outside the written range.
@@ -309,7 +309,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
 
                         ' No-data cells are written as zero precipitation, the reverse of the
                         ' mapping Resample uses for drawing.
-                        ReplaceValue(vals, -9999.0F, 0.0F)
+                        Global.Utility.Math.ReplaceValue(vals, -9999.0F, 0.0F)
                         h5w.AddRow(valuesDSID, vals)
                     Next
                 End Using
@@ -380,7 +380,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
 
         ' Zero rain becomes -9999, which the paint call treats as no-data, so dry cells are not
         ' coloured.
-        ReplaceValue(values, 0.0F, -9999.0F)
+        Global.Utility.Math.ReplaceValue(values, 0.0F, -9999.0F)
 
         Return True
     End Function

@@ -9,5 +9,5 @@ Public Interface ISource
     Sub XMLLoad(sourceElement As XmlElement)
     Function XMLSaveSource() As Boolean
     Sub XMLSave(sourceElement As XmlElement)
-    Function ImportFeatures(layer As Layer, sourceID As Integer) As Integer
+    Function ImportFeatures(layer As FeatureLayer, sourceID As Integer) As Integer
 End Interface

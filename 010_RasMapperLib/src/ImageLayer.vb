@@ -208,7 +208,7 @@ Public Class ImageLayer
         _currentPlottedRaster = Nothing
     End Sub
 
-    Private Function NeedNewBitmap(raster As RasterM) As Boolean
+    Protected Overridable Function NeedNewBitmap(raster As RasterM) As Boolean
         If _bmp Is Nothing Then
             Return True
         ElseIf ResetBitmap = True Then

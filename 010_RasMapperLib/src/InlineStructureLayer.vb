@@ -26,7 +26,7 @@ Public Class InlineStructureLayer
     ''' <summary>
     ''' Shadows the base Layer so the interface returns this layer itself.
     ''' </summary>
-    Public Shadows ReadOnly Property Layer As FeatureLayer Implements IGeometryLayer.Layer
+    Public Shadows ReadOnly Property Layer As FeatureLayer
         Get
             Return Me
         End Get
@@ -43,7 +43,7 @@ Public Class InlineStructureLayer
             Return HDFGroupName
         End Get
     End Property
-    Public ReadOnly Property CountAttributeName As String Implements IGeometryLayer.CountAttributeName
+    Public ReadOnly Property CountAttributeName As String
         Get
             Return "Inline Structure Count"
         End Get
@@ -54,7 +54,7 @@ Public Class InlineStructureLayer
 #End Region
 
 #Region "Public read-only properties"
-    Public ReadOnly Property Geometry() As RASGeometry
+    Public ReadOnly Property Geometry() As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _structLayer?.Geometry
         End Get
@@ -140,10 +140,10 @@ Public Class InlineStructureLayer
         Return optLIst
     End Function
 
-    Public Overloads Sub HDFLoadFeatureTable(ByVal hr As H5Reader)
+    Public Overloads Sub HDFLoadFeatureTable(ByVal hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
     End Sub
 
-    Public Overloads Sub HDFSaveFeatureTable(ByVal hw As H5Writer)
+    Public Overloads Sub HDFSaveFeatureTable(ByVal hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
     End Sub
 
     Protected Overrides Sub OnFeatureRightClicked(ByVal fid As Integer, ByVal hitPt As PointM, ByVal cms As System.Windows.Forms.ContextMenuStrip)

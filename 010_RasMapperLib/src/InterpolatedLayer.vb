@@ -648,6 +648,20 @@ Partial Public Class InterpolatedLayer
         End If
     End Function
 
+    ''' <summary>
+    ''' The balloon text of a raster layer: the value under the cursor (in stringFormat when one is
+    ''' given), or "" where there is no data.
+    ''' </summary>
+    Public Overloads Shared Function GetBalloonText(raster As RasterM,
+                                                    values() As Single,
+                                                    row As Integer, col As Integer,
+                                                    point As PointM, nearDistance As Double,
+                                                    Optional stringFormat As String = Nothing) As String
+        Dim text As String = ""
+        If RasterHighlightPaint(Nothing, Nothing, raster, values, row, col, text, stringFormat) Then Return text
+        Return ""
+    End Function
+
     Protected Shared Function GetRasterValueInternal(raster As RasterM,
                                                      values() As Single,
                                                       row As Integer, col As Integer) As Single

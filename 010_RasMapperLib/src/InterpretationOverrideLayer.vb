@@ -154,7 +154,7 @@ Public Class InterpretationOverrideLayer
 
     End Sub
 
-    Public Sub HDFLoadFeatureTable(hr As H5Reader)
+    Public Sub HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If Not hr.ExistsAsGroup(HDFGroupName) Then
             Return
         End If
@@ -251,7 +251,7 @@ Public Class InterpretationOverrideLayer
         Return value = -9999.0F
     End Function
 
-    Public Sub HDFSaveFeatureTable(hw As H5Writer)
+    Public Sub HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         WriteBaseOverrides(hw)
 
         ' Base overrides were already written above. With no features, only the polygon, attribute

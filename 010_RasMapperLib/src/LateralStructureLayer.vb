@@ -53,7 +53,7 @@ Public Class LateralStructureLayer
         End Get
     End Property
 
-    Public ReadOnly Property Layer As FeatureLayer Implements IVirtualFeatureLayer.Layer
+    Public ReadOnly Property Layer As FeatureLayer
         Get
             Return Me
         End Get
@@ -71,7 +71,7 @@ Public Class LateralStructureLayer
         End Get
     End Property
 
-    Public ReadOnly Property CountAttributeName As String Implements IVirtualFeatureLayer.CountAttributeName
+    Public ReadOnly Property CountAttributeName As String
         Get
             Return "Lateral Structure Count"
         End Get

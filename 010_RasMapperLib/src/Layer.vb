@@ -1596,7 +1596,7 @@ Public MustInherit Class Layer
     ''' <summary>
     ''' Reads GML coordinates text: "x,y[,z] x,y[,z] ..." with "." decimals.
     ''' </summary>
-    Private Shared Function GMLCoordinates(text As String) As PointMs
+    Friend Shared Function GMLCoordinates(text As String) As PointMs
         Dim pnts As New PointMs
         Dim inv = Globalization.CultureInfo.InvariantCulture
         For Each tuple As String In text.Split(New Char() {" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)

@@ -415,7 +415,7 @@ Partial Public Class RASMapper
         If e.Data.GetDataPresent("System.Windows.Forms.TreeNode") Then
             'determine if you are over another node
             Dim dragged As TreeNode = CType(e.Data.GetData("System.Windows.Forms.TreeNode"), TreeNode)
-            Dim target As Point = Me.tvw.PointToClient(New Point(e.X, e.Y))
+            Dim target As System.Drawing.Point = Me.tvw.PointToClient(New System.Drawing.Point(e.X, e.Y))
             Dim over As TreeNode = Me.tvw.GetNodeAt(target)
 
             If over IsNot Nothing Then
@@ -466,13 +466,13 @@ Partial Public Class RASMapper
                             Dim g As Graphics = Graphics.FromHwnd(Me.tvw.Handle)
                             Dim p1 As New Pen(Color.Black, 3)
                             Dim p2 As New Pen(Color.Black, 2)
-                            Dim pt1 As New Point(CInt(xLoc), CInt(yLoc))
-                            Dim pt2 As New Point(CInt(xLoc - 2), CInt(yLoc + 2))
-                            Dim pt3 As New Point(CInt(xLoc - 2), CInt(yLoc - 2))
-                            Dim pt4 As New Point(CInt(xLoc), CInt(yLoc))
-                            Dim pt5 As New Point(CInt(xLoc + xOffset * 2), CInt(yLoc))
-                            g.DrawLines(p2, New Point() {pt1, pt2, pt3, pt4})
-                            g.DrawLines(p1, New Point() {pt4, pt5})
+                            Dim pt1 As New System.Drawing.Point(CInt(xLoc), CInt(yLoc))
+                            Dim pt2 As New System.Drawing.Point(CInt(xLoc - 2), CInt(yLoc + 2))
+                            Dim pt3 As New System.Drawing.Point(CInt(xLoc - 2), CInt(yLoc - 2))
+                            Dim pt4 As New System.Drawing.Point(CInt(xLoc), CInt(yLoc))
+                            Dim pt5 As New System.Drawing.Point(CInt(xLoc + xOffset * 2), CInt(yLoc))
+                            g.DrawLines(p2, New System.Drawing.Point() {pt1, pt2, pt3, pt4})
+                            g.DrawLines(p1, New System.Drawing.Point() {pt4, pt5})
                             g.Dispose()
                         End If
                     End If

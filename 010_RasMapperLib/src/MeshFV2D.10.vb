@@ -24,6 +24,13 @@ Partial Public Class MeshFV2D
     End Function
 
     ''' <summary>
+    ''' A mesh is not edited as a feature; its perimeter and breaklines are.
+    ''' </summary>
+    Public Overrides Function GetMutableView() As EditLayers.IEditableFeature
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>
     ''' Draws only the part of the segment from fraction t0 to t1. Example: 0 and 0.5 draw the half
     ''' nearest basePoint.
     ''' </summary>
@@ -553,6 +560,26 @@ Partial Public Class MeshFV2D
         prevIterCt = numIterations
         Return current
     End Function
+
+    ''' <summary>
+    ''' One pass of SolveInitialConditions over cells start to finish (inclusive). A cell with a
+    ''' known elevation, or one no point touched, keeps its value. Any other cell moves by
+    ''' approachFactor toward the mean of its neighbours' values, never below its minimum elevation.
+    ''' </summary>
+    Private Sub SolveInitialConditionsRange(start As Integer, finish As Integer, source As Single(), target As Single(), touchedCells As Boolean(), knownElevations As Single(), approachFactor As Single)
+        For c As Integer = start To finish
+            If knownElevations(c) <> -9999.0F OrElse Not touchedCells(c) OrElse _cells(c).Faces.Count = 0 Then
+                target(c) = source(c)
+                Continue For
+            End If
+            Dim sum As Single = 0.0F
+            For Each faceIdx As Integer In _cells(c).Faces
+                sum += source(Faces(faceIdx).OtherCell(c))
+            Next
+            Dim mean As Single = sum / _cells(c).Faces.Count
+            target(c) = Math.Max(source(c) + approachFactor * (mean - source(c)), CellMinimumElevation(c))
+        Next
+    End Sub
 
     Public Structure TestStruct
         Public Value As Integer

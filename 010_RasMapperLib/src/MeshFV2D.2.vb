@@ -68,6 +68,13 @@ Partial Public Class MeshFV2D
     End Sub
 
     ''' <summary>
+    ''' A segment is a face when it has length and its midpoint lies inside the perimeter.
+    ''' </summary>
+    Private Function SegmentIsFace(seg As SegmentM) As Boolean
+        Return seg.Length() > 0 AndAlso _perimeter.Contains(seg.MidPoint())
+    End Function
+
+    ''' <summary>
     ''' Merge the tris
     ''' </summary>
     Private Function MergeTrianglesToPolygon(devTin As DevelopmentTin, ByVal tris As List(Of Integer)) As Polygon

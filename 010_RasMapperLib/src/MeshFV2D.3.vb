@@ -453,7 +453,7 @@ Partial Public Class MeshFV2D
 
         'try to find the maximum number of subgraphs (255 - protects us from corrupt file/memory geometries)
         Dim nextUnvisitedCellSearchIdx As Func(Of Integer) = Function()
-                                                                 If markedCells.HasFalseBits = False Then Return -1
+                                                                 If Not markedCells.Cast(Of Boolean)().Contains(False) Then Return -1
                                                                  ' This scans from index 0 on every call, so the
                                                                  ' total cost grows with cells times subgraphs.
                                                                  For i = 0 To _cells.Count - 1
@@ -716,7 +716,7 @@ Partial Public Class MeshFV2D
                 ' A match therefore depends on the order of entries within the bin, and any other
                 ' arrangement leaves the A entry unmatched.
                 If a(i).Item1 AndAlso (i < a.Count - 1) AndAlso a(i + 1).Item1 = False _
-                AndAlso Geom.WithinTolerance(meshA.FaceSegment(a(i).Item2).MidPoint, meshB.FaceSegment(a(i + 1).Item2).MidPoint, tol) Then
+                AndAlso meshA.FaceSegment(a(i).Item2).MidPoint.DistanceTo(meshB.FaceSegment(a(i + 1).Item2).MidPoint) <= tol Then
                     'a match, set the match arrays
                     faceMatchArr(a(i).Item2) = Tuple.Create(a(i + 1).Item2, True)
                     faceMatchArr(a(i + 1).Item2) = Tuple.Create(a(i).Item2, False)
@@ -747,7 +747,7 @@ Partial Public Class MeshFV2D
                 ' This uses the same adjacent-pair rule as for faces, applied to cell centres
                 ' instead of face midpoints.
                 If a(i).Item1 AndAlso (i < a.Count - 1) AndAlso a(i + 1).Item1 = False _
-                AndAlso Geom.WithinTolerance(meshA.Cell(a(i).Item2).Point, meshB.Cell(a(i + 1).Item2).Point, tol) Then
+                AndAlso meshA.Cell(a(i).Item2).Point.DistanceTo(meshB.Cell(a(i + 1).Item2).Point) <= tol Then
                     'a match, set the match arrays
                     cellMatchArr(a(i).Item2) = a(i + 1).Item2
                     ' Cells without a partner are never written, so they keep the array default of

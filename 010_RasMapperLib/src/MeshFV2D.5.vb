@@ -110,7 +110,7 @@ Partial Public Class MeshFV2D
             Select Case MeshCompletionState
                 Case Mesh.MeshStatus.Complete
                     Return True
-                Case Mesh.MeshStatus.Creating
+                Case Mesh.MeshStatus.MeshingInProgress
                     Return False
                 Case Mesh.MeshStatus.FewerThanMinNumCells
                     Return False

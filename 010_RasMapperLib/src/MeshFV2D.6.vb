@@ -265,6 +265,7 @@ Partial Public Class MeshFV2D
             ReDim _faceNormal(Faces.Count - 1)
             For iFace = 0 To Faces.Count - 1
                 Dim fNorm = FaceSegment(iFace).PerpendicularUnitVector
+                _faceNormal(iFace) = New Vector2D()
                 _faceNormal(iFace).X = CSng(-fNorm.X)
                 _faceNormal(iFace).Y = CSng(-fNorm.Y)
             Next
@@ -533,7 +534,7 @@ Partial Public Class MeshFV2D
                 featurePts.Add(New PointM(c.Point))
             End If
         Next
-        Dim fullExtent = New Extent(_perimeter)
+        Dim fullExtent = _perimeter.GetExtent()
         Dim allPts = featurePts
         Dim mergedTin = trf.ComputeTIN(_perimeter,
                                  Nothing, featurePts,
@@ -551,7 +552,7 @@ Partial Public Class MeshFV2D
                 featurePts.Add(New PointM(c.Point))
             End If
         Next
-        Dim fullExtent = New Extent(_perimeter)
+        Dim fullExtent = _perimeter.GetExtent()
         Dim allPts = featurePts
         Dim meshTin As DevelopmentTin = Nothing
         GetValidateMeshTIN(featurePts, meshTin, _extent, Sub(pct)

@@ -299,7 +299,7 @@ Partial Public Class MeshFV2D
                     ' Saving also replaces each face point's face array with the sorted, rotated
                     ' order. Later code that walks faces by local index, such as
                     ' CCWFaceByLocalIndex, uses this order.
-                    ReDim fp.Faces(perArray.Count - 1)
+                    fp.Faces = New Integer(perArray.Count - 1) {}
                     For j As Integer = 0 To perArray.Count - 1
                         fp.Faces(j) = perArray(j).faceIndex
                     Next
@@ -527,6 +527,7 @@ Partial Public Class MeshFV2D
                 sumPy += nvec.Y * v
             Next
 
+            vel = New ParticleTracking.Vector2D()
             vel.X = velCoef.A22 * sumPx - velCoef.A12 * sumPy
             vel.Y = velCoef.A11 * sumPy - velCoef.A12 * sumPx
             vels(iTime) = vel
@@ -593,7 +594,7 @@ Partial Public Class MeshFV2D
 
         'Use faces connected to this face point to compute velocities in the opposing cells
         Dim facepointObj As Mesh.FacePoint = FacePoints(fp)
-        Dim vels(facepointObj.Faces.Count - 1) As ParticleTracking.Vector2D
+        Dim vels As ParticleTracking.Vector2D() = Enumerable.Range(0, facepointObj.Faces.Count).Select(Function(i) New ParticleTracking.Vector2D()).ToArray()
 
         'Verify that there's at least one face passes the WSE test
         Dim all_dry As Boolean = True
@@ -659,7 +660,7 @@ Partial Public Class MeshFV2D
             'Velocities transformed from perpendicular face velocities to x-y velocities. 
             'The calculation uses the inverse of the Jacobian of the least squares problem
 
-            Dim vel As ParticleTracking.Vector2D
+            Dim vel As New ParticleTracking.Vector2D
             vel.X = velCoef.A22 * sumPx - velCoef.A12 * sumPy
             vel.Y = velCoef.A11 * sumPy - velCoef.A12 * sumPx
             vels(i) = vel

@@ -14,7 +14,7 @@ Partial Public Class MeshFV2D
     Public Function ComputeFacePointVelocity_FaceTrueVelAvg_Weighted(fp As Integer, faceTrueVelocities() As Tuple(Of Vector2D, Vector2D), faceWSs() As FaceValues) As FacePointVels
         Dim fpObj As FacePoint = Me.FacePoints(fp)
 
-        Dim vels(fpObj.Faces.Count - 1) As Vector2D
+        Dim vels As Vector2D() = Enumerable.Range(0, fpObj.Faces.Count).Select(Function(i) New Vector2D()).ToArray()
         ' -9999 marks a dry value. One wet side on any face is enough to leave the dry case, so
         ' the loop stops at the first one.
         Dim allDry As Boolean = True
@@ -31,7 +31,7 @@ Partial Public Class MeshFV2D
             End If
         Next
 
-        ' Vector2D is a structure, so the untouched array holds zero vectors and a fully dry
+        ' The array is filled with zero vectors, so the untouched array holds zero vectors and a fully dry
         ' facepoint gets zero velocity on every face.
         If allDry Then
             'Just leave it zero.
@@ -102,7 +102,7 @@ Partial Public Class MeshFV2D
                 lenSum += invLen
             End If
 
-            Dim vel As Vector2D
+            Dim vel As New Vector2D
             vel.X = uSum / lenSum
             vel.Y = vSum / lenSum
 
@@ -305,18 +305,18 @@ Partial Public Class MeshFV2D
         EnsureFaceVelocityParameters()
 
         If Not uniqueFacePts.IsNullOrEmpty Then
-            ' The upper bound is exclusive. Each pass writes only the slot of its own facepoint,
+            ' SmartFor passes inclusive bounds. Each pass writes only the slot of its own facepoint,
             ' and a repeated entry just computes the same slot again. Facepoints not in the list
             ' keep the value already in fpVels, which is the default when the array was just made.
             Parallel.SmartFor(uniqueFacePts.Count, Sub(start, [end])
-                                                       For ufp = start To [end] - 1
+                                                       For ufp = start To [end]
                                                            Dim fp = uniqueFacePts(ufp)
                                                            fpVels(fp) = Me.ComputeFacePointVelocity_FacePerpLeastSquares_Weighted(fp, perpendicularFaceVelocities, faceWSs)
                                                        Next
                                                    End Sub, 4000)
         Else
             Parallel.SmartFor(Me.FacePoints.Count, Sub(start, [end])
-                                                       For fp = start To [end] - 1
+                                                       For fp = start To [end]
                                                            fpVels(fp) = Me.ComputeFacePointVelocity_FacePerpLeastSquares_Weighted(fp, perpendicularFaceVelocities, faceWSs)
                                                        Next
                                                    End Sub, 4000)
@@ -371,14 +371,14 @@ Partial Public Class MeshFV2D
 
         If Not uniqueFacePts.IsNullOrEmpty Then
             Parallel.SmartFor(uniqueFacePts.Count, Sub(start, [end])
-                                                       For ufp = start To [end] - 1
+                                                       For ufp = start To [end]
                                                            Dim fp = uniqueFacePts(ufp)
                                                            fpVels(fp) = Me.ComputeFacePointVelocity_FaceTrueVelAvg_Weighted(fp, faceTrueVels, faceWSs)
                                                        Next
                                                    End Sub, 4000)
         Else
             Parallel.SmartFor(Me.FacePoints.Count, Sub(start, [end])
-                                                       For fp = start To [end] - 1
+                                                       For fp = start To [end]
                                                            fpVels(fp) = Me.ComputeFacePointVelocity_FaceTrueVelAvg_Weighted(fp, faceTrueVels, faceWSs)
                                                        Next
                                                    End Sub, 4000)
@@ -399,7 +399,7 @@ Partial Public Class MeshFV2D
 
         If Not slopedArea Is Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
             Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(start, [end])
-                                                                For usIdx = start To [end] - 1
+                                                                For usIdx = start To [end]
                                                                     Dim fIdx = slopedArea.UniqueFaces(usIdx)
                                                                     ' A later read of an unlisted entry, such as the
                                                                     ' facepoint averaging over every face round a listed
@@ -410,7 +410,7 @@ Partial Public Class MeshFV2D
                                                             End Sub, 4000)
         Else
             Parallel.SmartFor(FaceCount, Sub(start, [end])
-                                             For fIdx = start To [end] - 1
+                                             For fIdx = start To [end]
                                                  fVels(fIdx) = Me.ComputeFaceVelocity_CIndependentStencil(fIdx, facePerpVelocities, faceWSValues)
                                              Next
                                          End Sub, 4000)
@@ -430,14 +430,14 @@ Partial Public Class MeshFV2D
 
         If Not slopedArea Is Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
             Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(start, [end])
-                                                                For usIdx = start To [end] - 1
+                                                                For usIdx = start To [end]
                                                                     Dim fIdx = slopedArea.UniqueFaces(usIdx)
                                                                     fVels(fIdx) = Me.ComputeFaceVelocity_CAveragedStencil(fIdx, facePerpVelocities, faceWSValues)
                                                                 Next
                                                             End Sub, 4000)
         Else
             Parallel.SmartFor(FaceCount, Sub(start, [end])
-                                             For fIdx = start To [end] - 1
+                                             For fIdx = start To [end]
                                                  fVels(fIdx) = Me.ComputeFaceVelocity_CAveragedStencil(fIdx, facePerpVelocities, faceWSValues)
                                              Next
                                          End Sub, 4000)
@@ -457,14 +457,14 @@ Partial Public Class MeshFV2D
 
         If Not slopedArea Is Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
             Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(start, [end])
-                                                                For usIdx = start To [end] - 1
+                                                                For usIdx = start To [end]
                                                                     Dim fIdx = slopedArea.UniqueFaces(usIdx)
                                                                     fVels(fIdx) = Me.ComputeFaceVelocity_CandHStencil(fIdx, facePerpVelocities, faceWSValues)
                                                                 Next
                                                             End Sub, 4000)
         Else
             Parallel.SmartFor(FaceCount, Sub(start, [end])
-                                             For fIdx = start To [end] - 1
+                                             For fIdx = start To [end]
                                                  fVels(fIdx) = Me.ComputeFaceVelocity_CandHStencil(fIdx, facePerpVelocities, faceWSValues)
                                              Next
                                          End Sub, 4000)
@@ -791,25 +791,25 @@ Partial Public Class MeshFV2D
     Public Function ComputeFaceTrueVelocities(faceWSValues() As FaceValues, fpVels() As FacePointVels,
                                               Optional slopedArea As Mapping.SlopingMeshMap = Nothing) As Vector2D()
         'The base velocity the average of the two normal facepoint velocities
-        Dim fVels(FaceCount - 1) As Vector2D
+        Dim fVels As Vector2D() = Enumerable.Range(0, FaceCount).Select(Function(i) New Vector2D()).ToArray()
 
         ' Only hydraulically connected faces get a value; all other faces keep a zero vector.
         ' fpVels(f.fpA) must have been computed, so a sloped-area facepoint run must have included
         ' fpA.
         If Not slopedArea Is Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
             Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(start, [end])
-                                                                For usIdx = start To [end] - 1
+                                                                For usIdx = start To [end]
                                                                     Dim fIdx = slopedArea.UniqueFaces(usIdx)
                                                                     If faceWSValues(fIdx).IsHydraulicallyConnected Then
 
                                                                         Dim f = Me.Faces(fIdx)
                                                                         'fpVels(f.fpA) may be bad data.
-                                                                        fVels(fIdx) = fpVels(f.fpA).Q1
+                                                                        fVels(fIdx) = fpVels(f.fpA).Velocity(Me.FacePoints(f.fpA).Faces.IndexOf(fIdx))
 
                                                                         'EXPERIMENTAL LOGIC to avoid structure/abrupt change issues.
                                                                         If Not slopedArea.Contains(f.fpB) Then
-                                                                            fVels(fIdx) = fpVels(f.fpA).Q1 - (New Vector2D(f.NormalUnitVector.Item1.Y,
-                                                                                                                           -f.NormalUnitVector.Item1.X) * (fVels(fIdx) * f.NormalUnitVector.Item1))
+                                                                            fVels(fIdx) = fpVels(f.fpA).Velocity(Me.FacePoints(f.fpA).Faces.IndexOf(fIdx)) - (New Vector2D(Me.FaceNormal(fIdx).Y,
+                                                                                                                           -Me.FaceNormal(fIdx).X) * (fVels(fIdx) * Me.FaceNormal(fIdx)))
                                                                         End If
                                                                     End If
                                                                 Next
@@ -818,17 +818,17 @@ Partial Public Class MeshFV2D
             ' This branch also runs when slopedArea is given with an empty UniqueFaces list. The
             ' Contains test below then still changes faces whose fpB lies outside the area.
             Parallel.SmartFor(FaceCount, Sub(start, [end])
-                                             For fIdx = start To [end] - 1
+                                             For fIdx = start To [end]
                                                  If faceWSValues(fIdx).IsHydraulicallyConnected Then
 
                                                      Dim f = Me.Faces(fIdx)
                                                      'fpVels(f.fpA) may be bad data.
-                                                     fVels(fIdx) = fpVels(f.fpA).Q1
+                                                     fVels(fIdx) = fpVels(f.fpA).Velocity(Me.FacePoints(f.fpA).Faces.IndexOf(fIdx))
 
                                                      'EXPERIMENTAL LOGIC to avoid structure/abrupt change issues.
                                                      If Not slopedArea Is Nothing AndAlso Not slopedArea.Contains(f.fpB) Then
-                                                         fVels(fIdx) = fpVels(f.fpA).Q1 - (New Vector2D(f.NormalUnitVector.Item1.Y,
-                                                                                                        -f.NormalUnitVector.Item1.X) * (fVels(fIdx) * f.NormalUnitVector.Item1))
+                                                         fVels(fIdx) = fpVels(f.fpA).Velocity(Me.FacePoints(f.fpA).Faces.IndexOf(fIdx)) - (New Vector2D(Me.FaceNormal(fIdx).Y,
+                                                                                                        -Me.FaceNormal(fIdx).X) * (fVels(fIdx) * Me.FaceNormal(fIdx)))
 
                                                      End If
                                                  End If
@@ -844,20 +844,20 @@ Partial Public Class MeshFV2D
     ''' </summary>
     Public Function ComputeFaceTrueShear(faceTrueVels() As Vector2D, faceMann() As Single,
                                          faceHydrRad() As Single, Optional slopedArea As Mapping.SlopingMeshMap = Nothing) As Vector2D()
-        Dim fShears(FaceCount - 1) As Vector2D
+        Dim fShears As Vector2D() = Enumerable.Range(0, FaceCount).Select(Function(i) New Vector2D()).ToArray()
         Dim Gamma As Single = 0.0
         ' Gamma is chosen once before the loops. Any other unit setting throws before any shear is
         ' computed.
         If SharedData.Units = SharedData.EnumUnits.SIUnits Then
             Gamma = siGamma
-        ElseIf SharedData.Units = SharedData.EnumUnits.USCustomaryUnits Then
+        ElseIf SharedData.Units = SharedData.EnumUnits.USCustomary Then
             Gamma = 28.258362F
         Else
             Throw New NotImplementedException
         End If
         If Not slopedArea Is Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
             Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(start, [end])
-                                                                For usIdx = start To [end] - 1
+                                                                For usIdx = start To [end]
                                                                     Dim fIdx = slopedArea.UniqueFaces(usIdx)
                                                                     ' Shear is Gamma times hydraulic radius times
                                                                     ' faceMann times each velocity component, so it
@@ -870,7 +870,7 @@ Partial Public Class MeshFV2D
                                                             End Sub, 4000)
         Else
             Parallel.SmartFor(FaceCount, Sub(start, [end])
-                                             For fIdx = start To [end] - 1
+                                             For fIdx = start To [end]
                                                  fShears(fIdx) = New Vector2D(Gamma * faceHydrRad(fIdx) * faceMann(fIdx) * faceTrueVels(fIdx).X,
                                                                               Gamma * faceHydrRad(fIdx) * faceMann(fIdx) * faceTrueVels(fIdx).Y)
                                              Next
@@ -892,14 +892,14 @@ Partial Public Class MeshFV2D
         Dim Gamma As Single = 0.0
         If SharedData.Units = SharedData.EnumUnits.SIUnits Then
             Gamma = siGamma
-        ElseIf SharedData.Units = SharedData.EnumUnits.USCustomaryUnits Then
+        ElseIf SharedData.Units = SharedData.EnumUnits.USCustomary Then
             Gamma = 28.258362F
         Else
             Throw New NotImplementedException
         End If
         If Not slopedArea Is Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
             Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(start, [end])
-                                                                For usIdx = start To [end] - 1
+                                                                For usIdx = start To [end]
                                                                     Dim fIdx = slopedArea.UniqueFaces(usIdx)
                                                                     ' A signed scalar whose sign follows the normal
                                                                     ' velocity, and so the face's normal direction.
@@ -909,7 +909,7 @@ Partial Public Class MeshFV2D
                                                             End Sub, 4000)
         Else
             Parallel.SmartFor(FaceCount, Sub(start, [end])
-                                             For fIdx = start To [end] - 1
+                                             For fIdx = start To [end]
                                                  fShears(fIdx) = Gamma * faceHydrRad(fIdx) * faceMann(fIdx) * faceNormalVels(fIdx)
                                              Next
                                          End Sub, 4000)

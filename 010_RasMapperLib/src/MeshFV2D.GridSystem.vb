@@ -38,7 +38,7 @@ Partial Public Class MeshFV2D
         If ValidateInput(perimeter, cellCenters) Then
 
             _perimeter = GetCCWPerimeter(perimeter)
-            Me._Extent = New Extent(_perimeter)
+            Me._Extent = _perimeter.GetExtent()
             ' A ReadOnly field can still be assigned here in the constructor. If ValidateInput
             ' fails, this line is skipped and the tolerance stays at MinFaceLenUS.
             _filterToleranceTIN = filterToleranceTIN

@@ -90,6 +90,7 @@ Partial Public Class MeshFV2D
 
     Private _virtCellCt As Integer = -1
     Private _faceNormal As Vector2D() = Nothing
+    Private _extent As Extent = Nothing
     Public FaceInvLengths As Single()
     ''' <summary>
     ''' Unit weight of water: 9810 N/m³ in SI, 62.4 lb/ft³ in US customary units.
@@ -397,7 +398,7 @@ Partial Public Class MeshFV2D
             ' Each validation step returns early on False. This skips the success status set at
             ' the end, so the status is whatever that step left.
             If Not ValidateInput(_perimeter, cellCenters) Then Return
-            _extent = New Extent(_perimeter)
+            _extent = _perimeter.GetExtent()
             _filterToleranceTIN = GetFilterTolerance(_perimeter)
             Dim perimTin As DevelopmentTin = GetPerimeterTin(_perimeter)
             If Not ValidatePointsInsidePerim(cellCenters, perimTin) Then Return
@@ -508,6 +509,13 @@ Partial Public Class MeshFV2D
 
     Private Sub RMExport(layerName As String, tin As DevelopmentTin)
         RMExport(layerName, tin.DebugExportTrisAsPolygonLayer(layerName))
+    End Sub
+
+    ''' <summary>
+    ''' Debug output: a copy of the layer is added to the open map in debug mode.
+    ''' </summary>
+    Private Sub RMExport(layerName As String, layer As FeatureLayer)
+        SharedData.RasMapper?.DebugExport(layer)
     End Sub
 
     Private Sub RMExport(Of T As Feature)(layerName As String, fts As List(Of T), Optional clr As Color? = Nothing, Optional size As Integer = 1, Optional alpha As Byte = 255)

@@ -15,7 +15,7 @@ Public Class MeshPointLayer
     Public Overrides Property SimpleFeatureTypeName As String = "Computation Points"
     Private _Geometry As RASGeometry
 
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return _HDFGroupName
         End Get

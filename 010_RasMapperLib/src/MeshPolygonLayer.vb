@@ -13,7 +13,7 @@ Public MustInherit Class MeshPolygonLayer
     Private Const sGenerateHexagon As String = "Generate as Hexagon"
 
     Private _Geometry As RASGeometry
-    Public MustOverride ReadOnly Property HDFGroupName As String
+    Public MustOverride ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
 
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get

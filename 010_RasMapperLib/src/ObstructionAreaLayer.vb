@@ -40,7 +40,7 @@ Public MustInherit Class ObstructionAreaLayer
 
 #Region "Storage"
 
-	Public Sub HDFLoadFeatureTable(hr As H5Reader)
+	Public Sub HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
 		If Not String.IsNullOrEmpty(SourceFilename) AndAlso SourceFileExists Then
 			Try
 				' The file extension picks the storage format, compared case-insensitively.
@@ -68,7 +68,7 @@ Public MustInherit Class ObstructionAreaLayer
 		End If
 	End Sub
 
-	Public Sub HDFSaveFeatureTable(hw As H5Writer)
+	Public Sub HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
 		If IsFeatureTableLoaded AndAlso Not String.IsNullOrEmpty(SourceFilename) Then
 			' Avoids creating a file or group just to hold zero features.
 			If FeatureCount() = 0 AndAlso Not SourceFileExists Then Return  'no need to create shapefiles/hdf groups that don't already exist

@@ -28,6 +28,10 @@ Public Structure PointM
         M = Double.NaN
     End Sub
 
+    Public Shared Widening Operator CType(ByVal pt2D As Point2Double) As PointM
+        Return New PointM(pt2D)
+    End Operator
+
     Public Sub New(ByVal ax As Double, ByVal ay As Double, ByVal az As Double)
         X = ax
         Y = ay
@@ -66,6 +70,30 @@ Public Structure PointM
     Public Sub Assign(ByVal pointFeature As Point)
         Assign(pointFeature.X, pointFeature.Y, pointFeature.Z, pointFeature.M)
     End Sub
+
+    ''' <summary>The point as the geospatial library's point (X and Y).</summary>
+    Public Function Convert() As Geospatial.Vectors.Point
+        Return New Geospatial.Vectors.Point(X, Y)
+    End Function
+
+    ''' <summary>An undefined (NaN) point, as Undefined.</summary>
+    Public Shared Function NullPoint() As PointM
+        Return Undefined()
+    End Function
+
+    Public Shared Function DistanceXY(a As PointM, b As PointM) As Double
+        Return a.DistanceTo(b.X, b.Y)
+    End Function
+
+    ''' <summary>
+    ''' True when X and Y each differ from the other point's by no more than tolerance; dx and dy
+    ''' receive the two differences.
+    ''' </summary>
+    Public Function RoughlyEqualXY(other As PointM, tolerance As Double, Optional ByRef dx As Double = 0, Optional ByRef dy As Double = 0) As Boolean
+        dx = System.Math.Abs(X - other.X)
+        dy = System.Math.Abs(Y - other.Y)
+        Return dx <= tolerance AndAlso dy <= tolerance
+    End Function
 
     ''' <summary>The point as a Point feature.</summary>
     Public Function Point() As Point

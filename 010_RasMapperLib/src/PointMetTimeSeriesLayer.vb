@@ -408,14 +408,14 @@ Public Class PointMetTimeSeriesLayer
 
     Public Overrides ReadOnly Property Extent As Extent
         Get
-            Return bkn
+            Return _extent
         End Get
     End Property
 
     Public Sub New(lyrName As String, resampler As ITimeSeriesRaster(Of Single))
         MyBase.New(lyrName)
         _resampler = resampler
-        bkn = _resampler.ValidExtent.Convert
+        _extent = _resampler.ValidExtent.Convert
     End Sub
 
     Public Shared Function TryParse(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, metTypeName As String, ratio As Single, ByRef lyr As PointMetTimeSeriesLayer, prog As ProgressReporter) As Boolean

@@ -91,6 +91,15 @@ Public Class Polygon
        Return pgon
    End Function
 
+   ''' <summary>
+   ''' A copy of this polygon (same parts) turned by angleDegrees about center, in the sense
+   ''' AffineFeature turns its shapes.
+   ''' </summary>
+   Public Function Rotate(ByVal angleDegrees As Double, ByVal center As PointM) As Polygon
+       Dim pms = AffineFeature.RotatePointsAroundCenterPoint(New PointMs(CopyPointList()), center, angleDegrees)
+       Return New Polygon(pms, PartStartArrayToList())
+   End Function
+
    Private Sub Initialize()
        ' One NaN slot per part marks its area as not yet computed. With zero parts the array is
        ' empty.
@@ -1983,6 +1992,23 @@ Refine:
 
    End Function
 
+   ''' <summary>Draws the polygon on a raster with the pen and brush (as the Plot form).</summary>
+   Public Overloads Function PlotFeature(raster As RasterM, ByVal g As Graphics, ByVal pen As Pen, ByVal brush As System.Drawing.Brush, Optional ByVal plotOptions As PlotOptionCollection = Nothing) As Boolean
+       Return PlotInternal(raster, g, pen, brush, Nothing, plotOptions)
+   End Function
+
+   ''' <summary>
+   ''' Fills the polygon with a hatch of the given style and colour over a transparent background,
+   ''' outlined with the pen.
+   ''' </summary>
+   Public Function PlotHatched(ByVal raster As RasterM, ByVal g As Graphics, ByVal outlinePen As System.Drawing.Pen,
+                               ByVal hatchStyle As System.Drawing.Drawing2D.HatchStyle, ByVal hatchColor As Color,
+                               Optional ByVal plotOptions As PlotOptionCollection = Nothing) As Boolean
+       Using hb As New System.Drawing.Drawing2D.HatchBrush(hatchStyle, hatchColor, Color.Transparent)
+           Return PlotInternal(raster, g, outlinePen, hb, Nothing, plotOptions)
+       End Using
+   End Function
+
    Public Function PlotHatched(ByVal plot As Plot, _
                                ByVal g As Graphics, _
                                ByVal outlinePen As System.Drawing.Pen) As Boolean
@@ -2012,6 +2038,29 @@ Refine:
 
    Public Overrides Function GetMutableView() As EditLayers.IEditableFeature
        Return New PolygonEditable(Me)
+   End Function
+
+   ''' <summary>
+   ''' Writes the part count, the first point index of each part, then the points as
+   ''' PointMs.WriteToBinaryXY does (Z and M are not kept). The shared Stream(br) reads it back.
+   ''' </summary>
+   Public Sub Stream(ByVal bw As System.IO.BinaryWriter)
+       bw.Write(PartsCount())
+       For p As Integer = 0 To PartsCount() - 1
+           bw.Write(PartStartIndex(p))
+       Next
+       Dim pts As New PointMs(CType(Me, IPoints))
+       pts.WriteToBinaryXY(bw)
+   End Sub
+
+   Public Shared Function Stream(ByVal br As System.IO.BinaryReader) As Polygon
+       Dim starts(br.ReadInt32() - 1) As Integer
+       For p As Integer = 0 To starts.Length - 1
+           starts(p) = br.ReadInt32()
+       Next
+       Dim pts As New PointMs
+       pts.ReadFromBinaryXY(br)
+       Return New Polygon(pts, starts)
    End Function
 
    ''' <summary>

@@ -813,7 +813,7 @@ Public Class PolygonElevationModificationLayer
         For Each item In points
             ' Only control points outside their polygon are drawn highlighted.
             If Not Polygon(item.Key).Contains(item.Value) Then
-                Call New Point(item.Value.X, item.Value.Y).PlotHighlightedFeature(plot.Raster, g, sym)
+                Call New Point(item.Value.X, item.Value.Y).PlotHighlightedFeature(plot, g, sym)
             End If
         Next
     End Sub

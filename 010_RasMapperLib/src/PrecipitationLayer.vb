@@ -626,7 +626,7 @@ Public Class ResultPrecipitationLayer
       Else
         ' With no stored projection, both grids are assumed to share coordinates and are resampled
         ' by nearest neighbour.
-        RasterOperations.Resample(_nativeRaster.Convert(), arr,
+        Geospatial.Rasters.RasterOperations.Resample(_nativeRaster.Convert(), arr,
           New ResampleArgs(raster.Convert, InterpolationMode.NearestNeigbor), vals)
       End If
     Else

@@ -25,6 +25,10 @@ Public Class PointOnPolyline
             Return _pointM
         End Get
     End Property
+    ''' <summary>The point's map X and Y as a PointF.</summary>
+    Public Function CartesianCoordinates() As PointF
+        Return New PointF(CSng(_pointM.X), CSng(_pointM.Y))
+    End Function
     Private _pointM As PointM
     Public ReadOnly Property SegmentIndex As Integer
         Get

@@ -29,7 +29,7 @@ Public Class PumpLayer
     End Class
 
     Private _Geometry As RASGeometry
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get
@@ -222,6 +222,18 @@ Public Class PumpLayer
 #End Region
 
 #Region " IStructurePolylineLayer "
+    ''' <summary>
+    ''' Adds a pump without a line to the pump group at parentIndex, named elementName or, when that
+    ''' is empty, a name unique within the group's pump station. Returns the new pump's index.
+    ''' </summary>
+    Public Function AddNewElement(parentIndex As Integer, Optional elementName As String = "") As Integer Implements IStructurePolylineLayer.AddNewElement
+        Dim fid As Integer = FeatureCount()
+        AddFeature(Nothing)
+        SetGroup(fid, parentIndex)
+        If String.IsNullOrEmpty(elementName) Then elementName = Me.GetUniqueNameWithinStructure(TryGetStructureIndex(fid))
+        SetFeatureName(fid, elementName)
+        Return fid
+    End Function
     Private Function GetWidth(fID As Integer) As Single Implements IStructurePolylineLayer.GetWidth
         ' A pump has no width of its own. It always takes its group's width.
         Return Me.GetWidthFromGroup(fID)

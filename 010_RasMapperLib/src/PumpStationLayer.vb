@@ -38,7 +38,7 @@ Public Class PumpStationLayer
     End Class
 
     Private _Geometry As RASGeometry
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get

@@ -9,6 +9,11 @@ Public Class RASBankLines
     Implements IGeometryLayer
 
     Public Const HDFGroupName As String = "Geometry/River Bank Lines"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Public Overrides Property SimpleFeatureTypeName As String = "Bankline"
 

@@ -16,6 +16,11 @@ Public Class RASBoundaryConditionLines
     Implements IGeometryLayer
 
     Public Const HDFGroupName As String = "Geometry/Boundary Condition Lines"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
     Public Const HDFCellListDataset As String = "Geometry/Boundary Condition Lines/Internal Cells"
     Public Const HDFFaceListDataset As String = "Geometry/Boundary Condition Lines/External Faces"
 

@@ -7,7 +7,7 @@ Public Class RASBreakLines
     Private _HDFGroupName As String = "Geometry/2D Flow Area Break Lines"
     Private _Geometry As RASGeometry
 
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return _HDFGroupName
         End Get

@@ -35,6 +35,11 @@ Public Class RASD2FlowArea
     ''' area name.
     ''' </summary>
     Public Const HDFGroupName As String = "Geometry/2D Flow Areas"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     ''' <summary>
     ''' In English units this returns the value of DefaultCellMinAreaFraction (0.01); otherwise
@@ -1833,7 +1838,7 @@ Public Class RASD2FlowArea
         End If
     End Sub
 
-    Protected Overrides Function GetCMSTitle(fid As Integer) As String
+    Protected Friend Overrides Function GetCMSTitle(fid As Integer) As String
         Dim title As String = MyBase.GetCMSTitle(fid)
         If Me.Geometry.IsResultFile Then title = title & "  (" & Me.Geometry.Results.PlanShortID & ")"
         Return title

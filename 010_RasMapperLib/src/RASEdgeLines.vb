@@ -14,6 +14,11 @@ Public Class RASEdgeLines
     Implements IGeometryLayer
 
     Public Const HDFGroupName As String = "Geometry/River Edge Lines"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
     Public Overrides ReadOnly Property DefaultLayerName As String

@@ -12,6 +12,11 @@ Public Class RASInitialConditionPoints
     Implements RasMapperLib.IGeometryLayer
 
     Public Const HDFGroupName As String = "Geometry/Initial Condition Points"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Private _SimpleFeatureTypeName As String
 

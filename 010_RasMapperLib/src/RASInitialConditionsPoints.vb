@@ -12,7 +12,7 @@ Public Class RASInitialConditionsPoints
 
     Public Overrides Property SimpleFeatureTypeName As String = "IC Points"
 
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
 
     Public Overrides ReadOnly Property ForwardEditRequestsToParent As Boolean = True
 
@@ -44,7 +44,7 @@ Public Class RASInitialConditionsPoints
         AddManagedAttributeColumn("Cell Index", "Cell Index", GetType(Integer), Nothing, DataColumnViewState.FreeRange, False)
     End Sub
 
-    Public Overloads Sub HDFLoadFeatureTable(ByVal hr As H5Reader)
+    Public Overloads Sub HDFLoadFeatureTable(ByVal hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         ' Without the group the layer is left unchanged; the attributes dataset is optional as
         ' well.
         If hr.ExistsAsGroup(HDFGroupName) = False Then Return
@@ -55,7 +55,7 @@ Public Class RASInitialConditionsPoints
         End If
     End Sub
 
-    Public Overloads Sub HDFSaveFeatureTable(ByVal hw As H5Writer)
+    Public Overloads Sub HDFSaveFeatureTable(ByVal hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer deletes the whole group, which also removes the points and attributes
         ' datasets, so no stale points stay in the file.
         If FeatureCount() = 0 Then

@@ -22,6 +22,11 @@ Public Class RASJunction
     Public Const sUnsteadyEnergy As String = "Unsteady Energy"
 
     Private Const HDFGroupName As String = "Geometry/Junctions"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Private _Geometry As RasMapperLib.RASGeometry
 

@@ -7,7 +7,7 @@ Imports System.Drawing.Drawing2D
 
 
 Partial Public Class RASMapper
-    Inherits Form
+    Inherits System.Windows.Forms.Form
 
 
 #Region "Timing Information window"

@@ -663,6 +663,44 @@ Partial Public Class RASMapper
         ' handler.
         _nodesRequestingRedraw.Add(node)
     End Sub
+    ''' <summary>
+    ''' Asks for a redraw after the usual delay. Calls that come in quick succession restart the
+    ''' wait, so the map is drawn once after the last of them.
+    ''' </summary>
+    Public Sub QueueReplot()
+        If tmrDelayedPlot Is Nothing Then Return
+        tmrDelayedPlot.Stop()
+        tmrDelayedPlot.Interval = RedrawDelayMS
+        tmrDelayedPlot.Start()
+    End Sub
+
+    Private _plotLayerConsolidations As Integer
+    Private _disablePlotLayersBeforeConsolidation As Boolean
+
+    ''' <summary>
+    ''' True starts a scope in which the map is not redrawn while many layers change; False ends
+    ''' it. Scopes nest, and the end of the outermost one redraws the map once.
+    ''' </summary>
+    Public Sub ConsolidatePlotLayers(consolidate As Boolean)
+        If consolidate Then
+            _plotLayerConsolidations += 1
+            If _plotLayerConsolidations > 1 Then Return
+            _disablePlotLayersBeforeConsolidation = DisablePlotLayers
+            DisablePlotLayers = True
+        Else
+            If _plotLayerConsolidations = 0 Then Return
+            _plotLayerConsolidations -= 1
+            If _plotLayerConsolidations > 0 Then Return
+            DisablePlotLayers = _disablePlotLayersBeforeConsolidation
+            If Not DisablePlotLayers Then PlotLayers()
+        End If
+    End Sub
+
+    ''' <summary>Shows text beside a point of the map (pixels of the map picture) for the given time.</summary>
+    Public Sub DisplayToolTipAtLocation(location As System.Drawing.Point, text As String, durationMS As Integer)
+        toolTip.Show(text, pic, location, durationMS)
+    End Sub
+
     Public Sub RedrawAllTreeNodes()
         Dim g = tvw.CreateGraphics
         Me.FeaturesGroup.DrawNode(g)

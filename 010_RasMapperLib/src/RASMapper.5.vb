@@ -163,6 +163,20 @@ Partial Public Class RASMapper
             fontIndex = 6
         End If
 
+        ' A tick is drawn across the line at its point, and the label that follows it shows that
+        ' tick's station, rounded to fontIndex decimal places.
+        Dim station As Double
+        Dim DrawTicMark = Sub(poipo As PointOnPolyline, ticPen As Pen, ticLen As Single)
+                              station = pline.DistanceAlong(poipo)
+                              Dim tickSeg As SegmentM = pline.Segment(System.Math.Min(poipo.SegmentIndex, pline.SegmentCount - 1)).PerpendicularSegment(ticLen)
+                              tickSeg.MoveMidpointTo(poipo.PointM)
+                              tickSeg.PlotGraphic(r, g, ticPen)
+                          End Sub
+        Dim DrawLabel = Sub(pt As PointF)
+                            Dim px As System.Drawing.Point = r.CreatePixelPoint(pt.X, pt.Y)
+                            Utility.Drawing.DrawStringCheckOverlap(r, Nothing, g, SharedData.RegularFont, Brushes.Black, Utility.Drawing.StringPosition.Left, px.X, px.Y, System.Math.Round(station, fontIndex).ToString())
+                        End Sub
+
         Dim baseBitmap = frame.BitmapBase
 
         ' Labels are drawn only for the major ticks; each tick's label is placed at that tick's

@@ -97,7 +97,7 @@ Partial Public Class RASMapper
     '==============================================================================
 
     Private Sub RASMapper_DragEnter(sender As System.Object,
-                                e As System.Windows.Forms.DragEventArgs)
+                                e As System.Windows.Forms.DragEventArgs) Handles Me.DragEnter
         ' Only file drops get the Copy effect. Any other data shows the no-drop cursor and never
         ' reaches DragDrop.
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
@@ -107,7 +107,7 @@ Partial Public Class RASMapper
         End If
     End Sub
 
-    Private Sub RASMapper_DragDrop(sender As Object, e As System.Windows.Forms.DragEventArgs)
+    Private Sub RASMapper_DragDrop(sender As Object, e As System.Windows.Forms.DragEventArgs) Handles Me.DragDrop
         Dim filenames() As String = e.Data.GetData(DataFormats.FileDrop)
         AddFiles(filenames, Nothing)
     End Sub
@@ -116,11 +116,11 @@ Partial Public Class RASMapper
     '       FORM CLOSE - EVENTS-RESIZING
     '==============================================================================
 
-    Private Sub RASMapper_ResizeBegin(sender As Object, e As EventArgs)
+    Private Sub RASMapper_ResizeBegin(sender As Object, e As EventArgs) Handles Me.ResizeBegin
         _formIsResizing = True
     End Sub
 
-    Private Sub RASMapper_ResizeEnd(sender As Object, e As EventArgs)
+    Private Sub RASMapper_ResizeEnd(sender As Object, e As EventArgs) Handles Me.ResizeEnd
         _formIsResizing = False
     End Sub
 
@@ -212,7 +212,7 @@ Partial Public Class RASMapper
         End Try
     End Sub
 
-    Private Sub RASMapper_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub RASMapper_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         'If something is still editing, prompt to stop editing.
         Dim editing As List(Of Layer) = FindAllActivelyEditingLayers()
         For Each lyr In editing
@@ -361,6 +361,14 @@ Partial Public Class RASMapper
         Me.BeginInvoke(Sub()
                            Me.AddCloneLayer(dbgLyr)
                        End Sub)
+    End Sub
+
+    ''' <summary>Adds a copy of the layer's features and attributes to the features group as a debug layer.</summary>
+    Private Sub AddCloneLayer(lyr As FeatureLayer)
+        Dim cloneLyr As New FeatureLayer("Debug " & lyr.Name)
+        cloneLyr.CopyFeaturesAndAttributes(lyr)
+        cloneLyr.IsDebugLayer = True
+        _featuresGroup.Nodes.Add(cloneLyr)
     End Sub
 
     ''' <summary>

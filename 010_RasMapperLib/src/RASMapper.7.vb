@@ -664,7 +664,7 @@ Partial Public Class RASMapper
 
                                                               Dim terrains As IEnumerable(Of TerrainLayer) = checkedTerrains
 
-                                                              plotProfile(terrains, Me.Raster, pline, MapTypes.FindMapTypeByName(MapTypes.NameElevation), lineName)
+                                                              plotProfile(terrains, Me.Raster, pline, MapTypes.Elevation, lineName)
 
                                                           End Sub)
 
@@ -755,6 +755,37 @@ Partial Public Class RASMapper
             mnuPlot.DropDownItems.Add("[No Enabled Maps with Profiles]").Enabled = False
         End If
 
+    End Sub
+
+    ''' <summary>The profile plots offered on a polyline's context menu, drawn by the line plotter.</summary>
+    Private Sub plotProfile(terrains As IEnumerable(Of TerrainLayer), raster As RasterM, pline As Polyline, mapType As MapTypes, lineName As String)
+        Oxy.LinePlotter.PlotTerrain(pline, terrains.ToList, lineName)
+    End Sub
+
+    Private Sub plotProfile(maps As IEnumerable(Of RASResultsMap), raster As RasterM, pline As Polyline, mapType As MapTypes, lineName As String)
+        Oxy.LinePlotter.PlotGeneric(pline, maps.ToList, lineName)
+    End Sub
+
+    ''' <summary>The water surface along the line, coloured beneath by velocity, over the terrain profiles.</summary>
+    Private Sub plotVelocityVersusTerrain(terrains As List(Of TerrainLayer), map As RASResultsMap, raster As RasterM, pline As Polyline, lineName As String)
+        Oxy.LinePlotter.LaunchWSELAgainstOther(pline, map, MapTypes.Velocity, lineName)
+    End Sub
+
+    ''' <summary>Flow across the line when isFlow is True, else the volume accumulated across it.</summary>
+    Private Sub plotProfileBoundaryFluxes(results As List(Of RASResults), pline As Polyline, lineName As String, isFlow As Boolean)
+        If isFlow Then
+            Oxy.LinePlotter.PlotFlowTimeSeries(pline, results, lineName)
+        Else
+            Oxy.LinePlotter.PlotVolumeAccumulationTimeSeries(pline, results, lineName)
+        End If
+    End Sub
+
+    Private Sub plotRatingCurve(results As List(Of RASResults), pline As Polyline, lineName As String, isFlow As Boolean)
+        Oxy.LinePlotter.PlotRatingCurveTimeSeries(pline, results, lineName)
+    End Sub
+
+    Private Sub plotMapTimeSeries(maps As List(Of RASResultsMap), mapType As MapTypes, raster As RasterM, point As PointM)
+        RASResultsMap.ParseMultipleUnsteadyResults(maps, point)
     End Sub
 
     Private Sub AddGroupedResultsContextMenu(point As PointM, cms As ContextMenuStrip)

@@ -210,7 +210,7 @@ Partial Public Class RASMapper
 
         ' Focus moves to the map only while this form is active, so the map receives keyboard and
         ' wheel input without taking focus from other windows.
-        If Me Is Form.ActiveForm AndAlso Not pic.Focused Then
+        If Me Is System.Windows.Forms.Form.ActiveForm AndAlso Not pic.Focused Then
             pic.Focus()
         End If
 

@@ -516,6 +516,21 @@ Partial Public Class RASMapper
         pic.Invalidate()
     End Sub
 
+    ''' <summary>Offers the selected profile line's plots, the same ones as its context menu.</summary>
+    Private Sub btnProfilePlot_Click(sender As Object, e As EventArgs) Handles btnProfilePlot.Click
+        Dim idx As Integer = lstProfileLines.SelectedIndex
+        If idx = -1 Then Exit Sub
+        Dim cms As New ContextMenuStrip
+        AddPolylineContextMenu(_profileLines.GetPolyline(idx), _profileLines.GetFeatureName(idx), cms, Nothing)
+        cms.Show(btnProfilePlot, New System.Drawing.Point(0, btnProfilePlot.Height))
+    End Sub
+
+    Private Sub ToggleOverlayMenuItem_Click(sender As Object, e As EventArgs) Handles ToggleLegendToolStripMenuItem.Click, ToggleProfileLineTicksToolStripMenuItem.Click
+        Dim item As ToolStripMenuItem = CType(sender, ToolStripMenuItem)
+        item.Checked = Not item.Checked
+        PlotLayers()
+    End Sub
+
     Private Sub lstProfileLines_CMS_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
         If (sender Is Nothing) Then Exit Sub
         Dim cms As ContextMenuStrip = DirectCast(sender, ContextMenuStrip)

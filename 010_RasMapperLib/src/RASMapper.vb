@@ -144,6 +144,8 @@ Partial Class RASMapper
     Private _dragCursor As Cursor
 
     Private _cursorPoint As PointM
+    Private _extentFull As Extent
+    Private _extentDesired As Extent
     Private _timingPopup As TimingInformation
     Private _measurePolyline As Polyline
 
@@ -163,7 +165,7 @@ Partial Class RASMapper
     ''' Fires off when a new timestep is selected on the WPF Plotter.  It should be used
     ''' to update the UI when moving through timesteps.
     ''' </summary>
-    Private Event AnimationTimestepChanged As EventHandler(Of EventArgs)
+    Public Event AnimationTimestepChanged As EventHandler(Of EventArgs)
     ''' <summary>
     ''' FromArgb takes alpha first. An alpha of 0 gives fully transparent black, so clearing with it
     ''' leaves the underlying pixels showing.

@@ -98,14 +98,14 @@ Public Class RASMapperCom
     ''' </summary>
     Public Sub ValidateWritersDisposed()
         ' used in debugging
-        If Not _hbwStrng Is Nothing Then Dim s As Boolean = _hbwStrng.ActiveWriter
-        If Not _hbwInt Is Nothing Then Dim s As Boolean = _hbwInt.ActiveWriter
-        If Not _hbwSng Is Nothing Then Dim s As Boolean = _hbwSng.ActiveWriter
-        If Not _hbwDbl Is Nothing Then Dim s As Boolean = _hbwDbl.ActiveWriter
-        If Not _bhwInfo Is Nothing Then Dim s As Boolean = _bhwInfo.ActiveWriter
-        If Not _bhwPart Is Nothing Then Dim s As Boolean = _bhwPart.ActiveWriter
-        If Not _bhwPoint Is Nothing Then Dim s As Boolean = _bhwPoint.ActiveWriter
-        If Not _hbwValues Is Nothing Then Dim s As Boolean = _hbwValues.ActiveWriter
+        If Not _hbwStrng Is Nothing Then Dim s = _hbwStrng.ActiveWriter
+        If Not _hbwInt Is Nothing Then Dim s = _hbwInt.ActiveWriter
+        If Not _hbwSng Is Nothing Then Dim s = _hbwSng.ActiveWriter
+        If Not _hbwDbl Is Nothing Then Dim s = _hbwDbl.ActiveWriter
+        If Not _bhwInfo Is Nothing Then Dim s = _bhwInfo.ActiveWriter
+        If Not _bhwPart Is Nothing Then Dim s = _bhwPart.ActiveWriter
+        If Not _bhwPoint Is Nothing Then Dim s = _bhwPoint.ActiveWriter
+        If Not _hbwValues Is Nothing Then Dim s = _hbwValues.ActiveWriter
     End Sub
 
     Public Sub New()
@@ -3381,7 +3381,7 @@ Public Class RASMapperCom
                         Dim data0(,) As Single = Nothing
                         Using rh5i As H5Reader = New H5Reader(runTPlanFn)
                             If rh5i.ExistsAsDataset(rdset) Then
-                                rh5i.ReadRows(rdset, 0, data0)
+                                rh5i.ReadRows(rdset, 0, 1, data0)
                             End If
                         End Using
 

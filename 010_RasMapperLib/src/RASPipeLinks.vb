@@ -54,7 +54,7 @@ Public Class RASPipeLinks
         _Geometry = geometry
     End Sub
 
-    Public ReadOnly Property Geometry() As RASGeometry
+    Public ReadOnly Property Geometry() As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get

@@ -37,7 +37,7 @@ Public Class RASPipeNodes
     End Sub
 
     Private _Geometry As RASGeometry
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get

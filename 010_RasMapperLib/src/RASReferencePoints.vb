@@ -41,7 +41,7 @@ Public Class RASReferencePoints
         Me.AddManagedAttributeColumn("Cell Index", "Cell Index", GetType(Integer))
     End Sub
 
-    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
+    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
             ReadPointFeatures(Me, hr, PointDatasetName)
             Dim AttrDS As String = "Geometry/Reference Points/Attributes"
@@ -51,7 +51,7 @@ Public Class RASReferencePoints
         End If
     End Sub
 
-    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
+    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' An empty layer deletes the whole group, including its attributes dataset.
         If Me.FeatureCount = 0 Then
             hw.Delete(HDFGroupName)

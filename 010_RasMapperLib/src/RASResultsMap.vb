@@ -186,19 +186,19 @@ Public Class RASResultsMap
         Dim retn As New List(Of String)
 
         If _outputMode.IsRaster Then
-            If IO.File.Exists(VRTFilename) Then retn.AddRange(GDALRaster.GetVRTSources(VRTFilename))
+            If System.IO.File.Exists(VRTFilename) Then retn.AddRange(GDALRaster.GetVRTSources(VRTFilename))
         ElseIf _outputMode.IsVector Then
-            If IO.File.Exists(SHPFilename) Then
+            If System.IO.File.Exists(SHPFilename) Then
                 retn.Add(SHPFilename)
 
                 Dim DBF As String = System.IO.Path.ChangeExtension(SHPFilename, "dbf")
-                If IO.File.Exists(DBF) Then retn.Add(DBF)
+                If System.IO.File.Exists(DBF) Then retn.Add(DBF)
 
                 Dim SHX As String = System.IO.Path.ChangeExtension(SHPFilename, "shx")
-                If IO.File.Exists(SHX) Then retn.Add(SHX)
+                If System.IO.File.Exists(SHX) Then retn.Add(SHX)
 
                 Dim PRJ As String = System.IO.Path.ChangeExtension(SHPFilename, "prj")
-                If IO.File.Exists(PRJ) Then retn.Add(PRJ)
+                If System.IO.File.Exists(PRJ) Then retn.Add(PRJ)
             End If
         End If
 
@@ -226,7 +226,7 @@ Public Class RASResultsMap
             Return
         End If
 
-        If Not IO.File.Exists(Results.SourceFilename) Then
+        If Not System.IO.File.Exists(Results.SourceFilename) Then
             Results.ErrorMessage = "Results file '" & Path.GetFileName(Results.SourceFilename) & "' not found."
             ErrorMessage = "Results are unavailable."
             Return
@@ -264,7 +264,7 @@ Public Class RASResultsMap
         ' Read the stored data from disk, and populate the values in retnValues
 
         If _outputMode.IsRaster Then
-            If IO.File.Exists(VRTFilename) Then
+            If System.IO.File.Exists(VRTFilename) Then
                 Dim bufColors() As Integer = plot.BufferColors()
 
                 'Read from disk
@@ -291,7 +291,7 @@ Public Class RASResultsMap
                 ErrorMessage = "Stored map files not found"
             End If
         ElseIf _outputMode.IsVector Then
-            If IO.File.Exists(SHPFilename) Then
+            If System.IO.File.Exists(SHPFilename) Then
                 MyBase.PlotLayer(plot, g)
             Else
                 ErrorMessage = "Stored map files not found"
@@ -707,7 +707,7 @@ Public Class RASResultsMap
     ''' Runs the dynamic surface compute for a raster without drawing. Only DynamicSurface mode does
     ''' any work.
     ''' </summary>
-    Public Sub ResampleDynamic(raster As RasterM, ByRef retnValues As Single())
+    Public Sub ResampleDynamic(raster As RasterM, ByRef retnValues As Single(), Optional terrainValues As Single() = Nothing)
         Dim cache As CacheCollection = SharedData.GetMapCache(Me)
 
         If Not IsNullProfile Then
@@ -726,7 +726,10 @@ Public Class RASResultsMap
             If _outputMode.Equals(OutputModes.DynamicSurface) Then
                 geoTerrain.EnsureCurrentPlot(raster)
 
-                If geoTerrain.CurrentPlottedValues Is Nothing Then Throw New Exception("Error reading terrain, does '" & geoTerrain.SourceFilename & "' exist?")
+                ' Terrain values the caller already has for this raster are used instead of the
+                ' geometry terrain's.
+                If terrainValues Is Nothing Then terrainValues = geoTerrain.CurrentPlottedValues
+                If terrainValues Is Nothing Then Throw New Exception("Error reading terrain, does '" & geoTerrain.SourceFilename & "' exist?")
 
                 raster.EnsureArraySize(retnValues)
 
@@ -744,10 +747,10 @@ Public Class RASResultsMap
 
                 If MapType = MapTypes.Arbitrary2D Then
                     If _profileIndex >= 0 AndAlso _profileIndex < MaxProfileIndex Then
-                        AuxillaryRenderer.Compute(Results, LayerName, _profileIndex, pixelPoints, geoTerrain.CurrentPlottedValues, temporaryMethodDataArray, cache)
+                        AuxillaryRenderer.Compute(Results, LayerName, _profileIndex, pixelPoints, terrainValues, temporaryMethodDataArray, cache)
                     End If
                 Else
-                    Results.ComputeSwitch(Me, pixelPoints, _profileIndex, geoTerrain.CurrentPlottedValues, cache, temporaryMethodDataArray, False)
+                    Results.ComputeSwitch(Me, pixelPoints, _profileIndex, terrainValues, cache, temporaryMethodDataArray, False)
                 End If
 
                 ' Unlike the render path, an empty array is also treated as a failure here.
@@ -835,7 +838,7 @@ Public Class RASResultsMap
 
         ' The map is out of date when the results' compute time is later than the output file's
         ' last write time. Nothing else about the results is compared.
-        If Results.GetBestAvailableComputeTimestamp() > IO.File.GetLastWriteTime(outputFilename) Then
+        If Results.GetBestAvailableComputeTimestamp() > System.IO.File.GetLastWriteTime(outputFilename) Then
             Return StoredMapStatus.FilesOutOfDate
         End If
 
@@ -2449,6 +2452,16 @@ Public Class RASResultsMap
         End If
     End Function
 
+    ''' <summary>The legend text of an arrival time value given in hours (see GetArrivalTimeProfile).</summary>
+    Public Function GetArrivalTimeFromValueHours(valueInHours As Double) As String
+        Return GetArrivalTimeProfile(CSng(valueInHours / 24))
+    End Function
+
+    ''' <summary>The legend text of an arrival time value given in days (see GetArrivalTimeProfile).</summary>
+    Public Function GetArrivalTimeFromValueDays(valueInDays As Double) As String
+        Return GetArrivalTimeProfile(CSng(valueInDays))
+    End Function
+
 #End Region
 
 #Region " XML Load / Save Scalar Variables "
@@ -2550,25 +2563,25 @@ Public Class RASResultsMap
         Dim node As XmlNode = xmllayer.SelectSingleNode("MapParameters")
 
         If node IsNot Nothing Then
-            _mapType = MapTypes.LoadFromXMLName(XML.StringAttribute(node, "MapType", ""))
-            _baseLayerName = XML.StringAttribute(node, "LayerName", "")
-            _outputMode = OutputModes.LoadFromDescription(XML.StringAttribute(node, "OutputMode", ""))
+            _mapType = MapTypes.LoadFromXMLName(Global.RasMapperLib.Utilities.XML.StringAttribute(node, "MapType", ""))
+            _baseLayerName = Global.RasMapperLib.Utilities.XML.StringAttribute(node, "LayerName", "")
+            _outputMode = OutputModes.LoadFromDescription(Global.RasMapperLib.Utilities.XML.StringAttribute(node, "OutputMode", ""))
 
             ' An unknown or missing mode falls back to DynamicSurface, which the save omits.
             If _outputMode.Equals(OutputModes.Unknown) Then
                 _outputMode = OutputModes.DynamicSurface
             End If
 
-            _overwriteTerrainLayerName = XML.StringAttribute(node, "Terrain", "")
-            _pointLayername = XML.StringAttribute(node, "PointLayername", "")
-            _elevationSource = XML.IntegerAttribute(node, "ElevationSource", ElevationSources.Terrain)
-            _elevationColumnName = XML.StringAttribute(node, "ElevationColumn", "")
-            ContourPolygonValue = XML.SingleAttribute(node, "ContourPolygonValue", 0.0)
+            _overwriteTerrainLayerName = Global.RasMapperLib.Utilities.XML.StringAttribute(node, "Terrain", "")
+            _pointLayername = Global.RasMapperLib.Utilities.XML.StringAttribute(node, "PointLayername", "")
+            _elevationSource = Global.RasMapperLib.Utilities.XML.IntegerAttribute(node, "ElevationSource", ElevationSources.Terrain)
+            _elevationColumnName = Global.RasMapperLib.Utilities.XML.StringAttribute(node, "ElevationColumn", "")
+            ContourPolygonValue = Global.RasMapperLib.Utilities.XML.SingleAttribute(node, "ContourPolygonValue", 0.0)
 
             ' Convert to the new Profile Index and Profile Name parameters.
-            Dim boolMaxDepth As Boolean = XML.BooleanAttribute(node, "MaxDepth", False)
+            Dim boolMaxDepth As Boolean = Global.RasMapperLib.Utilities.XML.BooleanAttribute(node, "MaxDepth", False)
 
-            Dim boolMinDepth As Boolean = XML.BooleanAttribute(node, "MinDepth", False)
+            Dim boolMinDepth As Boolean = Global.RasMapperLib.Utilities.XML.BooleanAttribute(node, "MinDepth", False)
 
             If boolMaxDepth Then
                 ' These rely on _mapType and _outputMode, which are already loaded above, so this
@@ -2577,19 +2590,19 @@ Public Class RASResultsMap
             ElseIf boolMinDepth Then
                 SetToMinProfile()
             Else
-                Dim newIndex As Integer = XML.IntegerAttribute(node, "ProfileIndex", 0)
-                Dim newName As String = XML.StringAttribute(node, "ProfileName", "")
+                Dim newIndex As Integer = Global.RasMapperLib.Utilities.XML.IntegerAttribute(node, "ProfileIndex", 0)
+                Dim newName As String = Global.RasMapperLib.Utilities.XML.StringAttribute(node, "ProfileName", "")
                 _profileIndex = Results.SelectBestProfileIndex(newIndex, newName)
             End If
 
-            _depthThreshold = XML.SingleAttribute(node, "ArrivalDepth", Single.NaN)
-            _arrivalStartMode = XML.IntegerAttribute(node, "ArrivalStartMode", ArrivalStartModes.AtBeginning)
-            _arrivalSimDays = XML.SingleAttribute(node, "ArrivalSimDays", Single.NaN)
-            _arrivalSimHours = XML.SingleAttribute(node, "ArrivalSimHours", Single.NaN)
-            _arrivalSimMinutes = XML.SingleAttribute(node, "ArrivalSimMinutes", Single.NaN)
-            _arrivalAbsDateTime = XML.StringAttribute(node, "ArrivalAbsDateTime", "")
-            _arrivalAsDelta = XML.BooleanAttribute(node, "ArrivalAsDelta", False)
-            _useHours = XML.BooleanAttribute(node, "Hours", True)
+            _depthThreshold = Global.RasMapperLib.Utilities.XML.SingleAttribute(node, "ArrivalDepth", Single.NaN)
+            _arrivalStartMode = Global.RasMapperLib.Utilities.XML.IntegerAttribute(node, "ArrivalStartMode", ArrivalStartModes.AtBeginning)
+            _arrivalSimDays = Global.RasMapperLib.Utilities.XML.SingleAttribute(node, "ArrivalSimDays", Single.NaN)
+            _arrivalSimHours = Global.RasMapperLib.Utilities.XML.SingleAttribute(node, "ArrivalSimHours", Single.NaN)
+            _arrivalSimMinutes = Global.RasMapperLib.Utilities.XML.SingleAttribute(node, "ArrivalSimMinutes", Single.NaN)
+            _arrivalAbsDateTime = Global.RasMapperLib.Utilities.XML.StringAttribute(node, "ArrivalAbsDateTime", "")
+            _arrivalAsDelta = Global.RasMapperLib.Utilities.XML.BooleanAttribute(node, "ArrivalAsDelta", False)
+            _useHours = Global.RasMapperLib.Utilities.XML.BooleanAttribute(node, "Hours", True)
         End If
 
         ' Symbology is loaded last, after the map type it may depend on is known.

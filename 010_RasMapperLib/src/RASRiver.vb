@@ -5,6 +5,11 @@ Public Class RASRiver
   Implements IGeometryLayer
 
   Public Const HDFGroupName As String = "Geometry/River Centerlines"
+  Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+      Get
+          Return HDFGroupName
+      End Get
+  End Property
   Public Const sHDFStationingInfo As String = "Geometry/River Centerlines/User Stationing Info"
   Public Const sHDFStationingValues As String = "Geometry/River Centerlines/User Stationing Values"
 
@@ -122,7 +127,7 @@ Public Class RASRiver
     SetDownstreamReachConnection(rivId, "External", "")
   End Sub
 
-  Protected Overrides Function GetCMSTitle(fid As Integer) As String
+  Protected Friend Overrides Function GetCMSTitle(fid As Integer) As String
     Dim t As String = SimpleFeatureTypeName & ": " & GetRivReachName(fid)
     ' Result maps add the plan's short ID so that the title separates one plan from another.
     If Geometry.IsResultFile Then

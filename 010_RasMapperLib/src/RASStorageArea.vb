@@ -13,6 +13,11 @@ Public Class RASStorageArea
     Implements IGeometryLayer
 
     Public Const HDFGroupName As String = "Geometry/Storage Areas"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
     Public Const sAverageArea As String = "Average Area"
     Public Const sVolumeElevation As String = "Volume Elevation"
     Public Const sMode As String = "Mode"

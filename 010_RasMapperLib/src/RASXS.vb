@@ -118,6 +118,11 @@ Public Class RASXS
     ''' no features.
     ''' </summary>
     Public Const HDFGroupName As String = "Geometry/Cross Sections"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
     Private Const HDFGroupStationElevation As String = "Geometry/Cross Sections/Station Elevation"
     Private Const HDFGroupStationElevationInfo As String = "Geometry/Cross Sections/Station Elevation Info"
     Private Const HDFGroupStationElevationValues As String = "Geometry/Cross Sections/Station Elevation Values"
@@ -1945,7 +1950,7 @@ Public Class RASXS
     ''' <summary>
     ''' The plan's short ID is appended only when results are loaded.
     ''' </summary>
-    Protected Overrides Function GetCMSTitle(fid As Integer) As String
+    Protected Friend Overrides Function GetCMSTitle(fid As Integer) As String
         Dim results As RASResults = Geometry.Results
         Dim t As String = Me.SimpleFeatureTypeName & ": " & GetRiverStationName(fid)
         If results IsNot Nothing Then t &= "   (" & results.PlanShortID() & ")"

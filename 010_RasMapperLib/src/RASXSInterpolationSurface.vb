@@ -17,6 +17,11 @@ Public Class RASXSInterpolationSurface
   ''' </summary>
   Public Const HashAttributeName As String = "Source Data Hash"
   Public Const HDFGroupName As String = "Geometry/Cross Section Interpolation Surfaces"
+  Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+      Get
+          Return HDFGroupName
+      End Get
+  End Property
 
   Private Const sNormalizedTIN As String = "Normalized M TIN"
   Private Const sPlotNormalizedTIN As String = "Plot M Normalized TIN"

@@ -11,7 +11,7 @@ Public Class UserDefinedMapGroupLayer
     Inherits GroupLayer
 
     Public Sub New(ByVal lyrName As String)
-        MyBase.New(lyrName, False, False)
+        MyBase.New(Nothing, lyrName)
     End Sub
 End Class
 
@@ -69,7 +69,7 @@ Public Class GeometryGroupLayer
     End Property
 
     Public Sub New(ByVal geometry As RASGeometry, ByVal lyrName As String)
-        MyBase.New(lyrName, False, False)
+        MyBase.New(geometry, lyrName)
         _Geometry = geometry
     End Sub
 
@@ -231,7 +231,7 @@ Public Class IneffectiveFlowAreaIndicatorLayer
     End Property
 
 
-    Public ReadOnly Property CountAttributeName As String Implements IVirtualFeatureLayer.CountAttributeName
+    Public ReadOnly Property CountAttributeName As String
         Get
             Return ""
         End Get
@@ -271,7 +271,7 @@ Public Class IneffectiveFlowAreaIndicatorLayer
                     ' map units. A cell size of 5 gives a 50-unit band, while a cell size of
                     ' 40 would give 400 and is capped to 250.
                     Dim offsetDistance As Single = Math.Min(CSng(10 * plot.Raster.CellSize), 250.0F)
-                    Dim offsetPolygon As Polygon = subPLan.GetOffsetPolygon(offsetDistance, Nothing, Nothing)
+                    Dim offsetPolygon As Polygon = subPLan.GetOffsetPolygon(offsetDistance)
                     offsetPolygon.PlotHatched(plot.Raster, g, New Pen(Color.DarkGreen, 1), HatchStyle.ForwardDiagonal, Color.DarkGreen, Nothing)
                 Next
 
@@ -359,7 +359,7 @@ Public Class IneffectiveFlowAreaLayer
         ' evaluated once, and a count of zero or less yields an empty layer.
         For i As Integer = 0 To br.ReadInt32() - 1
             ' read the polygon
-            Dim poly As Polygon = Polygon.Stream(br)
+            Dim poly As Polygon = RasMapperLib.Polygon.Stream(br)
             lyr.AddFeature(poly)
         Next
 

@@ -82,7 +82,7 @@ Public Class RasReferenceLines
         Me.FeatureRow(fid).Item(sIsDefaultName) = value
     End Sub
 
-    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
+    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
             ReadPolyFeatures(Me, hr, PolylineDatasetName, False, False)
             Dim AttrDS As String = "Geometry/Reference Lines/Attributes"
@@ -92,7 +92,7 @@ Public Class RasReferenceLines
         End If
     End Sub
 
-    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
+    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         ' The connectivity datasets live under this group, so deleting the group for an empty
         ' layer also removes any saved cell and face ranges.
         If Me.FeatureCount = 0 Then

@@ -194,12 +194,15 @@ Public Class RasterM
 
     Public ReadOnly Property Right As Double
         Get
+            ' A grid over an infinite extent (infinite cells) reaches to infinity.
+            If Double.IsInfinity(_cellSize) Then Return Double.PositiveInfinity
             Return _left + _cols * _cellSize
         End Get
     End Property
 
     Public ReadOnly Property Bottom As Double
         Get
+            If Double.IsInfinity(_cellSize) Then Return Double.NegativeInfinity
             Return _top - _rows * _cellSize
         End Get
     End Property
@@ -302,6 +305,7 @@ Public Class RasterM
     ''' last column, as Contains counts edges as inside.
     ''' </summary>
     Public Function Col(x As Double) As Integer
+        If Double.IsInfinity(_cellSize) Then Return 0
         Dim c As Integer = CInt(System.Math.Floor((x - _left) / _cellSize))
         If c = _cols AndAlso _cols > 0 AndAlso x <= Right Then c -= 1
         Return c
@@ -312,6 +316,7 @@ Public Class RasterM
     ''' row.
     ''' </summary>
     Public Function Row(y As Double) As Integer
+        If Double.IsInfinity(_cellSize) Then Return 0
         Dim r As Integer = CInt(System.Math.Floor((_top - y) / _cellSize))
         If r = _rows AndAlso _rows > 0 AndAlso y >= Bottom Then r -= 1
         Return r

@@ -243,7 +243,7 @@ Public Class RectangleFeature
 
             new_center.X = Center.X + (dx / 2 * cos) + (dy / 2 * sin)
             new_center.Y = Center.Y - (dx / 2 * sin) + (dy / 2 * cos)
-            If CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperLeft OrElse CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperLeftTwo Then
+            If CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperLeftOne OrElse CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperLeftTwo Then
                 new_width = new_width - (dx / 2)
                 new_height = new_height + (dy / 2)
             ElseIf CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperRight Then

@@ -11,6 +11,11 @@ Public Class RiverStations
     Private Const sStation As String = "Station"
     Private Const sDistanceAlongRiver As String = "Distance along Reach"
     Private Const GroupName As String = "Geometry/River Stationing"
+    Private ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return GroupName
+        End Get
+    End Property
 
 #End Region
 

@@ -110,13 +110,13 @@ Public Class SA2DStructureLayer
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Layer As FeatureLayer Implements IGeometryLayer.Layer
+    Public Shadows ReadOnly Property Layer As FeatureLayer
         Get
             Return Me
         End Get
     End Property
 
-    Public ReadOnly Property SourceLayer As FeatureLayer
+    Public ReadOnly Property SourceLayer As FeatureLayer Implements IVirtualFeatureLayer.SourceLayer
         Get
             Return _structLayer
         End Get
@@ -167,7 +167,7 @@ Public Class SA2DStructureLayer
         End Get
     End Property
 
-    Public ReadOnly Property CountAttributeName As String Implements IVirtualFeatureLayer.CountAttributeName
+    Public ReadOnly Property CountAttributeName As String
         Get
             Return "Connection Count"
         End Get
@@ -673,10 +673,10 @@ Public Class SA2DStructureLayer
 
 #Region "Saving and Loading"
 
-    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader)
+    Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
     End Sub
 
-    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer)
+    Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
     End Sub
 
     Public Overrides Function GetUniqueColumnGroups() As System.Collections.Generic.List(Of DataColumnGroup)

@@ -1003,6 +1003,81 @@ Public Class SharedData
 
 #End Region
 
+#Region "Units and settings read by layers and dialogs"
+    ''' <summary>Units for small depths such as precipitation and losses: "in" or "mm".</summary>
+    Public Shared ReadOnly Property SmallLengthUnits As String
+        Get
+            Select Case Units
+                Case EnumUnits.SIUnits : Return "mm"
+                Case Else : Return "in"
+            End Select
+        End Get
+    End Property
+
+    ''' <summary>ShortAreaUnits in plain ASCII ("ft2", "m2"), for HDF attributes.</summary>
+    Public Shared ReadOnly Property ShortAreaUnitsHDFSafe As String
+        Get
+            Return ShortLengthUnits & "2"
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property ShortManningsNUnits As String
+        Get
+            Return "s/" & ShortLengthUnits & "^(1/3)"
+        End Get
+    End Property
+
+    ''' <summary>Precipitation rate in the project's unit system: inches or millimetres per hour.</summary>
+    Public Shared ReadOnly Property PrecipRateUnits As Global.Utility.Units.PeriodAveragePrecipitation
+        Get
+            If Units = EnumUnits.SIUnits Then Return Global.Utility.Units.PeriodAveragePrecipitation.MillimeterPerHour
+            Return Global.Utility.Units.PeriodAveragePrecipitation.InchesPerHour
+        End Get
+    End Property
+
+    ''' <summary>Precipitation depth per period in the project's unit system: inches or millimetres.</summary>
+    Public Shared ReadOnly Property PrecipPeriodCumulativeUnits As Global.Utility.Units.PeriodCumulativePrecipitation
+        Get
+            If Units = EnumUnits.SIUnits Then Return Global.Utility.Units.PeriodCumulativePrecipitation.Millimeters
+            Return Global.Utility.Units.PeriodCumulativePrecipitation.Inches
+        End Get
+    End Property
+
+    ''' <summary>Number format with OutputDecimalPlaces decimals, e.g. "F2".</summary>
+    Public Shared Function GetOutputDecimalPlacesStringFormat() As String
+        Return "F" & OutputDecimalPlaces.ToString
+    End Function
+
+    ''' <summary>Whether the top value of a legend that is not stretched reads "&gt;value".</summary>
+    Public Shared ShowGreaterThanInLegend As Boolean = True
+
+    Public Shared ReadOnly NorthArrowNFont As New Font("Arial", 12, FontStyle.Bold, GraphicsUnit.Point)
+
+    ''' <summary>The union of the extents; Nothing entries are skipped.</summary>
+    Public Shared Function UnionAll(extents As IEnumerable(Of IExtent)) As Extent
+        Return New Extent(extents.ToArray)
+    End Function
+
+    ''' <summary>The plans of the results loaded in the main window, each linked to its flow file.</summary>
+    Public Shared ReadOnly Property PlanStructures As List(Of PlanStructure)
+        Get
+            If RasMapper Is Nothing Then Return New List(Of PlanStructure)
+            Return RasMapper.ResultsGroup.FindAllResults.Select(Function(res) New PlanStructure(res)).ToList
+        End Get
+    End Property
+
+    ''' <summary>The folder last used for downloads from the given web terrain source (a saved folder).</summary>
+    Public Shared Function GetDownloadWebTerrainFolder(source As AddWebTerrain.WebSource) As String
+        Dim s = ""
+        _savedFolders.TryGetValue("DownloadWebTerrainFolder" & source.ToString, s)
+        Return s
+    End Function
+
+    Public Shared Sub SetDownloadWebTerrainFolder(source As AddWebTerrain.WebSource, folder As String)
+        _savedFolders("DownloadWebTerrainFolder" & source.ToString) = folder
+    End Sub
+#End Region
+
 #Region "HDF Metadata"
 
 #Region "Spatial Reference System"
@@ -1410,16 +1485,16 @@ Public Class SharedData
         Dim ch As Xml.XmlNode = doc.CreateElement("GeneralSettings")
         node.AppendChild(ch)
 
-        XML.AddTextElement(doc, ch, "OutputDecimalPlaces", OutputDecimalPlaces)
+        Utilities.XML.AddTextElement(doc, ch, "OutputDecimalPlaces", OutputDecimalPlaces)
 
         'ZOOM BOX
-        Dim elm As Xml.XmlElement = PenSaveXML(ZoomPen, doc, "ZoomPen")
+        Dim elm As Xml.XmlElement = Utility.Drawing.PenSaveXML(ZoomPen, doc, "ZoomPen")
         ch.AppendChild(elm)
 
-        Dim elm2 As Xml.XmlElement = BrushSaveXML(ZoomFill, doc, "ZoomFill")
+        Dim elm2 As Xml.XmlElement = Utility.Drawing.BrushSaveXML(ZoomFill, doc, "ZoomFill")
         ch.AppendChild(elm2)
 
-        Dim elm3 As Xml.XmlElement = PenSaveXML(MeasurePen, doc, "MeasurePen")
+        Dim elm3 As Xml.XmlElement = Utility.Drawing.PenSaveXML(MeasurePen, doc, "MeasurePen")
         ch.AppendChild(elm3)
 
         ' ---------------------------------------------------------------
@@ -1430,16 +1505,16 @@ Public Class SharedData
 
         'Color
         Dim elmColor = doc.CreateElement("Color")
-        SetColorAttributes(elmColor, SharedData.SelectedColor)
+        Utility.Drawing.SetColorAttributes(elmColor, SharedData.SelectedColor)
         selection.AppendChild(elmColor)
 
-        Dim elmTextBush As Xml.XmlElement = BrushSaveXML(SharedData.SelectedTextBrush, doc, "TextBrush")
+        Dim elmTextBush As Xml.XmlElement = Utility.Drawing.BrushSaveXML(SharedData.SelectedTextBrush, doc, "TextBrush")
         selection.AppendChild(elmTextBush)
 
-        Dim elmPen As Xml.XmlElement = PenSaveXML(SharedData.SelectedPen, doc, "Pen")
+        Dim elmPen As Xml.XmlElement = Utility.Drawing.PenSaveXML(SharedData.SelectedPen, doc, "Pen")
         selection.AppendChild(elmPen)
 
-        Dim elmFillBrush As Xml.XmlElement = BrushSaveXML(SharedData.SelectedPolyFillBrush, doc, "PolygonFillBrush")
+        Dim elmFillBrush As Xml.XmlElement = Utility.Drawing.BrushSaveXML(SharedData.SelectedPolyFillBrush, doc, "PolygonFillBrush")
         selection.AppendChild(elmFillBrush)
 
         ' ---------------------------------------------------------------
@@ -1449,12 +1524,12 @@ Public Class SharedData
         ch.AppendChild(highlight)
 
         Dim elmLineColor = doc.CreateElement("LineColor")
-        SetColorAttributes(elmLineColor, SharedData.HighlightLineColor)
+        Utility.Drawing.SetColorAttributes(elmLineColor, SharedData.HighlightLineColor)
         highlight.AppendChild(elmLineColor)
 
-        XML.AddTextElement(doc, highlight, "LineWidthModifier", SharedData.HighlightLineWidthModifier)
+        Utilities.XML.AddTextElement(doc, highlight, "LineWidthModifier", SharedData.HighlightLineWidthModifier)
 
-        Dim elmHighlightFillBrush As Xml.XmlElement = BrushSaveXML(SharedData.HighlightPolygonBrush, doc, "PolygonFillBrush")
+        Dim elmHighlightFillBrush As Xml.XmlElement = Utility.Drawing.BrushSaveXML(SharedData.HighlightPolygonBrush, doc, "PolygonFillBrush")
         highlight.AppendChild(elmHighlightFillBrush)
 
     End Sub
@@ -1463,7 +1538,7 @@ Public Class SharedData
         Dim ch As Xml.XmlNode = node.SelectSingleNode("GeneralSettings")
         If ch Is Nothing Then Exit Sub
 
-        Dim d = XML.IntegerTextElement(ch, "OutputDecimalPlaces", Integer.MinValue)
+        Dim d = Utilities.XML.IntegerTextElement(ch, "OutputDecimalPlaces", Integer.MinValue)
         ' Integer.MinValue marks a missing or unreadable element. Only values of zero or more
         ' replace the current setting.
         If d >= 0 Then
@@ -1471,9 +1546,9 @@ Public Class SharedData
         End If
 
         'ZOOM BOX
-        SharedData.ZoomPen = PenLoadXML(ch, DefaultSettings.Symbologies.ZoomPen, "ZoomPen")
-        SharedData.ZoomFill = BrushLoadXML(ch, DefaultSettings.Symbologies.ZoomFill, "ZoomFill")
-        SharedData.MeasurePen = PenLoadXML(ch, DefaultSettings.Symbologies.MeasurePen, "MeasurePen")
+        SharedData.ZoomPen = Utility.Drawing.PenLoadXML(ch, DefaultSettings.Symbologies.ZoomPen, "ZoomPen")
+        SharedData.ZoomFill = Utility.Drawing.BrushLoadXML(ch, DefaultSettings.Symbologies.ZoomFill, "ZoomFill")
+        SharedData.MeasurePen = Utility.Drawing.PenLoadXML(ch, DefaultSettings.Symbologies.MeasurePen, "MeasurePen")
 
         Dim selectionNode As Xml.XmlNode = ch.SelectSingleNode("Selection")
 
@@ -1481,11 +1556,11 @@ Public Class SharedData
 
             Dim colorNode As Xml.XmlNode = selectionNode.SelectSingleNode("Color")
             If colorNode IsNot Nothing Then
-                SharedData.SelectedColor = GetColorFromXML(colorNode)
+                SharedData.SelectedColor = Utility.Drawing.GetColorFromXML(colorNode)
             End If
-            SharedData.SelectedTextBrush = BrushLoadXML(selectionNode, New SolidBrush(DefaultSettings.Symbologies.SelectedColor), "TextBrush")
-            SharedData.SelectedPen = PenLoadXML(selectionNode, New Pen(DefaultSettings.Symbologies.SelectedColor, 1), "Pen")
-            SharedData.SelectedPolyFillBrush = BrushLoadXML(selectionNode, New SolidBrush(System.Drawing.Color.FromArgb(64, DefaultSettings.Symbologies.SelectedColor)), "PolygonFillBrush")
+            SharedData.SelectedTextBrush = Utility.Drawing.BrushLoadXML(selectionNode, New SolidBrush(DefaultSettings.Symbologies.SelectedColor), "TextBrush")
+            SharedData.SelectedPen = Utility.Drawing.PenLoadXML(selectionNode, New Pen(DefaultSettings.Symbologies.SelectedColor, 1), "Pen")
+            SharedData.SelectedPolyFillBrush = Utility.Drawing.BrushLoadXML(selectionNode, New SolidBrush(System.Drawing.Color.FromArgb(64, DefaultSettings.Symbologies.SelectedColor)), "PolygonFillBrush")
         End If
 
         ' ---------------------------------------------------------------
@@ -1495,12 +1570,12 @@ Public Class SharedData
 
         If highlightNode IsNot Nothing Then
             Dim lineColor As Xml.XmlNode = highlightNode.SelectSingleNode("LineColor")
-            If lineColor IsNot Nothing Then SharedData.HighlightLineColor = GetColorFromXML(lineColor)
-            SharedData.HighlightPen = PenLoadXML(highlightNode, New Pen(SharedData.HighlightLineColor, 2), "Pen")
+            If lineColor IsNot Nothing Then SharedData.HighlightLineColor = Utility.Drawing.GetColorFromXML(lineColor)
+            SharedData.HighlightPen = Utility.Drawing.PenLoadXML(highlightNode, New Pen(SharedData.HighlightLineColor, 2), "Pen")
             ' The line width modifier is read whenever a Highlight node exists, whether or not
             ' the element is present.
-            SharedData.HighlightLineWidthModifier = XML.SingleTextElement(highlightNode, "LineWidthModifier")
-            SharedData.HighlightPolygonBrush = BrushLoadXML(highlightNode, DefaultSettings.Symbologies.HighlightPolygonBrush, "PolygonFillBrush")
+            SharedData.HighlightLineWidthModifier = Utilities.XML.SingleTextElement(highlightNode, "LineWidthModifier")
+            SharedData.HighlightPolygonBrush = Utility.Drawing.BrushLoadXML(highlightNode, DefaultSettings.Symbologies.HighlightPolygonBrush, "PolygonFillBrush")
         End If
 
     End Sub
@@ -1593,16 +1668,16 @@ Public Class SharedData
         Dim ch As Xml.XmlNode = doc.CreateElement("EditorSettings")
         node.AppendChild(ch)
 
-        XML.AddTextElement(doc, ch, "NearPointTolerance", NearPointTolerance)
+        Utilities.XML.AddTextElement(doc, ch, "NearPointTolerance", NearPointTolerance)
         ' NearSegmentTolerance is stored under the name "NearLineTolerance". The load code
         ' reads that same name, so the two must change together.
-        XML.AddTextElement(doc, ch, "NearLineTolerance", NearSegmentTolerance)
+        Utilities.XML.AddTextElement(doc, ch, "NearLineTolerance", NearSegmentTolerance)
 
 
         Dim elmActionColor = doc.CreateElement("ActionColor")
         ' SelectedColor is written as ActionColor, and XMLLoad_EditorSettings reads it back
         ' into SelectedColor.
-        SetColorAttributes(elmActionColor, SharedData.SelectedColor)
+        Utility.Drawing.SetColorAttributes(elmActionColor, SharedData.SelectedColor)
         ch.AppendChild(elmActionColor)
 
         Dim elmEditSymbol As Xml.XmlElement = EditSymbology.XMLSaveIfDifferent(doc, DefaultSettings.Symbologies.Edit, "Symbology")
@@ -1614,16 +1689,16 @@ Public Class SharedData
         Dim ch As Xml.XmlNode = node.SelectSingleNode("EditorSettings")
         If ch Is Nothing Then Exit Sub
 
-        Dim n = XML.IntegerTextElement(ch, "NearPointTolerance", Integer.MinValue)
+        Dim n = Utilities.XML.IntegerTextElement(ch, "NearPointTolerance", Integer.MinValue)
         ' Tolerances must be positive. Zero, negative or missing values keep the current
         ' setting.
         If n > 0 Then NearPointTolerance = n
-        n = XML.IntegerTextElement(ch, "NearLineTolerance", Integer.MinValue)
+        n = Utilities.XML.IntegerTextElement(ch, "NearLineTolerance", Integer.MinValue)
         If n > 0 Then NearSegmentTolerance = n
 
 
         Dim actionNode As Xml.XmlNode = ch.SelectSingleNode("ActionColor")
-        If actionNode IsNot Nothing Then SharedData.SelectedColor = GetColorFromXML(actionNode)
+        If actionNode IsNot Nothing Then SharedData.SelectedColor = Utility.Drawing.GetColorFromXML(actionNode)
 
         SharedData.EditSymbology = Symbology.XMLLoad(ch, DefaultSettings.Symbologies.Edit, "Symbology")
     End Sub
@@ -1633,22 +1708,22 @@ Public Class SharedData
         node.AppendChild(ch)
 
         ' sUnitsRiverStation
-        XML.AddTextElement(doc, ch, "RiverStationUnits", SharedData.RSUnitsToString(UnitsRiverStation))
-        XML.AddTextElement(doc, ch, "RiverStationDecimalPlaces", RiverStationDecimalPlaces)
+        Utilities.XML.AddTextElement(doc, ch, "RiverStationUnits", SharedData.RSUnitsToString(UnitsRiverStation))
+        Utilities.XML.AddTextElement(doc, ch, "RiverStationDecimalPlaces", RiverStationDecimalPlaces)
 
         ' iHorizontalDecimalPlaces, iVerticalDecimalPlaces
-        XML.AddTextElement(doc, ch, "HorizontalDecimalPlaces", HorizontalDecimalPlaces)
-        XML.AddTextElement(doc, ch, "VerticalDecimalPlaces", VerticalDecimalPlaces)
+        Utilities.XML.AddTextElement(doc, ch, "HorizontalDecimalPlaces", HorizontalDecimalPlaces)
+        Utilities.XML.AddTextElement(doc, ch, "VerticalDecimalPlaces", VerticalDecimalPlaces)
 
         'XSEditor setting
-        XML.AddTextElement(doc, ch, "XSMaxPoints", MaxNumberOfPointsOnXS)
-        XML.AddTextElement(doc, ch, "LSMaxPoints", MaxNumberOfPointsOnLS)
+        Utilities.XML.AddTextElement(doc, ch, "XSMaxPoints", MaxNumberOfPointsOnXS)
+        Utilities.XML.AddTextElement(doc, ch, "LSMaxPoints", MaxNumberOfPointsOnLS)
 
         ' Mesh settings  
-        XML.AddTextElement(doc, ch, "MeshTolerance_MinFaceLength", MeshFV2D.ActualMinFaceLengthRatio.ToString)
+        Utilities.XML.AddTextElement(doc, ch, "MeshTolerance_MinFaceLength", MeshFV2D.ActualMinFaceLengthRatio.ToString)
 
         ' MeshTolerance_EnsureCellPoint
-        XML.AddTextElement(doc, ch, "MeshTolerance_EnsureCellPoint", MeshFV2D.ActualValidatePolygonContainsCell.ToString)
+        Utilities.XML.AddTextElement(doc, ch, "MeshTolerance_EnsureCellPoint", MeshFV2D.ActualValidatePolygonContainsCell.ToString)
     End Sub
 
 
@@ -1657,27 +1732,27 @@ Public Class SharedData
         If ch Is Nothing Then Exit Sub
 
         ' RSDecimalPlaces
-        Dim n = XML.IntegerTextElement(ch, "RiverStationDecimalPlaces", Integer.MinValue)
+        Dim n = Utilities.XML.IntegerTextElement(ch, "RiverStationDecimalPlaces", Integer.MinValue)
         If n >= 0 Then RiverStationDecimalPlaces = n
         ' UnitRSEnumIndex
-        TrySetRSUnitsFromString(XML.StringTextElement(ch, "RiverStationUnits"))
+        TrySetRSUnitsFromString(Utilities.XML.StringTextElement(ch, "RiverStationUnits"))
 
         ' iHorizontalDecimalPlaces, iVerticalDecimalPlaces
-        n = XML.IntegerTextElement(ch, "HorizontalDecimalPlaces", Integer.MinValue)
+        n = Utilities.XML.IntegerTextElement(ch, "HorizontalDecimalPlaces", Integer.MinValue)
         ' Unlike RiverStationDecimalPlaces, missing horizontal and vertical decimal places
         ' reset to 1 and 2 rather than keeping the current values.
         If n >= 0 Then HorizontalDecimalPlaces = n Else HorizontalDecimalPlaces = 1
-        n = XML.IntegerTextElement(ch, "VerticalDecimalPlaces", Integer.MinValue)
+        n = Utilities.XML.IntegerTextElement(ch, "VerticalDecimalPlaces", Integer.MinValue)
         If n >= 0 Then VerticalDecimalPlaces = n Else VerticalDecimalPlaces = 2
 
         'XSEditor setting
-        n = XML.IntegerTextElement(ch, "XSMaxPoints", Integer.MinValue)
+        n = Utilities.XML.IntegerTextElement(ch, "XSMaxPoints", Integer.MinValue)
         ' At least three points are required. Smaller or missing values restore 450 and 1000.
         If n > 2 Then MaxNumberOfPointsOnXS = n Else MaxNumberOfPointsOnXS = 450
-        n = XML.IntegerTextElement(ch, "LSMaxPoints", Integer.MinValue)
+        n = Utilities.XML.IntegerTextElement(ch, "LSMaxPoints", Integer.MinValue)
         If n > 2 Then MaxNumberOfPointsOnLS = n Else MaxNumberOfPointsOnLS = 1000
 
-        Dim val = XML.DoubleTextElement(ch, "MeshTolerance_MinFaceLength", Nothing)
+        Dim val = Utilities.XML.DoubleTextElement(ch, "MeshTolerance_MinFaceLength", Nothing)
         ' A missing or rejected ratio resets to the mesh default, so an earlier project's
         ' value is not carried over.
         If MeshFV2D.TrySetMinFaceLengthRatio(val) = False Then
@@ -1686,7 +1761,7 @@ Public Class SharedData
 
         ' A missing element means False, not the current setting.
         If ch.SelectSingleNode("MeshTolerance_EnsureCellPoint") IsNot Nothing Then
-            MeshFV2D.ActualValidatePolygonContainsCell = XML.BooleanTextElement(ch, "MeshTolerance_EnsureCellPoint")
+            MeshFV2D.ActualValidatePolygonContainsCell = Utilities.XML.BooleanTextElement(ch, "MeshTolerance_EnsureCellPoint")
         Else
             MeshFV2D.ActualValidatePolygonContainsCell = False
         End If
@@ -1708,7 +1783,7 @@ Public Class SharedData
         For Each kvp In _savedFolders
             ' Folder keys become element names, so they must be valid XML names. Paths are
             ' stored relative to RasMapFilename.
-            XML.AddTextElement(doc, f, kvp.Key, Utilities.Path.MakeRelative(kvp.Value, RasMapFilename))
+            Utilities.XML.AddTextElement(doc, f, kvp.Key, Utilities.Path.MakeRelative(kvp.Value, RasMapFilename))
         Next
     End Sub
 
@@ -1938,6 +2013,62 @@ Public Class SharedData
         Return FacepointAdjustmentMode = FacepointAdjustmentMethod.DragAverage
     End Function
 
+#End Region
+
+#Region "Default surface fills"
+    ''' <summary>
+    ''' The user's default surface fills, set on the options' map surface fill page: one per results
+    ''' map type and one per layer type. Layers without a stored default use their built-in fill.
+    ''' </summary>
+    Public Class MapTypeSurfaceFill
+        Private Shared ReadOnly _byMapType As New Dictionary(Of Mapping.MapTypes, ISurfaceFill)
+        Private Shared ReadOnly _byLayerType As New Dictionary(Of Type, ISurfaceFill)
+        ''' <summary>Open MapTypeSurfaceFillTemporaryAllDefaults scopes; while any is open no stored default is found.</summary>
+        Private Shared _allDefaultsScopes As Integer
+
+        Public Shared Function TryGetDefaultSurfaceFillForMapName(mapType As Mapping.MapTypes, ByRef surfaceFill As ISurfaceFill) As Boolean
+            If _allDefaultsScopes > 0 OrElse mapType Is Nothing Then Return False
+            Return _byMapType.TryGetValue(mapType, surfaceFill)
+        End Function
+
+        Public Shared Sub SetDefaultSurfaceFillForMapName(mapType As Mapping.MapTypes, surfaceFill As ISurfaceFill)
+            _byMapType(mapType) = surfaceFill
+        End Sub
+
+        Public Shared Function TryGetDefaultSurfaceFillForLayer(layerType As Type, ByRef surfaceFill As ISurfaceFill) As Boolean
+            If _allDefaultsScopes > 0 Then Return False
+            Return _byLayerType.TryGetValue(layerType, surfaceFill)
+        End Function
+
+        Public Shared Sub SetDefaultSurfaceFillForLayer(layer As Layer, surfaceFill As ISurfaceFill)
+            _byLayerType(layer.GetType) = surfaceFill
+        End Sub
+
+        ''' <summary>Forgets every stored default, so all layers use their built-in fills again.</summary>
+        Public Shared Sub ResetDefaults()
+            _byMapType.Clear()
+            _byLayerType.Clear()
+        End Sub
+
+        ''' <summary>
+        ''' While this object exists no stored default is found, so layers reset inside its scope
+        ''' take their built-in fills. Use it in a Using block.
+        ''' </summary>
+        Public Class MapTypeSurfaceFillTemporaryAllDefaults
+            Implements IDisposable
+            Private _disposed As Boolean
+
+            Public Sub New()
+                _allDefaultsScopes += 1
+            End Sub
+
+            Public Sub Dispose() Implements IDisposable.Dispose
+                If _disposed Then Return
+                _disposed = True
+                _allDefaultsScopes -= 1
+            End Sub
+        End Class
+    End Class
 #End Region
 
 #Region "Layer Symbology"

@@ -51,10 +51,7 @@ Public Class SimpleComputeWindow
     Public Shared Function ComputeAsync(task As Action(Of Global.Utility.Progress.ProgressReporter), title As String, owner As Control, keepOpen As Boolean) As Task
         Dim tcs As New TaskCompletionSource(Of Boolean)
         Dim w As New SimpleComputeWindow(task, title, keepOpen)
-        AddHandler w.FormClosed, Sub(s, e)
-                                     tcs.TrySetResult(Not w.WasCancelled)
-                                     w.Dispose()
-                                 End Sub
+        AddHandler w.FormClosed, Sub(s, e) tcs.TrySetResult(Not w.WasCancelled)
         Dim ownerForm As Form = If(owner Is Nothing, Nothing, owner.FindForm())
         If ownerForm IsNot Nothing AndAlso ownerForm.Visible Then
             w.StartPosition = FormStartPosition.Manual

@@ -108,16 +108,16 @@ Public Class Source3dm
             End While
             reader.Close()
             _TIN = New TIN(points, triangles)
-            _extent = New Extent(_TIN)
+            _extent = New Extent(DirectCast(_TIN, Feature))
         End If
     End Sub
 
     ''' <summary>
     ''' Always adds exactly one row, the whole mesh, and reports a count of 1.
     ''' </summary>
-    Public Function ImportFeatures(ByVal layer As Layer, ByVal sourceID As Integer) As Integer Implements ISource.ImportFeatures
+    Public Function ImportFeatures(ByVal layer As FeatureLayer, ByVal sourceID As Integer) As Integer Implements ISource.ImportFeatures
         Dim groupMappingID As Integer = -1
-        layer.AddFeatureRow(_TIN, sourceID, groupMappingID)
+        layer.AddFeature(_TIN)
         Return 1
     End Function
 

@@ -136,7 +136,7 @@ Public Class SourceGML
         End If
     End Sub
 
-    Public Function ImportFeatures(ByVal layer As Layer, ByVal sourceID As Integer) As Integer Implements ISource.ImportFeatures
+    Public Function ImportFeatures(ByVal layer As FeatureLayer, ByVal sourceID As Integer) As Integer Implements ISource.ImportFeatures
         If _doc Is Nothing Then Return 0
         Dim nsmgr As System.Xml.XmlNamespaceManager
         nsmgr = New System.Xml.XmlNamespaceManager(_doc.NameTable)
@@ -162,16 +162,16 @@ Public Class SourceGML
                         If featureGeometry.Name = "gml:LineString" Then
                             Dim coordinates As System.Xml.XmlNode = featureGeometry.SelectSingleNode("gml:coordinates", nsmgr)
                             If Not coordinates Is Nothing AndAlso Not coordinates.InnerText = "" Then
-                                importedFeature = New Polyline(coordinates.InnerText)
+                                importedFeature = New Polyline(Layer.GMLCoordinates(coordinates.InnerText))
                             End If
                         ElseIf featureGeometry.Name = "gml:Polygon" Then
                             Dim coordinates As System.Xml.XmlNode = featureGeometry.SelectSingleNode("gml:coordinates", nsmgr)
                             If Not coordinates Is Nothing AndAlso Not coordinates.InnerText = "" Then
-                                importedFeature = New Polygon(coordinates.InnerText)
+                                importedFeature = New Polygon(Layer.GMLCoordinates(coordinates.InnerText))
                             End If
                         End If
                         If Not importedFeature Is Nothing Then
-                            Dim row As DataRow = layer.AddFeatureRow(importedFeature, sourceID, groupMappingID)
+                            Dim row As DataRow = layer.AddFeature(importedFeature)
                             loadCount = loadCount + 1
 
                             ' Save attributes out
@@ -179,7 +179,7 @@ Public Class SourceGML
                                 If Not attributeNode Is geometryProperty Then
                                     Dim attributeName As String = attributeNode.Name
                                     Dim attributeValue As String = attributeNode.InnerText
-                                    Dim columnNumber As Integer = layer.GetAttributeColumn(attributeName, GetType(String))
+                                    Dim columnNumber As Integer = layer.AddAttributeColumn(attributeName, GetType(String))
                                     row(columnNumber) = attributeValue
                                 End If
                             Next

@@ -9,7 +9,7 @@ Imports Utility
 Imports Utility.Extensions
 Public Class StructureLayer
     Inherits PolylineFeatureLayer
-    Implements IGeometryLayer, INodeConnectionLayer, IProvideWidth, IEnforceBreaklineLayer
+    Implements IGeometryLayer, INodeConnectionLayer, IProvideWidth, IEnforceBreaklineLayer, IStructureLayer
 
 #Region "Constants"
 
@@ -165,6 +165,11 @@ Public Class StructureLayer
 
 
     Public Const HDFGroupName As String = "Geometry/Structures"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         ' Loading happens only when the group and both datasets exist. Otherwise the layer is left
@@ -927,7 +932,7 @@ Public Class StructureLayer
     Public Sub SetTimeSeriesVariables(fid As Integer, vars As List(Of TimeSeriesVariable))
         Me.FeatureRow(fid)(sTSVariables) = vars
     End Sub
-    Public Function GetStructureIdentifier(fid As Integer) As StructureIdentifier
+    Public Function GetStructureIdentifier(fid As Integer) As StructureIdentifier Implements IStructureLayer.GetStructureIdentifier
         Return New StructureIdentifier(Me.GetRiverName(fid), Me.GetReachName(fid), Me.GetRiverStationName(fid), Me.GetConnectionName(fid))
     End Function
 

@@ -17,7 +17,7 @@ Public MustInherit Class StructureOutletOverrideLayer
 
     Private _polygonRenderModifier As RenderPolylineAsPolygonModifier(Of StructureOutletOverrideLayer)
 
-    Public MustOverride ReadOnly Property HDFGroupName As String
+    Public MustOverride ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
 
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
 
@@ -194,6 +194,22 @@ Public MustInherit Class StructureOutletOverrideLayer
         End Using
 
     End Sub
+#End Region
+
+
+#Region " Structure Association "
+    ''' <summary>
+    ''' The structure is found through the River, Reach, RS and Connection columns. Returns -1 when
+    ''' no structure in the geometry matches.
+    ''' </summary>
+    Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
+        If Geometry.Structures Is Nothing Then Return -1
+        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+    End Function
+
+    Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
+        Return Geometry.Structures
+    End Function
 #End Region
 
 End Class

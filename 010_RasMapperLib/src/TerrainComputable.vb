@@ -141,6 +141,16 @@ Public Class TerrainComputable
                 prog.ReportProgress(CInt(20.0 * (i + 1) / _inputFiles.Count))
                 If prog.CancelRequested Then Return
             Next
+            ' Two sources with the same file name would share a group and a GeoTIFF name.
+            Dim used As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            For Each g In grids
+                Dim baseName = g.Name
+                Dim n = 2
+                Do While Not used.Add(g.Name)
+                    g.Name = baseName & "_" & n.ToString()
+                    n += 1
+                Loop
+            Next
             If _mergeInputs AndAlso grids.Count > 1 Then
                 prog.ReportMessage("Merging inputs", Global.Utility.Progress.MessageType.Status)
                 grids = New List(Of SourceGrid) From {MergeGrids(grids)}
@@ -173,9 +183,14 @@ Public Class TerrainComputable
             Next
             prog.ReportProgress(90)
             prog.ReportMessage("Creating VRT", Global.Utility.Progress.MessageType.Status)
-            If Not IO.File.Exists(VRTFilename) Then
-                InterpolatedLayer.CreateVRT(_tiffFilenames.ToArray(), VRTFilename, Nothing)
-            End If
+            Try
+                If Not IO.File.Exists(VRTFilename) Then
+                    InterpolatedLayer.CreateVRT(_tiffFilenames.ToArray(), VRTFilename, Nothing)
+                End If
+            Catch ex As Exception
+                ' The terrain is complete without it: the layer builds a missing VRT when it opens.
+                prog.ReportWarning("The VRT could not be created now (" & ex.Message & "); it is built when the terrain is opened.")
+            End Try
             _succeeded = True
             prog.ReportProgress(100)
             prog.ReportMessage("Terrain complete: " & TerrainFilename, Global.Utility.Progress.MessageType.Success)

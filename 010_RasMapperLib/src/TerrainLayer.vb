@@ -2201,7 +2201,7 @@ Public Class TerrainLayer
     ''' Cached once read. On failure the error is recorded and Nothing is returned, and the next
     ''' call tries again.
     ''' </summary>
-    Private Function Level0Stitches() As List(Of SegmentM)
+    Friend Function Level0Stitches() As List(Of SegmentM)
         If _level0Stitches Is Nothing Then
             Try
                 _level0Stitches = ReadLevel0Stitches(SourceFilename)

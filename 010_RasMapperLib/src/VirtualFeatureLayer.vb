@@ -20,13 +20,13 @@ Public Class VirtualFeatureLayer
     Public PlotFeaturesAddendum As Action(Of Plot, IGraphics)
 
 
-    Public ReadOnly Property Layer As FeatureLayer Implements IVirtualFeatureLayer.Layer
+    Public ReadOnly Property Layer As FeatureLayer
         Get
             Return Me
         End Get
     End Property
 
-    Public ReadOnly Property SourceLayer As FeatureLayer
+    Public ReadOnly Property SourceLayer As FeatureLayer Implements IVirtualFeatureLayer.SourceLayer
         Get
             Return _sourceLayer
         End Get

@@ -561,7 +561,7 @@ Namespace EditLayers
                     ' spot therefore ends the feature instead of adding a duplicate vertex.
                     If Not success Then
                         '' Tolerance check failed, close the current feature
-                        Me.CloseActiveFeature()
+                        Me.FinishActiveFeature()
                     End If
                 End If
             ElseIf Me._mouseAction.State = MouseHoverState.Insert Then
@@ -630,7 +630,7 @@ Namespace EditLayers
                 '' Closes feature for editing.
                 '' All points were added, Close the feature, Push undo for adding feature
                 '' Last point of double-click was added on mouse not on mouse-up
-                Me.CloseActiveFeature()
+                Me.FinishActiveFeature()
             ElseIf Me._editorToolBar.IsEditFeatureMode Then
                 Dim hoA = Me._ftLayer.SelectedFeatures.GetFirstOpenFeature()
                 If hoA IsNot Nothing Then
@@ -642,6 +642,7 @@ Namespace EditLayers
                     ' forced.
                     If CanOpenFeature(toOpenFt) Then
                         toOpenFt.OpenFeature()
+                        Me.OnFeatureOpened(toOpenFt.FID)
                     End If
                     Me.InvalidateBitmaps(True)
                 End If
@@ -679,7 +680,7 @@ Namespace EditLayers
             Return Me.GetMouseAction(raster.CellCenter(loc), raster, sender)
         End Function
 
-        Private Function GetMouseAction(pt As PointM, raster As RasterM, sender As Object) As MouseHoverAction
+        Protected Overridable Function GetMouseAction(pt As PointM, raster As RasterM, sender As Object) As MouseHoverAction
             Dim canAddNew As Boolean = Me.CanAddNewFeatures
             Dim sw As Stopwatch = Stopwatch.StartNew
 
@@ -837,7 +838,7 @@ Namespace EditLayers
                     Me._ftLayer.SelectedFeatures.ClearSelection()
                 ElseIf hoA.Count = 0 OrElse Me._editorToolBar.IsAddNewFeatureMode Then
                     '' Escape closes open features
-                    Me.CloseActiveFeature()
+                    Me.FinishActiveFeature()
                 Else
                     '' Clear selected points on feature
                     hoA.ClearSelection()
@@ -1227,7 +1228,9 @@ Namespace EditLayers
             Return True
         End Function
 
-        Protected Overridable Function MovePointsOnFeature(raster As RasterM, delta As PointM, selFt As SelectedFeature, Optional allowToleranceRejections As Boolean = True) As Boolean
+        Protected Overridable Function MovePointsOnFeature(raster As RasterM, delta As PointM, selFt As SelectedFeature, Optional acknowledgeFeatureNotOpen As Boolean = False, Optional allowToleranceRejections As Boolean = True) As Boolean
+            ' Points move only on an open feature, unless the caller accepts that it is not open.
+            If Not selFt.IsOpen AndAlso Not acknowledgeFeatureNotOpen Then Return False
             If allowToleranceRejections AndAlso Me.LengthTooShort(delta, raster) Then
                 '' Ignore this move as the distance was < cell size
                 Return False
@@ -1281,7 +1284,7 @@ Namespace EditLayers
             Return True
         End Function
 
-        Private Function LengthTooShort(dist As PointM, raster As RasterM) As Boolean
+        Protected Function LengthTooShort(dist As PointM, raster As RasterM) As Boolean
             '' Distance is too short to add point, no update, ignore
             Dim cellDist As Integer = CInt(dist.VectorLength() / raster.CellSize)
             If cellDist <= SharedData.NearPointTolerance / 2 Then
@@ -1330,6 +1333,79 @@ Namespace EditLayers
                 Me.FeatureClosedInternal(fid)
             End If
         End Sub
+
+        ''' <summary>
+        ''' Closes the open feature. In add mode that feature is the one just drawn, so
+        ''' FinishAddingPoints runs first while it is still open. The feature stays open when
+        ''' FinishAddingPoints returns False, and is not closed when it was removed there
+        ''' (CancelLastFeatureAdded).
+        ''' </summary>
+        Private Sub FinishActiveFeature()
+            If Me._canCloseActiveFeature AndAlso Me._editorToolBar.IsAddNewFeatureMode AndAlso
+                    Me._ftLayer.SelectedFeatures.GetFirstOpenFeature() IsNot Nothing Then
+                Dim countBefore As Integer = Me._ftLayer.FeatureCount()
+                If Not Me.FinishAddingPoints() OrElse Me._ftLayer.FeatureCount() < countBefore Then Return
+            End If
+            Me.CloseActiveFeature()
+        End Sub
+
+        ''' <summary>
+        ''' Runs when the user finishes drawing a new feature, while it is still open and selected
+        ''' as the layer's last feature. Returns False when there is no open feature to finish.
+        ''' </summary>
+        Protected Overridable Function FinishAddingPoints() As Boolean
+            Return Me._ftLayer.SelectedFeatures.GetFirstOpenFeature() IsNot Nothing
+        End Function
+
+        ''' <summary>
+        ''' Removes the feature added last (the layer's last feature) as an undoable delete.
+        ''' </summary>
+        Public Sub CancelLastFeatureAdded()
+            Dim fid As Integer = Me._ftLayer.FeatureCount() - 1
+            If fid < 0 Then Return
+            Dim ft As New SelectedFeature(fid)
+            ft.OpenFeature()
+            Me._ftLayer.SelectedFeatures.ClearSelection()
+            Me.ExecutePushUndo(New DeleteFeatures(Me, ft))
+        End Sub
+
+        ''' <summary>
+        ''' Runs after a double click opens a feature for editing.
+        ''' </summary>
+        Protected Overridable Sub OnFeatureOpened(fid As Integer)
+        End Sub
+
+        ''' <summary>
+        ''' Runs after features were imported from a shapefile into the layer, with their indices.
+        ''' </summary>
+        Protected Overridable Sub AfterImportingFeaturesFromShape(newFids As List(Of Integer))
+        End Sub
+
+        ''' <summary>
+        ''' The map's mouse wheel while this editor is active.
+        ''' </summary>
+        Public Overridable Sub MouseWheel(sender As Object, e As MouseEventArgs)
+        End Sub
+
+        ''' <summary>
+        ''' Menu items an editor adds to its tools; the base editor adds none.
+        ''' </summary>
+        Public Overridable Function GetExtraToolItems() As List(Of ToolStripMenuItem)
+            Return New List(Of ToolStripMenuItem)
+        End Function
+
+        ''' <summary>
+        ''' Raises a modification of feature fid (every feature when fid is -1) on the active layer,
+        ''' and replots the map when replot is True.
+        ''' </summary>
+        Public Sub ForceFeatureChangeOnLayer(replot As Boolean, fid As Integer)
+            Dim fids As IEnumerable(Of Integer) = If(fid = -1, Enumerable.Range(0, Me._ftLayer.FeatureCount()), {fid})
+            Me._ftLayer.ForceFeatureChange(New FeatureChangedEventArgs(fids, FeatureChangedType.FeatureModified), replot)
+        End Sub
+
+        Public Function PromptSetFeatureName(fid As Integer, Optional newName As String = "") As Boolean
+            Return Me._ftLayer.PromptSetFeatureName(fid, newName)
+        End Function
 
         Private Sub SelectAll()
             Dim curFt = Me._ftLayer.SelectedFeatures.GetFirstOpenFeature()

@@ -575,6 +575,13 @@ Public Class SlopingMeshMap
         Return (From cell In Cells Select cell.Index).ToList
     End Function
 
+    ''' <summary>
+    ''' True when the facepoint is one of this area's unique facepoints.
+    ''' </summary>
+    Public Function Contains(fpIdx As Integer) As Boolean
+        Return UniqueFacePoints.Contains(fpIdx)
+    End Function
+
 End Class
 
 End Namespace

@@ -160,7 +160,7 @@ Namespace Mesh
         ''' </summary>
         Public ReadOnly Property IsHydraulicallyConnected As Boolean
             Get
-                Return HydraulicConnection <> HydraulicConnection.Disconnected AndAlso
+                Return HydraulicConnection <> HydraulicConnection.None AndAlso
                        HydraulicConnection <> HydraulicConnection.Levee
             End Get
         End Property

@@ -99,6 +99,11 @@ Namespace Mesh
         ''' </summary>
         ''' <remarks></remarks>
         Complete
+
+        ''' <summary>
+        ''' The mesh is being computed and can't be read yet
+        ''' </summary>
+        MeshingInProgress
     End Enum
 
     ''' <summary>

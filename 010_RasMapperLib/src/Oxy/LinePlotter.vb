@@ -8,6 +8,7 @@ Imports RasMapperLib.CoordinateSystemUtils
 
 Namespace Oxy
     Public Class LinePlotter
+        Inherits OxyMethods
 
         Public Shared Sub PlotGeneric(pline As Polyline, maps As List(Of RASResultsMap), plotTitle As String)
             If maps.IsNullOrEmpty Then
@@ -1188,5 +1189,82 @@ Namespace Oxy
             Public TerrainElevations As Single()
             Public Stationing As Single()
         End Structure
+
+#Region "Structure Profiles"
+        ''' <summary>
+        ''' One computer that gives the series and annotations of all the given computers, in
+        ''' their order. A computer that is Nothing or returns Nothing adds nothing.
+        ''' </summary>
+        Public Shared Function CombineComputers(ParamArray computers As Func(Of OxyPlottables)()) As Func(Of OxyPlottables)
+            Return Function()
+                       Dim combined As New OxyPlottables
+                       For Each comp In computers
+                           Dim p = comp?.Invoke
+                           If p Is Nothing Then Continue For
+                           If p.Series IsNot Nothing Then combined.Series.AddRange(p.Series)
+                           If p.Annotations IsNot Nothing Then combined.Annotations.AddRange(p.Annotations)
+                       Next
+                       Return combined
+                   End Function
+        End Function
+
+        ''' <summary>
+        ''' The computer's plottables with the given annotations added after its own.
+        ''' </summary>
+        Public Shared Function AppendAnnotationsToComputer(computer As Func(Of OxyPlottables), annotations As IEnumerable(Of OxyPlot.Annotations.Annotation)) As Func(Of OxyPlottables)
+            Dim annos = If(annotations Is Nothing, New List(Of OxyPlot.Annotations.Annotation), annotations.Where(Function(a) a IsNot Nothing).ToList)
+            Return Function()
+                       Dim p = If(computer?.Invoke, New OxyPlottables)
+                       Return New OxyPlottables(p.Series, p.Annotations.Concat(annos))
+                   End Function
+        End Function
+
+        ''' <summary>
+        ''' Plots the payload profiles of feature fid, then what computer gives (may be Nothing).
+        ''' The plot is rebuilt when the edited layer's features change.
+        ''' </summary>
+        Public Shared Sub PlotProfiles(Of T As {PolylineFeatureLayer, IGeometryLayer})(layer As T, fid As Integer, profiles As List(Of ProfileWithTerrainPayload), plotTitle As String, computer As Func(Of OxyPlottables))
+            PlotStructureProfiles(layer, fid, profiles, plotTitle, computer, False)
+        End Sub
+
+        ''' <summary>
+        ''' As PlotProfiles, with the profile of the geometry's terrain along the feature first.
+        ''' </summary>
+        Public Shared Sub PlotProfilesWithTerrain(Of T As {PolylineFeatureLayer, IGeometryLayer})(layer As T, fid As Integer, profiles As List(Of ProfileWithTerrainPayload), plotTitle As String, computer As Func(Of OxyPlottables))
+            PlotStructureProfiles(layer, fid, profiles, plotTitle, computer, True)
+        End Sub
+
+        Private Shared Sub PlotStructureProfiles(layer As PolylineFeatureLayer, fid As Integer, profiles As List(Of ProfileWithTerrainPayload), plotTitle As String, computer As Func(Of OxyPlottables), withTerrain As Boolean)
+            Dim tr As TerrainLayer = If(withTerrain, CType(layer, IGeometryLayer).Geometry?.Terrain, Nothing)
+            Dim plotComputer As Func(Of OxyPlottables) =
+                Function()
+                    Dim series As New List(Of OxyPlot.Series.Series)
+                    If tr IsNot Nothing Then
+                        Dim trDict As New Dictionary(Of TerrainLayer, Profile)
+                        GetTRIntersections(tr, layer.GetPolyline(fid), trDict)
+                        series.Add(GetLineSeries("'" & tr.Name & "' Profile", SharedData.LengthUnits, SharedData.LengthUnits, trDict(tr), TerrainColors(0), False))
+                    End If
+                    If profiles IsNot Nothing Then
+                        For Each payload In profiles
+                            Dim prof = payload.GetProfileFunc?.Invoke(fid)
+                            If prof Is Nothing OrElse prof.Count = 0 Then Continue For
+                            Dim ls = GetLineSeries(payload.SeriesName, SharedData.LengthUnits, SharedData.LengthUnits, prof, payload.SeriesColor, False)
+                            ls.StrokeThickness = payload.StrokeThickness
+                            series.Add(ls)
+                        Next
+                    End If
+                    Dim extra = computer?.Invoke
+                    If extra Is Nothing Then Return New OxyPlottables(series)
+                    Return New OxyPlottables(series.Concat(extra.Series), extra.Annotations)
+                End Function
+
+            Dim plottables = plotComputer.Invoke
+            Dim plotter = New PlotTimeSeries(plotTitle, SharedData.RasMapper)
+            plotter.SetMultiSeries("Station", SharedData.LengthUnits, "Elevation", SharedData.LengthUnits, plottables.Series, True)
+            plotter.AddAnnotations(plottables.Annotations)
+            plotter.SetUpdater(plotComputer, FEChangedSub(), FEChangedUnSub())
+            plotter.Show()
+        End Sub
+#End Region
     End Class
 End Namespace

@@ -9,7 +9,7 @@ Namespace Render
   Public Class DVRenderer
     Inherits DepthAndVelocityRenderer
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocity As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
+    Public Shared Overloads Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocity As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       Dim dr As New DVRenderer(res, cache)
       dr.Compute(profile, mps, terrain, outDepthTimesVelocity)
     End Sub

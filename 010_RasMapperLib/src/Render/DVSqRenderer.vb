@@ -9,7 +9,7 @@ Namespace Render
   Public Class DVSqRenderer
     Inherits DepthAndVelocityRenderer
 
-    Public Shared Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocitySquared As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
+    Public Shared Overloads Sub Compute(ByVal res As RASResults, ByVal profile As Integer, ByVal mps As RASGeometryMapPoints, ByVal terrain As Single(), ByRef outDepthTimesVelocitySquared As Single(), Optional ByVal cache As H5Assist.Caching.CacheCollection = Nothing)
       Dim dr As New DVSqRenderer(res, cache)
       dr.Compute(profile, mps, terrain, outDepthTimesVelocitySquared)
     End Sub

@@ -57,6 +57,7 @@ ByRef output() As Single)
         ' Every point starts as nodata. Points where either input is nodata, or that the profile
         ' does not cover, keep -9999.
         Utility.Math.ArraySetAll(output, -9999.0F, mps.InputCount)
+        Dim outVals As Single() = output ' lambdas can't capture the ByRef parameter
 
         ' Only single profiles are computed here. The Int32.MaxValue and Int32.MinValue sentinels
         ' select max and min over all profiles; those are built by GetDVComputer, and here they
@@ -68,14 +69,14 @@ ByRef output() As Single)
             ' square root without subtracting terrain.
             _velRenderer.Compute(profile, mps, terrain, Nothing, Nothing, velVals, WS)
 
-            If _dvMethod = DepthVelocityMethod.Depth Then
+            If _dvMethod = DepthVelocityMethod.DepthTimesVelocity Then
                 ' Each index is written by exactly one chunk of 4000, so no locking is needed.
                 ' output must be at least WS.Length long.
                 Utility.Parallel.SmartFor(WS.Length, Sub(start, fin)
                                                          For i = start To fin
                                                              Dim w As Single = WS(i), v As Single = velVals(i)
                                                              ' For example, depth 2.0 and velocity 1.5 give 3.0.
-                                                             If w <> -9999.0F AndAlso v <> -9999.0F Then output(i) = w * v
+                                                             If w <> -9999.0F AndAlso v <> -9999.0F Then outVals(i) = w * v
                                                          Next
                                                      End Sub, 4000)
             ElseIf _dvMethod = DepthVelocityMethod.DepthTimesVelocitySquared Then
@@ -84,7 +85,7 @@ ByRef output() As Single)
                                                              Dim w As Single = WS(i), v As Single = velVals(i)
                                                              ' For example, depth 2.0 and velocity 1.5 give 2.0 *
                                                              ' 1.5 * 1.5 = 4.5.
-                                                             If w <> -9999.0F AndAlso v <> -9999.0F Then output(i) = w * v * v
+                                                             If w <> -9999.0F AndAlso v <> -9999.0F Then outVals(i) = w * v * v
                                                          Next
                                                      End Sub, 4000)
             ElseIf _dvMethod = DepthVelocityMethod.Froude Then
@@ -97,7 +98,7 @@ ByRef output() As Single)
                                                              ' 0.4, sqrt gives 2, so velocity 2 gives 1.0. A zero
                                                              ' depth gives Infinity, or NaN if velocity is also
                                                              ' zero. A negative depth gives NaN.
-                                                             If w <> -9999.0F AndAlso v <> -9999.0F Then output(i) = CSng(v / Math.Sqrt(g * w))
+                                                             If w <> -9999.0F AndAlso v <> -9999.0F Then outVals(i) = CSng(v / Math.Sqrt(g * w))
                                                          Next
                                                      End Sub, 4000)
             End If
@@ -225,10 +226,10 @@ ByVal output() As Single)
                                               ' A new computer per surface, because UpdateXSIS
                                               ' changes its state. Parallel iterations never share
                                               ' one.
-                                              Dim velComp As New Mapping.VelocityComputer1D(_flowDistribution, _XS, _XSIS)
+                                              Dim velComp As New VelocityComputer1D(_flowDistribution, _XS, _XSIS)
 
                                               velComp.UpdateXSIS(interpSurface.ID, xsWaterSurfaces, xsFlows)
-                                              If _dvMethod = DepthVelocityMethod.Depth Then
+                                              If _dvMethod = DepthVelocityMethod.DepthTimesVelocity Then
                                                   velComp.ComputeDV(interpSurface.MapPoints, clipDepths, output)
                                               ElseIf _dvMethod = DepthVelocityMethod.DepthTimesVelocitySquared Then
                                                   velComp.ComputeDVSquared(interpSurface.MapPoints, clipDepths, output)
@@ -274,7 +275,7 @@ ByVal output() As Single)
                                                     Dim pfcv As ParticleTracking.Vector2D = flowMesh.ComputeCellValue_FacePerpLeastSquares(flatCell.Index, meshFlatFaceVels)
                                                     Dim pfeDepth As Single = flowMesh.ComputeCellValue_FacePlanarZ(flatCell.Index, meshSlopFaceDepths, facepointLocationFunc)
                                                     Dim vel As Single = pfcv.Magnitude
-                                                    If _dvMethod = DepthVelocityMethod.Depth Then
+                                                    If _dvMethod = DepthVelocityMethod.DepthTimesVelocity Then
                                                         SimplePaint(flatCell, vel * pfeDepth, output)
                                                     ElseIf _dvMethod = DepthVelocityMethod.DepthTimesVelocitySquared Then
                                                         ' For example, velocity 2.0 and depth 0.5 give 4.0 *
@@ -292,7 +293,7 @@ ByVal output() As Single)
             If Not slopMap Is Nothing AndAlso slopMap.Cells.Count > 0 Then
                 ' Face factors depend on the cell water surfaces, so they are recomputed for each
                 ' mesh and results set.
-                Dim FaceFactors() As Mesh.FaceValues = Mapping.SlopingFactors.ComputeSlopingWSFaceFactors(_d2FlowArea, cellWSEL, slopMap)
+                Dim FaceFactors() As Mesh.FaceValues = SlopingFactors.ComputeSlopingWSFaceFactors(_d2FlowArea, cellWSEL, slopMap)
                 'The output facepoint values are based undered underlying facepoint index of 0..max2dFacepointIndexFound
                 Dim avgFPVels() As Mesh.FacePointVels = flowMesh.ComputeSlopingFacepointVelocities_LeastSquares(meshFaceVels(meshIndex), FaceFactors, slopMap)
                 Dim FPDepths() As Single = flowMesh.ComputeAllFacepointHydrDepths(meshSlopFaceDepths, facepointLocationFunc)
@@ -320,7 +321,7 @@ ByVal output() As Single)
                                                                                       For v = 0 To outputArr.Count - 1
                                                                                           Dim vel As Single = fpv.Velocity(v).Magnitude
 
-                                                                                          If _dvMethod = DepthVelocityMethod.Depth Then
+                                                                                          If _dvMethod = DepthVelocityMethod.DepthTimesVelocity Then
                                                                                               outputArr(v) = vel * FPDepths(i)
                                                                                           ElseIf _dvMethod = DepthVelocityMethod.DepthTimesVelocitySquared Then
                                                                                               outputArr(v) = vel * vel * FPDepths(i)
@@ -346,7 +347,7 @@ ByVal output() As Single)
                                                                        For v = 0 To outputArr.Count - 1
                                                                            Dim vel As Single = fpv.Velocity(v).Magnitude
 
-                                                                           If _dvMethod = DepthVelocityMethod.Depth Then
+                                                                           If _dvMethod = DepthVelocityMethod.DepthTimesVelocity Then
                                                                                outputArr(v) = vel * FPDepths(i)
                                                                            ElseIf _dvMethod = DepthVelocityMethod.DepthTimesVelocitySquared Then
                                                                                outputArr(v) = vel * vel * FPDepths(i)
@@ -365,7 +366,7 @@ ByVal output() As Single)
 
                 ' The per-facepoint values are turned into pixel values here, using the clip
                 ' depths and cell water surfaces.
-                Renderer.ComputeFromFacepointValues(slopMap, outputArrays, output, clipPixelDepths, cellWSEL)
+                Me.ComputeFromFacepointValues(slopMap, outputArrays, output, clipPixelDepths, cellWSEL)
 
             End If
 

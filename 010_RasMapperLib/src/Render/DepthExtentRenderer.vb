@@ -64,6 +64,7 @@ Public Class DepthExtentRenderer
 
         ' Points not written below keep -9999, including any beyond wse.Count.
         Utility.Math.ArraySetAll(depths, -9999.0F, mps.InputCount)
+        Dim depthsOut As Single() = depths ' lambdas can't capture the ByRef parameter
 
         If allowNegativeDepths = True Then
             ' 11 May 2022. This section of the if statement is a bug fix and should probably replace the second section of the if statement. 
@@ -74,7 +75,7 @@ Public Class DepthExtentRenderer
                                                          ' 100.3 gives -0.3, which is kept here.
                                                          Dim w As Single = wse(i), t As Single = terrain(i)
                                                          If w <> -9999.0F AndAlso t <> -9999.0F Then
-                                                             depths(i) = w - t
+                                                             depthsOut(i) = w - t
                                                          End If
                                                      Next
                                                  End Sub, 4000)
@@ -91,7 +92,7 @@ Public Class DepthExtentRenderer
                                                          ' were 0.01, water 100.005 over terrain 100.0 would
                                                          ' stay nodata.
                                                          If w <> -9999.0F AndAlso w >= t + MinWSPlotTolerance AndAlso t <> -9999.0F Then
-                                                             depths(i) = w - t
+                                                             depthsOut(i) = w - t
                                                          End If
                                                      Next
                                                  End Sub, 4000)

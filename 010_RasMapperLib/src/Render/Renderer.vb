@@ -87,7 +87,7 @@ Namespace Render
                 Me._flowDistribution = Me._result.FlowDistribution()
 
                 'Activate cache
-                For Each mesh In Me._d2FlowArea.Meshes
+                For Each mesh As MeshFV2D In Me._d2FlowArea.Meshes
                     mesh.EnsureVelocityComputesReady()
                 Next
             End If
@@ -468,7 +468,7 @@ Namespace Render
         Protected Function AverageFaceVectorsToFacepointValuesSA(mesh As MeshFV2D, faceVectors As Vector2D(), Optional fpList As List(Of Integer) = Nothing) As Vector2D()
             ' Unlike the scalar version, entries get no no-data fill. Facepoints outside fpList
             ' keep the default Vector2D.
-            Dim fpAveragedVectors(mesh.FacePointCount - 1) As Vector2D
+            Dim fpAveragedVectors As Vector2D() = Enumerable.Range(0, mesh.FacePointCount).Select(Function(i) New Vector2D()).ToArray()
             If fpList.IsNullOrEmpty Then
                 Utility.Parallel.SmartFor(mesh.FacePointCount, Sub(start, finish)
                                                                    For fpIdx = start To finish
@@ -559,7 +559,7 @@ Namespace Render
 
         Protected Function AverageFaceVectorsToCellValues(mesh As MeshFV2D, faceVectors As Vector2D(), Optional uniqueCells As List(Of Integer) = Nothing) As Vector2D()
             ' Not prefilled, so cells outside uniqueCells keep the default Vector2D.
-            Dim cellAveragedVectors(mesh.NonVirtualCellCount - 1) As Vector2D
+            Dim cellAveragedVectors As Vector2D() = Enumerable.Range(0, mesh.NonVirtualCellCount).Select(Function(i) New Vector2D()).ToArray()
             AverageFaceScalarsToCellValues(mesh, faceVectors, cellAveragedVectors, uniqueCells)
             Return cellAveragedVectors
         End Function
@@ -822,7 +822,7 @@ Namespace Render
                 If FacePointMode = FacePointComputeMethod.FacePerpLeastSquaresWeighted Then
                     'Facepoint velocities linked to a Cell.
                     fpVels = mesh.ComputeSlopingFacepointVelocities_LeastSquares(facePerpendicularValues, faceWSValues, slopedArea)
-                ElseIf FacePointMode = FacePointComputeMethod.AverageTrueVel Then
+                ElseIf FacePointMode = FacePointComputeMethod.FaceTrueVelocityWeighted Then
                     'This is Face Perpendicular into <Vector2D, Vector2D> into FacePointVels. True Down from Face Perp into Average True Vel to FacePointVels.
                     fpVels = mesh.ComputeSlopingFacepointVelocities_AvgTrueVels(faceTrueVels, faceWSValues, slopedArea)
                 Else

@@ -171,7 +171,7 @@ Namespace Render
                     Dim wses As Single()() = Me.ReadMappedMeshProfile(_ws2D, Me._ws2DRow, cache1, mps)
 
                     ' Create a list of the perimeter names.
-                    Dim perimNames As List(Of String) = Names.PostProcessDatasets.Profile.FlowAreas.HydraulicRadius(Me._d2FlowAreaNames)
+                    Dim perimNames As List(Of String) = Global.RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.HydraulicRadius(Me._d2FlowAreaNames)
                     Dim velocities As Single()() = Me.ReadMappedMeshProfile(Me._vel2D, Me._vel2DRow, cache1, mps)
                     ' Rows of the post-process hydraulic radius datasets are taken as the profile
                     ' number itself, not as a row from the Names lookup.
@@ -265,7 +265,7 @@ Namespace Render
             Dim faceWaterSurface As FaceValues() = SlopingFactors.ComputeSlopingWSFaceFactors(Me._d2FlowArea, cellWaterSurface, slopedArea)
 
             ' Consider facepoints around faces only.
-            Dim facePoints As List(Of Integer) = Renderer.Get1RingFPsAroundFaces(mesh, slopedArea)
+            Dim facePoints As List(Of Integer) = Me.Get1RingFPsAroundFaces(mesh, slopedArea)
 
             ' Compute facepoint-normal velocities.
             Dim facepointVelocities As FacePointVels() = mesh.ComputeSlopingFacepointVelocities_LeastSquares(faceNormalVelocities, faceWaterSurface, facePoints)
@@ -276,10 +276,10 @@ Namespace Render
             Dim faceShears As Vector2D() = mesh.ComputeFaceTrueShear(faceTrueVels, faceMann, hydrRadius, slopedArea)
 
             ' Get facepoint averages of faces around each facepoint.
-            Dim fpShear As Vector2D() = Renderer.AverageFaceVectorsToFacepointValuesSA(mesh, faceShears, slopedArea.UniqueFacePoints)
+            Dim fpShear As Vector2D() = Me.AverageFaceVectorsToFacepointValuesSA(mesh, faceShears, slopedArea.UniqueFacePoints)
 
             ' Compute values on facepoints.
-            Renderer.ComputeFromFacepointValues(slopedArea, fpShear, outShear, clipPixelDepths, cellWaterSurface)
+            Me.ComputeFromFacepointValues(slopedArea, fpShear, outShear, clipPixelDepths, cellWaterSurface)
         End Sub
 
         ''' <summary>
@@ -316,10 +316,10 @@ Namespace Render
             ' NOTE: We may have to go back to the Cell-based computation to avoid silly zero-velocity issues.
 
             ' Get cell average of faces around each cell.
-            Dim cellShear As Vector2D() = Renderer.AverageFaceVectorsToCellValues(mesh, faceTrueShears, flatArea.UniqueCells())
+            Dim cellShear As Vector2D() = Me.AverageFaceVectorsToCellValues(mesh, faceTrueShears, flatArea.UniqueCells())
 
             ' Compute values on cells.
-            Renderer.ComputeCellValuesFlat(flatArea, cellShear, outShear, clipPixelDepths, cellWaterSurface)
+            Me.ComputeCellValuesFlat(flatArea, cellShear, outShear, clipPixelDepths, cellWaterSurface)
         End Sub
 
         ''' <summary>
@@ -339,27 +339,27 @@ Namespace Render
             ' 1D flow and water surface, so they give no 2D or max/min shear.
             If Me._result.UnsteadyHydraulics Then
                 ' Get max WS Name.
-                wsNames.Max2D = Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MaxWaterSurface.Name(Me._d2FlowAreaNames)
+                wsNames.Max2D = Global.RasMapperLib.Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MaxWaterSurface.Name(Me._d2FlowAreaNames)
                 ' Summary datasets hold a single row, so the row is always 0.
                 wsNames.Max2DRow = 0
 
-                shearNames.Max1D = Names.PostProcessDatasets.Profile.CrossSections.MaxShear()
-                shearNames.Min1D = Names.PostProcessDatasets.Profile.CrossSections.MinShear()
+                shearNames.Max1D = Global.RasMapperLib.Names.PostProcessDatasets.Profile.CrossSections.MaxShear()
+                shearNames.Min1D = Global.RasMapperLib.Names.PostProcessDatasets.Profile.CrossSections.MinShear()
 
-                shearNames.Max2D = Names.PostProcessDatasets.Profile.FlowAreas.MaxShear(Me._d2FlowAreaNames)
+                shearNames.Max2D = Global.RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.MaxShear(Me._d2FlowAreaNames)
                 shearNames.Max2DRow = 0
 
-                shearNames.Min2D = Names.PostProcessDatasets.Profile.FlowAreas.MinShear(Me._d2FlowAreaNames)
+                shearNames.Min2D = Global.RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.MinShear(Me._d2FlowAreaNames)
                 shearNames.Min2DRow = 0
 
-                wsNames.Min2D = Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MinWaterSurface.Name(Me._d2FlowAreaNames)
+                wsNames.Min2D = Global.RasMapperLib.Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MinWaterSurface.Name(Me._d2FlowAreaNames)
                 wsNames.Min2DRow = 0
 
                 flowNames.Profile1D = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Flow"
                 wsNames.Profile1D = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Water Surface"
 
-                velNames.Profile2D = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(Me._d2FlowAreaNames)
-                wsNames.Profile2D = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(Me._d2FlowAreaNames)
+                velNames.Profile2D = Global.RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(Me._d2FlowAreaNames)
+                wsNames.Profile2D = Global.RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(Me._d2FlowAreaNames)
             ElseIf Me._result.SteadyHydraulics Then
                 ' Get name of profile timeseries.
                 flowNames.Profile1D = "Results/Steady/Output/Output Blocks/Base Output/Steady Profiles/Cross Sections/Flow"

@@ -152,7 +152,7 @@ Public Class SlopingFactors
         ' Any arrays passed in are discarded, and one slot is made per mesh.
         ReDim meshFaceWS(d2FlowArea.MeshCount - 1)
         ReDim meshFacePointValues(d2FlowArea.MeshCount - 1)
-        For mesh = 0 To d2FlowArea.MeshCount - 1
+        For mesh As Integer = 0 To d2FlowArea.MeshCount - 1
             ' Passing Nothing makes the callee allocate new arrays, so no two meshes share
             ' storage.
             Dim faceWS() As FaceValues = Nothing

@@ -166,11 +166,11 @@ Public Class VelocityRenderer
                 End If
 
 
-                ' FacePerpAvgOfTrue consumes meshFaceTrueVels, so the true velocity step above
+                ' FaceTrueVelocityWeighted consumes meshFaceTrueVels, so the true velocity step above
                 ' must run first for the same mesh.
                 If SharedData.FacePointMode = SharedData.FacePointComputeMethod.FacePerpLeastSquaresWeighted Then
                     meshFPVels(meshIt) = mesh.ComputeSlopingFacepointVelocities_LeastSquares(meshFaceVectors(meshIt), meshFaceWSValues(meshIt))
-                ElseIf SharedData.FacePointMode = SharedData.FacePointComputeMethod.FacePerpAvgOfTrue Then
+                ElseIf SharedData.FacePointMode = SharedData.FacePointComputeMethod.FaceTrueVelocityWeighted Then
                     meshFPVels(meshIt) = mesh.ComputeSlopingFacepointVelocities_AvgTrueVels(meshFaceTrueVels(meshIt), meshFaceWSValues(meshIt))
                 Else
                     Throw New NotImplementedException
@@ -455,7 +455,7 @@ Public Class VelocityRenderer
 
                 If SharedData.FacePointMode = SharedData.FacePointComputeMethod.FacePerpLeastSquaresWeighted Then
                     outHelper.MeshFPVels(meshIt) = mesh.ComputeSlopingFacepointVelocities_LeastSquares(outHelper.MeshFaceVels(meshIt), outHelper.MeshFaceWSValues(meshIt))
-                ElseIf SharedData.FacePointMode = SharedData.FacePointComputeMethod.FacePerpAvgOfTrue Then
+                ElseIf SharedData.FacePointMode = SharedData.FacePointComputeMethod.FaceTrueVelocityWeighted Then
                     outHelper.MeshFPVels(meshIt) = mesh.ComputeSlopingFacepointVelocities_AvgTrueVels(outHelper.MeshFaceTrueVels(meshIt), outHelper.MeshFaceWSValues(meshIt))
                 Else
                     Throw New NotImplementedException

@@ -253,7 +253,7 @@ Public Class VelocityTimeSeries
                         vel(i) = -9999.0F
                     Next
 
-                    If SharedData.VelocityRenderMode = SharedData.VelocityRenderMethod.FacePerpendicular Then
+                    If SharedData.VelocityRenderMode = SharedData.VelocityRenderMethod.OldFacepoint Then
                         ComputeFromFacePerpValues(areaSlopedMap, faceVels1D, pointVelX, pointVelY, vel, cellWSS1D, depth)
                     Else
                         Render2D_NodeDonatedWeights(areaSlopedMap, faceVels1D, pointVelX, pointVelY, vel, cellWSS1D, depth, Nothing, Nothing, Nothing)

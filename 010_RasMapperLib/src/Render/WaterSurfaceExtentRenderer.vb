@@ -10,7 +10,7 @@ Namespace Render
 Public Class WaterSurfaceExtentRenderer
     Inherits WaterSurfaceRenderer
 
-    Public Shared Sub Compute(ByVal res As RASResults _
+    Public Shared Overloads Sub Compute(ByVal res As RASResults _
                               , ByVal profile As Integer _
                               , ByVal mps As RASGeometryMapPoints _
                               , ByRef waterSurfaces As Single() _
@@ -134,12 +134,12 @@ Public Class WaterSurfaceExtentRenderer
             For Each areaSlopedMap As SlopingMeshMap In mps.SlopingMapped2DAreas
                 Dim wsCell1d As Single() = meshCellWaterSurfaces(areaSlopedMap.MeshIndex)
 
-                ' AsComputed treats each sloped cell as flat, and FlatInTile uses the sloped
+                ' AsComputed treats each sloped cell as flat, and Pretty uses the sloped
                 ' computation. Any other mode throws on the calling thread.
                 If SharedData.CellRenderMode = SharedData.CellRenderMethod.AsComputed Then
                     cells.Add(Task.Factory.StartNew(Sub() ComputeCellValuesFlat(areaSlopedMap, wsCell1d, outWaterSurfaces, Nothing, wsCell1d)))
 
-                ElseIf SharedData.CellRenderMode = SharedData.CellRenderMethod.FlatInTile Then
+                ElseIf SharedData.CellRenderMode = SharedData.CellRenderMethod.Pretty Then
                     cells.Add(Task.Factory.StartNew(Sub() ComputeWS2DSloped(areaSlopedMap, wsCell1d, outWaterSurfaces)))
 
                 Else

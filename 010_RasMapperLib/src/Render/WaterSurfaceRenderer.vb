@@ -168,7 +168,7 @@ Public Class WaterSurfaceRenderer
                                         Sub()
                                             Me.ComputeCellValuesFlat(sma, meshVals, waterSurfaces, Nothing, meshVals)
                                         End Sub))
-                           ElseIf SharedData.CellRenderMode = SharedData.CellRenderMethod.PixelParallel Then
+                           ElseIf SharedData.CellRenderMode = SharedData.CellRenderMethod.Pretty Then
                                tasks.Add(Task.Factory.StartNew(
                                 Sub()
                                     Me.ComputeFromFacepointValuesPixelParallelCellLocal(sma, faceVals, waterSurfaces, Nothing, meshVals)
@@ -631,7 +631,7 @@ Public Class WaterSurfaceRenderer
                     Sub()
                         Me.ComputeCellValuesFlat(sma, meshVals, outWaterSurfaces, Nothing, meshVals)
                     End Sub))
-            ElseIf SharedData.CellRenderMode = SharedData.CellRenderMethod.PixelParallel Then
+            ElseIf SharedData.CellRenderMode = SharedData.CellRenderMethod.Pretty Then
                 tasks.Add(Task.Factory.StartNew(
                     Sub()
                         Me.ComputeWS2DSloped(sma, meshVals, outWaterSurfaces)
@@ -665,7 +665,7 @@ Public Class WaterSurfaceRenderer
         If SharedData.CellStencilMode = SharedData.CellStencilMethod.WithFaces Then
             Render2D_NodeDonatedWeights_WaterSurface(slopedArea, fpe, fpWS, cellWaterSurface, output)
             Return
-        ElseIf SharedData.CellStencilMode = SharedData.CellStencilMethod.WithoutFaces Then
+        ElseIf SharedData.CellStencilMode = SharedData.CellStencilMethod.JustFacepoints Then
             If SharedData.ShallowBehaviorMode = SharedData.ShallowBehavior.ReduceToHorizontal Then
                 ComputeFromFacepointValuesWithShallowConsiderations(slopedArea, fpe, fpWS, output, cellWaterSurface)
                 Return

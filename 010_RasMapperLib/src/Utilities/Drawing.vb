@@ -174,7 +174,7 @@ Namespace Utilities
             Throw New NotImplementedException
         End Function
 
-        Public Shared Function MakeTextImageTransparent(image As Image) As Bitmap
+        Public Shared Function MakeTextImageTransparent(image As System.Drawing.Image) As Bitmap
             ' Works on a copy, leaving the input image unchanged.
             Dim newImage As New Bitmap(image)
             Dim inColor As Color = Color.Transparent
@@ -376,8 +376,8 @@ Namespace Utilities
             ' Arrows whose map-space bounding box misses the raster are skipped before any pixel
             ' conversion.
             If Not raster.Overlaps(Math.Min(tailPointX, headPointX), Math.Max(tailPointX, headPointX), Math.Min(tailPointY, headPointY), Math.Max(tailPointY, headPointY)) Then Return
-            Dim tailPoint As Point = raster.CreatePixelPoint(tailPointX, tailPointY)
-            Dim headPoint As Point = raster.CreatePixelPoint(headPointX, headPointY)
+            Dim tailPoint As System.Drawing.Point = raster.CreatePixelPoint(tailPointX, tailPointY)
+            Dim headPoint As System.Drawing.Point = raster.CreatePixelPoint(headPointX, headPointY)
 
             If Not skipTailLine Then g.DrawLine(pen, tailPoint, headPoint)
             ' Integer division by 10 happens before the length is taken, so the head size is about
@@ -437,8 +437,8 @@ Namespace Utilities
             g.DrawLine(pen, headX, headY, centerX - xOffset, centerY + yOffset)
             g.DrawLine(pen, headX, headY, centerX + xOffset, centerY - yOffset)
             ' fill in the triangle
-            Dim points(2) As Point
-            points(0) = New Point(headX, headY)
+            Dim points(2) As System.Drawing.Point
+            points(0) = New System.Drawing.Point(headX, headY)
             points(1).X = centerX + xOffset
             points(1).Y = centerY - yOffset
             points(2).X = centerX - xOffset
@@ -468,7 +468,7 @@ Namespace Utilities
         ''' The head covers the last third of the line and is one ninth of the line length wide on
         ''' each side. Example: tail (0,0), head (90,0) gives corners (60,-10) and (60,10).
         ''' </summary>
-        Public Shared Sub DrawArrowPixel(g As IGraphics, pen As Pen, tail As Point, head As Point)
+        Public Shared Sub DrawArrowPixel(g As IGraphics, pen As Pen, tail As System.Drawing.Point, head As System.Drawing.Point)
             g.DrawLine(pen, tail, head)
             Dim dx As Single = CSng((head.X - tail.X) / 3)
             Dim dy As Single = CSng((head.Y - tail.Y) / 3)
@@ -476,7 +476,7 @@ Namespace Utilities
             Dim yy As Single = head.Y - dy
             dx = dx / 3
             dy = dy / 3
-            Dim pts(2) As Point
+            Dim pts(2) As System.Drawing.Point
             pts(0) = head
             pts(1).X = CInt(xx + dy)
             pts(1).Y = CInt(yy - dx)
@@ -489,7 +489,7 @@ Namespace Utilities
         ''' width and height must be at least 2 × radius or the corner arcs overlap. Example: radius
         ''' 5, pos (10,10), 100 × 40 puts the arc boxes at x 10 and 100, y 10 and 40.
         ''' </summary>
-        Public Shared Sub DrawRoundedRectangle(g As IGraphics, radius As Integer, pos As Point, width As Integer, height As Integer)
+        Public Shared Sub DrawRoundedRectangle(g As IGraphics, radius As Integer, pos As System.Drawing.Point, width As Integer, height As Integer)
             Using path As Drawing2D.GraphicsPath = New Drawing2D.GraphicsPath()
                 Dim rad2 As Integer = radius * 2
 
@@ -517,7 +517,7 @@ Namespace Utilities
         ''' of the righter end. Anything between uses BelowRight at the end along the dominant axis.
         ''' renderToPt is always set.
         ''' </summary>
-        Public Shared Function BestSegmentLabelStringPosition(labelSeg As SegmentM, raster As RasterM, ByRef renderToPt As Point) As StringPosition
+        Public Shared Function BestSegmentLabelStringPosition(labelSeg As SegmentM, raster As RasterM, ByRef renderToPt As System.Drawing.Point) As StringPosition
             Dim stringPos As StringPosition
             'Handle non-horizontal label line
             Dim slp As Double = labelSeg.Slope()
@@ -546,8 +546,8 @@ Namespace Utilities
         ''' Returns the top-left corner for text of size width × height placed around the anchor (x,
         ''' y). Example: Right, x 100, y 50, w 40, h 20, spacing 5 gives (105, 40).
         ''' </summary>
-        Public Shared Function DrawStringPosition(sa As StringPosition, x As Integer, y As Integer, width As Integer, height As Integer, spacing As Integer) As Point
-            Dim tl As Point
+        Public Shared Function DrawStringPosition(sa As StringPosition, x As Integer, y As Integer, width As Integer, height As Integer, spacing As Integer) As System.Drawing.Point
+            Dim tl As System.Drawing.Point
             Select Case sa
                 Case StringPosition.AboveLeft, StringPosition.Left, StringPosition.BelowLeft
                     tl.X = x - width - spacing
@@ -573,7 +573,7 @@ Namespace Utilities
             Dim w As Integer = CInt(sz.Width)
             Dim h As Integer = CInt(sz.Height)
             Dim sp As Integer = h \ 4 'spacing
-            Dim topL As Point = DrawStringPosition(sa, x, y, w, h, sp)
+            Dim topL As System.Drawing.Point = DrawStringPosition(sa, x, y, w, h, sp)
             Dim testRect As Rectangle = Rectangle.Empty
             ' The label is drawn only if the whole text rectangle is accepted. A Nothing mask
             ' turns off the overlap test and the marking.
@@ -592,7 +592,7 @@ Namespace Utilities
             Dim w As Integer = CInt(sz.Width)
             Dim h As Integer = CInt(sz.Height)
             Dim sp As Integer = h \ 4 'spacing
-            Dim topL As Point = DrawStringPosition(sa, x, y, w, h, sp)
+            Dim topL As System.Drawing.Point = DrawStringPosition(sa, x, y, w, h, sp)
             Dim testRect As Rectangle = Rectangle.Empty
             Dim testBigRect As Rectangle = Rectangle.Empty
             ' Both the text rectangle and the rectangle grown by margin on every side must pass

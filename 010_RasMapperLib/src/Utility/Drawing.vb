@@ -103,7 +103,7 @@ Public Class Drawing
         ' Each integer is one pixel of 4 bytes. The method silently does nothing when imgData
         ' holds fewer bytes than the bitmap's own pixel format needs; for 100×50 at 32 bpp that is
         ' 5000 integers.
-        If imgData.Count * 4 < n * (Image.GetPixelFormatSize(bmp.PixelFormat) \ 8) Then Exit Sub
+        If imgData.Count * 4 < n * (System.Drawing.Image.GetPixelFormatSize(bmp.PixelFormat) \ 8) Then Exit Sub
         ' The bitmap is locked as 32bpp ARGB whatever its own format is. In that format stride
         ' equals width*4, so n integers fill every row exactly.
         Dim bmpData As Imaging.BitmapData = bmp.LockBits(New Rectangle(0, 0, bmp.Width, bmp.Height), Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format32bppArgb)
@@ -535,8 +535,8 @@ Public Class Drawing
     End Function
     Private Shared Function PenLoadXMLInternal(penNode As XmlNode) As Pen
         ' A missing width gives 1. A missing dash gives -1, which leaves the pen's own dash style.
-        Dim w As Single = XML.SingleAttribute(penNode, WidthTag, 1)
-        Dim dash As Integer = XML.IntegerAttribute(penNode, DashTag, -1)
+        Dim w As Single = Utilities.XML.SingleAttribute(penNode, WidthTag, 1)
+        Dim dash As Integer = Utilities.XML.IntegerAttribute(penNode, DashTag, -1)
         Dim pen As New Pen(GetColorFromXML(penNode), w)
         If dash <> -1 Then pen.DashStyle = CType(dash, DashStyle)
         Return pen

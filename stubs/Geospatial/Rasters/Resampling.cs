@@ -204,4 +204,33 @@ namespace Geospatial.Rasters
             return l > r ? null : new Extent(l, r, b, t);
         }
     }
+
+    /// <summary>
+    /// Resampling of float grids that hold -9999 as no data onto an output grid. Only output
+    /// cells that get a value are written, so several grids can be laid into one output in turn.
+    /// </summary>
+    public static class RasterOperations
+    {
+        public static void Resample(RasterDefinition src, float[] data, ResampleArgs args, float[] output)
+        {
+            Write(src, data, args, null, output);
+        }
+
+        /// <summary>The transformer takes output coordinates to source coordinates (Forward).</summary>
+        public static void WarpData(RasterDefinition src, float[] data, RasterDefinition target, float[] output, ISpatialTransformer transformer)
+        {
+            Write(src, data, new ResampleArgs(target), transformer, output);
+        }
+
+        private static void Write(RasterDefinition src, float[] data, ResampleArgs args, ISpatialTransformer targetToSource, float[] output)
+        {
+            GridResampler.TargetCentersInSource(args.Target, null, out var xs, out var ys);
+            targetToSource?.Forward(xs, ys);
+            System.Threading.Tasks.Parallel.For(0L, xs.LongLength, i =>
+            {
+                float v = GridResampler.Sample(src, data, -9999f, xs[i], ys[i], args.Mode);
+                if (v != -9999f && !float.IsNaN(v)) output[i] = v;
+            });
+        }
+    }
 }

@@ -54,7 +54,7 @@ Public Class AddFeatureRangeWithAttributes
                         Dim newName = oldName
                         ' When unique names are required, a pasted name may be changed, and the
                         ' rename is reported to the user.
-                        If _ftEditor.ActiveLayer.FeaturesRequireUniqueNames Then newName = _ftEditor.EnsureValidName(i, oldName)
+                        If _ftEditor.ActiveLayer.FeaturesRequireUniqueNames Then newName = _ftEditor.ActiveLayer.EnsureValidName(i, oldName)
                         If Not newName = oldName Then SharedData.ReportMessage("Renamed '" & oldName & "' to '" & newName & "' since unique names are required for this layer", False, False)
                         _ftEditor.ActiveLayer.SetFeatureName(i, newName)
                     End If
