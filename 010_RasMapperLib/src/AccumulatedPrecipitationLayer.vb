@@ -58,10 +58,10 @@ Public Class AccumulatedPrecipitationLayer
         Symbology = RasMapperLib.Symbology.GetUserDefinedSymbology(Me).GetModified(GetDefaultSurfaceFill)
     End Sub
 
-    Private Function GetDefaultSurfaceFill() As Geospatial.Rendering.ISurfaceFill
+    Private Function GetDefaultSurfaceFill() As ISurfaceFill
         Dim template As ISurfaceFill = Nothing
-        Dim colorScale As Geospatial.Rendering.ColorScale = Rendering.ColorScales.PrecipitationCumulative
-        Dim values As Double() = Rendering.ColorScales.PrecipitationCumDefaultValues
+        Dim colorScale As ColorScale = ColorScales.PrecipitationCumulative
+        Dim values As Double() = ColorScales.PrecipitationCumDefaultValues
         Dim UseDatasetMinMax = False
         ' A user default for this layer type replaces the colour scale, break values, dataset
         ' min/max flag and alpha. Without one, alpha 77 of 255 makes the fill about 30% opaque.

@@ -26,6 +26,7 @@ Partial Public Class AddWebTerrain
         _gridRequests As New GRiDRequests(), _
         _usgsRequests As New USGSRequests(), _
         _lastProductQueryExtentOption As String = Nothing, _
+        _lastProductQueryExtent As Extent = Nothing, _
         _lastProductQueryPolygonRegionsForFiltering As List(Of Polygon) = Nothing, _
         _lastProductQueryProjection As Geospatial.GDALAssist.Projection = Nothing, _
         _lastProductQueryDataSource As IList = Nothing, _

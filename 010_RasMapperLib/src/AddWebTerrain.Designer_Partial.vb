@@ -238,7 +238,7 @@ Partial Public Class AddWebTerrain
             Case WebSource.USGS
                 Dim cellSizeSet As New HashSet(Of String)
                 For rowIdx As Integer = 0 To dgv.Rows.Count - 1
-                    If CType(dgv.Rows(rowIdx).DataBoundItem, USGSRequests.Product).GetDataType <> USGSRequests.USGSDataType.Other Then
+                    If CType(dgv.Rows(rowIdx).DataBoundItem, USGSRequests.Product).GetDataType <> USGSRequests.DataType.Unknown Then
                         cellSizeSet.Add(CType(dgv.Rows(rowIdx).Cells("CellSize").Value, String))
                     End If
                 Next

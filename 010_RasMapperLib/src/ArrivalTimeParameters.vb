@@ -21,7 +21,7 @@ Public Class ArrivalTimeParameters
     ''' if all three are NaN the result is 0.
     ''' </summary>
     Public Function GetArrivalStartingSimulationTime(res As RASResults) As Double
-        If StartMode = ArrivalStartModes.NoSpecifiedStartTime Then
+        If StartMode = ArrivalStartModes.AtBeginning Then
             Return 0
         ElseIf StartMode = ArrivalStartModes.UseSimTime Then
             Dim startNumber As Double = 0.0
@@ -63,7 +63,7 @@ Public Class ArrivalTimeParameters
     ''' </summary>
     Public Function ArrivalStartDescription() As String
 
-        If Me.StartMode = ArrivalStartModes.NoSpecifiedStartTime Then
+        If Me.StartMode = ArrivalStartModes.AtBeginning Then
             Return ""
         ElseIf Me.StartMode = ArrivalStartModes.UseSimTime Then
             Dim outString As String = ""
@@ -86,7 +86,7 @@ Public Class ArrivalTimeParameters
     Public Sub XMLSave(mapParametersNode As System.Xml.XmlElement)
 
         If Not Single.IsNaN(Me.DepthThreshold) Then mapParametersNode.SetAttribute("ArrivalDepth", Me.DepthThreshold.ToString)
-        If Me.StartMode <> ArrivalStartModes.NoSpecifiedStartTime Then mapParametersNode.SetAttribute("ArrivalStartMode", Me.StartMode.ToString)
+        If Me.StartMode <> ArrivalStartModes.AtBeginning Then mapParametersNode.SetAttribute("ArrivalStartMode", Me.StartMode.ToString)
         If Not Single.IsNaN(Me.ArrivalSimDays) Then mapParametersNode.SetAttribute("ArrivalSimDays", Me.ArrivalSimDays.ToString)
         If Not Single.IsNaN(Me.ArrivalSimHours) Then mapParametersNode.SetAttribute("ArrivalSimHours", Me.ArrivalSimHours.ToString)
         If Not Single.IsNaN(Me.ArrivalSimMinutes) Then mapParametersNode.SetAttribute("ArrivalSimMinutes", Me.ArrivalSimMinutes.ToString)

@@ -68,9 +68,9 @@ Public Class CalculatedLayer
               ' If either side has no projection, the native extents are used without
               ' reprojection.
               If SharedData.SRSProjection Is Nothing OrElse ds.GetProjection Is Nothing Then
-                extents.Add(ds.GetFullNativeExtents.Convert)
+                extents.Add(New Extent(ds.GetFullNativeExtents))
               Else
-                extents.Add(ds.GetProjectedExtents(SharedData.SRSProjection).Convert)
+                extents.Add(New Extent(ds.GetProjectedExtents(SharedData.SRSProjection)))
               End If
             End Using
           Catch ex As Exception
@@ -171,8 +171,8 @@ Public Class CalculatedLayer
       ' map per definition, in the same order.
       For i As Integer = 0 To _mapDefinitions.Count - 1
         If _mapLayers(i).CanProvideMinMax Then
-          Select Case _mapDefinitions(i).MapBehavior
-            Case RasterMapBehavior.Animated, RasterMapBehavior.DynamicLag
+          Select Case _mapDefinitions(i).DynamicBehavoir
+            Case RasterMapBehavior.Dynamic, RasterMapBehavior.DynamicLag
               Return True
           End Select
         End If
@@ -186,8 +186,8 @@ Public Class CalculatedLayer
       EnsureDataLoaded()
       If _mapDefinitions.IsNullOrEmpty Then Return False
       For Each mapDef In _mapDefinitions
-        Select Case mapDef.MapBehavior
-          Case RasterMapBehavior.Animated, RasterMapBehavior.DynamicLag
+        Select Case mapDef.DynamicBehavoir
+          Case RasterMapBehavior.Dynamic, RasterMapBehavior.DynamicLag
             Return True
         End Select
       Next
@@ -222,7 +222,7 @@ Public Class CalculatedLayer
       ' The HashSet collapses definitions that share a results ID.
       Dim result As New HashSet(Of String)
       For Each mapDef In _mapDefinitions
-        result.Add(mapDef.ResultShortID)
+        result.Add(mapDef.Result.PlanShortID)
       Next
       Return result.ToList
     End Get
@@ -290,7 +290,7 @@ Public Class CalculatedLayer
     ' With no code, no file is written.
     Dim folder As String = System.IO.Path.GetDirectoryName(SourceFilename)
     If Not System.IO.Directory.Exists(folder) Then System.IO.Directory.CreateDirectory(folder)
-    If _codeBase IsNot Nothing Then IO.File.WriteAllText(SourceFilename, _codeBase)
+    If _codeBase IsNot Nothing Then System.IO.File.WriteAllText(SourceFilename, _codeBase)
 
     'Write raster definitions
     RasterMapDefinition.XMLSaveAll(_mapDefinitions, doc, xmlLayer)
@@ -317,7 +317,7 @@ Public Class CalculatedLayer
     If Paths.FileExistsLong(SourceFilename) Then
       ' If the script file is gone, _codeBase stays Nothing, and EnsureDataLoaded reports the load
       ' error.
-      _codeBase = IO.File.ReadAllText(SourceFilename)
+      _codeBase = System.IO.File.ReadAllText(SourceFilename)
     End If
 
     'load code and data
@@ -367,8 +367,8 @@ Public Class CalculatedLayer
       Dim mt = TryCast(mapType, Mapping.Generic2DMapType)
       If mt IsNot Nothing Then map.OutputBlockName = mt.OutputBlock
       ' Fixed maps are pinned to their profile once here. Resample leaves them alone.
-      If mapDef.MapBehavior = RasterMapBehavior.Fixed Then
-        map.CurrentProfileIndex = mapDef.ProfileIndex
+      If mapDef.DynamicBehavoir = RasterMapBehavior.Fixed Then
+        map.ProfileIndex = mapDef.ProfileIndex
       End If
       _mapLayers.Add(map)
     Next
@@ -400,9 +400,9 @@ Public Class CalculatedLayer
     For i As Integer = 0 To _mapLayers.Count - 1
       Dim mapDef As RasterMapDefinition = _mapDefinitions(i)
       Dim mapLayer As RASResultsMap = _mapLayers(i)
-      If mapLayer.MapType.NeedsProfile Then
-        Select Case mapDef.MapBehavior
-          Case RasterMapBehavior.Animated
+      If mapLayer.MapType.HasProfile Then
+        Select Case mapDef.DynamicBehavoir
+          Case RasterMapBehavior.Dynamic
             mapLayer.TrySetProfile(CurrentProfileName)
           Case RasterMapBehavior.DynamicLag
             Throw New NotImplementedException
@@ -473,9 +473,9 @@ Public Class CalculatedLayer
     For i As Integer = 0 To _mapLayers.Count - 1
       Dim mapDef As RasterMapDefinition = _mapDefinitions(i)
       Dim mapLayer As RASResultsMap = _mapLayers(i)
-      If mapLayer.MapType.NeedsProfile Then
-        Select Case mapDef.MapBehavior
-          Case RasterMapBehavior.Animated
+      If mapLayer.MapType.HasProfile Then
+        Select Case mapDef.DynamicBehavoir
+          Case RasterMapBehavior.Dynamic
             mapLayer.TrySetProfile(CurrentProfileName)
           Case RasterMapBehavior.DynamicLag
             Throw New NotImplementedException
@@ -580,7 +580,7 @@ Public Class CalculatedLayer
   End Sub
 
   Public Sub EditRASterScript()
-    Dim editRasForm As New RasterCalculator(Me, SharedData.RasMapper)
+    Dim editRasForm As New RasterCalculator(SharedData.RasMapper.TerrainsGroup, SharedData.RasMapper.ResultsGroup, SharedData.RasMapper)
     editRasForm.ShowDialog()
   End Sub
 
@@ -592,7 +592,7 @@ Public Class CalculatedLayer
                                     Dim newName As String = Trim(tb.Text)
                                     ' A name is rejected only if a script file by that name
                                     ' already exists in the same folder.
-                                    If Not FileExistsLong(IO.Path.Combine((IO.Path.GetDirectoryName(SourceFilename)), newName & ".rasscript")) Then canExit = True Else toolTip.SetToolTip(tb, "Name already exists, please choose another name.")
+                                    If Not FileExistsLong(System.IO.Path.Combine((System.IO.Path.GetDirectoryName(SourceFilename)), newName & ".rasscript")) Then canExit = True Else toolTip.SetToolTip(tb, "Name already exists, please choose another name.")
                                     Return canExit
                                   End Function, 0)
     input.ShowDialog()
@@ -609,7 +609,7 @@ Public Class CalculatedLayer
       'Add it to the layers
       SharedData.RasMapper.MapLayersGroup.AddIfNotContains(newLayer)
 
-      IO.File.WriteAllText(newFilename, _codeBase)
+      System.IO.File.WriteAllText(newFilename, _codeBase)
     End If
   End Sub
 
@@ -738,11 +738,11 @@ Public Class CalculatedLayer
     'Make sure geometry feature tables are loaded.
     For Each mapAndValue In _mapLayers
       Dim results As RASResults = mapAndValue.Results
-      Dim map2Dflow As MapFV2D = results.Geometry.D2FlowArea
+      Dim map2Dflow = results.Geometry.D2FlowArea
       map2Dflow.FeatureTable()
-      Dim mapXSSurface As MapPoly = results.Geometry.XSInterpolationSurface
+      Dim mapXSSurface = results.Geometry.XSInterpolationSurface
       mapXSSurface.FeatureTable()
-      Dim mapXStorageArea As MapPoly = results.Geometry.StorageArea
+      Dim mapXStorageArea = results.Geometry.StorageArea
       mapXStorageArea.FeatureTable()
     Next
     Dim save As Integer = MeshFV2D.PixelRenderingCutoff
@@ -807,7 +807,7 @@ Public Class CalculatedLayer
         Dim w As Integer
         Dim h As Integer
         Dim fileExtent As Extent
-        Using tiffReader As New FloatTiffReader(terrain.RasterFileInfo(t))
+        Using tiffReader As New FloatTiffReader(terrain.RasterFileInfo(t).Filename)
 
           w = tiffReader.GetImageWidth(0)
           h = tiffReader.GetImageHeight(0)
@@ -901,7 +901,7 @@ Public Class CalculatedLayer
           madeTifs.Add(terrainFilename)
           Dim addoReporter As Global.Utility.Progress.ActionProgressReporter = thisChunkReporter.WithProgressModifier(60, 0.2F)
           fileProgressMessage = "(Computing Histogram)"
-          AddHistogram(terrainFilename, Nothing, addoReporter)
+          AddHistogram(terrainFilename, Nothing, addoReporter.AsAction, Function() addoReporter.CancelRequested)
           If reporter.CancelRequested Then
             Exit For
           End If
@@ -917,7 +917,7 @@ Public Class CalculatedLayer
         Else
           thisChunkReporter.ReportMessage("File " & terrainFilename.InSingleQuotes & " has zero data, removing...", Global.Utility.Progress.MessageType.Info)
           ' Files with no data are deleted and left out of the mosaic.
-          IO.File.Delete(terrainFilename)
+          System.IO.File.Delete(terrainFilename)
         End If
         thisChunkReporter.ReportProgress(100)
       Next
@@ -930,13 +930,13 @@ Public Class CalculatedLayer
       ' Every file made in this run is deleted, and failures to delete are ignored.
       For Each gtfile In madeTifs
         Try
-          If FileExistsLong(gtfile) Then IO.File.Delete(gtfile)
+          If FileExistsLong(gtfile) Then System.IO.File.Delete(gtfile)
         Catch ex As Exception
 
         End Try
       Next
       Try
-        If FileExistsLong(vrtFilename) Then IO.File.Delete(vrtFilename)
+        If FileExistsLong(vrtFilename) Then System.IO.File.Delete(vrtFilename)
       Catch ex As Exception
 
       End Try

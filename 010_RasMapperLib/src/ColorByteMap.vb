@@ -20,7 +20,7 @@ Public Class ColorByteMap
     ''' that the two lists have the same length.
     ''' </summary>
     Public Shared Function ValidateXML(xmlColormap As XmlNode) As Boolean
-        If xmlColormap Is Nothing OrElse XML.StringAttribute(xmlColormap, "Colors", "") = "" OrElse XML.StringAttribute(xmlColormap, "Values", "") = "" Then
+        If xmlColormap Is Nothing OrElse Utilities.XML.StringAttribute(xmlColormap, "Colors", "") = "" OrElse Utilities.XML.StringAttribute(xmlColormap, "Values", "") = "" Then
             Return False
         End If
         Return True
@@ -34,10 +34,10 @@ Public Class ColorByteMap
         ' The base constructor only reads Alpha, default 128, and leaves the dictionary unset, so
         ' it must be created here before any colour is added.
         MyBase.New(xmlColorMap)
-        Dim colors As String = XML.StringAttribute(xmlColorMap, "Colors", "")
+        Dim colors As String = Utilities.XML.StringAttribute(xmlColorMap, "Colors", "")
         If colors = "" Then Throw New Exception("Error reading colors from xml file")
         Dim col() As Color = Form.CSSToColorArray(colors)
-        Dim valstr As String = XML.StringAttribute(xmlColorMap, "Values", "")
+        Dim valstr As String = Utilities.XML.StringAttribute(xmlColorMap, "Values", "")
         If valstr = "" Then Throw New Exception("Error reading colors from xml file")
         Dim values() As Byte = Form.CSSToByteArray(valstr)
         _valueColorPair = New Dictionary(Of Byte, Color)
@@ -104,7 +104,7 @@ Public Class ColorByteMap
     Public Shared Function FromTiffColorMap(file As String) As ColorByteMap
         If Not IO.File.Exists(file) Then Return Nothing
         Try
-            Using tr As New TiffReader(file)
+            Using tr As New TiffReaderBase(file)
                 'get the color table
                 Dim values() As Tuple(Of Byte, Byte, Byte) = tr.GetColorMap(0)
                 If ListExtensionMethods.IsNullOrEmpty(values) Then Return Nothing

@@ -27,9 +27,31 @@ Public Class ColorMap(Of T As Structure)
         _alpha = alpha
         _valueColorPair = New Dictionary(Of T, Color)
     End Sub
+    ''' <summary>
+    ''' An empty map with the default alpha (128, as XMLLoad reads when none is stored); used when
+    ''' the element type is known only at run time (ColorMap.XMLLoadUnknownType).
+    ''' </summary>
+    Public Sub New()
+        Me.New(128)
+    End Sub
+
+    ''' <summary>
+    ''' Reads what XMLSave writes: the alpha, and the values paired by position with the colours.
+    ''' </summary>
+    Public Sub XMLLoad(xmlColorMap As XmlNode)
+        _alpha = Utilities.XML.ByteAttribute(xmlColorMap, "Alpha", 128)
+        Dim values As List(Of String) = Form.CSSToStringList(Utilities.XML.StringAttribute(xmlColorMap, "Values", ""))
+        Dim colors() As Color = Form.CSSToColorArray(Utilities.XML.StringAttribute(xmlColorMap, "Colors", ""))
+        _valueColorPair = New Dictionary(Of T, Color)
+        If colors Is Nothing Then Return
+        For i As Integer = 0 To colors.Length - 1
+            _valueColorPair.Add(CType(System.Convert.ChangeType(values(i), GetType(T)), T), colors(i))
+        Next
+    End Sub
+
     Public Sub New(xmlColorMap As XmlNode)
         ' The dictionary stays Nothing here; a derived class must create it before use.
-        _alpha = XML.ByteAttribute(xmlColorMap, "Alpha", 128)
+        _alpha = Utilities.XML.ByteAttribute(xmlColorMap, "Alpha", 128)
     End Sub
     ''' <summary>
     ''' The view wraps the current dictionary; setting Alpha replaces that dictionary, so a view

@@ -22,7 +22,10 @@ Public Class Computable
             _cw.SetHeaderText(_title)
         End If
     End Sub
-    Public Sub Run(reporter As Global.Utility.Progress.ProgressReporter) Implements RasMapperLib.Progress.IAmComputable.Run
+    Public Sub Run(ProgressReport As Action(Of Integer), CheckPendingCancellation As Func(Of Boolean)) Implements RasMapperLib.Progress.IAmComputable.Run
+        ' The operation's reporter passes progress and cancellation through the window's
+        ' delegates, and its messages become lines of the window.
+        Dim reporter As New Global.Utility.Progress.ActionProgressReporter(ProgressReport, Sub(msg, msgType) _cw?.AddLine(msg), CheckPendingCancellation)
         ' Exceptions from the operation propagate to the caller.
         _operation.Invoke(reporter)
     End Sub

@@ -150,7 +150,7 @@ Public Class ComputeWindowMultipleProgress
 
             Dim subLblSeparator As New Label
             ' Wider than the main separator so it also spans the column under the expander button.
-            subLblSeparator.Size = New Drawing.Size(Me.lblSeparator.Width + Me.btnExpander.Width, Me.lblSeparator.Height)
+            subLblSeparator.Size = New System.Drawing.Size(Me.lblSeparator.Width + Me.btnExpander.Width, Me.lblSeparator.Height)
             subLblSeparator.Location = New System.Drawing.Point(separLblX, btnHeight + lblSeparator.Location.Y)
             subLblSeparator.BorderStyle = BorderStyle.Fixed3D
             subLblSeparator.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
@@ -224,7 +224,7 @@ Public Class ComputeWindowMultipleProgress
 
     Private Sub Computable_Completed(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If _parentWindow IsNot Nothing Then
-            _parentWindow.FlashWindow  'Signifies completion of process
+            Utilities.Form.FlashWindow(_parentWindow)  'Signifies completion of process
         End If
         ' Closing ends ShowDialog and runs FormClosing, which sends cancel requests even after the
         ' operation finishes normally.

@@ -79,7 +79,7 @@ Public Class ConstantMetLayer
                 End If
 
                 'Finally save the metadata
-                InterpolatedLayer.SaveMetadata(hdf, folder, "Unknown", "Generic Met Data", raster, Nothing, prog)
+                MultiBandInterpolatedLayer.SaveMetadata(hdf, folder, "Unknown", "Generic Met Data", raster, Nothing, prog)
             End Using
         Catch ex As Exception
             ' Any exception during writing is reported through prog and turned into False.

@@ -189,7 +189,7 @@ Inherits InterpolatedLayer
         Get
             ' A uniform wind has no bounds, so the extent is infinite and zooming to the layer
             ' stays disabled.
-            Return RasMapperLib.Extent.Infinite()
+            Return RasMapperLib.Extent.Infinite
         End Get
     End Property
 

@@ -431,7 +431,7 @@ Public Class DSSPrecipitationProvider
             Case DssDataType.PER_AVER
               _nativeDataType = PrecipitationDataType.InstantaneousRate
             Case DssDataType.PER_CUM, DssDataType.INST_CUM
-              _nativeDataType = PrecipitationDataType.Accumulated
+              _nativeDataType = PrecipitationDataType.Cumulative
             Case DssDataType.INST_VAL
               _nativeDataType = PrecipitationDataType.PeriodCumulative
             Case Else

@@ -315,8 +315,8 @@ Friend Module DataGridViewExtensionMethods
             cell.Style.ForeColor = cell.OwningColumn.DefaultCellStyle.ForeColor
         Else
             ' Disable
-            cell.Style.BackColor = Drawing.Color.FromArgb(234, 234, 234)
-            cell.Style.ForeColor = Drawing.Color.Black
+            cell.Style.BackColor = System.Drawing.Color.FromArgb(234, 234, 234)
+            cell.Style.ForeColor = System.Drawing.Color.Black
         End If
     End Sub
 
@@ -330,8 +330,8 @@ Friend Module DataGridViewExtensionMethods
             cell.DisplayStyle = DataGridViewComboBoxDisplayStyle.ComboBox
         Else
             ' Disable
-            cell.Style.BackColor = Drawing.Color.LightGray
-            cell.Style.ForeColor = Drawing.Color.White
+            cell.Style.BackColor = System.Drawing.Color.LightGray
+            cell.Style.ForeColor = System.Drawing.Color.White
             ' The Nothing display style hides the drop-down button.
             cell.DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing
         End If

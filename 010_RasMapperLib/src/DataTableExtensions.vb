@@ -33,6 +33,16 @@ Friend Module DataTableExtensions
         End If
     End Function
 
+    ''' <summary>
+    ''' The object in the cell as T; Nothing for an empty (DBNull) cell or another type.
+    ''' </summary>
+    <Extension>
+    Public Function GetObject(Of T As Class)(ByVal dt As DataTable, ByVal fid As Integer, ByVal colName As String) As T
+        Dim value As Object = dt.Rows(fid).Item(colName)
+        If IsDBNull(value) Then Return Nothing
+        Return TryCast(value, T)
+    End Function
+
     <Extension>
     Public Function GetBoolean(ByVal dt As DataTable, ByVal fid As Integer, ByVal colName As String) As Boolean
         ' An unknown column name throws rather than returning False.

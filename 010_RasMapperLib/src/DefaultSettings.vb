@@ -130,6 +130,13 @@ Public Class DefaultSettings
         Public Shared ReadOnly Edit As New Symbology(New System.Drawing.Pen(System.Drawing.Color.Gray, 2),
                                               New SolidBrush(Color.FromArgb(50, Color.Gray)),
                                               PointSymbol.DefaultCircle)
+        ''' <summary>
+        ''' Outline of an affine feature's handle box while it is edited (AffineFeature.PlotModificationBoundingBox):
+        ''' a thin dashed line with no fill.
+        ''' </summary>
+        Public Shared ReadOnly ModificationBoundingBox As New Symbology(New System.Drawing.Pen(System.Drawing.Color.Black, 1) With {.DashStyle = Drawing2D.DashStyle.Dash},
+                                              New SolidBrush(Color.FromArgb(0, Color.White)),
+                                              PointSymbol.DefaultCircle)
 
         ''' <summary>
         ''' The shared constructor body runs after all the shared field initializers above, so

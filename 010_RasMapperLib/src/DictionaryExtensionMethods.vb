@@ -31,7 +31,7 @@ Module DictionaryExtensionMethods
   Public Sub DisposeAll(Of T, K As System.IDisposable)(dic As Dictionary(Of T, K))
     If dic Is Nothing Then Return
     ' Null values are skipped.
-    For Each val In dic.Values
+    For Each val As K In dic.Values
       If val IsNot Nothing Then val.Dispose()
     Next
   End Sub

@@ -58,7 +58,7 @@ Public Class DiscreteByteProperty
         layer.ForceQueryAllColors()
 
         Dim acm As ColorByteMap = layer.ColorByteMap
-        For Each vc In acm.afm
+        For Each vc In acm.ValueColorPairs
             Dim dgvRow = dgv.Rows(dgv.Rows.Add)
 
             ' The swatch is forced opaque because the layer's transparency is edited separately on

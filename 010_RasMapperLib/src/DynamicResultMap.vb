@@ -113,7 +113,7 @@ Public Class DynamicResultMap
         ' The buffer is sized to the raster and filled with NoData first, so any pixel the
         ' renderer does not write reads as NoData.
         raster.EnsureArraySize(plottedValues)
-        plottedValues.ArraySetAll(NoData)
+        Utility.Math.ArraySetAll(plottedValues, NoData)
 
         If MapType = Mapping.MapTypes.Arbitrary2D Then
             ' A negative or Integer.MaxValue profile index computes nothing, yet the method still

@@ -87,7 +87,7 @@ Public Class EditGISDataTable
         dgvFeatures.Columns(3).Width = 70
         dgvFeatures.Columns(1).Visible = False
         dgvFeatures.Columns(3).DefaultCellStyle.Format = "0.00"
-        DataGridViewSetupForEditing(dgvFeatures, True, False)
+        Utility.Form.DataGridViewSetupForEditing(dgvFeatures, True, False)
         dgvFeatures.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         For i = 0 To _nFixedCols - 1
             dgvFeatures.Columns(i).DefaultCellStyle.BackColor = Me.BackColor
@@ -104,7 +104,7 @@ Public Class EditGISDataTable
         colWidth = CInt(colWidth / dgvPoints.Columns.Count)
         dgvPoints.Columns(1).Width = colWidth
         dgvPoints.Columns(2).Width = colWidth
-        DataGridViewSetupForEditing(dgvPoints, True, False)
+        Utility.Form.DataGridViewSetupForEditing(dgvPoints, True, False)
 
         If dgvFeatures.Rows.Count <> 0 Then
             dgvFeatures.ClearSelection()
@@ -160,7 +160,7 @@ Public Class EditGISDataTable
                 featurePointCount(irow) = 0
             End If
             For icol = 0 To _featureCols - 1
-                editedAttributes(irow, icol) = DataRowItemToString(row, icol + _nFixedCols)
+                editedAttributes(irow, icol) = Utility.Form.DataRowItemToString(row, icol + _nFixedCols)
             Next
         Next
 
@@ -211,13 +211,13 @@ Public Class EditGISDataTable
         ' matching row position.
         Dim featurePoints(_dtFeatures.Rows.Count) As PointMs
         For Each row As DataRow In _dtPoints.Rows
-            Dim ifeature As Integer = DataRowItemToInteger(row, 0, -1)
+            Dim ifeature As Integer = Utility.Form.DataRowItemToInteger(row, 0, -1)
             ' A point row with a blank FID goes to the feature selected in the features grid, but
             ' only when exactly one feature is selected. Otherwise the point is dropped.
             If ifeature = -1 AndAlso dgvFeatures.SelectedCells.Count = 1 Then ifeature = dgvFeatures.SelectedCells(0).RowIndex
             If ifeature = -1 AndAlso dgvFeatures.SelectedRows.Count = 1 Then ifeature = dgvFeatures.SelectedRows(0).Index
-            Dim x As Double = DataRowItemToDouble(row, 1, Double.NaN)
-            Dim y As Double = DataRowItemToDouble(row, 2, Double.NaN)
+            Dim x As Double = Utility.Form.DataRowItemToDouble(row, 1, Double.NaN)
+            Dim y As Double = Utility.Form.DataRowItemToDouble(row, 2, Double.NaN)
             If ifeature >= 0 And ifeature < _dtFeatures.Rows.Count AndAlso
                                Not Double.IsNaN(x) AndAlso Not Double.IsNaN(y) Then
                 If featurePoints(ifeature) Is Nothing Then featurePoints(ifeature) = New PointMs
@@ -341,7 +341,7 @@ Public Class EditGISDataTable
     End Sub
 
     Private Sub btnImport_Click(sender As Object, e As EventArgs) Handles btnImport.Click
-        Dim shapefileName As String = BrowseForFile("Shapefile", "Shapefile (*.shp)|*.shp")
+        Dim shapefileName As String = Utility.Form.BrowseForFile("Shapefile", "Shapefile (*.shp)|*.shp")
         ' An empty name skips the import.
         If shapefileName <> "" Then
 

@@ -158,7 +158,7 @@ Partial Public Class Extent
     End Property
 
     Public Sub New(ext As IExtent)
-        Me.New(ext.MaxX, ext.MinX, ext.MaxY, ext.MinY, ext.MaxZ, ext.MinZ, ext.MaxM, ext.MinM)
+        Me.New(ext.MaxX, ext.MinX, ext.MaxY, ext.MinY, If(TryCast(ext, Feature)?.MaxZ, Double.NaN), If(TryCast(ext, Feature)?.MinZ, Double.NaN), If(TryCast(ext, Feature)?.MaxM, Double.NaN), If(TryCast(ext, Feature)?.MinM, Double.NaN))
     End Sub
 
     Public Sub New(point As Point)
@@ -226,10 +226,10 @@ Partial Public Class Extent
             _maxY = Utility.Math.GetMaxValue(_maxY, Extent.MaxY, True)
             _minY = Utility.Math.GetMinValue(_minY, Extent.MinY, True)
 
-            _maxZ = Utility.Math.GetMaxValue(_maxZ, Extent.MaxZ, True)
-            _minZ = Utility.Math.GetMinValue(_minZ, Extent.MinZ, True)
-            _maxM = Utility.Math.GetMaxValue(_maxM, Extent.MaxM, True)
-            _minM = Utility.Math.GetMinValue(_minM, Extent.MinM, True)
+            _maxZ = Utility.Math.GetMaxValue(_maxZ, If(TryCast(Extent, Feature)?.MaxZ, Double.NaN), True)
+            _minZ = Utility.Math.GetMinValue(_minZ, If(TryCast(Extent, Feature)?.MinZ, Double.NaN), True)
+            _maxM = Utility.Math.GetMaxValue(_maxM, If(TryCast(Extent, Feature)?.MaxM, Double.NaN), True)
+            _minM = Utility.Math.GetMinValue(_minM, If(TryCast(Extent, Feature)?.MinM, Double.NaN), True)
         Next
 
         If _maxX = Double.MinValue Then _maxX = Double.NaN
@@ -398,7 +398,7 @@ Partial Public Class Extent
     ''' The argument order feeds the hash, so reordering it changes every stored hash.
     ''' </summary>
     Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
-        hash.Add(_minX, _maxX, _minY, _maxY, _minZ, _maxZ, _minM, _maxM)
+        hash.Add(New Double() {_minX, _maxX, _minY, _maxY, _minZ, _maxZ, _minM, _maxM})
     End Sub
 
     Public Function MinXMaxXMinYMaxY() As Double()
@@ -1233,7 +1233,7 @@ Partial Public Class Extent
         Return PlotGraphic(raster, g, symbology.Pen)
     End Function
 
-    Public Function PlotGraphic( _
+    Public Overloads Function PlotGraphic( _
     ByVal raster As RasterM, _
     ByVal g As System.Drawing.Graphics, _
     ByVal pen As Pen _
@@ -1344,4 +1344,10 @@ Partial Public Class Extent
     ''' IsFinite rejects Infinite.
     ''' </summary>
     Public Shared ReadOnly Infinite As Extent = New Extent(Double.PositiveInfinity, Double.NegativeInfinity, Double.PositiveInfinity, Double.NegativeInfinity)
+
+    ''' <summary>
+    ''' Covers everything yet stays finite (±1e30, as Geospatial's EffectivelyInfinite), so a
+    ''' raster over it has a usable cell size.
+    ''' </summary>
+    Public Shared ReadOnly PracticallyInfinite As Extent = New Extent(1.0E+30, -1.0E+30, 1.0E+30, -1.0E+30)
 End Class

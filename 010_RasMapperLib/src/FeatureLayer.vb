@@ -345,6 +345,11 @@ Public Class FeatureLayer
     Protected Property EnableMouseHighlight As Boolean
     Public Overridable Property SimpleFeatureTypeName As String
 
+    ''' <summary>
+    ''' When True, pasted names are made unique within the layer (see EnsureValidName).
+    ''' </summary>
+    Public Overridable Property FeaturesRequireUniqueNames As Boolean = False
+
 #End Region
 
 #Region "Load/Save Features"
@@ -1597,7 +1602,7 @@ Public Class FeatureLayer
         If FeatureEditor IsNot Nothing Then FeatureEditor.RenderSelectedFeatureOptions(r, g)
     End Sub
 
-    Public Sub PlotRaster(plot As Plot, g As Graphics)
+    Public Overridable Sub PlotRaster(plot As Plot, g As Graphics)
         Dim r As RasterM = plot.Raster
         If Me.UsesSurfaceFill Then
             Dim bufferValues() As Single = plot.BufferValues(-9999.0F)
@@ -1906,6 +1911,21 @@ Public Class FeatureLayer
         GDALAssist.KML.GMLToKML(inputFn, SharedData.SRSFilename,
             AvailableFeatureTypes.Contains(GetType(Polygon)), ABGRColorString(Symbology.Pen.Color), CInt(Symbology.PenWidth),
             ABGRColorString(Symbology.PolygonBrush.Color), 4, outputFn)
+    End Sub
+
+    ''' <summary>
+    ''' Converts a vector file to KML with the given line and fill colours and altitude mode. If the
+    ''' conversion fails, ogrInfo gets the converter's message before the error is passed on.
+    ''' </summary>
+    Friend Sub MakeKMLInternal(ByVal inputFn As String, ByVal outputFn As String, lineColor As Color, lineWidth As Integer, fillColor As Color,
+                               isPolygon As Boolean, altitudeMode As GDALAssist.KML.AltitudeMode, ByRef ogrInfo As String)
+        Try
+            GDALAssist.KML.GMLToKML(inputFn, SharedData.SRSFilename, isPolygon, ABGRColorString(lineColor), lineWidth,
+                ABGRColorString(fillColor), 4, outputFn, altitudeMode)
+        Catch ex As Exception
+            ogrInfo = ex.Message
+            Throw
+        End Try
     End Sub
 
     Private Shared Function ABGRColorString(ByVal color As Color) As String

@@ -108,7 +108,7 @@ Partial Public Class FindBar
                     End Using
 
 
-                    cbFilter.Location = New Point(tbExpPosX, _startFilterY)
+                    cbFilter.Location = New System.Drawing.Point(tbExpPosX, _startFilterY)
                     Dim lblFilterLength As SizeF = IGraphics.ConvertGraphics(lblFilter.CreateGraphics()).MeasureString(lblFilter.Text, lblFilter.Font)
                     ' Combo width is the wider of the longest item + 20 and the label text + 5.
                     ' For example, items 80 px and label 50 px give max(100, 55) = 100.
@@ -126,7 +126,7 @@ Partial Public Class FindBar
                     Me.Controls.Add(cbFilter)
                     AddHandler cbFilter.SelectedValueChanged, AddressOf cbFilter_ItemChanged
 
-                    lblFilter.Location = New Point(tbExpPosX, _startFilterLblY)
+                    lblFilter.Location = New System.Drawing.Point(tbExpPosX, _startFilterLblY)
                     lblFilter.Size = New Size(maxTextFilterLengthPadding, Me.lblInstructions.Size.Height)
                     _filterLabels.Add(lblFilter)
                     Me.Controls.Add(lblFilter)
@@ -138,10 +138,10 @@ Partial Public Class FindBar
             Next
             ' The expression box and button follow the last filter, and the window is widened to
             ' keep the original right margin.
-            Me.lblInstructions.Location = New Point(tbExpPosX, _startFilterLblY)
-            Me.tbExpression.Location = New Point(tbExpPosX, _startFilterY)
+            Me.lblInstructions.Location = New System.Drawing.Point(tbExpPosX, _startFilterLblY)
+            Me.tbExpression.Location = New System.Drawing.Point(tbExpPosX, _startFilterY)
 
-            btnFind.Location = New Point(tbExpression.Location.X + tbExpression.Size.Width + _findBtnOffsetX, tbExpression.Location.Y)
+            btnFind.Location = New System.Drawing.Point(tbExpression.Location.X + tbExpression.Size.Width + _findBtnOffsetX, tbExpression.Location.Y)
 
             Me.Width = btnFind.Location.X + btnFind.Size.Width + _endWindowOffsetX
 
@@ -170,10 +170,10 @@ Partial Public Class FindBar
         _filterControls.Clear()
         _filterLabels.Clear()
 
-        Me.lblInstructions.Location = New Point(_startFilterX, _startFilterLblY)
-        Me.tbExpression.Location = New Point(_startFilterX, _startFilterY)
+        Me.lblInstructions.Location = New System.Drawing.Point(_startFilterX, _startFilterLblY)
+        Me.tbExpression.Location = New System.Drawing.Point(_startFilterX, _startFilterY)
 
-        btnFind.Location = New Point(tbExpression.Location.X + tbExpression.Size.Width + _findBtnOffsetX, tbExpression.Location.Y)
+        btnFind.Location = New System.Drawing.Point(tbExpression.Location.X + tbExpression.Size.Width + _findBtnOffsetX, tbExpression.Location.Y)
 
         Me.Width = btnFind.Location.X + btnFind.Size.Width + _endWindowOffsetX
     End Sub
@@ -186,7 +186,7 @@ Partial Public Class FindBar
         If ownerForm IsNot Nothing Then
             Me.Owner = ownerForm
         End If
-        Dim pt As Point
+        Dim pt As System.Drawing.Point
         ' FindControlPosition converts through Owner, so Owner must already be set here.
         pt = FindControlPosition(SharedData.RasMapper.pic, 0, 0)
         Me.Location = pt
@@ -246,8 +246,8 @@ Partial Public Class FindBar
         FindBar_KeyDown(sender, e)
     End Sub
 
-    Private Function FindControlPosition(c As Control, x As Integer, y As Integer) As Point
-        Dim pt As Point
+    Private Function FindControlPosition(c As Control, x As Integer, y As Integer) As System.Drawing.Point
+        Dim pt As System.Drawing.Point
         Dim parent As Control
 
         parent = c.Parent

@@ -45,6 +45,7 @@ Friend Module GDALAssistExtensions
         Return New Extent(xmin, xmax, ymax, ymin)
     End Function
 
+    <Runtime.CompilerServices.Extension>
     Public Function GetBoundingBoxBatched(c As List(Of Extent), fromProj As Geospatial.GDALAssist.Projection, toProj As Geospatial.GDALAssist.Projection, Optional edgeDivisor As Integer = 6) As List(Of Extent)
         Dim bbox = New List(Of Extent)
 
@@ -75,6 +76,21 @@ Friend Module GDALAssistExtensions
             k += p.Length
         Next
         Return bbox
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function Convert(ext As Geospatial.Vectors.Extent) As Extent
+        Return Converter.Convert(ext)
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function Convert(ext As Extent) As Geospatial.Vectors.Extent
+        Return Converter.Convert(ext)
+    End Function
+
+    <Runtime.CompilerServices.Extension>
+    Public Function Convert(raster As Geospatial.Rasters.RasterDefinition) As RasterM
+        Return Converter.Convert(raster)
     End Function
 
 End Module

@@ -383,6 +383,49 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
     End Sub
 
     ''' <summary>
+    ''' Switching groups offers to save the fields of the group being left, then shows the
+    ''' selected group's properties and its openings. btnOK_Click and btnCancel_Click walk the
+    ''' groups through this handler. SelectedIndex -1 leaves the fields as they are and empties
+    ''' the grid.
+    ''' </summary>
+    Private Sub cbGroupName_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbGroupName.SelectedIndexChanged
+        If _groupLayer Is Nothing Then Return
+        If _prevSelectedIndexCBGroup = cbGroupName.SelectedIndex Then Return
+
+        If _uncommittedChanges AndAlso _prevSelectedIndexCBGroup <> -1 AndAlso _canApply AndAlso
+            MessageBox.Show("Would you like to save the current group properties?", "Save Changes?",
+                            MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
+            Dim message As String = Nothing
+            ApplyFields(message)
+        End If
+
+        _prevSelectedIndexCBGroup = cbGroupName.SelectedIndex
+        If _prevSelectedIndexCBGroup <> -1 Then
+            Dim groupFID As Integer = _groupFIDFromCBIdx(_prevSelectedIndexCBGroup)
+            Dim asText As Func(Of Single, String) = Function(v) If(Single.IsNaN(v), "", v.ToString)
+            cbGroupName.Enabled = True
+            tbWidth.Text = asText(_groupLayer.GetWidth(groupFID))
+            Dim groupLayerAsGenericFeatureLayer As Object = _groupLayer
+            If TypeOf _groupLayer Is CulvertGroupLayer Then
+                Dim culvertGroupLayer As CulvertGroupLayer = CType(groupLayerAsGenericFeatureLayer, CulvertGroupLayer)
+                tbLength.Text = asText(culvertGroupLayer.GetLength(groupFID))
+                tbUSElev.Text = asText(culvertGroupLayer.GetInvertUS(groupFID))
+                tbDSElev.Text = asText(culvertGroupLayer.GetInvertDS(groupFID))
+            ElseIf TypeOf _groupLayer Is GateGroupLayer Then
+                tbUSElev.Text = asText(CType(groupLayerAsGenericFeatureLayer, GateGroupLayer).GetInvert(groupFID))
+            End If
+            _cbGroupNameOK = True
+            _toolTip.SetToolTip(cbGroupName, "")
+        End If
+        _prevCBText = cbGroupName.Text
+        _uncommittedChanges = False
+
+        PopulateGroupedNames()
+        Me.Refresh()
+        AllowApplyIfAllGood()
+    End Sub
+
+    ''' <summary>
     ''' Only names whose cell is currently marked valid count as taken, so the first valid holder of
     ''' a name keeps it and later copies are flagged. Empty or Nothing names are ignored. skipRowIdx
     ''' excludes the row being checked.
@@ -797,6 +840,42 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
     End Sub
 
     ''' <summary>
+    ''' Deletes the selected group. Its openings first move to another group of the structure that
+    ''' the user picks, so no opening keeps pointing at the removed group. The last group of a
+    ''' structure cannot be deleted (PopulateGroupNames disables the button).
+    ''' </summary>
+    Private Sub btnDeleteGroup_Click(sender As Object, e As EventArgs) Handles btnDeleteGroup.Click
+        If _prevSelectedIndexCBGroup = -1 OrElse _groupFIDFromCBIdx.Count <= 1 Then Return
+        Dim groupFID As Integer = _groupFIDFromCBIdx(_prevSelectedIndexCBGroup)
+
+        Dim otherNames As New List(Of String)
+        Dim otherFIDs As New List(Of Integer)
+        For i As Integer = 0 To _groupFIDFromCBIdx.Count - 1
+            If i = _prevSelectedIndexCBGroup Then Continue For
+            otherNames.Add(cbGroupName.Items(i).ToString)
+            otherFIDs.Add(_groupFIDFromCBIdx(i))
+        Next
+        Dim selectFromDropdown As New SelectFromDropdown(Of String)(otherNames, 0)
+        selectFromDropdown.Text = "Select a new group for the " & _lineType & "s of " & cbGroupName.Text
+        selectFromDropdown.ShowDialog()
+        If Not selectFromDropdown.Success Then Return
+        Dim toGroupFID As Integer = otherFIDs(selectFromDropdown.SelectedIndex)
+
+        Using RefreshLock As New PlotLayerConsolidator(SharedData.RasMapper)
+            _openingLayer.UpdateAssociations(groupFID, toGroupFID)
+            _groupLayer.DeleteFeature(groupFID)
+        End Using
+        ' Deleting the group shifts every later group down by one.
+        If toGroupFID > groupFID Then toGroupFID -= 1
+
+        ' The deleted group's fields are not offered for saving.
+        _uncommittedChanges = False
+        _prevSelectedIndexCBGroup = -1
+        PopulateGroupNames()
+        cbGroupName.SelectedIndex = _groupFIDFromCBIdx.IndexOf(toGroupFID)
+    End Sub
+
+    ''' <summary>
     ''' Returns the inlet and outlet elevations from the first and last vertices. The result is NaN,
     ''' NaN when there is no terrain, the FID is past the feature count, or the polyline is empty.
     ''' Values are rounded to VerticalDecimalPlaces, so 412.3468 with 2 places becomes 412.35.
@@ -869,13 +948,13 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
                 ' The group layer must be a DependentPolygonFeatureLayer or DirectCast throws. The
                 ' group's cached polygon is marked stale because it depends on the openings just
                 ' moved into it.
-                DirectCast(_groupLayer, DependentPolygonFeatureLayer).SetCachedPolygonValid(groupFID, False)
+                DirectCast(CObj(_groupLayer), DependentPolygonFeatureLayer).SetCachedPolygonValid(groupFID, False)
                 _groupLayer.ForceFeatureChange(New FeatureChangedEventArgs(groupFID, FeatureChangedType.FeatureModified, Nothing), True)
                 ' The old group is refreshed only if it was a real group, still exists, and
                 ' differs from the new one.
                 If groupFIDOld <> -1 AndAlso groupFIDOld < _groupLayer.FeatureCount AndAlso
                     groupFIDOld <> _openingLayer.TryGetGroupIndex(openingFID) Then
-                    DirectCast(_groupLayer, DependentPolygonFeatureLayer).SetCachedPolygonValid(groupFIDOld, False)
+                    DirectCast(CObj(_groupLayer), DependentPolygonFeatureLayer).SetCachedPolygonValid(groupFIDOld, False)
                     _groupLayer.ForceFeatureChange(New FeatureChangedEventArgs(groupFIDOld, FeatureChangedType.FeatureModified, Nothing), True)
                 End If
 
@@ -1382,6 +1461,40 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
             Throw New InvalidOperationException("It seems like a new grouped object got deleted, but the spec is they are undeletable.  Make sure we're not deleting new grouped objects")
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Adds a copy of each selected opening to the current group: same points, and a name unique
+    ''' within the group given by MoveOpeningToGroup. The copies can then be moved with the edit
+    ''' column. Pumps have no copy (the button is disabled for them).
+    ''' </summary>
+    Private Sub btnCopy_Click(sender As Object, e As EventArgs) Handles btnCopy.Click
+        Dim rowsToCopy As New SortedSet(Of Integer)
+        For Each cell As DataGridViewCell In dgvGrouped.SelectedCells
+            If dgvGrouped.Rows(cell.RowIndex).IsNewRow Then Continue For
+            rowsToCopy.Add(cell.RowIndex)
+        Next
+        For Each row As DataGridViewRow In dgvGrouped.SelectedRows
+            If row.IsNewRow Then Continue For
+            rowsToCopy.Add(row.Index)
+        Next
+        If rowsToCopy.Count = 0 OrElse _prevSelectedIndexCBGroup = -1 Then
+            MessageBox.Show("Please select rows from the table so you may copy them.", "Selection Needed",
+                            MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Return
+        End If
+
+        Dim newFIDs As New List(Of Integer)
+        For Each rowIdx As Integer In rowsToCopy
+            _openingLayer.AddFeature(New Polyline(_openingLayer.GetPolyline(_groupedFIDFromRowIdx(rowIdx)).CopyPoints))
+            newFIDs.Add(_openingLayer.FeatureCount - 1)
+        Next
+        Dim errorMessage As String = ""
+        If Not MoveOpeningToGroup(newFIDs, _groupFIDFromCBIdx(_prevSelectedIndexCBGroup), errorMessage) Then
+            MessageBox.Show(errorMessage, "Could Not Copy Some " & _lineType & "s", MessageBoxButtons.OK,
+                            MessageBoxIcon.Error)
+        End If
+        RefreshGroupedNamesPreservingOldNames()
     End Sub
 
     ''' <summary>

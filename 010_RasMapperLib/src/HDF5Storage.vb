@@ -270,6 +270,25 @@ Public Class HDF5Storage
 
 #End Region
 
+#Region " Raster grid "
+    ''' <summary>
+    ''' Stores the grid of a raster as a Double attribute: upper-left X and Y, cell size, rows, cols.
+    ''' </summary>
+    Public Shared Sub SaveAttribute(hw As H5Writer, objectName As String, raster As RasterM, attributeName As String)
+        hw.WriteAttribute(Of Double)(objectName, attributeName, New Double() {raster.MinX, raster.MaxY, raster.CellSize, raster.Rows, raster.Cols})
+    End Sub
+
+    ''' <summary>
+    ''' Reads a grid written by SaveAttribute; False when the attribute is missing or too short.
+    ''' </summary>
+    Public Shared Function TryReadRaster(hr As H5Reader, objectName As String, ByRef raster As RasterM, attributeName As String) As Boolean
+        Dim vals As Double() = Nothing
+        If Not hr.TryReadAttribute(Of Double)(objectName, attributeName, vals) OrElse vals Is Nothing OrElse vals.Length < 5 Then Return False
+        raster = New RasterM(New PointM(vals(0), vals(1)), CInt(vals(3)), CInt(vals(4)), vals(2))
+        Return True
+    End Function
+#End Region
+
 #Region " Geometry "
 
 #Region " Points/Multipoints "

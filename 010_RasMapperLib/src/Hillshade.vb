@@ -23,8 +23,8 @@ Public Class Hillshade
     ''' <summary>
     ''' Last click or drag point, in picture-box pixels; only its direction from the centre matters.
     ''' </summary>
-    Private _compassMousePos As Point
-    Private _polarMousePos As Point
+    Private _compassMousePos As System.Drawing.Point
+    Private _polarMousePos As System.Drawing.Point
     Private _layer As Layer
     ''' <summary>
     ''' Captured once at construction; PlotHillshade and ZFactor for every update are taken from
@@ -137,7 +137,7 @@ Public Class Hillshade
         End If
         ' Screen Y grows downward, so a positive dy moves the point up. The point may lie outside
         ' the box; DrawArrow rescales it to the radius.
-        _compassMousePos = New Point(CompassCenter.X + dx, CompassCenter.Y - dy)
+        _compassMousePos = New System.Drawing.Point(CompassCenter.X + dx, CompassCenter.Y - dy)
         ' Painting is hooked up only here, after the start point is set, so the first paint
         ' reflects the layer.
         AddHandler pbCompassRose.Paint, AddressOf compassRose_Paint
@@ -160,7 +160,7 @@ Public Class Hillshade
             dx = 100
             dy = Math.Abs(slope * dx)
         End If
-        _polarMousePos = New Point(PolarCenter.X + dx, PolarCenter.Y - dy)
+        _polarMousePos = New System.Drawing.Point(PolarCenter.X + dx, PolarCenter.Y - dy)
         AddHandler pbPolar.Paint, AddressOf polarPicture_Paint
         pbPolar.Invalidate()
     End Sub
@@ -169,9 +169,9 @@ Public Class Hillshade
 
 #Region " compass rose "
 
-    Private ReadOnly Property CompassCenter() As Point
+    Private ReadOnly Property CompassCenter() As System.Drawing.Point
         Get
-            Return New Point(pbCompassRose.Width \ 2, pbCompassRose.Height \ 2)
+            Return New System.Drawing.Point(pbCompassRose.Width \ 2, pbCompassRose.Height \ 2)
         End Get
     End Property
 
@@ -263,7 +263,7 @@ Public Class Hillshade
     ''' hitdx and hitdy must not both be zero.
     ''' </summary>
     Private Sub DrawArrow(g As Graphics,
-                          start As Point,
+                          start As System.Drawing.Point,
                           hitdx As Double,
                           hitdy As Double,
                           lenTotal As Double,
@@ -279,14 +279,14 @@ Public Class Hillshade
         Dim scale As Double = lenTotal / hypot
         Dim dx As Double = hitdx * scale
         Dim dy As Double = hitdy * scale
-        Dim endPoint As Point = New Point(start.X - CInt(dx), start.Y - CInt(dy))
+        Dim endPoint As System.Drawing.Point = New System.Drawing.Point(start.X - CInt(dx), start.Y - CInt(dy))
 
 
         ' Find the tip point of the arrow
         scale = lenToArrowBase / hypot
         Dim dx2 As Double = hitdx * scale
         Dim dy2 As Double = hitdy * scale
-        Dim tipPointLong As Point = New Point(start.X - CInt(dx2), start.Y - CInt(dy2))
+        Dim tipPointLong As System.Drawing.Point = New System.Drawing.Point(start.X - CInt(dx2), start.Y - CInt(dy2))
 
         ' Find the left side of the arrow tip
         scale = arrowWidth / hypot
@@ -294,10 +294,10 @@ Public Class Hillshade
         ' centred on the shaft.
         Dim dxDown As Double = hitdy * scale
         Dim dyDown As Double = hitdx * scale
-        Dim pTipLeft As Point = New Point(tipPointLong.X - CInt(dxDown), tipPointLong.Y + CInt(dyDown))
+        Dim pTipLeft As System.Drawing.Point = New System.Drawing.Point(tipPointLong.X - CInt(dxDown), tipPointLong.Y + CInt(dyDown))
 
         ' Find the right side of the arrow tip
-        Dim pTipRight As Point = New Point(tipPointLong.X + CInt(dxDown), tipPointLong.Y - CInt(dyDown))
+        Dim pTipRight As System.Drawing.Point = New System.Drawing.Point(tipPointLong.X + CInt(dxDown), tipPointLong.Y - CInt(dyDown))
 
         ' Draw a background line first for visibility
         g.DrawLine(_lineBackgrd, start, tipPointLong)
@@ -324,11 +324,11 @@ Public Class Hillshade
 
 #Region " polar rose "
 
-    Private ReadOnly Property PolarCenter() As Point
+    Private ReadOnly Property PolarCenter() As System.Drawing.Point
         Get
             ' The pivot sits near the bottom-left corner; a 100-pixel box puts it at (5, 95).
             Dim offset As Integer = pbPolar.Width * 0.05
-            Return New Point(offset, pbPolar.Height - offset)
+            Return New System.Drawing.Point(offset, pbPolar.Height - offset)
         End Get
     End Property
 

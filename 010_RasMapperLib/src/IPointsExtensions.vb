@@ -45,4 +45,10 @@ Module IPointsExtensions
     Return ar
   End Function
 
+  ''' <summary>The X-Y extent of the points.</summary>
+  <Runtime.CompilerServices.Extension()>
+  Public Function ComputeExtent(ipts As IPoints) As Extent
+    Return New Extent(Enumerable.Range(0, ipts.PointMCount).Select(Function(i) ipts.PointM(i)))
+  End Function
+
 End Module

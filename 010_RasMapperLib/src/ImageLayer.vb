@@ -137,16 +137,16 @@ Public Class ImageLayer
 
     Protected Overrides Sub XMLSaveMetadata(ByVal doc As XmlDocument, ByVal xmlLayer As XmlElement)
         MyBase.XMLSaveMetadata(doc, xmlLayer)
-        XML.AddTextElement(doc, xmlLayer, "Alpha", Me.Alpha.ToString)
-        XML.AddTextElement(doc, xmlLayer, "ResampleMethod", _resampleMethod)
+        Utilities.XML.AddTextElement(doc, xmlLayer, "Alpha", Me.Alpha.ToString)
+        Utilities.XML.AddTextElement(doc, xmlLayer, "ResampleMethod", _resampleMethod)
     End Sub
 
     Protected Overrides Sub XMLLoadMetadata(ByVal xmlLayer As XmlElement)
         MyBase.XMLLoadMetadata(xmlLayer)
         ' Goes through the property so that ResetBitmap is set. 128 is passed as the default here,
         ' not the constructors' 255.
-        Me.Alpha = XML.ByteTextElement(xmlLayer, "Alpha", 128)
-        _resampleMethod = XML.StringTextElement(xmlLayer, "ResampleMethod")
+        Me.Alpha = Utilities.XML.ByteTextElement(xmlLayer, "Alpha", 128)
+        _resampleMethod = Utilities.XML.StringTextElement(xmlLayer, "ResampleMethod")
         ' Same fallback as the ResampleMethod setter, applied to the field directly.
         If Not SharedData.GDALResampleNames.Contains(_resampleMethod) Then
             _resampleMethod = SharedData.GDALResampleNames.First
@@ -233,6 +233,16 @@ Public Class ImageLayer
     End Sub
 
 #End Region
+
+    ''' <summary>
+    ''' Warps srcValues, on srcRaster in srcProj, onto destRaster in destProj by nearest cell. Output
+    ''' cells no source value covers are set to noData.
+    ''' </summary>
+    Public Shared Sub WarpData(srcProj As Projection, srcRaster As RasterM, srcValues As Single(), destProj As Projection, destRaster As RasterM, destValues As Single(), noData As Single)
+        Global.Utility.Math.ArraySetAll(destValues, noData)
+        Geospatial.Rasters.RasterOperations.WarpData(Converter.Convert(srcRaster), srcValues, Converter.Convert(destRaster), destValues,
+                                                     New Geospatial.Transformers.ReprojectionTransformer(destProj, srcProj), noData)
+    End Sub
 
     ''' <summary>
     ''' Grid of the image's native pixel counts over its native extent. Any failure to open the file
@@ -369,7 +379,7 @@ Public Class ImageLayer
 
                         ' Only the image's valid region is written; cells outside it keep the
                         ' buffer colours passed in.
-                        Parallel.For(region.Top, region.Bottom, Sub(r)
+                        System.Threading.Tasks.Parallel.For(region.Top, region.Bottom, Sub(r)
                                                                     For c As Integer = region.Left To region.Right - 1
                                                                         Dim i As Integer = r * raster.Cols + c
                                                                         colors(i) = alphaBits Or CInt(srcR(i)) << 16 Or CInt(srcG(i)) << 8 Or srcB(i)
@@ -420,7 +430,7 @@ Public Class ImageLayer
                 bmp = Nothing
             Else
                 Dim region As Rectangle = image.ValidRegion
-                Parallel.For(region.Top, region.Bottom, Sub(r)
+                System.Threading.Tasks.Parallel.For(region.Top, region.Bottom, Sub(r)
                                                             For c As Integer = region.Left To region.Right - 1
                                                                 ' Same ARGB packing as the new warp path, with bands
                                                                 ' 0, 1 and 2 used as red, green and blue.
@@ -543,7 +553,7 @@ Public Class ImageLayer
         Dim srcB() As Byte = sourcePixels.Bands(2)
         Dim maxsc As Integer = sourceRaster.Cols - 1
         Dim maxsr As Integer = sourceRaster.Rows - 1
-        Parallel.For(0, targetRaster.Rows, Sub(tr)
+        System.Threading.Tasks.Parallel.For(0, targetRaster.Rows, Sub(tr)
                                                'tr is targetRaster row index
                                                Dim interceptSC, coefSC, coefSC2 As Single
                                                transSC.RasterRowCoefficients(tr, interceptSC, coefSC, coefSC2)

@@ -108,7 +108,13 @@ Partial Public Class InterpolatedLayer
         End If
     End Sub
 
+    ''' <summary>
+    ''' When False, the right-click menu leaves out the value under the cursor.
+    ''' </summary>
+    Public Property ShowValueOnRightClickContextMenu As Boolean = True
+
     Public Overrides Sub RightClickContextMenuStripItems(row As Integer, col As Integer, point As PointM, nearDistance As Double, cms As System.Windows.Forms.ContextMenuStrip)
+        If Not ShowValueOnRightClickContextMenu Then Return
         Dim raster As RasterM = CurrentPlottedRaster
         RasterRightClickContextMenuStripItems(Me, raster, _currentPlottedValues, row, col, cms)
     End Sub
@@ -158,7 +164,7 @@ Partial Public Class InterpolatedLayer
     ''' plottedValues is passed ByRef, so the grid read here is what hover and right-click look up.
     ''' Returns False when the view misses the layer extent or the read failed.
     ''' </summary>
-    Protected Overridable Function PlotRaster(plot As Plot, ByRef plottedValues() As Single, ByRef bmp As Bitmap) As Boolean
+    Protected Overridable Overloads Function PlotRaster(plot As Plot, ByRef plottedValues() As Single, ByRef bmp As Bitmap) As Boolean
 
         Dim raster As RasterM = plot.Raster
         If raster.Overlaps(Me.Extent) Then
@@ -783,12 +789,13 @@ Partial Public Class InterpolatedLayer
     Public Shared Sub AddHistogram(filename As String, Optional tilesWithData As List(Of Integer) = Nothing, Optional progReport As Action(Of Integer) = Nothing, Optional CheckPendingCancellation As Func(Of Boolean) = Nothing)
         Dim bucketCount As Integer = 256
         Dim ints() As Integer = Nothing
+        Dim reporter As New Global.Utility.Progress.ActionProgressReporter(Sub(p) progReport?.Invoke(p), Sub(msg, msgType) Exit Sub, CheckPendingCancellation)
         ' With no tile list the whole file is scanned. Otherwise only the listed tiles are
         ' scanned.
         If tilesWithData.IsNullOrEmpty Then
-            FloatTiffWriter.ComputeSetHistogram(filename, bucketCount, ints, progReport, CheckPendingCancellation)
+            FloatTiffWriter.ComputeSetHistogram(filename, bucketCount, ints, reporter)
         Else
-            FloatTiffWriter.ComputeSetHistogramPartial(filename, bucketCount, ints, tilesWithData, progReport, CheckPendingCancellation)
+            FloatTiffWriter.ComputeSetHistogramPartial(filename, bucketCount, ints, tilesWithData, reporter)
         End If
     End Sub
 
@@ -991,6 +998,23 @@ Partial Public Class InterpolatedLayer
 #End Region
 
 #Region "Export Art"
+    ''' <summary>
+    ''' (Debug) Contours the layer over the current view into polygons of the bands between the
+    ''' surface fill's values, written to a shapefile the user names.
+    ''' </summary>
+    Public Sub GenerateContourPolygonsPrompt()
+        Dim filename As String = GetExportFilename("Enter name for Contour Polygon Shapefile", "Shapefile (*.shp)|*.shp")
+        If String.IsNullOrEmpty(filename) Then Return
+        Dim raster As RasterM = SharedData.RasMapper.Raster
+        Dim values() As Single = Nothing
+        If raster Is Nothing OrElse Not Resample(raster, values) Then Return
+        Dim breaks() As Single = Symbology.SurfaceFill.ColorValues.Select(Function(v) CSng(v)).ToArray
+        If breaks.Length < 2 Then Return
+        Dim bands As New ContourBandRaster(filename, breaks.Take(breaks.Length - 1).ToArray, breaks.Skip(1).ToArray)
+        bands.ContourRaster(raster, values)
+        bands.Complete()
+    End Sub
+
     Public Sub ExportPointFilePrompt()
         Dim filename As String = GetExportFilename("Enter name for Point Shapefile", "Shapefile (*.shp)|*.shp")
         If Not String.IsNullOrEmpty(filename) Then

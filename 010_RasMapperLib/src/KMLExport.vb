@@ -297,12 +297,12 @@ Public Class KMLExport
 
                 'Here we are trying to get our WSE surface points.  We are interested in the center of a pixel instead of the vertices.
                 If _altitudeMode = AbsoluteHeight Then
-                    GEBoundaryRenderer.Compute(rlayer.CurrentProfileIndex, GEWSEPoints, CenterWSERegular, Nothing, Nothing)
+                    GEBoundaryRenderer.Compute(rlayer.ProfileIndex, GEWSEPoints, CenterWSERegular, Nothing, Nothing)
                 Else 'case for relative height
                     ' In relative mode the velocity renderer's last output is written into
                     ' CenterWSERegular. From here on, that array holds depths at the corners
                     ' rather than water surface elevations.
-                    velRenderer.Compute(rlayer.CurrentProfileIndex, GEWSEPoints, CenterTerrainRegular, Nothing, Nothing, Nothing, CenterWSERegular)
+                    velRenderer.Compute(rlayer.ProfileIndex, GEWSEPoints, CenterTerrainRegular, Nothing, Nothing, Nothing, CenterWSERegular)
                 End If
 
                 reporter.ReportProgress(10)
@@ -317,10 +317,10 @@ Public Class KMLExport
                 reporter.ReportProgress(15)
 
                 reporter.ReportMessage("Computing Center Water Surfaces...", MessageType.Progress)
-                GEBoundaryRenderer.Compute(rlayer.CurrentProfileIndex, CellSizeForWSEPoints, SoloCellSizeWS, Nothing, Nothing)
+                GEBoundaryRenderer.Compute(rlayer.ProfileIndex, CellSizeForWSEPoints, SoloCellSizeWS, Nothing, Nothing)
 
                 reporter.ReportMessage("Computing Center Velocities and Depths...", MessageType.Progress)
-                velRenderer.Compute(rlayer.CurrentProfileIndex, CellSizeForWSEPoints, CellTerrainElevation, Nothing, Nothing, CenterVelocity, CenterDepth)
+                velRenderer.Compute(rlayer.ProfileIndex, CellSizeForWSEPoints, CellTerrainElevation, Nothing, Nothing, CenterVelocity, CenterDepth)
 
                 'filter our boundary polygon if the user wants this done.
                 reporter.ReportProgress(20)
@@ -727,7 +727,7 @@ Public Class KMLExport
                                                 ' because of the padding done before the merge.
                                                 Dim halfCount As Double = commaCount / 2
                                                 For s As Integer = 0 To exportLayer(d).PartsCount() - 1
-                                                    If exportLayer(d).PartPoints(s).Count = halfCount Then
+                                                    If exportLayer(d).GetPartPoints(s).Count = halfCount Then
                                                         partIndex = s
                                                         Exit For
                                                     End If
@@ -770,7 +770,7 @@ Public Class KMLExport
                                                         End If
                                                     End If
                                                     If isSloping Then
-                                                        Dim pt As PointM = exportLayer(d).PartPoints(partIndex)(ptIndex)
+                                                        Dim pt As PointM = exportLayer(d).GetPartPoints(partIndex)(ptIndex)
                                                         Dim wTopLeft As Double = SlicedTopLeft(d)
                                                         Dim wTopRight As Double = SlicedTopRight(d)
                                                         Dim wBottLeft As Double = SlicedBottLeft(d)

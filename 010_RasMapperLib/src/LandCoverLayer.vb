@@ -386,8 +386,8 @@ Public Class LandCoverLayer
     ''' less are skipped. Features are visited from last to first, so later polygons come first in
     ''' the list.
     ''' </summary>
-    Private Function GetPolysAsMappedTuples(ByVal cls As IClassification) As List(Of Tuple(Of Polygon, Integer))
-        Dim ret = New List(Of Tuple(Of Polygon, Integer))
+    Private Function GetPolysAsMappedTuples(ByVal cls As IClassification) As List(Of Tuple(Of Geospatial.Vectors.Polygon, Integer))
+        Dim ret = New List(Of Tuple(Of Geospatial.Vectors.Polygon, Integer))
 
         For i As Integer = _overridePolygonLayer.FeatureCount() - 1 To 0 Step -1
             Dim className = _overridePolygonLayer.GetClassificationName(i)
@@ -397,7 +397,7 @@ Public Class LandCoverLayer
             If ID <= 0 Then Continue For
 
             Dim pol = Converter.Convert(_overridePolygonLayer.Polygon(i))
-            ret.Add(New Tuple(Of Polygon, Integer)(pol, ID))
+            ret.Add(New Tuple(Of Geospatial.Vectors.Polygon, Integer)(pol, ID))
         Next
         Return ret
     End Function

@@ -992,6 +992,9 @@ Public MustInherit Class Layer
 
 #Region " Context menu "
 
+    ''' <summary>Text of the context menu item that zooms to the layer; subclasses find the item by it.</summary>
+    Public Const sZoomToLayer As String = "Zoom To Layer"
+
     ''' <summary>
     ''' Fills the node's context menu each time it opens. Subclasses call this first and then add
     ''' or insert their own items. The order is: Zoom to Layer, Edit Layer/Stop Editing, Properties,
@@ -1002,7 +1005,7 @@ Public MustInherit Class Layer
         cms.Items.Clear()
         e.Cancel = False
 
-        Dim mnuZoom As New ToolStripMenuItem("Zoom To Layer", Nothing, Sub(ob, ev) ZoomToLayer())
+        Dim mnuZoom As New ToolStripMenuItem(sZoomToLayer, Nothing, Sub(ob, ev) ZoomToLayer())
         mnuZoom.Visible = AllowZoomToLayerMenuOption AndAlso CanZoomToLayer
         cms.Items.Add(mnuZoom)
 

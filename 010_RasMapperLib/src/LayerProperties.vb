@@ -971,7 +971,7 @@ Public Class LayerProperties
       ' follows with its own values.
       AddSourceFileRaster(terrain.VRTFilename, "", "")
       For i As Integer = 0 To terrain.RasterFileCount - 1
-        Dim tifFilename As String = terrain.Item(i)
+        Dim tifFilename As String = terrain.RasterFileInfo(i).Filename
         Dim cellSize As Double = terrain.RasterFileCellSize(i)
         Dim rounding As String = terrain.RasterFileRounding(i)
         AddSourceFileRaster(tifFilename, cellSize.ToString, rounding)

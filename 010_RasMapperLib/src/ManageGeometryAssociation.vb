@@ -140,7 +140,7 @@ Public Class ManageGeometryAssociation
         Dim sedLayers As List(Of LandCoverLayer)
 
         For Each lc In landCovers
-            If lc.LCType = LandCoverLayer.LandCoverType.ManningsN Then
+            If lc.LCType = LandCoverLayer.LandCoverType.LandCover Then
                 nValueLayers.Add(lc)
             End If
         Next

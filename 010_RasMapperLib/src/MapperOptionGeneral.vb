@@ -151,7 +151,7 @@ Public Class MapperOptionGeneral
     Private Sub numDecimalPlaces_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles numDecimalPlaces.ValueChanged
         ' The designer caps the control at 4 and the NumericUpDown minimum defaults to 0, so this
         ' stays within 0 to 4.
-        _outputDecimalPlaces = Convert.ToInt32(Me.numDecimalPlaces.Value)
+        _outputDecimalPlaces = System.Convert.ToInt32(Me.numDecimalPlaces.Value)
     End Sub
 
     Private Sub Pen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMeasure.Click

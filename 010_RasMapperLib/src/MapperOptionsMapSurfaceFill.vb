@@ -58,8 +58,8 @@ Public Class MapperOptionsMapSurfaceFill
         ' Add the hydraulics map types
         Dim major As TreeNode = Me.tvMapType.Nodes.Add("Hydraulics")
         For Each res As RASResults In SharedData.RasMapper.ResultsGroup.Nodes
-            If res.AvailableHydraulicsMapTypes.Count > 0 Then
-                For Each mapType As Mapping.MapTypes In res.AvailableHydraulicsMapTypes
+            If res.AvailableMapTypes.Count > 0 Then
+                For Each mapType As Mapping.MapTypes In res.AvailableMapTypes
                     ' Each map type gets one node across all results. The first results that offer
                     ' the type supply the map.
                     If Not _mapTypes.Contains(mapType) Then
@@ -310,7 +310,7 @@ Public Class MapperOptionsMapSurfaceFill
                         map.SurfaceFill = defaultSF
                     Else
                         ' use the super default for this layer, and set the map to that
-                        map.SurfaceFill = map.GetDefaultMapSurfaceFill(False)
+                        map.SurfaceFill = map.GetDefaultMapSurfaceFill()
                     End If
 
                     ' Note it needs to be redrawn

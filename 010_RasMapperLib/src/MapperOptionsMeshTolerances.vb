@@ -55,7 +55,7 @@ Public Class MapperOptionsMeshTolerances
 
     End Sub
     Private Sub numFaceLengthTol_ValueChanged(sender As Object, e As EventArgs) Handles numFaceLengthTol.ValueChanged
-        _MeshTol = Convert.ToInt32(Math.Round(numFaceLengthTol.Value))
+        _MeshTol = System.Convert.ToInt32(Math.Round(numFaceLengthTol.Value))
     End Sub
 
     Private Sub cbEnsureCellCenter_CheckedChanged(sender As Object, e As EventArgs) Handles cbEnsureCellCenter.CheckedChanged

@@ -591,6 +591,39 @@ Partial Public Class MeshFV2D
         End Sub
     End Structure
 
+    ''' <summary>
+    ''' An initial-condition point: its location, the mesh cell holding it (-1 when not known) and
+    ''' its water surface elevation.
+    ''' </summary>
+    Public Structure PointCellElev
+        Public Point As PointM
+        Public CellIndex As Integer
+        Public Elevation As Single
+        Public Sub New(pt As PointM, cellIdx As Integer, elev As Single)
+            Point = pt
+            CellIndex = cellIdx
+            Elevation = elev
+        End Sub
+    End Structure
+
+    ''' <summary>
+    ''' One initial elevation per cell: each point sets the cell that holds it (a later point in the
+    ''' same cell wins), and the other cells hold Single.MinValue. Nothing when no point lies in the
+    ''' mesh.
+    ''' </summary>
+    Public Function ComputeInitialElevations(geom As RASGeometry, pts As List(Of PointCellElev)) As Single()
+        Dim elevs(CellCount - 1) As Single
+        Utility.Math.ArraySetAll(elevs, Single.MinValue)
+        Dim anySet As Boolean = False
+        For Each p In pts
+            Dim c As Integer = If(p.CellIndex >= 0 AndAlso p.CellIndex < CellCount, p.CellIndex, GetCell(p.Point))
+            If c < 0 Then Continue For
+            elevs(c) = p.Elevation
+            anySet = True
+        Next
+        Return If(anySet, elevs, Nothing)
+    End Function
+
     Public Structure ProfileFaceRange
         Public Face As Integer
         Public FPStartIdx As Integer

@@ -72,7 +72,7 @@ Partial Public Class MeshFV2D
             For Each m In lines2Test
                 Dim seg As SegmentM = lines.PartSegment(m.Item1, m.Item2)
                 Dim relPos As SegmentM.RelativePosition = SegmentM.RelativePosition.Undefined
-                Dim dist As Single = seg.DistanceToPoint(fp.Point.X, fp.Point.Y, relPos)
+                Dim dist As Single = seg.DistanceToPoint(New PointM(fp.Point.X, fp.Point.Y), relPos)
                 If dist < minDist Then
                     Dim pt As PointM = New PointM(fp.Point)
                     Dim d As Double = 0

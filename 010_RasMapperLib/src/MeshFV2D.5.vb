@@ -691,6 +691,27 @@ Partial Public Class MeshFV2D
         Return New Polyline(PointsOnFace(f))
     End Function
 
+    ''' <summary>
+    ''' Turns a FacesAlongPolyline path into ranges: each face runs from the facepoint it is
+    ''' entered at to the one it is left at, and stations add up the face lengths along the path.
+    ''' </summary>
+    Public Function ConvertFaceTuplesToProfileFaceRange(faceTuples As List(Of Tuple(Of Integer, Boolean))) As List(Of ProfileFaceRange)
+        Dim ranges As New List(Of ProfileFaceRange)
+        If faceTuples Is Nothing Then Return ranges
+        Dim station As Double = 0.0
+        For Each ft In faceTuples
+            Dim f = Faces(ft.Item1)
+            Dim len As Double = FacePolylineLength(ft.Item1)
+            If ft.Item2 Then
+                ranges.Add(New ProfileFaceRange(ft.Item1, f.fpA, f.fpB, station, station + len))
+            Else
+                ranges.Add(New ProfileFaceRange(ft.Item1, f.fpB, f.fpA, station, station + len))
+            End If
+            station += len
+        Next
+        Return ranges
+    End Function
+
 
     ''' <summary>
     ''' Walks facepoint to facepoint from the one nearest the line's start to the one nearest

@@ -401,9 +401,9 @@ Public Class MultiBandInterpolatedLayer
                 ' begins at or before the start. With bands at hours 0, 1 and 2 and a start at
                 ' 1.5, it writes 1 and then 2.
                 If inRangeDTs.Count = 0 AndAlso i > 0 Then
-                    inRangeDTs.Add(dtToIndex.Values(i - 1), dtToIndex.Keys(i - 1))
+                    inRangeDTs.Add(Tuple.Create(dtToIndex.Values(i - 1), dtToIndex.Keys(i - 1)))
                 End If
-                inRangeDTs.Add(x, dt)
+                inRangeDTs.Add(Tuple.Create(x, dt))
                 If dt > endTime Then
                     Exit For
                 End If
@@ -460,7 +460,7 @@ Public Class MultiBandInterpolatedLayer
     ''' <summary>
     ''' The resolved name is cached. It is recomputed only while the cached value is empty.
     ''' </summary>
-    Public Overrides Function GetGDRName() As String
+    Public Overridable Function GetGDRName() As String
         If String.IsNullOrEmpty(_fullyQualifiedPath) Then
             Me._fullyQualifiedPath = Me.TryGetGDRName(Me.SourceFilename, _subDataset)
         End If

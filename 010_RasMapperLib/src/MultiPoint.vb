@@ -152,7 +152,7 @@ Public Class MultiPoint
 #End Region
 
 #Region " Implements IPoints "
-    Default Public ReadOnly Property Item(idx As Integer) As PointM Implements IPoints.Item
+    Default Public ReadOnly Property Item(idx As Integer) As PointM
         Get
             Return _pointM(idx)
         End Get
@@ -264,18 +264,18 @@ Public Class MultiPoint
         End Get
     End Property
 
-    Public Function PointMCount() As Integer
+    Public Function PointMCount() As Integer Implements IPoints.PointMCount
         Return Count
     End Function
 
-    Public Function PointM(index As Integer) As PointM
+    Public Function PointM(index As Integer) As PointM Implements IPoints.PointM
         Return _pointM(index)
     End Function
 
-    Public Function FirstPointM() As PointM
+    Public Function FirstPointM() As PointM Implements IPoints.FirstPointM
         Return _pointM.First()
     End Function
-    Public Function LastPointM() As PointM
+    Public Function LastPointM() As PointM Implements IPoints.LastPointM
         Return _pointM.Last()
     End Function
 
@@ -728,11 +728,11 @@ Public Class MultiPoint
             '/// Adds to selection of points - a cursor select.
             For Each pointIdx As Integer In possibles
                 If withinExtent.Contains(_pointM(pointIdx)) Then
-                    workingSelectedSet.SelectPoint(pointIdx, False)
+                    workingSelectedSet.SelectPoint(pointIdx)
 
                     ' FirstOnly stops after the first point found inside the extent. Which point
                     ' that is depends on candidate order.
-                    If selectionRange = RasMapperLib.SelectionRange.FirstOnly Then '/// For cursor mode and Windows Layer Referenced Layer.
+                    If selectionRange = RasMapperLib.SelectionRange.SelectSingle Then '/// For cursor mode and Windows Layer Referenced Layer.
                         Exit Sub
                     End If
                 End If
@@ -757,7 +757,7 @@ Public Class MultiPoint
         End If
 
     End Sub
-    Public Sub SelectPoints(spatialIdx As Geospatial.DataStructures.SpatialIndex(Of Integer), selectionMode As SelectionMode,
+    Public Sub SelectPoints(spatialIdx As SpatialIndex(Of Integer), selectionMode As SelectionMode,
                             workingSelectedSet As SelectedFeature)
         If selectionMode = RasMapperLib.SelectionMode.SelectNew Then
             workingSelectedSet.ClearSelection()
@@ -790,7 +790,7 @@ Public Class MultiPoint
                 ' A point counts as inside when spatialIdx returns at least one element at that
                 ' point.
                 If spatialIdx.GetElements(_pointM(pointIdx)).Count > 0 Then
-                    workingSelectedSet.SelectPoint(pointIdx, False)
+                    workingSelectedSet.SelectPoint(pointIdx)
                 End If
             Next
         ElseIf selectionMode = RasMapperLib.SelectionMode.Deselect Then
@@ -943,6 +943,14 @@ Public Class MultiPoint
     End Property
 
 #Region " Plot "
+    Public Overrides Function SpatialSelect(PointM As PointM, nearDistance As Double) As Boolean
+        Return Intersects(PointM, nearDistance)
+    End Function
+
+    Public Overrides Function PlotGraphic(raster As RasterM, g As Graphics, symbology As Symbology) As Boolean
+        Return PlotFeature(raster, CType(g, IGraphics), symbology)
+    End Function
+
     Public Overrides Function PlotFeature(raster As RasterM, g As IGraphics, symbology As Symbology,
                                           Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
         ' Under the threshold, perimeterPoly and plotOptions have no effect. Since PlotFeature
@@ -1460,7 +1468,7 @@ Public Class MultiPoint
         Return someThingPlotted
     End Function
 
-    Public Overridable Function PlotGraphicTransform(raster As RasterM, g As IGraphics, transform As Geospatial.Transforms.Transform, symbology As Symbology) As Boolean Implements IPoints.PlotGraphicTransform
+    Public Overridable Function PlotGraphicTransform(raster As RasterM, g As IGraphics, transform As Transform, symbology As Symbology) As Boolean
         'Plot each point as a graphic
         For i As Integer = 0 To Me.Count - 1
             Dim pt As PointM = Me.PointM(i)

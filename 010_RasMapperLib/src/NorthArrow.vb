@@ -36,11 +36,11 @@ Public Class NorthArrow
             g.DrawString(sStr1, SharedData.NorthArrowNFont, sbrush, New PointF(_bbox.Left + _bbox.Width / 7, _bbox.Top + _bbox.Height * 0.42))
             ' The shaft runs down the centre of the box, inset 3 px at each end; a 30 x 60 box at
             ' 0,0 gives x = 15 from y = 3 to 57.
-            g.DrawLine(p, New Point(_bbox.Left + _bbox.Width / 2, _bbox.Top + 3), New Point(_bbox.Left + _bbox.Width / 2, _bbox.Bottom - 3))
+            g.DrawLine(p, New System.Drawing.Point(_bbox.Left + _bbox.Width / 2, _bbox.Top + 3), New System.Drawing.Point(_bbox.Left + _bbox.Width / 2, _bbox.Bottom - 3))
             ' Only the left half of the head is drawn: from the tip out to 30% of the width at 33%
             ' height, then back to the shaft at 22%.
-            g.DrawLine(p, New Point(_bbox.Left + _bbox.Width / 2, _bbox.Top + 3), New Point(_bbox.Left + _bbox.Width / 3.33, _bbox.Top + _bbox.Height * 0.33))
-            g.DrawLine(p, New Point(_bbox.Left + _bbox.Width / 3.33, _bbox.Top + _bbox.Height * 0.33), New Point(_bbox.Left + _bbox.Width / 2, _bbox.Top + _bbox.Height * 0.22))
+            g.DrawLine(p, New System.Drawing.Point(_bbox.Left + _bbox.Width / 2, _bbox.Top + 3), New System.Drawing.Point(_bbox.Left + _bbox.Width / 3.33, _bbox.Top + _bbox.Height * 0.33))
+            g.DrawLine(p, New System.Drawing.Point(_bbox.Left + _bbox.Width / 3.33, _bbox.Top + _bbox.Height * 0.33), New System.Drawing.Point(_bbox.Left + _bbox.Width / 2, _bbox.Top + _bbox.Height * 0.22))
         End Using
     End Sub
 

@@ -236,6 +236,16 @@ Public Class ParticleTrackingParameters
         tooltip.SetToolTip(label, tooltip.Tag)
     End Sub
 
+    ''' <summary>
+    ''' Regular Interval draws the arrows on the chosen pixel spacing; the spacing box is used only then.
+    ''' </summary>
+    Private Sub rbRegularInterval_CheckedChanged(sender As Object, e As EventArgs) Handles rbRegularInterval.CheckedChanged
+        cboInterval.Enabled = rbRegularInterval.Checked
+        If _loadingData Then Return
+        _vc.VelocityUseInterval = rbRegularInterval.Checked
+        SharedData.RASMapperReplot(Nothing)
+    End Sub
+
     Private Sub cboInterval_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboInterval.SelectedIndexChanged
 
         If _loadingData Then Return

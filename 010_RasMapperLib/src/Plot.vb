@@ -21,6 +21,68 @@ Public Class Plot
         End Get
     End Property
 
+#Region "Map to pixel"
+    ''' <summary>The map extent the raster (the drawing) covers.</summary>
+    Public ReadOnly Property ExtentUsed As Extent
+        Get
+            Return _raster.ComputeExtent
+        End Get
+    End Property
+
+    ''' <summary>The bitmap features are drawn into, sized to the raster.</summary>
+    Public ReadOnly Property FeaturesBitmap As Bitmap
+        Get
+            Return BufferBitmap()
+        End Get
+    End Property
+
+    Public ReadOnly Property SelectedPen As Pen
+        Get
+            Return SharedData.SelectedPen
+        End Get
+    End Property
+
+    Public ReadOnly Property SelectedBrush As Brush
+        Get
+            Return SharedData.SelectedPolyFillBrush
+        End Get
+    End Property
+
+    Public ReadOnly Property SelectedFont As Font
+        Get
+            Return SharedData.SelectedFont
+        End Get
+    End Property
+
+    Public Function GetPixelPointX(x As Double) As Integer
+        Return _raster.Col(x)
+    End Function
+
+    Public Function GetPixelPointY(y As Double) As Integer
+        Return _raster.Row(y)
+    End Function
+
+    Public Function CreatePixelPoint(x As Double, y As Double) As System.Drawing.Point
+        Return _raster.CreatePixelPoint(x, y)
+    End Function
+
+    Public Function CreatePixelPoint(pt As Point) As System.Drawing.Point
+        Return _raster.CreatePixelPoint(pt)
+    End Function
+
+    Public Function CreatePixelPoint(pt As PointM) As System.Drawing.Point
+        Return _raster.CreatePixelPoint(pt)
+    End Function
+
+    Public Function CreatePixelPoints(points As IPoints, Optional removeRepeats As Boolean = True) As System.Drawing.Point()
+        Return _raster.CreatePixelPoints(points, removeRepeats)
+    End Function
+
+    Public Function CreatePixelPoints(count As Integer, xs() As Double, ys() As Double, Optional removeRepeats As Boolean = True) As System.Drawing.Point()
+        Return _raster.CreatePixelPoints(count, xs, ys, removeRepeats)
+    End Function
+#End Region
+
     ''' <summary>
     ''' BufferColors must have been called first, or _colors has nothing to copy.
     ''' </summary>

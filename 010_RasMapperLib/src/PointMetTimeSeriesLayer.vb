@@ -165,7 +165,7 @@ Public Class MetTimeSeries
         End If
         Dim startIdx As Integer = 0
         Dim length As Integer = 0
-        allDateTimes.TrimIndexOf(Function(dt As Date) (dt >= dtStart AndAlso dt <= dtEnd), startIdx, length)
+        Global.Utility.Extensions.IListExtensions.TrimIndexOf(allDateTimes, Function(dt As Date) (dt >= dtStart AndAlso dt <= dtEnd), startIdx, length)
         ' The window lies between two samples and holds none of them. BinarySearch needs ascending
         ' times. The complement of a negative result is the index of the first sample after
         ' dtStart, and that one sample is taken.
@@ -249,7 +249,7 @@ Public Class PointMetTimeSeriesLayer
     Implements IAnimatingLayer
     Public Property OverrideProjection As Projection
     Public Property RasterInterpMode As InterpolationMode Implements IMeteorologyLayer.RasterInterpMode
-    Public Overrides Property TreatZeroAsNoData As Boolean = True
+    Public Property TreatZeroAsNoData As Boolean = True
     Public Property Ratio As Single = 1.0F Implements IMeteorologyLayer.Ratio
     Private _CanProvideMinMax As Boolean = False
     Public ReadOnly Property CanProvideMinMax As Boolean Implements IAnimatingLayer.CanProvideMinMax

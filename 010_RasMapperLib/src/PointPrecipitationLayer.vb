@@ -225,9 +225,9 @@ Public Class PointPrecipitationLayer
 					valueRatio *= CSng(srcUnits.VerticalUnits.ConvertTo(SharedData.PrecipLengthUnits, 1))
 				End If
 				Dim srcData As Units.PrecipitationDataType = GetSourceDataType(i)
-				'Treat Acc Increm and frequency as rates for now.
-				If srcData = PrecipitationDataType.AccumulatedIncremental Then
-					srcData = PrecipitationDataType.Frequency
+				'Treat instantaneous and period-average rates alike, as rates.
+				If srcData = PrecipitationDataType.InstantaneousRate Then
+					srcData = PrecipitationDataType.PeriodAverageRate
 				End If
 				' Any data type other than period-cumulative or rate throws. The catch below turns
 				' that into a failed load for every station, not just this one.
@@ -239,7 +239,7 @@ Public Class PointPrecipitationLayer
 					' Period-cumulative depths are turned into an average rate per
 					' DefaultTimeUnits, so every filtered profile is a rate series.
 					SetFilteredProfile(i, ts.ToPeriodAverage(DefaultTimeUnits))
-				ElseIf srcData = PrecipitationDataType.Frequency Then
+				ElseIf srcData = PrecipitationDataType.PeriodAverageRate Then
 					Dim ts As New RateTimeSeries(DefaultTimeUnits, CType(1, Geospatial.PairedData.InterpolationMethod))
 					For j As Integer = 0 To vals.Count - 1
 						ts.Add(times(j), vals(j) * valueRatio)
@@ -309,7 +309,7 @@ Public Class PointPrecipitationLayer
 	''' </summary>
 	Public Function RasterizeSaveData(hdfFilename As String, precipFolder As String, res As RASResults, Optional prog As ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
 		If prog Is Nothing Then prog = ProgressReporter.None()
-		Dim geoFea As HdfMeshFeatures = res.Geometry
+		Dim geoFea As RASGeometry = res.Geometry
 		Try
 			If Not SourceFileExists() Then
 				prog.ReportError("Source file missing: " & SourceFilename.InDoubleQuotes())
@@ -399,7 +399,7 @@ Public Class PointPrecipitationLayer
 	''' </summary>
 	''' <param name="plot">The <see cref="Plot"/>, with which to use for drawing.</param>
 	''' <param name="g">The <see cref="Plot"/>'s graphics device.</param>
-	Public Overrides Sub PlotRaster(plot As Plot, g As IGraphics)
+	Public Overrides Sub PlotRaster(plot As Plot, g As Graphics)
 		If IsNullProfile Then Exit Sub
 		If _loadedBands Is Nothing OrElse _loadedBands.Count = 0 Then
 			If ErrorMessage <> "" Then

@@ -217,18 +217,18 @@ Public Class PointSymbol
         Dim myNode As XmlNode = parentNode.SelectSingleNode(PointSymbolTag)
         If myNode Is Nothing Then Return defaultPointSymbol
         Dim symType As PointSymbolType = PointSymbolType.Circle
-        Dim iSymTypeLoaded As Integer = XML.IntegerAttribute(myNode, TypeTag, Int32.MinValue)
+        Dim iSymTypeLoaded As Integer = Utilities.XML.IntegerAttribute(myNode, TypeTag, Int32.MinValue)
         ' An unknown or absent type number falls back to Circle instead of failing.
         If [Enum].IsDefined(GetType(PointSymbolType), iSymTypeLoaded) Then symType = CType(iSymTypeLoaded, PointSymbolType)
-        Dim symSize As Integer = XML.IntegerAttribute(myNode, SizeTag, Int32.MinValue)
-        Dim outA As Integer = XML.IntegerAttribute(myNode, OutlineATag, Int32.MinValue)
-        Dim outR As Integer = XML.IntegerAttribute(myNode, OutlineRTag, Int32.MinValue)
-        Dim outG As Integer = XML.IntegerAttribute(myNode, OutlineGTag, Int32.MinValue)
-        Dim outB As Integer = XML.IntegerAttribute(myNode, OutlineBTag, Int32.MinValue)
-        Dim fillA As Integer = XML.IntegerAttribute(myNode, FillATag, Int32.MinValue)
-        Dim fillR As Integer = XML.IntegerAttribute(myNode, FillRTag, Int32.MinValue)
-        Dim fillG As Integer = XML.IntegerAttribute(myNode, FillGTag, Int32.MinValue)
-        Dim fillB As Integer = XML.IntegerAttribute(myNode, FillBTag, Int32.MinValue)
+        Dim symSize As Integer = Utilities.XML.IntegerAttribute(myNode, SizeTag, Int32.MinValue)
+        Dim outA As Integer = Utilities.XML.IntegerAttribute(myNode, OutlineATag, Int32.MinValue)
+        Dim outR As Integer = Utilities.XML.IntegerAttribute(myNode, OutlineRTag, Int32.MinValue)
+        Dim outG As Integer = Utilities.XML.IntegerAttribute(myNode, OutlineGTag, Int32.MinValue)
+        Dim outB As Integer = Utilities.XML.IntegerAttribute(myNode, OutlineBTag, Int32.MinValue)
+        Dim fillA As Integer = Utilities.XML.IntegerAttribute(myNode, FillATag, Int32.MinValue)
+        Dim fillR As Integer = Utilities.XML.IntegerAttribute(myNode, FillRTag, Int32.MinValue)
+        Dim fillG As Integer = Utilities.XML.IntegerAttribute(myNode, FillGTag, Int32.MinValue)
+        Dim fillB As Integer = Utilities.XML.IntegerAttribute(myNode, FillBTag, Int32.MinValue)
         ' Color.FromArgb throws ArgumentException for any component outside 0 to 255,
         ' including Int32.MinValue. A negative size makes the Bitmap constructor in
         ' EnsureSprite throw as well.

@@ -7,6 +7,14 @@ Public Class Points
 
     End Sub
 
+    ''' <summary>
+    ''' A bare X, Y pair (Segment.Assign takes two of them).
+    ''' </summary>
+    Public Structure PointXY
+        Public X As Double
+        Public Y As Double
+    End Structure
+
     Public Sub New(ByVal pointMs As PointMs)
         ' Copies into a new array, so later changes to the passed PointMs do not reach this
         ' feature.
@@ -456,7 +464,7 @@ Public Class Points
                     workingSelectedSet.SelectPoint(idx)
                     ' SelectionRange.First stops after the first hit, but only for SelectNew and
                     ' Append. Deselect and Toggle always process every hit.
-                    If selectionRange = RasMapperLib.SelectionRange.First Then
+                    If selectionRange = RasMapperLib.SelectionRange.SelectSingle Then
                         Return
                     End If
                 End If

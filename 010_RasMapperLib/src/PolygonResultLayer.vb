@@ -32,6 +32,19 @@ Partial Public Class PolygonResultLayer
     End Property
 
     ''' <summary>
+    ''' The results output folder joined with the overwrite name, or with the layer name (":" and
+    ''' "*" replaced) when there is none, as RASResultsMap names its stored maps.
+    ''' </summary>
+    Private ReadOnly Property StoredMapBaseFilename As String
+        Get
+            If String.IsNullOrEmpty(_overwriteOutputFilename) Then
+                Return System.IO.Path.Combine(Result.OutputFolder, Name.Replace(":", " ").Replace("*", "_"))
+            End If
+            Return System.IO.Path.Combine(Result.OutputFolder, _overwriteOutputFilename)
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Appends ".shp" to the stored base name without checking for an existing extension.
     ''' </summary>
     Public ReadOnly Property SHPFilename As String

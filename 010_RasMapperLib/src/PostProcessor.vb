@@ -496,7 +496,7 @@ Public Class PostProcessor
         reporter.ReportMessage("Processing " & text & " for 1D areas", MessageType.Info)
 
         Dim xs As RASXS = _result.Geometry.XS
-        Dim xsInterp As XSInterpolationSurface = _result.Geometry.XSInterpolationSurface
+        Dim xsInterp As RASXSInterpolationSurface = _result.Geometry.XSInterpolationSurface
 
         Dim qDataset = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Flow"
         Dim wsDataset = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Water Surface"
@@ -850,7 +850,7 @@ Public Class PostProcessor
     Private Sub ComputeMaxMinShear1D(reporter As ProgressReporter)
 
         Dim xs As RASXS = _result.Geometry.XS
-        Dim xsInterp As XSInterpolationSurface = _result.Geometry.XSInterpolationSurface
+        Dim xsInterp As RASXSInterpolationSurface = _result.Geometry.XSInterpolationSurface
 
         Dim qDataset = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Flow"
         Dim wsDataset = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Water Surface"

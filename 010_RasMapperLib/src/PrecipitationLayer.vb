@@ -243,7 +243,7 @@ Public Class PrecipitationLayer
           ElseIf precipMode = MeteorologyMode.Gridded Then
             Select Case MetParser.ParseMeteorologyGriddedSource(h5r.TryReadStringAttributeScalar(PrecipitationLayer.HDFPrecipGroupName, "Source", ""))
 
-              Case GriddedDataSource.DSS
+              Case MeteorologyGriddedSource.DSS
                 Dim filename As String = h5r.TryReadStringAttributeScalar(PrecipitationLayer.HDFPrecipGroupName, "DSS Filename", "")
                 ' A relative DSS path is resolved against the RasMap file.
                 filename = Utilities.Path.MakeAbsolute(filename, SharedData.RasMapFilename)

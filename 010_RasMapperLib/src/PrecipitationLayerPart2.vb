@@ -132,7 +132,7 @@ Public Class PrecipitationLayerPart2
                         ' Skipping a ratio of exactly 1 avoids an extra pass over each band.
                         If ratio_Renamed <> 1.0F Then
                             'Ensure we apply unit conversion before writing
-                            ArrayMultiplyAll(buffer, ratio_Renamed)
+                            Global.Utility.Math.ArrayMultiplyAll(buffer, ratio_Renamed)
                         End If
                         h5w.AddRow(valuesDSID, buffer)
                     Next
@@ -157,9 +157,9 @@ Public Class PrecipitationLayerPart2
     ''' </summary>
     Private Shared Function PrecipDataTypeName(dt As PrecipitationDataType) As String
         If dt = PrecipitationDataType.Unknown Then Return "Unknown"
-        If dt = PrecipitationDataType.InstanteousValue Then Return "INST-VAL"
+        If dt = PrecipitationDataType.InstantaneousRate Then Return "INST-VAL"
         If dt = PrecipitationDataType.PeriodCumulative Then Return "PER-CUM"
-        If dt = PrecipitationDataType.PeriodAverage Then Return "PER-AVG"
+        If dt = PrecipitationDataType.PeriodAverageRate Then Return "PER-AVG"
         Return ""
     End Function
 
@@ -194,9 +194,9 @@ Public Class PrecipitationLayerPart2
             Else
                 'In-range (We allow a single timestep before the desired output window) in an attempt to ensure there's enough information to interpolate to the beginning of the run.
                 If inRangeDTs.Count = 0 AndAlso i > 0 Then 'add one previous to start of range
-                    inRangeDTs.Add(timesSorted.Values(i - 1), timesSorted.Keys(i - 1))
+                    inRangeDTs.Add(Tuple.Create(timesSorted.Values(i - 1), timesSorted.Keys(i - 1)))
                 End If
-                inRangeDTs.Add(idx, dt)
+                inRangeDTs.Add(Tuple.Create(idx, dt))
                 ' The first time past the end is kept before stopping, so the run window is
                 ' bracketed on both sides.
                 If dt > mapRunEndTime Then

@@ -178,6 +178,12 @@ Public Class PumpStationLayer
 #End Region
 
 #Region " IStructureLayer "
+    ''' <summary>The pump station's results variables (base output); Nothing without results.</summary>
+    Public Function ReadPS(fid As Integer) As List(Of TimeSeriesVariable)
+        If Me.Geometry.Results Is Nothing Then Return Nothing
+        Return ReadVariableUnitDataset(Me.Geometry.Results.SourceFilename, RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.PumpStations.StructureVariables(Me.GetFeatureName(fid)))
+    End Function
+
     Public Function ReadPS_DSSHydrograph(fid As Integer) As List(Of TimeSeriesVariable)
         If Me.Geometry.Results Is Nothing Then Return Nothing
 

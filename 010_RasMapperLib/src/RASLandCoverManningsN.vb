@@ -41,6 +41,12 @@ Public Class RASLandCoverManningsN
         _Geometry = geometry
     End Sub
 
+    Private ReadOnly Property HDFGroupName_IGeometryLayer As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
+
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
@@ -151,7 +157,7 @@ Public Class RASLandCoverManningsN
                         Dim rm As New RasterM(tileSize, tileSize,
                                               tileRight, tileLeft, tileTop, tileBottom)
                         Dim mnTile(tileSize * tileSize - 1) As Single
-                        ArraySetAll(mnTile, -9999)
+                        Utility.Math.ArraySetAll(mnTile, -9999)
                         For fid As Integer = 0 To d2FlowArea.FeatureCount - 1
                             Dim mesh As MeshFV2D = d2FlowArea.Mesh(fid)
                             If mesh.IsComplete Then
@@ -295,7 +301,7 @@ Public Class RASLandCoverManningsN
         End With
 
         '-1 = value not set
-        ArraySetAll(_landCoverIDtoRow, -1)
+        Utility.Math.ArraySetAll(_landCoverIDtoRow, -1)
 
         For n = 0 To LCCode.Count - 1
             Dim userCode As Integer = LCCode(n)
@@ -354,7 +360,7 @@ Public Class RASLandCoverManningsN
         End If
         ' Every cell starts as "no value". 2D flow area n is painted first, then overwritten
         ' wherever the land cover and region tables give a value.
-        ArraySetAll(nValues, Single.MaxValue)
+        Utility.Math.ArraySetAll(nValues, Single.MaxValue)
 
         'land cover layer and source extent
         Dim ext As Rectangle
@@ -436,7 +442,7 @@ Public Class RASLandCoverManningsN
         Next
 
         'set the closest value from manningsN table
-        For Each ms In rmp.MappedXSISs
+        For Each ms As RasMapperLib.Mapping.MappedXSIS In rmp.MappedXSISs
 
             Dim xsid = ms.ID
             Dim upstreamxsid = xsis.GetUpstreamXSID(xsid)

@@ -788,6 +788,41 @@ Partial Public Class RASMapper
         RASResultsMap.ParseMultipleUnsteadyResults(maps, point)
     End Sub
 
+    ''' <summary>
+    ''' Plots the results time series of one feature of a reference line, reference point,
+    ''' initial condition point or pump station layer, one window for each unit (stage, flow...).
+    ''' </summary>
+    Public Sub PlotHydrograph(results As RASResults, layer As FeatureLayer, fid As Integer)
+        Dim tsvs As List(Of TimeSeriesVariable) = Nothing
+        If TypeOf layer Is RasReferenceLines Then
+            tsvs = DirectCast(layer, RasReferenceLines).ReadRL(fid)
+        ElseIf TypeOf layer Is RASReferencePoints Then
+            tsvs = DirectCast(layer, RASReferencePoints).ReadRP(fid)
+        ElseIf TypeOf layer Is RASInitialConditionsPoints Then
+            tsvs = DirectCast(layer, RASInitialConditionsPoints).ReadICP(fid)
+        ElseIf TypeOf layer Is PumpStationLayer Then
+            tsvs = DirectCast(layer, PumpStationLayer).ReadPS(fid)
+        End If
+
+        Dim featureName As String = layer.GetFeatureName(fid)
+        Dim plotted = If(tsvs, New List(Of TimeSeriesVariable)).Where(Function(tsv) Not tsv.TimeSeries.IsNullOrEmpty).ToList
+        If plotted.Count = 0 Then
+            MessageBox.Show("No time series results were found for " & featureName.InSingleQuotes & ".", "Hydrographs")
+            Return
+        End If
+
+        For Each unitGroup In plotted.GroupBy(Function(tsv) tsv.Units)
+            Dim vars = unitGroup.ToList
+            Dim dates As New List(Of IList(Of DateTime))
+            For Each tsv In vars
+                dates.Add(results.ProfileDateTimes)
+            Next
+            Dim plotter As New PlotTimeSeries(featureName & " (" & results.Name & ")", Me)
+            Oxy.OxyPlotExtensionMethods.SetMultiTimeSeries(plotter, vars.Select(Function(tsv) tsv.VariableName).ToList, String.Join(", ", vars.Select(Function(tsv) tsv.VariableName)), unitGroup.Key, dates, vars.Select(Function(tsv) tsv.TimeSeries).ToList)
+            plotter.Show()
+        Next
+    End Sub
+
     Private Sub AddGroupedResultsContextMenu(point As PointM, cms As ContextMenuStrip)
         ' The section is added only when at least one checked dynamic map has a time-series type.
         If Me.ActiveMapTimeSeriesPlotsCount = 0 Then Exit Sub

@@ -16,7 +16,6 @@ Imports Utility.Processes
 <ClassInterfaceAttribute(ClassInterfaceType.None)> _
 <GuidAttribute(RASMapperCom.ClassId)> _
 <ComVisible(True)> _
-<ComClass(RASMapperCom.ClassId, RASMapperCom.InterfaceId, RASMapperCom.EventsId)> _
 Public Class RASMapperCom
 
     ''' <summary>
@@ -660,7 +659,7 @@ Public Class RASMapperCom
     ''' </summary>
     Public Function H5_Open(ByVal hdfFilename As String, ByVal writeMode As Boolean, ByVal deleteExistingFile As Boolean) As Boolean
         Try
-            _h5 = H5Writer.OpenWithPermissions(hdfFilename, writeMode, True, deleteExistingFile)
+            _h5 = New H5Writer(hdfFilename, writeMode, deleteExistingFile)
             Return True
         Catch
             Return False

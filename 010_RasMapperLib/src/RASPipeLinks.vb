@@ -43,7 +43,7 @@ Public Class RASPipeLinks
     Private _ForwardEditRequestsToParent As Boolean = True 'Most layers follow this logic; Not sure about Lateral/Conn as we can't move or change the attributes
 
 
-    Public Overrides ReadOnly Property CanAddOrRemoveAttributeColumns() As Boolean
+    Public ReadOnly Property CanAddOrRemoveAttributeColumns() As Boolean
         Get
             Return True
         End Get

@@ -25,7 +25,7 @@ Public Class RASPipeNodes
 
     Public Const sBaseSystem As String = "Base System"
 
-    Public Overrides ReadOnly Property CanAddOrRemoveAttributeColumns As Boolean
+    Public ReadOnly Property CanAddOrRemoveAttributeColumns As Boolean
         Get
             Return True
         End Get

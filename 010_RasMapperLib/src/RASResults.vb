@@ -557,8 +557,8 @@ Partial Public Class RASResults
                 Dim leftHdfValues(,) As Single = Nothing
                 Dim rightHdfValues(,) As Single = Nothing
 
-                reader.ReadRows(leftDatasetPath, profile, leftHdfValues)
-                reader.ReadRows(rightDatasetPath, profile, rightHdfValues)
+                reader.ReadRow(leftDatasetPath, profile, leftHdfValues)
+                reader.ReadRow(rightDatasetPath, profile, rightHdfValues)
 
                 ' Steady encroachments are one row per profile with one column per cross section.
                 ' Row "profile" is read, so column count sets the result length.
@@ -729,7 +729,7 @@ Partial Public Class RASResults
         If IO.File.Exists(pp.Filename) Then
             Using r As New H5Reader(pp.Filename)
                 If r.ExistsAsDataset(datasetName) Then
-                    r.ReadColumns(datasetName, col, values)
+                    r.ReadColumn(datasetName, col, values)
                     needsCache = False
                 Else
                     needsCache = True
@@ -751,7 +751,7 @@ Partial Public Class RASResults
             Using r As New H5Reader(pp.Filename)
                 ' If post-processing did not produce the dataset, values is left as passed in.
                 If r.ExistsAsDataset(datasetName) Then
-                    r.ReadColumns(datasetName, col, values)
+                    r.ReadColumn(datasetName, col, values)
                 End If
             End Using
         End If
@@ -856,7 +856,7 @@ Partial Public Class RASResults
         Try
             Using reader As New H5Reader(SourceFilename)
                 If reader.ExistsAsDataset(dsetName) Then
-                    reader.ReadRows(dsetName, row, hdfVals)
+                    reader.ReadRow(dsetName, row, hdfVals)
                     Return hdfVals(0, col)
                 Else
                     Return Single.NaN
@@ -884,7 +884,7 @@ Partial Public Class RASResults
                 Dim name As String = sUnsteadySummaryXSMaxWaterSurface, profile As Integer = 0
                 If hr.ExistsAsDataset(name) Then
                     Dim hdfValues2(,) As Single = Nothing
-                    hr.ReadRows(name, profile, hdfValues2)
+                    hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
                         aG = System.Math.Max(aG, hdfValues2(0, i))
                     Next
@@ -894,7 +894,7 @@ Partial Public Class RASResults
                 profile = 0
                 If hr.ExistsAsDataset(name) Then
                     Dim hdfValues2(,) As Single = Nothing
-                    hr.ReadRows(name, profile, hdfValues2)
+                    hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
                         iG = System.Math.Min(iG, hdfValues2(0, i))
                     Next
@@ -905,7 +905,7 @@ Partial Public Class RASResults
                 Dim name As String = sUnsteadySummarySAMaxWaterSurface, profile As Integer = 0
                 If hr.ExistsAsDataset(name) Then
                     Dim hdfValues2(,) As Single = Nothing
-                    hr.ReadRows(name, profile, hdfValues2)
+                    hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
                         aG = System.Math.Max(aG, hdfValues2(0, i))
                     Next
@@ -914,7 +914,7 @@ Partial Public Class RASResults
                 profile = 0
                 If hr.ExistsAsDataset(name) Then
                     Dim hdfValues2(,) As Single = Nothing
-                    hr.ReadRows(name, profile, hdfValues2)
+                    hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
                         iG = System.Math.Min(iG, hdfValues2(0, i))
                     Next
@@ -934,10 +934,10 @@ Partial Public Class RASResults
                 Dim profile As Integer = 0
                 ' One summary dataset name is built per 2D area, and areas whose dataset is
                 ' missing are skipped.
-                For Each name In SummaryOutput.FlowAreas.MaxWaterSurface.Name(names)
+                For Each name As String In SummaryOutput.FlowAreas.MaxWaterSurface.Name(names)
                     If hr.ExistsAsDataset(name) Then
                         Dim hdfValues2(,) As Single = Nothing
-                        hr.ReadRows(name, profile, hdfValues2)
+                        hr.ReadRow(name, profile, hdfValues2)
                         For i = 0 To hdfValues2.GetLength(1) - 1
                             aG = System.Math.Max(aG, hdfValues2(0, i))
                         Next
@@ -945,10 +945,10 @@ Partial Public Class RASResults
                 Next
 
                 profile = 0
-                For Each name In SummaryOutput.FlowAreas.MinWaterSurface.Name(names)
+                For Each name As String In SummaryOutput.FlowAreas.MinWaterSurface.Name(names)
                     If hr.ExistsAsDataset(name) Then
                         Dim hdfValues2(,) As Single = Nothing
-                        hr.ReadRows(name, profile, hdfValues2)
+                        hr.ReadRow(name, profile, hdfValues2)
                         For i = 0 To hdfValues2.GetLength(1) - 1
                             iG = System.Math.Min(iG, hdfValues2(0, i))
                         Next
@@ -1283,6 +1283,20 @@ Partial Public Class RASResults
         Return False
     End Function
 
+    ''' <summary>
+    ''' A reader on this plan's results file; the caller disposes it.
+    ''' </summary>
+    Public Function OpenH5Reader() As H5Reader
+        Return New H5Reader(SourceFilename)
+    End Function
+
+    ''' <summary>
+    ''' True when this plan's file holds a successfully finished compute.
+    ''' </summary>
+    Public Function HasBeenRun() As Boolean
+        Return ComputeCompleted(SourceFilename)
+    End Function
+
     Public Shared Function ComputeCompleted(hdfFilename As String) As Boolean
         If Not File.Exists(hdfFilename) Then Return False
         Using r As New H5Reader(hdfFilename)
@@ -1474,7 +1488,7 @@ Partial Public Class RASResults
     Public Sub ReadProfileData(datasetName As String, row As Integer, ByRef values As Single(,))
         Using reader As New H5Reader(SourceFilename)
             If reader.ExistsAsDataset(datasetName) Then
-                reader.ReadRows(datasetName, row, values)
+                reader.ReadRow(datasetName, row, values)
             End If
         End Using
     End Sub
@@ -1625,7 +1639,7 @@ Partial Public Class RASResults
 
             ' The two integers in row XSIndex of the info dataset give the row range passed to
             ' ReadRows on the values dataset.
-            reader.ReadRows(datasetName + " info", XSIndex, hdfVals)
+            reader.ReadRow(datasetName + " info", XSIndex, hdfVals)
             reader.ReadRows(datasetName + " values", hdfVals(0, 0), hdfVals(0, 1), values)
         End Using
     End Sub

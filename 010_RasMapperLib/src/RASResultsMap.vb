@@ -849,14 +849,18 @@ Public Class RASResultsMap
     '''     Computes the stored map with a progress popup, then redraws the node and the map
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub ComputeUpdateStoredMap()
+    ''' <summary>
+    ''' Stores the map to disk and redraws its node; replot False leaves the map window redraw to
+    ''' the caller, as when many maps are made at once.
+    ''' </summary>
+    Public Sub ComputeUpdateStoredMap(Optional replot As Boolean = True)
         Using New WaitCursor(SharedData.RasMapper)
             StoreMapPopup()
         End Using
 
         DrawNode(Nothing)
 
-        SharedData.RASMapperReplot(Nothing)
+        If replot Then SharedData.RASMapperReplot(Nothing)
     End Sub
 
     ''' <summary>
@@ -2608,6 +2612,17 @@ Public Class RASResultsMap
         ' Symbology is loaded last, after the map type it may depend on is known.
         Symbology = Symbology.XMLLoad(xmllayer, Me)
     End Sub
+
+    ''' <summary>
+    ''' True when the map type has Max and Min profiles for this output mode (dynamic ones for an
+    ''' animating map, stored ones otherwise).
+    ''' </summary>
+    Public ReadOnly Property CanProvideMinMax As Boolean
+        Get
+            If OutputModeAnimateable Then Return MapType.SupportsDynamicMinMaxProfile
+            Return MapType.SupportsStaticMinMaxProfile
+        End Get
+    End Property
 
     ''' <summary>
     ''' Animated map types without dynamic min/max support get the Null profile, which renders

@@ -88,7 +88,7 @@ Public Class RASResultsMapMassCreator
         _mapTypeNameToMapType.Clear()
         RemoveHandler lbMapTypes.SelectedIndexChanged, AddressOf lbMapTypes_SelectedIndexChanged
         For Each rr In rrs
-            Dim allMaps = rr.AllAvailableMapTypes.Except(mapTypesToIgnore)
+            Dim allMaps = rr.AvailableMapTypes.Except(mapTypesToIgnore)
             For i = 0 To allMaps.Count - 1
                 Dim mapName = allMaps(i).DefaultLayerName
                 ' Generic 2D types are keyed by their HDF5 dataset, not by DefaultLayerName.
@@ -203,9 +203,9 @@ Public Class RASResultsMapMassCreator
                                 rasResultsMap.SetToMinProfile()
                             End If
                         Else
-                            rasResultsMap.CurrentProfileIndex = rr.ProfileIndex(pn)
+                            rasResultsMap.ProfileIndex = rr.ProfileIndex(pn)
                             ' -1 means the profile does not exist on this plan.
-                            If rasResultsMap.CurrentProfileIndex = -1 Then
+                            If rasResultsMap.ProfileIndex = -1 Then
                                 exceptions.Add("Could not add map " & mapName & " with profile """ & pn & """  because that is not a valid profile on plan """ + planName + """")
                                 Continue For
                             End If

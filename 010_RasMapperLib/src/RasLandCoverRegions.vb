@@ -22,6 +22,12 @@ Public Class RasLandCoverRegions
         _Geometry = geometry
     End Sub
 
+    Private ReadOnly Property HDFGroupName_IGeometryLayer As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
+
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
 
     Public Overrides ReadOnly Property DefaultLayerName As String

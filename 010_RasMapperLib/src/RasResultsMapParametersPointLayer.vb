@@ -5,7 +5,7 @@ Public Class RasResultsMapParametersPointLayer
     ''' reads them back after it returns.
     ''' </summary>
     Public PointLayer As String
-    Public ElevationSource As String
+    Public ElevationSource As RASResultsMap.ElevationSources
     Public ElevationColumnName As String
     Private _pointLayers As New List(Of FeatureLayer)
 
@@ -45,11 +45,11 @@ Public Class RasResultsMapParametersPointLayer
 
         ' Checking a button raises its CheckedChanged handler; if nothing matches, no button is
         ' checked.
-        If ElevationSource = enumElevationDataFrom.TerrainLayer Then
+        If ElevationSource = RASResultsMap.ElevationSources.Terrain Then
             rbTerrain.Checked = True
-        ElseIf ElevationSource = enumElevationDataFrom.PointZValue Then
+        ElseIf ElevationSource = RASResultsMap.ElevationSources.Point Then
             rbPointZ.Checked = True
-        ElseIf ElevationSource = enumElevationDataFrom.AttributeColumn Then
+        ElseIf ElevationSource = RASResultsMap.ElevationSources.AttributeColumn Then
             rbAttributeColumn.Checked = True
         End If
 
@@ -91,15 +91,15 @@ Public Class RasResultsMapParametersPointLayer
     End Sub
 
     Private Sub rbTerrain_CheckedChanged(sender As Object, e As EventArgs) Handles rbTerrain.CheckedChanged
-        ElevationSource = enumElevationDataFrom.TerrainLayer
+        ElevationSource = RASResultsMap.ElevationSources.Terrain
     End Sub
 
     Private Sub rbPointZ_CheckedChanged(sender As Object, e As EventArgs) Handles rbPointZ.CheckedChanged
-        ElevationSource = enumElevationDataFrom.PointZValue
+        ElevationSource = RASResultsMap.ElevationSources.Point
     End Sub
 
     Private Sub rbAttributeColumn_CheckedChanged(sender As Object, e As EventArgs) Handles rbAttributeColumn.CheckedChanged
-        ElevationSource = enumElevationDataFrom.AttributeColumn
+        ElevationSource = RASResultsMap.ElevationSources.AttributeColumn
     End Sub
 
     Private Sub cboAttributeName_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cboAttributeName.SelectedIndexChanged

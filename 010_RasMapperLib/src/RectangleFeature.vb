@@ -182,7 +182,7 @@ Public Class RectangleFeature
     ''' The hash covers center XY, width, height and angle. Z and M do not affect it.
     ''' </summary>
     Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
-        hash.Add(Me.Center.X, Me.Center.Y, Me.Width, Me.Height, Me.AngleRotation)
+        hash.Add(New Double() {Me.Center.X, Me.Center.Y, Me.Width, Me.Height, Me.AngleRotation})
     End Sub
 
     Public Overrides Function GetMutableView() As EditLayers.IEditableFeature

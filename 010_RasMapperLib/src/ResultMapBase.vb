@@ -277,10 +277,10 @@ Public MustInherit Class ResultMapBase
     Public Overridable ReadOnly Property OutputModeRounding() As RoundTo
         Get
             If Me.MapType = Mapping.MapTypes.ArrivalTime OrElse Me.MapType = Mapping.MapTypes.Duration OrElse Me.MapType = Mapping.MapTypes.Recession Then
-                Return RoundTo.Integers
+                Return RoundTo.None
             End If
             Dim uts As SharedData.EnumUnits = SharedData.Units
-            Return RoundTo.DigitCode1
+            Return RoundTo.ThousandTwentyFourths
         End Get
     End Property
 

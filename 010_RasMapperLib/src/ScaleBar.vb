@@ -59,7 +59,7 @@ Public Class ScaleBar
         ' An empty unitStr means no denomination has been chosen yet; the search loops rely on it.
         Dim unitStr As String = ""
 
-        If _units = SharedData.EnumUnits.US Then
+        If _units = SharedData.EnumUnits.USCustomary Then
             GetDenominationAndUnitFromMeasurement(_feetDenominations, "ft", _mileDenominations, "mi", Function(measurement) measurement / 5280, measurementLength, denomination, unitStr)
         Else
             GetDenominationAndUnitFromMeasurement(_meterDenominations, "m", _kilometerDenominations, "km", Function(measurement) measurement / 1000, measurementLength, denomination, unitStr)
@@ -77,9 +77,9 @@ Public Class ScaleBar
         Dim delta As Integer = (1 - dpp) * _bbox.Width
         Using p = New Pen(Color.Black)
             g.DrawString(str, SharedData.RegularFont, sbrush, New PointF(_bbox.Left + delta - sfSize.Width, _bbox.Top))
-            g.DrawLine(p, New Point(_bbox.Left + _bbox.Width - 1, _bbox.Top), New Point(_bbox.Left + _bbox.Width - 1, _bbox.Top + CInt(_bbox.Height / 2))) ' Far Right vert
-            g.DrawLine(p, New Point(_bbox.Left + delta, _bbox.Top), New Point(_bbox.Left + delta, _bbox.Top + CInt(_bbox.Height / 2))) 'Left Vert
-            g.DrawLine(p, New Point(_bbox.Left + delta, _bbox.Top + CInt(_bbox.Height / 2)), New Point(_bbox.Left + _bbox.Width - 1, _bbox.Top + CInt(_bbox.Height / 2))) 'Horiz
+            g.DrawLine(p, New System.Drawing.Point(_bbox.Left + _bbox.Width - 1, _bbox.Top), New System.Drawing.Point(_bbox.Left + _bbox.Width - 1, _bbox.Top + CInt(_bbox.Height / 2))) ' Far Right vert
+            g.DrawLine(p, New System.Drawing.Point(_bbox.Left + delta, _bbox.Top), New System.Drawing.Point(_bbox.Left + delta, _bbox.Top + CInt(_bbox.Height / 2))) 'Left Vert
+            g.DrawLine(p, New System.Drawing.Point(_bbox.Left + delta, _bbox.Top + CInt(_bbox.Height / 2)), New System.Drawing.Point(_bbox.Left + _bbox.Width - 1, _bbox.Top + CInt(_bbox.Height / 2))) 'Horiz
         End Using
 
 
@@ -97,7 +97,7 @@ Public Class ScaleBar
         Dim denomination As Double = Double.MinValue
         Dim unitStr As String = ""
 
-        If _units = SharedData.EnumUnits.US Then
+        If _units = SharedData.EnumUnits.USCustomary Then
             GetDenominationAndUnitFromMeasurement(_feetDenominations, "ft", _mileDenominations, "mi", Function(measurement) measurement / 5280, measurementLength, denomination, unitStr)
         Else
             GetDenominationAndUnitFromMeasurement(_meterDenominations, "m", _kilometerDenominations, "km", Function(measurement) measurement / 1000, measurementLength, denomination, unitStr)

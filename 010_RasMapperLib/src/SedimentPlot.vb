@@ -461,7 +461,7 @@ Public Class SedimentPlot
                 Dim RSs As String = Me.lstRSandProfiles.Items(i).Text
                 If titleadd = "" Then titleadd = RSs Else titleadd &= "," & RSs
                 Dim xsIndex As Integer = 0
-                Dim GeomStudy As RASXS.RiverReachXSData = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
+                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
                 If GeomStudy Is Nothing Then Return "Select XS Location"
                 _results.Geometry.XS.AddSelected(xsIndex)
                 ' -1 means the parent variable node is selected: its total is plotted, plus one
@@ -508,7 +508,7 @@ Public Class SedimentPlot
                 Dim RSs As String = Me.lstRSandProfiles.Items(i).Text
                 If titleadd = "" Then titleadd = RSs Else titleadd &= "," & RSs
                 Dim xsIndex As Integer = 0
-                Dim GeomStudy As RASXS.RiverReachXSData = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
+                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
                 If GeomStudy Is Nothing Then Return "Select XS Location"
                 _results.Geometry.XS.AddSelected(xsIndex)
                 LoadXS(xsIndex, RSs)
@@ -1129,7 +1129,7 @@ Public Class SedimentPlot
                 If RSs = "" Then RSs = RSstr Else RSs &= "," & RSstr
                 ' A literal 0 is passed, so this call only checks that the river station exists in
                 ' the reach.
-                Dim GeomStudy As RASXS.RiverReachXSData = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
+                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
 
                 If GeomStudy Is Nothing Then
                     MsgBox("Select XS to Store Result as Favorite")
@@ -1184,7 +1184,7 @@ Public Class SedimentPlot
 
                 Dim RSstr As String = Me.lstRSandProfiles.Items(Index).Text
                 If RSs = "" Then RSs = RSstr Else RSs &= "," & RSstr
-                Dim GeomStudy As RASXS.RiverReachXSData = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
+                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
 
                 If GeomStudy Is Nothing Then
                     MsgBox("Select XS to Store Result as Favorite")
@@ -1360,7 +1360,7 @@ Public Class SedimentPlot
 
                 ' Interval is in milliseconds: a rate of 5 gives 200 ms. The text must be a
                 ' positive number.
-                playTimer.Interval = 1000 / Convert.ToSingle(txtPlayRate.Text)
+                playTimer.Interval = 1000 / System.Convert.ToSingle(txtPlayRate.Text)
                 AddHandler playTimer.Tick, AddressOf timerTick
                 playTimer.Start()
             Else

@@ -703,9 +703,9 @@ Public Class ShapefileStorage
                 rec += 44
                 CheckRecordCounts(shpBytes, rec, npa, npi)
 
-                Dim Parts(npa - 1) As Integer
+                Dim polyParts(npa - 1) As Integer
                 For i As Integer = 0 To npa - 1
-                    Parts(i) = BitConverter.ToInt32(shpBytes, rec)
+                    polyParts(i) = BitConverter.ToInt32(shpBytes, rec)
                     rec += 4
                 Next
 
@@ -716,13 +716,13 @@ Public Class ShapefileStorage
 
                 If Not shapeHasZ AndAlso Not shapeHasM Then
                     Dim pb As PointMs = ReadFeatures_PointsXY(rec, shpBytes, shapeHasZ, shapeHasM, npi, reproject, destProjection, SharedData.SRSProjection)
-                    poly = Polygon.FromBuffersMutable(pb, Parts)
+                    poly = Polygon.FromBuffersMutable(pb, polyParts)
                 Else
                     ReadFeatures_Points(rec, shpBytes,
                                         shapeHasZ, shapeHasM, npi,
                                         pntXY, pntZ, pntM,
                                         tmpPms, reproject, destProjection, SharedData.SRSProjection)
-                    poly = New Polygon(tmpPms, Parts)
+                    poly = New Polygon(tmpPms, polyParts)
                 End If
 
 

@@ -8,10 +8,10 @@ Partial Public Class SharedData
     End Property
 
     ''' <summary>Wind speed units for the project's unit system: feet or meters per second.</summary>
-    Public Shared ReadOnly Property WindSpeedUnits As Global.Utility.Units.Velocity
+    Public Shared ReadOnly Property WindSpeedUnits As Global.Utility.Units.WindSpeed
         Get
-            If Units = EnumUnits.SIUnits Then Return Global.Utility.Units.Velocity.MetersPerSecond
-            Return Global.Utility.Units.Velocity.FeetPerSecond
+            If Units = EnumUnits.SIUnits Then Return Global.Utility.Units.WindSpeed.MetersPerSecond
+            Return Global.Utility.Units.WindSpeed.FeetPerSecond
         End Get
     End Property
 End Class

@@ -10,6 +10,7 @@ Partial Public Class SharedData
         Public StartDate As Date = Date.MinValue
         Public EndDate As Date = Date.MaxValue
         Public IsActivePlan As Boolean
+        Public Title As String = ""
 
         Public Sub New()
         End Sub
@@ -19,6 +20,7 @@ Partial Public Class SharedData
             Dim pa As PlanAttributes = results.PlanAttributes
             If pa Is Nothing Then Return
             PlanFilename = pa.PlanFilename
+            Title = pa.PlanTitle
             FlowExtension = System.IO.Path.GetExtension(pa.FlowFilename)
             StartDate = pa.StartTime
             EndDate = pa.EndTime

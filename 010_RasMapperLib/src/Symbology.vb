@@ -17,6 +17,12 @@ Public Class Symbology
     Public ReadOnly HillshadeProperties As HillshadeProperties
     Public ReadOnly ContourProperties As ContourProperties
 
+    Public ReadOnly Property PolygonBrushColor As Color
+        Get
+            Return PolygonBrush.Color
+        End Get
+    End Property
+
     Private Const SymbologyTag As String = "Symbology"
     Private Const NameTag As String = "Name"
 

@@ -4,7 +4,43 @@ Public Class TIN
     Inherits Points
 
     Private _edge() As edgeStruct
-    Private _triangle() As TriangleStruct
+    Private _triangle() As TinHelpers.TriangleStruct
+    Private _selected As Boolean
+
+    ''' <summary>
+    ''' The base's point list under the name the TIN code reads; Z and M are taken from the same
+    ''' points. _z and _m are new arrays, for the code that copies or hands on all values at once.
+    ''' </summary>
+    Private ReadOnly Property _pt As IList(Of PointM)
+        Get
+            Return _pointM
+        End Get
+    End Property
+    Private ReadOnly Property _z As Double()
+        Get
+            Return _pointM.Select(Function(p) p.Z).ToArray()
+        End Get
+    End Property
+    Private ReadOnly Property _m As Double()
+        Get
+            Return _pointM.Select(Function(p) p.M).ToArray()
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Copies of the points with Z and M replaced by z and m where these are given (Nothing keeps
+    ''' the points' own values).
+    ''' </summary>
+    Private Shared Function WithZM(pts As IList(Of PointM), z() As Double, m() As Double) As PointMs
+        Dim result As New PointMs()
+        For i As Integer = 0 To pts.Count - 1
+            Dim p As PointM = pts(i)
+            If z IsNot Nothing Then p.Z = z(i)
+            If m IsNot Nothing Then p.M = m(i)
+            result.Add(p)
+        Next
+        Return result
+    End Function
     Private _selectedTriangle As Integer
     Private _laplaceConvergence As SparseSolver.enumConvergenceResult
     Private _area As Double = Double.NaN
@@ -200,15 +236,15 @@ Public Class TIN
         ''' Example: (0,0,0), (1,0,1), (0,1,2) give A=-1, B=-2, C=1, D=0, so Z(x,y) = x + 2y.
         ''' </summary>
         Public Function PlaneCoeffients(ByVal TIN As TIN) As Plane
-            Dim x1 As Double = TIN(p0)
+            Dim x1 As Double = TIN.X(p0)
             Dim y1 As Double = TIN.Y(p0)
             Dim z1 As Double = TIN.Z(p0)
             Dim m1 As Double = TIN.M(p0)
-            Dim x2 As Double = TIN(p1)
+            Dim x2 As Double = TIN.X(p1)
             Dim y2 As Double = TIN.Y(p1)
             Dim z2 As Double = TIN.Z(p1)
             Dim m2 As Double = TIN.M(p1)
-            Dim x3 As Double = TIN(p2)
+            Dim x3 As Double = TIN.X(p2)
             Dim y3 As Double = TIN.Y(p2)
             Dim z3 As Double = TIN.Z(p2)
             Dim m3 As Double = TIN.M(p2)
@@ -265,17 +301,17 @@ Public Class TIN
     ''' <summary>
     ''' The triangle structures are copied by value, and any adjacency passed in is rebuilt.
     ''' </summary>
-    Public Sub New(ByVal pt() As PointXY, ByVal z() As Double, ByVal triangle() As TriangleStruct)
+    Public Sub New(ByVal pt As IList(Of PointM), ByVal z() As Double, ByVal triangle() As TinHelpers.TriangleStruct)
         'create a TIN to contain triangles, persist points
-        MyBase.New(pt, z)
+        MyBase.New(WithZM(pt, z, Nothing))
         ReDim _triangle(Triangle.Count - 1)
         Array.Copy(triangle, _triangle, Triangle.Count)
         ComputeConnectivityAndEdges()
     End Sub 'New
 
-    Public Sub New(ByVal pt() As PointXY, ByVal z() As Double, ByVal m() As Double, ByVal triangle() As TriangleStruct)
+    Public Sub New(ByVal pt As IList(Of PointM), ByVal z() As Double, ByVal m() As Double, ByVal triangle() As TinHelpers.TriangleStruct)
         'create a TIN to contain triangles persist points
-        MyBase.New(pt, z, m)
+        MyBase.New(WithZM(pt, z, m))
         ReDim _triangle(Triangle.Count - 1)
         Array.Copy(triangle, _triangle, Triangle.Count)
         ComputeConnectivityAndEdges()
@@ -283,17 +319,27 @@ Public Class TIN
 
     Public Sub New(ByVal startIndex As Integer, ByVal count As Integer, _
             ByVal x() As Double, ByVal y() As Double, ByVal z() As Double, ByVal m() As Double, _
-            ByVal triangle() As TriangleStruct)
+            ByVal triangle() As TinHelpers.TriangleStruct)
         'create a TIN to contain triangles
-        MyBase.New(startIndex, count, x, y, z, m)
+        MyBase.New(Enumerable.Range(startIndex, count).Select(Function(i) New PointM(x(i), y(i), z(i), m(i))).ToList())
         ReDim _triangle(Triangle.Count - 1)
         Array.Copy(triangle, _triangle, Triangle.Count)
         ComputeConnectivityAndEdges()
     End Sub 'New
 
-    Public Sub New(ByVal points() As Point, ByVal triangle() As TriangleStruct)
-        'create a TIN to contain triangles
+    ''' <summary>
+    ''' The points are copied; triangle adjacency and the edge list are rebuilt from the triangles.
+    ''' </summary>
+    Public Sub New(ByVal points As IList(Of PointM), ByVal triangle() As TinHelpers.TriangleStruct)
         MyBase.New(points)
+        ReDim _triangle(triangle.Count - 1)
+        Array.Copy(triangle, _triangle, triangle.Count)
+        ComputeConnectivityAndEdges()
+    End Sub
+
+    Public Sub New(ByVal points() As Point, ByVal triangle() As TinHelpers.TriangleStruct)
+        'create a TIN to contain triangles
+        MyBase.New(points.Select(Function(p) New PointM(p.X, p.Y, p.Z, p.M)).ToList())
         ReDim _triangle(Triangle.Count - 1)
         Array.Copy(triangle, _triangle, Triangle.Count)
         ComputeConnectivityAndEdges()
@@ -302,8 +348,8 @@ Public Class TIN
     ''' <summary>
     ''' Only the first triangleCount triangles are taken.
     ''' </summary>
-    Public Sub New(ByVal ptCount As Integer, ByVal pt() As PointM, ByVal triangleCount As Integer, ByVal triangle() As TriangleStruct)
-        MyBase.New(ptCount, pt)
+    Public Sub New(ByVal ptCount As Integer, ByVal pt() As PointM, ByVal triangleCount As Integer, ByVal triangle() As TinHelpers.TriangleStruct)
+        MyBase.New(pt.Take(ptCount).ToList())
         ReDim _triangle(triangleCount - 1)
         Array.Copy(triangle, _triangle, triangleCount)
         ComputeConnectivityAndEdges()
@@ -371,11 +417,11 @@ Public Class TIN
         Return PointInTriangle(point.X, point.Y, _triangle(t).p0, _triangle(t).p1, _triangle(t).p2)
     End Function  'PointInTriangle
 
-    Private Function PointInTriangle(ByVal pt As PointXY, ByVal t As Integer) As Boolean
+    Private Function PointInTriangle(ByVal pt As PointM, ByVal t As Integer) As Boolean
         Return PointInTriangle(pt.X, pt.Y, _triangle(t).p0, _triangle(t).p1, _triangle(t).p2)
     End Function  'PointInTriangle
 
-    Private Function PointInTriangle(ByVal pt As PointXY, ByVal p0 As Integer, ByVal p1 As Integer, ByVal p2 As Integer) As Boolean
+    Private Function PointInTriangle(ByVal pt As PointM, ByVal p0 As Integer, ByVal p1 As Integer, ByVal p2 As Integer) As Boolean
         Return PointInTriangle(pt.X, pt.Y, p0, p1, p2)
     End Function  'PointInTriangle
 
@@ -422,51 +468,51 @@ Public Class TIN
     End Function
 
     Public Function TriangleMaxX(ByVal t As Integer) As Double
-        Return Max3(_pt(_triangle(t).p0).X, _pt(_triangle(t).p1).X, _pt(_triangle(t).p2).X)
+        Return Utility.Math.Max3(_pt(_triangle(t).p0).X, _pt(_triangle(t).p1).X, _pt(_triangle(t).p2).X)
     End Function
 
     Public Function TriangleMinX(ByVal t As Integer) As Double
-        Return Min3(_pt(_triangle(t).p0).X, _pt(_triangle(t).p1).X, _pt(_triangle(t).p2).X)
+        Return Utility.Math.Min3(_pt(_triangle(t).p0).X, _pt(_triangle(t).p1).X, _pt(_triangle(t).p2).X)
     End Function
 
     Public Function TriangleMaxY(ByVal t As Integer) As Double
-        Return Max3(_pt(_triangle(t).p0).Y, _pt(_triangle(t).p1).Y, _pt(_triangle(t).p2).Y)
+        Return Utility.Math.Max3(_pt(_triangle(t).p0).Y, _pt(_triangle(t).p1).Y, _pt(_triangle(t).p2).Y)
     End Function
 
     Public Function TriangleMinY(ByVal t As Integer) As Double
-        Return Min3(_pt(_triangle(t).p0).Y, _pt(_triangle(t).p1).Y, _pt(_triangle(t).p2).Y)
+        Return Utility.Math.Min3(_pt(_triangle(t).p0).Y, _pt(_triangle(t).p1).Y, _pt(_triangle(t).p2).Y)
     End Function
 
     Public Function TriangleMaxZ(ByVal t As Integer) As Double
-        Return Max3(_z(_triangle(t).p0), _z(_triangle(t).p1), _z(_triangle(t).p2))
+        Return Utility.Math.Max3(_pointM(_triangle(t).p0).Z, _pointM(_triangle(t).p1).Z, _pointM(_triangle(t).p2).Z)
     End Function
 
     Public Function TriangleMinZ(ByVal t As Integer) As Double
-        Return Min3(_z(_triangle(t).p0), _z(_triangle(t).p1), _z(_triangle(t).p2))
+        Return Utility.Math.Min3(_pointM(_triangle(t).p0).Z, _pointM(_triangle(t).p1).Z, _pointM(_triangle(t).p2).Z)
     End Function
 
     Public Function TriangleMidZ(ByVal t As Integer) As Double
-        Return Mid3(_z(_triangle(t).p0), _z(_triangle(t).p1), _z(_triangle(t).p2))
+        Return Utility.Math.Mid3(_pointM(_triangle(t).p0).Z, _pointM(_triangle(t).p1).Z, _pointM(_triangle(t).p2).Z)
     End Function
 
     Public Sub TriangleMinMidMaxZ(ByVal t As Integer, ByRef min As Double, ByRef mid As Double, ByRef max As Double)
         Dim pt_min, pt_mid, pt_max As Integer
-        _triangle(t).MinMidMaxV(_z, pt_min, pt_mid, pt_max)
-        min = _z(pt_min)
-        mid = _z(pt_mid)
-        max = _z(pt_max)
+        _triangle(t).MinMidMaxV(_pointM(_triangle(t).p0).Z, _pointM(_triangle(t).p1).Z, _pointM(_triangle(t).p2).Z, pt_min, pt_mid, pt_max)
+        min = _pointM(pt_min).Z
+        mid = _pointM(pt_mid).Z
+        max = _pointM(pt_max).Z
     End Sub
 
     Public Sub TriangleMinMidMaxM(ByVal t As Integer, ByRef min As Double, ByRef mid As Double, ByRef max As Double)
         Dim pt_min, pt_mid, pt_max As Integer
-        _triangle(t).MinMidMaxV(_m, pt_min, pt_mid, pt_max)
-        min = _m(pt_min)
-        mid = _m(pt_mid)
-        max = _m(pt_max)
+        _triangle(t).MinMidMaxV(_pointM(_triangle(t).p0).M, _pointM(_triangle(t).p1).M, _pointM(_triangle(t).p2).M, pt_min, pt_mid, pt_max)
+        min = _pointM(pt_min).M
+        mid = _pointM(pt_mid).M
+        max = _pointM(pt_max).M
     End Sub
 
 
-    Public Function TrianglePlane(ByVal t As Integer) As Plane
+    Public Function TrianglePlane(ByVal t As Integer) As PlaneM
         Return _triangle(t).PlaneCoeffients(Me)
     End Function
 
@@ -474,7 +520,7 @@ Public Class TIN
         Dim p0 As Integer = _triangle(t).EdgePoint0(e012)
         Dim p1 As Integer = _triangle(t).EdgePoint1(e012)
         Dim s As New Segment
-        s.Assign(Pt(p0), Pt(p1))
+        s.Assign(_pt(p0), _pt(p1))
         Return s
     End Function 'TriangleEdgeSegment
 
@@ -524,7 +570,7 @@ Public Class TIN
             Dim p0 As Integer = _triangle(t).EdgePoint0(e012)
             Dim p1 As Integer = _triangle(t).EdgePoint1(e012)
             Dim f1, f2 As Double
-            If (ParametricFractions(_z(p0), _z(p1), rangeHi, rangeLo, f1, f2) = True) Then
+            If (Utility.Math.ParametricFractions(_pointM(p0).Z, _pointM(p1).Z, rangeHi, rangeLo, f1, f2) = True) Then
                 Dim s As Segment
                 s.A.X = _pt(p0).X
                 s.A.Y = _pt(p0).Y
@@ -553,7 +599,7 @@ Public Class TIN
         Return Math.Abs(area * 0.5)
     End Function
 
-    Public Function Triangle(ByVal t As Integer) As TriangleStruct
+    Public Function Triangle(ByVal t As Integer) As TinHelpers.TriangleStruct
         Return _triangle(t)
     End Function
 
@@ -622,7 +668,7 @@ Public Class TIN
         End Get
     End Property
 
-    Public Overrides Function Transform(ByVal transformer As Transform) As Feature
+    Public Function Transform(ByVal transformer As Transform) As Feature
         Return Nothing
     End Function 'Transform()
 
@@ -631,7 +677,7 @@ Public Class TIN
     ''' containing the point wins. A point on an edge or outside every triangle clears _selected but
     ''' leaves _selectedTriangle as it was.
     ''' </summary>
-    Public Overrides Function SpatialSelect(ByVal point As Point, ByVal nearDistance As Double) As Boolean
+    Public Overloads Function SpatialSelect(ByVal point As Point, ByVal nearDistance As Double) As Boolean
         Dim priorSelected As Boolean = _selected
         _selected = False
         Dim priorSelectedTriangle As Integer = _selectedTriangle
@@ -658,7 +704,7 @@ Public Class TIN
         Return "TIN" & PointLabel(HasZ, HasM)
     End Function 'ToString
 
-    Public Overrides Function ColumnCount() As Integer
+    Public Function ColumnCount() As Integer
         Return 4
     End Function 'ColumnCount
 
@@ -666,7 +712,7 @@ Public Class TIN
     ''' Any index past 2 maps to Triangles, matching ColumnType, which gives Double only for index
     ''' 0.
     ''' </summary>
-    Public Overrides Function ColumnName(ByVal index As Integer) As String
+    Public Function ColumnName(ByVal index As Integer) As String
         Select Case index
             Case 0
                 Return sArea
@@ -679,7 +725,7 @@ Public Class TIN
         End Select
     End Function 'ColumnName
 
-    Public Overrides Function ColumnType(ByVal index As Integer) As System.Type
+    Public Function ColumnType(ByVal index As Integer) As System.Type
         Select Case index
             Case 0
                 Return GetType(Double)
@@ -688,12 +734,16 @@ Public Class TIN
         End Select
     End Function 'ColumnType
 
+    ' Older feature-table code: the row it fills (Feature.DataRow) no longer exists; TinFeatureLayer's
+    ' ResetFeatureAttributes writes these values now. Kept out of the build.
+#If False Then
     Public Overrides Sub ColumnSetValues()
         DataRow(sArea) = Area
         DataRow(sPoints) = Count
         DataRow(sEdges) = _edge.Count
         DataRow(sTriangles) = _triangle.Count
     End Sub 'ColumnSetValues
+#End If
 
     Public Overrides ReadOnly Property UsesPointSymbol() As Boolean
         Get
@@ -722,6 +772,10 @@ Public Class TIN
         End Get
     End Property
 
+    ' Older drawing code: it draws through the old map window (Plot.ExtentUsed, GetPixelPointX, FeaturesBitmap,
+    ' SelectedPen) and the old Layer display options (TriangleEdges, TrianglePoints, TriangleNumbers, Bitmap),
+    ' which this version does not have, and nothing calls it. Kept out of the build.
+#If False Then
     Public Overrides Function PlotFeature(ByVal plot As Plot, ByVal layer As Layer, ByVal g As Graphics) As Boolean
         Dim plottedAnything As Boolean
         Dim triangleZeroBased As Integer = 0
@@ -843,6 +897,7 @@ Public Class TIN
         Next t
         Return plotted
     End Function 'PlotSelectedFeature()
+#End If
 
     ''' <summary>
     ''' Records, for each bitmap row, the leftmost and rightmost cell touched by a triangle's edges.
@@ -1118,6 +1173,9 @@ Public Class TIN
     ''' cell centre. Cells on a shared edge fall in both triangles' spans, so the triangle drawn
     ''' later sets them.
     ''' </summary>
+    ' Older drawing code (draws into the old Layer.Bitmap with Layer.TriangleM); called only from the
+    ' PlotFeature above. Kept out of the build.
+#If False Then
     Public Function PlotTriangle(ByVal t As Integer, ByVal plot As Plot, ByVal layer As Layer, ByVal g As Graphics, ByRef triFill As TriangleFillStruct) As Boolean
         'fill triangle
         Dim plotted As Boolean = False
@@ -1155,6 +1213,7 @@ Public Class TIN
         End If 'some lines
         Return plotted
     End Function 'PlotTriangle
+#End If
 
     ''' <summary>
     ''' Clips the triangle outline to the extent edge by edge, appending the clipped polygon's
@@ -1540,7 +1599,7 @@ Public Class TIN
             Next iPt1 '/* for each row */
             If (SharedData.DebugMode = True) Then
                 Dim laplaceTime As Integer = Environment.TickCount - priorClock
-                SharedData.RasMapper.Plot.StatusMessageAdd("Time to compute = " & laplaceTime.ToString & _
+                SharedData.RasMapper.StatusMessageAdd("Time to compute = " & laplaceTime.ToString & _
                         "  iteration count=" & solver.Iterations.ToString, False)
             End If
         End If
@@ -1551,5 +1610,253 @@ Public Class TIN
             Return True
         End If
     End Function 'SolveLaplaceValues
+
+#Region "Triangle access, sampling and statistics"
+    ''' <summary>
+    ''' The triangles themselves (not a copy).
+    ''' </summary>
+    Public ReadOnly Property Triangles As TinHelpers.TriangleStruct()
+        Get
+            Return _triangle
+        End Get
+    End Property
+
+    Public Sub TrianglePoints(ByVal t As Integer, ByRef p0 As Integer, ByRef p1 As Integer, ByRef p2 As Integer)
+        p0 = _triangle(t).p0
+        p1 = _triangle(t).p1
+        p2 = _triangle(t).p2
+    End Sub
+
+    Public Sub TrianglePointMs(ByVal t As Integer, ByRef p0 As PointM, ByRef p1 As PointM, ByRef p2 As PointM)
+        p0 = _pointM(_triangle(t).p0)
+        p1 = _pointM(_triangle(t).p1)
+        p2 = _pointM(_triangle(t).p2)
+    End Sub
+
+    Public Function TriangleExtent(ByVal t As Integer) As Extent
+        Return New Extent(TriangleMaxX(t), TriangleMinX(t), TriangleMaxY(t), TriangleMinY(t))
+    End Function
+
+    Public Function TriangleCentroid(ByVal t As Integer) As PointM
+        Return DevelopmentTin.TriangleCentroid(_pointM(_triangle(t).p0), _pointM(_triangle(t).p1), _pointM(_triangle(t).p2))
+    End Function
+
+    Public Function TriangleShape(ByVal t As Integer) As TriangleShape
+        Return New TriangleShape(_pointM(_triangle(t).p0), _pointM(_triangle(t).p1), _pointM(_triangle(t).p2))
+    End Function
+
+    ''' <summary>
+    ''' Edge e of the TIN's edge list (see EdgeCount), from its first point to its second.
+    ''' </summary>
+    Public Function Edge(ByVal e As Integer) As SegmentM
+        Return New SegmentM(_pointM(_edge(e).p0), _pointM(_edge(e).p1))
+    End Function
+
+    ''' <summary>
+    ''' Edge e012 of triangle t: 0 runs p0-p1, 1 runs p1-p2 and 2 runs p2-p0.
+    ''' </summary>
+    Public Function Edge(ByVal t As Integer, ByVal e012 As Integer) As SegmentM
+        Return New SegmentM(_pointM(_triangle(t).EdgePoint0(e012)), _pointM(_triangle(t).EdgePoint1(e012)))
+    End Function
+
+    ''' <summary>
+    ''' Rebuilds the triangle adjacency and the edge list from the triangles' points.
+    ''' </summary>
+    Public Sub ComputeEdges()
+        ComputeConnectivityAndEdges()
+    End Sub
+
+    Public Function Copy() As TIN
+        Return New TIN(CopyPoints(), CType(_triangle.Clone(), TinHelpers.TriangleStruct()))
+    End Function
+
+    ''' <summary>
+    ''' Replaces the Z of every point, in point order.
+    ''' </summary>
+    Public Sub SetZ(ByVal z As IList(Of Single))
+        For i As Integer = 0 To _pointM.Count - 1
+            Dim p As PointM = _pointM(i)
+            p.Z = z(i)
+            _pointM(i) = p
+        Next
+        PointDataChanged()
+    End Sub
+
+    Private _triangleSpatialIndex As SpatialIndex(Of Integer)
+    Private ReadOnly _triangleSpatialIndexLock As New Object
+
+    ''' <summary>
+    ''' Builds, once, the index of the triangles by their extents.
+    ''' </summary>
+    Public Sub EnsureTriangleSpatialIndex()
+        SyncLock _triangleSpatialIndexLock
+            If _triangleSpatialIndex IsNot Nothing Then Return
+            Dim index As New SpatialIndex(Of Integer)(Me, System.Math.Max(1, System.Math.Min(4096, TriangleCount() \ 32)))
+            For t As Integer = 0 To TriangleCount() - 1
+                index.Add(TriangleExtent(t), t)
+            Next
+            _triangleSpatialIndex = index
+        End SyncLock
+    End Sub
+
+    Public Function GetTriangleSpatialIndex() As SpatialIndex(Of Integer)
+        Return _triangleSpatialIndex
+    End Function
+
+    ''' <summary>
+    ''' The first triangle containing pt (edges included), or -1.
+    ''' </summary>
+    Private Function FindTriangle(ByVal pt As PointM) As Integer
+        EnsureTriangleSpatialIndex()
+        For Each t As Integer In _triangleSpatialIndex.GetElements(pt)
+            If TriangleShape(t).Contains(pt) Then Return t
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>
+    ''' Z interpolated on the triangle holding the point, or NaN outside the TIN.
+    ''' </summary>
+    Public Function GetZofPointM(ByVal pt As PointM) As Double
+        Dim t As Integer = FindTriangle(pt)
+        Dim z As Double = Double.NaN
+        If t < 0 OrElse Not TriangleShape(t).ComputeZ(pt, z) Then Return Double.NaN
+        Return z
+    End Function
+
+    ''' <summary>
+    ''' Sets values(i) to the TIN's Z at each point that lies on a triangle; other entries are left
+    ''' as they are.
+    ''' </summary>
+    Public Sub ComputePointElevations(ByVal points As IPoints, ByVal values() As Single)
+        For i As Integer = 0 To points.PointMCount - 1
+            Dim z As Double = GetZofPointM(points.PointM(i))
+            If Not Double.IsNaN(z) Then values(i) = CSng(z)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' As ComputePointElevations, but only for the entries that hold no data (-9999 or NaN).
+    ''' </summary>
+    Public Sub ComputePointElevationsIfNoData(ByVal points As IPoints, ByVal values() As Single)
+        For i As Integer = 0 To points.PointMCount - 1
+            If values(i) <> InterpolatedLayer.NoData AndAlso Not Single.IsNaN(values(i)) Then Continue For
+            Dim z As Double = GetZofPointM(points.PointM(i))
+            If Not Double.IsNaN(z) Then values(i) = CSng(z)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Writes the TIN's Z into the raster's cells under each triangle. Returns True when any cell
+    ''' was written.
+    ''' </summary>
+    Public Function Rasterize(ByVal raster As RasterM, ByVal values As Single()) As Boolean
+        If Not raster.Overlaps(Me) Then Return False
+        Dim anyHits As Boolean = False
+        Dim rt As New RasterizeTriangle(raster)
+        For t As Integer = 0 To TriangleCount() - 1
+            Dim p0, p1, p2 As PointM
+            TrianglePointMs(t, p0, p1, p2)
+            rt.ComputeCellsZ(p0, p1, p2, Sub(n, z)
+                                             values(n) = z
+                                             anyHits = True
+                                         End Sub)
+        Next
+        Return anyHits
+    End Function
+
+    ''' <summary>
+    ''' profiles(i) becomes the TIN's profile under polylines(i): the Z where the line's vertices lie
+    ''' on triangles and where it crosses triangle edges, by station along the line. Lines that miss
+    ''' the TIN get Nothing.
+    ''' </summary>
+    Public Sub ComputeProfiles(ByVal polylines As IList(Of Polyline), ByVal profiles() As Profile, Optional ByVal tolerance As Double = 0)
+        EnsureTriangleSpatialIndex()
+        For i As Integer = 0 To polylines.Count - 1
+            profiles(i) = ComputeProfile(polylines(i), tolerance)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' ComputeProfiles over the lines in parallel.
+    ''' </summary>
+    Public Sub ComputeProfilesParallel(ByVal polylines As IList(Of Polyline), ByVal profiles() As Profile, Optional ByVal tolerance As Double = 0)
+        EnsureTriangleSpatialIndex()
+        System.Threading.Tasks.Parallel.For(0, polylines.Count, Sub(i) profiles(i) = ComputeProfile(polylines(i), tolerance))
+    End Sub
+
+    Private Function ComputeProfile(ByVal pline As Polyline, ByVal tolerance As Double) As Profile
+        If pline Is Nothing OrElse Not pline.MBROverlaps(CType(Me, Feature)) Then Return Nothing
+        Dim prof As New Profile
+        Dim station As Double = 0
+        For s As Integer = 0 To pline.SegmentCount - 1
+            Dim seg As SegmentM = pline.Segment(s)
+            For Each t As Integer In _triangleSpatialIndex.GetElements(seg)
+                Dim tri As TriangleShape = TriangleShape(t)
+                Dim z As Double
+                If tri.ComputeZ(seg.A, z) Then prof.Add(station, z)
+                If tri.ComputeZ(seg.B, z) Then prof.Add(station + seg.Length, z)
+                For e As Integer = 0 To 2
+                    Dim triEdge As SegmentM = Edge(t, e)
+                    Dim x, y, t1, t2 As Double
+                    If seg.Intersects(triEdge, x, y, t1, t2, tolerance) Then
+                        prof.Add(station + seg.A.DistanceTo(x, y), triEdge.A.Z + t2 * (triEdge.B.Z - triEdge.A.Z))
+                    End If
+                Next
+            Next
+            station += seg.Length
+        Next
+        If prof.Count = 0 Then Return Nothing
+        prof.SortByStation()
+        Return prof.CloneDedupe()
+    End Function
+
+    ''' <summary>
+    ''' The part of triangle t where V lies between minV and maxV, as a ring in pm (pm is cleared;
+    ''' empty when no part of the triangle is in range).
+    ''' </summary>
+    Public Sub TriangleContour(ByVal t As Integer, ByVal minV As Double, ByVal maxV As Double, ByVal V As Func(Of PointM, Double), ByVal pm As PointMs)
+        pm.Clear()
+        For e012 As Integer = 0 To 2
+            Dim a As PointM = _pointM(_triangle(t).EdgePoint0(e012))
+            Dim b As PointM = _pointM(_triangle(t).EdgePoint1(e012))
+            Dim f1, f2 As Double
+            If Utility.Math.ParametricFractions(V(a), V(b), maxV, minV, f1, f2) Then
+                Dim s As New SegmentM(a, b)
+                pm.Add(s.PointAtFraction(f1))
+                If f2 <> f1 Then pm.Add(s.PointAtFraction(f2))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Area-weighted statistics of Z (or M) over the triangles; Nothing when the points hold no Z
+    ''' (M).
+    ''' </summary>
+    Public ReadOnly Property SurfaceStatisticsZ As SurfaceStatistics
+        Get
+            Return ComputeSurfaceStatistics(Function(p) p.Z, MinZ, MaxZ)
+        End Get
+    End Property
+
+    Public ReadOnly Property SurfaceStatisticsM As SurfaceStatistics
+        Get
+            Return ComputeSurfaceStatistics(Function(p) p.M, MinM, MaxM)
+        End Get
+    End Property
+
+    Private Function ComputeSurfaceStatistics(ByVal v As Func(Of PointM, Double), ByVal minV As Double, ByVal maxV As Double) As SurfaceStatistics
+        If Double.IsNaN(minV) OrElse Double.IsNaN(maxV) Then Return Nothing
+        Dim h As New Histogram(minV, maxV)
+        For t As Integer = 0 To TriangleCount() - 1
+            Dim v0 As Double = v(_pointM(_triangle(t).p0))
+            Dim v1 As Double = v(_pointM(_triangle(t).p1))
+            Dim v2 As Double = v(_pointM(_triangle(t).p2))
+            If Double.IsNaN(v0) OrElse Double.IsNaN(v1) OrElse Double.IsNaN(v2) Then Continue For
+            h.AddTriangle(TriangleArea(t), v0, v1, v2)
+        Next
+        Return h.ComputeSurfaceStatistics()
+    End Function
+#End Region
 
 End Class 'TIN

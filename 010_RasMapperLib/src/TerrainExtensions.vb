@@ -12,13 +12,13 @@ Public Class TerrainQueryProfileInfo
     ''' profile was cut from, which is how staleness is detected.
     ''' </summary>
     Private _trLayer As TerrainLayer
-    Private _pline As GeoSpatialPrimitives.Polyline
-    Private _profile As GeoSpatialPrimitives.Profile
+    Private _pline As Polyline
+    Private _profile As Profile
     Private _filterTolerance As Double
     Private _pointCountFilter As Integer = 0
     Private _horizontalDecimalPlaces As Integer = -1
     Private _verticalDecimalPlaces As Integer = -1
-    Public Sub New(ByVal pline As GeoSpatialPrimitives.Polyline, ByVal tlayer As TerrainLayer, Optional filterTolerance As Double = 1.0 / 100.0)
+    Public Sub New(ByVal pline As Polyline, ByVal tlayer As TerrainLayer, Optional filterTolerance As Double = 1.0 / 100.0)
         Me._pline = pline
         Me._trLayer = tlayer
         Me._filterTolerance = filterTolerance
@@ -27,7 +27,7 @@ Public Class TerrainQueryProfileInfo
     ''' The terrain is read from the geometry on every check, so assigning a different terrain to
     ''' the geometry makes the cached profile stale.
     ''' </summary>
-    Public Sub New(ByVal pline As GeoSpatialPrimitives.Polyline, ByVal geomLayer As RasMapperLib.RASGeometry)
+    Public Sub New(ByVal pline As Polyline, ByVal geomLayer As RasMapperLib.RASGeometry)
         Me._pline = pline
         Me._geomLayer = geomLayer
         Me._filterTolerance = geomLayer.FilterToleranceZ
@@ -70,7 +70,7 @@ Public Class TerrainQueryProfileInfo
             Return CSng(Me._pline.Length)
         End Get
     End Property
-    Public Function GetProfile() As GeoSpatialPrimitives.Profile Implements IProfileInfo.GetProfile
+    Public Function GetProfile() As Profile Implements IProfileInfo.GetProfile
         ComputeProfileIfNeeded()
         Return Me._profile
     End Function
@@ -89,14 +89,14 @@ Public Class TerrainQueryProfileInfo
     End Sub
     Private Sub ComputeProfile()
         Dim tlayer As TerrainLayer = Me.GetCurrentAssociatedTerrain
-        Dim pf As GeoSpatialPrimitives.Profile = Nothing
+        Dim pf As Profile = Nothing
         ' Without a terrain, or when its source files are missing, an empty profile is cached. It
         ' stays current until the terrain object changes, so it is not retried when the files
         ' appear.
         If Not tlayer Is Nothing AndAlso tlayer.AllSourceFilesExist Then
             pf = tlayer.ComputeProfile(Me._pline, CSng(Me._filterTolerance))
         Else
-            pf = New GeoSpatialPrimitives.Profile(SharedData.LengthUnits, SharedData.LengthUnits)
+            pf = New Profile(SharedData.LengthUnits, SharedData.LengthUnits)
         End If
         Me.SetAndFilterProfile(pf)
     End Sub
@@ -104,7 +104,7 @@ Public Class TerrainQueryProfileInfo
     ''' Order matters: values are rounded first, then reduced to at most the point count, and only
     ''' then is the profile marked current.
     ''' </summary>
-    Public Sub SetAndFilterProfile(ByVal pf As GeoSpatialPrimitives.Profile)
+    Public Sub SetAndFilterProfile(ByVal pf As Profile)
         Me._profile = pf
         'Clean up decimal points
         If Me._horizontalDecimalPlaces >= 0 AndAlso Me._verticalDecimalPlaces >= 0 Then
@@ -122,10 +122,10 @@ Public Class TerrainQueryProfileInfo
     ''' the given terrain or else the first item's, and the first item's tolerance is used for all
     ''' of them.
     ''' </summary>
-    Public Shared Function GetProfiles(ByVal pfInfos As List(Of RasMapperLib.TerrainQueryProfileInfo), Optional trLayer As TerrainLayer = Nothing) As List(Of GeoSpatialPrimitives.Profile)
-        Dim profiles As New List(Of GeoSpatialPrimitives.Profile)
+    Public Shared Function GetProfiles(ByVal pfInfos As List(Of RasMapperLib.TerrainQueryProfileInfo), Optional trLayer As TerrainLayer = Nothing) As List(Of Profile)
+        Dim profiles As New List(Of Profile)
         Dim nonCachedProfileIndices As New List(Of Integer)
-        Dim plines As New List(Of GeoSpatialPrimitives.Polyline)
+        Dim plines As New List(Of Polyline)
         For i As Integer = 0 To pfInfos.Count - 1
             Dim pfi As TerrainQueryProfileInfo = pfInfos.Item(i)
             If pfi.ProfileNeedsUpdate Then
@@ -140,7 +140,7 @@ Public Class TerrainQueryProfileInfo
         Next
         If nonCachedProfileIndices.Count > 0 Then
             If trLayer Is Nothing Then trLayer = pfInfos.First._trLayer
-            Dim computedProfiles() As GeoSpatialPrimitives.Profile = trLayer.ComputeProfiles(plines, CSng(pfInfos.First._filterTolerance), Nothing)
+            Dim computedProfiles() As Profile = trLayer.ComputeProfiles(plines, CSng(pfInfos.First._filterTolerance), Nothing)
             Utility.Parallel.SmartFor(computedProfiles.Count,
                 Sub(start, fin)
                     ' Each iteration writes its own slot of profiles, so the parallel writes to
@@ -194,15 +194,15 @@ End Class
 Public Class TerrainQueryVolumeElevationInfo
     Implements IVolumeElevationInfo
     Private _trLayer As TerrainLayer
-    Private _polygon As GeoSpatialPrimitives.Polygon
-    Private _table As GeoSpatialPrimitives.Point2DCollection
+    Private _polygon As Polygon
+    Private _table As Point2DCollection
     Private _tol As Double
-    Public Sub New(ByVal polygon As GeoSpatialPrimitives.Polygon, ByVal tlayer As TerrainLayer, Optional ByVal filterTolerance As Double = 1.0 / 100.0)
+    Public Sub New(ByVal polygon As Polygon, ByVal tlayer As TerrainLayer, Optional ByVal filterTolerance As Double = 1.0 / 100.0)
         Me._polygon = polygon
         Me._trLayer = tlayer
         Me._tol = filterTolerance
     End Sub
-    Public Function GetTable() As GeoSpatialPrimitives.Point2DCollection Implements IVolumeElevationInfo.GetTable
+    Public Function GetTable() As Point2DCollection Implements IVolumeElevationInfo.GetTable
         ComputeTableIfNecessary()
         Return Me._table
     End Function

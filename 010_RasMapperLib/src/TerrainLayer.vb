@@ -975,6 +975,14 @@ Public Class TerrainLayer
     End Function
 
     ''' <summary>
+    ''' As Resample, but only the files from startRasterPriority on (in priority order) fill cells;
+    ''' 0 uses every file.
+    ''' </summary>
+    Public Overloads Function Resample(ByVal raster As RasterM, ByRef values As Single(), startRasterPriority As Integer) As Boolean
+        Return ResampleInternal(raster, values, _stitches, _stitchTIN, startRasterPriority, True)
+    End Function
+
+    ''' <summary>
     ''' Resamples using readers the caller keeps open, keyed by raster filename. The dictionary
     ''' needs an entry for every file that overlaps raster.
     ''' </summary>
@@ -2552,7 +2560,7 @@ Public Class TerrainLayer
             If folder <> "" Then
                 For Each rfi In RasterFilesInfo
                     Dim corners = GDALAssist.GDALRaster.GetFullNativeExtents(rfi.Filename)
-                    For level = 0 To rfi.Levels - 1
+                    For level As Integer = 0 To rfi.Levels - 1
                         Dim outFile = Path.Combine(folder, Path.GetFileNameWithoutExtension(rfi.Filename) & "_Level" & level.ToString & sGeoTiffExtension)
                         If File.Exists(outFile) Then
                             File.Delete(outFile)
@@ -2588,7 +2596,7 @@ Public Class TerrainLayer
                 Using hr As New H5Reader(SourceFilename)
                     For Each rfi In RasterFilesInfo
                         Dim corners = GDALAssist.GDALRaster.GetFullNativeExtents(rfi.Filename)
-                        For level = 0 To rfi.Levels - 1
+                        For level As Integer = 0 To rfi.Levels - 1
                             Dim outFile = Path.Combine(folder, Path.GetFileNameWithoutExtension(rfi.Filename) & "_MaskLevel" & level.ToString & sGeoTiffExtension)
                             If File.Exists(outFile) Then
                                 File.Delete(outFile)

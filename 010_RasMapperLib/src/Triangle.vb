@@ -210,7 +210,7 @@ Public Class Triangle
     ''' the hash.
     ''' </summary>
     Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
-        hash.Add(_ptA.x, _ptA.y, _ptB.x, _ptB.y, _ptC.x, _ptC.y, AngleRotation)
+        hash.Add(New Double() {_ptA.x, _ptA.y, _ptB.x, _ptB.y, _ptC.x, _ptC.y, AngleRotation})
     End Sub
 
     Public Overrides Function GetUnrotatedBoundingBox() As Extent

@@ -202,6 +202,8 @@ Partial Public Class USGSRequests
     End Class
     Partial Public Class Product
         Private _item As ItemJson
+        ''' <summary>The product's box in the project projection, once computed (see TryGetExtent).</summary>
+        Private _extent As Extent
         ''' <summary>
         ''' This stays Unknown unless the title matches one of the patterns in the constructor.
         ''' </summary>
@@ -278,21 +280,21 @@ Partial Public Class USGSRequests
         Public Shared Sub ComputeExtentMany(products As List(Of Product), projection As Geospatial.GDALAssist.Projection)
             If Not products Is Nothing Then
                 Dim validProductIndexes As New List(Of Integer)
-                Dim extents As New List(Of Geospatial.Vectors.Extent)
+                Dim extents As New List(Of Extent)
                 For i As Integer = 0 To products.Count - 1
                     ' Products that already have a cached extent or have no usable bounding box
                     ' are skipped. validProductIndexes and extents are filled together, so
                     ' position k in extents belongs to products(validProductIndexes(k)).
                     If Not products(i) Is Nothing AndAlso products(i)._extent Is Nothing AndAlso ItemBoundingBoxValid(products(i)._item) Then
                         validProductIndexes.Add(i)
-                        extents.Add(New Geospatial.Vectors.Extent(products(i)._item.BoundingBox.MinX, products(i)._item.BoundingBox.MaxX, products(i)._item.BoundingBox.MinY, products(i)._item.BoundingBox.MaxY))
+                        extents.Add(New Extent(products(i)._item.BoundingBox.MaxX, products(i)._item.BoundingBox.MinX, products(i)._item.BoundingBox.MaxY, products(i)._item.BoundingBox.MinY))
                     End If
                 Next
                 ' All boxes are reprojected from WGS84 in one batch call, and the returned list
                 ' keeps the input order that the next loop relies on.
                 extents = extents.GetBoundingBoxBatched(GDALAssist.WellKnownProjections.WGS84, projection, 6)
                 For i As Integer = 0 To validProductIndexes.Count - 1
-                    products(validProductIndexes(i))._extent = Utilities.Converter.Convert(extents(i))
+                    products(validProductIndexes(i))._extent = extents(i)
                 Next
             End If
         End Sub

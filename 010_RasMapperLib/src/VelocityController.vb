@@ -49,6 +49,11 @@ Public Class VelocityController
     Private _particleLifetime As Single = ParticleMaxTimestep
     Private _particleMethod As Integer = 2
     Private _particleBitmap As Bitmap
+    ' Particle colour, white as the particle field starts; speed relative to zoom is off there too.
+    Private _particleRed As Byte = 255
+    Private _particleGreen As Byte = 255
+    Private _particleBlue As Byte = 255
+    Private _timestepRelativeToZoom As Boolean = False
 
     'Constant Arrow adjustments
     Private _velocityUseInterval As Boolean = True
@@ -65,6 +70,19 @@ Public Class VelocityController
         End Set
     End Property
 
+    ''' <summary>
+    ''' Arrows are drawn on a regular pixel interval only while this is True.
+    ''' </summary>
+    Public Property VelocityUseInterval As Boolean
+        Get
+            Return _velocityUseInterval
+        End Get
+        Set(value As Boolean)
+            _velocityUseInterval = value
+            _staticInvalid = True
+        End Set
+    End Property
+
     Private _staticInvalid As Boolean = False
     Private _staticBitmap As Bitmap
     Private _staticRasterM As RasterM
@@ -74,7 +92,7 @@ Public Class VelocityController
     Private _particleRasterM As RasMapperLib.RasterM = Nothing
     Private _frameInvalid As Boolean = False
     Private _exitRequested As Boolean = False
-    Private frmVelocitySettings As RASResultsMapVelocity = Nothing
+    Private frmVelocitySettings As ParticleTrackingParameters = Nothing
     Public Property ActiveLayer As RasMapperLib.RASResultsMap = Nothing
 
 #Region "Basic Plumbing"
@@ -274,8 +292,8 @@ Public Class VelocityController
                                 Dim yOffset As Integer = CInt(staticBitmap_VY(cell) * arrowScale)
                                 ' Image rows grow downward, so the sign of VY is flipped. A
                                 ' positive VY therefore points up on screen.
-                                Dim startPoint As Point = New Point(x - xOffset, y + yOffset)
-                                Dim endPoint As Point = New Point(x + xOffset, y - yOffset)
+                                Dim startPoint As System.Drawing.Point = New System.Drawing.Point(x - xOffset, y + yOffset)
+                                Dim endPoint As System.Drawing.Point = New System.Drawing.Point(x + xOffset, y - yOffset)
                                 Utility.Drawing.DrawArrowPixel(g, _arrowPen1, startPoint, endPoint)
                             End If
                         Next
@@ -293,7 +311,7 @@ Public Class VelocityController
     Public Sub LaunchOrShowVelocitySettingsMenu()
         'Velocity based options
         If frmVelocitySettings Is Nothing Then
-            frmVelocitySettings = New RASResultsMapVelocity(SharedData.RasMapper)
+            frmVelocitySettings = New ParticleTrackingParameters(SharedData.RasMapper)
             frmVelocitySettings.LoadValues(Me)
             frmVelocitySettings.Show()
         Else
@@ -369,6 +387,8 @@ Public Class VelocityController
                 .QueueParticleLifetimeUpdate(CInt(_particleLifetime))
                 .QueueRadiusUpdate(_particleLineRadius)
                 .QueueTimestepUpdate(_particleTimestep)
+                .QueueColorUpdate(_particleRed, _particleGreen, _particleBlue)
+                .QueueTimestepRelativeToZoomUpdate(_timestepRelativeToZoom)
             End With
         End Using
 
@@ -507,6 +527,37 @@ Public Class VelocityController
         End If
         If Me.frmVelocitySettings IsNot Nothing Then Me.frmVelocitySettings.RefreshSettingsFromPlot()
     End Sub
+    Public Function GetRedValue() As Byte
+        Return _particleRed
+    End Function
+    Public Sub SetRedValue(val As Byte)
+        _particleRed = val
+        Me.ParticleField?.QueueRedUpdate(val)
+    End Sub
+    Public Function GetGreenValue() As Byte
+        Return _particleGreen
+    End Function
+    Public Sub SetGreenValue(val As Byte)
+        _particleGreen = val
+        Me.ParticleField?.QueueGreenUpdate(val)
+    End Sub
+    Public Function GetBlueValue() As Byte
+        Return _particleBlue
+    End Function
+    Public Sub SetBlueValue(val As Byte)
+        _particleBlue = val
+        Me.ParticleField?.QueueBlueUpdate(val)
+    End Sub
+    Public Function GetWhetherSpeedIsRelativeToZoom() As Boolean
+        Return _timestepRelativeToZoom
+    End Function
+    ''' <summary>
+    ''' When on, the particle time step scales with the map zoom.
+    ''' </summary>
+    Public Sub SetTimestepRelativeToZoom(value As Boolean)
+        _timestepRelativeToZoom = value
+        Me.ParticleField?.QueueTimestepRelativeToZoomUpdate(value)
+    End Sub
     Public Sub SetArrowColor(color As System.Drawing.Color)
         Dim brushColor As New System.Drawing.SolidBrush(color)
         Me.SetArrowColor(brushColor)
@@ -521,3 +572,11 @@ Public Class VelocityController
 
 
 End Class
+
+''' <summary>
+''' How particle tracks are drawn (VelocityController particle methodology 1 or 2).
+''' </summary>
+Public Enum VelocityMethodology
+    Triangles = 1
+    LinearInterpolation = 2
+End Enum

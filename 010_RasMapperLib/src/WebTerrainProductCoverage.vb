@@ -71,9 +71,9 @@ Public Class WebTerrainProductCoverage
         ' With no requested extent, nothing is drawn and the previous image stays.
         If _userExtentLayer IsNot Nothing Then
             Dim displayEnv = _userExtentLayer.Extent
-            Dim productEnv As Geospatial.Extent = Nothing
+            Dim productEnv As Extent = Nothing
             If _productGeometriesCheckedLayer IsNot Nothing Then productEnv = _productGeometriesCheckedLayer.Extent
-            displayEnv = Geospatial.Extent.Union(displayEnv, productEnv)
+            displayEnv = Extent.Union(displayEnv, productEnv)
             displayEnv = displayEnv.Ratio(1.2)
             '  Figure out reference output image height and width.
             Dim height As Double = _PBMapOriginalHeight

@@ -359,7 +359,7 @@ Public Class WindLayer
 
 
         'Compute angle from base X axis using SegmentM
-        Dim seg = New SegmentM(0, 0, vx, vy)
+        Dim seg = New SegmentM(New PointM(0, 0), New PointM(vx, vy))
         mag = CSng(seg.Length)
 
         'Angle based on trig from 0 to 360
@@ -550,7 +550,7 @@ Public Class WindLayer
 
                 Dim dssFilename As String
                 Select Case dirSource
-                    Case MeteorologyGriddedSource.DSSFile
+                    Case MeteorologyGriddedSource.DSS
                         dssFilename = h5r.TryReadStringAttributeScalar(HDFWindDirectionGroupName, "DSS Filename", "")
                         dssFilename = Path.MakeAbsolute(dssFilename, SharedData.RasMapFilename)
                         If Not Global.Utility.Files.Paths.FileExistsLong(dssFilename) Then
@@ -590,7 +590,7 @@ Public Class WindLayer
                         If Not String.IsNullOrEmpty(speedOverride) Then
                             Try
                                 Dim override = New WKTProjection(speedOverride)
-                                lyr.OverrideProjection = override
+                                DirectCast(lyr, WindLayer).OverrideProjection = override
                             Catch ex As Exception
 
                             End Try
@@ -600,7 +600,7 @@ Public Class WindLayer
                         If overrideProj IsNot Nothing Then
                             ' This runs after the WKT projection is set, so a loaded override
                             ' file replaces the imported projection.
-                            lyr.OverrideProjection = overrideProj
+                            DirectCast(lyr, WindLayer).OverrideProjection = overrideProj
                         End If
                 End Select
 

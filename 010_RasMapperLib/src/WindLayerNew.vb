@@ -377,7 +377,7 @@ Public Class WindLayerNew
         End If
 
         ' The magnitude is the segment length from the origin, so vx 3 and vy 4 give mag 5.
-        Dim seg As New SegmentM(0, 0, vx, vy)
+        Dim seg As New SegmentM(New PointM(0, 0), New PointM(vx, vy))
         mag = seg.Length
         Dim b = seg.Bearing
         ' Folds the segment bearing into [0, 360). A bearing of 0 becomes 360 - 0 - 90 = 270,
@@ -622,7 +622,7 @@ Public Class WindLayerNew
                 Return TryParseWindLayer_VxVy_Constant(h5r, ratioVx, ratioVy, lyr, prog)
             ElseIf vxMode = MeteorologyMode.Gridded Then
                 Return TryParseWindLayer_VxVy_Gridded(h5r, ratioVx, ratioVy, lyr, prog)
-            ElseIf vxMode = MeteorologyMode.Gauged Then
+            ElseIf vxMode = MeteorologyMode.Point Then
                 Return TryParseWindLayer_VxVy_Point(h5r, res, metLayer, ratioVx, ratioVy, lyr, prog)
             Else
                 prog.ReportError("Could not parse the Wind Mode data - exiting...")
@@ -650,7 +650,7 @@ Public Class WindLayerNew
                 Return TryParseWindLayer_MagDir_Constant(h5r, ratioMag, lyr, prog)
             ElseIf spdMode = MeteorologyMode.Gridded Then
                 Return TryParseWindLayer_MagDir_Gridded(h5r, ratioMag, lyr, prog)
-            ElseIf spdMode = MeteorologyMode.Gauged Then
+            ElseIf spdMode = MeteorologyMode.Point Then
                 Return TryParseWindLayer_MagDir_Point(h5r, res, metLayer, ratioMag, lyr, prog)
             Else
                 prog.ReportError("Could not parse the Wind Mode data - exiting...")
@@ -818,7 +818,7 @@ Public Class WindLayerNew
 
             ' Reset the projection from DSS
             If Not String.IsNullOrEmpty(grd.SRSDefinition) Then
-                lyr.OverrideProjection = New WKTProjection(grd.SRSDefinition)
+                DirectCast(lyr, WindLayerNew).OverrideProjection = New WKTProjection(grd.SRSDefinition)
             End If
 
             Return True
@@ -856,7 +856,7 @@ Public Class WindLayerNew
             lyr = New WindLayerNew("Wind", vel)
             ' LoadProjection returns Nothing when the project has no projection, so the data
             ' are treated as native.
-            lyr.OverrideProjection = LoadProjection(h5r, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindVx), prog)
+            DirectCast(lyr, WindLayerNew).OverrideProjection = LoadProjection(h5r, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindVx), prog)
 
             Return True
         End Function
@@ -939,10 +939,10 @@ Public Class WindLayerNew
             ' Reset the projection from DSS
             If Not String.IsNullOrEmpty(grd.SRSDefinition) Then
                 Dim srs = grd.SRSDefinition
-                ' The DSS SRS string goes through DSSRasterLayer.SanitizeFauwazProjection
+                ' The DSS SRS string goes through DSSRasterLayer.SanitizeDranevoProjection
                 ' before it is parsed.
-                srs = DSSRasterLayer.SanitizeFauwazProjection(srs)
-                lyr.OverrideProjection = New WKTProjection(srs)
+                srs = DSSRasterLayer.SanitizeDranevoProjection(srs)
+                DirectCast(lyr, WindLayerNew).OverrideProjection = New WKTProjection(srs)
             End If
             Return True
         End Function
@@ -993,7 +993,7 @@ Public Class WindLayerNew
 
             Dim vel As IVelocityRasterizer(Of Single) = VelocityRaster.FromMagnitudeDirection(timesAtGrid, timesAtGridDir)
             lyr = New WindLayerNew("Wind", vel)
-            lyr.OverrideProjection = LoadProjection(h5r, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindSpeed), prog)
+            DirectCast(lyr, WindLayerNew).OverrideProjection = LoadProjection(h5r, RASEventConditions.GetImportedMetRasterDatasetName(WindLayerNew.sWindSpeed), prog)
 
             Return True
         End Function

@@ -164,7 +164,7 @@ Public MustInherit Class utilForm
     ''' of the form from the dupper left corner of the screen.</param>
     ''' <param name="size">The desired size of the form</param>
     ''' <remarks>THIS FUNCTION DOES NOT WORK ON ALL COMBINATIONS OF SCREENS.</remarks>
-    Public Shared Sub PositionForm(form As Form, location As Point, size As Size)
+    Public Shared Sub PositionForm(form As Form, location As System.Drawing.Point, size As Size)
         'the screen with the upper left of the form
         Dim formScreen As Screen = Screen.PrimaryScreen
         ' The screen is chosen by the form's upper-left corner only. When no working area holds

@@ -1,5 +1,5 @@
 Public MustInherit Class utilVector
-    Public Shared Function MaximumExtent(extent As Extent,
+    Public Overloads Shared Function MaximumExtent(extent As Extent,
                                          feature As Feature) As Extent
         Return MaximumExtent(extent, feature, False)
     End Function

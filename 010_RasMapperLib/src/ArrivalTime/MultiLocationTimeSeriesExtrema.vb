@@ -42,7 +42,7 @@ Namespace ArrivalTime
                             envelopeMinimum(timeIndex) = Math.Min(envelopeMinimum(timeIndex), extremum2.Value)
                             envelopeMaximum(timeIndex) = Math.Max(envelopeMaximum(timeIndex), extremum2.Value)
                             'Set the running slope data
-                            If extremum1.LocalExtrema.Extrema = LocalExtrema.Minimum Then
+                            If extremum1.LocalExtrema.Extrema = ExtremaType.Minima Then
                                 If locationIndex = 0 OrElse overallSlope = Slope.Increasing Then
                                     overallSlopes(timeIndex) = Slope.Increasing
                                 Else

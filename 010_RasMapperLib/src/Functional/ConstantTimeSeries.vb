@@ -7,5 +7,9 @@ Namespace Functional
       Me.New(constVal, "", "")
     End Sub
 
+    Sub New(constVal As Double, varName As String, units As String)
+      MyBase.New(Function(dt As Date) constVal, varName, units)
+    End Sub
+
   End Class
 End Namespace

@@ -49,6 +49,13 @@ Namespace Functional
     ''' <summary>
     ''' Produces count samples, the first at startDate. A count of 0 gives an empty series.
     ''' </summary>
+    ''' <summary>
+    ''' A function has no values to store; Discretize it and save the result instead.
+    ''' </summary>
+    Protected Overrides Sub SaveInternal(hw As H5Assist.H5Writer, groupName As String)
+      Throw New NotSupportedException("A functional time series can't be saved; discretize it first.")
+    End Sub
+
     Public Function Discretize(startDate As Date, dt As TimeSpan, count As Integer) As RegularTimeSeries
       Dim values As New List(Of Double)
       For i As Integer = 0 To count - 1

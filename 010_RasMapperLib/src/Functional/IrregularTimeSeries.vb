@@ -71,6 +71,15 @@ Namespace Functional
       _dateTimes.Add(dt)
     End Sub
 
+    ''' <summary>
+    ''' Writes the type attribute, the values as Data and the dates as round-trip text in Dates.
+    ''' </summary>
+    Protected Overrides Sub SaveInternal(h5w As H5Writer, groupName As String)
+      h5w.WriteAttribute(Of String)(groupName, TimeSeries.sH5TypeAttribute, sH5TypeName)
+      h5w.WriteArray(Of Double)(groupName & "/Data", _data.ToArray)
+      h5w.WriteArray(Of String)(groupName & "/Dates", _dateTimes.Select(Function(d) d.ToString("o")).ToArray)
+    End Sub
+
     Public Overrides Function CopyData() As List(Of Double)
       Return _data.ToList()
     End Function

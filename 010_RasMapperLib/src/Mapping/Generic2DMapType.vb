@@ -70,7 +70,7 @@ Namespace Mapping
             node.SetAttribute("VirtualDataset", VirtualHDF5Dataset)
             ' Units are not written here, and XMLLoad builds through a constructor that takes no
             ' units.
-            node.SetAttribute("NeedsProfile", NeedsProfile.ToString)
+            node.SetAttribute("NeedsProfile", HasProfile.ToString)
         End Sub
         Shared Function XMLLoad(node As System.Xml.XmlNode) As Generic2DMapType
             Dim blockName As String = Utilities.XML.StringAttribute(node, "OutputBlock", "")

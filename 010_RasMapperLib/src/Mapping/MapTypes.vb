@@ -104,6 +104,12 @@ Public Class MapTypes
     Public Shared ReadOnly UncertaintyAnalysisTypes As New List(Of MapTypes)(New MapTypes() _
         {FractionInundated})
 
+    ''' <summary>
+    ''' Generic 2D types defined ahead for known unsteady output datasets, matched by HDF5Dataset.
+    ''' None are defined here, so every dataset gets only its plain generic entry.
+    ''' </summary>
+    Public Shared ReadOnly UnsteadyGeneric2DDefinedTypes As New List(Of Generic2DMapType)
+
     Public Shared Function LoadFromXMLName(name As String) As MapTypes
         ' The first type whose XMLName matches is used. A name with no match gives Unknown, never
         ' Nothing.
@@ -118,7 +124,7 @@ Public Class MapTypes
         Return AvailableTypes.FirstOrDefault(Function(mt As MapTypes) mt.Description = desc)
     End Function
 
-    Private Sub New(xmlName As String, longName As String, layerName As String, longDesc As String, supportsTimeProfile As Boolean, supportsStaticMinMaxProfile As Boolean, supportsDynamicMinMaxProfile As Boolean, needsDepthThreshold As Boolean, validIn1D As Boolean, validInStorage As Boolean, validIn2D As Boolean, unitType As UnitType, defaultCS As ColorScale, defaultValues() As Double)
+    Protected Sub New(xmlName As String, longName As String, layerName As String, longDesc As String, supportsTimeProfile As Boolean, supportsStaticMinMaxProfile As Boolean, supportsDynamicMinMaxProfile As Boolean, needsDepthThreshold As Boolean, validIn1D As Boolean, validInStorage As Boolean, validIn2D As Boolean, unitType As UnitType, defaultCS As ColorScale, defaultValues() As Double, Optional defaultUseDatasetMinMax As Boolean = False, Optional defaultStretchedSurfaceFill As Boolean = True)
         Me._XMLName = xmlName
         Me._Description = longName
         Me._DefaultLayerName = layerName
@@ -131,6 +137,7 @@ Public Class MapTypes
         Me._validInStorageAreas = validInStorage
         Me._validIn2DAreas = validIn2D
         Me._unitType = unitType
+        Me._DefaultUseDatasetMinMax = defaultUseDatasetMinMax
         ' Must be assigned before the surface fill below, which reads the scale through
         ' DefaultColorScale.
         _DefaultColorScale = defaultCS
@@ -138,9 +145,9 @@ Public Class MapTypes
         ' Falls back to a 0 to 1 range so DefaultSurfaceFill is always built. DefaultValues still
         ' returns the array exactly as passed.
         If defaultValues.IsNullOrEmpty Then
-            _DefaultSurfaceFill = DefaultColorScale.ToSurfaceFill(New Double() {0, 1}, True)
+            _DefaultSurfaceFill = DefaultColorScale.ToSurfaceFill(New Double() {0, 1}, defaultStretchedSurfaceFill)
         Else
-            _DefaultSurfaceFill = DefaultColorScale.ToSurfaceFill(defaultValues, True)
+            _DefaultSurfaceFill = DefaultColorScale.ToSurfaceFill(defaultValues, defaultStretchedSurfaceFill)
         End If
     End Sub
 
@@ -216,6 +223,23 @@ Public Class MapTypes
     Private _validIn2DAreas As Boolean
     Private _unitType As UnitType
 
+    ''' <summary>
+    ''' True when a map of this type takes its colour range from the dataset's own min and max.
+    ''' </summary>
+    Public ReadOnly Property DefaultUseDatasetMinMax As Boolean
+        Get
+            Return _DefaultUseDatasetMinMax
+        End Get
+    End Property
+    Private _DefaultUseDatasetMinMax As Boolean
+
+    ''' <summary>
+    ''' Writes the type's XML name as the MapType attribute, the name LoadFromXMLName reads back.
+    ''' </summary>
+    Public Overridable Sub XMLSave(node As System.Xml.XmlElement)
+        node.SetAttribute("MapType", XMLName)
+    End Sub
+
     Public ReadOnly Property DefaultColorScale As ColorScale
         Get
             Return _DefaultColorScale
@@ -274,9 +298,10 @@ Public Class MapTypes
     End Property
 
     ''' <summary>
-    ''' Kept private, so outside code sees units only through the Boolean unit properties.
+    ''' Outside code reads units only through the Boolean unit properties; derived types pass one
+    ''' to the constructor.
     ''' </summary>
-    Private Enum UnitType
+    Public Enum UnitType
         Length
         Speed
         LengthTimesSpeed

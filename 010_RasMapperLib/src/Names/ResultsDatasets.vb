@@ -551,6 +551,43 @@ Public Class ResultsDatasets
                 End Function
             End Class
 
+            Class PumpStations
+                Public Const BASE As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Pump Stations/"
+                Public Shared Function GroupName(psName As String) As String
+                    Return BASE & psName
+                End Function
+                Public Shared Function StructureVariables(psName As String) As String
+                    Return GroupName(psName) & "/Structure Variables"
+                End Function
+            End Class
+
+            ''' <summary>
+            ''' One group per pipe network; its node datasets hold one column per node.
+            ''' </summary>
+            Class PipeNodes
+                Public Const BASE As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Pipe Networks/"
+                Public Shared Function Depth(networkName As String) As String
+                    Return BASE & networkName & "/Nodes/Depth"
+                End Function
+                Public Shared Function SurfaceInflow(networkName As String) As String
+                    Return BASE & networkName & "/Nodes/Surface Inflow"
+                End Function
+            End Class
+
+            Class ReferencePoints
+                Public Const BASE As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Reference Points/"
+                Public Shared Function VariableName(varName As String) As String
+                    Return BASE & varName
+                End Function
+            End Class
+
+            Class ReferenceLines
+                Public Const BASE As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Reference Lines/"
+                Public Shared Function VariableName(varName As String) As String
+                    Return BASE & varName
+                End Function
+            End Class
+
             Class StorageAreas
                 Public Const BASE As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Storage Areas/"
                 Public Const WaterSurface As String = BASE & "Water Surface"

@@ -1038,7 +1038,7 @@ Namespace Oxy
         ''' <param name="usePostProcessFaceMethod">Whether to compute face flows from post processed data or from the compute engine values.</param>
         ''' <param name="use2DOnly">Whether to skip the 1D river contributions.</param>
         ''' <param name="has2DContributions">Set when any 2D face flow was found.</param>
-        Private Shared Sub ComputeFlowVolumeTimeSeries_NEW(pline As Polyline,
+        Public Shared Sub ComputeFlowVolumeTimeSeries_NEW(pline As Polyline,
                                                            results As List(Of RASResults),
                                                            ByRef perResultInstFlowTimeSeries As List(Of Single()),
                                                            Optional ByRef perResultVolumeAccumTimeSeries As List(Of Single()) = Nothing,

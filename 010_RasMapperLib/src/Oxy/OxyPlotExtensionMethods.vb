@@ -58,6 +58,27 @@ Namespace Oxy
 
 #Region "Time Series Generation"
 
+        ''' <summary>
+        ''' One bar per date on a logarithmic value axis, so every value must be above zero.
+        ''' </summary>
+        <Extension()> _
+        Public Sub SetColumnSeries(ByVal oxy As IPlotOxy, ByVal legendLabel As String, ByVal yAxisTitle As String, ByVal yAxisUnits As String, ByVal dates() As Date, ByVal values() As Double)
+            oxy.ClearPlot()
+            Dim pm As PlotModel = oxy.GetPlotModel
+            Dim dMin As Double = 0, dMax As Double = 1
+            If dates.Count > 0 Then OxyMethods.AxisMinMax(dates, dMin, dMax)
+            pm.Axes.Add(OxyMethods.StandardDateAxis(dMin, dMax))
+            pm.Axes.Add(New LogarithmicAxis With {.Position = AxisPosition.Left, .Title = yAxisTitle, .Unit = yAxisUnits, .Key = OxyMethods.YAxisKey,
+                                                   .MajorGridlineStyle = LineStyle.Solid, .MinorGridlineStyle = LineStyle.Dash})
+            Dim bars As New LinearBarSeries With {.Title = legendLabel, .FillColor = OxyColors.Blue,
+                                                  .TrackerFormatString = "{0}" & vbLf & "Time: {2:MM-dd-yyyy HH:mm}" & vbLf & "Value: {4:0.00} " & yAxisUnits}
+            For i As Integer = 0 To System.Math.Min(dates.Count, values.Count) - 1
+                bars.Points.Add(New DataPoint(DateTimeAxis.ToDouble(dates(i)), values(i)))
+            Next
+            pm.Series.Add(bars)
+            oxy.NotifySeriesAdded(bars)
+        End Sub
+
         <Extension()> _
         Public Sub SetTimeSeries(ByVal oxy As IPlotOxy, ByVal legendLabel As String, ByVal yAxisTitle As String, ByVal yAxisUnits As String, ByVal dates() As Date, ByVal values() As Double)
             ' Values are narrowed to Single, which keeps about seven significant digits. For

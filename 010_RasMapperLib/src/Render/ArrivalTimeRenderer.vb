@@ -181,7 +181,7 @@ Public Class ArrivalTimeRenderer
         ' The threshold never falls below MinWSPlotTolerance. A NaN or smaller depthThreshold
         ' falls back to it. For example, 0.5 with a tolerance of 0.01 gives 0.5, and 0.001 gives
         ' 0.01.
-        Dim thresh As Single = Renderer.MinWSPlotTolerance
+        Dim thresh As Single = Me.MinWSPlotTolerance
         If Not Single.IsNaN(depthThreshold) AndAlso depthThreshold > thresh Then
             thresh = depthThreshold
         End If
@@ -267,7 +267,7 @@ Public Class ArrivalTimeRenderer
                                       ByRef arrivalTimes As Single())
         Math.ArraySetAll(arrivalTimes, -9999.0F, mps.InputCount)
 
-        Dim thresh As Single = Renderer.MinWSPlotTolerance
+        Dim thresh As Single = Me.MinWSPlotTolerance
 
         ' Compute ratio to convert sim time in days to hours.
         Dim ratio As Single
@@ -837,10 +837,10 @@ Public Class ArrivalTimeRenderer
 
         Dim listExtrema1D As List(Of LocalExtrema) = ParseLocalExtremaRow(info, extrema)
         Dim timeSeries As New TimeSeriesExtrema(listExtrema1D.Count)
-        For Each Extrema In listExtrema1D
-            ' Extrema.Time indexes the cell's own time series. The value stored is the water
+        For Each localEx As LocalExtrema In listExtrema1D
+            ' localEx.Time indexes the cell's own time series. The value stored is the water
             ' surface at that step.
-            timeSeries.Add(New LocalExtremaValue(Extrema, cellTimeSeries(Extrema.Time)))
+            timeSeries.Add(New LocalExtremaValue(localEx, cellTimeSeries(localEx.Time)))
         Next
 
         Return timeSeries.ToWindowSeries

@@ -392,7 +392,7 @@ Public Class CourantRenderer
 
             Dim v As RasMapperLib.Mesh.FaceValues = faceWSs(iface)
             ' Disconnected faces carry no volume, so they never add to a cell's outflow.
-            If v.HydraulicConnection = RasMapperLib.Mesh.FaceValues.ConnectionState.Disconnected Then
+            If v.HydraulicConnection = RasMapperLib.Mesh.HydraulicConnection.None Then
                 courantFaceFactor(iface) = 0
                 Continue For
             End If
@@ -412,7 +412,7 @@ Public Class CourantRenderer
         For iface As Integer = 0 To faceWSs.Length - 1
 
             Dim v As RasMapperLib.Mesh.FaceValues = faceWSs(iface)
-            If v.HydraulicConnection = RasMapperLib.Mesh.FaceValues.ConnectionState.Disconnected Then
+            If v.HydraulicConnection = RasMapperLib.Mesh.HydraulicConnection.None Then
                 courantFaceFactor(iface) = 0
                 Continue For
             End If

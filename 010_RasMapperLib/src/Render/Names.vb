@@ -35,7 +35,7 @@ Public Class Names
     ''' Boolean indexing, of which there are three cases: profile index >= 0 AND less than the profile count, the profile index is pfmax, the profile index is pfmin.
     ''' </summary>
     ''' <param name="pfIndex">A special profile index value. We use Integer.MaxValue and Integer.MinValue to indicate that this is the maximum and minimum result value array, respectively.</param>
-    Public Sub Get1D(pfIndex As Integer, ByRef dataset As String, ByRef row As Integer)
+    Public Sub Get1D(pfIndex As Integer, ByRef dataset As String, Optional ByRef row As Integer = 0)
         ' Any value other than Integer.MaxValue or Integer.MinValue, negatives included, selects
         ' the per-profile dataset with row = pfIndex, without a range check.
         If pfIndex = Integer.MaxValue Then
@@ -77,7 +77,7 @@ Public Class Names
     ''' Boolean indexing, of which there are three cases: profile index >= 0 AND less than the profile count, the profile index is pfmax, the profile index is pfmin.
     ''' </summary>
     ''' <param name="pfIndex">A special profile index value. We use Integer.MaxValue and Integer.MinValue to indicate that this is the maximum and minimum result value array, respectively.</param>
-    Public Sub Get2D(pfIndex As Integer, ByRef datasets As List(Of String), ByRef row As Integer)
+    Public Sub Get2D(pfIndex As Integer, ByRef datasets As List(Of String), Optional ByRef row As Integer = 0)
         If pfIndex = Integer.MaxValue Then
             datasets = Me.Max2D
             row = Max2DRow

@@ -127,7 +127,7 @@ Public Class WaterSurfaceRenderer
         Return Function(mps, terrain)
                    Dim waterSurfaces = GetReusableBuffer()
                    ' Every pixel starts as -9999, so pixels no source covers stay empty.
-                   ArraySetAll(waterSurfaces, -9999.0F, mps.InputCount)
+                   Utility.Math.ArraySetAll(waterSurfaces, -9999.0F, mps.InputCount)
                    Dim tasks As New List(Of Task)
 
                    ' For each mapped XS interpolation surfaces, render the pixels into it
@@ -229,13 +229,13 @@ Public Class WaterSurfaceRenderer
             Else
                 Throw New Exception("Option ReportTimeAtWaterSurface can only be used with Max or Min profiles.")
             End If
-            ArraySetAll(outputTimes, -9999.0F, mps.InputCount)
+            Utility.Math.ArraySetAll(outputTimes, -9999.0F, mps.InputCount)
         End If
 
         ' The Max and Min markers pass; any other index must be in 0 to ProfileCount - 1.
         ValidateProfileIndex(profile)
 
-        ArraySetAll(waterSurfaces, -9999.0F, mps.InputCount)
+        Utility.Math.ArraySetAll(waterSurfaces, -9999.0F, mps.InputCount)
         Dim tasks As New List(Of Task)
         ' ByRef parameters cannot be used inside a lambda in Visual Basic, so the tasks below
         ' write through this local reference instead.
@@ -388,7 +388,7 @@ Public Class WaterSurfaceRenderer
     ''' Renders only the 1D reaches, with no terrain clip.
     ''' </summary>
     Public Sub ComputeWaterSurface1D(mps As RASGeometryMapPoints, profile As Integer, ByRef outWSEL As Single())
-        ArraySetAll(outWSEL, -9999.0F, mps.InputCount)
+        Utility.Math.ArraySetAll(outWSEL, -9999.0F, mps.InputCount)
         Dim xis_dsn As String = Nothing
         Dim num As Integer
         _names.Get1D(profile, xis_dsn, num)
@@ -405,7 +405,7 @@ Public Class WaterSurfaceRenderer
     ''' Renders only the 2D meshes and waits for them to finish, with no terrain clip.
     ''' </summary>
     Public Sub ComputeWaterSurface2D(mps As RASGeometryMapPoints, profile As Integer, ByRef outWSEL As Single())
-        ArraySetAll(outWSEL, -9999.0F, mps.InputCount)
+        Utility.Math.ArraySetAll(outWSEL, -9999.0F, mps.InputCount)
 
         ' 2D Setup
         Dim mesh_dsn_arr As List(Of String) = Nothing

@@ -36,6 +36,11 @@ Namespace Terrain
         Public Rounding As String = Nothing
 
         ''' <summary>
+        ''' Map extent of the TIFF (native coordinates)
+        ''' </summary>
+        Public Extent As Extent
+
+        ''' <summary>
         ''' Number of cells along the x direction
         ''' </summary>
         Public Cols As Int32

@@ -351,7 +351,7 @@ Public MustInherit Class Form
         For i As Integer = 0 To elements.Count - 1
             Dim j As Integer
             Integer.TryParse(elements(i), j)
-            cLine(i) = Drawing.Color.FromArgb(j)
+            cLine(i) = System.Drawing.Color.FromArgb(j)
         Next
         Return cLine
     End Function
@@ -511,11 +511,11 @@ Public MustInherit Class Form
         PositionForm(dialog, New System.Drawing.Point(parent.Location.X + parent.Size.Width \ 2 - size.Width \ 2, parent.Location.Y + parent.Size.Height \ 2 - size.Height \ 2), size)
     End Sub
 
-    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As Point)
+    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As System.Drawing.Point)
         PositionForm(form, location, form.Size)
     End Sub
 
-    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As Point, ByVal size As Size)
+    Public Shared Sub PositionForm(ByVal form As System.Windows.Forms.Form, ByVal location As System.Drawing.Point, ByVal size As Size)
         PositionFormPointSize(location, size)
         form.Size = size
         ' The location is used only with Manual start position.
@@ -529,7 +529,7 @@ Public MustInherit Class Form
     ''' final size. Example: a working area 1920x1040 and an 800x600 form at (1500, 900) give (1120,
     ''' 440). Both arguments are ByRef and change in the caller.
     ''' </summary>
-    Public Shared Sub PositionFormPointSize(ByRef location As Point, ByRef size As Size)
+    Public Shared Sub PositionFormPointSize(ByRef location As System.Drawing.Point, ByRef size As Size)
         'figure out what screen the point is on
         Dim scr As Screen = Screen.PrimaryScreen
         For Each s As Screen In Screen.AllScreens
@@ -1117,7 +1117,7 @@ Public MustInherit Class Form
                         ' CustomDataColumn cells are cleared only in the Normal view state. Other
                         ' columns are cleared only when the DataColumn is not ReadOnly; the grid
                         ' cell's own ReadOnly flag is not checked on this path.
-                        If TypeOf dt.Columns(dtCol) Is CustomDataColumn AndAlso DirectCast(dt.Columns(dtCol), CustomDataColumn).ViewState = CustomDataColumn.CustomDGController.ViewStates.Normal Then
+                        If TypeOf dt.Columns(dtCol) Is CustomDataColumn AndAlso DirectCast(dt.Columns(dtCol), CustomDataColumn).ViewState = DataColumnViewState.FreeRange Then
                             dtRow.Item(dtCol) = DBNull.Value
                             changeMade = True
                         ElseIf Not TypeOf dt.Columns(dtCol) Is CustomDataColumn AndAlso Not dt.Columns(dtCol).ReadOnly Then
@@ -1164,7 +1164,7 @@ Public MustInherit Class Form
                         Else : Dim colName As String = dgv.Columns(dgvCol).HeaderText
                             ' Columns are found in the DataTable by header text, so header text
                             ' must match the column name.
-                            If TypeOf dt.Columns(colName) Is CustomDataColumn AndAlso DirectCast(dt.Columns(colName), CustomDataColumn).ViewState = CustomDataColumn.CustomDGController.ViewStates.Normal Then
+                            If TypeOf dt.Columns(colName) Is CustomDataColumn AndAlso DirectCast(dt.Columns(colName), CustomDataColumn).ViewState = DataColumnViewState.FreeRange Then
                                 dgvRow.Cells(colName).Value = DBNull.Value
                                 changeMade = True
                             ElseIf Not TypeOf dt.Columns(colName) Is CustomDataColumn AndAlso Not dt.Columns(colName).ReadOnly AndAlso Not dgvRow.Cells(colName).ReadOnly Then
@@ -1176,7 +1176,7 @@ Public MustInherit Class Form
                     ' The sorted column's cell is cleared after the other cells because changing
                     ' it can move the row within the grid.
                     If sortedColumnString IsNot Nothing Then
-                        If TypeOf dt.Columns(sortedColumnString) Is CustomDataColumn AndAlso DirectCast(dt.Columns(sortedColumnString), CustomDataColumn).ViewState = CustomDataColumn.CustomDGController.ViewStates.Normal Then
+                        If TypeOf dt.Columns(sortedColumnString) Is CustomDataColumn AndAlso DirectCast(dt.Columns(sortedColumnString), CustomDataColumn).ViewState = DataColumnViewState.FreeRange Then
                             dgvRow.Cells(sortedColumnString).Value = DBNull.Value
                             changeMade = True
                         ElseIf Not TypeOf dt.Columns(sortedColumnString) Is CustomDataColumn AndAlso Not dt.Columns(sortedColumnString).ReadOnly AndAlso Not dgvRow.Cells(sortedColumnString).ReadOnly Then

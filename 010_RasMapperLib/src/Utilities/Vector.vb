@@ -26,14 +26,14 @@ Public MustInherit Class Vector
             If extent.Contains(segment.A) AndAlso extent.Contains(segment.B) Then Return extent
 
             ' XMin, XMax, YMin, YMax, ZMin, ZMax, MMin, MMax
-            Dim mX As Double = GetMaxValue(extent.MaxX, segment.MaxX)
-            Dim minX As Double = GetMinValue(extent.MinX, segment.MinX)
-            Dim mY As Double = GetMaxValue(extent.MaxY, segment.MaxY)
-            Dim minY As Double = GetMinValue(extent.MinY, segment.MinY)
-            Dim mZ As Double = GetMaxValue(extent.MaxZ, segment.MaxZ)
-            Dim minZ As Double = GetMinValue(extent.MinZ, segment.MinZ)
-            Dim mM As Double = GetMaxValue(extent.MaxM, segment.MaxM)
-            Dim minM As Double = GetMinValue(extent.MinM, segment.MinM)
+            Dim mX As Double = GetMaxValue(extent.MaxX, segment.MaxX, False)
+            Dim minX As Double = GetMinValue(extent.MinX, segment.MinX, False)
+            Dim mY As Double = GetMaxValue(extent.MaxY, segment.MaxY, False)
+            Dim minY As Double = GetMinValue(extent.MinY, segment.MinY, False)
+            Dim mZ As Double = GetMaxValue(extent.MaxZ, segment.MaxZ, False)
+            Dim minZ As Double = GetMinValue(extent.MinZ, segment.MinZ, False)
+            Dim mM As Double = GetMaxValue(extent.MaxM, segment.MaxM, False)
+            Dim minM As Double = GetMinValue(extent.MinM, segment.MinM, False)
 
             ' The Extent constructor takes max before min on each axis (MaxX, MinX, MaxY, MinY,
             ' ...), unlike the order in the comment above. Swapping them inverts the extent.

@@ -206,30 +206,31 @@ namespace Geospatial.Rasters
     }
 
     /// <summary>
-    /// Resampling of float grids that hold -9999 as no data onto an output grid. Only output
-    /// cells that get a value are written, so several grids can be laid into one output in turn.
+    /// Resampling of float grids onto an output grid; source cells holding noData (-9999 unless
+    /// given) count as empty. Only output cells that get a value are written, so several grids
+    /// can be laid into one output in turn.
     /// </summary>
     public static class RasterOperations
     {
-        public static void Resample(RasterDefinition src, float[] data, ResampleArgs args, float[] output)
+        public static void Resample(RasterDefinition src, float[] data, ResampleArgs args, float[] output, float noData = -9999f)
         {
-            Write(src, data, args, null, output);
+            Write(src, data, args, null, output, noData);
         }
 
         /// <summary>The transformer takes output coordinates to source coordinates (Forward).</summary>
-        public static void WarpData(RasterDefinition src, float[] data, RasterDefinition target, float[] output, ISpatialTransformer transformer)
+        public static void WarpData(RasterDefinition src, float[] data, RasterDefinition target, float[] output, ISpatialTransformer transformer, float noData = -9999f)
         {
-            Write(src, data, new ResampleArgs(target), transformer, output);
+            Write(src, data, new ResampleArgs(target), transformer, output, noData);
         }
 
-        private static void Write(RasterDefinition src, float[] data, ResampleArgs args, ISpatialTransformer targetToSource, float[] output)
+        private static void Write(RasterDefinition src, float[] data, ResampleArgs args, ISpatialTransformer targetToSource, float[] output, float noData)
         {
             GridResampler.TargetCentersInSource(args.Target, null, out var xs, out var ys);
             targetToSource?.Forward(xs, ys);
             System.Threading.Tasks.Parallel.For(0L, xs.LongLength, i =>
             {
-                float v = GridResampler.Sample(src, data, -9999f, xs[i], ys[i], args.Mode);
-                if (v != -9999f && !float.IsNaN(v)) output[i] = v;
+                float v = GridResampler.Sample(src, data, noData, xs[i], ys[i], args.Mode);
+                if (v != noData && !float.IsNaN(v)) output[i] = v;
             });
         }
     }
