@@ -15,7 +15,7 @@ Public Class AffineFeatureLayer
     Public Sub New(name As String, useFeatureTable As DataTable)
         MyBase.New(name, useFeatureTable)
     End Sub 'New
-    Public Overrides Sub PlotSelectedFeatures(plot As Plot, g As IGraphics)
+    Public Overrides Sub PlotSelectedFeatures(plot As Plot, g As Graphics)
         FeatureTable()
         Dim r As RasterM = plot.Raster
         If (SelectedFeatures.Count <> 0) Then

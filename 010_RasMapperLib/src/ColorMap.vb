@@ -28,6 +28,26 @@ Public Class ColorMap(Of T As Structure)
         _valueColorPair = New Dictionary(Of T, Color)
     End Sub
     ''' <summary>
+    ''' A map of the given values to the given colours, paired by position (colours kept as given).
+    ''' </summary>
+    Public Sub New(values() As T, colors() As Color)
+        Me.New(CByte(255))
+        For i As Integer = 0 To values.Length - 1
+            _valueColorPair(values(i)) = colors(i)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A map holding the given values, each with a colour as GetColor gives a new value.
+    ''' </summary>
+    Public Sub New(alpha As Byte, values() As T)
+        Me.New(alpha)
+        For Each v As T In values
+            GetColor(v)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' An empty map with the default alpha (128, as XMLLoad reads when none is stored); used when
     ''' the element type is known only at run time (ColorMap.XMLLoadUnknownType).
     ''' </summary>
@@ -123,6 +143,43 @@ Public Class ColorMap(Of T As Structure)
     End Sub
 
     ''' <summary>
+    ''' Raised when SyncValues adds colours for new values, so a layer drawing with this map can
+    ''' redraw.
+    ''' </summary>
+    Public Event ColorValuesChanged As EventHandler
+
+    ''' <summary>
+    ''' Text shown for a value in a legend (for example a class name for a class ID); Nothing shows
+    ''' the value itself.
+    ''' </summary>
+    Public Property GetLabelForValueFunc As Func(Of Double, String)
+
+    ''' <summary>
+    ''' Values a legend leaves out (see SetExcludeValuesFromLegend).
+    ''' </summary>
+    Public ReadOnly Property ExcludedFromLegend As New HashSet(Of T)
+
+    Public Sub SetExcludeValuesFromLegend(values As IEnumerable(Of T))
+        ExcludedFromLegend.Clear()
+        If values IsNot Nothing Then ExcludedFromLegend.UnionWith(values)
+    End Sub
+
+    ''' <summary>
+    ''' Gives every value in values a colour (a new value gets one as GetColor gives it); colours of
+    ''' values already in the map are kept. Raises ColorValuesChanged when any value was added.
+    ''' </summary>
+    Public Sub SyncValues(values() As T)
+        Dim added As Boolean = False
+        For Each v As T In values
+            If Not _valueColorPair.ContainsKey(v) Then
+                GetColor(v)
+                added = True
+            End If
+        Next
+        If added Then RaiseEvent ColorValuesChanged(Me, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>
     ''' If value is part of the map the color value pair is removed.
     ''' </summary>
     ''' <param name="value"></param>
@@ -158,4 +215,17 @@ Public Class ColorMap(Of T As Structure)
         cnode.SetAttribute("Values", Form.ArrayToCSS(Of T)(_valueColorPair.Keys.ToArray))
         cnode.SetAttribute("Colors", Form.ArrayToCSS(_valueColorPair.Values.ToArray))
     End Sub
+
+    ''' <summary>
+    ''' The map as an element of doc (not yet placed in it), with the same attributes as
+    ''' XMLSave(doc, node) writes plus the value type, which ColorMap.XMLLoadUnknownType reads.
+    ''' </summary>
+    Public Function XMLSave(doc As XmlDocument) As XmlElement
+        Dim cnode As XmlElement = doc.CreateElement(ColorMap.ColorMapTag)
+        cnode.SetAttribute("Type", GetType(T).FullName)
+        cnode.SetAttribute("Alpha", _alpha.ToString)
+        cnode.SetAttribute("Values", Form.ArrayToCSS(Of T)(_valueColorPair.Keys.ToArray))
+        cnode.SetAttribute("Colors", Form.ArrayToCSS(_valueColorPair.Values.ToArray))
+        Return cnode
+    End Function
 End Class

@@ -13,7 +13,7 @@ Public Class ColorScale
     End Sub
     Public Function Matches(cs As ColorScale) As Boolean
         ' ARGB integers are compared, so alpha counts and Name does not.
-        Return (From c As Color In cs.Colors Select c.ToArgb()).CollectionEquals(From c As Color In Colors Select c.ToArgb())
+        Return (From c As Color In cs.Colors Select c.ToArgb()).ToList().CollectionEquals((From c As Color In Colors Select c.ToArgb()).ToList())
     End Function
 
     ''' <summary>

@@ -224,8 +224,8 @@ Public Class CulvertBarrelLayer
         For featureID = 0 To FeatureCount() - 1
             ' Structure and group indices are looked up once per feature and repeated on each of
             ' its cell rows.
-            Dim structIndex As Integer = GetStructureIndex(Me, featureID)
-            Dim grpIndex As Integer = GetContainingGroupIndex(Me, featureID)
+            Dim structIndex As Integer = Me.GetStructureIndex(featureID)
+            Dim grpIndex As Integer = Me.GetContainingGroupIndex(featureID)
 
             Dim items As List(Of MeshFV2D.ProfileCellRange) = getCellList(featureID)
             If items IsNot Nothing Then
@@ -299,7 +299,7 @@ Public Class CulvertBarrelLayer
         Dim cgLyr = Geometry.CulvertGroups
         If cgLyr Is Nothing Then Return Single.NaN
 
-        Dim sgi = GetContainingGroupIdentifier(Me, fID)
+        Dim sgi = Me.GetContainingGroupIdentifier(fID)
         Dim groupIndex = FindMatchingGroup(cgLyr, sgi)
 
         If groupIndex = -1 Then Return Single.NaN ' group not found
@@ -319,7 +319,7 @@ Public Class CulvertBarrelLayer
         If _groupLookup Is Nothing Then
             _groupLookup = New Dictionary(Of StructureGroupIdentifier, List(Of Integer))
             For i = 0 To FeatureCount() - 1
-                Dim sgi = GetContainingGroupIdentifier(Me, i)
+                Dim sgi = Me.GetContainingGroupIdentifier(i)
 
                 If _groupLookup.ContainsKey(sgi) Then
                     _groupLookup(sgi).Add(i)
@@ -433,7 +433,7 @@ Public Class CulvertBarrelLayer
             End If
 
             ' we need the structure centerline (to compute approx perpendicular direction)
-            Dim sID = GetStructureIdentifier(cgLyr, cgIndex)
+            Dim sID = cgLyr.GetStructureIdentifier(cgIndex)
             Dim strTableIndex As Integer = Geometry.Structures.FindStructure(sID)
             Dim structureOK As Boolean = True
             If strTableIndex < 0 Then
@@ -444,7 +444,7 @@ Public Class CulvertBarrelLayer
             Dim strPl As Polyline = Nothing
             If structureOK Then
                 strPl = Geometry.Structures.GetPolyline(strTableIndex)
-                If Not Polyline.IsValidPolyline(strPl) Then
+                If Not RasMapperLib.Polyline.IsValidPolyline(strPl) Then
                     SharedData.ReportMessage("Structure has invalid polyline: " & InParentheses(grpName) & ", " & sID.ToString(), False, False)
                     structureOK = False
                 End If
@@ -468,7 +468,7 @@ Public Class CulvertBarrelLayer
                 ' length, centered on the structure at the US station clamped to [0, structure
                 ' length]. Example: station 30 on a 20-long structure is clamped to 20. A length
                 ' of 10 puts the ends 5 either side along the perpendicular.
-                If Not Polyline.IsValidPolyline(pl) Then
+                If Not RasMapperLib.Polyline.IsValidPolyline(pl) Then
                     ' make our own effort to fix...
 
                     If Not structureOK Then Continue For
@@ -518,7 +518,7 @@ Public Class CulvertBarrelLayer
     ''' </summary>
     Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
         If Geometry.Structures Is Nothing Then Return -1
-        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+        Return Geometry.Structures.FindStructure(Me.GetStructureIdentifier(fid))
     End Function
 
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer

@@ -80,9 +80,9 @@ Public Class DelaunayTINFactory
     ''' <returns>The computed DevelopmentTin</returns>
     Public Function ComputeTIN( _
         ByVal perimeter As Polygon, _
-        ByVal breaklines As List(Of Polyline), _
-        ByVal massPoints As IPoints, _
-        ByVal stitches As Terrain.StitchCache, _
+        Optional ByVal breaklines As List(Of Polyline) = Nothing, _
+        Optional ByVal massPoints As IPoints = Nothing, _
+        Optional ByVal stitches As Terrain.StitchCache = Nothing, _
         Optional ByVal removeDeletedTriangles As Boolean = True, _
         Optional ByVal edgeLen As Double = Double.NaN, _
         Optional ByVal ProgressReport As Action(Of Integer) = Nothing, _
@@ -331,7 +331,7 @@ Public Class DelaunayTINFactory
         Dim len01 = pt0.DistanceTo(pt1)
         Dim len12 = pt1.DistanceTo(pt2)
         Dim len20 = pt2.DistanceTo(pt0)
-        Return Max3(len01, len12, len20)
+        Return Utility.Math.Max3(len01, len12, len20)
     End Function
 
     ''' <summary>
@@ -353,7 +353,7 @@ Public Class DelaunayTINFactory
         Dim tp0 As Integer = _triangles(t).p0
         Dim tp1 As Integer = _triangles(t).p1
         Dim tp2 As Integer = _triangles(t).p2
-        Return Max3(_points(tp0).M, _points(tp1).M, _points(tp2).M)
+        Return Utility.Math.Max3(_points(tp0).M, _points(tp1).M, _points(tp2).M)
     End Function
 
 
@@ -1003,24 +1003,24 @@ Public Class DelaunayTINFactory
         Dim extent As Extent = Nothing
 
         If _perimeter IsNot Nothing AndAlso (CType(_perimeter, Points)).Count <> 0 Then
-            extent = MaximumExtent(extent, _perimeter)    '' Include the perimeter
+            extent = Utilities.Vector.MaximumExtent(extent, _perimeter)    '' Include the perimeter
         End If
 
         If _breaklines IsNot Nothing Then
             For Each breakline As Polyline In _breaklines
                 If breakline IsNot Nothing AndAlso (CType(breakline, Points)).Count <> 0 Then
-                    extent = MaximumExtent(extent, breakline)    ' Include the breaklines
+                    extent = Utilities.Vector.MaximumExtent(extent, breakline)    ' Include the breaklines
                 End If
             Next
         End If
 
         If _massPoints IsNot Nothing AndAlso _massPoints.PointMCount <> 0 Then
-            extent = MaximumExtent(extent, _massPoints.ComputeExtent())
+            extent = Utilities.Vector.MaximumExtent(extent, _massPoints.ComputeExtent())
         End If
 
         If _stitches IsNot Nothing Then
             For Each segment As SegmentM In _stitches.Stitches
-                extent = MaximumExtent(extent, segment)
+                extent = Utilities.Vector.MaximumExtent(extent, segment)
             Next
         End If
         Return extent

@@ -143,7 +143,7 @@ Public Class ElevationModificationGroup
                     Dim groupIsAlreadyInMemory As Boolean = False
                     Dim groupPriority As Integer = 0
                     For Each modlyr As IElevationModificationLayer In Me.AllModifiers
-                        If String.Equals(modlyr.LayerName, existingGroupName) Then
+                        If String.Equals(CType(modlyr, Layer).LayerName, existingGroupName) Then
                             'We have a match, so now update the priority
                             Dim attPath As String = HDFModificationGroup & "/" & existingGroupName
                             har5.WriteAttribute(attPath, ElevationModificationGroup.HDFPriorityAttribute, groupPriority)
@@ -309,7 +309,7 @@ Public Class ElevationModificationGroup
                         ' Restored layers are matched to the old ones by name. A layer that
                         ' only existed in memory has no match, so it is simply gone after
                         ' discarding.
-                        If restoredLayer.LayerName = modLyr.LayerName Then
+                        If CType(restoredLayer, Layer).LayerName = CType(modLyr, Layer).LayerName Then
                             Dim foundReturnedLayer As Layer = TryCast(restoredLayer, Layer)
                             Dim sourceLayer As Layer = TryCast(modLyr, Layer)
                             foundReturnedLayer.Checked = sourceLayer.Checked
@@ -330,7 +330,7 @@ Public Class ElevationModificationGroup
         'Nothing here.
     End Sub
 
-    Public Overrides Sub PlotLayer(plot As OxyPlot.WindowsForms.Plot, g As IGraphics)
+    Public Overrides Sub PlotLayer(plot As Plot, g As IGraphics)
         'Do Nothing
     End Sub
 
@@ -743,26 +743,26 @@ Public Class ElevationModificationGroup
                 Dim copiedLayer As FeatureLayer
                 If TypeOf modLyr Is PolygonElevationModificationLayer Then
                     'This one is a little bit more involved, since we need to copy the layer without adding to the treeview.
-                    copiedLayer = New PolygonElevationModificationLayer(modLyr.LayerName, Me._terrainLayer)
+                    copiedLayer = New PolygonElevationModificationLayer(CType(modLyr, Layer).LayerName, Me._terrainLayer)
                     copiedLayer.CopyFeaturesAndAttributes(modLyr)
                     CType(copiedLayer, PolygonElevationModificationLayer).ControlPoints.CopyFeaturesAndAttributes(CType(modLyr, PolygonElevationModificationLayer).ControlPoints)
                 ElseIf TypeOf modLyr Is GroundLineModificationLayer Then
                     'This one is a little bit more involved, since we need to copy the layer without adding to the treeview.
                     Dim glml As GroundLineModificationLayer = CType(modLyr, GroundLineModificationLayer)
-                    copiedLayer = New GroundLineModificationLayer(modLyr.LayerName, Me._terrainLayer, glml.SubmodType, glml.DefaultModificationType)
+                    copiedLayer = New GroundLineModificationLayer(CType(modLyr, Layer).LayerName, Me._terrainLayer, glml.SubmodType, glml.DefaultModificationType)
                     copiedLayer.CopyFeaturesAndAttributes(glml)
                     CType(copiedLayer, GroundLineModificationLayer).ControlPoints.CopyFeaturesAndAttributes(CType(modLyr, GroundLineModificationLayer).ControlPoints)
                 ElseIf TypeOf (modLyr) Is EllipseElevationModificationLayer Then
-                    copiedLayer = New EllipseElevationModificationLayer(modLyr.LayerName)
+                    copiedLayer = New EllipseElevationModificationLayer(CType(modLyr, Layer).LayerName)
                     copiedLayer.CopyFeaturesAndAttributes(modLyr)
                 ElseIf TypeOf (modLyr) Is RectangleElevationModificationLayer Then
-                    copiedLayer = New RectangleElevationModificationLayer(modLyr.LayerName)
+                    copiedLayer = New RectangleElevationModificationLayer(CType(modLyr, Layer).LayerName)
                     copiedLayer.CopyFeaturesAndAttributes(modLyr)
                 ElseIf TypeOf (modLyr) Is PierElevationModificationLayer Then
-                    copiedLayer = New PierElevationModificationLayer(modLyr.LayerName)
+                    copiedLayer = New PierElevationModificationLayer(CType(modLyr, Layer).LayerName)
                     copiedLayer.CopyFeaturesAndAttributes(modLyr)
                 ElseIf TypeOf (modLyr) Is TriangleElevationModificationLayer Then
-                    copiedLayer = New TriangleElevationModificationLayer(modLyr.LayerName)
+                    copiedLayer = New TriangleElevationModificationLayer(CType(modLyr, Layer).LayerName)
                     copiedLayer.CopyFeaturesAndAttributes(modLyr)
                 Else
                     ' An unsupported layer type stops the copy here. Layers already inserted

@@ -96,7 +96,7 @@ Public Class EllipseFeatureLayer
     End Property
 
     Public Function Circles() As IEnumerable(Of Ellipse)
-        Return GeomLayerFeaturesOfType(Of Ellipse)()
+        Return FeaturesOfType(Of Ellipse)()
     End Function
 
     Public Overloads Function AddFeature(circ As Ellipse) As DataRow

@@ -570,6 +570,15 @@ Partial Public Class Extent
         Return New Point(x, y, z, m)
     End Function
 
+    ''' <summary>
+    ''' Distance from the point to the nearest point of this extent's rectangle (0 inside it).
+    ''' </summary>
+    Public Function DistanceTo(pt As PointM) As Double
+        Dim dx As Double = System.Math.Max(0, System.Math.Max(MinX - pt.X, pt.X - MaxX))
+        Dim dy As Double = System.Math.Max(0, System.Math.Max(MinY - pt.Y, pt.Y - MaxY))
+        Return System.Math.Sqrt(dx * dx + dy * dy)
+    End Function
+
     Public Function CenterPointM() As PointM
         Dim result As PointM
 

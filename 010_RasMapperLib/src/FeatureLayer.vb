@@ -350,6 +350,11 @@ Public Class FeatureLayer
     ''' </summary>
     Public Overridable Property FeaturesRequireUniqueNames As Boolean = False
 
+    ''' <summary>
+    ''' Columns whose values are never pasted onto this layer's features.
+    ''' </summary>
+    Public Overridable ReadOnly Property PasteAttributeBlackList As New List(Of String)
+
 #End Region
 
 #Region "Load/Save Features"
@@ -1808,6 +1813,19 @@ Public Class FeatureLayer
         Return SimpleFeatureTypeName & ": " & GetFeatureName(fid)
     End Function
 
+    ''' <summary>
+    ''' The index just below this feature's title (the label OnFeatureRightClicked adds from
+    ''' GetCMSTitle), so an item inserted there heads the feature's own items. Without that title
+    ''' the index is the end of the menu.
+    ''' </summary>
+    Protected Function GetCMSTitleIndex(fid As Integer, cms As ContextMenuStrip) As Integer
+        Dim title As String = GetCMSTitle(fid)
+        For i As Integer = cms.Items.Count - 1 To 0 Step -1
+            If TypeOf cms.Items(i) Is ToolStripStatusLabel AndAlso cms.Items(i).Text = title Then Return i + 1
+        Next
+        Return cms.Items.Count
+    End Function
+
     Protected Overridable Function GetAssociatedTerrainLayer() As TerrainLayer
         If TypeOf Me Is IGeometryLayer Then
             Dim assocLayer As TerrainLayer = CType(Me, IGeometryLayer).GetAssociatedTerrainLayer()
@@ -2108,7 +2126,7 @@ Public Class FeatureLayer
             If fPts Is Nothing Then Return False
 
             fPts.SelectPoints(ext, selectionMode, selectionRange, openFt)
-        ElseIf selectionMode = SelectionMode.Replace Then
+        ElseIf selectionMode = SelectionMode.SelectNew Then
             ' Replace clears the selection first. SelectSingle keeps only the lowest index hit,
             ' and empty or missing features are never selected.
             SelectedFeatures.ClearSelection()

@@ -289,7 +289,7 @@ Public Class GateOpeningLayer
     ''' </summary>
     Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
         If Geometry.Structures Is Nothing Then Return -1
-        Return Geometry.Structures.FindStructure(GetStructureIdentifier(Me, fid))
+        Return Geometry.Structures.FindStructure(Me.GetStructureIdentifier(fid))
     End Function
 
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer

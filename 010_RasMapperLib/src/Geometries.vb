@@ -446,7 +446,7 @@ Public Class Line
         Dim PointM As New PointM
         ' The layer argument is not used. The label sits where the line crosses the center X
         ' of the current raster's extent, and for a vertical line Y returns NaN.
-        Dim xValue As Double = SharedData.RasMapper._raster.ComputeExtent().CenterPointM().X
+        Dim xValue As Double = SharedData.RasMapper.Raster.ComputeExtent().CenterPointM().X
         PointM.X = xValue
         PointM.Y = Me.Y(xValue)
         Return PointM

@@ -620,7 +620,7 @@ Public Class GroundLineModificationLayer
         Dim outputValsAfterJustThisLevee(raster.CellCount - 1) As Single
         For fid As Integer = 0 To FeatureCount() - 1
             Dim poly As Polyline = GetPolyline(fid)
-            If Polyline.IsValidPolyline(poly) = False Then Continue For
+            If RasMapperLib.Polyline.IsValidPolyline(poly) = False Then Continue For
             Dim modType As ElevationModificationType = GetElevationModificationType(fid)
             Dim reach As Single = GetMaxReach(fid)
             Dim leveeExtent As Extent = poly.GetExtent
@@ -659,7 +659,7 @@ Public Class GroundLineModificationLayer
         Dim profileIsSorted As New BitArray(profiles.Count)
         For modFID As Integer = 0 To FeatureCount() - 1
             Dim modPolyline As Polyline = GetPolyline(modFID)
-            If Polyline.IsValidPolyline(modPolyline) = False Then Continue For
+            If RasMapperLib.Polyline.IsValidPolyline(modPolyline) = False Then Continue For
             Dim modType As ElevationModificationType = GetElevationModificationType(modFID)
             Dim reach As Single = GetMaxReach(modFID)
             Dim leveeExtent As Extent = modPolyline.GetExtent
@@ -718,7 +718,7 @@ Public Class GroundLineModificationLayer
         If FeatureCount() = 0 Then Exit Sub
 
         For feat As Integer = 0 To FeatureCount() - 1
-            If Polyline.IsValidPolyline(GetPolyline(feat)) = False Then Continue For
+            If RasMapperLib.Polyline.IsValidPolyline(GetPolyline(feat)) = False Then Continue For
 
             Dim modType As ElevationModificationType = GetElevationModificationType(feat)
             Dim cache As CachedLevee = EnsureGetLeveeCache(feat, Nothing)
@@ -758,7 +758,7 @@ Public Class GroundLineModificationLayer
         End If
     End Function
     Private Function ComputeLeveeCache(leveeID As Integer, Optional controlPointHash As Byte() = Nothing) As CachedLevee
-        If Not Polyline.IsValidPolyline(GetPolyline(leveeID)) Then Return Nothing
+        If Not RasMapperLib.Polyline.IsValidPolyline(GetPolyline(leveeID)) Then Return Nothing
         Dim centerProfile As Profile = Nothing
         Dim devTIN As DevelopmentTin = ComputeDevTin(leveeID, centerProfile)
         If devTIN Is Nothing Then Return Nothing
@@ -948,10 +948,10 @@ Public Class GroundLineModificationLayer
         Dim leftTopWidthPoints As PointMs = Nothing, rightTopWidthPoints As PointMs = Nothing
         penPoly.GetOffsetPolygonZ(topWidth, leftTopWidthPoints, rightTopWidthPoints)
 
-        Polyline.FromBuffers(leftTopWidthPoints)
-        Polyline.FromBuffers(rightTopWidthPoints)
-        Polyline.FromBuffers(leftMaxReachPoints)
-        Polyline.FromBuffers(rightMaxReachPoints)
+        RasMapperLib.Polyline.FromBuffers(leftTopWidthPoints)
+        RasMapperLib.Polyline.FromBuffers(rightTopWidthPoints)
+        RasMapperLib.Polyline.FromBuffers(leftMaxReachPoints)
+        RasMapperLib.Polyline.FromBuffers(rightMaxReachPoints)
 
         Dim cumulativeLengths As Double() = Nothing
         Dim startDistanceIdx As PointOnPolyline = Nothing
@@ -1198,7 +1198,7 @@ Public Class GroundLineModificationLayer
              Sub(start As Integer, fin As Integer)
                  For polyID As Integer = start To fin
                      Dim poly As Polyline = polylines(polyID)
-                     If Not Polyline.IsValidPolyline(poly) Then Continue For
+                     If Not RasMapperLib.Polyline.IsValidPolyline(poly) Then Continue For
                      If Not poly.MBROverlaps(tin) Then Continue For
                      Dim polyProfile As New Profile
                      Dim cumulatedLength As Double = 0

@@ -581,6 +581,133 @@ Public Class HDF5Storage
 
 #End Region
 
+#Region " Shapes (rectangles, triangles, ellipses, piers) "
+    ''' <summary>
+    ''' Each shape is one row of a Double dataset; the columns are listed in the dataset's "Columns"
+    ''' attribute. Angles are in degrees. The previous dataset is removed first.
+    ''' </summary>
+    Private Shared Sub WriteShapeRows(hw As H5Writer, datasetName As String, columns As String(), rows As List(Of Double()))
+        If hw.ExistsAsDataset(datasetName) Then hw.Delete(datasetName)
+        If rows.Count = 0 Then Return
+        Dim values(rows.Count - 1, columns.Length - 1) As Double
+        For r As Integer = 0 To rows.Count - 1
+            For c As Integer = 0 To columns.Length - 1
+                values(r, c) = rows(r)(c)
+            Next
+        Next
+        hw.WriteArray(datasetName, values)
+        hw.WriteAttribute(datasetName, "Columns", String.Join(",", columns))
+    End Sub
+
+    ''' <summary>The rows written by WriteShapeRows; none when the dataset is missing.</summary>
+    Private Shared Function ReadShapeRows(hr As H5Reader, datasetName As String) As List(Of Double())
+        Dim rows As New List(Of Double())
+        If Not hr.ExistsAsDataset(datasetName) Then Return rows
+        Dim values(,) As Double = Nothing
+        hr.ReadDataset(datasetName, values)
+        For r As Integer = 0 To values.GetLength(0) - 1
+            Dim row(values.GetLength(1) - 1) As Double
+            For c As Integer = 0 To row.Length - 1
+                row(c) = values(r, c)
+            Next
+            rows.Add(row)
+        Next
+        Return rows
+    End Function
+
+    Private Shared ReadOnly RectangleColumns As String() = {"Center X", "Center Y", "Width", "Height", "Rotation"}
+
+    Public Shared Sub WriteRectangleFeatures(ftl As FeatureLayer, hw As H5Writer, datasetName As String)
+        Dim rows As New List(Of Double())
+        For Each r As RectangleFeature In ftl.FeaturesOfType(Of RectangleFeature)()
+            rows.Add({r.Center.X, r.Center.Y, r.Width, r.Height, r.AngleRotation})
+        Next
+        WriteShapeRows(hw, datasetName, RectangleColumns, rows)
+    End Sub
+
+    Public Shared Sub ReadRectangleFeatures(ftl As FeatureLayer, hr As H5Reader, datasetName As String)
+        For Each row In ReadShapeRows(hr, datasetName)
+            ftl.AddFeature(New RectangleFeature(New PointM(row(0), row(1)), row(2), row(3), row(4)))
+        Next
+    End Sub
+
+    Private Shared ReadOnly TriangleColumns As String() = {"Center X", "Center Y", "A X", "A Y", "B X", "B Y", "C X", "C Y", "Rotation"}
+
+    Public Shared Sub WriteTriangleFeatures(ftl As FeatureLayer, hw As H5Writer, datasetName As String)
+        Dim rows As New List(Of Double())
+        For Each t As Triangle In ftl.FeaturesOfType(Of Triangle)()
+            rows.Add({t.Center.X, t.Center.Y, t.PointA.X, t.PointA.Y, t.PointB.X, t.PointB.Y, t.PointC.X, t.PointC.Y, t.AngleRotation})
+        Next
+        WriteShapeRows(hw, datasetName, TriangleColumns, rows)
+    End Sub
+
+    Public Shared Sub ReadTriangleFeatures(ftl As FeatureLayer, hr As H5Reader, datasetName As String)
+        For Each row In ReadShapeRows(hr, datasetName)
+            ftl.AddFeature(New Triangle(New PointM(row(0), row(1)), New Point(row(2), row(3)), New Point(row(4), row(5)), New Point(row(6), row(7)), row(8)))
+        Next
+    End Sub
+
+    Private Shared ReadOnly EllipseColumns As String() = {"Center X", "Center Y", "Radius X", "Radius Y", "Rotation", "Section"}
+
+    Public Shared Sub WriteEllipseFeatures(ftl As FeatureLayer, hw As H5Writer, datasetName As String)
+        Dim rows As New List(Of Double())
+        For Each e As Ellipse In ftl.FeaturesOfType(Of Ellipse)()
+            rows.Add({e.Center.X, e.Center.Y, e.RadiusX, e.RadiusY, e.AngleRotation, CInt(e.Section)})
+        Next
+        WriteShapeRows(hw, datasetName, EllipseColumns, rows)
+    End Sub
+
+    Public Shared Sub ReadEllipseFeatures(ftl As FeatureLayer, hr As H5Reader, datasetName As String)
+        For Each row In ReadShapeRows(hr, datasetName)
+            ftl.AddFeature(New Ellipse(New PointM(row(0), row(1)), row(2), row(3), row(4), CType(CInt(row(5)), EllipseSection)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A pier is stored by the parameters it is built from: the body's width and height and each
+    ''' cap's length (0 for no cap) and type (Pier.PierCapType).
+    ''' </summary>
+    Private Shared ReadOnly PierColumns As String() = {"Center X", "Center Y", "Rotation", "Width", "Body Height", "Top Cap Length", "Top Cap Type", "Bottom Cap Length", "Bottom Cap Type"}
+
+    Public Shared Sub WritePierFeatures(ftl As FeatureLayer, hw As H5Writer, datasetName As String)
+        Dim rows As New List(Of Double())
+        For Each p As Pier In ftl.FeaturesOfType(Of Pier)()
+            Dim width As Double = 0, bodyHeight As Double = 0
+            If p.Body IsNot Nothing Then
+                width = p.Body.Width
+                bodyHeight = p.Body.Height
+            End If
+            Dim topLen As Double = 0, topType As Integer = 0, botLen As Double = 0, botType As Integer = 0
+            PierCapParameters(p.TopCap, width, topLen, topType)
+            PierCapParameters(p.BottomCap, width, botLen, botType)
+            rows.Add({p.Center.X, p.Center.Y, p.AngleRotation, width, bodyHeight, topLen, topType, botLen, botType})
+        Next
+        WriteShapeRows(hw, datasetName, PierColumns, rows)
+    End Sub
+
+    ''' <summary>A cap's length along the pier and its type; the width is taken from it when there is no body.</summary>
+    Private Shared Sub PierCapParameters(cap As AffineFeature, ByRef width As Double, ByRef length As Double, ByRef capType As Integer)
+        If TypeOf cap Is Ellipse Then
+            Dim e As Ellipse = DirectCast(cap, Ellipse)
+            If width = 0 Then width = 2 * e.RadiusX
+            length = e.RadiusY
+            capType = Pier.PierCapType.Round
+        ElseIf TypeOf cap Is Triangle Then
+            Dim t As Triangle = DirectCast(cap, Triangle)
+            If width = 0 Then width = t.Width
+            length = t.Height / 2
+            capType = Pier.PierCapType.Sharp
+        End If
+    End Sub
+
+    Public Shared Sub ReadPierFeatures(ftl As FeatureLayer, hr As H5Reader, datasetName As String)
+        For Each row In ReadShapeRows(hr, datasetName)
+            ftl.AddFeature(New Pier(New PointM(row(0), row(1)), row(2), row(3), row(4),
+                                    row(5), Pier.IntToCapType(CInt(row(6))), row(7), Pier.IntToCapType(CInt(row(8)))))
+        Next
+    End Sub
+#End Region
+
     Public Shared Sub ReadPointFeatures(ftl As FeatureLayer, hr As H5Reader, datasetName As String)
         If hr.ExistsAsDataset(datasetName) Then
             Dim hasZ As Boolean, hasM As Boolean

@@ -240,7 +240,7 @@ Public Class ImageLayer
     ''' </summary>
     Public Shared Sub WarpData(srcProj As Projection, srcRaster As RasterM, srcValues As Single(), destProj As Projection, destRaster As RasterM, destValues As Single(), noData As Single)
         Global.Utility.Math.ArraySetAll(destValues, noData)
-        Geospatial.Rasters.RasterOperations.WarpData(Converter.Convert(srcRaster), srcValues, Converter.Convert(destRaster), destValues,
+        Geospatial.Rasters.RasterOperations.WarpData(Utilities.Converter.Convert(srcRaster), srcValues, Utilities.Converter.Convert(destRaster), destValues,
                                                      New Geospatial.Transformers.ReprojectionTransformer(destProj, srcProj), noData)
     End Sub
 

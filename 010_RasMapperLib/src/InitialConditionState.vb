@@ -90,7 +90,8 @@ Public Class InitialConditionState
                     'face velocities
                     Dim face_results1() As Single = Nothing
                     Dim face_results2() As Single = Nothing
-                    VelRend.Compute(PlanIDX, fmappingResult, faceTerrain, face_results1, face_results2)
+                    Dim face_resultsMag() As Single = Nothing
+                    VelRend.Compute(PlanIDX, fmappingResult, faceTerrain, face_results1, face_results2, face_resultsMag)
                     ' Normals must exist before FaceNormal is read below.
                     mesh.EnsureFaceNormals()
                     ' Sized by the velocity results, which are read face by face alongside

@@ -192,7 +192,7 @@ Public Class InterpolatedSurfaceFill
     Private _plottedVertical As Boolean = False
     Private _plotContours As Boolean = False
     Private _contourInterval As Single = 5
-    Private _contourColor As Integer = Color.Black.ToArgb()
+    Private _contourColor As Integer = System.Drawing.Color.Black.ToArgb()
 
     Private Sub CreateColorsArray()
         ' Returns with the arrays unchanged while the scale or values are not yet set. This is why
@@ -202,7 +202,7 @@ Public Class InterpolatedSurfaceFill
         ' entry, so lookups return that one color.
         If Me.ColorScale.Colors.Count = 1 OrElse Values?.Count = 1 Then
             Dim a As Single = Me.Alpha / 255
-            Dim clr As Color = Color.FromArgb(a * Me.ColorScale.Colors.First.A, Me.ColorScale.Colors.First)
+            Dim clr As Color = System.Drawing.Color.FromArgb(a * Me.ColorScale.Colors.First.A, Me.ColorScale.Colors.First)
             ' only one column and value range limits the ability to interpolate a color so only a single color will be returned
             ReDim _interpolationValues(0), _interpolationColors(0), _interpolationColorsARGB(0)
             _interpolationValues(0) = Values(0)
@@ -240,7 +240,7 @@ Public Class InterpolatedSurfaceFill
                 ' The fill's Alpha scales the blended color alpha rather than replacing it. For
                 ' example, Alpha 128 on a color with A = 255 gives 128 * 255 / 255 = 128.
                 Dim a As Integer = Me.Alpha / 255 * (c1.A * percentUpper + c2.A * percentLower)
-                _interpolationColors(ind) = Color.FromArgb(a, c1.R * percentUpper + c2.R * percentLower, c1.G * percentUpper + c2.G * percentLower, c1.B * percentUpper + c2.B * percentLower)
+                _interpolationColors(ind) = System.Drawing.Color.FromArgb(a, c1.R * percentUpper + c2.R * percentLower, c1.G * percentUpper + c2.G * percentLower, c1.B * percentUpper + c2.B * percentLower)
                 _interpolationColorsARGB(ind) = _interpolationColors(ind).ToArgb
                 ind += 1
             Next
@@ -250,7 +250,7 @@ Public Class InterpolatedSurfaceFill
             For i As Integer = 0 To 255
                 ' The last band takes the last color with the same Alpha scaling. Its entries in
                 ' _interpolationValues are never written here.
-                _interpolationColors(ind) = Color.FromArgb(Me.Alpha / 255 * Me.ColorScale.Colors.Last.A, Me.ColorScale.Colors.Last)
+                _interpolationColors(ind) = System.Drawing.Color.FromArgb(Me.Alpha / 255 * Me.ColorScale.Colors.Last.A, Me.ColorScale.Colors.Last)
                 _interpolationColorsARGB(ind) = _interpolationColors(ind).ToArgb
                 ind += 1
             Next
@@ -749,7 +749,7 @@ Public Class InterpolatedSurfaceFill
                 Exit Sub
             End If
 
-            Dim cs As New ColorScale(Utilities.Form.CSSToColorArray(colorsCSS), "", Nothing)
+            Dim cs As New ColorScale(Utilities.Form.CSSToColorArray(colorsCSS), "")
             Dim stretched As Boolean = Utilities.XML.BooleanAttribute(sfillNode, StretchedTag, True)
             Dim vals As Double() = Utilities.Form.CSSToDoubleArray(valuesCSS)
             Dim regenForScreen As Boolean = Utilities.XML.BooleanAttribute(sfillNode, RegenerateForScreenTag, False)
@@ -798,7 +798,7 @@ Public Class InterpolatedSurfaceFill
             Dim valuesCSS As String = Utilities.XML.StringAttribute(sfillNode, ValuesTag, "")
             If String.IsNullOrEmpty(valuesCSS) Then Return False
 
-            Dim cs As New ColorScale(Utilities.Form.CSSToColorArray(colorsCSS), "", Nothing)
+            Dim cs As New ColorScale(Utilities.Form.CSSToColorArray(colorsCSS), "")
             Dim stretched As Boolean = Utilities.XML.BooleanAttribute(sfillNode, StretchedTag, True)
             Dim regenForScreen As Boolean = Utilities.XML.BooleanAttribute(sfillNode, RegenerateForScreenTag, False)
             Dim s_alpha As Byte = Utilities.XML.ByteAttribute(sfillNode, AlphaTag, 255)

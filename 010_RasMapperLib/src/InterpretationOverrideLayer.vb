@@ -59,7 +59,7 @@ Public Class InterpretationOverrideLayer
 
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
 
-    Public Overrides ReadOnly Property Extent As Geospatial.GDALAssist.Extent
+    Public Overrides ReadOnly Property Extent As Extent
         Get
             Dim lc = ClassificationLayer
             Dim e = MyBase.Extent

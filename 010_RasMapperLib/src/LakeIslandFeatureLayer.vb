@@ -233,7 +233,7 @@ Public Class LakeIslandFeatureLayer
                 If _islands.Contains(pgon) Then _islands.Remove(pgon)
                 If _lakes.Contains(pgon) Then _lakes.Remove(pgon)
             Next
-        ElseIf args.ChangeType = FeatureChangedType.FeatureUpdated Then
+        ElseIf args.ChangeType = FeatureChangedType.FeatureModified Then
             ' An updated feature goes into the set of the current mode, not the set that matches
             ' its area sign. OnFeatureChanging has already taken it out of both sets.
             For Each fid% In args.FeatureIndicesChanged
@@ -252,7 +252,7 @@ Public Class LakeIslandFeatureLayer
     ''' </summary>
     Protected Overrides Sub OnFeatureChanging(args As FeatureChangedEventArgs)
         MyBase.OnFeatureChanging(args)
-        If args.ChangeType = FeatureChangedType.FeatureUpdated Then
+        If args.ChangeType = FeatureChangedType.FeatureModified Then
             For Each fid As Integer In args.FeatureIndicesChanged
                 Dim pgon = Polygon(fid)
                 If _islands.Contains(pgon) Then

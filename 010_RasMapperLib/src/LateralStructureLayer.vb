@@ -410,7 +410,7 @@ Public Class PumpGroupLayer
                 ' already has as many features as rows or more, nothing is added and nothing
                 ' is removed.
                 For s = 0 To CInt(dims(0)) - 1 - FeatureCount()
-                    AddFeature(Polygon.NullPolygon())
+                    AddFeature(RasMapperLib.Polygon.NullPolygon())
                 Next
                 ReadManagedColumns(hr, AttrPath)
 

@@ -71,7 +71,7 @@ Public Class MeshPerimeterLayer
             For Each fid In args.FeatureIndicesChanged
                 SetupNewPerimeter(fid)
             Next
-        ElseIf args.ChangeType = FeatureChangedType.FeatureUpdated Then
+        ElseIf args.ChangeType = FeatureChangedType.FeatureModified Then
             For Each fid In args.FeatureIndicesChanged
                 Geometry?.D2FlowArea.NotifyMeshInputsChanged(fid)
             Next

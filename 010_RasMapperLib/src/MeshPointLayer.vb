@@ -49,7 +49,7 @@ Public Class MeshPointLayer
         MyBase.OnFeatureChanged(args)
         If args.ChangeType = FeatureChangedType.FeatureAdded Then
             Me.Geometry.D2FlowArea.NotifyMeshInputsChanged()
-        ElseIf args.ChangeType = FeatureChangedType.FeatureID Then
+        ElseIf args.ChangeType = FeatureChangedType.FeatureModified Then
             ' A FeatureID change with no sub-feature detail refreshes everything once and returns,
             ' since later indices would add nothing.
             For Each fid In args.FeatureIndicesChanged
@@ -61,7 +61,7 @@ Public Class MeshPointLayer
                     ' The Select is deferred, so pts is read by index only when the notification
                     ' enumerates it.
                     Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeatureIndicesChanged.Select(Function(fffid As Integer) pts(fffid)))
-                ElseIf args.SubFeatureChanged.ChangeType = FeatureChangedType.FeatureID Then
+                ElseIf args.SubFeatureChanged.ChangeType = FeatureChangedType.FeatureModified Then
                     Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeatureIndicesChanged.Select(Function(fffid As Integer) pts(fffid)))
                 Else
                     ' The remaining sub-feature changes are reported through the deleted points,

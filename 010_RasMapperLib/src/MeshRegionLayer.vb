@@ -135,7 +135,7 @@ Public Class MeshRegionLayer
                 SetupNewRegion(idx)
                 Me.Geometry?.D2FlowArea.NotifyMeshInputsChanged(Me.Polygon(idx))
             Next
-        ElseIf args.ChangeType = FeatureChangedType.FeatureID Then
+        ElseIf args.ChangeType = FeatureChangedType.FeatureModified Then
             For Each idx In args.FeatureIndicesChanged
                 Me.Geometry?.D2FlowArea.NotifyMeshInputsChanged(Me.Polygon(idx))
             Next

@@ -1017,7 +1017,7 @@ Public Class MultiPoint
             If perimeterPoly IsNot Nothing Then
                 ' The TIN is built once per draw and used only for the corner containment tests in
                 ' GetBinPolygon.
-                perimTin = tinFactory.ComputeTIN(perimeterPoly, Nothing, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Double.NaN, False)
+                perimTin = tinFactory.ComputeTIN(perimeterPoly, Nothing, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
             End If
 
 

@@ -4,6 +4,8 @@ Public Class MultiPointEditable
     Inherits MultiPoint
     Implements EditLayers.IEditableFeature
 
+    Private _extent As Extent
+
     Sub New(points As MultiPoint)
         MyBase.New()
         _pointM = points.CopyPointList()
@@ -66,7 +68,7 @@ Public Class MultiPointEditable
         Return New MultiPoint(_pointM)
     End Function
 
-    Public Sub TransformFeature(transformer As Transform)
+    Public Sub TransformFeature(transformer As Transform) Implements EditLayers.IEditableFeature.TransformFeature
         For i = 0 To _pointM.Count - 1
             transformer.TransformPointM(_pointM(i))
         Next
@@ -75,7 +77,7 @@ Public Class MultiPointEditable
         RefreshSpatialIndex()
     End Sub
 
-    Public Sub TransformPoint(transformer As Transform, index As Integer)
+    Public Sub TransformPoint(transformer As Transform, index As Integer) Implements EditLayers.IEditableFeature.TransformPoint
         Dim old = _pointM(index)
         transformer.TransformPointM(_pointM(index))
         Dim newpt = _pointM(index)
@@ -88,7 +90,7 @@ Public Class MultiPointEditable
         End If
     End Sub
 
-    Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer))
+    Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer)) Implements EditLayers.IEditableFeature.TransFormPoints
         Dim hadspatialindex = EnsureSpatialIndex()
         For i = 0 To indexes.Count - 1
             Dim idx = indexes(i)
@@ -103,7 +105,7 @@ Public Class MultiPointEditable
         PointDataChanged()
     End Sub
 
-    Public Sub InsertPoint(point As PointM, index As Integer)
+    Public Sub InsertPoint(point As PointM, index As Integer) Implements EditLayers.IEditableFeature.InsertPoint
         _pointM.Insert(index, point)
         PointDataChanged()
         If Not EnsureSpatialIndex() Then
@@ -125,7 +127,7 @@ Public Class MultiPointEditable
     End Sub
 
 
-    Public Sub InsertPoints(startIdx As Integer, points As IList(Of PointM))
+    Public Sub InsertPoints(startIdx As Integer, points As IList(Of PointM)) Implements EditLayers.IEditableFeature.InsertPoints
         InsertPoints_InternalMutable(startIdx, points)
         If Not EnsureSpatialIndex() Then
             ' Count already includes the inserted points. A start just before the last
@@ -151,7 +153,7 @@ Public Class MultiPointEditable
         End If
     End Sub
 
-    Public Sub InsertPoints(sortedIndexes As IList(Of Integer), insertPoints As IList(Of PointM))
+    Public Sub InsertPoints(sortedIndexes As IList(Of Integer), insertPoints As IList(Of PointM)) Implements EditLayers.IEditableFeature.InsertPoints
         InsertPoints_InternalMutable(sortedIndexes, insertPoints)
         RefreshSpatialIndex()
     End Sub
@@ -165,7 +167,7 @@ Public Class MultiPointEditable
         _pointM(idx) = pt
     End Sub
 
-    Public Sub DeletePoints(indexes As IList(Of Integer))
+    Public Sub DeletePoints(indexes As IList(Of Integer)) Implements EditLayers.IEditableFeature.DeletePoints
         ' Starts True; the routine clears it when the quad tree was already patched or freshly
         ' built.
         Dim refreshNeeded = True
@@ -208,7 +210,7 @@ Public Class MultiPointEditable
     End Function
 
 
-    Public Sub DeletePoints(start As Integer, count As Integer)
+    Public Sub DeletePoints(start As Integer, count As Integer) Implements EditLayers.IEditableFeature.DeletePoints
         Dim indexes As New List(Of Integer)
         ' A count of zero gives an empty list.
         For i = 0 To count - 1
@@ -220,11 +222,11 @@ Public Class MultiPointEditable
         If refreshNeeded Then RefreshSpatialIndex()
     End Sub
 
-    Public Overloads Function Point(index As Integer) As PointM
+    Public Overloads Function Point(index As Integer) As PointM Implements EditLayers.IEditableFeature.Point
         Return _pointM(index)
     End Function
 
-    Public Overloads Function GetPoints(indices() As Integer) As PointM()
+    Public Overloads Function GetPoints(indices() As Integer) As PointM() Implements EditLayers.IEditableFeature.GetPoints
         Dim output(indices.Count - 1) As PointM
         For i = 0 To indices.Count - 1
             output(i) = _pointM(indices(i))

@@ -315,8 +315,8 @@ Public Class Pier
         End If
         ' The order and count of values define the hash. Reordering or adding a value changes
         ' the hash of every existing pier.
-        hash.Add(Center.X, Center.Y, If(hasBody, _body.Width, -1),
-                    If(hasBody, _body.Height, -1), topEllipseCapRadiusX, topEllipseCapRadiusY, bottomEllipseCapRadiusX, bottomEllipseCapRadiusY)
+        hash.Add(New Double() {Center.X, Center.Y, If(hasBody, _body.Width, -1),
+                    If(hasBody, _body.Height, -1), topEllipseCapRadiusX, topEllipseCapRadiusY, bottomEllipseCapRadiusX, bottomEllipseCapRadiusY})
     End Sub
 
     Public Overrides Function GetUnrotatedBoundingBox() As Extent
@@ -380,7 +380,7 @@ Public Class Pier
                         Dim br As Triangle = _bottomCap
                         ' Without a body, the triangle spans the lower edge of the extent so
                         ' far, with its apex one full height below the midside.
-                        Dim replaceWithXMinYMax As New Triangle(_bottomCap.Center, New Point(env.LowerLeft), New Point(env.LowerRight), New Point(env.LowerMidside.X, env.LowerMidside.Y - br.Height))
+                        Dim replaceWithXMinYMax As New Triangle(_bottomCap.Center, New Point(env.LowerLeft), New Point(env.LowerRight), New Point(env.LowerMidside.X, env.LowerMidside.Y - br.Height), 0)
                         env = env.UnionXY(replaceWithXMinYMax.GetUnrotatedBoundingBox)
                     End If
                 End If

@@ -641,6 +641,13 @@ Public Class PointEditable
         _m = ptr.M
     End Sub
 
+    ''' <summary>
+    ''' The single vertex moves once, whatever indexes are given (none leaves it in place).
+    ''' </summary>
+    Public Sub TransFormPoints(ByVal transformer As Transform, ByVal indexes As IList(Of Integer)) Implements EditLayers.IEditableFeature.TransFormPoints
+        If indexes.Count > 0 Then TransformPoint(transformer, 0)
+    End Sub
+
     <System.ComponentModel.Browsable(False), System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Always)>
     Public Sub Hidden()
         ' Do nothing: hide from editor.

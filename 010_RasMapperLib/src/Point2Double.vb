@@ -24,7 +24,7 @@ Public Structure Point2Double
     ''' </summary>
     ''' <param name="commaDelimitedString">String containing Point coordinates to be parsed with format "X, Y"</param>
     Public Sub New(ByVal commaDelimitedString As String)
-        Me.New(commaDelimitedString, ",")
+        Me.New(commaDelimitedString, ","c)
     End Sub
 
     ''' <summary>

@@ -4,6 +4,8 @@ Public Class PointsEditable
     Inherits Points
     Implements IEditableFeature
 
+    Private _extent As Extent
+
     Public Sub New(points As Points)
         MyBase._pointM = points.CopyPointList()
         Me.EnsureSpatialIndex()
@@ -82,6 +84,12 @@ Public Class PointsEditable
     ''' Transforms the point at the specified index.
     ''' </summary>
     ''' <remarks>Spatial index is updated/rebuild as necessary.</remarks>
+    Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer)) Implements IEditableFeature.TransFormPoints
+        For Each index As Integer In indexes.Distinct()
+            TransformPoint(transformer, index)
+        Next
+    End Sub
+
     Public Sub TransformPoint(transformer As Transform, index As Integer) Implements IEditableFeature.TransformPoint
         Dim oldPtm = _pointM(index)
         transformer.TransformPointM(_pointM(index))

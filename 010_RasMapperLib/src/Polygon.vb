@@ -85,6 +85,19 @@ Public Class Polygon
        Return New Polygon(pms)
    End Function
 
+   ''' <summary>
+   ''' The first part as the geospatial library's ring (X and Y; the repeated closing point is left
+   ''' off).
+   ''' </summary>
+   Public Function Convert() As Geospatial.Vectors.Polygon
+       Dim ring As New Geospatial.Vectors.Polygon()
+       Dim last As Integer = If(PartsCount() > 1, PartStartIndex(1) - 1, Count - 1)
+       For i As Integer = 0 To last - 1
+           ring.Add(PointM(i).Convert())
+       Next
+       Return ring
+   End Function
+
    Public Shared Function FromBuffers(ByVal points As IList(Of PointM)) As Polygon
        Dim pgon As New Polygon(New PointMs)
        pgon.OverrideBuffersAndReinitialize(points)
@@ -535,6 +548,41 @@ Public Class Polygon
            Return False
        End If
        Return True
+   End Function
+
+   ''' <summary>
+   ''' The stretches of the polyline that lie inside this polygon, each as (start, end) distance
+   ''' along the polyline. The line is cut where it crosses the polygon's outline (holes included)
+   ''' and each piece is kept when its middle is inside. segmentIndex is the index of this
+   ''' polygon's segments; when Nothing it is built here and handed back for reuse.
+   ''' </summary>
+   Public Function GetContainedSubsegments(ByVal polyline As Polyline, Optional ByRef segmentIndex As SpatialIndex(Of Integer) = Nothing) As List(Of Tuple(Of Double, Double))
+       Dim intervals As New List(Of Tuple(Of Double, Double))
+       If Not Polyline.IsValidPolyline(polyline) Then Return intervals
+       If segmentIndex Is Nothing Then segmentIndex = SpatialIndex.GetSegmentSpatialIndex(Me)
+       Dim cumulative() As Double = polyline.CumulativeSegmentLengths()
+       Dim stations As New List(Of Double) From {0, polyline.Length}
+       For i As Integer = 0 To polyline.SegmentCount - 1
+           Dim seg As SegmentM = polyline.Segment(i)
+           Dim startStation As Double = If(i = 0, 0, cumulative(i - 1))
+           For Each s As Integer In segmentIndex.GetElements(seg)
+               Dim x, y, t1, t2 As Double
+               If seg.Intersects(Me.Segment(s), x, y, t1, t2) Then stations.Add(startStation + t1 * seg.Length)
+           Next
+       Next
+       stations.Sort()
+       For k As Integer = 0 To stations.Count - 2
+           Dim s0 As Double = stations(k)
+           Dim s1 As Double = stations(k + 1)
+           If s1 <= s0 Then Continue For
+           If Not Contains(polyline.PointAtDistance((s0 + s1) / 2).PointM) Then Continue For
+           If intervals.Count > 0 AndAlso intervals.Last().Item2 = s0 Then
+               intervals(intervals.Count - 1) = New Tuple(Of Double, Double)(intervals.Last().Item1, s1)
+           Else
+               intervals.Add(New Tuple(Of Double, Double)(s0, s1))
+           End If
+       Next
+       Return intervals
    End Function
 
    Public Overloads Function Contains(ByVal ext As Extent) As Boolean
@@ -1559,7 +1607,7 @@ Refine:
    ''' gets parametric entry and exit values. Output points go to cx/cy and their number to nc.
    ''' Returns True only when at least three points came out, the fewest that can be filled.
    ''' </summary>
-   Private Function ClipPolygon(ByVal extent As IExtent, _
+   Public Function ClipPolygon(ByVal extent As IExtent, _
                                 ByVal startIndex As Integer, _
                                 ByVal endIndex As Integer, _
                                 ByRef nc As Integer, _

@@ -101,6 +101,15 @@ Public Class PolygonEditable
         End If
         Me.PointDataChanged()
     End Sub
+    ''' <summary>
+    ''' As TransformPoint for each index, with the closing point taken as the first so no point
+    ''' moves twice.
+    ''' </summary>
+    Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer)) Implements IEditableFeature.TransFormPoints
+        For Each index As Integer In indexes.Select(Function(i) If(i = _pointM.Count - 1, 0, i)).Distinct()
+            TransformPoint(transformer, index)
+        Next
+    End Sub
     Public Sub InsertPoint(point As PointM, index As Integer) Implements IEditableFeature.InsertPoint
         ' An insert after the closing point is treated as an insert at the start of the ring.
         If index = _pointM.Count Then

@@ -666,7 +666,7 @@ Public Class PolygonElevationModificationLayer
         Dim firstDist As Double = 0
         Dim s = pg.DistanceAlongFast(pg.NearestPointOnPolyline(newPts(0), firstDist), likelySegmentIndex)
         profileExt.Add(New Point2D(CSng(pg.Length) + perimeterProfile(0).X, perimeterProfile(0).Y))
-        For Each item In postProcessingNeeded
+        For Each item As KeyValuePair(Of Integer, Single) In postProcessingNeeded
             Dim pt = newPts.PointM(item.Key)
             pt.Z = profileExt.Query(item.Value)
             newPts(item.Key) = pt
@@ -810,7 +810,7 @@ Public Class PolygonElevationModificationLayer
 #End Region
 
     Public Sub PlotCross(plot As Plot, g As IGraphics, points As Dictionary(Of Integer, PointM), sym As Symbology) Implements IContainsControlPointsLayer.PlotCross
-        For Each item In points
+        For Each item As KeyValuePair(Of Integer, PointM) In points
             ' Only control points outside their polygon are drawn highlighted.
             If Not Polygon(item.Key).Contains(item.Value) Then
                 Call New Point(item.Value.X, item.Value.Y).PlotHighlightedFeature(plot, g, sym)

@@ -224,6 +224,81 @@ Public Class Polyline
         Return New Polyline(New PointMs(_pointM).DiscretizeLine(spacing))
     End Function
     ''' <summary>
+    ''' As GetOffsetPolygon(width), half the width to each side, but each offset point keeps the Z
+    ''' (and M) of the vertex it comes from.
+    ''' </summary>
+    Public Function GetOffsetPolygonZ(width As Double, Optional ByRef leftOffset As PointMs = Nothing, Optional ByRef rightOffset As PointMs = Nothing) As Polygon
+        leftOffset = New PointMs()
+        rightOffset = New PointMs()
+        Dim half As Double = width * 0.5
+        For i As Integer = 0 To SegmentCount() - 1
+            Dim seg As SegmentM = Segment(i)
+            Dim n As PointM = seg.PerpendicularUnitVector()
+            leftOffset.Add(seg.A.Translate(n.X * half, n.Y * half))
+            leftOffset.Add(seg.B.Translate(n.X * half, n.Y * half))
+            rightOffset.Add(seg.A.Translate(-n.X * half, -n.Y * half))
+            rightOffset.Add(seg.B.Translate(-n.X * half, -n.Y * half))
+        Next
+        leftOffset.TrimSelfIntersections()
+        rightOffset.TrimSelfIntersections()
+        Dim ring As New PointMs()
+        ring.AddRange(leftOffset)
+        For i As Integer = rightOffset.Count - 1 To 0 Step -1
+            ring.Add(rightOffset(i))
+        Next
+        Return New Polygon(ring)
+    End Function
+
+    ''' <summary>
+    ''' The vertices as points on this line: each vertex is the start (fraction 0) of its segment,
+    ''' and the last vertex of each part the end (fraction 1) of that part's last segment.
+    ''' </summary>
+    Public Function CopyPointsAsPointOnPolyline() As List(Of PointOnPolyline)
+        Dim pops As New List(Of PointOnPolyline)(Count)
+        Dim n As Integer = SegmentCount()
+        For s As Integer = 0 To n - 1
+            Dim seg As SegmentM = Segment(s)
+            pops.Add(New PointOnPolyline(seg.A, s, 0))
+            Dim aIndex As Integer = If(_segmentPointAIndex Is Nothing, s, _segmentPointAIndex(s))
+            Dim nextAIndex As Integer = If(s = n - 1, -1, If(_segmentPointAIndex Is Nothing, s + 1, _segmentPointAIndex(s + 1)))
+            If nextAIndex <> aIndex + 1 Then pops.Add(New PointOnPolyline(seg.B, s, 1))
+        Next
+        Return pops
+    End Function
+
+    ''' <summary>
+    ''' This line with a vertex added at each profile station that falls inside a segment, and every
+    ''' vertex given the profile's elevation at its station (distance from the start) as Z. pts
+    ''' receives the new vertices. The profile must be sorted by station.
+    ''' </summary>
+    Public Function MakePolylineZFromProfile(profile As Profile, ByRef pts As List(Of PointM)) As Polyline
+        pts = New List(Of PointM)
+        Dim zAt = Function(station As Double) As Double
+                      If profile Is Nothing OrElse profile.Count = 0 Then Return Double.NaN
+                      Return profile.Query(CSng(station))
+                  End Function
+        Dim station0 As Double = 0
+        Dim j As Integer = 0
+        For s As Integer = 0 To SegmentCount() - 1
+            Dim seg As SegmentM = Segment(s)
+            Dim station1 As Double = station0 + seg.Length
+            pts.Add(seg.A.SetZ(zAt(station0)))
+            If profile IsNot Nothing Then
+                While j < profile.Count AndAlso profile(j).X <= station0
+                    j += 1
+                End While
+                While j < profile.Count AndAlso profile(j).X < station1
+                    pts.Add(seg.PointAtDistance(profile(j).X - station0).SetZ(profile(j).Y))
+                    j += 1
+                End While
+            End If
+            If s = SegmentCount() - 1 Then pts.Add(seg.B.SetZ(zAt(station1)))
+            station0 = station1
+        Next
+        Return New Polyline(New PointMs(pts))
+    End Function
+
+    ''' <summary>
     ''' Buffers passed in are cleared and reused; otherwise new ones are created. The ring runs
     ''' along the left offset and back along the right offset in reverse, so its edges do not cross.
     ''' </summary>
@@ -262,7 +337,7 @@ Public Class Polyline
         Else
             rightOffset.Clear()
         End If
-        OffsetStreamLinesFactory.ComputeDirectionalOffset(distLeft, distRight, Me.CopyPoints(), leftOffset, rightOffset, lineProjection:=False)
+        OffsetStreamLinesFactory.ComputeDirectionalOffset(distLeft, distRight, Me.CopyPoints(), leftOffset, rightOffset)
         Dim polyPointM As New PointMs(leftOffset.Count + rightOffset.Count)
         For i As Integer = 0 To leftOffset.Count - 1
             polyPointM.Add(leftOffset(i))
@@ -281,7 +356,7 @@ Public Class Polyline
         Dim ofsFact As New OffsetStreamLinesFactory()
         Dim leftOffset As New PointMs()
         Dim rightOffset As New PointMs()
-        OffsetStreamLinesFactory.ComputeDirectionalOffset(distLeft, distRight, Me.CopyPoints(), leftOffset, rightOffset, lineProjection:=False)
+        OffsetStreamLinesFactory.ComputeDirectionalOffset(distLeft, distRight, Me.CopyPoints(), leftOffset, rightOffset)
         Dim combinedPointMs As PointMs
 
         combinedPointMs = New PointMs(leftOffset.Count + Me.Count)
@@ -320,7 +395,7 @@ Public Class Polyline
         extendedPointMs.Add(seg1.A)
         Me.CopyTo(extendedPointMs)
         extendedPointMs.Add(seg2.B)
-        OffsetStreamLinesFactory.ComputeDirectionalOffset(distLeft, distRight, extendedPointMs, leftOffset, rightOffset, lineProjection:=False)
+        OffsetStreamLinesFactory.ComputeDirectionalOffset(distLeft, distRight, extendedPointMs, leftOffset, rightOffset)
         Dim combinedPointMs As PointMs
 
         combinedPointMs = New PointMs(leftOffset.Count + extendedPointMs.Count)
@@ -1769,7 +1844,7 @@ Public Class Polyline
     ''' <summary>
     ''' Example: a major spacing of 25 gives 2 decimal places.
     ''' </summary>
-    Private Function ComputeBestRoundingDisplay(majorTickDist As Double) As Integer
+    Public Shared Function ComputeBestRoundingDisplay(majorTickDist As Double) As Integer
         If majorTickDist > 1000.0# Then
             Return 0
         ElseIf majorTickDist > 100.0# Then

@@ -73,6 +73,13 @@ Public Class PolylineEditable
     PointDataChanged()
   End Sub
 
+  Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer)) Implements IEditableFeature.TransFormPoints
+    For Each index As Integer In indexes.Distinct()
+      transformer.TransformPointM(_pointM(index))
+    Next
+    PointDataChanged()
+  End Sub
+
   Public Sub AddPoint(point As PointM)
     ' Appending at Count never shifts a part start, so the new point joins the last part.
     InsertPoint(point, Count)

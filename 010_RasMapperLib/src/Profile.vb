@@ -514,4 +514,177 @@ Public Class Profile
         Next
         Return Me
     End Function
+
+#Region "Storage, sampling and merging"
+    ''' <summary>
+    ''' Packs the profiles into one two-column table (station, elevation): profile i takes
+    ''' counts(i) rows starting at indexes(i). A missing profile takes no rows.
+    ''' </summary>
+    Public Shared Sub ToInfoValues(profiles As IList(Of Profile), ByRef indexes() As Integer, ByRef counts() As Integer, ByRef infoVals(,) As Single)
+        ReDim indexes(profiles.Count - 1)
+        ReDim counts(profiles.Count - 1)
+        Dim total As Integer = 0
+        For i As Integer = 0 To profiles.Count - 1
+            indexes(i) = total
+            counts(i) = If(profiles(i) Is Nothing, 0, profiles(i).Count)
+            total += counts(i)
+        Next
+        ReDim infoVals(total - 1, 1)
+        For i As Integer = 0 To profiles.Count - 1
+            For j As Integer = 0 To counts(i) - 1
+                infoVals(indexes(i) + j, 0) = profiles(i)(j).X
+                infoVals(indexes(i) + j, 1) = profiles(i)(j).Y
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Unpacks what ToInfoValues wrote: profile i from counts(i) rows starting at indexes(i).
+    ''' </summary>
+    Public Shared Function FromInfoValues(infoVals(,) As Single, indexes() As Integer, counts() As Integer) As List(Of Profile)
+        Dim profiles As New List(Of Profile)(indexes.Length)
+        For i As Integer = 0 To indexes.Length - 1
+            Dim pf As New Profile(counts(i))
+            For j As Integer = 0 To counts(i) - 1
+                pf.Add(New Point2D(infoVals(indexes(i) + j, 0), infoVals(indexes(i) + j, 1)))
+            Next
+            profiles.Add(pf)
+        Next
+        Return profiles
+    End Function
+
+    ''' <summary>
+    ''' The part of this profile from startStation to endStation, with points interpolated at the
+    ''' two bounds where they fall between stations (see CopyRange). Stations must be increasing.
+    ''' </summary>
+    Public Function GetSubsectionProfileRespectBounds(startStation As Single, endStation As Single) As Profile
+        Dim ret As New Profile(XUnits, YUnits)
+        CopyRange(startStation, endStation, ret)
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' The profile as a line in the station-elevation plane (X station, Y elevation).
+    ''' </summary>
+    Public Function AsPolyline() As Polyline
+        Dim pms As New PointMs()
+        For Each pt As Point2D In Me
+            pms.Add(New PointM(pt.X, pt.Y))
+        Next
+        Return New Polyline(pms)
+    End Function
+
+    ''' <summary>
+    ''' Highest elevation from startStation to endStation, counting the values interpolated at the
+    ''' two ends. Stations must be in increasing order.
+    ''' </summary>
+    Public Function GetHighestElevInSubsection(startStation As Single, endStation As Single) As Single
+        Return SubsectionElevations(startStation, endStation).Max()
+    End Function
+
+    ''' <summary>
+    ''' Lowest elevation from startStation to endStation, counting the values interpolated at the
+    ''' two ends. Stations must be in increasing order.
+    ''' </summary>
+    Public Function GetLowestElevInSubsection(startStation As Single, endStation As Single) As Single
+        Return SubsectionElevations(startStation, endStation).Min()
+    End Function
+
+    Private Function SubsectionElevations(startStation As Single, endStation As Single) As List(Of Single)
+        Dim elevs As New List(Of Single) From {Query(startStation), Query(endStation)}
+        For Each pt As Point2D In Me
+            If pt.X > startStation AndAlso pt.X < endStation Then elevs.Add(pt.Y)
+        Next
+        Return elevs
+    End Function
+
+    ''' <summary>
+    ''' Puts points at startStation and endStation with the elevations interpolated there (where
+    ''' these lie within the profile and no point is there yet), so a later change between them
+    ''' keeps the profile outside. With removeBetween, the points strictly between the two stations
+    ''' are dropped. The profile is left sorted by station.
+    ''' </summary>
+    Public Sub InjectPointsBetweenStations(startStation As Single, endStation As Single, removeBetween As Boolean)
+        If Count = 0 Then Return
+        SortByStation()
+        Dim first As Single = Me(0).X
+        Dim last As Single = Me(Count - 1).X
+        Dim added As New List(Of Point2D)
+        For Each s As Single In {startStation, endStation}
+            If s >= first AndAlso s <= last AndAlso Not Me.Any(Function(p) p.X = s) Then added.Add(New Point2D(s, Query(s)))
+        Next
+        If removeBetween Then RemoveAll(Function(p) p.X > startStation AndAlso p.X < endStation)
+        AddRange(added)
+        SortByStation()
+    End Sub
+
+    ''' <summary>
+    ''' Over the stations of other, this profile's elevation plus other's; elsewhere this profile.
+    ''' </summary>
+    Public Function MergeAdd(other As Profile) As Profile
+        Return Merge(other, Function(a, b) a + b, False)
+    End Function
+
+    ''' <summary>
+    ''' Over the stations of other, the higher of the two elevations; elsewhere this profile.
+    ''' </summary>
+    Public Function MergeTakeHigher(other As Profile) As Profile
+        Return Merge(other, Function(a, b) System.Math.Max(a, b), True)
+    End Function
+
+    ''' <summary>
+    ''' Over the stations of other, the lower of the two elevations; elsewhere this profile.
+    ''' </summary>
+    Public Function MergeTakeLower(other As Profile) As Profile
+        Return Merge(other, Function(a, b) System.Math.Min(a, b), True)
+    End Function
+
+    ''' <summary>
+    ''' A new profile: this profile's points outside the station range of other, and inside it the
+    ''' stations of both profiles (plus, with addCrossings, the stations where the two cross) with
+    ''' the two elevations combined. Where this profile has no value, other's is taken. Both
+    ''' profiles must be sorted by station.
+    ''' </summary>
+    Private Function Merge(other As Profile, combine As Func(Of Single, Single, Single), addCrossings As Boolean) As Profile
+        If other Is Nothing OrElse other.Count = 0 Then Return Clone()
+        If Count = 0 Then Return other.Clone()
+        Dim lo As Single = other(0).X
+        Dim hi As Single = other(other.Count - 1).X
+        Dim stations As New SortedSet(Of Single)
+        For Each pt As Point2D In Me
+            If pt.X >= lo AndAlso pt.X <= hi Then stations.Add(pt.X)
+        Next
+        For Each pt As Point2D In other
+            stations.Add(pt.X)
+        Next
+        Dim myFirst As Single = Me(0).X
+        Dim myLast As Single = Me(Count - 1).X
+        Dim valueAt = Function(s As Single) As Single
+                          Dim b As Single = other.Query(s)
+                          If s < myFirst OrElse s > myLast Then Return b
+                          Return combine(Query(s), b)
+                      End Function
+        If addCrossings Then
+            Dim sts As List(Of Single) = stations.ToList()
+            For k As Integer = 0 To sts.Count - 2
+                Dim s0 As Single = sts(k), s1 As Single = sts(k + 1)
+                If s0 < myFirst OrElse s1 > myLast Then Continue For
+                Dim d0 As Single = Query(s0) - other.Query(s0)
+                Dim d1 As Single = Query(s1) - other.Query(s1)
+                If (d0 < 0 AndAlso d1 > 0) OrElse (d0 > 0 AndAlso d1 < 0) Then stations.Add(s0 + (s1 - s0) * d0 / (d0 - d1))
+            Next
+        End If
+        Dim ret As New Profile(XUnits, YUnits)
+        For Each pt As Point2D In Me
+            If pt.X < lo Then ret.Add(pt)
+        Next
+        For Each s As Single In stations
+            ret.Add(New Point2D(s, valueAt(s)))
+        Next
+        For Each pt As Point2D In Me
+            If pt.X > hi Then ret.Add(pt)
+        Next
+        Return ret
+    End Function
+#End Region
 End Class

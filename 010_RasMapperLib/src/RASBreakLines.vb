@@ -130,7 +130,7 @@ Public Class RASBreakLines
                 SetupNewBreakline(fid)
                 Geometry?.D2FlowArea.NotifyMeshInputsChanged(Me.GetPolyline(fid))
             Next
-        ElseIf args.ChangeType = FeatureChangedType.FeatureGeometryChanged Then
+        ElseIf args.ChangeType = FeatureChangedType.FeatureModified Then
             For Each fid As Integer In args.FeatureIndicesChanged
                 Geometry?.D2FlowArea.NotifyMeshInputsChanged(Me.GetPolyline(fid))
             Next

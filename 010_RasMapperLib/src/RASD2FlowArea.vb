@@ -48,7 +48,7 @@ Public Class RASD2FlowArea
     Public Shared Function DefaultCellVolFilterTol() As Single
         Const jDefaultCellVolFilterTol As Single = 0.003F
         Return If(
-            UnitSystemType.English = SharedData.Units, DefaultCellMinAreaFraction, jDefaultCellVolFilterTol)
+            SharedData.EnumUnits.USCustomary = SharedData.Units, DefaultCellMinAreaFraction, jDefaultCellVolFilterTol)
     End Function
 
     ''' <summary>
@@ -58,7 +58,7 @@ Public Class RASD2FlowArea
     Public Shared Function DefaultFaceProfileFilterTol() As Single
         Const jDefaultFaceProfileAreaFilterTol As Single = 0.003F
         Return If(
-            UnitSystemType.English = SharedData.Units, DefaultCellMinAreaFraction, jDefaultFaceProfileAreaFilterTol)
+            SharedData.EnumUnits.USCustomary = SharedData.Units, DefaultCellMinAreaFraction, jDefaultFaceProfileAreaFilterTol)
     End Function
 
     ''' <summary>
@@ -68,7 +68,7 @@ Public Class RASD2FlowArea
     Public Shared Function DefaultFaceAreaElevFilterTol() As Single
         Const jDefaultFaceAreaElevFilterTol As Single = 0.003F
         Return If(
-            UnitSystemType.English = SharedData.Units, DefaultCellMinAreaFraction, jDefaultFaceAreaElevFilterTol)
+            SharedData.EnumUnits.USCustomary = SharedData.Units, DefaultCellMinAreaFraction, jDefaultFaceAreaElevFilterTol)
     End Function
 
     ''' <summary>
@@ -77,7 +77,7 @@ Public Class RASD2FlowArea
     Public Shared Function DefaultLaminarDepthTol() As Single
         Const jDefaultLaminarDepth As Single = 0.2F
         Return If(
-            UnitSystemType.English = SharedData.Units, jDefaultLaminarDepth, DefaultMannValue)
+            SharedData.EnumUnits.USCustomary = SharedData.Units, jDefaultLaminarDepth, DefaultMannValue)
     End Function
 
     Public Const DefaultMannValue As Single = 0.06F
@@ -434,9 +434,9 @@ Public Class RASD2FlowArea
                         If SharedData.RasMapper Is Nothing Then
                             CreatePropertyTables(featureIdx, Global.Utility.Progress.ProgressReportingType.None, simpleTables)
                         ElseIf SharedData.RasMapper.Visible Then
-                            CreatePropertyTables(featureIdx, Global.Utility.Progress.ProgressReportingType.WinForms, simpleTables)
+                            CreatePropertyTables(featureIdx, Global.Utility.Progress.ProgressReportingType.PopupWindow, simpleTables)
                         Else
-                            CreatePropertyTables(featureIdx, Global.Utility.Progress.ProgressReportingType.SharedData, simpleTables)
+                            CreatePropertyTables(featureIdx, Global.Utility.Progress.ProgressReportingType.SharedDataReportMessage, simpleTables)
                         End If
                     End Using
 
@@ -786,9 +786,9 @@ Public Class RASD2FlowArea
 
         If progressType = Global.Utility.Progress.ProgressReportingType.None Then
             progress = Global.Utility.Progress.ProgressReporter.ConsoleWriteRasParseable.WithMessageModifier("", InParentheses(meshName))
-        ElseIf progressType = Global.Utility.Progress.ProgressReportingType.SharedData Then
-            progress = New Progress.SharedDataProgressReporter().WithMessageModifier("", InParentheses(meshName))
-        ElseIf progressType = Global.Utility.Progress.ProgressReportingType.WinForms Then
+        ElseIf progressType = Global.Utility.Progress.ProgressReportingType.SharedDataReportMessage Then
+            progress = New Global.Utility.Progress.ActionProgressReporter(SharedData.GetProgressReporter(""), Sub(msg, msgType) SharedData.ReportMessage(msg, False, msgType = Global.Utility.Progress.MessageType.FatalError)).WithMessageModifier("", InParentheses(meshName))
+        ElseIf progressType = Global.Utility.Progress.ProgressReportingType.PopupWindow Then
             ' The compute window supplies its own reporter and calls the public overload. The
             ' Return keeps the tables from being computed twice.
             SimpleComputeWindow.Compute(
@@ -1555,7 +1555,7 @@ Public Class RASD2FlowArea
                 '                Conveyance (K) = (1.0 / n) * A * (A / WP) ^ (2/3) in SI
 
                 Dim factor As Single
-                If UnitSystemType.English = SharedData.Units Then
+                If SharedData.EnumUnits.USCustomary = SharedData.Units Then
                     factor = 1.486F
                 Else
                     factor = 1.0F

@@ -180,6 +180,18 @@ Partial Public Class RASGeometry
         NominalLength = _nominalLength
     End Function
 
+    ''' <summary>
+    ''' The polygons of the geometry's regions (2D flow area perimeters and storage areas), used to
+    ''' keep only the web products that touch them. Nothing when the geometry has neither, so the
+    ''' geometry's extent alone applies.
+    ''' </summary>
+    Public Function GetGeometryRegionPolygons() As List(Of Polygon)
+        Dim polygons As New List(Of Polygon)
+        polygons.AddRange(Me.D2FlowArea.FeaturesOfType(Of Polygon)())
+        polygons.AddRange(Me.StorageArea.FeaturesOfType(Of Polygon)())
+        Return If(polygons.Count = 0, Nothing, polygons)
+    End Function
+
     Public Function NominalExtent() As Extent
         'Get a Nominal extent for geometry, this may change in the future.
         Dim ExtentList As New List(Of IExtent)
@@ -405,7 +417,7 @@ Partial Public Class RASGeometry
     ''' The message has the form &lt;Geometry Filename="..."&gt; with one update element inside.
     ''' Layers that are not IGeometryLayer are ignored.
     ''' </summary>
-    Public Shared Sub AlertVB6LayerUpdated(onlayer As FeatureLayer)
+    Public Overloads Shared Sub AlertVB6LayerUpdated(onlayer As FeatureLayer)
         If Not TypeOf onlayer Is IGeometryLayer Then Exit Sub
         'Call this geometry layer updater (not dotnet), since the message for both are shared.
         Dim outdoc As New XmlDocument()

@@ -151,13 +151,13 @@ Public Class RASGeometryMapPoints
     End Function
 
     Public Function HasMapped2DCells() As Boolean
-        For Each mesh In SlopingMapped2DAreas
+        For Each mesh As SlopingMeshMap In SlopingMapped2DAreas
             For Each cell In mesh.Cells
                 If cell.MapPoints.Count > 0 Then Return True
             Next
         Next
 
-        For Each mesh In FlatMapped2DAreas
+        For Each mesh As FlatMeshMap In FlatMapped2DAreas
             For Each cell In mesh.Cells
                 If cell.MapPoints.Count > 0 Then Return True
             Next
@@ -641,7 +641,7 @@ Public Class RASGeometryMapPoints
 
         Parallel.ForEach(slopedCells,
          Sub(cIdx)
-             Dim mCell As Cell = mesh.Cell(cIdx)
+             Dim mCell As Mesh.Cell = mesh.Cell(cIdx)
 
              If mesh.CellIsVirtual(cIdx) Then
                  Return
@@ -815,7 +815,7 @@ Public Class RASGeometryMapPoints
                                                 borrowReusablePixels As Func(Of Integer, Integer), mask As BitArray) As List(Of SlopingCellPoint)
         Dim cScm As New List(Of SlopingCellPoint)
         Dim cPt As Point2Double = mesh.Cell(cIdx).Point
-        Dim fpList As List(Of Point2Double) = mesh.CellFacePoints(cIdx).Select(Function(fpidx) mesh.FacePoints(fpidx).Point()).ToList
+        Dim fpList As List(Of Point2Double) = mesh.CellFacePoints(cIdx).Select(Function(fpidx) mesh.FacePoints(fpidx).Point).ToList
         Dim minx As Double = Math.Min(fpList(0).X, fpList(2).X)
         Dim maxy As Double = Math.Max(fpList(0).Y, fpList(2).Y)
         Dim maxx As Double = Math.Max(fpList(0).X, fpList(2).X)
@@ -1227,7 +1227,7 @@ Public Class RASGeometryMapPoints
     Private Function BensWeightsSquareCell_OLD_NOREUSE(mesh As MeshFV2D, cIdx As Integer, backgroundRaster As RasterM) As List(Of SlopingCellPoint)
         Dim cScm As New List(Of SlopingCellPoint)
         Dim cPt As Point2Double = mesh.Cell(cIdx).Point
-        Dim fpList As List(Of Point2Double) = mesh.CellFacePoints(cIdx).Select(Function(fpidx) mesh.FacePoints(fpidx).Point()).ToList
+        Dim fpList As List(Of Point2Double) = mesh.CellFacePoints(cIdx).Select(Function(fpidx) mesh.FacePoints(fpidx).Point).ToList
         Dim minx As Double = Math.Min(fpList(0).X, fpList(2).X)
         Dim maxy As Double = Math.Max(fpList(0).Y, fpList(2).Y)
         Dim maxx As Double = Math.Max(fpList(0).X, fpList(2).X)
@@ -1777,7 +1777,7 @@ Public Class RASGeometryMapPoints
         Dim lineExt As Extent = pline.ComputeExtent
         blocked2d = New List(Of Tuple(Of Single, Single))
 
-        For Each mesh In _D2.Meshes
+        For Each mesh As Global.RasMapperLib.MeshFV2D In _D2.Meshes
             If mesh.IsComplete = False Then Continue For
             Dim perimExt As Extent = mesh.Perimeter.ComputeExtent
             If lineExt.MBROverlaps(perimExt) = False Then Continue For

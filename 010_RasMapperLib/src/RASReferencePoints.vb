@@ -43,7 +43,7 @@ Public Class RASReferencePoints
 
     Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
-            ReadPointFeatures(Me, hr, PointDatasetName)
+            HDF5Storage.ReadPointFeatures(Me, hr, PointDatasetName)
             Dim AttrDS As String = "Geometry/Reference Points/Attributes"
             If hr.ExistsAsDataset(AttrDS) Then
                 Me.ReadManagedColumns(hr, AttrDS)
@@ -58,7 +58,7 @@ Public Class RASReferencePoints
             Exit Sub
         End If
         hw.CreateGroup(HDFGroupName)
-        WritePointFeatures(Me, hw, PointDatasetName)
+        HDF5Storage.WritePointFeatures(Me, hw, PointDatasetName)
         Me.WriteManagedColumns(hw, "Geometry/Reference Points/Attributes")
     End Sub
 

@@ -442,7 +442,7 @@ Public Class RASRiver
         Dim pts As New PointMs
         For Each rch As RasMapperLib.Mapping.RiverMap.Reach In rchs
           Dim pl As Polyline = GetPolyline(rch.ID)
-          pts.AddRange(pl)
+          pts.AddRange(CType(pl, IPoints))
         Next
         Return New Polyline(pts)
       End If
@@ -463,7 +463,7 @@ Public Class RASRiver
     Dim xsUsed As New HashSet(Of Integer)
     For i As Integer = 0 To FeatureCount() - 1
       Dim pl As Polyline = GetPolyline(i)
-      If Polyline.IsValidPolyline(pl) Then
+      If RasMapperLib.Polyline.IsValidPolyline(pl) Then
         Dim ints As List(Of PointIntersect) = pl.GetLineIntersectionMulti(pline)
         If ints.IsNullOrEmpty = False Then
           For Each ip As PointIntersect In ints

@@ -1730,7 +1730,7 @@ Public Class RASXS
         Dim rivLayer As RASRiver = geo.River
         If rivLayer Is Nothing OrElse rivLayer.FeatureCount = 0 Then Exit Sub
 
-        Dim userStaPoints As UserStationing = geo.RiverStationing
+        Dim userStaPoints As RiverStations = geo.RiverStationing
 
         Dim x As List(Of PolylineIntersection) = geo.XSIntersectRiver(fID)
 

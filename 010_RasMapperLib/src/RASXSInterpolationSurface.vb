@@ -652,8 +652,8 @@ Public Class RASXSInterpolationSurface
                 'get the shared intersection point
                 'atS's XS should be up downstream of its intersection with the junction.
                 streamLine.Clear()
-                streamLine.AddRange(atS.ahk)
-                streamLine.AddRangeReverse(prevAtS.ahk)
+                streamLine.AddRange(atS.XStoJunction)
+                streamLine.AddRangeReverse(prevAtS.XStoJunction)
                 streamLine.FilterXY(g.FilterToleranceTIN)
 
                 'In 1-D Solution the main stream segments between XSs terminate at the first and last XS...
@@ -709,7 +709,7 @@ Public Class RASXSInterpolationSurface
                         If nextGuy.XSupstreamOfJunction Then
                           leftIntConstraint.AddRangeReverse(nextGuy.XSPolyline)
                         Else
-                          leftIntConstraint.AddRange(nextGuy.XSPolyline)
+                          leftIntConstraint.AddRange(CType(nextGuy.XSPolyline, IPoints))
                         End If
 
                         leftIntConstraint.AddRange(junctionInclusiveStream(nextS))
@@ -729,7 +729,7 @@ Public Class RASXSInterpolationSurface
                         rightIntConstraint.AddRangeReverse(junctionInclusiveStream(nextS))
                         Dim nextGuy = xs2(nextS)
                         If nextGuy.XSupstreamOfJunction Then
-                          rightIntConstraint.AddRange(nextGuy.XSPolyline)
+                          rightIntConstraint.AddRange(CType(nextGuy.XSPolyline, IPoints))
                         Else
                           rightIntConstraint.AddRangeReverse(nextGuy.XSPolyline)
                         End If
@@ -746,8 +746,8 @@ Public Class RASXSInterpolationSurface
                       dsXS.SetXS(i2)
 
                       streamLine.Clear()
-                      streamLine.AddRange(atS1.ahk)
-                      streamLine.AddRangeReverse(atS2.ahk)
+                      streamLine.AddRange(atS1.XStoJunction)
+                      streamLine.AddRangeReverse(atS2.XStoJunction)
                       streamLine.FilterXY(g.FilterToleranceTIN)
 
                       Dim surfaceTin As Tin = sf.XStoXSSurface(i1, i2, streamLine, intS1, intS2, usXS, dsXS, leftIntConstraint, rightIntConstraint)

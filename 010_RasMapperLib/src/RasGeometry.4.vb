@@ -119,12 +119,12 @@ Partial Public Class RASGeometry
         Dim gdalReportProgress As Action(Of Integer) = AddressOf ReportProgressGdal
         Dim numBckgndTilesWide, numBckgndTilesTall As Integer
         Dim xsLayer As RASXS = XS
-        Dim xsPts As FeatureTable = xsLayer.FeatureTable()
+        Dim xsPts As DataTable = xsLayer.FeatureTable()
         Dim xsExtent As Extent = xsLayer.Extent
         Dim xsis As RASXSInterpolationSurface = Me.XSInterpolationSurface
         ' force the XSinterpsurface to be in sync with the XS
         xsis.EnsureInterpolationSurface()
-        Dim xsisPts As FeatureTable = xsis.FeatureTable()
+        Dim xsisPts As DataTable = xsis.FeatureTable()
 
         ' Zero or negative cell sizes would give zero or negative raster dimensions.
         If cellSize <= 0 Then
@@ -187,7 +187,7 @@ Partial Public Class RASGeometry
                     wholeRasterM.SetCellTileRasterM(tilenum, tileSize, tilePiece)
                     ' The values buffer is reused for every tile, so it must be reset; cells no
                     ' triangle reaches keep the -9999 background.
-                    Call ArraySetAll(values, background)
+                    Call Utility.Math.ArraySetAll(values, background)
 
                     ' True skips a per-tile rebuild of the interpolation surface, which is only
                     ' valid because it was ensured before the loop.
@@ -226,7 +226,7 @@ Partial Public Class RASGeometry
         ' Bank stations must be current before LeftBankStation and RightBankStation are read in
         ' the channel-only test.
         xsLayer.EnsureBanklineCenterStationValues()
-        Dim xsPts As FeatureTable = xsLayer.FeatureTable()
+        Dim xsPts As DataTable = xsLayer.FeatureTable()
         Dim xsis As RASXSInterpolationSurface = Me.XSInterpolationSurface
         If Not xsisAlreadyValid Then xsis.EnsureInterpolationSurface()
 
@@ -406,11 +406,11 @@ Partial Public Class RASGeometry
             End If
             ' These two steps receive Nothing instead of prog, so they report no progress of their
             ' own.
-            If Not Me.StructureTimeSeries.EnsureConnectivity(Nothing) Then
+            If Not Me.StructureTimeSeries.EnsureConnectivity() Then
                 GeometryCompletionProblem(prog)
                 Return False
             End If
-            If Not Me.StructureRatingCurves.EnsureConnectivity(Nothing) Then
+            If Not Me.StructureRatingCurves.EnsureConnectivity() Then
                 GeometryCompletionProblem(prog)
                 Return False
             End If
@@ -446,7 +446,7 @@ Partial Public Class RASGeometry
         Using h5 As New H5Writer(Me.SourceFilename, True, False)
             ' Stored as a string and read back by GeometryFileComplete through StringToBoolean;
             ' the group and attribute names are shared through these constants.
-            h5.WriteAttribute(RASGeometry.sGeometry, RASGeometry.sGeometryCompleteAttribute, BooleanToString(complete))
+            h5.WriteAttribute(RASGeometry.sGeometry, RASGeometry.sGeometryCompleteAttribute, Utility.General.BooleanToString(complete))
             SharedData.HDFWriteSRS(h5)
             ' Failures while stamping executable dates are swallowed, so the completion flag and
             ' SRS above are still written.
@@ -461,7 +461,7 @@ Partial Public Class RASGeometry
                 End If
                 Dim updateExternalFileReference As Action(Of String) = Sub(externalFile As String)
                                                                            Dim externalFilename As String = System.IO.Path.Combine(rasVersionDirectory, externalFile)
-                                                                           If IO.File.Exists(externalFilename) Then
+                                                                           If System.IO.File.Exists(externalFilename) Then
                                                                                Dim finfo = New FileInfo(externalFilename)
                                                                                ' Each executable found gets an "<name> Date"
                                                                                ' attribute holding its local last-write time;
@@ -501,7 +501,7 @@ Partial Public Class RASGeometry
                 End If
                 raf.ReadAttributeScalar(sGeometry, sGeometryCompleteAttribute, geometryComplete)
             End Using
-            Return StringToBoolean(geometryComplete)
+            Return Utility.General.StringToBoolean(geometryComplete)
         Catch ex As Exception
             Return False
         End Try

@@ -84,7 +84,7 @@ Public Class RasReferenceLines
 
     Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         If hr.ExistsAsGroup(HDFGroupName) Then
-            ReadPolyFeatures(Me, hr, PolylineDatasetName, False, False)
+            HDF5Storage.ReadPolyFeatures(Me, hr, PolylineDatasetName, False, False)
             Dim AttrDS As String = "Geometry/Reference Lines/Attributes"
             If hr.ExistsAsDataset(AttrDS) Then
                 Me.ReadManagedColumns(hr, AttrDS)
@@ -100,7 +100,7 @@ Public Class RasReferenceLines
             Exit Sub
         End If
         hw.CreateGroup(HDFGroupName)
-        WritePolylineFeatures(Me, hw, PolylineDatasetName)
+        HDF5Storage.WritePolylineFeatures(Me, hw, PolylineDatasetName)
         Me.WriteManagedColumns(hw, "Geometry/Reference Lines/Attributes")
     End Sub
 

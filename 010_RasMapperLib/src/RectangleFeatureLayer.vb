@@ -77,7 +77,7 @@ Public Class RectangleFeatureLayer
 		Return True
 	End Function
 
-	Public Overrides Function GetStaticPlotOptions() As List(Of Geospatial.PlotOption)
+	Public Overrides Function GetStaticPlotOptions() As List(Of PlotOption)
 		Return MyBase.GetStaticPlotOptions()
 	End Function
 

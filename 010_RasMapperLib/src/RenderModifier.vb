@@ -104,7 +104,7 @@ Public Class RenderPolylineAsPolygonModifier(Of T As {FeatureLayer, IProvidePoly
     Private Sub _Layer_FeatureChanged(ob As Object, ev As FeatureChangedEventArgs)
         ' Only geometry changes are handled here. Attribute changes reach the cache through the
         ' registered column actions.
-        If ev.ChangeType = FeatureChangedType.Geometry Then
+        If ev.ChangeType = FeatureChangedType.FeatureModified Then
             For Each i In ev.FeatureIndicesChanged
                 Layer.FeatureRow(i)(sCachedPolygonValid) = False
             Next

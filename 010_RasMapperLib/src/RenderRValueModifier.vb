@@ -42,7 +42,7 @@ Public Class RenderRValueModifier(Of T As RASXS)
                 ' A label is drawn only when the line's last vertex is in view, and it is placed
                 ' above that point.
                 If rast.Contains(lineEnd) Then
-                    Dim pt As Point = rast.CreatePixelPoint(lineEnd)
+                    Dim pt As System.Drawing.Point = rast.CreatePixelPoint(lineEnd)
                     ' Rounded to two decimals, so 1.2345 is shown as "r=1.23".
                     rValue = Math.Round(rValue, 2)
                     Dim labelText As String = "r=" & rValue.ToString()

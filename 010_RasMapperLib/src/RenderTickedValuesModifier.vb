@@ -51,7 +51,7 @@ Public MustInherit Class RenderTickedValuesModifier(Of T As RASXS)
             End If
             Polyline.ComputeBestRoundingDisplay(tickSeg.Length)
             'if this segment beings at the first point, render the first tick
-            Dim pt As Point
+            Dim pt As System.Drawing.Point
             ' The label position is chosen from the tick just drawn at the segment start.
             Dim strPos As Utilities.Drawing.StringPosition = Utilities.Drawing.BestSegmentLabelStringPosition(RenderTick(rast, g, tickPen, tickSize, tickSeg, tickSeg.A), rast, pt)
             pt = rast.CreatePixelPoint(tickSeg.MidPoint)

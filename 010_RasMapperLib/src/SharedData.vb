@@ -2098,6 +2098,9 @@ Public Class SharedData
         Public Shared MeshRegions As Symbology = DefaultSettings.Symbologies.MeshRegions
         Public Shared LandCover As Symbology = DefaultSettings.Symbologies.LandCover
         Public Shared Errors As Symbology = DefaultSettings.Symbologies.Errors
+        ''' <summary>Outlines of the blocked obstructions and ineffective flow areas drawn along cross sections.</summary>
+        Public Shared BlockedObstructs As New Symbology(DefaultSettings.Symbologies.XSBlockedObstructionPen, New SolidBrush(Color.FromArgb(50, DefaultSettings.Symbologies.XSBlockedObstructionPen.Color)), PointSymbol.DefaultCircle)
+        Public Shared IneffectFlowAreas As New Symbology(DefaultSettings.Symbologies.XSIneffectivePen, New SolidBrush(Color.FromArgb(50, DefaultSettings.Symbologies.XSIneffectivePen.Color)), PointSymbol.DefaultCircle)
 
         ''' <summary>
         ''' Types are compared for exact identity, so a subclass of a listed layer type gets the

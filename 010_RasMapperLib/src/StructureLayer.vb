@@ -154,7 +154,7 @@ Public Class StructureLayer
 
 
         Me.InitializeBreaklineColumns()
-        AddAttributeColumn(sTSVariables, GetType(List(Of TimeSeriesVariable)), vs:=DataColumnViewState.Invisible)
+        AddAttributeColumn(sTSVariables, GetType(List(Of TimeSeriesVariable)), viewState:=DataColumnViewState.Invisible)
 
         ' The polygon outline is built from the weir width column, and it is drawn before the
         ' normal line rendering.
@@ -506,7 +506,7 @@ Public Class StructureLayer
                 ' breach start = bc - d_weir - b/2
                 ' breach end = bc - d_weir + b/2
 
-                If Polyline.IsValidPolyline(Me.GetPolyline(iStruct)) AndAlso
+                If RasMapperLib.Polyline.IsValidPolyline(Me.GetPolyline(iStruct)) AndAlso
                     h5r.ExistsAsDataset(structurePath) AndAlso
                      h5r.ExistsAsDataset(breachPath) Then
 
@@ -562,7 +562,7 @@ Public Class StructureLayer
 
         ' Returns False as soon as any dataset, attribute or series value needed for the
         ' calculation is missing or not positive.
-        If Not Polyline.IsValidPolyline(Me.GetPolyline(fid)) Then
+        If Not RasMapperLib.Polyline.IsValidPolyline(Me.GetPolyline(fid)) Then
             Return False
         End If
 

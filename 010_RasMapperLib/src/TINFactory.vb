@@ -60,7 +60,7 @@ Public MustInherit Class TINFactory
     ''' Returns the slot used, which is a reused freed index when one exists, so callers must keep
     ''' the returned value rather than assume Count - 1.
     ''' </summary>
-    Protected Function AddTriangle(p0 As Integer, p1 As Integer, p2 As Integer, at0 As Integer, at1 As Integer, at2 As Integer) As Integer
+    Protected Function AddTriangle(p0 As Integer, p1 As Integer, p2 As Integer, Optional at0 As Integer = -1, Optional at1 As Integer = -1, Optional at2 As Integer = -1) As Integer
         Dim dt = New DevelopmentTriangle(p0, p1, p2, at0, at1, at2)
         If _deletedTrianglesStack.Count <> 0 Then
             Dim idx As Integer = _deletedTrianglesStack.Pop()

@@ -23,9 +23,9 @@ Public Class TinFeatureLayer
         MyBase.LoadDefaultAttributeColumns()
         ' These columns are grayed out because ResetFeatureAttributes fills them from each
         ' Tin.
-        Me.AddAttributeColumn(sPointCount, GetType(Integer), FeatureLayer._featureColumnGroup, DataColumnViewState.GrayedOut)
-        Me.AddAttributeColumn(sTriangleCount, GetType(Integer), FeatureLayer._featureColumnGroup, DataColumnViewState.GrayedOut)
-        Me.AddAttributeColumn(sArea, GetType(Double), FeatureLayer._featureColumnGroup, DataColumnViewState.GrayedOut)
+        Me.AddAttributeColumn(sPointCount, GetType(Integer), _featureColumnGroup, DataColumnViewState.GrayedOut)
+        Me.AddAttributeColumn(sTriangleCount, GetType(Integer), _featureColumnGroup, DataColumnViewState.GrayedOut)
+        Me.AddAttributeColumn(sArea, GetType(Double), _featureColumnGroup, DataColumnViewState.GrayedOut)
     End Sub
 
     Protected Overrides Sub LoadContextMenuItems(sender As Object, e As System.ComponentModel.CancelEventArgs)

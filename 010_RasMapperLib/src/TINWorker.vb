@@ -9,10 +9,10 @@ Public Class TINWorker
     Dim _pt() As PointM
     Dim _ptData() As PtData 'parallel array to _pt()
     Dim _triangleCount As Integer
-    Dim _triangle() As TIN.TriangleStruct
+    Dim _triangle() As TinHelpers.TriangleStruct
     Dim _triangleData() As TriangleData 'parallel array to _triangle()
     Dim _breakLineEdgeCount As Integer
-    Dim _breakLineEdge() As TIN.edgeStruct
+    Dim _breakLineEdge() As TinHelpers.EdgeStruct
     Dim _nearPointTolerance As Double = 0.0#
     Dim _deletedTriangles As New Stack(Of Integer)
     Private _trianglesToDelete As New Stack(Of Integer) 'used when addingPt
@@ -74,7 +74,7 @@ Public Class TINWorker
         'Use the perimeter and point extent to construct initial 2-triangle mesh
         Dim ext As Extent = Nothing
         If perimeter IsNot Nothing Then
-            ext = New Extent(perimeter)
+            ext = New Extent(CType(perimeter, Feature))
         End If
         If breaklines IsNot Nothing Then
             For Each line In breaklines
@@ -109,7 +109,7 @@ Public Class TINWorker
                 ' ptIndex1 comes back as the reused vertex index when the point snaps. So a ring
                 ' whose last vertex repeats the first within _nearPointTolerance closes onto the
                 ' first vertex instead of adding a copy.
-                DelaunayInsertPoint(perimeter.Pt(n), ptIndex1)
+                DelaunayInsertPoint(perimeter.PointM(n), ptIndex1)
                 If n > 0 Then
                     AddBreakLineEdge(ptIndex1, ptIndex0)
                 End If
@@ -120,7 +120,7 @@ Public Class TINWorker
         If breaklines IsNot Nothing Then
             For Each line In breaklines
                 For n As Integer = 0 To line.Count - 1
-                    DelaunayInsertPoint(line.Pt(n), ptIndex1)
+                    DelaunayInsertPoint(line.PointM(n), ptIndex1)
                     If n > 0 Then
                         AddBreakLineEdge(ptIndex1, ptIndex0)
                     End If
@@ -132,7 +132,7 @@ Public Class TINWorker
         'Add (regular points). These must be inserted with nextBreaklineIndex=-1
         If points IsNot Nothing Then
             For n As Integer = 0 To points.Count - 1
-                DelaunayInsertPoint(points.Pt(n))
+                DelaunayInsertPoint(points.PointM(n))
             Next
         End If
 
@@ -502,7 +502,7 @@ Public Class TINWorker
     Public Function EarClipPolygonTIN(polygon As Polygon, Optional filterTolerance As Double = 0.1) As TIN
         'In this routine linked list item value contain the index of the _pt() array.
         If polygon.Count < 3 Then Return Nothing
-        polygon = polygon.Filter(filterTolerance)
+        polygon = polygon.FilterXY(filterTolerance)
         Reset(polygon.Count, 0)
         Dim linkedList = New LinkedList(Of Integer) 'every point added to the triangle is removed from the linked list
 

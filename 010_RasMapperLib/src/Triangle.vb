@@ -407,7 +407,7 @@ Public Class Triangle
         Dim sign2 As Double = 0
         Dim sign3 As Double = 0
 
-        Return RasMapperLib.TriangleShape.Contains(ptA, ptB, ptC, pX, pY, sign1, sign2, sign3)
+        Return New RasMapperLib.TriangleShape(ptA, ptB, ptC).Contains(pX, pY, sign1, sign2, sign3)
     End Function
 
     ''' <summary>

@@ -343,12 +343,12 @@ Public Class VirtualFeatureLayer
             _SourceFilename = value
         End Set
     End Property
-    Dim _SurfaceFill As ISurfaceFill
-    Public Overrides Property SurfaceFill As ISurfaceFill
+    Dim _SurfaceFill As SurfaceFill
+    Public Overrides Property SurfaceFill As SurfaceFill
         Get
             Return _SurfaceFill
         End Get
-        Set(value As ISurfaceFill)
+        Set(value As SurfaceFill)
             _SurfaceFill = value
         End Set
     End Property

@@ -57,7 +57,7 @@ Public Class XSLSIntersectionData
             Next
             'Sort intersections in order on longitudinal lines.
             For i As Integer = 0 To _ls.FeatureTable.Rows.Count - 1
-                _lsIntersections(i).Sort(AddressOf GeoSpatialPrimitives.PolylineIntersection.CompareB)
+                _lsIntersections(i).Sort(AddressOf PolylineIntersection.CompareB)
             Next
         End If
         Return _lsIntersections(lsid)

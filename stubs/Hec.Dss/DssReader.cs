@@ -57,6 +57,8 @@ namespace Hec.Dss
             throw new DssNotAvailableException(filename);
         }
 
+        public int GetDSSFileVersion() => throw new DssNotAvailableException(_filename);
+
         public DssCatalog GetCatalog(bool includeRecordType = false)
         {
             throw new DssNotAvailableException(_filename);

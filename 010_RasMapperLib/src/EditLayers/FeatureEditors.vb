@@ -210,7 +210,7 @@ Namespace EditLayers
         End Sub
         Private Sub DrawJunctionRadius(ByVal g As System.Drawing.Graphics, ByVal raster As RasterM, ByVal center As PointM)
             Dim selPen As Pen = DefaultSettings.Symbologies.Junctions.Pen
-            Dim centerPt As Point = raster.PixelPoint(center)
+            Dim centerPt As System.Drawing.Point = raster.PixelPoint(center)
             ' Turns 30 map units into a pixel radius. Example: cell size 0.5 gives 60 px, and cell
             ' size 20 gives CInt(1.5) = 2 px. Once the radius falls to 1 px or less the circle is
             ' not drawn.

@@ -8,6 +8,11 @@ Namespace EditLayers
     <ComVisible(False)> Public Interface IEditableFeature
         Sub TransformFeature(ByVal transformer As Transform)
         Sub TransformPoint(ByVal transformer As Transform, ByVal index As Integer)
+        ''' <summary>
+        ''' Transforms the points at the given indexes; the affine shapes read the first index as a
+        ''' handle of their modification bounding box instead.
+        ''' </summary>
+        Sub TransFormPoints(ByVal transformer As Transform, ByVal indexes As IList(Of Integer))
         Sub DeletePoints(ByVal indexes As IList(Of Integer))
         Sub DeletePoints(ByVal start As Integer, ByVal count As Integer)
         Sub InsertPoint(ByVal point As PointM, ByVal index As Integer)

@@ -70,7 +70,7 @@ Namespace EditLayers
             If _meshPerim.SelectedFeatures.FIDs.Count <= 0 Then
 
                 '' For things that have been drawn but not edited (query if mesh is null, compute if needed)
-                For mid = 0 To _meshPerim.FeatureCount - 1
+                For mid As Integer = 0 To _meshPerim.FeatureCount - 1
 
                     Dim m = _meshPerim.Geometry.D2FlowArea.Mesh(mid)
                     ' Features whose mesh is Nothing are skipped, so only existing but incomplete
@@ -86,7 +86,7 @@ Namespace EditLayers
             Else
 
                 '' For things you just selected using the standard editor tool (has name)
-                For Each mid In _meshPerim.SelectedFeatures.FIDs
+                For Each mid As Integer In _meshPerim.SelectedFeatures.FIDs
 
                     Dim m = _meshPerim.Geometry.D2FlowArea.Mesh(mid)
                     If Not m Is Nothing Then

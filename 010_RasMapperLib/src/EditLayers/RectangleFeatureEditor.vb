@@ -346,7 +346,7 @@ Namespace EditLayers
                 Me._overlayHeight = _overlayWidth
                 ' The tooltip is offset by half the cursor width so the cursor does not cover it.
                 ' It shows for 1000.
-                Dim tooltipLoc As New Point(e.Location.X + (SharedData.RasMapper.Cursor.Size.Width / 2), e.Location.Y)
+                Dim tooltipLoc As New System.Drawing.Point(e.Location.X + (SharedData.RasMapper.Cursor.Size.Width / 2), e.Location.Y)
                 SharedData.RasMapper.DisplayToolTipAtLocation(tooltipLoc, _overlayWidth.ToString() & SharedData.ShortLengthUnits, 1000)
                 SharedData.RasMapper.RefreshPlot(False)
             End If

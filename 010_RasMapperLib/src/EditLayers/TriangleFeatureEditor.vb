@@ -319,7 +319,7 @@ Namespace EditLayers
                 ' The wheel always leaves height equal to width.
                 _overlayHeight = _overlayWidth
                 ' The tooltip sits half a cursor width to the right of the pointer.
-                Dim lct As Point = New Point(e.Location.X + (SharedData.RasMapper.Cursor.Size.Width / 2), e.Location.Y)
+                Dim lct As System.Drawing.Point = New System.Drawing.Point(e.Location.X + (SharedData.RasMapper.Cursor.Size.Width / 2), e.Location.Y)
                 SharedData.RasMapper.DisplayToolTipAtLocation(lct, _overlayWidth.ToString & SharedData.ShortLengthUnits, 1000)
                 SharedData.RasMapper.RefreshPlot(False)
             End If

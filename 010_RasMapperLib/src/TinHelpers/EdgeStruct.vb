@@ -18,7 +18,7 @@ Public Structure InsertionHoleEdge
     Public outsideTriangle As Integer
     Public insideTriangle As Integer
 
-    Public Sub New(p0 as Integer, p1 As Integer, atOutside As Integer, atInside As Integer )
+    Public Sub New(p0 as Integer, p1 As Integer, atOutside As Integer, Optional atInside As Integer = -1)
         Me.p0 = p0
         Me.p1 = p1
         Me.outsideTriangle = atOutside

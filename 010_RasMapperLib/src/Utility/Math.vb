@@ -920,5 +920,18 @@ Public MustInherit Class Math
 
 #End Region
 
+    ''' <summary>
+    ''' Rotates the points in place by angleDegrees about center, as Drawing2D.Matrix.RotateAt does
+    ''' (the turn Ellipse.Contains applies to bring a point into the shape's frame). A whole turn or
+    ''' none leaves the points as they are.
+    ''' </summary>
+    Public Shared Sub SmartRotatePoints(angleDegrees As Single, center As PointF, pts() As PointF)
+        If pts Is Nothing OrElse pts.Length = 0 OrElse angleDegrees Mod 360.0F = 0 Then Return
+        Using m As New System.Drawing.Drawing2D.Matrix()
+            m.RotateAt(angleDegrees, center)
+            m.TransformPoints(pts)
+        End Using
+    End Sub
+
 End Class
 End Namespace

@@ -38,7 +38,7 @@ Public Class MoveFeatureIndex
             _ftEditor.ActiveLayer.DeleteFeature(fromIdx)
             ' toIdx is applied after the deletion. Undo swaps the indices, which puts the row back
             ' at its original index.
-            _ftEditor.ActiveLayer.InsertRowEventless(toIdx, lst)
+            _ftEditor.ActiveLayer.InsertDatarowRange(New Dictionary(Of Integer, IList(Of Object)) From {{toIdx, lst}})
 
         End If
     End Sub
