@@ -60,7 +60,7 @@ Public Class BlockedObstructionLayer
         Dim count = br.ReadInt32
         For i = 0 To count - 1
             '' read as polygon
-            Dim blockobs = Polygon.Stream(br)
+            Dim blockobs = RasMapperLib.Polygon.Stream(br)
             layer.AddFeature(blockobs)
         Next
         Return layer

@@ -74,7 +74,7 @@ Public Class D2Editor
         ReDim values(ColumnNames.Length - 1)
         For c = 1 To ColumnNames.Length - 1
             Dim v As Single
-            If Not Single.TryParse(Convert.ToString(row.Cells(c).Value), v) Then
+            If Not Single.TryParse(System.Convert.ToString(row.Cells(c).Value), v) Then
                 dgv.CurrentCell = row.Cells(c)
                 MessageBox.Show(Me, ColumnNames(c) & " of " & CStr(row.Cells(0).Value) & " must be a number.", Text)
                 Return False

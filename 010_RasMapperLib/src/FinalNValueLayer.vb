@@ -34,7 +34,7 @@ Public Class FinalNValueLayer : Inherits InterpolatedLayer : Implements IGeometr
     Dim _UsesSurfaceFill As Boolean = True
     Dim _Geometry As RASGeometry
 
-    Public ReadOnly Property Geometry As RASGeometry
+    Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
         Get
             Return _Geometry
         End Get

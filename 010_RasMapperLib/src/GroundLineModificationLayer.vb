@@ -915,7 +915,7 @@ Public Class GroundLineModificationLayer
 
         Dim dtf As New DelaunayTINFactory(0.001)
 
-        Dim devtin = dtf.ComputeTIN(boundingPgon, breakperimeters, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Double.NaN, False)
+        Dim devtin = dtf.ComputeTIN(boundingPgon, breakperimeters, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
 
         Return devtin
     End Function

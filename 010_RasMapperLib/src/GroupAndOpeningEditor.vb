@@ -1595,7 +1595,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
     ''' </summary>
     Private Sub ApplyInletsAndOutlets(fid As Integer)
         If TypeOf _openingLayer Is PumpLayer Then
-            Dim pumpLayer As PumpLayer = CType(_openingLayer, PumpLayer)
+            Dim pumpLayer As PumpLayer = CType(CObj(_openingLayer), PumpLayer)
             If pumpLayer.GetPolyline(fid).Count > 0 Then
                 Dim ptM As PointM = pumpLayer.GetPolyline(fid)(pumpLayer.GetPolyline(fid).Count - 1)
                 If String.IsNullOrEmpty(_geom.PumpStations.GetOutletReachName(_structFid)) AndAlso

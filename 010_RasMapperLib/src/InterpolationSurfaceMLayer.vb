@@ -53,6 +53,15 @@ Public Class InterpolationSurfaceMLayer
         End Get
     End Property
 
+    ''' <summary>
+    ''' Nothing is written for this layer; its values come from the interpolation surface's group.
+    ''' </summary>
+    Private ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return RASXSInterpolationSurface.HDFGroupName
+        End Get
+    End Property
+
     Public Sub New(ByVal xsSurface As RASXSInterpolationSurface)
         MyBase.New("Interpolation M")
         _interpSurface = xsSurface

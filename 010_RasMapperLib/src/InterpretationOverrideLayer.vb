@@ -132,7 +132,7 @@ Public Class InterpretationOverrideLayer
     Private Function MakeNewVariableList() As ParameterSet
         Dim _variableOverrides = New ParameterSet
         For i As Integer = 0 To _baseVariableOverrides.Count - 1
-            _variableOverrides.Add(New Parameter(_baseVariableOverrides(i).VariableName, New Dictionary(Of String, Single)))
+            _variableOverrides.Add(New Parameter(_baseVariableOverrides(i).VariableName))
         Next
         Return _variableOverrides
     End Function
@@ -187,7 +187,7 @@ Public Class InterpretationOverrideLayer
             _baseVariableOverrides = New ParameterSet
             If vnames IsNot Nothing AndAlso vnames.Count > 0 Then
                 For Each kvp In namesByVarName
-                    Dim p As New Parameter(kvp.Key, New Dictionary(Of String, Single))
+                    Dim p As New Parameter(kvp.Key)
                     For i As Integer = 0 To vnames.Count - 1
                         Dim vname As String = vnames(i)
                         ' All fields of one compound dataset share a length, so index i pairs the
@@ -402,7 +402,7 @@ Public Class InterpretationOverrideLayer
             ' Values are ordered by key so the hash does not depend on dictionary insertion order.
             For Each kvp In v.Values.OrderBy(Function(kk) kk.Key)
                 hash.Add(kvp.Key)
-                hash.Add(Of Single)(kvp.Value)
+                hash.Add(Of Single)({kvp.Value})
             Next
         Next
     End Sub

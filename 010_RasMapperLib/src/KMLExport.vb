@@ -334,7 +334,7 @@ Public Class KMLExport
                 'Make our devTIN
                 Dim tinFactory As DelaunayTINFactory = New DelaunayTINFactory(0.01)
                 reporter.ReportMessage("Computing Dev TIN Of Boundry...", MessageType.Progress)
-                Dim devTIN As DevelopmentTin = tinFactory.ComputeTIN(Boundary_Poly, Nothing, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Double.NaN, False)
+                Dim devTIN As DevelopmentTin = tinFactory.ComputeTIN(Boundary_Poly, Nothing, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
                 reporter.ReportProgress(35)
 
                 'Finding valid cell polygons.

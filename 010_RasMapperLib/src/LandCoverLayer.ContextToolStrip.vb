@@ -248,7 +248,7 @@ Partial Public Class LandCoverLayer
             SurfaceFillDiscrete.SetExcludeValuesFromLegend(IDsToExclude)
 
             If save Then
-                Save()
+                Me.Save()
                 ReadLandCoverData()
             End If
             DataChangedInternal()

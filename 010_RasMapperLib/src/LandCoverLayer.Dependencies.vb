@@ -36,13 +36,13 @@ Partial Public Class LandCoverLayer
                     ' Types are taken by index, which relies on paths and types being stored in
                     ' the same order.
                     If UserReconfigPointers(hr, rawVirtualDepFN, _virtualDependencyTypes(i).ToString, newFN, "") Then
-                        _virtualLCDependencies(i) = TryFindOrCreateLayer(newFN, SharedData.RasMapper?.MapLayersGroup, Function() New LandCoverLayer(newFN))
+                        _virtualLCDependencies(i) = LandCoverStack.TryFindOrCreateLayer(newFN, SharedData.RasMapper?.MapLayersGroup, Function() New LandCoverLayer(newFN))
                     Else
-                        _virtualLCDependencies(i) = TryFindOrCreateLayer(rawVirtualDepFN, SharedData.RasMapper?.MapLayersGroup, Function() New LandCoverLayer(rawVirtualDepFN))
+                        _virtualLCDependencies(i) = LandCoverStack.TryFindOrCreateLayer(rawVirtualDepFN, SharedData.RasMapper?.MapLayersGroup, Function() New LandCoverLayer(rawVirtualDepFN))
                     End If
                 End Using
             Else
-                _virtualLCDependencies(i) = TryFindOrCreateLayer(rawVirtualDepFN, SharedData.RasMapper?.MapLayersGroup, Function() New LandCoverLayer(rawVirtualDepFN))
+                _virtualLCDependencies(i) = LandCoverStack.TryFindOrCreateLayer(rawVirtualDepFN, SharedData.RasMapper?.MapLayersGroup, Function() New LandCoverLayer(rawVirtualDepFN))
             End If
 
             AddHandler _virtualLCDependencies(i).DataChanged, AddressOf BaseDataUpdated

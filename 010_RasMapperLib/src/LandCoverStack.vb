@@ -119,7 +119,7 @@ Public Class LandCoverStack
     ''' built on every call. A layer found by filename but not of type T is ignored, and another one
     ''' is added.
     ''' </summary>
-    Private Shared Function TryFindOrCreateLayer(Of T As Layer)(fn As String, baseGroup As BaseGroup, construct As Func(Of T)) As T
+    Friend Shared Function TryFindOrCreateLayer(Of T As Layer)(fn As String, baseGroup As BaseGroup, construct As Func(Of T)) As T
         If Global.Utility.Files.Paths.FileExistsLong(fn) Then
             If baseGroup IsNot Nothing Then
                 Dim l = TryCast(baseGroup.FindLayerBySourceFilename(fn), T)

@@ -25,6 +25,15 @@ Public Class ManningsGroupLayer
         End Get
     End Property
 
+    ''' <summary>
+    ''' This group layer writes nothing to the geometry file, so it has no HDF group of its own.
+    ''' </summary>
+    Private ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return Nothing
+        End Get
+    End Property
+
     Public Sub New(ByVal geometry As RASGeometry)
         MyBase.New("Manning's N", geometry.SourceFilename)
         _Geometry = geometry

@@ -456,7 +456,7 @@ Partial Public Class MeshFV2D
         Return ValidateDuplicatePoints(meshTin, cellCenters, counter)
     End Function
 
-    Private Function Floodfill(devTin As TIN, startFromTri As Integer, triangleValues() As Integer, triangleEdgesBlocked As Dictionary(Of Integer, Byte), Optional stopIfTriangleIndexFound As Integer = -1) As List(Of Integer)
+    Private Function Floodfill(devTin As DevelopmentTin, startFromTri As Integer, triangleValues() As Integer, triangleEdgesBlocked As Dictionary(Of Integer, Byte), Optional stopIfTriangleIndexFound As Integer = -1) As List(Of Integer)
         ' Grows breadth-first across triangles with the same triangleValues entry as the start. It
         ' never crosses a missing neighbour (-1), a deleted triangle, or an edge blocked on the
         ' current triangle.
@@ -532,7 +532,7 @@ Partial Public Class MeshFV2D
     ''' neutral then keep owner -1, so the loop always ends. triOwner is an array, so writes made by
     ''' the callee reach the caller even though it is passed ByVal.
     ''' </summary>
-    Private Sub NeutralizeRecursive(devTin As TIN, ptIndexStartFrom As Integer, ByVal triOwner() As Integer, cellTris() As List(Of Integer), triangleEdgesBlocked As Dictionary(Of Integer, Byte), Optional bucketPolys As List(Of Polygon) = Nothing)
+    Private Sub NeutralizeRecursive(devTin As DevelopmentTin, ptIndexStartFrom As Integer, ByVal triOwner() As Integer, cellTris() As List(Of Integer), triangleEdgesBlocked As Dictionary(Of Integer, Byte), Optional bucketPolys As List(Of Polygon) = Nothing)
 
         Dim NTsCt_old As Integer = -1
         Do While True
@@ -562,7 +562,7 @@ Partial Public Class MeshFV2D
 
     End Sub
 
-    Private Sub NeutralizeTriangles(devTin As TIN, ptIndexStartFrom As Integer, ByVal triOwner() As Integer, cellTris() As List(Of Integer), triangleEdgesBlocked As Dictionary(Of Integer, Byte), neutralTriangles As List(Of Integer), Optional bucketPolys As List(Of Polygon) = Nothing)
+    Private Sub NeutralizeTriangles(devTin As DevelopmentTin, ptIndexStartFrom As Integer, ByVal triOwner() As Integer, cellTris() As List(Of Integer), triangleEdgesBlocked As Dictionary(Of Integer, Byte), neutralTriangles As List(Of Integer), Optional bucketPolys As List(Of Polygon) = Nothing)
         ' Indexed by position in neutralTriangles, not by triangle index.
         Dim processedTris As New BitArray(neutralTriangles.Count)
 
@@ -681,7 +681,7 @@ Partial Public Class MeshFV2D
     ''' <summary>
     ''' Deleted triangles are never neutral, even when their owner is -1.
     ''' </summary>
-    Private Function GetNeutralTriangles(devTin As TIN, triOwner() As Integer) As List(Of Integer)
+    Private Function GetNeutralTriangles(devTin As DevelopmentTin, triOwner() As Integer) As List(Of Integer)
         Dim NT As New List(Of Integer)
         For i As Integer = 0 To triOwner.Count - 1
             If triOwner(i) = -1 AndAlso Not devTin.Triangles(i).IsDeleted Then
@@ -695,7 +695,7 @@ Partial Public Class MeshFV2D
     ''' Blocking triangles that will remain part of cells in clean up, that is,
     ''' triangles fully contained by two previously defined cell and unaffected by any blocking polylines
     ''' </summary>
-    Private Sub TrianglePass(devTin As TIN, cellCt As Integer, ptIndexStartFrom As Integer, breakline As Polyline, ByRef cellTris() As List(Of Integer), ByRef triOwner() As Integer, ByRef triangleEdgesBlocked As Dictionary(Of Integer, Byte), Optional ByRef blockedSegs As List(Of Polyline) = Nothing)
+    Private Sub TrianglePass(devTin As DevelopmentTin, cellCt As Integer, ptIndexStartFrom As Integer, breakline As Polyline, ByRef cellTris() As List(Of Integer), ByRef triOwner() As Integer, ByRef triangleEdgesBlocked As Dictionary(Of Integer, Byte), Optional ByRef blockedSegs As List(Of Polyline) = Nothing)
 
         ' ReDim replaces the caller's arrays, so ownership starts at 0 and is set for every
         ' triangle below, deleted ones included.

@@ -14,4 +14,9 @@ Public Enum MouseHoverState
     AddNew
     Insert
     Move
+    ''' <summary>
+    ''' Rotate and Scale are the affine editors' handle states.
+    ''' </summary>
+    Rotate
+    Scale
 End Enum

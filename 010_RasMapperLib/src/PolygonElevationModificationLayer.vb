@@ -612,7 +612,7 @@ Public Class PolygonElevationModificationLayer
         Dim perimeterPoly As New Polygon(profilePts)
         Dim devTin As New DelaunayTINFactory(0.01)
         Dim ext = CType(profilePts.ComputeExtent, Extent).Ratio(3)
-        Dim devT = devTin.ComputeTIN(perimeterPoly, Nothing, ctrlPts, Nothing, True, Double.NaN, Nothing, Nothing, ext, Double.NaN, False)
+        Dim devT = devTin.ComputeTIN(perimeterPoly, Nothing, ctrlPts, Nothing, True, Double.NaN, Nothing, Nothing, Nothing, ext, Double.NaN)
         Return devT
     End Function
 

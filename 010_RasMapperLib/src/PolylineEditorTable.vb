@@ -87,16 +87,16 @@ Public Class PolylineEditorTable
                 Dim cell = dgv.Rows(r).Cells(c + 1)
                 Dim col = _columns(c)
                 If col Is Nothing Then
-                    vals(c) = Convert.ToString(cell.Value)
+                    vals(c) = System.Convert.ToString(cell.Value)
                     Continue For
                 End If
-                Dim text = Convert.ToString(cell.Value)
+                Dim text = System.Convert.ToString(cell.Value)
                 If cell.Value Is Nothing OrElse (String.IsNullOrEmpty(text) AndAlso col.DataType IsNot GetType(String)) Then
                     vals(c) = DBNull.Value
                     Continue For
                 End If
                 Try
-                    vals(c) = Convert.ChangeType(cell.Value, col.DataType)
+                    vals(c) = System.Convert.ChangeType(cell.Value, col.DataType)
                 Catch ex As Exception
                     dgv.CurrentCell = cell
                     MessageBox.Show(Me, dgv.Columns(c + 1).HeaderText & ": '" & text & "' is not a valid " & col.DataType.Name & ".", Text)

@@ -213,24 +213,24 @@ Public Class PolylineFeatureLayer
                             ' already has a hit at the start of the next segment. Example: a
                             ' vertex shared by segments 3 and 4 gives (3, fa=1) and (4, fa=0), and
                             ' only the one found first is kept.
-                            If results.Count(Function(int) int.APolylineIndex = aPolylineIndex AndAlso int.ASegmentIndex = aSegmentIndex + 1 AndAlso close(int.AFraction, 0)) > 0 Then
+                            If Enumerable.Count(results, Function(int) int.APolylineIndex = aPolylineIndex AndAlso int.ASegmentIndex = aSegmentIndex + 1 AndAlso close(int.AFraction, 0)) > 0 Then
                                 Continue For
                             End If
                         ElseIf close(fa, 0) Then
                             ' Mirror case: a hit at a segment's start is skipped when one is
                             ' already recorded at the end of the previous segment.
-                            If results.Count(Function(int) int.APolylineIndex = aPolylineIndex AndAlso int.ASegmentIndex = aSegmentIndex - 1 AndAlso close(int.AFraction, 1)) > 0 Then
+                            If Enumerable.Count(results, Function(int) int.APolylineIndex = aPolylineIndex AndAlso int.ASegmentIndex = aSegmentIndex - 1 AndAlso close(int.AFraction, 1)) > 0 Then
                                 Continue For
                             End If
                         End If
                         If close(fb, 1) Then
                             ' Same rule along the query line. This check matches earlier results
                             ' on any layer polyline at the start of query segment i+1.
-                            If results.Count(Function(int) int.BSegmentIndex = i + 1 AndAlso close(int.BFraction, 0)) > 0 Then
+                            If Enumerable.Count(results, Function(int) int.BSegmentIndex = i + 1 AndAlso close(int.BFraction, 0)) > 0 Then
                                 Continue For
                             End If
                         ElseIf close(fb, 0) Then
-                            If results.Count(Function(int) int.BSegmentIndex = i - 1 AndAlso close(int.BFraction, 1)) > 0 Then
+                            If Enumerable.Count(results, Function(int) int.BSegmentIndex = i - 1 AndAlso close(int.BFraction, 1)) > 0 Then
                                 Continue For
                             End If
                         End If

@@ -16,6 +16,11 @@ Public Class RASErrors
     Public Const sFeatureName = "Feature Name"
 
     Public Const HDFGroupName As String = "Geometry/Errors"
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
+        Get
+            Return HDFGroupName
+        End Get
+    End Property
 
     Public Overrides ReadOnly Property AllowEditing As Boolean
         Get

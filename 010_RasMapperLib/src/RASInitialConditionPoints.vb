@@ -179,4 +179,39 @@ Public Class RASInitialConditionPoints
     Private Sub SetElevations()
     End Sub
 
+    ''' <summary>
+    ''' Name of the 2D flow area with a mesh cell containing point fid, or "" when there is none.
+    ''' </summary>
+    Public Function GetSAD2Name(fid As Integer) As String
+        Dim cellIdx As Integer
+        Dim areaIdx As Integer = FindMeshCell(fid, cellIdx)
+        Return If(areaIdx = -1, "", Geometry.D2FlowArea.GetFeatureName(areaIdx))
+    End Function
+
+    ''' <summary>
+    ''' Index of the mesh cell containing point fid in that 2D flow area, or -1 when there is none.
+    ''' </summary>
+    Public Function GetCellIndex(fid As Integer) As Integer
+        Dim cellIdx As Integer
+        FindMeshCell(fid, cellIdx)
+        Return cellIdx
+    End Function
+
+    ''' <summary>
+    ''' Returns the first 2D flow area whose mesh has a cell containing point fid (the same test as
+    ''' ComputeInitialConditions), with that cell in cellIdx; -1 and -1 when there is none.
+    ''' </summary>
+    Private Function FindMeshCell(fid As Integer, ByRef cellIdx As Integer) As Integer
+        cellIdx = -1
+        Dim pnt As Point = Me.Point(fid)
+        If pnt Is Nothing Then Return -1
+        For i As Integer = 0 To Geometry.D2FlowArea.FeatureCount - 1
+            Dim mesh As MeshFV2D = Geometry.D2FlowArea.Mesh(i)
+            If mesh Is Nothing OrElse Not mesh.GetExtent().Contains(pnt) Then Continue For
+            cellIdx = mesh.GetCell(pnt.PointM)
+            If cellIdx <> -1 Then Return i
+        Next
+        Return -1
+    End Function
+
 End Class

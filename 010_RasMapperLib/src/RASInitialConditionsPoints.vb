@@ -129,7 +129,7 @@ Public Class RASInitialConditionsPoints
 
         Dim stgHydrovals() As Single = Nothing
         ' The feature id selects which series is read from the water surface dataset.
-        reslts.ReadUnsteadyTimeSeries(sDset, fid, stgHydrovals, True)
+        reslts.ReadUnsteadyTimeSeries(sDset, fid, stgHydrovals)
 
         tsVars.Add(New TimeSeriesVariable("Stage", units, stgHydrovals))
 

@@ -66,6 +66,14 @@ Partial Public Class RASMapper
 
         Public Shared Insert As New Cursor(New IO.MemoryStream(My.Resources.cursor_editInsert))
         Public Shared AddNew As New Cursor(New IO.MemoryStream(My.Resources.cursor_editAdd))
+
+        ' Resize handles of the affine editors, picked by handle direction.
+        Public Shared SizeNS As Cursor = Cursors.SizeNS
+        Public Shared SizeNESW As Cursor = Cursors.SizeNESW
+        Public Shared SizeWE As Cursor = Cursors.SizeWE
+        Public Shared SizeNWSE As Cursor = Cursors.SizeNWSE
+        ' The resources hold no rotation cursor; the cross marks the rotation handle.
+        Public Shared Rotation As Cursor = Cursors.Cross
     End Class
 
 #End Region

@@ -106,7 +106,7 @@ Public Class RASReferencePoints
             Dim strVarNameExclude As String = RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.ReferencePoints.VariableName("Name").Replace("Base Output", outputBlock)
 
             Dim v1 As Single() = Nothing
-            results.ReadUnsteadyTimeSeries(s, fid, v1, True)
+            results.ReadUnsteadyTimeSeries(s, fid, v1)
             Variables.Add(New TimeSeriesVariable("Stage", unitStr, v1))
             For Each refPointVariable As String In refPointVariables
                 Dim refPointPath As String = groupName & refPointVariable
@@ -119,7 +119,7 @@ Public Class RASReferencePoints
                     If hr.ExistsAsDataset(refPointPath) AndAlso hr.ExistsAsAttribute(refPointPath, "Units") Then
                         hr.ReadAttributeScalar(Of String)(refPointPath, "Units", pathUnitStr)
                     End If
-                    results.ReadUnsteadyTimeSeries(refPointPath, fid, v2, True)
+                    results.ReadUnsteadyTimeSeries(refPointPath, fid, v2)
                     Variables.Add(New TimeSeriesVariable(refPointVariable, pathUnitStr, v2))
                 End If
             Next

@@ -59,6 +59,31 @@ Public Class RasLandCoverRegions
         Return If(values Is Nothing, Nothing, values.ToArray)
     End Function
 
+    ''' <summary>
+    ''' The base Manning's n value of each land cover class (the calibration table's base column)
+    ''' as a "Manning's n" classification variable; empty when no table has been read.
+    ''' </summary>
+    Public Function GetBaseNValueClassificationVariable() As Geospatial.Rasters.Classifications.Parameter
+        FeatureTable() 'Force call to feature table
+        Dim p As New Geospatial.Rasters.Classifications.Parameter("Manning's n")
+        If _baseNames IsNot Nothing AndAlso _baseNValues IsNot Nothing Then
+            For i As Integer = 0 To System.Math.Min(_baseNames.Length, _baseNValues.Length) - 1
+                p.AddOverride(_baseNames(i), _baseNValues(i))
+            Next
+        End If
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' Replaces the base Manning's n values with the variable's class values; they are written
+    ''' to the calibration table when the layer is saved.
+    ''' </summary>
+    Public Sub SetBaseNValueFromClassificationVariable(p As Geospatial.Rasters.Classifications.Parameter)
+        FeatureTable() 'Force call to feature table
+        _baseNames = p.Values.Keys.ToArray
+        _baseNValues = p.Values.Values.ToArray
+    End Sub
+
     Protected Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         ' Without the group the layer stays empty.
         If Not hr.ExistsAsGroup(HDFGroupName) Then Return

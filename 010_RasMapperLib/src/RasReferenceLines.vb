@@ -378,10 +378,10 @@ Public Class RasReferenceLines
             End If
 
             Dim v1 As Single() = Nothing
-            results.ReadUnsteadyTimeSeries(s, fid, v1, True)
+            results.ReadUnsteadyTimeSeries(s, fid, v1)
             Variables.Add(New TimeSeriesVariable("Stage", unitStr, v1))
             Dim v2 As Single() = Nothing
-            results.ReadUnsteadyTimeSeries(t, fid, v2, True)
+            results.ReadUnsteadyTimeSeries(t, fid, v2)
             Variables.Add(New TimeSeriesVariable("Flow", flowUnitStr, v2))
 
             Dim groupName As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Reference Lines/".Replace("Base Output", outputBlock)
@@ -398,7 +398,7 @@ Public Class RasReferenceLines
                     If hr.ExistsAsDataset(refLinePath) AndAlso hr.ExistsAsAttribute(refLinePath, "Units") Then
                         hr.ReadAttributeScalar(Of String)(refLinePath, "Units", pathUnitStr)
                     End If
-                    results.ReadUnsteadyTimeSeries(refLinePath, fid, v3, True)
+                    results.ReadUnsteadyTimeSeries(refLinePath, fid, v3)
                     Variables.Add(New TimeSeriesVariable(refLineVariable, pathUnitStr, v3))
                 End If
             Next

@@ -32,7 +32,7 @@ Public Class RiverStationNamesByRiver
         InitializeComponent()
         _ownerForm = ownerForm
         If _ownerForm IsNot Nothing Then
-            CenterOn(Me, _ownerForm)
+            Me.CenterOn(_ownerForm)
         Else
             Me.StartPosition = FormStartPosition.CenterParent
         End If
@@ -223,7 +223,7 @@ Public Class RiverStationNamesByRiver
         If allRivSelected.Count > 0 Then
 
             ' Only the first selected river's starting station is used.
-            Dim dblStart As Double = DataRowItemToDouble(_dtRivers.Rows(allRivSelected.First), dgvRivers.Columns(sStartingRSCol).Index, 0.0)
+            Dim dblStart As Double = Utility.Form.DataRowItemToDouble(_dtRivers.Rows(allRivSelected.First), dgvRivers.Columns(sStartingRSCol).Index, 0.0)
 
             ' Rows are sorted by computed station descending, so the last row is the downstream
             ' end and becomes the zero point for distances.

@@ -54,8 +54,11 @@ Public Class SelectedFeature
         _isOpen = True
     End Sub
 
-    Public Sub SelectPoint(ptIdx As Integer)
-        If _isOpen = False Then Throw New Exception(FT_UNOPENED)
+    ''' <summary>
+    ''' ignoreOpenState lets a hover description (a feature not opened) mark a handle index.
+    ''' </summary>
+    Public Sub SelectPoint(ptIdx As Integer, Optional ignoreOpenState As Boolean = False)
+        If _isOpen = False AndAlso Not ignoreOpenState Then Throw New Exception(FT_UNOPENED)
         _selectedPoints.Add(ptIdx)
     End Sub
 

@@ -72,7 +72,7 @@ Public Class SetSurfaceFill
             For Each kvp In cm.ValueColorPairs()
                 Dim id As Object = kvp.Key
                 Dim label As String = ""
-                If labels IsNot Nothing Then labels.TryGetValue(Convert.ToDouble(id), label)
+                If labels IsNot Nothing Then labels.TryGetValue(System.Convert.ToDouble(id), label)
                 Dim r = dgv.Rows.Add(id, label, "")
                 dgv.Rows(r).Cells(2).Style.BackColor = Color.FromArgb(255, CType(kvp.Value, Color))
             Next
@@ -107,7 +107,7 @@ Public Class SetSurfaceFill
         dgv.EndEdit()
         ReDim values(dgv.Rows.Count - 1)
         For i = 0 To dgv.Rows.Count - 1
-            If Not Double.TryParse(Convert.ToString(dgv.Rows(i).Cells(1).Value), values(i)) Then
+            If Not Double.TryParse(System.Convert.ToString(dgv.Rows(i).Cells(1).Value), values(i)) Then
                 dgv.CurrentCell = dgv.Rows(i).Cells(1)
                 Return False
             End If
@@ -137,7 +137,7 @@ Public Class SetSurfaceFill
     Public Function GetColorMap(idType As Type) As Object
         Dim cm As Object = Activator.CreateInstance(GetType(ColorMap(Of )).MakeGenericType(idType), SelectedAlpha)
         For Each row As DataGridViewRow In dgv.Rows
-            cm.SetColor(Convert.ChangeType(row.Cells(0).Value, idType), row.Cells(2).Style.BackColor)
+            cm.SetColor(System.Convert.ChangeType(row.Cells(0).Value, idType), row.Cells(2).Style.BackColor)
         Next
         Return cm
     End Function

@@ -37,7 +37,7 @@ Public Class ShowList
     ''' <summary>Copies the selected lines, or all lines when none is selected.</summary>
     Private Sub btnCopy_Click(sender As Object, e As EventArgs) Handles btnCopy.Click
         Dim lines = If(lb.SelectedItems.Count > 0, lb.SelectedItems.Cast(Of Object)(), lb.Items.Cast(Of Object)())
-        Dim text = String.Join(Environment.NewLine, lines.Select(Function(o) Convert.ToString(o)))
+        Dim text = String.Join(Environment.NewLine, lines.Select(Function(o) System.Convert.ToString(o)))
         If text.Length > 0 Then Clipboard.SetText(text)
     End Sub
 

@@ -77,7 +77,7 @@ Public Class StructureEditor
             Dim vs = ViewStateOf(col)
             If vs = DataColumnViewState.Invisible OrElse Not IsSimpleType(col.DataType) Then Continue For
             Dim value = row(col)
-            Dim idx = dgv.Rows.Add(col.ColumnName, If(IsDBNull(value), "", Convert.ToString(value)))
+            Dim idx = dgv.Rows.Add(col.ColumnName, If(IsDBNull(value), "", System.Convert.ToString(value)))
             Dim editable = vs = DataColumnViewState.FreeRange AndAlso Not col.ReadOnly
             dgv.Rows(idx).Cells(1).ReadOnly = Not editable
             If Not editable Then dgv.Rows(idx).Cells(1).Style.ForeColor = Color.Gray
@@ -92,13 +92,13 @@ Public Class StructureEditor
             Dim cell = dgv.Rows(i).Cells(1)
             If cell.ReadOnly Then Continue For
             Dim col = _columns(i)
-            Dim text = Convert.ToString(cell.Value)
+            Dim text = System.Convert.ToString(cell.Value)
             If String.IsNullOrEmpty(text) AndAlso col.DataType IsNot GetType(String) Then
                 newValues(col) = DBNull.Value
                 Continue For
             End If
             Try
-                newValues(col) = Convert.ChangeType(text, col.DataType)
+                newValues(col) = System.Convert.ChangeType(text, col.DataType)
             Catch ex As Exception
                 dgv.CurrentCell = cell
                 MessageBox.Show(Me, col.ColumnName & ": '" & text & "' is not a valid " & col.DataType.Name & ".", Text)

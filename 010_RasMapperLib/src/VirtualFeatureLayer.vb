@@ -343,12 +343,12 @@ Public Class VirtualFeatureLayer
             _SourceFilename = value
         End Set
     End Property
-    Dim _SurfaceFill As SurfaceFill
-    Public Overrides Property SurfaceFill As SurfaceFill
+    Dim _SurfaceFill As ISurfaceFill
+    Public Overrides Property SurfaceFill As ISurfaceFill
         Get
             Return _SurfaceFill
         End Get
-        Set(value As SurfaceFill)
+        Set(value As ISurfaceFill)
             _SurfaceFill = value
         End Set
     End Property

@@ -32,7 +32,7 @@ Namespace EditLayers
         ''' <summary>
         ''' Stays Nothing until the first mouse move or press.
         ''' </summary>
-        Private _mouseAction As MouseHoverAction
+        Protected _mouseAction As MouseHoverAction
 
         '' We can supress redrawing from the feature changed event
         '' if we know for example that the underlying feature layer is going
@@ -312,10 +312,13 @@ Namespace EditLayers
         End Function
 
         '' Generic rendering method
-        Public Sub RenderOverlay(plot As Plot, g As System.Drawing.Graphics)
+        ''' <summary>
+        ''' Returns the hover state whose overlay was drawn, or None when nothing was drawn.
+        ''' </summary>
+        Public Overridable Function RenderOverlay(plot As Plot, g As Geospatial.Rendering.IGraphics) As MouseHoverState
             ' Nothing is drawn until a hover state other than None exists.
             If Me._mouseAction Is Nothing OrElse Me._mouseAction.State = MouseHoverState.None Then
-                Return
+                Return MouseHoverState.None
             End If
             Dim raster As RasterM = plot.Raster
 
@@ -325,8 +328,35 @@ Namespace EditLayers
                 RenderMovementOverlay(raster, g)
             ElseIf Me._mouseAction.State = MouseHoverState.AddNew Then
                 RenderAddNewOverlay(raster, g)
+            Else
+                Return MouseHoverState.None
             End If
-        End Sub
+            Return Me._mouseAction.State
+        End Function
+
+        ''' <summary>
+        ''' The cursor GetMouseAction shows for a hover state: AddNew and Insert have their own
+        ''' cursors, a move shows the hand.
+        ''' </summary>
+        Protected Function GetDesiredCursorBasedOnMouseHoverAction(action As MouseHoverAction) As Cursor
+            Select Case action.State
+                Case MouseHoverState.AddNew
+                    Return RASMapper.ActionCursors.AddNew
+                Case MouseHoverState.Insert
+                    Return RASMapper.ActionCursors.Insert
+                Case MouseHoverState.Move
+                    Return Cursors.Hand
+            End Select
+            Return Cursors.Default
+        End Function
+
+        ''' <summary>
+        ''' While a drag has control, MouseMove shows the hand cursor unless an editor (one with
+        ''' its own drag cursors) returns False.
+        ''' </summary>
+        Protected Overridable Function ThisEditorShouldForceHandCursorWhenNotHand() As Boolean
+            Return True
+        End Function
 
         Public Overridable Sub RenderSelectedFeatureOptions(raster As RasterM, g As System.Drawing.Graphics)
             '' Generic function not needed for most
@@ -394,7 +424,7 @@ Namespace EditLayers
                 ' read it through Transformer.
                 Me._transformer = New Translate(delta.X, delta.Y)
                 Dim pic = CType(sender, PictureBox)
-                If pic.Cursor <> Cursors.Hand Then
+                If ThisEditorShouldForceHandCursorWhenNotHand() AndAlso pic.Cursor <> Cursors.Hand Then
                     pic.Cursor = Cursors.Hand
                 End If
             Else
@@ -973,7 +1003,7 @@ Namespace EditLayers
             End If
         End Sub
 
-        Public Sub PasteFeaturesFromSharedData()
+        Public Overridable Sub PasteFeaturesFromSharedData()
             '' This function iterates through the list of clipboard features
             '' and adds them to the current layer and notifies the layer
             '' to plot

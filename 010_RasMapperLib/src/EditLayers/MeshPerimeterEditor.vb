@@ -114,7 +114,7 @@ Namespace EditLayers
                                                            ' built, so clicking fixes the meshes found at that
                                                            ' moment.
                                                            Dim modStrList = New List(Of String)
-                                                           For Each mid In outOfDateMeshFids
+                                                           For Each mid As Integer In outOfDateMeshFids
                                                                Dim m = _meshPerim.Geometry.D2FlowArea.Mesh(mid)
                                                                Dim addedC As List(Of PointM) = Nothing
                                                                Dim delC As List(Of Integer) = Nothing

@@ -58,7 +58,7 @@ Namespace EditLayers
         End Sub
 
         Protected Overrides Sub RenderAddNewOverlay(raster As RasterM, g As Graphics)
-            Dim screenPt = MouseAction.InitialPoint()
+            Dim screenPt = MouseAction.InitialPoint
 
             If Transformer IsNot Nothing Then
                 Transformer.TransformPointM(screenPt)

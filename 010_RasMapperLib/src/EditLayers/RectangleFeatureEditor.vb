@@ -249,7 +249,7 @@ Namespace EditLayers
                     End If
                     ' Once the drag has moved, the stored rectangle's box is hidden so that only
                     ' the preview's box shows.
-                    If Me.Transformer.DeltaX <> 0 OrElse Me.Transformer.DeltaY <> 0 Then
+                    If CObj(Me.Transformer).DeltaX <> 0 OrElse CObj(Me.Transformer).DeltaY <> 0 Then
                         Me._rectangleLayer.Rectangle(fid).CanDrawModificationBoundingBox = False
                     End If
                     If _rectangleLayer.SelectedFeatures(i).SelectedPoints.Count > 0 Then
@@ -279,7 +279,7 @@ Namespace EditLayers
                         Me._rectangleLayer.Rectangle(fid).CanDrawModificationBoundingBox = True
                         Return
                     End If
-                    If Me.Transformer.AngleRotationDegrees <> 0 Then
+                    If CObj(Me.Transformer).AngleRotationDegrees <> 0 Then
                         Me._rectangleLayer.Rectangle(fid).CanDrawModificationBoundingBox = False
                     End If
                     If _rectangleLayer.SelectedFeatures(i).SelectedPoints.Count > 0 Then

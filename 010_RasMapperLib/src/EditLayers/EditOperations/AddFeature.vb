@@ -12,11 +12,21 @@ Namespace EditLayers.EditOperations
         Private ReadOnly _startPoint As PointM  'When undoing the operation, we will need this.. null if we added in a label point
         Private ReadOnly _startPoints As PointMs 'actual points for a line... null if we added in a label point
         Private ReadOnly _featureToAdd As SelectedFeature
+        ''' <summary>
+        ''' The values of the shape an affine editor adds at the start point, in the order that
+        ''' editor passes them (see NewShape). Nothing for the other editors.
+        ''' </summary>
+        Private ReadOnly _shapeParams As Double()
 
         Public Sub New(editLayer As FeatureEditor, featureToAdd As SelectedFeature, startPoint As PointM)
             MyBase.New(editLayer, featureToAdd)
             _startPoint = startPoint
             _featureToAdd = featureToAdd
+        End Sub
+
+        Public Sub New(editLayer As FeatureEditor, featureToAdd As SelectedFeature, startPoint As PointM, shapeParams As Double())
+            Me.New(editLayer, featureToAdd, startPoint)
+            _shapeParams = shapeParams
         End Sub
 
         Public Sub New(editLayer As FeatureEditor, featureToAddIdx As Integer, startPoint As PointM)
@@ -46,6 +56,8 @@ Namespace EditLayers.EditOperations
             ' the time of the add.
             If _ftEditor.Type Is GetType(Point) Then
                 _ftEditor.ActiveLayer.AddFeature(New PointEditable(_startPoint))
+            ElseIf _shapeParams IsNot Nothing Then
+                _ftEditor.ActiveLayer.InsertFeature(_featureToAdd.FID, NewShape())
             Else
                 Dim pms As PointMs
                 ' Without a point list, the line or polygon starts with its single start point.
@@ -68,6 +80,28 @@ Namespace EditLayers.EditOperations
                 End If
             End If
         End Sub
+
+        ''' <summary>
+        ''' The editable shape centred on the start point: ellipse {radius X, radius Y, rotation},
+        ''' rectangle and triangle {width, height, rotation}, pier {rotation, width, body height,
+        ''' top cap radius Y, top cap type, bottom cap radius Y, bottom cap type}, where a cap type
+        ''' is a Pier.PierCapType value or -1 for no cap.
+        ''' </summary>
+        Private Function NewShape() As Feature
+            Dim p As Double() = _shapeParams
+            Dim t As Type = _ftEditor.Type
+            If t Is GetType(Ellipse) Then
+                Return New EllipseEditable(New Ellipse(_startPoint, p(0), p(1), p(2)))
+            ElseIf t Is GetType(RectangleFeature) Then
+                Return New RectangleEditable(New RectangleFeature(_startPoint, p(0), p(1), p(2)))
+            ElseIf t Is GetType(Triangle) Then
+                Return New TriangleEditable(New Triangle(_startPoint, p(0), p(1), p(2)))
+            ElseIf t Is GetType(Pier) Then
+                Dim capType As Func(Of Double, Type) = Function(v) If(CInt(v) = -1, Nothing, Pier.IntToCapType(CInt(v)))
+                Return New PierEditable(New Pier(_startPoint, p(0), p(1), p(2), p(3), capType(p(4)), p(5), capType(p(6))))
+            End If
+            Throw New NotImplementedException
+        End Function
 
         Public Overrides Sub Undo()
             Dim dbgTools As Boolean = SharedData.DebugEditingTools

@@ -5,10 +5,16 @@ Public Class TransformPointsOnFeature
 
     Private ReadOnly _transformer As Transform
     Private ReadOnly _selectedFt As SelectedFeature
+    ''' <summary>
+    ''' When set, the selected points go to the feature together (TransFormPoints), as an affine
+    ''' rotate or scale needs; otherwise each point is moved on its own.
+    ''' </summary>
+    Private ReadOnly _transformAllSelected As Boolean
 
-    Public Sub New(editLayer As FeatureEditor, selectedFt As SelectedFeature, transformer As Transform)
+    Public Sub New(editLayer As FeatureEditor, selectedFt As SelectedFeature, transformer As Transform, Optional transformAllSelected As Boolean = False)
         MyBase.New(editLayer, selectedFt)
         _transformer = transformer
+        _transformAllSelected = transformAllSelected
 
         ' If the selected feature is a polygon and both its first and last points are selected, then remove the last point from selected.
         _selectedFt = _selectedFeatureCollection.GetFirstOpenFeature()
@@ -41,6 +47,10 @@ Public Class TransformPointsOnFeature
             Throw New Exception("Could not make into editable feature")
         End If
 
+        If _transformAllSelected Then
+            ft.TransFormPoints(transformer, _selectedFt.SelectedPoints.ToList())
+            Return
+        End If
         ' Each selected index is moved separately, and unselected points stay in place.
         For Each ptIdx As Integer In _selectedFt.SelectedPoints
             ft.TransformPoint(transformer, ptIdx)

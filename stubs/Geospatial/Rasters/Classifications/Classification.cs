@@ -57,6 +57,14 @@ namespace Geospatial.Rasters.Classifications
 
         public Dictionary<int, string> GetAllClassifications() => new Dictionary<int, string>(_classes);
 
+        /// <summary>Replaces each name by sanitize(name), then makes the names unique as the overload without it does.</summary>
+        public void SanitizeClassesNoDuplicates(Func<string, string> sanitize)
+        {
+            foreach (int id in _classes.Keys.ToList())
+                _classes[id] = sanitize(_classes[id] ?? "");
+            SanitizeClassesNoDuplicates();
+        }
+
         /// <summary>Makes names unique by appending " (2)", " (3)"... to later repeats.</summary>
         public void SanitizeClassesNoDuplicates()
         {
