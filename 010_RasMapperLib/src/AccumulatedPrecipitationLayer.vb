@@ -58,7 +58,7 @@ Public Class AccumulatedPrecipitationLayer
         Symbology = RasMapperLib.Symbology.GetUserDefinedSymbology(Me).GetModified(GetDefaultSurfaceFill)
     End Sub
 
-    Private Function GetDefaultSurfaceFill() As ISurfaceFill
+    Private Function GetDefaultSurfaceFill() As SurfaceFill
         Dim template As ISurfaceFill = Nothing
         Dim colorScale As ColorScale = ColorScales.PrecipitationCumulative
         Dim values As Double() = ColorScales.PrecipitationCumDefaultValues
@@ -67,13 +67,13 @@ Public Class AccumulatedPrecipitationLayer
         ' min/max flag and alpha. Without one, alpha 77 of 255 makes the fill about 30% opaque.
         If SharedData.MapTypeSurfaceFill.TryGetDefaultSurfaceFillForLayer(GetType(AccumulatedPrecipitationLayer), template) Then
             colorScale = template.ColorScale
-            values = template.Values
+            values = DirectCast(template, InterpolatedSurfaceFill).Values
             UseDatasetMinMax = template.UseDatasetMinMax
         End If
         If template IsNot Nothing Then
-            Return New InterpolatedSurfaceFill(colorScale, values, True, False, template.Alpha, UseDatasetMinMax)
+            Return New SurfaceFill(colorScale, values, True, False).GetModified(template.Alpha)
         End If
-        Return New InterpolatedSurfaceFill(colorScale, values, True, False, CType(77, Byte), UseDatasetMinMax)
+        Return New SurfaceFill(colorScale, values, True, False).GetModified(CType(77, Byte))
     End Function
 
     Public Sub EnsureDataLoaded()
@@ -99,7 +99,7 @@ Public Class AccumulatedPrecipitationLayer
         ' The buffer is passed ByRef and is replaced when its length does not match the raster
         ' cell count.
         RasterizeAccumulatedRatesInternal(raster, Me.ReferencePrecipLayer.BandTimes(Me._currentBandIndex), bandBuffer)
-        Dim ifill = TryCast(SurfaceFill, InterpolatedSurfaceFill)
+        Dim ifill = SurfaceFill
         ' A fill that is not an InterpolatedSurfaceFill leaves the colour buffer unpainted.
         If (ifill IsNot Nothing) Then
             ifill.ParallelPaint(-9999, bandBuffer, colorBuffer)

@@ -62,12 +62,8 @@ Public Class ComputeWindow
                     Dim wrapped = TryCast(_computable, Computable)
                     If wrapped IsNot Nothing Then
                         ' A wrapped action gets a ProgressReporter whose progress drives the bar;
-                        ' its callers hook the reporter's messages to AddLine themselves.
-                        wrapped.Run(New Global.Utility.Progress.ActionProgressReporter(
-                                        AddressOf PercentProgress,
-                                        Sub(msg As String, msgType As Global.Utility.Progress.MessageType)
-                                        End Sub,
-                                        Function() _cancelRequested))
+                        ' Computable.Run builds it and sends its messages to AddLine (Initialize gave it this window).
+                        wrapped.Run(AddressOf PercentProgress, Function() _cancelRequested)
                     Else
                         _computable.Run(AddressOf PercentProgress, Function() _cancelRequested)
                     End If

@@ -191,7 +191,7 @@ Public Class DSSRasterLayer
 
         ' Records which profile the cached _values were drawn for.
         Me._renderedLastWithIndex = _currentProfileIndex
-        TryCast(Me.SurfaceFill, InterpolatedSurfaceFill)?.ParallelPaint(-9999, _values, plot.BufferColors())
+        Me.SurfaceFill?.ParallelPaint(-9999, _values, plot.BufferColors())
 
         plot.WriteColorsToGraphics(g)
     End Sub
@@ -453,9 +453,9 @@ Public Class GdalMultibandInterpolatedLayer
 
     Private _banded As GdalBandedRaster(Of Single)
 
-    Public ReadOnly Property InterpSurfaceFill As InterpolatedSurfaceFill
+    Public ReadOnly Property InterpSurfaceFill As SurfaceFill
         Get
-            Return TryCast(Symbology?.SurfaceFill, InterpolatedSurfaceFill)
+            Return Symbology?.SurfaceFill
         End Get
     End Property
 
@@ -473,7 +473,7 @@ Public Class GdalMultibandInterpolatedLayer
 
     Private Sub Init()
         ' Installs an interpolated surface fill so InterpSurfaceFill resolves for PlotLayer.
-        Symbology = New Symbology(DefaultSettings.Symbologies.BasicPen, DefaultSettings.Symbologies.PolyFillBrush, PointSymbol.DefaultCircle, InterpolatedSurfaceFill.DefaultFill, HillshadeProperties.DefaultHillshadeOff, ContourProperties.DefaultContourOff)
+        Symbology = New Symbology(DefaultSettings.Symbologies.BasicPen, DefaultSettings.Symbologies.PolyFillBrush, PointSymbol.DefaultCircle, SurfaceFill.DefaultFill, HillshadeProperties.DefaultHillshadeOff, ContourProperties.DefaultContourOff)
     End Sub
 
 #End Region

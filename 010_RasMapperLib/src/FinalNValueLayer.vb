@@ -469,7 +469,7 @@ LoadData:
 
     Public Overrides Function Resample(raster As RasterM, ByRef values As Single()) As Boolean
         ' This first check returns False without setting ErrorMessage, unlike the checks below.
-        If Me.SurfaceFillInterpolated Is Nothing Then Return False
+        If Me.SurfaceFill Is Nothing Then Return False
         If Not Geometry.NValueAssociation.HasAssociation Then
             Me.ErrorMessage = "* Geometry not associated with a Manning's n Value layer"
             Return False

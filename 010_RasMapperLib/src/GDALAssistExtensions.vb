@@ -80,17 +80,17 @@ Friend Module GDALAssistExtensions
 
     <Runtime.CompilerServices.Extension>
     Public Function Convert(ext As Geospatial.Vectors.Extent) As Extent
-        Return Converter.Convert(ext)
+        Return Utilities.Converter.Convert(ext)
     End Function
 
     <Runtime.CompilerServices.Extension>
     Public Function Convert(ext As Extent) As Geospatial.Vectors.Extent
-        Return Converter.Convert(ext)
+        Return Utilities.Converter.Convert(ext)
     End Function
 
     <Runtime.CompilerServices.Extension>
     Public Function Convert(raster As Geospatial.Rasters.RasterDefinition) As RasterM
-        Return Converter.Convert(raster)
+        Return Utilities.Converter.Convert(raster)
     End Function
 
 End Module

@@ -348,7 +348,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
         End If
         _renderedLastWithIndex = _curIdx
 
-        Dim specialFill = TryCast(SurfaceFill, InterpolatedSurfaceFill)
+        Dim specialFill = SurfaceFill
         If specialFill IsNot Nothing Then
             specialFill.ParallelPaint(-9999.0F, _values, plot.BufferColors())
         End If

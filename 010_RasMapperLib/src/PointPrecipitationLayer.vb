@@ -118,14 +118,14 @@ Public Class PointPrecipitationLayer
 		Symbology = Symbology.GetUserDefinedSymbology(Me).GetModified(GetDefaultSurfaceFill)
 	End Sub
 
-	Private Function GetDefaultSurfaceFill() As ISurfaceFill
+	Private Function GetDefaultSurfaceFill() As SurfaceFill
 		Dim fill As ISurfaceFill = Nothing
 		Dim scale As ColorScale = ColorScales.PrecipitationIncremental
 		Dim values As Double() = ColorScales.PrecipitationIncrDefaultValues
 		Dim UseDatasetMinMax As Boolean = False
 		If SharedData.MapTypeSurfaceFill.TryGetDefaultSurfaceFillForLayer(GetType(PointPrecipitationLayer), fill) Then
 			scale = fill.ColorScale
-			values = fill.Values
+			values = DirectCast(fill, InterpolatedSurfaceFill).Values
 			UseDatasetMinMax = fill.UseDatasetMinMax
 		End If
 		' A stored user default keeps its own alpha. Otherwise the fill is drawn with alpha 77.
@@ -134,7 +134,7 @@ Public Class PointPrecipitationLayer
 		Else
 			fill = New InterpolatedSurfaceFill(scale, values, True, False, 77, UseDatasetMinMax)
 		End If
-		Return fill
+		Return New SurfaceFill(scale, values, True, False).GetModified(fill.Alpha)
 	End Function
 
 	Protected Overrides Sub LoadDefaultAttributeColumns()
@@ -413,7 +413,7 @@ Public Class PointPrecipitationLayer
 		Dim vals() As Single = plot.BufferValues(CSng(-9999))
 		Dim colors() As Integer = plot.BufferColors
 		RasterizeRatesInternal(raster, _loadedBandTimes(_currentBandIndex), vals)
-		TryCast(SurfaceFill, InterpolatedSurfaceFill)?.ParallelPaint(CSng(-9999), vals, colors)
+		SurfaceFill?.ParallelPaint(CSng(-9999), vals, colors)
 		' A copy is kept so that highlighting and balloon text read the values of the last drawn
 		' frame, matched with _raster.
 		_buffer = vals.ToArray

@@ -425,7 +425,7 @@ Public Class PolygonFeatureLayer
         End Using
 
         ' Add to RasMapper
-        InterpolatedLayer.AddOverlays(rasterFilename, imgWidth, imgHeight)
+        InterpolatedLayer.AddOverlays(rasterFilename, imgWidth, imgHeight, True, Nothing, Nothing, Nothing)
 
         SharedData.RasMapper.StatusMessageAdd(outtxt)
 

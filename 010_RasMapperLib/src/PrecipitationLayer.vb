@@ -431,14 +431,14 @@ Public Class ResultPrecipitationLayer
     Me.Symbology = RasMapperLib.Symbology.GetUserDefinedSymbology(Me).GetModified(GetDefaultSurfaceFill)
   End Sub
 
-  Private Function GetDefaultSurfaceFill() As ISurfaceFill
+  Private Function GetDefaultSurfaceFill() As SurfaceFill
     Dim surfaceFill As ISurfaceFill = Nothing
     Dim colScale As ColorScale = ColorScales.PrecipitationIncremental
     Dim vals As Double() = ColorScales.PrecipitationIncrDefaultValues
     Dim useDatasetMinMax As Boolean = False
     If SharedData.MapTypeSurfaceFill.TryGetDefaultSurfaceFillForLayer(GetType(ResultPrecipitationLayer), surfaceFill) Then
       colScale = surfaceFill.ColorScale
-      vals = surfaceFill.Values
+      vals = DirectCast(surfaceFill, InterpolatedSurfaceFill).Values
       useDatasetMinMax = surfaceFill.UseDatasetMinMax
     End If
     If surfaceFill IsNot Nothing Then
@@ -446,7 +446,7 @@ Public Class ResultPrecipitationLayer
     Else
       surfaceFill = New InterpolatedSurfaceFill(colScale, vals, True, False, 77, useDatasetMinMax)
     End If
-    Return surfaceFill
+    Return New SurfaceFill(colScale, vals, True, False).GetModified(surfaceFill.Alpha)
   End Function
 
 #End Region

@@ -1293,10 +1293,10 @@ Public Class RASD2FlowArea
                                                         ' runs from zero volume at the bottom along volume =
                                                         ' pctArea × depth. Their crossing becomes the new
                                                         ' second point of the table.
-                                                        Dim p1 As SegmentM = New SegmentM(CDbl(cellHistoCorrected(ii - 1).X), CDbl(cellHistoCorrected(ii - 1).Y), CDbl(cellHistoCorrected(ii).X),
-                                                                                          CDbl(cellHistoCorrected(ii).Y))
-                                                        Dim p2 As SegmentM = New SegmentM(0D, CDbl(cellHistoCorrected(0).Y), (cellHistoCorrected(ii).Y - cellHistoCorrected(0).Y) *
-                                                                                          pctArea, CDbl(cellHistoCorrected(ii).Y))
+                                                        Dim p1 As SegmentM = New SegmentM(New PointM(CDbl(cellHistoCorrected(ii - 1).X), CDbl(cellHistoCorrected(ii - 1).Y)), New PointM(CDbl(cellHistoCorrected(ii).X),
+                                                                                          CDbl(cellHistoCorrected(ii).Y)))
+                                                        Dim p2 As SegmentM = New SegmentM(New PointM(0D, CDbl(cellHistoCorrected(0).Y)), New PointM((cellHistoCorrected(ii).Y - cellHistoCorrected(0).Y) *
+                                                                                          pctArea, CDbl(cellHistoCorrected(ii).Y)))
 
                                                         Dim intersectX As Double = 0
                                                         Dim intersectY As Double = 0

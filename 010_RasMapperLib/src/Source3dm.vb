@@ -62,7 +62,7 @@ Public Class Source3dm
             Dim maxPointNumber As Integer
             Dim reader As IO.StreamReader = New IO.StreamReader(_filename)
             Dim points As Point() = Nothing
-            Dim triangles As TIN.TriangleStruct() = Nothing
+            Dim triangles As TinHelpers.TriangleStruct() = Nothing
 
 
             ' Count node and element numbers

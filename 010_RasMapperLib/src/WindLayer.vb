@@ -239,7 +239,7 @@ Public Class WindLayer
         Me.ResampleVelocities(_currentBandIndex, plot.Raster, vx, vy, numValues)
 
         'Do our custom paint thing if that's what's supported
-        TryCast(SurfaceFill, InterpolatedSurfaceFill)?.ParallelPaint(-9999.0F, numValues, colors)
+        SurfaceFill?.ParallelPaint(-9999.0F, numValues, colors)
 
         'Write our colors to graphics
         plot.WriteColorsToGraphics(g)

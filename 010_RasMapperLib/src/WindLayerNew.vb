@@ -248,7 +248,7 @@ Public Class WindLayerNew
 
         ' If SurfaceFill is not an InterpolatedSurfaceFill nothing is painted, but the color
         ' buffer is still written out.
-        TryCast(SurfaceFill, InterpolatedSurfaceFill)?.ParallelPaint(-9999, values, colors)
+        SurfaceFill?.ParallelPaint(-9999, values, colors)
 
         ' Write buffer to graphics
         plot.WriteColorsToGraphics(g)

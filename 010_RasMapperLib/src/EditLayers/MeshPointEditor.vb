@@ -96,7 +96,7 @@ Namespace EditLayers
             sf.SelectAllPoints(_meshPoints.GetMeshEditingPoints().Count)
             Dim deleteOp = New DeletePointsOnFeature(Me, sf)
 
-            ExecutePushUndo(deleteOp, redrawOnUndo:=False)
+            ExecutePushUndo(deleteOp)
         End Sub
 
         ''' <summary>
@@ -121,7 +121,7 @@ Namespace EditLayers
 
             If editOps.Count > 0 Then
                 Dim multiOp = New MultiEditOperation(Me, editOps)
-                ExecutePushUndo(multiOp, redrawOnUndo:=False)
+                ExecutePushUndo(multiOp)
             End If
         End Sub
 

@@ -79,7 +79,7 @@ Namespace Scripting
                     ComputeWindowMultipleProgress.Compute(Sub(progInner As Global.Utility.Progress.ProgressReporter, subProg As Global.Utility.Progress.ProgressReporter())
                                                               ExecuteMultiProgress(progInner, subProg, _filesAlreadyValidated)
                                                           End Sub,
-                                      filenames, "Downloading Files", Nothing, True)
+                                      filenames, "Downloading Files", CType(Nothing, System.Windows.Forms.Control), True)
                     Exit Sub
                 Else
                     Exit Sub
@@ -386,7 +386,7 @@ Namespace Scripting
                 Dim outFileProposed As String = System.IO.Path.GetFileName(_requestURIs(i))
                 If remoteFilenames.ContainsKey(_requestURIs(i)) Then outFileProposed = remoteFilenames(_requestURIs(i))
                 Dim outFilePath As String = _downloadDirectory & System.IO.Path.DirectorySeparatorChar & outFileProposed
-                If Global.Utility.Files.FileExistsLong(outFilePath) Then
+                If Global.Utility.Files.Paths.FileExistsLong(outFilePath) Then
                     Dim fileSize As Int64 = fileSizes(_requestURIs(i))
                     Dim confirmFileReplace As New ConfirmFileReplaceForm(outFilePath, fileSize)
                     If resultPrev = ConfirmFileReplaceForm.DialogResult.NotSet OrElse
