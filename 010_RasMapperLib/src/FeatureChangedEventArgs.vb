@@ -114,5 +114,38 @@ Public Class FeatureChangedEventArgs
     ''' </summary>
     Public ReadOnly SubFeatureChanged As FeatureChangedEventArgs
 
+    ''' <summary>
+    ''' Old-to-new index pairs of the features that an add or delete moved; a deleted feature maps to -1.
+    ''' Pairs are ordered so that applying them one after another never remaps a feature twice.
+    ''' </summary>
+    ''' <param name="featureCount">The layer's feature count after the change</param>
+    Public Function GetOldNewIndexMap(featureCount As Integer) As List(Of Tuple(Of Integer, Integer))
+        Dim map As New List(Of Tuple(Of Integer, Integer))
+        If FeatureIndicesChanged Is Nothing Then Return map
+        Dim changed As New HashSet(Of Integer)(FeatureIndicesChanged)
+        Select Case ChangeType
+            Case FeatureChangedType.FeatureAdded
+                ' Indices are new ones; the others keep their order, so old index = rank among the unchanged.
+                Dim oldIdx As Integer = featureCount - changed.Count - 1
+                For newIdx As Integer = featureCount - 1 To 0 Step -1
+                    If changed.Contains(newIdx) Then Continue For
+                    If oldIdx <> newIdx Then map.Add(Tuple.Create(oldIdx, newIdx))
+                    oldIdx -= 1
+                Next
+            Case FeatureChangedType.FeatureDeleted
+                ' Indices are old ones, taken before the deletion.
+                Dim newIdx As Integer = 0
+                For oldIdx As Integer = 0 To featureCount + changed.Count - 1
+                    If changed.Contains(oldIdx) Then
+                        map.Add(Tuple.Create(oldIdx, -1))
+                    Else
+                        If oldIdx <> newIdx Then map.Add(Tuple.Create(oldIdx, newIdx))
+                        newIdx += 1
+                    End If
+                Next
+        End Select
+        Return map
+    End Function
+
 
 End Class

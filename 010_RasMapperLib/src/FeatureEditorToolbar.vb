@@ -76,7 +76,7 @@ Public Class FeatureEditorToolbar
     End Sub
 
 
-    Public Sub SetMeUp(ByVal ownerForm As Form)
+    Public Sub SetMeUp(ByVal ownerForm As System.Windows.Forms.Form)
         If ownerForm IsNot Nothing Then
             Owner = ownerForm
         End If

@@ -103,4 +103,10 @@ Public Interface ISurfaceFill
     ''' Gets the minimum and maximum value.
     ''' </summary>
     Sub GetMaxMin(ByRef minValue As Object, ByRef maxValue As Object)
+
+    ''' <summary>
+    ''' Writes the ARGB colour of each value into outputColorBuf; cells holding nodata are left as
+    ''' they are.
+    ''' </summary>
+    Sub ParallelPaint(nodata As Single, values() As Single, outputColorBuf() As Integer)
 End Interface

@@ -383,7 +383,7 @@ Public Class InterpolatedSurfaceFill
         End If
     End Function
 
-    Public Sub ParallelPaint(nodata As Single, values() As Single, outputColorBuf() As Integer)
+    Public Sub ParallelPaint(nodata As Single, values() As Single, outputColorBuf() As Integer) Implements ISurfaceFill.ParallelPaint
         If Me.RegenerateForScreen Then
             ' One histogram bin per gap between breaks.
             Dim num As Integer = _rawInterpVals.Length - 1

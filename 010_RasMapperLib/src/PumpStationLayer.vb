@@ -247,8 +247,8 @@ Public Class PumpStationLayer
         For fid As Integer = 0 To pumps.FeatureCount - 1
             Dim fidStation As Integer = pumps.TryGetStructureIndex(fid)
             If fidStation <> -1 Then
-                Dim meshU As MeshFV2D.MeshFV2D = Me.GetInletMesh(fidStation)
-                Dim meshD As MeshFV2D.MeshFV2D = Me.GetOutletMesh(fidStation)
+                Dim meshU As MeshFV2D = Me.GetInletMesh(fidStation)
+                Dim meshD As MeshFV2D = Me.GetOutletMesh(fidStation)
                 Dim usCells As List(Of MeshFV2D.ProfileCellRange) = Nothing
                 ' No inlet mesh means the inlet is not a 2D area, and the upstream list stays
                 ' Nothing.
@@ -298,7 +298,7 @@ Public Class PumpStationLayer
     ''' Returns Nothing when the inlet SA/2D name is empty, when there is no 2D flow area layer, or
     ''' when no area has that name.
     ''' </summary>
-    Public Function GetInletMesh(fid As Integer) As MeshFV2D.MeshFV2D
+    Public Function GetInletMesh(fid As Integer) As MeshFV2D
         Dim name As String = Me.GetInletSA2DName(fid)
         If String.IsNullOrEmpty(name) Then Return Nothing
 
@@ -310,7 +310,7 @@ Public Class PumpStationLayer
 
         Return fa.Mesh(fidFA)
     End Function
-    Public Function GetOutletMesh(fid As Integer) As MeshFV2D.MeshFV2D
+    Public Function GetOutletMesh(fid As Integer) As MeshFV2D
         Dim name As String = Me.GetOutletSA2DName(fid)
         If String.IsNullOrEmpty(name) Then Return Nothing
 

@@ -274,6 +274,34 @@ Partial Public Class RASGeometry
         End Get
     End Property
 
+    Private _SA2DStructures As SA2DStructureLayer
+    Public ReadOnly Property SA2DStructures As SA2DStructureLayer
+        Get
+            Return _SA2DStructures
+        End Get
+    End Property
+
+    Private _PumpStations As PumpStationLayer
+    Public ReadOnly Property PumpStations As PumpStationLayer
+        Get
+            Return _PumpStations
+        End Get
+    End Property
+
+    Private _PumpGroups As PumpGroupLayer
+    Public ReadOnly Property PumpGroups As PumpGroupLayer
+        Get
+            Return _PumpGroups
+        End Get
+    End Property
+
+    Private _Pumps As PumpLayer
+    Public ReadOnly Property Pumps As PumpLayer
+        Get
+            Return _Pumps
+        End Get
+    End Property
+
 #End Region
 
 #Region "Storage Area and Mesh"

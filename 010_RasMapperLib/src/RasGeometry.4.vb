@@ -209,7 +209,7 @@ Partial Public Class RASGeometry
 
         'Add SRS, georef and overviews
         ReportProgress = AddressOf ReportProgressGdal
-        tracker = New GDALProgressTracker
+        tracker = New GDALProgressTracker(ReportProgress)
         ' Georeferencing uses the unpadded width and height with the top-left corner (xmin, ymax),
         ' not the tile-grid bounds.
         InterpolatedLayer.AddSRSGeorefAddo(newFilename,
@@ -217,6 +217,14 @@ Partial Public Class RASGeometry
                          xmin, ymax, cellSize, False,
                          AddressOf tracker.ReportProgressChar, Nothing, Nothing)
 
+    End Sub
+
+    Private Sub ReportProgressHist(percent As Integer)
+        SharedData.GetProgressReporter("Computing histogram:")(percent)
+    End Sub
+
+    Private Sub ReportProgressGdal(percent As Integer)
+        SharedData.GetProgressReporter("Adding georeferencing and overviews:")(percent)
     End Sub
 
     Public Sub GenerateXSTerrain(ByVal raster As RasterM, ByVal values() As Single, ByVal includeOverbanks As Boolean, Optional ByVal xsisAlreadyValid As Boolean = False)
@@ -234,14 +242,18 @@ Partial Public Class RASGeometry
         ' values untouched.
         Dim numUsReaches As Integer = xsis.FeatureCount() - 1
         For ireach As Integer = 0 To numUsReaches
-            Dim reachTin As Tin = xsis.Tin(ireach)
+            ' The normalized TIN carries Z = 1 at the upstream XS down to 0 at the downstream XS and M from -2
+            ' (left edge) through -1 and 1 (banks) to 2 (right edge).
+            Dim reachTin As Tin = xsis.GetNormalizedMTIN(ireach)
 
             ' Reaches whose TIN does not touch this tile are skipped entirely.
-            If raster.Overlaps(reachTin) Then
+            If reachTin IsNot Nothing AndAlso raster.Overlaps(reachTin) Then
                 Dim nodeIndexUS As Integer = xsis.GetUpstreamXSID(ireach)
                 Dim nodeIndexDS As Integer = xsis.GetDownstreamXSID(ireach)
-                Dim xsUs As RASXSProfile = xsLayer.GetProfile(nodeIndexUS)
-                Dim xsDs As RASXSProfile = xsLayer.GetProfile(nodeIndexDS)
+                Dim xsUs As Profile = xsLayer.GetProfile(nodeIndexUS)
+                Dim xsDs As Profile = xsLayer.GetProfile(nodeIndexDS)
+                Dim staUs As Func(Of Single, Single) = xsLayer.GetStationComputer(nodeIndexUS)
+                Dim staDs As Func(Of Single, Single) = xsLayer.GetStationComputer(nodeIndexDS)
                 Dim pointA As PointM, pointB As PointM, pointC As PointM
 
                 For iTri As Integer = 0 To reachTin.TriangleCount() - 1
@@ -250,29 +262,20 @@ Partial Public Class RASGeometry
                                                   Sub(cellIndex, lhsM, valueAtM)
                                                       ' The rasterizer can report cells outside this
                                                       ' tile's array; they are ignored.
-                                                      If Not values.IsIndexInRange(cellIndex) Then Exit Sub ' return nothing is out of the limits of our array
+                                                      If cellIndex < 0 OrElse cellIndex >= values.Length Then Exit Sub ' return nothing is out of the limits of our array
 
                                                       If Not includeOverbanks Then
-                                                          Dim xsisStationValue As Double = valueAtM
-                                                          ' The M value is compared with the upstream cross
-                                                          ' section's bank stations only, so the channel
-                                                          ' limits of the downstream section are not applied.
-                                                          If xsisStationValue < xsUs.LeftBankStation OrElse xsisStationValue > xsUs.RightBankStation Then
+                                                          ' M -1 and 1 are the banks of both cross sections.
+                                                          If valueAtM < -1.0F OrElse valueAtM > 1.0F Then
                                                               ' skip because this cell falls in the left or right overbanks
                                                               Exit Sub
                                                           End If
                                                       End If
 
-                                                      Dim zm As PointM = xsis.Profile.GetPointMOfTriangle(ireach, CInt(lhsM), valueAtM)
-
-                                                      Dim terrainAtM As Single = xsis.Tin(ireach).GetZofPointM(zm)
-                                                      ' -9999 from the TIN means no elevation; the cell
-                                                      ' keeps its current value, either the background or
-                                                      ' a value from an earlier reach. Where reaches
-                                                      ' overlap, the later reach overwrites.
-                                                      If terrainAtM <> -9999 Then
-                                                          values(cellIndex) = terrainAtM
-                                                      End If
+                                                      ' The M position is a station on each bounding cross section; the
+                                                      ' profile elevations there are weighted by Z (upstream) and 1 - Z.
+                                                      ' Where reaches overlap, the later reach overwrites.
+                                                      values(cellIndex) = xsUs.Query(staUs(valueAtM)) * lhsM + xsDs.Query(staDs(valueAtM)) * (1 - lhsM)
                                                   End Sub)
                 Next
             End If

@@ -10,6 +10,20 @@ Public Class StructureIdentifier
     Public Reach As String
     Public RiverStation As String
     Public Connection As String
+    Public PumpStation As String
+    Public Sub New(ByVal riv As String, ByVal rch As String, ByVal rs As String, ByVal conn As String, ByVal pumpStationName As String)
+        Me.New(riv, rch, rs, conn)
+        PumpStation = pumpStationName
+    End Sub
+    ''' <summary>
+    ''' A pump station is identified by its name alone.
+    ''' </summary>
+    Public Shared Function FromPumpStationName(ByVal pumpStationName As String) As StructureIdentifier
+        Return New StructureIdentifier(Nothing, Nothing, Nothing, Nothing, pumpStationName)
+    End Function
+    Public Shared Function NewPumpStationID(ByVal pumpStationName As String) As StructureIdentifier
+        Return FromPumpStationName(pumpStationName)
+    End Function
     Public Sub New(ByVal riv As String, ByVal rch As String, ByVal rs As String, ByVal conn As String)
         River = riv
         Reach = rch
@@ -33,7 +47,7 @@ Public Class StructureIdentifier
         Return Not (IsConnection)
     End Function
     Public Overrides Function GetHashCode() As Integer
-        Return (River & Reach & RiverStation & Connection).GetHashCode
+        Return (River & Reach & RiverStation & Connection & PumpStation).GetHashCode
     End Function
     Public Overrides Function Equals(obj As Object) As Boolean
         Return Matches(TryCast(obj, StructureIdentifier))
@@ -45,6 +59,9 @@ Public Class StructureIdentifier
     ''' </summary>
     Public Function Matches(ByVal otherStructure As StructureIdentifier) As Boolean
         If otherStructure Is Nothing Then Return False
+        If Not String.IsNullOrEmpty(PumpStation) OrElse Not String.IsNullOrEmpty(otherStructure.PumpStation) Then
+            Return PumpStation?.Trim = otherStructure.PumpStation?.Trim
+        End If
         If String.IsNullOrEmpty(Connection) Then
             If River.Trim = otherStructure.River.Trim AndAlso Reach.Trim = otherStructure.Reach.Trim AndAlso RiverStation.Trim = otherStructure.RiverStation.Trim Then
                 Return True

@@ -2,6 +2,7 @@ Imports System.Drawing
 Imports System.Xml
 
 Public Class SurfaceFill
+    Implements ISurfaceFill
 
     'RAS Mapper 2D Data Colormap
 
@@ -13,13 +14,22 @@ Public Class SurfaceFill
         End Get
     End Property
 
-    Public ReadOnly Property Alpha() As Byte
+    ''' <summary>
+    ''' Setting it changes this fill in place (as ISurfaceFill allows): the scale takes the alpha, so
+    ''' XMLSave keeps it, and the colour tables are rebuilt.
+    ''' </summary>
+    Public Property Alpha() As Byte Implements ISurfaceFill.Alpha
         Get
             Return _Alpha
         End Get
+        Set(value As Byte)
+            _ColorScale = _ColorScale.GetModified(value)
+            _Alpha = value
+            CreateColorsArray()
+        End Set
     End Property
 
-    Public ReadOnly Property ColorScale As ColorScale
+    Public ReadOnly Property ColorScale As ColorScale Implements ISurfaceFill.ColorScale
         Get
             Return _ColorScale
         End Get
@@ -248,7 +258,7 @@ Public Class SurfaceFill
         Return Me.ColorValues
     End Function
 
-    Public Sub ParallelPaint(nodata As Single, values() As Single, outputColorBuf() As Integer)
+    Public Sub ParallelPaint(nodata As Single, values() As Single, outputColorBuf() As Integer) Implements ISurfaceFill.ParallelPaint
         If Me.RegenerateForScreen Then
             ' The temporary fill is built with regenForScreen False, so the nested ParallelPaint
             ' takes the direct branch and does not recurse again.
@@ -612,7 +622,7 @@ Public Class SurfaceFill
         Return True
     End Function
 
-    Public Function XMLSave(doc As XmlDocument) As XmlElement
+    Public Function XMLSave(doc As XmlDocument) As XmlElement Implements ISurfaceFill.XMLSave
         Dim output As XmlElement = doc.CreateElement(SurfaceFillTag)
         output.SetAttribute(ColorsTag, Utility.Form.ArrayToCSS(Me.ColorScale.Colors.ToArray))
         output.SetAttribute(ValuesTag, Utility.Form.ArrayToCSS(Me.ColorValues))
@@ -621,7 +631,7 @@ Public Class SurfaceFill
         Return output
     End Function
 
-    Public Function XMLSaveIfDifferent(doc As XmlDocument, base As SurfaceFill) As XmlElement
+    Public Function XMLSaveIfDifferent(doc As XmlDocument, base As ISurfaceFill) As XmlElement Implements ISurfaceFill.XMLSaveIfDifferent
         ' Returns Nothing when nothing differs from base, so only changed fills are written. The
         ' two-argument XMLLoad restores base when the element is absent.
         If Me.Matches(base) Then Return Nothing
@@ -700,6 +710,98 @@ Public Class SurfaceFill
 
         Return False
     End Function
+
+#End Region
+
+#Region "ISurfaceFill"
+
+    ''' <summary>
+    ''' A SurfaceFill is a colour ramp: stretched, or banded by the colour values.
+    ''' </summary>
+    Public Property SurfaceFillType As SurfaceFillType Implements ISurfaceFill.SurfaceFillType
+        Get
+            Return If(_IsStretchedRamp, SurfaceFillType.InterpolatedStretched, SurfaceFillType.InterpolatedDiscreteBands)
+        End Get
+        Set(value As SurfaceFillType)
+            If Not Me.AvailableSurfaceFillTypes.Contains(value) Then Throw New NotImplementedException
+            _IsStretchedRamp = (value = SurfaceFillType.InterpolatedStretched)
+            CreateColorsArray()
+        End Set
+    End Property
+
+    Public ReadOnly Property AvailableSurfaceFillTypes As IList(Of SurfaceFillType) Implements ISurfaceFill.AvailableSurfaceFillTypes
+        Get
+            Return {SurfaceFillType.InterpolatedStretched, SurfaceFillType.InterpolatedDiscreteBands}
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A SurfaceFill always paints with its own colour values.
+    ''' </summary>
+    Public ReadOnly Property UseDatasetMinMax As Boolean Implements ISurfaceFill.UseDatasetMinMax
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A fill of another kind never matches.
+    ''' </summary>
+    Public Function Matches(other As ISurfaceFill) As Boolean Implements ISurfaceFill.Matches
+        Dim sf = TryCast(other, SurfaceFill)
+        Return sf IsNot Nothing AndAlso Me.Matches(sf)
+    End Function
+
+    ''' <summary>
+    ''' Loads the SurfaceFill element itself (the Shared XMLLoad takes its parent) into this fill.
+    ''' </summary>
+    Private Sub XMLLoadElement(ele As XmlElement) Implements ISurfaceFill.XMLLoad
+        Dim holder As XmlElement = ele.OwnerDocument.CreateElement("Holder")
+        holder.AppendChild(ele.CloneNode(True))
+        Dim loaded As SurfaceFill = SurfaceFill.XMLLoad(holder)
+        _ColorScale = loaded.ColorScale
+        _ColorValues = loaded.ColorValues
+        _IsStretchedRamp = loaded.IsStretchedRamp
+        _RegenerateForScreen = loaded.RegenerateForScreen
+        _Alpha = loaded.Alpha
+        CreateColorsArray()
+    End Sub
+
+    Public Sub ModifyGivenBackgroundRectangleVertical(ByRef height As Integer) Implements ISurfaceFill.ModifyGivenBackgroundRectangleVertical
+        'A vertical ramp fits in the given height
+    End Sub
+
+    Private Sub PlotLegendValuesVerticalI(g As IGraphics, rect As Rectangle, Optional font As Font = Nothing, Optional fontHeight As Integer = 8, Optional valueToStringShim As Func(Of Double, String) = Nothing) Implements ISurfaceFill.PlotLegendValuesVertical
+        If font Is Nothing Then
+            Using f As New Font("Arial", fontHeight, FontStyle.Regular, GraphicsUnit.Point)
+                PlotLegendValuesVertical(g, rect, f, valueToStringShim)
+            End Using
+        Else
+            PlotLegendValuesVertical(g, rect, font, valueToStringShim)
+        End If
+    End Sub
+
+    Private Sub PlotLegendI(g As IGraphics, rect As Rectangle, Optional horizontal As Boolean = True, Optional plotColors As Boolean = True, Optional plotValues As Boolean = True, Optional font As Font = Nothing, Optional fontHeight As Integer = 8) Implements ISurfaceFill.PlotLegend
+        If plotColors Then PlotLegend(g, rect, horizontal)
+        If plotValues Then
+            If horizontal OrElse font Is Nothing Then
+                PlotLegendValues(g, rect, horizontal, fontHeight)
+            Else
+                PlotLegendValuesVertical(g, rect, font)
+            End If
+        End If
+    End Sub
+
+    Public Function GetStringFormat() As String Implements ISurfaceFill.GetStringFormat
+        Dim vals = GetMostRecentValuesForDisplay()
+        Dim allIntegers As Boolean = vals.All(Function(v) v <= Integer.MaxValue AndAlso v = System.Math.Round(v))
+        Return InterpolatedSurfaceFill.GetStringFormatFromLocalMinMax(vals.Min, vals.Max, allIntegers)
+    End Function
+
+    Public Sub GetMaxMin(ByRef minValue As Object, ByRef maxValue As Object) Implements ISurfaceFill.GetMaxMin
+        minValue = Me.MinValue
+        maxValue = Me.MaxValue
+    End Sub
 
 #End Region
 

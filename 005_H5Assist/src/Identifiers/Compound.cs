@@ -51,6 +51,14 @@ namespace H5Assist.Identifiers
         }
 
         /// <summary>
+        /// Adds a copy of a field read from another compound type, placed after the fields already here.
+        /// </summary>
+        public void AddField(CompoundFieldDefinition field)
+        {
+            Fields.Add(new CompoundFieldDefinition(field.Name, field.Type, SumSize(), field.Size));
+        }
+
+        /// <summary>
         /// Position of the first field with this name, or -1.
         /// </summary>
         public int ColumnIndex(string name)
@@ -163,6 +171,16 @@ namespace H5Assist.Identifiers
                 byte[] bytes = ToBytes(Convert.ChangeType(values[i], field.Type), field.Type);
                 Buffer.BlockCopy(bytes, 0, _buffer, i * _recordSize + field.Offset, field.Size);
             }
+        }
+
+        /// <summary>
+        /// Writes a column whose element type is only known at run time (e.g. a column from ReadCompoundElements).
+        /// </summary>
+        public void WriteColumn(int columnIndex, Array values)
+        {
+            var objects = new object[values.Length];
+            Array.Copy(values, objects, values.Length);
+            WriteColumn<object>(columnIndex, objects);
         }
 
         private static byte[] ToBytes(object value, Type type)

@@ -26,7 +26,7 @@ Namespace Structures
                                                ' Only model edits clear the cached segments and
                                                ' cell lists; other change types leave them as they
                                                ' are.
-                                               If args.ChangeType = FeatureChangedEventArgs.eChangeType.Model Then
+                                               If args.ChangeType = FeatureChangedType.FeatureModified Then
                                                    For Each rertModelIndex In args.FeatureIndicesChanged
                                                        NotifyStructurePolylineChanged(lyr, rertModelIndex)
                                                    Next

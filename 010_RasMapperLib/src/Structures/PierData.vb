@@ -263,7 +263,7 @@ Namespace Structures
                     Dim strData As PierData = pierList(j)
                     ' The structure ID written here is the array index, not any value held by the
                     ' pier.
-                    hw.AddCompoundElement(aGroup,
+                    hw.AddCompoundElement(aGroup, {
                                           structID,
                                           strData.UpstreamStation,
                                           strData.DownstreamStation,
@@ -273,7 +273,7 @@ Namespace Structures
                                           usProfileStarts(propID),
                                           usProfileCounts(propID),
                                           dsProfileStarts(propID),
-                                          dsProfileCounts(propID))
+                                          dsProfileCounts(propID)})
                     propID += 1
                 Next
             Next

@@ -19,10 +19,10 @@ Namespace Structures
 
         Shared Sub New()
             _dtManager = New DatatableLoadManager()
-            _dtManager.Add(Cols.StructID, GetType(Integer), True, Nothing, DataColumnViewState.FreeRange)
-            _dtManager.Add(Cols.HWTW, GetType(String), False, Nothing, DataColumnViewState.FreeRange)
-            _dtManager.Add(Cols.RSFP, GetType(String), False, Nothing, DataColumnViewState.FreeRange)
-            _dtManager.Add(Cols.Station, GetType(Single), False, Nothing, DataColumnViewState.FreeRange)
+            _dtManager.Add(Cols.StructID, Cols.StructID, GetType(Integer), Nothing, DataColumnViewState.FreeRange)
+            _dtManager.Add(Cols.HWTW, Cols.HWTW, GetType(String), Nothing, DataColumnViewState.FreeRange)
+            _dtManager.Add(Cols.RSFP, Cols.RSFP, GetType(String), Nothing, DataColumnViewState.FreeRange)
+            _dtManager.Add(Cols.Station, Cols.Station, GetType(Single), Nothing, DataColumnViewState.FreeRange)
         End Sub
 
         Public Row As DataRow
