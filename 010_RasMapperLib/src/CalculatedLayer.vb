@@ -275,7 +275,7 @@ Public Class CalculatedLayer
   Private Function BuildProfileList() As List(Of String)
     ' This is the union of all maps' profile names, in first-seen order. For example, maps with
     ' {P1,P2} and {P2,P3} give {P1,P2,P3}, and profile indexes refer to this combined list.
-    Return _mapLayers.SelectMany(Function(m) If(m.OutputBlock.ProfileNames, {})).Distinct.ToList
+    Return _mapLayers.SelectMany(Function(m) If(m.Results.ProfileNames, {})).Distinct.ToList
   End Function
 
 #Region " XML Loading "

@@ -8,6 +8,7 @@ Imports System.Collections.ObjectModel
 ''' <typeparam name="T"></typeparam>
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Class ColorMap(Of T As Structure)
+    Implements ISurfaceFill
 
     ''' <summary>
     ''' Random number generator
@@ -95,7 +96,7 @@ Public Class ColorMap(Of T As Structure)
     ''' The alpha property sets the alpha value for all colors in this instance.
     ''' </summary>
     ''' <returns></returns>
-    Public Property Alpha As Byte
+    Public Property Alpha As Byte Implements ISurfaceFill.Alpha
         Get
             Return _alpha
         End Get
@@ -220,7 +221,7 @@ Public Class ColorMap(Of T As Structure)
     ''' The map as an element of doc (not yet placed in it), with the same attributes as
     ''' XMLSave(doc, node) writes plus the value type, which ColorMap.XMLLoadUnknownType reads.
     ''' </summary>
-    Public Function XMLSave(doc As XmlDocument) As XmlElement
+    Public Function XMLSave(doc As XmlDocument) As XmlElement Implements ISurfaceFill.XMLSave
         Dim cnode As XmlElement = doc.CreateElement(ColorMap.ColorMapTag)
         cnode.SetAttribute("Type", GetType(T).FullName)
         cnode.SetAttribute("Alpha", _alpha.ToString)
@@ -228,4 +229,154 @@ Public Class ColorMap(Of T As Structure)
         cnode.SetAttribute("Colors", Form.ArrayToCSS(_valueColorPair.Values.ToArray))
         Return cnode
     End Function
+
+#Region "ISurfaceFill"
+
+    ''' <summary>
+    ''' A color map is a discrete fill: each exact value has its own colour.
+    ''' </summary>
+    Public Property SurfaceFillType As SurfaceFillType Implements ISurfaceFill.SurfaceFillType
+        Get
+            Return SurfaceFillType.DiscreteValues
+        End Get
+        Set(value As SurfaceFillType)
+            If value <> SurfaceFillType.DiscreteValues Then Throw New NotImplementedException
+        End Set
+    End Property
+
+    Public ReadOnly Property AvailableSurfaceFillTypes As IList(Of SurfaceFillType) Implements ISurfaceFill.AvailableSurfaceFillTypes
+        Get
+            Return {SurfaceFillType.DiscreteValues}
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The map's colours in ascending value order.
+    ''' </summary>
+    Public ReadOnly Property ColorScale As ColorScale Implements ISurfaceFill.ColorScale
+        Get
+            Return New ColorScale(Colors())
+        End Get
+    End Property
+
+    Public ReadOnly Property UseDatasetMinMax As Boolean Implements ISurfaceFill.UseDatasetMinMax
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Same value type, alpha and value/colour pairs.
+    ''' </summary>
+    Public Function Matches(other As ISurfaceFill) As Boolean Implements ISurfaceFill.Matches
+        If Me Is other Then Return True
+        Dim cm = TryCast(other, ColorMap(Of T))
+        If cm Is Nothing OrElse cm.Alpha <> Me.Alpha OrElse cm.Count <> Me.Count Then Return False
+        For Each pair In _valueColorPair
+            Dim c As Color
+            If Not cm._valueColorPair.TryGetValue(pair.Key, c) OrElse c.ToArgb <> pair.Value.ToArgb Then Return False
+        Next
+        Return True
+    End Function
+
+    Public Function XMLSaveIfDifferent(doc As XmlDocument, base As ISurfaceFill) As XmlElement Implements ISurfaceFill.XMLSaveIfDifferent
+        If Me.Matches(base) Then Return Nothing
+        Return XMLSave(doc)
+    End Function
+
+    Private Sub XMLLoadElement(ele As XmlElement) Implements ISurfaceFill.XMLLoad
+        XMLLoad(ele)
+    End Sub
+
+    Private Const LegendRowHeight As Integer = 16
+
+    ''' <summary>
+    ''' Values shown in a legend: all but those excluded, ascending.
+    ''' </summary>
+    Private Function LegendValues() As T()
+        Return IDs().Where(Function(v) Not ExcludedFromLegend.Contains(v)).ToArray
+    End Function
+
+    Private Function LegendLabel(value As T) As String
+        If GetLabelForValueFunc IsNot Nothing Then Return GetLabelForValueFunc(System.Convert.ToDouble(value))
+        Return value.ToString
+    End Function
+
+    ''' <summary>
+    ''' A vertical legend has one row per value, so the height grows to fit them.
+    ''' </summary>
+    Public Sub ModifyGivenBackgroundRectangleVertical(ByRef height As Integer) Implements ISurfaceFill.ModifyGivenBackgroundRectangleVertical
+        height = System.Math.Max(height, LegendValues.Length * LegendRowHeight)
+    End Sub
+
+    ''' <summary>
+    ''' Labels each row of the vertical legend, to the right of its colour box.
+    ''' </summary>
+    Public Sub PlotLegendValuesVertical(g As IGraphics, rect As Rectangle, Optional font As Font = Nothing, Optional fontHeight As Integer = 8, Optional valueToStringShim As Func(Of Double, String) = Nothing) Implements ISurfaceFill.PlotLegendValuesVertical
+        Dim disposeFont As Boolean = font Is Nothing
+        If disposeFont Then font = New Font("Arial", fontHeight, FontStyle.Regular, GraphicsUnit.Point)
+        Dim vals = LegendValues()
+        For i As Integer = 0 To vals.Length - 1
+            Dim label As String = If(valueToStringShim IsNot Nothing, valueToStringShim(System.Convert.ToDouble(vals(i))), LegendLabel(vals(i)))
+            g.DrawString(label, font, Brushes.Black, rect.Left + LegendRowHeight + 2, rect.Top + i * LegendRowHeight)
+        Next
+        If disposeFont Then font.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Horizontal: the colours side by side across rect. Vertical: one row per value, a colour box
+    ''' and its label.
+    ''' </summary>
+    Public Sub PlotLegend(g As IGraphics, rect As Rectangle, Optional horizontal As Boolean = True, Optional plotColors As Boolean = True, Optional plotValues As Boolean = True, Optional font As Font = Nothing, Optional fontHeight As Integer = 8) Implements ISurfaceFill.PlotLegend
+        Dim vals = LegendValues()
+        If vals.Length = 0 Then Return
+        If horizontal Then
+            If plotColors Then
+                Dim w As Single = CSng(rect.Width) / vals.Length
+                For i As Integer = 0 To vals.Length - 1
+                    Using br As New SolidBrush(_valueColorPair(vals(i)))
+                        g.FillRectangle(br, rect.Left + i * w, rect.Top, w, rect.Height)
+                    End Using
+                Next
+                g.DrawRectangle(Pens.Black, rect.Left, rect.Top, rect.Width - 1, rect.Height - 1)
+            End If
+        Else
+            If plotColors Then
+                For i As Integer = 0 To vals.Length - 1
+                    Using br As New SolidBrush(_valueColorPair(vals(i)))
+                        g.FillRectangle(br, rect.Left, rect.Top + i * LegendRowHeight + 1, LegendRowHeight - 2, LegendRowHeight - 2)
+                    End Using
+                    g.DrawRectangle(Pens.Black, rect.Left, rect.Top + i * LegendRowHeight + 1, LegendRowHeight - 2, LegendRowHeight - 2)
+                Next
+            End If
+            If plotValues Then PlotLegendValuesVertical(g, rect, font, fontHeight)
+        End If
+    End Sub
+
+    Public Function GetStringFormat() As String Implements ISurfaceFill.GetStringFormat
+        Return "0"
+    End Function
+
+    ''' <summary>
+    ''' The smallest and largest value; both stay as given for an empty map.
+    ''' </summary>
+    Public Sub GetMaxMin(ByRef minValue As Object, ByRef maxValue As Object) Implements ISurfaceFill.GetMaxMin
+        Dim ids = Me.IDs()
+        If ids.Length = 0 Then Return
+        minValue = ids.First
+        maxValue = ids.Last
+    End Sub
+
+    ''' <summary>
+    ''' Each value is rounded to the map's value type and painted with its colour (GetColor, so a new
+    ''' value gets a colour). Runs in order, because GetColor can add to the map.
+    ''' </summary>
+    Public Sub ParallelPaint(nodata As Single, values() As Single, outputColorBuf() As Integer) Implements ISurfaceFill.ParallelPaint
+        For i As Integer = 0 To values.Length - 1
+            If values(i) = nodata OrElse Single.IsNaN(values(i)) Then Continue For
+            outputColorBuf(i) = GetColor(CType(System.Convert.ChangeType(System.Math.Round(values(i)), GetType(T)), T)).ToArgb
+        Next
+    End Sub
+
+#End Region
 End Class

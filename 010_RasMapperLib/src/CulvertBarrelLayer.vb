@@ -11,7 +11,8 @@ Public Class CulvertBarrelLayer
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer,
                IPolylineStructureElementLayer,
-               IGroupedStructureElementLayer
+               IGroupedStructureElementLayer,
+               Structures.IOpeningLayer
 
     Public Const sBarrels = "Barrels"
 
@@ -295,7 +296,7 @@ Public Class CulvertBarrelLayer
     ''' A barrel has no width of its own; it takes the width of its culvert group. Returns NaN when
     ''' there is no culvert group layer or no matching group.
     ''' </summary>
-    Public Function GetWidth(ByVal fID As Integer) As Single Implements IPolylineStructureElementLayer.GetWidth
+    Public Function GetWidth(ByVal fID As Integer) As Single Implements IPolylineStructureElementLayer.GetWidth, Structures.IStructurePolylineLayer.GetWidth
         Dim cgLyr = Geometry.CulvertGroups
         If cgLyr Is Nothing Then Return Single.NaN
 
@@ -524,6 +525,36 @@ Public Class CulvertBarrelLayer
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
         Return Geometry.Structures
     End Function
+#End Region
+
+
+#Region " IOpeningLayer "
+    Public Function AddNewElement(parentIndex As Integer, Optional elementName As String = "") As Integer Implements Structures.IStructurePolylineLayer.AddNewElement
+        Return Structures.StructureElementLayerExtensions.AddNewElementByIndex(Me, parentIndex, elementName)
+    End Function
+
+    ''' <summary>
+    ''' Every line is drawn by the user, so its ends are always used for the headwater/tailwater connectivity.
+    ''' </summary>
+    Public Function ShouldProcessGeospatialHwTwConnectivity(fID As Integer) As Boolean Implements Structures.IStructurePolylineLayer.ShouldProcessGeospatialHwTwConnectivity
+        Return True
+    End Function
+
+    Public Sub SetGroup(fid As Integer, groupFid As Integer) Implements Structures.IOpeningLayer.SetGroup
+        Structures.StructureElementLayerExtensions.SetGroupByIndex(Me, Geometry.CulvertGroups, fid, groupFid)
+    End Sub
+
+    Public Function TryGetGroupIndex(fid As Integer) As Integer Implements Structures.IOpeningLayer.TryGetGroupIndex
+        Return Structures.StructureElementLayerExtensions.TryGetGroupIndexByIdentifier(Me, Geometry.CulvertGroups, fid)
+    End Function
+
+    Public Function GetAssociatedGroupLayer() As Structures.IGroupLayer Implements Structures.IOpeningLayer.GetAssociatedGroupLayer
+        Return Geometry.CulvertGroups
+    End Function
+
+    Public Sub UpdateAssociations(fromGroupFID As Integer, toGroupFID As Integer) Implements Structures.IOpeningLayer.UpdateAssociations
+        Structures.StructureElementLayerExtensions.UpdateGroupIndices(Me, fromGroupFID, toGroupFID)
+    End Sub
 #End Region
 
 End Class

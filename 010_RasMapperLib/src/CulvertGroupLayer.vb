@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class CulvertGroupLayer
     Inherits DependentPolygonFeatureLayer
-    Implements IGeometryLayer, IGroupStructureElementLayer
+    Implements IGeometryLayer, IGroupStructureElementLayer, Structures.IGroupLayer
 
 #Region " Layer and HDF Strings "
     Public Const sCulvertGroups = "Culvert Groups"
@@ -230,10 +230,10 @@ Public Class CulvertGroupLayer
     ''' <summary>
     ''' The interface width is the Span column.
     ''' </summary>
-    Public Function GetWidth(ByVal fid As Integer) As Single Implements IGroupStructureElementLayer.GetWidth
+    Public Function GetWidth(ByVal fid As Integer) As Single Implements IGroupStructureElementLayer.GetWidth, Structures.IGroupLayer.GetWidth
         Return Me.FeatureTable.GetSingle(fid, sSpan, Single.NaN)
     End Function
-    Public Sub SetSpanCoef(ByVal fID As Integer, ByVal spanCoef As Single)
+    Public Sub SetSpanCoef(ByVal fID As Integer, ByVal spanCoef As Single) Implements Structures.IGroupLayer.SetWidth
         Me.FeatureRow(fID)(sSpan) = spanCoef
     End Sub
 #End Region
@@ -372,6 +372,28 @@ Public Class CulvertGroupLayer
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
         Return Geometry.Structures
     End Function
+#End Region
+
+
+#Region " IGroupLayer "
+    Public Function AddNewGroup(parentStructureIndex As Integer, Optional groupName As String = "") As Integer Implements Structures.IGroupLayer.AddNewGroup
+        Return Structures.IGroupLayerExtensions.AddNewGroup(Of CulvertGroupLayer)(Me, parentStructureIndex, groupName)
+    End Function
+
+    Public Sub SetAssociatedStructure(fID As Integer, parentStructureIndex As Integer) Implements Structures.IGroupLayer.SetAssociatedStructure
+        Me.SetActualStructureIndex(fID, parentStructureIndex)
+    End Sub
+
+    ''' <summary>
+    ''' Groups are tied to their structure by its River, Reach, RS and Connection, not by its index, so a
+    ''' renumbering of the structures leaves them pointing at the same structure: nothing to change.
+    ''' </summary>
+    Public Sub UpdateAssociations(fromStructureFID As Integer, toStructureFID As Integer) Implements Structures.IGroupLayer.UpdateAssociations
+    End Sub
+
+    Public Sub SetActualStructureIndex(fid As Integer, idx As Integer) Implements Structures.IGroupLayer.SetActualStructureIndex
+        Structures.StructureElementLayerExtensions.SetStructureByIndex(Me, fid, idx)
+    End Sub
 #End Region
 
 End Class

@@ -473,7 +473,7 @@ Public Class GdalMultibandInterpolatedLayer
 
     Private Sub Init()
         ' Installs an interpolated surface fill so InterpSurfaceFill resolves for PlotLayer.
-        Symbology = New Symbology(DefaultSettings.Symbologies.BasicPen, DefaultSettings.Symbologies.PolyFillBrush, PointSymbol.DefaultCircle, SurfaceFill.DefaultFill, HillshadeProperties.DefaultHillshadeOff, ContourProperties.DefaultContourOff)
+        Symbology = New Symbology(DefaultSettings.Symbologies.BasicPen, DefaultSettings.Symbologies.PolyFillBrush, PointSymbol.DefaultCircle, RasMapperLib.SurfaceFill.DefaultFill, HillshadeProperties.DefaultHillshadeOff, ContourProperties.DefaultContourOff)
     End Sub
 
 #End Region

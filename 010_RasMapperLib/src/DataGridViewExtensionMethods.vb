@@ -264,6 +264,19 @@ Friend Module DataGridViewExtensionMethods
         Return dr(col)
     End Function
 
+    ''' <summary>
+    ''' The grid cell's value as a Double (row and col index the grid); defaultValue when the cell is
+    ''' empty or holds no number.
+    ''' </summary>
+    <Extension>
+    Public Function GetDouble(ByVal dgv As DataGridView, ByVal row As Integer, ByVal col As Integer, ByVal defaultValue As Double) As Double
+        Dim v As Object = dgv.Rows(row).Cells(col).Value
+        If v Is Nothing OrElse TypeOf v Is DBNull Then Return defaultValue
+        Dim d As Double
+        If Double.TryParse(v.ToString, d) Then Return d
+        Return defaultValue
+    End Function
+
     <Extension>
     Public Function ColumnValues(Of T)(ByVal dgv As DataGridView, colIdx As Integer) As List(Of T)
         Dim output As New List(Of T)

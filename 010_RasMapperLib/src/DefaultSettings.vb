@@ -137,6 +137,12 @@ Public Class DefaultSettings
         Public Shared ReadOnly ModificationBoundingBox As New Symbology(New System.Drawing.Pen(System.Drawing.Color.Black, 1) With {.DashStyle = Drawing2D.DashStyle.Dash},
                                               New SolidBrush(Color.FromArgb(0, Color.White)),
                                               PointSymbol.DefaultCircle)
+        ''' <summary>
+        ''' Cross drawn where an elevation control point meets the lines or perimeters it sets.
+        ''' </summary>
+        Public Shared ReadOnly ElevationControlPointsCross As New Symbology(New System.Drawing.Pen(System.Drawing.Color.Black, 1),
+                                              New SolidBrush(Color.FromArgb(0, Color.White)),
+                                              New PointSymbol(PointSymbolType.Cross, 8, Color.Black, Color.Black))
 
         ''' <summary>
         ''' The shared constructor body runs after all the shared field initializers above, so

@@ -66,10 +66,24 @@ Public MustInherit Class DependentPolygonFeatureLayer
         For Each lyr In _layerDependencies
             AddHandler lyr.FeatureChanged,
                        Sub(ob As Object, ev As FeatureChangedEventArgs)
-                           InvalidateAllFeatures()
+                           Dim fids As List(Of Integer) = GetFIDsFromDependentFeatureChanged(CType(ob, FeatureLayer), ev)
+                           If fids Is Nothing Then
+                               InvalidateAllFeatures()
+                           Else
+                               For Each fid In fids
+                                   SetCachedPolygonValid(fid, False)
+                               Next
+                           End If
                        End Sub
         Next
     End Sub
+
+    ''' <summary>
+    ''' The features to recompute after a change in a dependency layer. Nothing (the default) means all of them.
+    ''' </summary>
+    Protected Overridable Function GetFIDsFromDependentFeatureChanged(flyr As FeatureLayer, e As FeatureChangedEventArgs) As List(Of Integer)
+        Return Nothing
+    End Function
 
     Private Sub InvalidateAllFeatures()
         For i = 0 To FeatureCount() - 1

@@ -20,6 +20,10 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
 
 #Region " Members "
   Private Const DefaultLayerName As String = "Discrete Layer"
+  ''' <summary>
+  ''' Alpha of the color maps this layer creates (as for land cover), so fills draw half transparent.
+  ''' </summary>
+  Private Const DefaultAlphaValue As Byte = 128
 #End Region
 
 #Region " Constructors "
@@ -61,12 +65,15 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
       ownerForm = RasMapperLib.SharedData.RasMapper
     End If
 
-    Dim dc As DiscreteByteProperty = New DiscreteByteProperty
-    dc.EditColors(Me)
+    ' The class colours are edited in the surface fill dialog, which returns a new color map.
+    Dim dlg As New SetSurfaceFill(SurfaceFillDiscrete, False)
+    Utilities.Form.PositionDialog(ownerForm, dlg)
 
     ' Reports whether the dialog changed the colors, so the caller knows to redraw or mark the
     ' project changed.
-    Return dc.DataChanged
+    If DialogResult.OK <> dlg.ShowDialog(ownerForm) Then Return False
+    SurfaceFill = dlg.GetColorMap(GetType(Integer))
+    Return True
 
   End Function
 
@@ -123,7 +130,7 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
   ''' <param name="validRegion">portion of the array that contains valid data.</param>
   ''' <returns>False if there was a load error.  Check ErrorMessage for details.</returns>
   ''' <remarks>The values array should be indexed like this: [row * raster.Cols + col].</remarks>
-  Public Function Rasterize(raster As RasterM, ByRef values() As Integer, ByRef validRegion As PixelRange) As Boolean
+  Public Overloads Function Rasterize(raster As RasterM, ByRef values() As Integer, ByRef validRegion As PixelRange) As Boolean
       Try
           If Not Global.Utility.Files.Paths.FileExistsLong(SourceFilename) Then
               ErrorMessage = "Unable to find file:'" & SourceFilename & "'"

@@ -422,7 +422,7 @@ Public Class DynamicResultMap
         'Draw colored rectangle with legend for max map
         If Me.NodeAndAllParentsChecked Then
             Dim rect As Rectangle = Me.GetNodeSymbologyRectangle
-            SurfaceFill.PlotLegend(g, rect, True)
+            SurfaceFill.PlotLegend(g, rect, True, True, False)
         End If
 
     End Sub

@@ -30,6 +30,165 @@ Public Class EditPoints
         End If
     End Sub
 
+    ''' <param name="topMost">Keeps the dialog above the other windows</param>
+    Public Sub New(ownerForm As Form, showTools As Boolean, topMost As Boolean)
+        Me.New(ownerForm, showTools)
+        Me.TopMost = topMost
+    End Sub
+
+#Region "Validated and live editing"
+    Private _validator As Func(Of PointMs, DataGridView, ToolTip, Boolean)
+    Private _validatorToolTip As New ToolTip
+    Private _onChanged As Action(Of PointMs, DGVChangedEventArgs)
+    Private _syncLayer As FeatureLayer
+    Private _refreshFromLayer As Func(Of FeatureChangedEventArgs, PointMs)
+    Private _lastPoints As PointMs
+    Private _suppressTableEvents As Boolean = False
+    Private _chainDepth As Integer = 0
+    Private _chainedChanges As New List(Of DGVChangedEventArgs)
+
+    ''' <summary>
+    ''' Edits the points with optional checks and live updates.
+    ''' </summary>
+    ''' <param name="points">The points to show</param>
+    ''' <param name="isLine">The points form a line (the tools may reverse or filter them)</param>
+    ''' <param name="validator">Called on OK with the edited points; returning False keeps the dialog open (it may set a tip on the grid)</param>
+    ''' <param name="allowRowChanges">Rows may be added and deleted</param>
+    ''' <param name="syncLayer">While the dialog is open, changes of this layer reload the table through refreshFromLayer</param>
+    ''' <param name="onChanged">Called after each edit of the table with the points before it and what changed</param>
+    ''' <param name="refreshFromLayer">Gives the points to show after a change of syncLayer</param>
+    ''' <param name="title">Window title; empty keeps the default</param>
+    ''' <param name="modeless">Shows the dialog without waiting: edits reach the caller through onChanged only</param>
+    ''' <returns>The edited points after OK; the given points after Cancel, or at once when modeless</returns>
+    ''' <remarks>extra1..extra6 are options this dialog does not use (every caller passes False/Nothing).</remarks>
+    Public Function Edit(points As PointMs, isLine As Boolean,
+                         validator As Func(Of PointMs, DataGridView, ToolTip, Boolean),
+                         allowRowChanges As Boolean, extra1 As Object, syncLayer As FeatureLayer,
+                         onChanged As Action(Of PointMs, DGVChangedEventArgs),
+                         refreshFromLayer As Func(Of FeatureChangedEventArgs, PointMs),
+                         extra2 As Boolean, extra3 As Object, extra4 As Object, title As String,
+                         modeless As Boolean, extra5 As Boolean) As PointMs
+        _validator = validator
+        _onChanged = onChanged
+        _refreshFromLayer = refreshFromLayer
+        _syncLayer = syncLayer
+        dgv.AllowUserToAddRows = allowRowChanges
+        dgv.AllowUserToDeleteRows = allowRowChanges
+        btnReverse.Enabled = isLine
+        btnFilter.Enabled = isLine
+        If Not String.IsNullOrEmpty(title) Then Me.Text = title
+        _lastPoints = New PointMs(CType(points, IEnumerable(Of PointM)))
+
+        If _syncLayer IsNot Nothing AndAlso _refreshFromLayer IsNot Nothing Then AddHandler _syncLayer.FeatureChanged, AddressOf SyncLayer_FeatureChanged
+        If modeless Then
+            AddHandler Me.VisibleChanged, Sub()
+                                              If Not Me.Visible Then StopLiveEditing()
+                                          End Sub
+            PrepareTable(points)
+            Show(_ownerForm)
+            Return points
+        End If
+
+        Dim edited As PointMs = points
+        Try
+            If Edit(edited) Then Return edited
+            Return points
+        Finally
+            StopLiveEditing()
+        End Try
+    End Function
+
+    Private Sub StopLiveEditing()
+        If _syncLayer IsNot Nothing Then RemoveHandler _syncLayer.FeatureChanged, AddressOf SyncLayer_FeatureChanged
+        _syncLayer = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' While chained (nested calls count), table changes are held and passed on together when the last chain ends.
+    ''' </summary>
+    Public Sub ChainDGVChanged(chain As Boolean)
+        If chain Then
+            _chainDepth += 1
+        ElseIf _chainDepth > 0 Then
+            _chainDepth -= 1
+            If _chainDepth = 0 Then
+                Dim held = _chainedChanges.ToList
+                _chainedChanges.Clear()
+                For Each args In held
+                    RaiseChanged(args)
+                Next
+            End If
+        End If
+    End Sub
+
+    Private Sub RaiseChanged(args As DGVChangedEventArgs)
+        If _onChanged Is Nothing Then Return
+        If _chainDepth > 0 Then
+            _chainedChanges.Add(args)
+            Return
+        End If
+        Dim before As PointMs = _lastPoints
+        _suppressTableEvents = True
+        Try
+            _onChanged(before, args)
+        Finally
+            _suppressTableEvents = False
+        End Try
+        _lastPoints = GetPointsFromDatatable()
+    End Sub
+
+    Private Function RowToPoint(r As DataRow) As PointM
+        Dim X, Y As Double
+        Dim Z As Double = Double.NaN
+        Dim M As Double = Double.NaN
+        Double.TryParse(CStr(If(IsDBNull(r(0)), "", r(0))), X)
+        Double.TryParse(CStr(If(IsDBNull(r(1)), "", r(1))), Y)
+        If Not _zCol = 0 AndAlso Not IsDBNull(r(_zCol)) Then Double.TryParse(CStr(r(_zCol)), Z)
+        If Not _mCol = 0 AndAlso Not IsDBNull(r(_mCol)) Then Double.TryParse(CStr(r(_mCol)), M)
+        Return New PointM(X, Y, Z, M)
+    End Function
+
+    Private Sub Table_RowChanged(sender As Object, e As DataRowChangeEventArgs)
+        If _suppressTableEvents OrElse _onChanged Is Nothing Then Return
+        Dim idx As Integer = _dt.Rows.IndexOf(e.Row)
+        If e.Action = DataRowAction.Add Then
+            RaiseChanged(New DGVChangedEventArgs(DGVChangedType.RowsAdded, {idx}, {RowToPoint(e.Row)}))
+        ElseIf e.Action = DataRowAction.Change Then
+            RaiseChanged(New DGVChangedEventArgs(DGVChangedType.CellsModified, {idx}, {RowToPoint(e.Row)}))
+        End If
+    End Sub
+
+    Private _deletingRowIdx As Integer = -1
+
+    Private Sub Table_RowDeleting(sender As Object, e As DataRowChangeEventArgs)
+        _deletingRowIdx = _dt.Rows.IndexOf(e.Row)
+    End Sub
+
+    ''' <summary>
+    ''' Raised once the row is gone, so the points passed on afterwards no longer hold it.
+    ''' </summary>
+    Private Sub Table_RowDeleted(sender As Object, e As DataRowChangeEventArgs)
+        Dim idx As Integer = _deletingRowIdx
+        _deletingRowIdx = -1
+        If _suppressTableEvents OrElse _onChanged Is Nothing OrElse idx < 0 Then Return
+        RaiseChanged(New DGVChangedEventArgs(DGVChangedType.RowsDeleted, {idx}, {New PointM}))
+    End Sub
+
+    Private Sub SyncLayer_FeatureChanged(sender As Object, args As FeatureChangedEventArgs)
+        ' Changes made by onChanged itself are already in the table.
+        If _suppressTableEvents OrElse _dt Is Nothing Then Return
+        Dim pts = _refreshFromLayer(args)
+        If pts Is Nothing Then Return
+        _suppressTableEvents = True
+        Try
+            PointsToDataTable(pts)
+        Finally
+            _suppressTableEvents = False
+        End Try
+        _lastPoints = New PointMs(CType(pts, IEnumerable(Of PointM)))
+    End Sub
+#End Region
+
     Private Sub EditPoints_Load(sender As Object, e As EventArgs) Handles Me.Load
         Dim TT = New ToolTip()
         TT.ShowAlways = True
@@ -53,6 +212,22 @@ Public Class EditPoints
     ''' </summary>
     Public Function Edit(ByRef points As PointMs) As Boolean
 
+        PrepareTable(points)
+
+        ShowDialog() 'If I show the form after this call then the datagridview canot be edited
+        If Me.DialogResult = Windows.Forms.DialogResult.Cancel Then
+            Return False
+        End If
+
+        points = GetPointsFromDatatable()
+        Return True
+
+    End Function
+
+    ''' <summary>
+    ''' Fills the table and the grid with the points.
+    ''' </summary>
+    Private Sub PrepareTable(points As PointMs)
         _hasZ = points.HasZ
         _hasM = points.HasM
         _dt = New DataTable
@@ -109,15 +284,10 @@ Public Class EditPoints
             .ResumeLayout()
         End With
 
-        ShowDialog() 'If I show the form after this call then the datagridview canot be edited
-        If Me.DialogResult = Windows.Forms.DialogResult.Cancel Then
-            Return False
-        End If
-
-        points = GetPointsFromDatatable()
-        Return True
-
-    End Function
+        AddHandler _dt.RowChanged, AddressOf Table_RowChanged
+        AddHandler _dt.RowDeleting, AddressOf Table_RowDeleting
+        AddHandler _dt.RowDeleted, AddressOf Table_RowDeleted
+    End Sub
 
     Private Sub dgv_RowPostPaint(sender As Object, e As DataGridViewRowPostPaintEventArgs) Handles dgv.RowPostPaint
         Dim dgv1 As DataGridView = TryCast(sender, DataGridView)
@@ -186,6 +356,7 @@ Public Class EditPoints
     ''' returns.
     ''' </summary>
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
+        If _validator IsNot Nothing AndAlso Not _validator(GetPointsFromDatatable(), dgv, _validatorToolTip) Then Return
         Me.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.Hide()
     End Sub

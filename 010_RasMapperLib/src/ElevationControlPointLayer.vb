@@ -17,7 +17,7 @@ Public Class ElevationControlPointLayer : Inherits PointFeatureLayer
     Overrides ReadOnly Property CanRemove As Boolean = True
     Overrides ReadOnly Property UsesParentSourceFilename As Boolean = True
     Overrides ReadOnly Property ForwardEditRequestsToParent As Boolean = True
-    Friend Overrides Property AllowZAndM As Boolean = False
+    Friend Property AllowZAndM As Boolean = False
 
     Dim _activeEditors As New List(Of ControlPointFeatureEditor)
 
@@ -156,16 +156,31 @@ Public Class ElevationControlPointLayer : Inherits PointFeatureLayer
         Return True
     End Function
 
-    Public Overrides Sub PlotSelectedFeatures(plot As Plot, g As IGraphics)
+    Public Overrides Sub PlotSelectedFeatures(plot As Plot, g As Graphics)
         MyBase.PlotSelectedFeatures(plot, g)
         For Each sf In SelectedFeatures
             If GetElevationChangingPointOnAllPerimeters IsNot Nothing Then
                 Dim dic = GetElevationChangingPointOnAllPerimeters(sf.FID)
                 Dim sym = DefaultSettings.Symbologies.ElevationControlPointsCross.GetSelectedSymbology
-                RaiseEvent NotifyPlotCross(plot, g, dic, sym)
+                RaiseEvent NotifyPlotCross(plot, Geospatial.Rendering.IGraphics.ConvertGraphics(g), dic, sym)
             End If
         Next
     End Sub
+
+    Private _useQueryIndex As Boolean
+    ''' <summary>
+    ''' Builds the spatial index of the control points (over their extent, ext) that
+    ''' SpatialQueryFIDs(extent) uses from then on; it is rebuilt after any change to the points.
+    ''' </summary>
+    Public Sub EnsureQuadtree(ext As Extent)
+        _useQueryIndex = True
+        EnsureSpatialIndex()
+    End Sub
+
+    Public Overrides Function SpatialQueryFIDs(ext As Extent) As List(Of Integer)
+        If Not _useQueryIndex Then Return MyBase.SpatialQueryFIDs(ext)
+        Return EnsureSpatialIndex().GetElements(ext).Where(Function(fid) Feature(fid).SpatialSelect(ext)).ToList
+    End Function
 
     Public Event NotifyPlotCross(plot As Plot, g As IGraphics, points As Dictionary(Of Integer, PointM), sym As Symbology)
 

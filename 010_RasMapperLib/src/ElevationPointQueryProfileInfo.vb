@@ -42,7 +42,7 @@ Public Class ElevationPointQueryProfileInfo
         End Get
     End Property
 
-    Public ReadOnly Property ShouldAdjustToZeroStationing As Boolean Implements IProfileInfo.ShouldAdjustToZeroStationing
+    Public ReadOnly Property ShouldAdjustToZeroStationing As Boolean
         Get
             Return True
         End Get
@@ -52,7 +52,7 @@ Public Class ElevationPointQueryProfileInfo
         'This gets recomputed each time for the elevation point based cross sections.
     End Sub
 
-    Public Function ProfileNeedsUpdate() As Boolean Implements IProfileInfo.ProfileNeedsUpdate
+    Public Function ProfileNeedsUpdate() As Boolean
         ' With doOnce (the default), a computed profile is never recomputed, even when control
         ' points change.
         If _profile IsNot Nothing AndAlso _doOnce Then

@@ -34,7 +34,7 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
         Get
             ' The storage path includes the layer name, so renaming changes where the layer is
             ' read and saved.
-            Return ModificationBaseGroup & LayerName
+            Return ElevationModificationGroup.HDFModificationGroup & "/" & LayerName
         End Get
     End Property
 

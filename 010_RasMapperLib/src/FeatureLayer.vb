@@ -607,6 +607,7 @@ Public Class FeatureLayer
         ' Managed column registrations are discarded along with the old manager.
         _dtManager = New DatatableLoadManager
         _featureTime = Date.Now
+        _featureSpatialIndex = Nothing
         System.Threading.Interlocked.Increment(_featureChangedCount)
         _sourceFileTimestampOnLoad = Date.MinValue
         ' Any pending file change is dropped here, since the next access reloads anyway.
@@ -662,7 +663,26 @@ Public Class FeatureLayer
 
     Protected Overridable Sub OnFeatureTableCleared()
         _extent = Nothing
+        _featureSpatialIndex = Nothing
     End Sub
+
+    Private _featureSpatialIndex As SpatialIndex(Of Integer)
+    ''' <summary>
+    ''' Feature indices filed by each feature's extent, built on first use and dropped on any
+    ''' feature change.
+    ''' </summary>
+    Public Function EnsureSpatialIndex() As SpatialIndex(Of Integer)
+        Dim spIdx = _featureSpatialIndex
+        If spIdx IsNot Nothing Then Return spIdx
+        If FeatureCount() = 0 OrElse Me.Extent Is Nothing Then Return SpatialIndex(Of Integer).DefaultSpatialIndex(Of Integer)()
+        spIdx = New SpatialIndex(Of Integer)(Me.Extent)
+        For fid = 0 To FeatureCount() - 1
+            Dim ft As Feature = Feature(fid)
+            If ft IsNot Nothing Then spIdx.Add(ft.GetExtent, fid)
+        Next
+        _featureSpatialIndex = spIdx
+        Return spIdx
+    End Function
 
 #End Region
 
@@ -800,6 +820,21 @@ Public Class FeatureLayer
                 If col.ReadOnly Then Continue For
                 Dim tcol As Integer = AddAttributeColumn(col.ColumnName, col.DataType)
                 row(tcol) = sourceRow(col.Ordinal)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' As CopyFeaturesAndAttributes(copyFromLayer), for the features fids of copyFromLayer only.
+    ''' </summary>
+    Public Sub CopyFeaturesAndAttributes(fids As IEnumerable(Of Integer), copyFromLayer As FeatureLayer)
+        Dim sourceTable As DataTable = copyFromLayer.FeatureTable
+        For Each i As Integer In fids
+            Dim row As DataRow = AddFeature(copyFromLayer.Feature(i))
+            Dim sourceRow As DataRow = sourceTable.Rows(i)
+            For Each col As DataColumn In sourceTable.Columns
+                If col.ReadOnly Then Continue For
+                row(AddAttributeColumn(col.ColumnName, col.DataType)) = sourceRow(col.Ordinal)
             Next
         Next
     End Sub
@@ -1044,6 +1079,7 @@ Public Class FeatureLayer
     Public Sub EnsureImmutableFeature(fid As Integer)
         Dim ft As Feature = Feature(fid)
         If TypeOf ft Is IEditableFeature Then
+            BeforeFeatureSave(fid, DirectCast(ft, IEditableFeature))
             ' The editable view is replaced by its saved form without raising FeatureChanged.
             SetFeatureEventless(fid, DirectCast(ft, IEditableFeature).Save)
         End If
@@ -1120,6 +1156,7 @@ Public Class FeatureLayer
         End If
 
         _featureTime = Date.Now
+        _featureSpatialIndex = Nothing
         System.Threading.Interlocked.Increment(_featureChangedCount)
         ' After a delete the indices no longer refer to the removed rows, so attributes are reset
         ' only for adds and modifications.
@@ -1285,6 +1322,23 @@ Public Class FeatureLayer
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' The name after the highest numbered one: with "Pump Station 1" and "Pump Station 4" present it is "Pump Station 5".
+    ''' </summary>
+    ''' <param name="prefix">Nothing uses SimpleFeatureTypeName</param>
+    Public Function GetSequentialFeatureName(prefix As String) As String
+        If prefix Is Nothing Then prefix = SimpleFeatureTypeName
+        Dim highest As Integer = 0
+        For fid As Integer = 0 To FeatureCount() - 1
+            Dim name As String = GetFeatureName(fid)
+            Dim num As Integer
+            If name IsNot Nothing AndAlso name.StartsWith(prefix & " ") AndAlso Integer.TryParse(name.Substring(prefix.Length + 1), num) Then
+                highest = System.Math.Max(highest, num)
+            End If
+        Next
+        Return prefix & " " & (highest + 1).ToString
+    End Function
 
     Public Overridable Function GetUniqueFeatureName() As String
         Dim index As Integer = 1
@@ -2026,6 +2080,12 @@ Public Class FeatureLayer
             ClearFeatureTable()
             FeatureEditor?.CloseWithoutSaving()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Called before an edited feature is replaced by its saved form. Derived classes can do final work on it.
+    ''' </summary>
+    Public Overridable Sub BeforeFeatureSave(fid As Integer, feat As IEditableFeature)
     End Sub
 
     Public Overridable Function GetFeatureEditor() As FeatureEditor

@@ -13,6 +13,7 @@ Public Class GateGroupLayer
     Inherits DependentPolygonFeatureLayer
     Implements IGeometryLayer
     Implements IGroupStructureElementLayer
+    Implements Structures.IGroupLayer
 
 
     Public Const sGateGroups As String = "Gate Groups"
@@ -220,12 +221,12 @@ Public Class GateGroupLayer
 #Region "Column Value Accessors"
 
 
-    Public Function GetWidth(fid As Integer) As Single Implements IGroupStructureElementLayer.GetWidth
+    Public Function GetWidth(fid As Integer) As Single Implements IGroupStructureElementLayer.GetWidth, Structures.IGroupLayer.GetWidth
         ' Empty cells read back as NaN, and as an empty string for Method. Callers must test for
         ' NaN instead of zero.
         Return FeatureTable().GetSingle(fid, sWidth, Single.NaN)
     End Function
-    Public Sub SetWidth(fID As Integer, width As Single)
+    Public Sub SetWidth(fID As Integer, width As Single) Implements Structures.IGroupLayer.SetWidth
         Me.FeatureRow(fID)(GateGroupLayer.sWidth) = width
     End Sub
 
@@ -274,6 +275,28 @@ Public Class GateGroupLayer
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
         Return Geometry.Structures
     End Function
+#End Region
+
+
+#Region " IGroupLayer "
+    Public Function AddNewGroup(parentStructureIndex As Integer, Optional groupName As String = "") As Integer Implements Structures.IGroupLayer.AddNewGroup
+        Return Structures.IGroupLayerExtensions.AddNewGroup(Of GateGroupLayer)(Me, parentStructureIndex, groupName)
+    End Function
+
+    Public Sub SetAssociatedStructure(fID As Integer, parentStructureIndex As Integer) Implements Structures.IGroupLayer.SetAssociatedStructure
+        Me.SetActualStructureIndex(fID, parentStructureIndex)
+    End Sub
+
+    ''' <summary>
+    ''' Groups are tied to their structure by its River, Reach, RS and Connection, not by its index, so a
+    ''' renumbering of the structures leaves them pointing at the same structure: nothing to change.
+    ''' </summary>
+    Public Sub UpdateAssociations(fromStructureFID As Integer, toStructureFID As Integer) Implements Structures.IGroupLayer.UpdateAssociations
+    End Sub
+
+    Public Sub SetActualStructureIndex(fid As Integer, idx As Integer) Implements Structures.IGroupLayer.SetActualStructureIndex
+        Structures.StructureElementLayerExtensions.SetStructureByIndex(Me, fid, idx)
+    End Sub
 #End Region
 
 End Class

@@ -12,7 +12,7 @@ Imports Utility.Progress
 ''' </summary>
 Public Class GateOpeningLayer
     Inherits PolylineFeatureLayer
-    Implements IGeometryLayer, IPolylineStructureElementLayer, IGroupedStructureElementLayer
+    Implements IGeometryLayer, IPolylineStructureElementLayer, IGroupedStructureElementLayer, Structures.IOpeningLayer
 
     Public Const sOpenings As String = "Openings"
     Private Const sStation As String = "Station"
@@ -271,7 +271,7 @@ Public Class GateOpeningLayer
     ''' <summary>
     ''' NaN is returned when there is no gate group layer or no matching group.
     ''' </summary>
-    Function GetWidth(fID As Integer) As Single Implements IPolylineStructureElementLayer.GetWidth
+    Function GetWidth(fID As Integer) As Single Implements IPolylineStructureElementLayer.GetWidth, Structures.IStructurePolylineLayer.GetWidth
         Dim gateGroups = Geometry.GateGroups
         If gateGroups Is Nothing Then Return Single.NaN
 
@@ -295,6 +295,36 @@ Public Class GateOpeningLayer
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
         Return Geometry.Structures
     End Function
+#End Region
+
+
+#Region " IOpeningLayer "
+    Public Function AddNewElement(parentIndex As Integer, Optional elementName As String = "") As Integer Implements Structures.IStructurePolylineLayer.AddNewElement
+        Return Structures.StructureElementLayerExtensions.AddNewElementByIndex(Me, parentIndex, elementName)
+    End Function
+
+    ''' <summary>
+    ''' Every line is drawn by the user, so its ends are always used for the headwater/tailwater connectivity.
+    ''' </summary>
+    Public Function ShouldProcessGeospatialHwTwConnectivity(fID As Integer) As Boolean Implements Structures.IStructurePolylineLayer.ShouldProcessGeospatialHwTwConnectivity
+        Return True
+    End Function
+
+    Public Sub SetGroup(fid As Integer, groupFid As Integer) Implements Structures.IOpeningLayer.SetGroup
+        Structures.StructureElementLayerExtensions.SetGroupByIndex(Me, Geometry.GateGroups, fid, groupFid)
+    End Sub
+
+    Public Function TryGetGroupIndex(fid As Integer) As Integer Implements Structures.IOpeningLayer.TryGetGroupIndex
+        Return Structures.StructureElementLayerExtensions.TryGetGroupIndexByIdentifier(Me, Geometry.GateGroups, fid)
+    End Function
+
+    Public Function GetAssociatedGroupLayer() As Structures.IGroupLayer Implements Structures.IOpeningLayer.GetAssociatedGroupLayer
+        Return Geometry.GateGroups
+    End Function
+
+    Public Sub UpdateAssociations(fromGroupFID As Integer, toGroupFID As Integer) Implements Structures.IOpeningLayer.UpdateAssociations
+        Structures.StructureElementLayerExtensions.UpdateGroupIndices(Me, fromGroupFID, toGroupFID)
+    End Sub
 #End Region
 
 End Class

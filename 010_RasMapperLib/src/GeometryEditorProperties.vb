@@ -83,6 +83,12 @@ Public Class GeometryEditorProperties
         End Set
     End Property
 
+    ''' <summary>
+    ''' Ineffective flow area and blocked obstruction polygons update the cross sections they cross.
+    ''' </summary>
+    Public Property UpdateXSIneffectiveAreas As Boolean = False
+    Public Property UpdateXSBlockedObstructions As Boolean = False
+
     Public Property UpdateSAEV() As Boolean
         Get
             Return _updateSAEV

@@ -431,7 +431,7 @@ Public Class GroundLineEditor
             For Each changedFeatureIndex In e.FeatureIndicesChanged
                 ' A change to a control point replots the profile only when it changes elevation
                 ' on this line.
-                Dim blah As Dictionary(Of Integer, Single) = _layer.GetElevationChangingPointOnAllPerimeters(changedFeatureIndex)
+                Dim blah As Dictionary(Of Integer, PointM) = _layer.GetElevationChangingPointOnAllPerimeters(changedFeatureIndex)
                 If blah.ContainsKey(_fid) Then
                     PlotProfile()
                 End If
@@ -520,7 +520,7 @@ Public Class GroundLineEditor
             lineSeg.Add(elements.Segment(segIdx).B)
             Dim multiplier As Single = 1
 
-            OffsetStreamLinesFactory.ComputeSimpleOffset(_layer.GetMaxReach(_fid) * multiplier, lineSeg, tempLeft, tempRight, True, 0.95)
+            OffsetStreamLinesFactory.ComputeSimpleOffset(_layer.GetMaxReach(_fid) * multiplier, lineSeg, tempLeft, tempRight)
 
             ' The first points of the left and right offsets, taken at max reach from the segment,
             ' are the two ends of the cross-section line.

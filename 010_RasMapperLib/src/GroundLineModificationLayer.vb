@@ -513,7 +513,7 @@ Public Class GroundLineModificationLayer
         MyBase.OnFeatureChanged(args)
 
         If args.ChangeType = FeatureChangedType.FeatureAdded OrElse
-            args.ChangeType = FeatureChangedType.FeatureSpatialChanged Then
+            args.ChangeType = FeatureChangedType.FeatureModified Then
             'Reset the cached levees for all features that have been added or spatially changed.
             For Each fid In args.FeatureIndicesChanged
                 SetLeveeCache(fid, Nothing)
@@ -1037,7 +1037,7 @@ Public Class GroundLineModificationLayer
         End If
         ' Rings are listed across the section, from the left outer edge to the right outer edge;
         ' keep that order when adding rings.
-        Dim devtin = RibbonTINFactory.CreateTIN(New List(Of IPoints) From {leftMaxReachPoints, leftTopWidthPoints, centerPLPoints, rightTopWidthPoints, rightMaxReachPoints}, 0.01)
+        Dim devtin = RibbonTINFactory.CreateTIN(0.01, New List(Of IPoints) From {leftMaxReachPoints, leftTopWidthPoints, centerPLPoints, rightTopWidthPoints, rightMaxReachPoints})
 
         Return devtin
     End Function

@@ -63,12 +63,24 @@ Public Class GroupedEditingLayer
                 If fe Is Nothing Then
                     fLyr.Save()
                 Else
-                    fLyr.CloseActiveFeature(fe)
+                    fe.CloseActiveFeature()
                     fe.SaveAndClose()
                 End If
                 fLyr.AfterStoppedEditing()
             Next
         End Using
+        For Each action In _editSaveActions
+            action(save)
+        Next
+    End Sub
+
+    Private ReadOnly _editSaveActions As New List(Of Action(Of Boolean))
+
+    ''' <summary>
+    ''' Adds an action that StopEditing runs, with its save flag, after the children are saved or dropped.
+    ''' </summary>
+    Public Sub AddEditSaveAction(action As Action(Of Boolean))
+        _editSaveActions.Add(action)
     End Sub
 
 End Class

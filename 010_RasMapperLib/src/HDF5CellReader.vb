@@ -184,9 +184,24 @@ Public Class HDF5MemoryDiskMap
 
     Dim _writeColumnNames As New List(Of String)
 
+    ''' <summary>
+    ''' Column types stored on disk as strings: to-string, from-string and the string length.
+    ''' </summary>
+    Private Shared _typeSerializers As New Dictionary(Of Type, Tuple(Of Func(Of Object, String), Func(Of String, Object), Integer))
+
 #End Region
 
 #Region "Public Methods"
+
+    ''' <summary>
+    ''' Registers how columns of type T (such as an enum) are written as strings of length
+    ''' maxStringLength and read back.
+    ''' </summary>
+    Public Shared Sub SetTypeSerializer(Of T)(toDisk As Func(Of Object, String), fromDisk As Func(Of String, Object), maxStringLength As Integer)
+        SyncLock _typeSerializers
+            _typeSerializers(GetType(T)) = Tuple.Create(toDisk, fromDisk, maxStringLength)
+        End SyncLock
+    End Sub
 
     ''' <summary>
     ''' Adds a two way read / write column to the map.
@@ -261,6 +276,33 @@ Public Class HDF5MemoryDiskMap
             _writeExecutions.Add(Sub(hcw As CompoundWriter, dt As DataTable, type As Type) _
                                      TryWriteStringField(dt, hcw, memoryColumnName, diskColumnName))
 
+        ElseIf _typeSerializers.ContainsKey(colType) Then
+            Dim ser = _typeSerializers(colType)
+            _readExecutions(_readExecutions.Count - 1) =
+                Sub(dt As DataTable, columns As Dictionary(Of CompoundFieldDefinition, Array))
+                    Dim colIndex = dt.Columns.IndexOf(memoryColumnName)
+                    If colIndex = -1 Then Return
+                    For Each column In columns
+                        If column.Key.Name <> diskColumnName Then Continue For
+                        For cpt = 0 To Math.Min(column.Value.Length, dt.Rows.Count) - 1
+                            dt.Rows(cpt)(colIndex) = ser.Item2(CStr(column.Value.GetValue(cpt)))
+                        Next
+                        Return
+                    Next
+                End Sub
+            _preWriteExecutions.Add(Sub(dt As DataTable, ctd As CompoundTypeDefinition) _
+                                        ctd.AddStringField(diskColumnName, ser.Item3))
+            _writeExecutions.Add(Sub(hcw As CompoundWriter, dt As DataTable, type As Type)
+                                     Dim memoryIndex = dt.Columns.IndexOf(memoryColumnName)
+                                     Dim diskIndex = hcw.DataType.ColumnIndex(diskColumnName)
+                                     If memoryIndex = -1 OrElse diskIndex = -1 Then Return
+                                     Dim newArr(dt.Rows.Count - 1) As String
+                                     For cpt = 0 To dt.Rows.Count - 1
+                                         Dim v = dt.Rows(cpt)(memoryIndex)
+                                         newArr(cpt) = ser.Item1(If(IsDBNull(v), Nothing, v))
+                                     Next
+                                     hcw.WriteColumn(diskIndex, newArr)
+                                 End Sub)
         Else
             ' An unsupported column type fails when the column is registered, not later during a
             ' read or write.

@@ -457,11 +457,12 @@ Public Class HDF5Storage
     End Sub
 
     Public Shared Sub BeginProfile(hw As H5Writer, datasetname As String, rows As Integer,
-                               ByRef infoBhw As HDFBufferedWriter(Of Integer), ByRef valuesBhw As HDFBufferedWriter(Of Single))
+                               ByRef infoBhw As HDFBufferedWriter(Of Integer), ByRef valuesBhw As HDFBufferedWriter(Of Single),
+                               Optional xName As String = "X", Optional yName As String = "Y")
 
         infoBhw = New HDFBufferedWriter(Of Integer)(hw, datasetname & " Info", rows, 2, "Feature", {"Starting Index", "Count"})
         ' Profile values are stored as Single X, Y pairs.
-        valuesBhw = New HDFBufferedWriter(Of Single)(hw, datasetname & " Values", 0, 2, "Values", {"X", "Y"})
+        valuesBhw = New HDFBufferedWriter(Of Single)(hw, datasetname & " Values", 0, 2, "Values", {xName, yName})
 
     End Sub
 
@@ -1159,14 +1160,15 @@ Public Class HDF5Storage
         End If
     End Sub
 
-    Public Shared Sub WritePointCollection(hw As H5Writer, datasetName As String, pointCollections As IEnumerable(Of IEnumerable(Of Point2D)))
+    Public Shared Sub WritePointCollection(hw As H5Writer, datasetName As String, pointCollections As IEnumerable(Of IEnumerable(Of Point2D)),
+                                           Optional xName As String = "X", Optional yName As String = "Y")
         DeleteMultipointDataset(hw, datasetName)
 
         Dim infoBhw As HDFBufferedWriter(Of Integer) = Nothing
         Dim valuesBhw As HDFBufferedWriter(Of Single) = Nothing
         ' pointCollections is enumerated twice, once for the count and once for the rows, so it
         ' must yield the same items both times.
-        BeginProfile(hw, datasetName, pointCollections.Count, infoBhw, valuesBhw)
+        BeginProfile(hw, datasetName, pointCollections.Count, infoBhw, valuesBhw, xName, yName)
 
         For Each pcollection In pointCollections
             ' A null or empty collection still gets an Info row with count 0, so Info rows stay

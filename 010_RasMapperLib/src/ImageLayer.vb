@@ -241,7 +241,7 @@ Public Class ImageLayer
     Public Shared Sub WarpData(srcProj As Projection, srcRaster As RasterM, srcValues As Single(), destProj As Projection, destRaster As RasterM, destValues As Single(), noData As Single)
         Global.Utility.Math.ArraySetAll(destValues, noData)
         Geospatial.Rasters.RasterOperations.WarpData(Utilities.Converter.Convert(srcRaster), srcValues, Utilities.Converter.Convert(destRaster), destValues,
-                                                     New Geospatial.Transformers.ReprojectionTransformer(destProj, srcProj), noData)
+                                                     New Geospatial.GDALAssist.ReprojectionTransformer(destProj, srcProj), noData)
     End Sub
 
     ''' <summary>

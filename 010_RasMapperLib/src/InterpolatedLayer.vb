@@ -1008,7 +1008,7 @@ Partial Public Class InterpolatedLayer
         Dim raster As RasterM = SharedData.RasMapper.Raster
         Dim values() As Single = Nothing
         If raster Is Nothing OrElse Not Resample(raster, values) Then Return
-        Dim breaks() As Single = Symbology.SurfaceFill.ColorValues.Select(Function(v) CSng(v)).ToArray
+        Dim breaks() As Single = DirectCast(Symbology.SurfaceFill, SurfaceFill).ColorValues.Select(Function(v) CSng(v)).ToArray
         If breaks.Length < 2 Then Return
         Dim bands As New ContourBandRaster(filename, breaks.Take(breaks.Length - 1).ToArray, breaks.Skip(1).ToArray)
         bands.ContourRaster(raster, values)

@@ -367,10 +367,12 @@ Public MustInherit Class Layer
 
     ''' <summary>
     ''' Full path of the file the layer shows. Setting a different name raises
-    ''' OnSourceFilenameChanged with the old one.
+    ''' OnSourceFilenameChanged with the old one. A layer that UsesParentSourceFilename and has no
+    ''' name of its own gives its parent layer's file.
     ''' </summary>
     Public Overridable Property SourceFilename As String
         Get
+            If String.IsNullOrEmpty(_sourceFilename) AndAlso UsesParentSourceFilename AndAlso TypeOf Me.Parent Is Layer Then Return DirectCast(Me.Parent, Layer).SourceFilename
             Return _sourceFilename
         End Get
         Set(value As String)
@@ -531,11 +533,11 @@ Public MustInherit Class Layer
         ResetBitmap = True
     End Sub
 
-    Public Overridable Property SurfaceFill As SurfaceFill
+    Public Overridable Property SurfaceFill As ISurfaceFill
         Get
             Return Symbology?.SurfaceFill
         End Get
-        Set(value As SurfaceFill)
+        Set(value As ISurfaceFill)
             Symbology = Symbology.GetModified(value)
         End Set
     End Property
@@ -569,6 +571,12 @@ Public MustInherit Class Layer
     Public Overridable Sub ResetDefaultSymbology()
         Symbology = Symbology.GetDefaultSymbology(Me.GetType())
     End Sub
+
+    ''' <summary>
+    ''' False shows the layer in the tree by its name alone, without the parameters that describe
+    ''' it (as the options' tree of default fills does).
+    ''' </summary>
+    Public Property UseParameters As Boolean = True
 
     Public Overridable ReadOnly Property UsesSurfaceFill As Boolean
         Get
@@ -881,7 +889,7 @@ Public MustInherit Class Layer
         If sym Is Nothing Then Return
         Dim r As Rectangle = GetNodeSymbologyRectangle()
         If UsesSurfaceFill Then
-            If SurfaceFill IsNot Nothing Then SurfaceFill.PlotLegend(g, r, True)
+            If SurfaceFill IsNot Nothing Then SurfaceFill.PlotLegend(g, r, True, True, False)
             Return
         End If
         If UsesBrush AndAlso sym.PolygonBrush IsNot Nothing Then

@@ -630,7 +630,7 @@ Public Class LayerProperties
 
   Private Sub cbScreenHistogram_CheckedChanged(sender As Object, e As EventArgs) Handles cbScreenHistogram.CheckedChanged
     If Not _loadingData AndAlso _layer IsNot Nothing AndAlso _layer.UsesSurfaceFill Then
-      _layer.SurfaceFill = _layer.SurfaceFill.ModifyRegenrate(cbScreenHistogram.Checked)
+      _layer.SurfaceFill = DirectCast(_layer.SurfaceFill, SurfaceFill).ModifyRegenrate(cbScreenHistogram.Checked)
       _layer.ResetBitmap = True
       _layer.DrawNode()
       SharedData.RASMapperReplot()
@@ -764,7 +764,7 @@ Public Class LayerProperties
       newStrechValues = False
     End If
 
-    _layer.SurfaceFill = _layer.SurfaceFill.GetModified(newStrechValues)
+    _layer.SurfaceFill = DirectCast(_layer.SurfaceFill, SurfaceFill).GetModified(newStrechValues)
     picSurfaceFill.Invalidate()
     picSurfaceFill.Refresh()
     _layer.ResetBitmap = True

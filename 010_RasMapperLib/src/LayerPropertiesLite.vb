@@ -94,7 +94,7 @@ Public Class LayerPropertiesLite
                     cboStretch.Items.Add("Discrete Values")
                 Else
                     Select Case stype
-                        Case SurfaceFillType.Stretched
+                        Case SurfaceFillType.InterpolatedStretched
                             cboStretch.Items.Add("Stretched")
 
                         Case SurfaceFillType.InterpolatedDiscreteBands
@@ -392,7 +392,7 @@ Public Class LayerPropertiesLite
             ' Clipboard text that is not valid XML makes the InnerXml assignment throw.
             xElem.InnerXml = Clipboard.GetText()
             ' Starts from the layer's user-defined symbology, then applies the pasted XML over it.
-            Dim symbology As Symbology = Symbology.XMLLoad(Symbology.GetUserDefinedSymbology(_layer), xElem)
+            Dim symbology As Symbology = Symbology.XMLLoad(xElem, Symbology.GetUserDefinedSymbology(_layer))
             UpdateSymbology(symbology)
         End If
 

@@ -81,7 +81,7 @@ Public Class LinePreserverProfileInfo
             Return CSng(_xsLayer.GetPolyline(_xsid).Length)
         End Get
     End Property
-    Public ReadOnly Property ShouldAdjustToZeroStationing As Boolean Implements IProfileInfo.ShouldAdjustToZeroStationing
+    Public ReadOnly Property ShouldAdjustToZeroStationing As Boolean
         Get
             ' Over-bank profiles keep the original stationing instead of shifting to zero.
             If _xsSubset = XSProfileFromElevationPoints.XSSubSet.OverBanksOnly Then Return False
@@ -105,7 +105,7 @@ Public Class LinePreserverProfileInfo
     Public Sub InvalidateProfile()
         _profile = Nothing
     End Sub
-    Public Function ProfileNeedsUpdate() As Boolean Implements IProfileInfo.ProfileNeedsUpdate
+    Public Function ProfileNeedsUpdate() As Boolean
         ' Only InvalidateProfile forces a recompute, and edits to the cross section are not
         ' detected here.
         If _profile Is Nothing Then Return True

@@ -47,6 +47,11 @@ Public Class MapperOptionsMapSurfaceFill
         InitializeTreeView()
     End Sub
 
+    ''' <summary>
+    ''' HDF group of the unsteady output blocks; each block is a subgroup named by the block.
+    ''' </summary>
+    Private Const OutputBlocksGroup As String = "Results/Unsteady/Output/Output Blocks"
+
     Public Sub InitializeTreeView()
         Me.tvMapType.BeginUpdate()
 
@@ -84,8 +89,7 @@ Public Class MapperOptionsMapSurfaceFill
             If res.Geometry.D2FlowArea.FeatureCount <> 0 Then
                 Using hdf5Reader As New H5Reader(res.SourceFilename)
                     Dim flowAreaName As String = res.Geometry.D2FlowArea.GetFeatureName(0)
-                    For Each blockName As String In (From block In res.OutputBlocks.Blocks
-                                                     Select blockKey = block.Key
+                    For Each blockName As String In (From blockKey In If(hdf5Reader.ExistsAsGroup(OutputBlocksGroup), hdf5Reader.GetGroupNames(OutputBlocksGroup), New List(Of String))
                                                      Where Generic2DMapParameters.HasGenericDatasets(hdf5Reader, blockKey, flowAreaName)).ToList()
                         Dim refMajor As TreeNode = Nothing
                         ' A block already placed by earlier results keeps the same parent node.
@@ -105,7 +109,7 @@ Public Class MapperOptionsMapSurfaceFill
                                                                             Order By g2m.Index
                                     If param.CanPlot Then
                                         If param.Name = "Water Surface" AndAlso
-                                            param.Location = RasMapperLib.Mapping.Location.CellCenter Then Continue For
+                                            param.Location = RasMapperLib.Mapping.Location.Cell Then Continue For
                                         If param.Name = "Velocity" AndAlso
                                             param.Location = RasMapperLib.Mapping.Location.Face Then Continue For
                                         canGoInAdditional2dVariables = True
@@ -132,7 +136,7 @@ Public Class MapperOptionsMapSurfaceFill
                             ' An empty group is skipped.
                             If blockDatasets(group).Count > 0 AndAlso
                                 blockDatasets(group).First().HasGroup Then
-                                Dim bcLineGroup As New GroupLayer(group, True, True)
+                                Dim bcLineGroup As New GroupLayer(Nothing, group)
                                 refMajor.Nodes.Add(bcLineGroup)
                                 Me._groupToTreeNode(group) = bcLineGroup
                                 groupMajor = bcLineGroup
@@ -146,7 +150,7 @@ Public Class MapperOptionsMapSurfaceFill
                                                                         Order By g2m.Index
                                 If param.CanPlot Then
                                     If blockName = "Base Output" AndAlso param.Name = "Water Surface" AndAlso
-                                        param.Location = RasMapperLib.Mapping.Location.CellCenter Then Continue For
+                                        param.Location = RasMapperLib.Mapping.Location.Cell Then Continue For
                                     If blockName = "Base Output" AndAlso param.Name = "Velocity" AndAlso
                                         param.Location = RasMapperLib.Mapping.Location.Face Then Continue For
                                     ' Datasets with an Unknown location are never listed.
@@ -339,16 +343,14 @@ Public Class MapperOptionsMapSurfaceFill
                 Dim defaultSF As ISurfaceFill = Nothing
                 If SharedData.MapTypeSurfaceFill.TryGetDefaultSurfaceFillForLayer(GetType(TerrainLayer), defaultSF) Then
                     ' Apply this one see to the map
-                    If TypeOf defaultSF Is RasMapperLib.InterpolatedSurfaceFill Then
-                        Dim isf As InterpolatedSurfaceFill = DirectCast(defaultSF, InterpolatedSurfaceFill)
-                        ' Only the colour scale and display settings come from the stored default.
-                        ' Each terrain keeps its own Values.
-                        terrain.SurfaceFill = New RasMapperLib.InterpolatedSurfaceFill(defaultSF.ColorScale,
-                                terrain.SurfaceFill.Values,
+                    If TypeOf defaultSF Is RasMapperLib.SurfaceFill Then
+                        Dim isf As SurfaceFill = DirectCast(defaultSF, SurfaceFill)
+                        ' Only the colour scale (with its alpha) and display settings come from the
+                        ' stored default. Each terrain keeps its own Values.
+                        terrain.SurfaceFill = New RasMapperLib.SurfaceFill(defaultSF.ColorScale,
+                                DirectCast(terrain.SurfaceFill, SurfaceFill).ColorValues,
                                 isf.IsStretchedRamp,
-                                isf.RegenerateForScreen,
-                                isf.Alpha,
-                                False) ' This is a terrain layer, so this has to be false
+                                isf.RegenerateForScreen)
                     Else
                         Throw New NotImplementedException
                     End If

@@ -175,7 +175,7 @@ Public Class PierElevationModificationLayer
                                 i += 1
                             Next
                         Next
-                        Math.SmartRotatePoints(_currentPier.TopCap.AngleRotation, New PointF(_currentPier.TopCap.Center.X, _currentPier.TopCap.Center.Y), cellCenters)
+                        Utility.Math.SmartRotatePoints(_currentPier.TopCap.AngleRotation, New PointF(_currentPier.TopCap.Center.X, _currentPier.TopCap.Center.Y), cellCenters)
                     End If
                 End If
             End If
@@ -196,7 +196,7 @@ Public Class PierElevationModificationLayer
                                     i += 1
                                 Next
                             Next
-                            Math.SmartRotatePoints(_currentPier.BottomCap.AngleRotation, New PointF(_currentPier.BottomCap.Center.X, _currentPier.BottomCap.Center.Y), cellCenters)
+                            Utility.Math.SmartRotatePoints(_currentPier.BottomCap.AngleRotation, New PointF(_currentPier.BottomCap.Center.X, _currentPier.BottomCap.Center.Y), cellCenters)
                         End If
                     End If
                 End If

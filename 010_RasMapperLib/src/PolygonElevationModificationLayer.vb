@@ -132,7 +132,7 @@ Public Class PolygonElevationModificationLayer
             'Delete the group we are about to write over.
             hdf.Delete(HDFGroup)
 
-            Dim grp = hdf.CreateGroup(HDFGroup)
+            hdf.CreateGroup(HDFGroup)
 
             'Write attributes first.
             Dim attrGrpName = HDFGroup & "/Attributes"

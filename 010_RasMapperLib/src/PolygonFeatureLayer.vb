@@ -125,6 +125,49 @@ Public Class PolygonFeatureLayer
         Return pgon.GenerateSegmentSpatialIndex
     End Function
 
+    ''' <summary>
+    ''' Chains the segments end to end (where they share an end point) into rings and returns the
+    ''' closed rings of three or more points that overlap extent as polygons, keeping the points' Z.
+    ''' </summary>
+    Public Shared Function MakePolygonsWithSegmentList(extent As Extent, segments As List(Of SegmentM), reporter As Global.Utility.Progress.ProgressReporter) As List(Of Feature)
+        Dim polygons As New List(Of Feature)
+        If segments Is Nothing OrElse segments.Count = 0 Then Return polygons
+        Dim byEnd As New Dictionary(Of Tuple(Of Double, Double), List(Of Integer))
+        For i = 0 To segments.Count - 1
+            For Each pt In {segments(i).A, segments(i).B}
+                Dim key = Tuple.Create(pt.X, pt.Y)
+                If Not byEnd.ContainsKey(key) Then byEnd(key) = New List(Of Integer)
+                byEnd(key).Add(i)
+            Next
+        Next
+        Dim used(segments.Count - 1) As Boolean
+        For i = 0 To segments.Count - 1
+            If used(i) Then Continue For
+            used(i) = True
+            Dim ring As New PointMs From {segments(i).A, segments(i).B}
+            Dim startKey = Tuple.Create(segments(i).A.X, segments(i).A.Y)
+            Dim current = segments(i).B
+            Dim closed As Boolean = False
+            Do
+                Dim key = Tuple.Create(current.X, current.Y)
+                If key.Equals(startKey) Then closed = True : Exit Do
+                Dim candidates = byEnd(key).Where(Function(n) Not used(n)).ToList
+                If candidates.Count = 0 Then Exit Do
+                Dim nextIdx = candidates(0)
+                used(nextIdx) = True
+                Dim seg = segments(nextIdx)
+                current = If(seg.A.X = current.X AndAlso seg.A.Y = current.Y, seg.B, seg.A)
+                ring.Add(current)
+            Loop
+            If closed AndAlso ring.Count > 3 Then
+                Dim pg As New Polygon(ring)
+                If extent Is Nothing OrElse extent.Overlaps(pg.GetExtent) Then polygons.Add(pg)
+            End If
+            If reporter IsNot Nothing Then reporter.ReportProgress(CInt(100.0 * (i + 1) / segments.Count))
+        Next
+        Return polygons
+    End Function
+
     Public Function GetAreaTolerance(fid As Integer) As Double
         Return GetAreaTolerance(Polygon(fid))
     End Function

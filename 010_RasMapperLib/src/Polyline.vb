@@ -1250,6 +1250,49 @@ Public Class Polyline
         Return New PointOnPolyline(pm, segIdx, fraction)
     End Function
     ''' <summary>
+    ''' Like NearestPointOnPolyline(ptM), over the segments from startFrom's segment onward, so
+    ''' points walked along the line project forward from the previous projection. With startFrom
+    ''' Nothing every segment is searched.
+    ''' </summary>
+    Public Function NearestPointOnPolyline(ptM As PointM, startFrom As PointOnPolyline) As PointOnPolyline
+        If startFrom Is Nothing Then Return NearestPointOnPolyline(ptM)
+        If Count = 0 Then Return Nothing
+        If Count = 1 Then Return FirstPointOnPolyline()
+        Dim minDist As Double = Double.MaxValue
+        Dim segIdx As Integer = Math.Min(Math.Max(startFrom.SegmentIndex, 0), SegmentCount() - 1)
+        For i As Integer = segIdx To SegmentCount() - 1
+            Dim dist As Double = Segment(i).DistanceToPoint(ptM)
+            If dist < minDist Then
+                minDist = dist
+                segIdx = i
+            End If
+        Next
+        Dim fraction As Double
+        Dim pm As PointM = Segment(segIdx).NearestPoint(ptM, fraction)
+        Return New PointOnPolyline(pm, segIdx, fraction)
+    End Function
+    ''' <summary>
+    ''' The nearest point on the segments that the segment spatial index (built into segmentIndex
+    ''' when Nothing) finds within searchDistance of ptM, or Nothing when there are none.
+    ''' actualDistance is the distance to the point returned.
+    ''' </summary>
+    Public Function NearestPointOnPolyline(ptM As PointM, searchDistance As Double, ByRef segmentIndex As SpatialIndex(Of Integer), ByRef actualDistance As Double) As PointOnPolyline
+        If segmentIndex Is Nothing Then segmentIndex = GenerateSegmentSpatialIndex()
+        actualDistance = Double.MaxValue
+        Dim segIdx As Integer = -1
+        For Each i As Integer In segmentIndex.GetElements(ptM, searchDistance).OrderBy(Function(n) n)
+            Dim dist As Double = Segment(i).DistanceToPoint(ptM)
+            If dist < actualDistance Then
+                actualDistance = dist
+                segIdx = i
+            End If
+        Next
+        If segIdx = -1 Then Return Nothing
+        Dim fraction As Double
+        Dim pm As PointM = Segment(segIdx).NearestPoint(ptM, fraction)
+        Return New PointOnPolyline(pm, segIdx, fraction)
+    End Function
+    ''' <summary>
     ''' The ray from ptm along vector is as long as the bounding box diagonal, so from any point
     ''' inside the box it reaches past the line. If nothing is hit, the result is the plain nearest
     ''' point.

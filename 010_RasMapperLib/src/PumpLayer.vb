@@ -40,7 +40,7 @@ Public Class PumpLayer
     Public Overrides ReadOnly Property RefreshOnNodeSelection As Boolean = True
 
     Public Sub New(geometry As RASGeometry)
-        MyBase.New(sPumps, geometry.SourceFilename, True, True)
+        MyBase.New(sPumps, geometry.SourceFilename)
         _Geometry = geometry
     End Sub
 
@@ -177,7 +177,7 @@ Public Class PumpLayer
     Public Function ShouldProcessGeospatialHwTwConnectivity(fID As Integer) As Boolean Implements IStructurePolylineLayer.ShouldProcessGeospatialHwTwConnectivity
         ' Process while the feature is being edited, or once its centerline is no longer the
         ' default one.
-        Return TypeOf Me.Feature(fID) Is EditLayers.PolylineEditable OrElse Not Me.GetIsDefaultCenterline(fID)
+        Return TypeOf Me.Feature(fID) Is PolylineEditable OrElse Not Me.GetIsDefaultCenterline(fID)
     End Function
 #End Region
 

@@ -88,7 +88,7 @@ Public Class RASEdgeLines
         SharedData.RASMapperReplot(Nothing)
     End Sub
 
-    Function ComputeEdgeLines() As Boolean
+    Function ComputeEdgeLines(Optional save As Boolean = True) As Boolean
         Try
             Console.WriteLine("LAYER=" & Name)
 
@@ -319,7 +319,7 @@ Public Class RASEdgeLines
                     SharedData.ReportMessage("Edge Lines generated in " & sw.ElapsedMilliseconds & " ms", True, False)
                 End With
 
-                Me.SaveFeatureTable()
+                If save Then Me.SaveFeatureTable()
 
                 Return True
 

@@ -274,13 +274,6 @@ Partial Public Class RASGeometry
         End Get
     End Property
 
-    Private _SA2DStructures As SA2DStructureLayer
-    Public ReadOnly Property SA2DStructures As SA2DStructureLayer
-        Get
-            Return _SA2DStructures
-        End Get
-    End Property
-
     Private _PumpStations As PumpStationLayer
     Public ReadOnly Property PumpStations As PumpStationLayer
         Get

@@ -289,9 +289,9 @@ Partial Public Class RASMapper
         If Not TypeOf selLay Is Layer Then Return
         Dim theSelectedLayer = DirectCast(selLay, Layer)
 
-        If theSelectedLayer.UsesSurfaceFill Then
+        If theSelectedLayer.UsesSurfaceFill AndAlso TypeOf theSelectedLayer.SurfaceFill Is SurfaceFill Then
 
-            Dim sf = theSelectedLayer.SurfaceFill
+            Dim sf = DirectCast(theSelectedLayer.SurfaceFill, SurfaceFill)
             Dim fnt As Font = Me.Font
             Dim printMaxText, printMinText As String
             'Lots of branching logic in the generation of the maxVal and minVal

@@ -1642,6 +1642,21 @@ Public Class RASResultsMap
     End Property
     Private _baseLayerName As String
 
+    ''' <summary>
+    ''' The output block the map reads: a generic 2D map type's own block, "Base Output" for the
+    ''' other map types (whose block is fixed, so setting it changes nothing).
+    ''' </summary>
+    Public Property OutputBlockName As String
+        Get
+            Dim g = TryCast(MapType, Mapping.Generic2DMapType)
+            Return If(g IsNot Nothing, g.OutputBlock, "Base Output")
+        End Get
+        Set(value As String)
+            Dim g = TryCast(MapType, Mapping.Generic2DMapType)
+            If g IsNot Nothing Then g.OutputBlock = value
+        End Set
+    End Property
+
     Public ReadOnly Property LayerNameWithParameters() As String
         Get
             Return LayerName & DescriptionParameters
@@ -2362,7 +2377,7 @@ Public Class RASResultsMap
     End Sub
     Protected Overrides Sub DrawNodeInternal(g As Graphics)
         If IsVisible Then
-            DrawNodeText(g, LayerNameWithParameters)
+            DrawNodeText(g, If(UseParameters, LayerNameWithParameters, LayerName))
 
 
             ' The save icon marks stored maps. The legend is drawn only when this node and all
@@ -2376,7 +2391,7 @@ Public Class RASResultsMap
                 Dim rect As Rectangle = GetNodeSymbologyRectangle()
 
                 If OutputModeIsRaster Then
-                    Me.SurfaceFill.PlotLegend(g, rect, True)
+                    Me.SurfaceFill.PlotLegend(g, rect, True, True, False)
                 Else
                     DrawNodeSymbology(g)
                 End If

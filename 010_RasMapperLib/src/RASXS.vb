@@ -2148,6 +2148,32 @@ Public Class RASXS
     End Function
 
     ''' <summary>
+    ''' The stretch of the cutline under each ineffective area (XSIneffective) or blocked obstruction
+    ''' of a section, with the block's elevation, from the blocks held in the row.
+    ''' </summary>
+    Public Sub GetObstructionLinesAndElevations(mode As GenerateExportMode, xsid As Integer, ByRef lines As List(Of Polyline), ByRef elevations As List(Of Single))
+        lines = New List(Of Polyline)
+        elevations = New List(Of Single)
+        Dim blocks As New List(Of Tuple(Of Single, Single, Single))
+        If mode = GenerateExportMode.XSIneffective Then
+            Dim ifas = GetIneffectives(xsid)
+            If ifas IsNot Nothing Then blocks.AddRange(ifas.Select(Function(b) Tuple.Create(b.LeftStation, b.RightStation, b.Elevation)))
+        Else
+            Dim obs = GetObstructions(xsid)
+            If obs IsNot Nothing Then blocks.AddRange(obs.Select(Function(b) Tuple.Create(b.LeftStation, b.RightStation, b.Elevation)))
+        End If
+        Dim xsPl As Polyline = GetPolyline(xsid)
+        ' Block stations are measured from the profile's first station, as in GenerateExportLayer.
+        Dim xslen As Single = FirstStation(xsid)
+        For Each b In blocks
+            Dim plm As New PointMs
+            xsPl.PointSubsection(xsPl.PointAtDistance(b.Item1 - xslen), xsPl.PointAtDistance(b.Item2 - xslen), plm)
+            lines.Add(New Polyline(plm))
+            elevations.Add(b.Item3)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Returns the list object held by the row, so editing it in place changes the row. Nothing is
     ''' returned when no blocks are set.
     ''' </summary>
@@ -2180,6 +2206,15 @@ Public Class RASXS
 
     Public Overrides Function GetFeatureName(fid As Integer) As String
         Return GetRiverName(fid) & " - " & GetReachName(fid) & " - " & GetRiverStationName(fid)
+    End Function
+
+    ''' <summary>
+    ''' The feature name (see GetFeatureName) of the cross section at river, reach and station; a connection
+    ''' name, when given, names the feature by itself (as in StructureIdentifier).
+    ''' </summary>
+    Public Shared Function FormNameUsingRRRS(river As String, reach As String, rs As String, connection As String) As String
+        If Not String.IsNullOrEmpty(connection) Then Return connection
+        Return river & " - " & reach & " - " & rs
     End Function
 
     Public Overrides Function GetFeatureDisplayLabel(fid As Integer) As String
@@ -2309,6 +2344,21 @@ Public Class RASXS
 
     Public Function GetBankProperties(xsid As Integer) As BankProperties
         Return TryCast(FeatureRow(xsid)(sBankProperties), BankProperties)
+    End Function
+
+    ''' <summary>
+    ''' Where the left bank station lies on the cutline; undefined (NaN) when the section has no bank properties.
+    ''' </summary>
+    Public Function GetLeftBankPoint(xsid As Integer) As PointM
+        Dim bp As BankProperties = GetBankProperties(xsid)
+        If bp Is Nothing OrElse bp.LeftBankPoint Is Nothing Then Return PointM.Undefined
+        Return bp.LeftBankPoint.PointM
+    End Function
+
+    Public Function GetRightBankPoint(xsid As Integer) As PointM
+        Dim bp As BankProperties = GetBankProperties(xsid)
+        If bp Is Nothing OrElse bp.RightBankPoint Is Nothing Then Return PointM.Undefined
+        Return bp.RightBankPoint.PointM
     End Function
 
     Public Function GetLeftBankStation(xsid As Integer) As Single

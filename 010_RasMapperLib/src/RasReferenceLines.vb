@@ -19,7 +19,7 @@ Public Class RasReferenceLines
     Public Overrides ReadOnly Property CanRename As Boolean = False
 
     Public Sub New(geometry As RASGeometry)
-        MyBase.New("Reference Lines", geometry.SourceFilename, True, True)
+        MyBase.New("Reference Lines", geometry.SourceFilename)
         Me._Geometry = geometry
     End Sub
     Public Overrides ReadOnly Property DefaultLayerName As String

@@ -219,7 +219,7 @@ Public Class RectangleElevationModificationLayer
 
 				' A fully contained line is replaced from station 0 to its full length.
 				If modSub.Contains(polyline) Then
-					ElevationModificationGroup.ReplaceProfileSubsection(profile:=profile, polyLen:=polyLen, modSubStart:=0, modSubEnd:=polyLen, modType:=modType, modValue:=modValue)
+					ElevationModificationGroup.ReplaceProfileSubsection(pf:=profile, pfLength:=polyLen, startStation:=0, endStation:=polyLen, modType:=modType, modValue:=modValue)
 					profiles(polyIdx) = profile
 				Else
 					' Otherwise only the stretches of the line inside the rectangle are
@@ -232,8 +232,8 @@ Public Class RectangleElevationModificationLayer
 
 					For contIdx As Integer = 0 To modSubsegs.Count - 1
 						Dim modSubSeg As Tuple(Of Double, Double) = modSubsegs(contIdx)
-						ElevationModificationGroup.ReplaceProfileSubsection(profile:=profile, polyLen:=polyLen,
-																			modSubStart:=CSng(modSubSeg.Item1), modSubEnd:=CSng(modSubSeg.Item2),
+						ElevationModificationGroup.ReplaceProfileSubsection(pf:=profile, pfLength:=polyLen,
+																			startStation:=CSng(modSubSeg.Item1), endStation:=CSng(modSubSeg.Item2),
 																			modType:=modType, modValue:=modValue)
 						profiles(polyIdx) = profile
 					Next

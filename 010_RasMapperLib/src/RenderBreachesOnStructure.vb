@@ -21,8 +21,8 @@ Public Class RenderBreachesOnStructure(Of T As {FeatureLayer, IVirtualFeatureLay
 	Public Sub New(lyr As T, Optional overrideSymbology As Func(Of Symbology) = Nothing)
 		MyBase.New(lyr)
 
-		lyr.AddAttributeColumn(sCachedPolygon, GetType(Polygon), Nothing, Utility.DataColumnViewState.Invisible)
-		lyr.AddAttributeColumn(sCachedPolygonValid, GetType(Boolean), Nothing, Utility.DataColumnViewState.Invisible)
+		lyr.AddAttributeColumn(sCachedPolygon, GetType(Polygon), Nothing, DataColumnViewState.Invisible)
+		lyr.AddAttributeColumn(sCachedPolygonValid, GetType(Boolean), Nothing, DataColumnViewState.Invisible)
 
 		_getOverrideSymbology = overrideSymbology
 
@@ -74,7 +74,10 @@ Public Class RenderBreachesOnStructure(Of T As {FeatureLayer, IVirtualFeatureLay
 			Dim iAni = CType(treeNode, IAnimatingLayer)
 			Dim startStation As Single, endStation As Single
 			Dim struc = CType(Layer.SourceLayer, StructureLayer)
-			If struc.TryReadBreachStartEnd(fid, iAni.CurrentProfileIndex, startStation, endStation) = False Then Return Nothing
+			' The profile index comes from the selected results map, as in StructureLayer.PlotLayer.
+			Dim resMap = TryCast(iAni, RASResultsMap)
+			If resMap Is Nothing OrElse Not resMap.IsProfile Then Return Nothing
+			If struc.TryReadBreachStartEnd(fid, resMap.ProfileIndex, startStation, endStation) = False Then Return Nothing
 			Dim pline = Layer.GetPolyline(fid)
 			If Polyline.IsValidPolyline(pline) = False Then Return Nothing
 			' Takes the part of the structure centerline between the two breach stations, then
@@ -92,7 +95,7 @@ Public Class RenderBreachesOnStructure(Of T As {FeatureLayer, IVirtualFeatureLay
 		If Layer.Geometry.IsResultFile = False Then Return
 		Dim raster = plot.Raster
 
-		Dim symbology As Utility.Symbology
+		Dim symbology As Symbology
 		If _getOverrideSymbology IsNot Nothing Then symbology = _getOverrideSymbology() Else symbology = Layer.Symbology
 
 		' Changing the selected animating layer, including moving to or from having none, also

@@ -23,7 +23,7 @@ Public Class RenderCalculatedEdgeLineModifier
         ' any time that we get a vertex change, need to recompute the edge lines
         AddHandler edgeLines.Geometry.XS.FeatureChanged, Sub(ob, ev)
                                                              Select Case ev.ChangeType
-                                                                 Case FeatureChangeType.Insert, FeatureChangeType.Delete, FeatureChangeType.GeometryModify, FeatureChangeType.AttributeModify
+                                                                 Case FeatureChangedType.FeatureAdded, FeatureChangedType.FeatureDeleted, FeatureChangedType.FeatureModified
                                                                      ' This only marks the lines stale. Any number of
                                                                      ' edits between draws cost one recompute, at the
                                                                      ' next GetPolyline.

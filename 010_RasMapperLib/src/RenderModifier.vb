@@ -39,8 +39,13 @@ Public Class RenderPolylineAsPolygonModifier(Of T As {FeatureLayer, IProvidePoly
 
     End Sub
 
-    Public Sub New(lyr As T, columnDependencies As IList(Of String), Optional invalidateOnFeatureChanged As Boolean = True)
+    Private _getOverrideSymbology As Func(Of Symbology) = Nothing
+
+    ''' <param name="overrideSymbology">Draws with this symbology instead of the layer's (Nothing: the layer's)</param>
+    Public Sub New(lyr As T, columnDependencies As IList(Of String), Optional invalidateOnFeatureChanged As Boolean = True,
+                   Optional overrideSymbology As Func(Of Symbology) = Nothing)
         Me.New(lyr)
+        _getOverrideSymbology = overrideSymbology
         If columnDependencies IsNot Nothing Then
             For Each c In columnDependencies
                 ' A change to any dependency column marks that row's cached polygon invalid, so it
@@ -91,12 +96,13 @@ Public Class RenderPolylineAsPolygonModifier(Of T As {FeatureLayer, IProvidePoly
     End Function
 
     Public Overrides Sub PlotLayer(plot As Plot, g As Geospatial.Rendering.IGraphics)
+        Dim symbology As Symbology = If(_getOverrideSymbology IsNot Nothing, _getOverrideSymbology(), Layer.Symbology)
         For i As Integer = 0 To Layer.FeatureCount - 1
             Dim pgon = GetPolygon(i)
             If pgon Is Nothing Then
-                Layer.GetPolyline(i).PlotFeature(plot, g, Layer.Symbology, Layer.SelectedPlotOptions)
+                Layer.GetPolyline(i).PlotFeature(plot, g, symbology, Layer.SelectedPlotOptions)
             Else
-                pgon.PlotFeature(plot, g, Layer.Symbology, Layer.SelectedPlotOptions)
+                pgon.PlotFeature(plot, g, symbology, Layer.SelectedPlotOptions)
             End If
         Next
     End Sub

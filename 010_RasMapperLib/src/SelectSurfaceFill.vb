@@ -24,7 +24,7 @@ Public Class SelectSurfaceFill
             ' The items are blank. DrawItem paints each one from ColorScales at the same index, so
             ' the two lists must stay aligned.
             cboColor.Items.Add("")
-            If curSurfaceFill.ColorScale.EqualCS(utilDrawing.ColorScales(i)) Then cboColor.SelectedIndex = i
+            If utilDrawing.ColorScales(i).EqualCS(New utilDrawing.ColorScale("", curSurfaceFill.ColorScale.Colors.ToArray)) Then cboColor.SelectedIndex = i
         Next
 
         'mark any undefined colorscales
@@ -69,9 +69,9 @@ Public Class SelectSurfaceFill
         Dim cs As utilDrawing.ColorScale = utilDrawing.ColorScales(cboColor.SelectedIndex)
         Dim alpha As Integer = tb.Value
 
-        ' The caller's SurfaceFill is changed as soon as a control changes, before OK or Cancel is
-        ' pressed.
-        SurfaceFill.AssignColorScale(cs, alpha)
+        ' SurfaceFill is replaced as soon as a control changes, before OK or Cancel is pressed; the
+        ' values, banding and regeneration stay.
+        SurfaceFill = New SurfaceFill(New ColorScale(cs.Colors), SurfaceFill.ColorValues, SurfaceFill.IsStretchedRamp, SurfaceFill.RegenerateForScreen).GetModified(CByte(alpha))
 
         pic.Invalidate()
 

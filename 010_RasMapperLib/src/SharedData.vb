@@ -1067,13 +1067,13 @@ Public Class SharedData
     End Property
 
     ''' <summary>The folder last used for downloads from the given web terrain source (a saved folder).</summary>
-    Public Shared Function GetDownloadWebTerrainFolder(source As AddWebTerrain.WebSource) As String
+    Public Shared Function GetDownloadWebTerrainFolder(source As [Enum]) As String
         Dim s = ""
         _savedFolders.TryGetValue("DownloadWebTerrainFolder" & source.ToString, s)
         Return s
     End Function
 
-    Public Shared Sub SetDownloadWebTerrainFolder(source As AddWebTerrain.WebSource, folder As String)
+    Public Shared Sub SetDownloadWebTerrainFolder(source As [Enum], folder As String)
         _savedFolders("DownloadWebTerrainFolder" & source.ToString) = folder
     End Sub
 #End Region
@@ -2089,6 +2089,15 @@ Public Class SharedData
         Public Shared FlowPathLines As Symbology = DefaultSettings.Symbologies.Flowpathlines
         Public Shared Levees As Symbology = DefaultSettings.Symbologies.Levees
         Public Shared Structures As Symbology = DefaultSettings.Symbologies.Structures
+        ''' <summary>
+        ''' Symbology of the polygons that show structures at their plotted width: the structures' own
+        ''' (outline and translucent fill), read when drawn so that a change to it shows.
+        ''' </summary>
+        Public Shared ReadOnly Property StructuresWidth As Symbology
+            Get
+                Return Structures
+            End Get
+        End Property
         Public Shared CulvertGroups As Symbology = DefaultSettings.Symbologies.CulvertGroups
         Public Shared CulvertBarrels As Symbology = DefaultSettings.Symbologies.CulvertBarrels
         Public Shared StorageAreas As Symbology = DefaultSettings.Symbologies.StorageAreas

@@ -722,7 +722,7 @@ Public Class StoredResultMap
             g.DrawImageUnscaled(bitmap, CInt(Bounds.Left + DrawNodeTextSize.Width), Bounds.Top + 1)
             If Me.NodeAndAllParentsChecked Then
                 Dim r As Rectangle = GetNodeSymbologyRectangle()
-                SurfaceFill.PlotLegend(g, r, True)
+                SurfaceFill.PlotLegend(g, r, True, True, False)
             End If
         End If
     End Sub

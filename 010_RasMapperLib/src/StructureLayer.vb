@@ -267,7 +267,19 @@ Public Class StructureLayer
 
     Protected Overrides Sub OnFeatureRightClicked(fid As Integer, hitPt As PointM, cms As ContextMenuStrip)
         MyBase.OnFeatureRightClicked(fid, hitPt, cms)
+        StructureLayerBaseRightClick(Me, fid, hitPt, cms)
+    End Sub
 
+    ''' <summary>
+    ''' Counts the layers derived from this one (lateral, inline, bridge, SA/2D views) that are in an edit session.
+    ''' </summary>
+    Public Property IsEditingDataSemaphore As Integer = 0
+
+    ''' <summary>
+    ''' The structure items of the right-click menu, shared by this layer and the layers derived from it
+    ''' (they show rows of this layer, so fid is the same).
+    ''' </summary>
+    Public Sub StructureLayerBaseRightClick(lyr As FeatureLayer, fid As Integer, hitPt As PointM, cms As ContextMenuStrip)
         ' Plot options are offered only when this geometry belongs to a result file and its
         ' results are loaded.
         If Me.Geometry.IsResultFile AndAlso Me.Geometry.Results IsNot Nothing Then
@@ -555,7 +567,7 @@ Public Class StructureLayer
         End Using
     End Sub
 
-    Private Function TryReadBreachStartEnd(fid As Integer, profileIdx As Integer,
+    Friend Function TryReadBreachStartEnd(fid As Integer, profileIdx As Integer,
                                            breachStartStation As Single, breachEndStation As Single) As Boolean
         Dim structurePath = GetStructureVariablesDataset(fid)
         Dim breachPath = GetBreachingVariablesDataset(fid)

@@ -10,6 +10,7 @@ Public MustInherit Class StructureOutletOverrideLayer
     Implements IGeometryLayer
     Implements IPolylineStructureElementLayer
     Implements IProvideWidth
+    Implements Structures.IStructurePolylineLayer
 
     Public Const sWidth As String = "Widths"
     Private Const sStation As String = "Station"
@@ -90,7 +91,7 @@ Public MustInherit Class StructureOutletOverrideLayer
     Private Function GetWidth1(fid As Integer) As Single Implements IProvideWidth.GetWidth
         Return GetWidth(fid)
     End Function
-    Private Function GetWidth2(fid As Integer) As Single Implements IPolylineStructureElementLayer.GetWidth
+    Private Function GetWidth2(fid As Integer) As Single Implements IPolylineStructureElementLayer.GetWidth, Structures.IStructurePolylineLayer.GetWidth
         Return GetWidth(fid)
     End Function
 
@@ -209,6 +210,24 @@ Public MustInherit Class StructureOutletOverrideLayer
 
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer
         Return Geometry.Structures
+    End Function
+
+    ''' <summary>
+    ''' Ties the outlet to the structure at structIdx (-1 clears it).
+    ''' </summary>
+    Public Sub SetStructure(fid As Integer, structIdx As Integer)
+        Structures.StructureElementLayerExtensions.SetStructureByIndex(Me, fid, structIdx)
+    End Sub
+
+    Public Function AddNewElement(parentIndex As Integer, Optional elementName As String = "") As Integer Implements Structures.IStructurePolylineLayer.AddNewElement
+        Return Structures.StructureElementLayerExtensions.AddNewElementByIndex(Me, parentIndex, elementName)
+    End Function
+
+    ''' <summary>
+    ''' Outlet lines are drawn by the user, so their ends are always used for connectivity.
+    ''' </summary>
+    Public Function ShouldProcessGeospatialHwTwConnectivity(fID As Integer) As Boolean Implements Structures.IStructurePolylineLayer.ShouldProcessGeospatialHwTwConnectivity
+        Return True
     End Function
 #End Region
 

@@ -13,7 +13,7 @@ Public Class Symbology
     Public ReadOnly Pen As Pen
     Public ReadOnly PolygonBrush As SolidBrush
     Public ReadOnly PointSymbol As PointSymbol
-    Public ReadOnly SurfaceFill As SurfaceFill
+    Public ReadOnly SurfaceFill As ISurfaceFill
     Public ReadOnly HillshadeProperties As HillshadeProperties
     Public ReadOnly ContourProperties As ContourProperties
 
@@ -33,7 +33,7 @@ Public Class Symbology
     ''' polygonBrush must be a SolidBrush at run time, because it is narrowed into the SolidBrush
     ''' field.
     ''' </summary>
-    Public Sub New(ByVal pen As Pen, byval polygonBrush as Brush, byval pointsymbol As PointSymbol, ByVal surfaceFill As SurfaceFill, ByVal hillshadeProperties As HillshadeProperties, ByVal contourProperties As ContourProperties)
+    Public Sub New(ByVal pen As Pen, byval polygonBrush as Brush, byval pointsymbol As PointSymbol, ByVal surfaceFill As ISurfaceFill, ByVal hillshadeProperties As HillshadeProperties, ByVal contourProperties As ContourProperties)
         Me.Pen = pen
         Me.PolygonBrush = polygonBrush
         Me.PointSymbol = pointsymbol
@@ -46,7 +46,7 @@ Public Class Symbology
     ''' Surface fill, hillshade and contour settings take their library defaults.
     ''' </summary>
     Public Sub New(ByVal pen As Pen, byval polygonBrush as Brush, byval pointsymbol As PointSymbol)
-        Me.New(pen, polygonBrush, pointsymbol, SurfaceFill.DefaultFill, HillshadeProperties.DefaultHillshade, ContourProperties.DefaultContour)
+        Me.New(pen, polygonBrush, pointsymbol, RasMapperLib.SurfaceFill.DefaultFill, HillshadeProperties.DefaultHillshade, ContourProperties.DefaultContour)
     End Sub
 
 #Region "Static Symbology Functions"
@@ -68,6 +68,36 @@ Public Class Symbology
 
     Public Shared Function GetUserDefinedSymbology(ByVal layerType As Type) As Symbology
         Return SharedData.LayerSymbology.GetForType(layerType)
+    End Function
+
+    ''' <summary>
+    ''' The maps whose surface fill differs from the one the options' default push would give them:
+    ''' the stored default for their map type, else their built-in default.
+    ''' </summary>
+    Public Shared Function GetMapsWithCustomSurfaceFill(maps As IEnumerable(Of RASResultsMap)) As List(Of RASResultsMap)
+        Return maps.Where(Function(map)
+                              Dim defaultSF As ISurfaceFill = Nothing
+                              If Not SharedData.MapTypeSurfaceFill.TryGetDefaultSurfaceFillForMapName(map.MapType, defaultSF) Then defaultSF = map.GetDefaultMapSurfaceFill()
+                              Return map.SurfaceFill IsNot Nothing AndAlso Not map.SurfaceFill.Matches(defaultSF)
+                          End Function).ToList
+    End Function
+
+    ''' <summary>
+    ''' The terrains whose surface fill differs from the one the options' default push would give
+    ''' them. A terrain keeps its own values, so against a stored default only the colour scale and
+    ''' display settings count; without one the terrain's built-in default is compared whole.
+    ''' </summary>
+    Public Shared Function GetTerrainsWithCustomSurfaceFill(terrains As IEnumerable(Of TerrainLayer)) As List(Of TerrainLayer)
+        Return terrains.Where(Function(t)
+                                  Dim sf = TryCast(t.SurfaceFill, RasMapperLib.SurfaceFill)
+                                  If sf Is Nothing Then Return t.SurfaceFill IsNot Nothing
+                                  Dim defaultSF As ISurfaceFill = Nothing
+                                  If SharedData.MapTypeSurfaceFill.TryGetDefaultSurfaceFillForLayer(GetType(TerrainLayer), defaultSF) Then
+                                      Dim d = TryCast(defaultSF, RasMapperLib.SurfaceFill)
+                                      Return d Is Nothing OrElse Not sf.Matches(New RasMapperLib.SurfaceFill(d.ColorScale, sf.ColorValues, d.IsStretchedRamp, d.RegenerateForScreen))
+                                  End If
+                                  Return Not sf.Matches(t.GetDefaultSurfaceFill())
+                              End Function).ToList
     End Function
 #End Region
 
@@ -230,11 +260,16 @@ Public Class Symbology
         If brush Is Nothing Then
             brush = baseSymbology.PolygonBrush
         End If
-        Dim sFill = SurfaceFill.XMLLoad(exactNode, baseSymbology.SurfaceFill)
+        Dim sFill = RasMapperLib.SurfaceFill.XMLLoad(exactNode, baseSymbology.SurfaceFill)
         ' Runs after the regular load, so it is handed the fill already merged with the base.
-        SurfaceFill.TryXMLLoad_5_0(exactNode, sFill)
+        RasMapperLib.SurfaceFill.TryXMLLoad_5_0(exactNode, sFill)
+        ' A discrete fill (a color map, as land cover keeps) is saved in its own element and replaces
+        ' the ramp.
+        Dim fill As ISurfaceFill = sFill
+        Dim colorMapNode = TryCast(ColorMap.XMLNodeFromParent(exactNode), XmlElement)
+        If colorMapNode IsNot Nothing Then fill = ColorMap.XMLLoadUnknownType(colorMapNode)
 
-        Return New Symbology(pen, brush, pointSym, sFill, hillshadeProps, contourProps)
+        Return New Symbology(pen, brush, pointSym, fill, hillshadeProps, contourProps)
     End Function
 
 #End Region
@@ -317,7 +352,7 @@ Public Class Symbology
         Return New Symbology(Pen, PolygonBrush, PointSymbol, SurfaceFill, HillshadeProperties, newContour)
     End Function
 
-    Public Function GetModified(ByVal newSurfaceFill As SurfaceFill) As Symbology
+    Public Function GetModified(ByVal newSurfaceFill As ISurfaceFill) As Symbology
         Return New Symbology(Pen, PolygonBrush, PointSymbol, newSurfaceFill, HillshadeProperties, ContourProperties)
     End Function
 

@@ -33,6 +33,7 @@ Public Class TerrainLayer
         MyBase.New(name, terrainFilename)
         InitializeInternal()
         ResetSurfaceFillToDefault()
+        LoadModifications()
     End Sub
     ''' <summary>
     ''' The tile cache must exist before any Resample call, because the parallel resample reads and
@@ -310,6 +311,49 @@ Public Class TerrainLayer
 
 
     Public Const shdfFilter = "Terrain (*.hdf)|*.hdf"
+
+    Private _modifications As ElevationModificationGroup
+    ''' <summary>
+    ''' The elevation modifications kept in this terrain's file (under /Modifications). They are
+    ''' applied to resampled rasters, profiles and (with obstructions) point elevations.
+    ''' </summary>
+    Public ReadOnly Property Modifications As ElevationModificationGroup
+        Get
+            If _modifications Is Nothing Then _modifications = New ElevationModificationGroup(Me)
+            Return _modifications
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The modification group is the terrain's first child and is read again from the file.
+    ''' </summary>
+    Private Sub LoadModifications()
+        If Not Nodes.Contains(Modifications) Then Nodes.Insert(0, Modifications)
+        Modifications.LoadModificationsFromHDF5()
+    End Sub
+
+    Protected Overrides Sub OnSourceFilenameChanged(oldName As String)
+        MyBase.OnSourceFilenameChanged(oldName)
+        LoadModifications()
+    End Sub
+
+    ''' <summary>
+    ''' The saved modification group element goes to the group this terrain made for its file.
+    ''' </summary>
+    Protected Overrides Function XMLLoadChild(xmlEl As XmlElement) As Boolean
+        If Not String.Equals(GetTypeNameFromXML(xmlEl), GetType(ElevationModificationGroup).Name) Then Return False
+        If Not Nodes.Contains(Modifications) Then Nodes.Insert(0, Modifications)
+        Modifications.XMLLoad(xmlEl)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Brings the terrain file's metadata up to date (its file type) before modifications are
+    ''' written into it.
+    ''' </summary>
+    Public Shared Sub HDFWriteLatestVersion(hw As H5Writer)
+        SharedData.HDFWriteFileType(hw, SharedData.sHecTerrain)
+    End Sub
 
 
     Protected Overrides Sub LoadContextMenuItems(sender As Object, e As System.ComponentModel.CancelEventArgs)
@@ -1022,6 +1066,7 @@ Public Class TerrainLayer
         End If
 
         ObstructRasterALPHA(raster, values)
+        _modifications?.ObstructRaster(raster, values)
 
     End Sub
 
@@ -1097,6 +1142,7 @@ Public Class TerrainLayer
 
         ' Obstructions are applied last, so they override both raster values and stitch fill.
         ObstructRasterALPHA(raster, values)
+        _modifications?.ObstructRaster(raster, values)
 
         Return True
     End Function
@@ -1628,6 +1674,7 @@ Public Class TerrainLayer
         If Not stitchTIN Is Nothing Then
             stitchTIN.ComputePointElevationsIfNoData(points, z)
         End If
+        If useObstructions Then _modifications?.ObstructPoints(points, z, Nothing)
 
     End Sub
 
@@ -1658,8 +1705,8 @@ Public Class TerrainLayer
         Return ComputeProfile(New Polyline(polylinePoints), filterTol)
     End Function
 
-    Public Function ComputeProfile(polyline As Polyline, Optional filterTol As Single = Single.NaN) As Profile
-        Return ComputeProfiles({polyline}.ToList, filterTol, Nothing)(0)
+    Public Function ComputeProfile(polyline As Polyline, Optional filterTol As Single = Single.NaN, Optional useModifications As Boolean = True) As Profile
+        Return ComputeProfiles({polyline}.ToList, filterTol, Nothing, useModifications)(0)
     End Function
 
     Public Function CutMeshProfiles(mesh As MeshFV2D) As List(Of Point2D)()
@@ -1708,7 +1755,8 @@ Public Class TerrainLayer
     ''' files fill 0–60% of progress, stitches 60–80%, and the end reports 100.
     ''' </summary>
     Public Function ComputeProfiles(polylines As List(Of Polyline),
-                                    Optional filterTol As Single = Single.NaN, Optional reportProgress As Action(Of Integer) = Nothing) As Profile()
+                                    Optional filterTol As Single = Single.NaN, Optional reportProgress As Action(Of Integer) = Nothing,
+                                    Optional useModifications As Boolean = True) As Profile()
         If reportProgress Is Nothing Then
             reportProgress = Sub(p)
                              End Sub
@@ -1759,6 +1807,7 @@ Public Class TerrainLayer
         For i = 0 To profileData.Count - 1
             profileData(i).SortByStation()
         Next
+        If useModifications Then _modifications?.ObstructProfiles(polylines, profileData)
 
         ' Filtering runs only for a positive, non-NaN tolerance.
         If Not Single.IsNaN(filterTol) AndAlso filterTol > 0 Then
@@ -2537,7 +2586,7 @@ Public Class TerrainLayer
     ''' </summary>
     Public Function ComputeBitmapSimple(data As Single(), width As Integer, height As Integer) As Bitmap
         Dim bmp As New Bitmap(width, height)
-        Dim fill = Me.SurfaceFill
+        Dim fill = DirectCast(Me.SurfaceFill, SurfaceFill)
         Dim argbs(data.Count - 1) As Integer
         Parallel.For(0, data.Count, Sub(n As Integer)
                                         If data(n) <> -9999.0F Then
@@ -2996,7 +3045,7 @@ Public Class TerrainLayer
         Dim r = GetNodeSymbologyRectangle()
         Dim bmp As New Bitmap(r.Width, r.Height)
         Using g = Graphics.FromImage(bmp)
-            SurfaceFill.PlotLegend(g, 0, 0, r.Width, r.Height)
+            DirectCast(SurfaceFill, SurfaceFill).PlotLegend(g, 0, 0, r.Width, r.Height)
         End Using
         Return bmp
     End Function

@@ -66,7 +66,7 @@ Public Structure TileCacheComputeOptions
         PlanName = map.Results.PlanShortID
         MapTypeName = map.MapType.DefaultLayerName
         Filename = outputFilename
-        map.SurfaceFill.GetCSV(LegendValuesCSV, LegendColorsCSV)
+        DirectCast(map.SurfaceFill, SurfaceFill).GetCSV(LegendValuesCSV, LegendColorsCSV)
         DatasetIdentifier = tableIdentifier
         Dim directoryName As String = Path.GetDirectoryName(outputFilename)
         ' The output folder must exist before the tile database file can be created in it.
@@ -217,7 +217,7 @@ Public Class TileCacheComputable
                         Return Nothing
                     End Try
 
-                    Using bmp = _map.SurfaceFill.ComputeBitmap(-9999.0F, warped.Bands(0), 256, 256)
+                    Using bmp = DirectCast(_map.SurfaceFill, SurfaceFill).ComputeBitmap(-9999.0F, warped.Bands(0), 256, 256)
                         Dim tileImage = New MemoryStream()
                         bmp.Save(tileImage, ImageFormat.Png)
                         Return tileImage.ToArray()

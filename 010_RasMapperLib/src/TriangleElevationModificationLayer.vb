@@ -54,9 +54,9 @@ Public Class TriangleElevationModificationLayer
 		' added.
 		ElevationModificationGroup.InitializeElevationModTypeSerializer()
 
-		AddManagedAttributeColumn("Name", "Name", GetType(String), Nothing, Utility.DataColumnViewState.FreeRange, False)
-		AddManagedAttributeColumn("Elevation Value", "Elevation Value", GetType(Single), Nothing, Utility.DataColumnViewState.FreeRange, False)
-		AddManagedAttributeColumn("Elevation Type", "Elevation Type", GetType(ElevationModificationType), Nothing, Utility.DataColumnViewState.GrayedOut, False)
+		AddManagedAttributeColumn("Name", "Name", GetType(String), Nothing, DataColumnViewState.FreeRange, False)
+		AddManagedAttributeColumn("Elevation Value", "Elevation Value", GetType(Single), Nothing, DataColumnViewState.FreeRange, False)
+		AddManagedAttributeColumn("Elevation Type", "Elevation Type", GetType(ElevationModificationType), Nothing, DataColumnViewState.GrayedOut, False)
 	End Sub
 
 	Protected Overrides Sub LoadContextMenuItems(sender As Object, e As CancelEventArgs)

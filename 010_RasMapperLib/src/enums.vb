@@ -2,6 +2,7 @@ Imports Utility.Extensions
 
 Public Enum DGVChangedType
     CellsModified
+    RowModified = CellsModified
     RowsDeleted
     RowsAdded
 End Enum

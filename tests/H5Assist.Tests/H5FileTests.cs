@@ -201,6 +201,52 @@ namespace H5Assist.Tests
         }
 
         [Fact]
+        public void CompoundTableRebuiltFromReadColumnsPacksFieldsAfterADroppedOne()
+        {
+            string file = NewFile("rebuild.h5");
+            using (var writer = new H5Writer(file))
+            {
+                var def = new CompoundTypeDefinition();
+                def.AddStringField("Name", 4);
+                def.AddField<float>("Length");
+                def.AddField<int>("ID");
+                writer.Create1DCompoundDataset("/Lines", 2, def);
+                using (var cw = new CompoundWriter(writer, "/Lines", 2))
+                {
+                    cw.WriteColumn(0, new[] { "BC1", "BC2" });
+                    cw.WriteColumn(1, new[] { 1f, 2f });
+                    cw.WriteColumn(2, new[] { 5, 6 });
+                }
+
+                // The old Length column is dropped and a new one goes last, as when line lengths are saved again.
+                var kept = writer.ReadCompoundElements("/Lines").Where(kvp => kvp.Key.Name != "Length").OrderBy(kvp => kvp.Key.Offset).ToList();
+                var rebuilt = new CompoundTypeDefinition();
+                foreach (var kvp in kept)
+                    rebuilt.AddField(kvp.Key);
+                rebuilt.AddField<float>("Length");
+                writer.Delete("/Lines");
+                writer.Create1DCompoundDataset("/Lines", 2, rebuilt);
+                using (var cw = new CompoundWriter(writer, "/Lines", 2))
+                {
+                    for (int i = 0; i < kept.Count; i++)
+                        cw.WriteColumn(i, kept[i].Value);
+                    cw.WriteColumn(kept.Count, new[] { 10.5f, 20.5f });
+                }
+            }
+
+            using (var reader = new H5Reader(file))
+            {
+                var fields = reader.ReadCompoundElements("/Lines").Keys.ToList();
+                Assert.Equal(new[] { "Name", "ID", "Length" }, fields.Select(f => f.Name));
+                Assert.Equal(new[] { 0, 4, 8 }, fields.Select(f => f.Offset));
+                var table = reader.ReadCompoundDataset("/Lines");
+                Assert.Equal(new[] { "BC1", "BC2" }, table.GetColumn<string>("Name"));
+                Assert.Equal(new[] { 5, 6 }, table.GetColumn<int>("ID"));
+                Assert.Equal(new[] { 10.5f, 20.5f }, table.GetColumn<float>("Length"));
+            }
+        }
+
+        [Fact]
         public void RowCacheReadsRowsAcrossChunks()
         {
             string file = NewFile("rows.h5");

@@ -1008,17 +1008,38 @@ Namespace EditLayers
             '' and adds them to the current layer and notifies the layer
             '' to plot
 
-            Dim ftList = SharedData.CopiedFeatures.ToList()
+            AddFeaturesFromSharedData(Nothing, True)
+        End Sub
+
+        ''' <summary>
+        ''' Adds the clipboard features to the end of the layer as one undoable operation and returns their new FIDs.
+        ''' pastedFeatures receives the added features, in the order of the returned FIDs.
+        ''' </summary>
+        ''' <param name="include">Which clipboard features to take (Nothing: all)</param>
+        ''' <param name="convert">Turns a clipboard feature into the feature to add (Nothing: as is)</param>
+        ''' <param name="afterAdd">Called with the new FIDs after they are added</param>
+        Protected Function AddFeaturesFromSharedData(ByRef pastedFeatures As List(Of Feature), clearClipboard As Boolean,
+                                                     Optional include As Predicate(Of Feature) = Nothing,
+                                                     Optional convert As Func(Of Feature, Feature) = Nothing,
+                                                     Optional afterAdd As Action(Of List(Of Integer)) = Nothing) As List(Of Integer)
+            Dim ftList = SharedData.CopiedFeatures.Where(Function(ft) include Is Nothing OrElse include(ft)).ToList()
+            If convert IsNot Nothing Then ftList = ftList.Select(convert).ToList()
+            pastedFeatures = ftList
+            Dim fids As New List(Of Integer)
             If ftList.Count = 0 Then
-                Return
+                Return fids
             End If
 
+            Dim firstFid As Integer = Me.ActiveLayer.FeatureCount
             Dim addFeaturesOp = New EditOperations.AddFeatureRange(Me, ftList)
             Me.ExecutePushUndo(addFeaturesOp, True)
+            fids.AddRange(Enumerable.Range(firstFid, ftList.Count))
+            afterAdd?.Invoke(fids)
 
             '' Finally clear the selected/copied features from the shared clipboard
-            SharedData.CopiedFeatures.Clear()
-        End Sub
+            If clearClipboard Then SharedData.CopiedFeatures.Clear()
+            Return fids
+        End Function
 
         Public Overridable Sub OnFeatureRightClicked(fid As Integer, hitPt As PointM, cms As System.Windows.Forms.ContextMenuStrip)
             Dim delText As String = ""
@@ -1346,7 +1367,7 @@ Namespace EditLayers
             End If
         End Sub
 
-        Private Sub CloseActiveFeature()
+        Friend Sub CloseActiveFeature()
             '' NOTE: ActiveLayer should have a valid layer selected at this point
 
             If Not Me._canCloseActiveFeature Then
@@ -1482,7 +1503,9 @@ Namespace EditLayers
                 '' We have no active feature (the feature isn't active for being edited)
                 '' So we should be able to tell the Layer to delete the entire feature (or features)
                 '' that are currently selected.
-                operation = New DeleteFeatures(Me, Me._ftLayer.SelectedFeatures)
+                Dim delOp = New DeleteFeatures(Me, Me._ftLayer.SelectedFeatures)
+                If Not ConfirmDeletion(delOp) Then Return False
+                operation = delOp
                 Me._ftLayer.SelectedFeatures.ClearSelection()
 
                 OnUserTryDelete(operation)
@@ -1508,7 +1531,9 @@ Namespace EditLayers
                 If curFt.Count = pts.Count AndAlso Not (TypeOf Me Is MultiPointFeatureEditor) Then
                     '' All points selected from feature
                     Me.CloseActiveFeature()
-                    operation = New DeleteFeatures(Me, Me._ftLayer.SelectedFeatures)
+                    Dim delOp = New DeleteFeatures(Me, Me._ftLayer.SelectedFeatures)
+                    If Not ConfirmDeletion(delOp) Then Return False
+                    operation = delOp
                     Me._ftLayer.SelectedFeatures.ClearSelection()
                     OnUserTryDelete(operation)
                 Else
@@ -1536,7 +1561,9 @@ Namespace EditLayers
 
         Public Sub DeleteFeature(fID As Integer)
             Dim operation As EditOperation
-            operation = New DeleteFeatures(Me, fID)
+            Dim delOp = New DeleteFeatures(Me, fID)
+            If Not ConfirmDeletion(delOp) Then Return
+            operation = delOp
 
             Me._ftLayer.SelectedFeatures.ClearSelection()      '' Deselect current selection
             ' The hook runs before the operation is applied.
@@ -1548,6 +1575,26 @@ Namespace EditLayers
         Protected Overridable Sub OnUserTryDelete(operation As DeleteFeatures)
 
         End Sub
+
+        ''' <summary>
+        ''' Asked before features are deleted. Return False to cancel; a derived editor may narrow the operation.
+        ''' </summary>
+        Protected Overridable Function ConfirmDeletion(ByRef operation As DeleteFeatures) As Boolean
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Undoes the last operation and drops it, so that it cannot be redone.
+        ''' </summary>
+        Public Function TryUndoWithoutRedo() As Boolean
+            Dim redoCount As Integer = Me._redoOperations.Count
+            If Not TryUndo() Then Return False
+            While Me._redoOperations.Count > redoCount
+                Me._redoOperations.Pop()
+            End While
+            Me._editorToolBar.CanRedo = Me._redoOperations.Count > 0
+            Return True
+        End Function
 
         Public Sub ClearUndoRedoStack()
             Me._undoOperations.Clear()

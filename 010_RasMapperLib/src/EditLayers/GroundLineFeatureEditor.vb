@@ -89,7 +89,7 @@ Public Class GroundLineFeatureEditor
                                                                          If _groundLineLayer.SelectedFeatures.Count > 0 Then
                                                                              fid = _groundLineLayer.SelectedFeatures.FIDs.First()
                                                                          End If
-                                                                         Dim editor = New GroundLineEditor(Me, _groundLineLayer, fid, userClickedNotSectionMarker:=False)
+                                                                         Dim editor = New GroundLineEditor(Me, _groundLineLayer, fid, isNew:=False)
                                                                          editor.ShowDialog()
                                                                          If editor.Result Then
                                                                              ' A layer-wide change is raised only when the dialog
@@ -159,7 +159,7 @@ Public Class GroundLineFeatureEditor
 
         Dim editTableMI As ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem("  Edit Ground Line Modification", My.Resources.Edit_table_16,
                                                                      Sub(ob As Object, ev As EventArgs)
-                                                                         Dim editor = New GroundLineEditor(Me, _groundLineLayer, fid, userClickedNotSectionMarker:=False)
+                                                                         Dim editor = New GroundLineEditor(Me, _groundLineLayer, fid, isNew:=False)
                                                                          editor.ShowDialog()
                                                                          If editor.Result Then
                                                                              Me.ForceFeatureChangeOnLayer(True, -1)
@@ -247,7 +247,7 @@ Public Class GroundLineFeatureEditor
             Return False
         End If
 
-        Dim editor = New GroundLineEditor(Me, _groundLineLayer, _groundLineLayer.FeatureCount - 1, userClickedNotSectionMarker:=True)
+        Dim editor = New GroundLineEditor(Me, _groundLineLayer, _groundLineLayer.FeatureCount - 1, isNew:=True)
         editor.ShowDialog()
         If (editor.Result = True) Then
             Me.ForceFeatureChangeOnLayer(True, -1)
@@ -279,7 +279,7 @@ Public Class GroundLineFeatureEditor
     Private Sub CreateControlPointsUsingPolylineProfile(ByVal fid As Integer)
         Dim polylineProfile As Profile = _groundLineLayer.GetProfile(fid)
         Dim controlPoints As PointMs = PolygonElevationModificationLayer.ComputePerimeterPointsFromPerimeterProfile(_groundLineLayer, fid, polylineProfile)
-        Dim geoms As New List(Of LayerFramework.Feature)
+        Dim geoms As New List(Of RasMapperLib.Feature)
         Using consolid As New PlotLayerConsolidator(SharedData.RasMapper)
             SimpleComputeWindow.Compute(Sub(reporter)
                                             Dim i As Integer = 0

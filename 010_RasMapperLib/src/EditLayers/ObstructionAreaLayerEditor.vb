@@ -128,7 +128,7 @@ Namespace EditLayers
                     ' The offset is halved until the polygon no longer self-intersects. Starting
                     ' from 30, the tries are 30, 15, 7.5 and so on.
                     Do
-                        p = ilines(j).GetOffsetPolygon(ibuf, Nothing, Nothing)
+                        p = ilines(j).GetOffsetPolygon(ibuf)
                         ibuf /= 2.0!
                     Loop While p.SelfIntersects()
                     ilayer.Add(p)

@@ -48,7 +48,8 @@ Namespace EditLayers
         End Property
 
         Public Sub New(ByVal virtualLayer As VirtualFeatureLayer)
-            MyBase.New(virtualLayer)
+            ' Edits go to the source layer's features (see VirtualFeatureLayer.GetFeatureEditor).
+            MyBase.New(TryCast(virtualLayer.SourceLayer, PolylineFeatureLayer))
 
             'Make sure our layer type is appropriate
             If Not TypeOf virtualLayer.SourceLayer Is StructureElementLayer Then
@@ -257,11 +258,11 @@ Namespace EditLayers
                         'check for multiple intersections
                         Dim fPline As Polyline = pline(fid)
                         Dim sPline As Polyline = geom.Structures(i)
-                        Dim sInd As Geospatial.Core.SpatialIndex(Of Integer) = Nothing
+                        Dim sInd As SpatialIndex(Of Integer) = Nothing
 
                         ' Returns at once without checking the remaining structures, and
                         ' _intersectionFID is left at this structure's index.
-                        If (fPline.GetLineIntersectionMulti(sPline, sInd).Count > 1) Then
+                        If (fPline.GetLineIntersectionMulti(sPline).Count > 1) Then
                             _errorMessage += " The " + _groupedItemName + " intersects a structure multiple times.  It is only allowed to intersect a structure once."
                             Return False
                         End If

@@ -14,6 +14,7 @@ Namespace Structures
         ''' 2. Create an extensions module for your pline layer type and call this function only during the feature layer initialize phase
         ''' 3. Maybe create wrapper functions for some of these methods
         ''' </remarks>
+        <Runtime.CompilerServices.Extension()>
         Public Sub InitializeCommonStructurePolylineColumns(Of T As {FeatureLayer, IStructurePolylineLayer})(lyr As T)
             'common columns for all structure
             lyr.AddAttributeColumn("US Segment", GetType(SegmentM), Nothing, DataColumnViewState.Invisible)

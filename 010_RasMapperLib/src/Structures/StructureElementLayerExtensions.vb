@@ -58,5 +58,69 @@ Public Module StructureElementLayerExtensions
         Return Polygon.MergeToMultipartPolygon(newPolygons)
     End Function
 
+    ''' <summary>
+    ''' Ties an element or group to the structure at structIdx of its structure layer. Elements are found by the
+    ''' River, Reach, RS and Connection columns (see TryGetStructureIndex), so those are set; -1 clears them.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Sub SetStructureByIndex(Of T As {FeatureLayer, IStructureElementLayer})(ByVal lyr As T, ByVal fid As Integer, ByVal structIdx As Integer)
+        Dim sid As StructureIdentifier = Nothing
+        Dim structLayer As IStructureLayer = lyr.GetAssociatedStructureLayer
+        If structIdx >= 0 AndAlso structLayer IsNot Nothing Then sid = structLayer.GetStructureIdentifier(structIdx)
+        lyr.SetRiverName(fid, If(sid?.River, ""))
+        lyr.SetReachName(fid, If(sid?.Reach, ""))
+        lyr.SetRiverStationName(fid, If(sid?.RiverStation, ""))
+        lyr.SetConnectionName(fid, If(sid?.Connection, ""))
+    End Sub
+
+    ''' <summary>
+    ''' Puts an opening in the group at groupFid of groupLayer: the opening takes the group's structure and name
+    ''' (which is how it is matched to its group) and the group's index; -1 clears them.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Sub SetGroupByIndex(Of T As {FeatureLayer, IGroupedStructureElementLayer}, G As {FeatureLayer, IGroupStructureElementLayer})(ByVal lyr As T, ByVal groupLayer As G, ByVal fid As Integer, ByVal groupFid As Integer)
+        Dim sgi As StructureGroupIdentifier = Nothing
+        If groupFid >= 0 AndAlso groupLayer IsNot Nothing Then sgi = Global.RasMapperLib.StructureElementLayerExtensions.GetGroupIdentifier(groupLayer, groupFid)
+        lyr.SetRiverName(fid, If(sgi?.StructureID?.River, ""))
+        lyr.SetReachName(fid, If(sgi?.StructureID?.Reach, ""))
+        lyr.SetRiverStationName(fid, If(sgi?.StructureID?.RiverStation, ""))
+        lyr.SetConnectionName(fid, If(sgi?.StructureID?.Connection, ""))
+        lyr.SetContainingGroupName(fid, If(sgi?.GroupName, ""))
+        lyr.SetContainingGroupIndex(fid, groupFid)
+    End Sub
+
+    ''' <summary>
+    ''' The index of the group (in groupLayer) whose structure and name the opening carries; -1 when none matches.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function TryGetGroupIndexByIdentifier(Of T As {FeatureLayer, IGroupedStructureElementLayer}, G As {FeatureLayer, IGroupStructureElementLayer})(ByVal lyr As T, ByVal groupLayer As G, ByVal fid As Integer) As Integer
+        If groupLayer Is Nothing Then Return -1
+        Return Global.RasMapperLib.StructureElementLayerExtensions.FindMatchingGroup(groupLayer, Global.RasMapperLib.StructureElementLayerExtensions.GetContainingGroupIdentifier(lyr, fid))
+    End Function
+
+    ''' <summary>
+    ''' Moves the stored group index of every opening in group fromGroupFID to toGroupFID.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Sub UpdateGroupIndices(Of T As {FeatureLayer, IGroupedStructureElementLayer})(ByVal lyr As T, ByVal fromGroupFID As Integer, ByVal toGroupFID As Integer)
+        If fromGroupFID = -1 Then Return
+        For fid As Integer = 0 To lyr.FeatureCount - 1
+            If lyr.GetContainingGroupIndex(fid) = fromGroupFID Then lyr.SetContainingGroupIndex(fid, toGroupFID)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Adds an empty element tied to the structure at parentIndex, named elementName or a name unique within that structure.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function AddNewElementByIndex(Of T As {FeatureLayer, IStructureElementLayer})(ByVal lyr As T, ByVal parentIndex As Integer, ByVal elementName As String) As Integer
+        Dim fid As Integer = lyr.FeatureCount
+        lyr.AddFeature(Nothing)
+        lyr.SetStructureByIndex(fid, parentIndex)
+        If String.IsNullOrEmpty(elementName) Then elementName = lyr.GetUniqueNameWithinStructure(parentIndex)
+        lyr.SetFeatureName(fid, elementName)
+        Return fid
+    End Function
+
 End Module
 End Namespace
