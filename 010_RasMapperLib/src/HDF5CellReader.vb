@@ -299,7 +299,9 @@ Public Class HDF5MemoryDiskMap
                                      Dim newArr(dt.Rows.Count - 1) As String
                                      For cpt = 0 To dt.Rows.Count - 1
                                          Dim v = dt.Rows(cpt)(memoryIndex)
-                                         newArr(cpt) = ser.Item1(If(IsDBNull(v), Nothing, v))
+                                         ' A table can hold an enum column's values as the underlying integer.
+                                         If IsDBNull(v) Then v = Nothing Else If colType.IsEnum AndAlso Not colType.IsInstanceOfType(v) Then v = [Enum].ToObject(colType, v)
+                                         newArr(cpt) = ser.Item1(v)
                                      Next
                                      hcw.WriteColumn(diskIndex, newArr)
                                  End Sub)

@@ -27,6 +27,29 @@ Public Class ManningsNValuePolygonEditorDialog
         SetInitialValues()
     End Sub
 
+    ''' <summary>
+    ''' Picks a classification of the land cover layer and its value of the layer's first parameter
+    ''' (Manning's n for land cover). A name not in the classification may be typed.
+    ''' </summary>
+    Public Sub New(ByVal lcLayer As LandCoverLayer, ByVal classificationValue As String)
+
+        InitializeComponent()
+        Me.StartPosition = FormStartPosition.CenterParent
+
+        Dim param = If(lcLayer.Parameters Is Nothing OrElse lcLayer.Parameters.Count = 0, Nothing, lcLayer.Parameters(0))
+        If param IsNot Nothing Then lblReach.Text = param.VariableName & ":"
+        If lcLayer.Classification IsNot Nothing Then
+            For Each className In lcLayer.Classification.GetAllClassifications().Values
+                If cboName.Items.Contains(className) Then Continue For
+                cboName.Items.Add(className)
+                If param IsNot Nothing AndAlso param.Values.ContainsKey(className) Then _kvp.Item(className) = param.Values(className)
+            Next
+        End If
+        ' Selecting a listed name shows its stored value through SelectedIndexChanged.
+        cboName.SelectedIndex = cboName.Items.IndexOf(classificationValue)
+        cboName.Text = classificationValue
+    End Sub
+
     Private Sub ManningsNValuePolygonEditor_Load(sender As Object, e As EventArgs) Handles Me.Load
 
     End Sub
@@ -90,6 +113,21 @@ Public Class ManningsNValuePolygonEditorDialog
     Public ReadOnly Property Description As String
         Get
             Description = _desc
+        End Get
+    End Property
+
+    Public ReadOnly Property Classification As String
+        Get
+            Return _desc
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The confirmed value, for the first parameter; the others are not edited here.
+    ''' </summary>
+    Public ReadOnly Property Values As List(Of Single)
+        Get
+            Return New List(Of Single) From {_val}
         End Get
     End Property
 

@@ -707,6 +707,8 @@ Partial Public Class MeshFV2D
         Dim raster As RasterM = plot.Raster
         Dim rastTri As New RasterizeTriangle(raster)
         Dim pointMs As New PointMs
+        _tinHeights = New Single(raster.CellCount - 1) {}
+        Utility.Math.ArraySetAll(_tinHeights, Single.NaN)
 
         For i As Integer = 0 To _cells.Count - 1
             Dim cell As Cell = _cells(i)
@@ -725,16 +727,39 @@ Partial Public Class MeshFV2D
                 PointsOnFaceBeforeMidside(face, fullPoint, pointMs) ' There should almost always be two points.
                 pointMs.SetLinearZ(0, 1)
                 For j As Integer = 0 To pointMs.Count - 2
+                    _tinTriangle = {cellPoint, pointMs(j), pointMs(j + 1)}
                     rastTri.ComputeCellsBarycentric(cellPoint, pointMs(j), pointMs(j + 1), AddressOf InterpolateHeight)
                 Next
 
                 PointsOnFaceAfterMidside(face, fullPoint, pointMs) ' There should almost always be two points.
                 pointMs.SetLinearZ(1, 0)
                 For j As Integer = 0 To pointMs.Count - 2
+                    _tinTriangle = {cellPoint, pointMs(j + 1), pointMs(j)}
                     rastTri.ComputeCellsBarycentric(cellPoint, pointMs(j + 1), pointMs(j), AddressOf InterpolateHeight)
                 Next
             Next
         Next
+        ' Each plot cell is one pixel; the height (0 to 1) sets the opacity of the symbology's pen colour.
+        Using bmp As New System.Drawing.Bitmap(raster.Cols, raster.Rows)
+            For idx As Integer = 0 To _tinHeights.Length - 1
+                If Single.IsNaN(_tinHeights(idx)) Then Continue For
+                Dim alpha As Integer = CInt(255 * System.Math.Max(0, System.Math.Min(1, _tinHeights(idx))))
+                bmp.SetPixel(idx Mod raster.Cols, idx \ raster.Cols, Color.FromArgb(alpha, symbology.Pen.Color))
+            Next
+            g.DrawImage(bmp, 0, 0)
+        End Using
+    End Sub
+
+    ' The triangle PlotTinCells is rasterizing, and the heights InterpolateHeight writes, one per plot cell.
+    Private _tinTriangle() As PointM
+    Private _tinHeights() As Single
+
+    ''' <summary>
+    ''' Stores the triangle's Z at the cell, from the barycentric weights of its three vertices.
+    ''' Vertex 0 is the cell point, which has no Z and stands at 0.
+    ''' </summary>
+    Private Sub InterpolateHeight(cellIdx As Integer, w0 As Single, w1 As Single, w2 As Single)
+        _tinHeights(cellIdx) = CSng(w1 * _tinTriangle(1).Z + w2 * _tinTriangle(2).Z)
     End Sub
 #End Region
 

@@ -487,28 +487,28 @@ Public Class PointMs
                       indexMaxZ, indexMinZ, indexMaxM, indexMinM)
         If indexMaxZ >= 0 AndAlso indexMaxM >= 0 Then
             Return New Extent(
-                MyBase.Item(indexMinX).X,
                 MyBase.Item(indexMaxX).X,
-                MyBase.Item(indexMinY).Y,
+                MyBase.Item(indexMinX).X,
                 MyBase.Item(indexMaxY).Y,
-                MyBase.Item(indexMinZ).Z,
+                MyBase.Item(indexMinY).Y,
                 MyBase.Item(indexMaxZ).Z,
-                MyBase.Item(indexMinM).M,
-                MyBase.Item(indexMaxM).M)
+                MyBase.Item(indexMinZ).Z,
+                MyBase.Item(indexMaxM).M,
+                MyBase.Item(indexMinM).M)
         ElseIf indexMaxZ >= 0 Then
             Return New Extent(
-                MyBase.Item(indexMinX).X,
                 MyBase.Item(indexMaxX).X,
-                MyBase.Item(indexMinY).Y,
+                MyBase.Item(indexMinX).X,
                 MyBase.Item(indexMaxY).Y,
-                MyBase.Item(indexMinZ).Z,
-                MyBase.Item(indexMaxZ).Z)
+                MyBase.Item(indexMinY).Y,
+                MyBase.Item(indexMaxZ).Z,
+                MyBase.Item(indexMinZ).Z)
         Else
             Return New Extent(
-                MyBase.Item(indexMinX).X,
                 MyBase.Item(indexMaxX).X,
-                MyBase.Item(indexMinY).Y,
-                MyBase.Item(indexMaxY).Y)
+                MyBase.Item(indexMinX).X,
+                MyBase.Item(indexMaxY).Y,
+                MyBase.Item(indexMinY).Y)
         End If
     End Function
 

@@ -548,9 +548,6 @@ Partial Public Class RASMapper
 
         mLayer.SetLabelFeatures("Name")
         mLayer.AddAttributeColumn("n_Value", GetType(Single), Nothing, DataColumnViewState.FreeRange)
-        ' Each completed edit recomputes the pixel lists of all features, so the n values follow
-        ' the latest polygons.
-        mLayer.AddEditCompletionAction(Sub() mLayer.RecomputeAllFeaturePixelLists())
 
         mLayer.StartEditing()
         Return mLayer
