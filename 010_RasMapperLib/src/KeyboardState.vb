@@ -18,7 +18,13 @@ Public Class KeyboardState
 
         ' CInt selects the user32 overload that takes an Integer. Without it, this call would
         ' resolve to this same Keys overload.
-        retVal = GetKeyState(CInt(key))
+        Try
+            retVal = GetKeyState(CInt(key))
+        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            ' Without user32 (Mono off Windows) the modifier keys are read from WinForms; other keys read as up.
+            Dim modifier As Keys = If(key = Keys.ShiftKey, Keys.Shift, If(key = Keys.ControlKey, Keys.Control, If(key = Keys.Menu, Keys.Alt, key)))
+            If (modifier = Keys.Shift OrElse modifier = Keys.Control OrElse modifier = Keys.Alt) AndAlso (Control.ModifierKeys And modifier) = modifier Then retVal = &H8000S
+        End Try
 
         'If the high-order bit is 1, the key is down
         'Otherwise, it is up.

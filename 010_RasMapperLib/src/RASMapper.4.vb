@@ -70,8 +70,9 @@ Partial Public Class RASMapper
 
         tvw.BeginUpdate()
 
-        tvw.Width = splitHorizontal.Panel1.Width - tvw.Left
-        tvw.Height = splitHorizontal.Panel1.Height - tvw.Top
+        ' ClientSize: under Mono a SplitterPanel's Width and Height read 0 until the form is shown.
+        tvw.Width = splitHorizontal.Panel1.ClientSize.Width - tvw.Left
+        tvw.Height = splitHorizontal.Panel1.ClientSize.Height - tvw.Top
 
         'Add event Delegates
         AddHandler Application.Idle, AddressOf RedrawModifiedNodes
@@ -81,7 +82,7 @@ Partial Public Class RASMapper
         tbOptions.Top = 0
         tbOptions.Left = tvw.Left
         tbOptions.Width = tvw.Width
-        tbOptions.Height = splitHorizontal.Panel2.Height - lblMousePosition.Height - 3 - 3 - 3
+        tbOptions.Height = splitHorizontal.Panel2.ClientSize.Height - lblMousePosition.Height - 3 - 3 - 3
 
         lstStatus.Left = 0
         lstStatus.Top = 0

@@ -1,8 +1,9 @@
 ' RM29, terrain modifications: a modification layer under a terrain is saved in the terrain's own file,
 ' comes back with the terrain (TerrainLayer.Modifications) and is rasterized onto the terrain.
+<Collection("GDAL")>
 Public Class TerrainModificationTests
 
-    <Fact(Skip:="SharedData's setup shows a modal message (and so waits under xvfb) when no GDAL folder is beside the test host")>
+    <Fact>
     Public Sub RectangleModificationSavedInTheTerrainFileRaisesTheResampledTerrain()
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
         Dim asc As String = Path.Combine(dir, "ground.asc")

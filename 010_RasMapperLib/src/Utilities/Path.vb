@@ -154,6 +154,9 @@ Public MustInherit Class Path
     Public Shared Function MakeAbsolute(ByVal filename As String, ByVal baseFilename As String) As String
         ' In VB, Nothing compares equal to "", so a Nothing filename also returns "".
         If filename = "" Then Return ""
+        ' Project files written on Windows keep ".\name"; native libraries (GDAL, HDF5) need the
+        ' platform's separator.
+        filename = filename.Replace("\"c, IO.Path.DirectorySeparatorChar)
 
         Dim r As String = ""
         Dim basePath As String = IO.Path.GetDirectoryName(baseFilename)
