@@ -6,9 +6,11 @@ Public Class frmConvert
 
         ' Command() gives the arguments without the program name; splitting on "/" makes each
         ' piece start with a switch name, and the text before the first "/" matches nothing.
+        ' Only a "/" at the start or after a space and followed by one word is a switch, so the
+        ' "/" inside a path such as /tmp/x/a.flt does not split it.
         Dim strbl As String = Command()
 
-        Dim strargs As String() = strbl.Split("/"c)
+        Dim strargs As String() = System.Text.RegularExpressions.Regex.Split(strbl, "(?<=^|\s)/(?=[^\s/]+(?:\s|$))")
         Dim valuename As String = ""
         Dim valueunits As String = ""
         Dim valuetolerance As Single = Single.NaN

@@ -154,7 +154,7 @@ Partial Class RASMapper
     Private _vel As VelocityController
     Private _editToolbar As FeatureEditorToolbar
     Private _activeEditor As EditLayers.FeatureEditor
-    Private _animatingMaps As Generic.List(Of RASResultsMap)
+    Private _animatingMaps As New Generic.List(Of RASResultsMap)
     Private _maxAnimationProfile As Integer
 
     ''' <summary>
