@@ -142,13 +142,13 @@ Public Class RASBankLines
                         Dim bankProps As BankProperties = RasXS.GetBankProperties(intCount)
                         If Single.IsNaN(bankProps.LeftBankFraction) AndAlso Single.IsNaN(bankProps.RightBankFraction) Then
                             Me.Geometry.Errors.AddError(New GeometryErrorCollection(Me, intCount,
-                                                                                    New GeometryError("Missing both left and right bank stations", errLevel, GeometryErrorLevel.Fatal)))
+                                                                                    {New GeometryError("Missing both left and right bank stations", errLevel, GeometryErrorLevel.Fatal)}))
                         ElseIf Single.IsNaN(bankProps.LeftBankFraction) Then
                             Me.Geometry.Errors.AddError(New GeometryErrorCollection(Me, intCount,
-                                                                                    New GeometryError("Missing left bank station", errLevel, GeometryErrorLevel.Fatal)))
+                                                                                    {New GeometryError("Missing left bank station", errLevel, GeometryErrorLevel.Fatal)}))
                         ElseIf Single.IsNaN(bankProps.RightBankFraction) Then
                             Me.Geometry.Errors.AddError(New GeometryErrorCollection(Me, intCount,
-                                                                                    New GeometryError("Missing right bank station", errLevel, GeometryErrorLevel.Fatal)))
+                                                                                    {New GeometryError("Missing right bank station", errLevel, GeometryErrorLevel.Fatal)}))
 
                         End If
                     Next
