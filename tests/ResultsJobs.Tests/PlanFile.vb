@@ -1,0 +1,109 @@
+Imports RasMapperLib
+
+''' <summary>
+''' A small plan results file: the geometry part written by the project's own geometry code
+''' (an empty geometry and one 2D flow area meshed by MeshFV2D), then the plan information and the
+''' unsteady output the compute engine would write (time stamps and cell water surfaces).
+''' </summary>
+Public Module PlanFile
+
+    Public Const MeshName As String = "Area1"
+    Public ReadOnly ProfileNames As String() = {"01JAN2000 00:00:00", "01JAN2000 01:00:00"}
+
+    Public ReadOnly Property Utm15N As Geospatial.GDALAssist.Projection
+        Get
+            Return New Geospatial.GDALAssist.EPSGProjection(32615)
+        End Get
+    End Property
+
+    Public Function NewFolder() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    End Function
+
+    ''' <summary>A 20 x 20 GeoTIFF, cells of 1 from (0, 0) to (20, 20), elevation = column + 1, in UTM zone 15N.</summary>
+    Public Function WriteElevationTiff(dir As String) As String
+        Dim tif As String = Path.Combine(dir, "dem.tif")
+        Dim data(19, 19) As Single
+        For r = 0 To 19
+            For c = 0 To 19
+                data(r, c) = c + 1
+            Next
+        Next
+        TiffAssist.FloatTiffWriter.Write(tif, data, New TiffAssist.TiffMetadata(Of Single)(-9999))
+        Geospatial.GDALAssist.Metadata.SetLocationInfo(tif, 0, 20, 1)
+        Geospatial.GDALAssist.Metadata.SetProjectionInfo(tif, Utm15N)
+        Return tif
+    End Function
+
+    ''' <summary>A terrain built from the raster in the project's projection, as the terrain dialog builds one.</summary>
+    Public Function CreateTerrain(dir As String) As String
+        Dim md As New TiffAssist.TiffMetadata(Of Single)(-9999.0F, TiffAssist.RoundTo.Thousandths)
+        Dim create As New TerrainComputable(md, True, Utm15N, New List(Of String) From {WriteElevationTiff(dir)}, dir, "Terrain", Single.NaN, False, False, False)
+        create.Run(CType(Nothing, Global.Utility.Progress.ProgressReporter))
+        Assert.True(create.Succeeded)
+        Return create.TerrainFilename
+    End Function
+
+    ''' <summary>
+    ''' Writes Plan.p01.hdf in dir: a 2D area over (2, 2)-(18, 18) with 4 x 4 cells of 4, its
+    ''' geometry associated with the terrain (when one is given), and two output times; the water
+    ''' surface of every cell is wse(time index, cell index). Without wse, the file is the plan as
+    ''' it stands before its computation (no output), under the given name.
+    ''' </summary>
+    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf") As String
+        Dim hdf As String = Path.Combine(dir, name)
+        Dim geom As RASGeometry = RASGeometry.CreateEmpty(hdf, "Geom", SharedData.EnumUnits.SIUnits)
+        If terrain IsNot Nothing Then geom.SetTerrain(New TerrainLayer("Terrain", terrain))
+
+        Dim perim As New Polygon(New PointMs(New Double() {2, 18, 18, 2}, New Double() {2, 2, 18, 18}))
+        Dim centers As New PointMs
+        For y = 4 To 16 Step 4
+            For x = 4 To 16 Step 4
+                centers.Add(New PointM(x, y))
+            Next
+        Next
+        Dim mesh As New MeshFV2D(perim, centers)
+        Assert.True(mesh.IsComplete, mesh.StatusMessage)
+        Dim areas As RASD2FlowArea = geom.D2FlowArea
+        areas.AddFeature(mesh)
+        areas.SetFeatureName(0, MeshName)
+        areas.SetMeshUpToDate(0, True)
+        areas.SetMeshHasBeenRecomputed(0, True)
+        Assert.True(areas.SaveFeatureTable())
+        Dim cellCount As Integer = mesh.CellCount
+
+        Using hw As New H5Assist.H5Writer(hdf, True, False)
+            Dim info As String = "Plan Data/Plan Information"
+            hw.CreateGroup("Plan Data")
+            hw.CreateGroup(info)
+            hw.WriteAttribute(Of String)(info, "Plan Name", "Test Plan")
+            hw.WriteAttribute(Of String)(info, "Plan ShortID", "P01")
+            hw.WriteAttribute(Of String)(info, "Simulation Start Time", ProfileNames(0))
+            hw.WriteAttribute(Of String)(info, "Simulation End Time", ProfileNames(1))
+            If wse Is Nothing Then Return hdf
+
+            Dim ts As String = RASResults.sUnsteadyProfileGroup
+            For Each g In {"Results", "Results/Unsteady", "Results/Unsteady/Output", RASResults.sUnsteadyOutputBlocks,
+                           RASResults.sUnsteadyBaseOutput, ts, ts & RASResults.sD2FlowAreas, ts & RASResults.sD2FlowAreas & "/" & MeshName}
+                hw.CreateGroup(g)
+            Next
+            hw.WriteArray(ts & "/Time", New Double() {0, 1 / 24.0})
+            hw.WriteArray(ts & "/Time Date Stamp", ProfileNames)
+            Dim ws(ProfileNames.Length - 1, cellCount - 1) As Single
+            For t = 0 To ProfileNames.Length - 1
+                For c = 0 To cellCount - 1
+                    ws(t, c) = wse(t, c)
+                Next
+            Next
+            hw.WriteArray(Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(MeshName), ws)
+        End Using
+        Return hdf
+    End Function
+
+    ''' <summary>The project's projection as an ESRI .prj in dir.</summary>
+    Public Function WritePrj(dir As String) As String
+        Dim prj As String = Path.Combine(dir, "Project.prj")
+        Utm15N.ExportEsri(prj)
+        Return prj
+    End Function
+End Module
