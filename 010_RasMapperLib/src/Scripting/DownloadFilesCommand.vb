@@ -314,6 +314,9 @@ Namespace Scripting
             If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
             Try
                 Dim acl As System.Security.AccessControl.FileSystemSecurity = System.IO.Directory.GetAccessControl(_downloadDirectory)
+            Catch ex As PlatformNotSupportedException
+                ' Mono has no access control lists: the folder need only be there.
+                If Not System.IO.Directory.Exists(_downloadDirectory) Then Return False
             Catch ex As Exception
                 Return False
             End Try
