@@ -71,6 +71,9 @@ namespace RasProcess
 
             foreach (var arg in args)
             {
+                // -debug was taken in the first pass; it is neither the command nor one of its arguments.
+                if (arg.Equals(ArgDebug, StringComparison.InvariantCultureIgnoreCase))
+                    continue;
                 if (arg.StartsWith(ArgCommand, StringComparison.InvariantCultureIgnoreCase))
                 {
                     command = arg.Substring(ArgCommand.Length);
@@ -101,9 +104,10 @@ namespace RasProcess
             if (string.IsNullOrEmpty(command))
             {
                 // No command found in "-Command=" parameter, maybe it was listed as first argument (without the option label)
-                if (!args.First().Contains('='))
+                string first = args.FirstOrDefault(a => !a.Equals(ArgDebug, StringComparison.InvariantCultureIgnoreCase));
+                if (first != null && !first.Contains('='))
                 {
-                    command = args.First();
+                    command = first;
                     otherArgs.Remove(command);
                 }
                 else
