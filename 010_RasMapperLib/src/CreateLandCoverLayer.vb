@@ -1,7 +1,8 @@
 ''' <summary>
 ''' The "New Land Cover" dialog: the new layer's HDF file and type, built either empty (classes are
 ''' then drawn as classification polygons), as a copy of an existing land-cover layer, or as the
-''' merge of two existing layers. The new layer is added to the map layers.
+''' merge of two existing layers, or from a polygon shapefile whose class-name field names each
+''' classification polygon. The new layer is added to the map layers.
 ''' </summary>
 Public Class CreateLandCoverLayer
     Inherits System.Windows.Forms.Form
@@ -18,6 +19,11 @@ Public Class CreateLandCoverLayer
     Private WithEvents btnInputB As Button
     Private WithEvents btnCreate As Button
     Private btnCancel As Button
+    Private WithEvents rbShapefile As RadioButton
+    Private WithEvents tbShapefile As TextBox
+    Private WithEvents btnShapefile As Button
+    Private cboField As ComboBox
+    Private tbCellSize As TextBox
 
     Private Const sFilter As String = "Land Cover (*.hdf)|*.hdf"
 
@@ -57,12 +63,19 @@ Public Class CreateLandCoverLayer
         rbMerge = New RadioButton With {.Text = "Merge of the layer above with:", .Location = New System.Drawing.Point(12, 150), .AutoSize = True}
         tbInputB = New TextBox With {.Location = New System.Drawing.Point(30, 173), .Size = New Size(410, 20)}
         btnInputB = New Button With {.Text = "...", .Location = New System.Drawing.Point(446, 172), .Size = New Size(30, 22)}
-        btnCreate = New Button With {.Text = "Create", .Location = New System.Drawing.Point(320, 210), .Size = New Size(75, 23)}
-        btnCancel = New Button With {.Text = "Cancel", .Location = New System.Drawing.Point(401, 210), .Size = New Size(75, 23), .DialogResult = DialogResult.Cancel}
-        Controls.AddRange({lblFile, tbFilename, btnBrowse, lblType, cboType, rbEmpty, rbCopy, tbInputA, btnInputA, rbMerge, tbInputB, btnInputB, btnCreate, btnCancel})
+        rbShapefile = New RadioButton With {.Text = "From a polygon shapefile:", .Location = New System.Drawing.Point(12, 200), .AutoSize = True}
+        tbShapefile = New TextBox With {.Location = New System.Drawing.Point(30, 223), .Size = New Size(410, 20)}
+        btnShapefile = New Button With {.Text = "...", .Location = New System.Drawing.Point(446, 222), .Size = New Size(30, 22)}
+        Dim lblField As New Label With {.Text = "Class field:", .Location = New System.Drawing.Point(30, 253), .AutoSize = True}
+        cboField = New ComboBox With {.Location = New System.Drawing.Point(110, 250), .Size = New Size(160, 21), .DropDownStyle = ComboBoxStyle.DropDownList}
+        Dim lblCell As New Label With {.Text = "Cell size:", .Location = New System.Drawing.Point(290, 253), .AutoSize = True}
+        tbCellSize = New TextBox With {.Location = New System.Drawing.Point(360, 250), .Size = New Size(80, 20)}
+        btnCreate = New Button With {.Text = "Create", .Location = New System.Drawing.Point(320, 285), .Size = New Size(75, 23)}
+        btnCancel = New Button With {.Text = "Cancel", .Location = New System.Drawing.Point(401, 285), .Size = New Size(75, 23), .DialogResult = DialogResult.Cancel}
+        Controls.AddRange({lblFile, tbFilename, btnBrowse, lblType, cboType, rbEmpty, rbCopy, tbInputA, btnInputA, rbMerge, tbInputB, btnInputB, rbShapefile, tbShapefile, btnShapefile, lblField, cboField, lblCell, tbCellSize, btnCreate, btnCancel})
         AcceptButton = btnCreate
         CancelButton = btnCancel
-        ClientSize = New Size(488, 245)
+        ClientSize = New Size(488, 320)
         FormBorderStyle = FormBorderStyle.FixedDialog
         MaximizeBox = False
         MinimizeBox = False
@@ -77,9 +90,12 @@ Public Class CreateLandCoverLayer
         btnInputA.Enabled = needA
         tbInputB.Enabled = rbMerge.Checked
         btnInputB.Enabled = rbMerge.Checked
+        For Each c As Control In {tbShapefile, btnShapefile, cboField, tbCellSize}
+            c.Enabled = rbShapefile.Checked
+        Next
     End Sub
 
-    Private Sub rb_CheckedChanged(sender As Object, e As EventArgs) Handles rbEmpty.CheckedChanged, rbCopy.CheckedChanged, rbMerge.CheckedChanged
+    Private Sub rb_CheckedChanged(sender As Object, e As EventArgs) Handles rbEmpty.CheckedChanged, rbCopy.CheckedChanged, rbMerge.CheckedChanged, rbShapefile.CheckedChanged
         UpdateEnabled()
     End Sub
 
@@ -99,6 +115,40 @@ Public Class CreateLandCoverLayer
     Private Sub btnInputB_Click(sender As Object, e As EventArgs) Handles btnInputB.Click
         tbInputB.Text = BrowseInput(tbInputB.Text)
     End Sub
+
+    Private Sub btnShapefile_Click(sender As Object, e As EventArgs) Handles btnShapefile.Click
+        Using ofd As New OpenFileDialog With {.Filter = "Shapefile (*.shp)|*.shp"}
+            If ofd.ShowDialog(Me) = DialogResult.OK Then tbShapefile.Text = ofd.FileName
+        End Using
+    End Sub
+
+    ''' <summary>Lists the shapefile's text fields, any of which can name the classes.</summary>
+    Private Sub tbShapefile_TextChanged(sender As Object, e As EventArgs) Handles tbShapefile.TextChanged
+        cboField.Items.Clear()
+        If Not IO.File.Exists(tbShapefile.Text) Then Return
+        Dim src = ShapefileStorage.LoadFeatureLayerShell(tbShapefile.Text)
+        src.FeatureTable()
+        cboField.Items.AddRange(src.ColumnNames(GetType(String)).ToArray())
+        If cboField.Items.Count > 0 Then cboField.SelectedIndex = 0
+    End Sub
+
+    ''' <summary>
+    ''' Each polygon of the shapefile becomes a classification polygon named by its classField
+    ''' value; the layer is saved and its class IDs are exported at cellSize to the .tif beside the
+    ''' .hdf. Manning's n and the other class values are then set in the layer's data table.
+    ''' </summary>
+    Public Shared Function CreateFromPolygons(filename As String, type As LandCoverLayer.LandCoverType, shapefile As String, classField As String, cellSize As Double) As LandCoverLayer
+        Dim src = ShapefileStorage.LoadFeatureLayerShell(shapefile)
+        Dim lyr As New LandCoverLayer(filename, type)
+        Dim polys = lyr.OverridePolygonLayer
+        For i = 0 To src.FeatureCount() - 1
+            polys.AddFeature(src.Feature(i))
+            polys.SetFeatureName(polys.FeatureCount() - 1, System.Convert.ToString(src.FeatureRow(i)(classField)))
+        Next
+        lyr.Save()
+        lyr.Export(lyr.TiffFilename, cellSize, Function(vals, tile) lyr.GetTileValues(vals, tile, LandCoverLayer.DTID))
+        Return lyr
+    End Function
 
     Private Sub btnBrowse_Click(sender As Object, e As EventArgs) Handles btnBrowse.Click
         Using sfd As New SaveFileDialog
@@ -141,6 +191,13 @@ Public Class CreateLandCoverLayer
         Try
             If rbEmpty.Checked Then
                 CreatedLayer = LandCoverLayer.CreateEmpty(fn, type)
+            ElseIf rbShapefile.Checked Then
+                Dim cellSize As Double
+                If cboField.SelectedItem Is Nothing OrElse Not Double.TryParse(tbCellSize.Text, cellSize) OrElse cellSize <= 0 Then
+                    MessageBox.Show(Me, "Please choose a polygon shapefile, its class field and a positive cell size.", Text)
+                    Return
+                End If
+                CreatedLayer = CreateFromPolygons(fn, type, tbShapefile.Text.Trim(), CStr(cboField.SelectedItem), cellSize)
             Else
                 Dim a = LoadInput(tbInputA.Text.Trim(), type)
                 If a Is Nothing Then Return

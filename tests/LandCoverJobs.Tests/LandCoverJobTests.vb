@@ -1,0 +1,106 @@
+' Issue 13, RM30: Tools > "New Land Cover ..." opens CreateLandCoverLayer; its "From a polygon
+' shapefile" choice names each classification polygon by the shapefile's class field, saves the
+' layer and exports its class IDs to the GeoTIFF beside the HDF. Manning's n is then set per class
+' in the layer's data table (what "Edit Land Cover Data Table" edits).
+<Collection("Window")>
+Public Class LandCoverJobTests
+
+    Private Shared Function Square(x As Double, y As Double, size As Double) As Polygon
+        Return New Polygon(New PointMs({x, x + size, x + size, x}, {y, y, y + size, y + size}))
+    End Function
+
+    ''' <summary>Forest (x 500000..500100) beside grass (x 500100..500200), y 4000000..4000100, saved by the feature layer.</summary>
+    Private Shared Function WriteCoverShapefile(dir As String) As String
+        Dim shp As String = Path.Combine(dir, "Cover.shp")
+        Dim layer As New PolygonFeatureLayer("Cover", shp)
+        layer.AddAttributeColumn("Class", GetType(String))
+        layer.AddFeature(Square(500000, 4000000, 100))("Class") = "Forest"
+        layer.AddFeature(Square(500100, 4000000, 100))("Class") = "Grass"
+        Assert.True(layer.Save())
+        Return shp
+    End Function
+
+    ''' <summary>The dialog's control of that name (a WithEvents control is kept in a field named with a leading "_").</summary>
+    Private Shared Function Field(Of T)(dlg As Form, name As String) As T
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim f = If(GetType(CreateLandCoverLayer).GetField(name, flags), GetType(CreateLandCoverLayer).GetField("_" & name, flags))
+        Return CType(f.GetValue(dlg), T)
+    End Function
+
+    ''' <summary>Band 1 of the GeoTIFF as grid(column, row).</summary>
+    Private Shared Function ReadBand(tif As String) As Single(,)
+        Using r As New Geospatial.GDALAssist.GDALRaster(tif)
+            Dim rd = r.GetNativeRaster()
+            Dim grid(rd.Cols - 1, rd.Rows - 1) As Single
+            r.ReadBand(1, 0, 0, rd.Cols, rd.Rows, rd.Cols, rd.Rows, grid)
+            Return grid
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ToolsNewLandCoverFromPolygonShapefileWritesClassTiffAndTakesManningsN()
+        Dim dir = NewFolder()
+        Dim shp = WriteCoverShapefile(dir)
+        Dim hdf = Path.Combine(dir, "Land Classification", "Cover.hdf")
+        Window.Run(Sub()
+                       Dim form = OpenWindow(dir)
+                       SharedData.SRSFilename = WritePrj(dir)
+                       WhenShown(Function(f) TypeOf f Is CreateLandCoverLayer,
+                                 Sub(dlg)
+                                     Field(Of TextBox)(dlg, "tbFilename").Text = hdf
+                                     Field(Of RadioButton)(dlg, "rbShapefile").Checked = True
+                                     Field(Of TextBox)(dlg, "tbShapefile").Text = shp
+                                     Field(Of ComboBox)(dlg, "cboField").SelectedItem = "Class"
+                                     Field(Of TextBox)(dlg, "tbCellSize").Text = "10"
+                                     Button(dlg, "Create").PerformClick()
+                                 End Sub)
+                       MenuItem(form, "Tools", "New Land Cover ...").PerformClick()
+                       If MessageFault IsNot Nothing Then Throw New Exception("dialog", MessageFault)
+
+                       Dim lyr = form.MapLayersGroup.Nodes.OfType(Of LandCoverLayer)().Single()
+                       Assert.Equal("Cover", lyr.Name)
+                       Dim forest = lyr.Classification.GetID("Forest")
+                       Dim grass = lyr.Classification.GetID("Grass")
+                       Assert.True(forest > 0 AndAlso grass > 0 AndAlso forest <> grass)
+
+                       Dim ids = ReadBand(Path.ChangeExtension(hdf, "tif"))
+                       Assert.Equal(20, ids.GetLength(0))
+                       Assert.Equal(10, ids.GetLength(1))
+                       Assert.Equal(CSng(forest), ids(2, 5))
+                       Assert.Equal(CSng(grass), ids(17, 5))
+
+                       Dim tbl = LandCoverLayer.GetClassificationVariablesAsDataTable(lyr.Classification, lyr.Parameters)
+                       For Each row As System.Data.DataRow In tbl.Rows
+                           row(LandCoverLayer.MANNINGS_HDF) = If(CStr(row(LandCoverLayer.DTName)) = "Forest", 0.12F, 0.035F)
+                       Next
+                       Assert.True(lyr.TryAssigningNewParamtersUsingTable(tbl, True))
+                   End Sub)
+
+        ' Read back from its file, n at a point in each polygon is its class's value.
+        Dim back As LandCoverLayer = Nothing
+        Dim err As String = ""
+        Assert.True(LandCoverLayer.TryLoadLayer(hdf, back, err), err)
+        Dim n = Function(x As Double, y As Double) back.GetTileValues(New Single(0) {}, New RasterM(1, 1, x + 1, x, y + 1, y), LandCoverLayer.MANNINGS_HDF)(0)
+        Assert.Equal(0.12F, n(500020, 4000050))
+        Assert.Equal(0.035F, n(500170, 4000050))
+    End Sub
+
+    ' A class name with a slash (or "NoData") is not a valid class: its polygon gets no class, so its
+    ' cells in the GeoTIFF hold 0 (NoData) as cells outside every polygon do.
+    <Fact>
+    Public Sub PolygonWithInvalidClassNameGetsNoClassInTheTiff()
+        Dim dir = NewFolder()
+        Dim shp As String = Path.Combine(dir, "Cover.shp")
+        Dim layer As New PolygonFeatureLayer("Cover", shp)
+        layer.AddAttributeColumn("Class", GetType(String))
+        layer.AddFeature(Square(0, 0, 10))("Class") = "Forest"
+        layer.AddFeature(Square(10, 0, 10))("Class") = "Water/Lake"
+        Assert.True(layer.Save())
+
+        Dim lyr = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "LC.hdf"), LandCoverLayer.LandCoverType.LandCover, shp, "Class", 1.0)
+        Assert.Equal({"Forest"}, lyr.Classification.Classes.ToArray())
+        Dim ids = ReadBand(lyr.TiffFilename)
+        Assert.Equal(CSng(lyr.Classification.GetID("Forest")), ids(2, 5))
+        Assert.Equal(0.0F, ids(17, 5))
+    End Sub
+End Class
