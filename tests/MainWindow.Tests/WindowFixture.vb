@@ -63,10 +63,15 @@ Public Module Window
     ''' as a user does.
     ''' </summary>
     Public Sub AnswerFileDialog(owner As Form, filename As String)
+        ' Mono's file dialog can deadlock with its thumbnail thread when answered at once, so the
+        ' answer waits about a second after the dialog shows.
         Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        Dim seen As Integer = 0
         AddHandler t.Tick, Sub()
                                Dim dlg = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot owner AndAlso f.Visible)
                                If dlg Is Nothing Then Return
+                               seen += 1
+                               If seen < 10 Then Return
                                t.Stop()
                                t.Dispose()
                                Try
