@@ -27,7 +27,8 @@ namespace PipeClient
                     Utility.Systems.Pipe.WriteStringArray(bw, args.CandidateFiles);
                     Utility.Systems.Pipe.WriteString(bw, args.SubDatasetName);
                     Utility.Systems.Pipe.WriteString(bw, args.Title);
-                    client.WaitForPipeDrain();
+                    // Mono's Unix pipes (sockets) have no drain wait; what was written stays readable there.
+                    try { client.WaitForPipeDrain(); } catch (PlatformNotSupportedException) { }
 
                     try
                     {

@@ -53,7 +53,8 @@ namespace PipeClient
 
         public void Dispose()
         {
-            _bw.Write("-");
+            // Sent with the 4-byte length the server reads (as the synchronous reader does).
+            _bw.WriteStringA("-");
             _bw.Dispose();
             _br.Dispose();
             _client.Dispose();

@@ -43,7 +43,8 @@ namespace PipeClient
                     Utility.Systems.Pipe.WriteArray(bw, args.CellX);
                     Utility.Systems.Pipe.WriteArray(bw, args.CellY);
                     // Waits until the server has read every input before the reply is read.
-                    client.WaitForPipeDrain();
+                    // Mono's Unix pipes (sockets) have no drain wait; what was written stays readable there.
+                    try { client.WaitForPipeDrain(); } catch (PlatformNotSupportedException) { }
 
                     try
                     {

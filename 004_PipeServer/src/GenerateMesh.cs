@@ -185,7 +185,8 @@ namespace PipeServer
 
                     // Waits until the client has read everything before the pipe is disconnected,
                     // so the reply is not cut short.
-                    server.WaitForPipeDrain();
+                    // Mono's Unix pipes (sockets) have no drain wait; what was written stays readable there.
+                    try { server.WaitForPipeDrain(); } catch (PlatformNotSupportedException) { }
                 }
                 sw.Stop();
                 Console.WriteLine($"Data Transmit back: {sw.ElapsedMilliseconds} ms.\n");

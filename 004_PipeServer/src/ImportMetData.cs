@@ -104,7 +104,8 @@ namespace PipeServer
                 {
                     bw.Write(success);
                     Pipe.WriteString(bw, msg);
-                    server.WaitForPipeDrain();
+                    // Mono's Unix pipes (sockets) have no drain wait; what was written stays readable there.
+                    try { server.WaitForPipeDrain(); } catch (PlatformNotSupportedException) { }
                 }
             }
 

@@ -30,7 +30,9 @@ namespace PipeServer
                     {
                         // The length must arrive as its own 4-byte read; any other byte count ends
                         // the loop.
-                        int rx = await server.ReadAsync(filenameBuf, 0, 4);
+                        // Not resumed on a captured context: reading a result creates controls, which
+                        // install a window message context on this thread that no loop here pumps.
+                        int rx = await server.ReadAsync(filenameBuf, 0, 4).ConfigureAwait(false);
                         if (rx != 4)
                         {
                             break;
@@ -38,7 +40,7 @@ namespace PipeServer
                         var len = System.BitConverter.ToInt32(filenameBuf, 0);
                         // The name read's byte count is not checked, so the length from the prefix
                         // decides how many bytes become the string.
-                        await server.ReadAsync(filenameBuf, 0, len);
+                        await server.ReadAsync(filenameBuf, 0, len).ConfigureAwait(false);
                         string filename = enc.GetString(filenameBuf, 0, len);
                         
                         if (string.IsNullOrEmpty(filename) || !Paths.FileExistsLong(filename))

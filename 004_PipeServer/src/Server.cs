@@ -144,7 +144,9 @@ namespace PipeServer
         /// </summary>
         public static void StartSelfKillerThread()
         {
-            Process parent = Process.GetCurrentProcess().Parent();
+            Process parent;
+            // Mono's performance counters give no creating process id (0), so no parent is found there.
+            try { parent = Process.GetCurrentProcess().Parent(); } catch (ArgumentException) { parent = null; }
             if (parent == null)
             {
                 return;
