@@ -254,6 +254,13 @@ Public Class ElevationModificationGroup
         HDF5MemoryDiskMap.SetTypeSerializer(Of ElevationModificationType)(toater, toet, dv)
     End Sub
 
+    ''' <summary>The group is being edited while any of its modification layers is (a new one starts editing on its own).</summary>
+    Public Overrides ReadOnly Property IsEditingData As Boolean
+        Get
+            Return MyBase.IsEditingData OrElse AllModifiers().Any(Function(m) CType(m, Layer).IsEditingData)
+        End Get
+    End Property
+
     Public Overrides Sub OnStartEditSession()
         MyBase.OnStartEditSession()
         Dim unsureHadUnknownGroundline As Boolean = False

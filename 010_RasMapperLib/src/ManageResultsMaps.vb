@@ -57,7 +57,7 @@ Public Class ManageResultsMaps
             For Each map In res.FindAllMaps()
                 _maps.Add(map)
                 Dim status = ""
-                If map.OutputModeIsStoredType Then status = map.CheckStoredMapStatus().ToString()
+                If map.OutputModeIsStoredType Then status = map.CheckStoredMapStatus().Description
                 dgv.Rows.Add(res.Name, map.LayerName, map.MapType.Description, map.ProfileName, map.OutputMode.Description, status)
             Next
         Next

@@ -1336,7 +1336,6 @@ Public Class PointMs
         ' first, and Douglas-Peucker would get a zero-length base line. The loop below pulls last
         ' back to the final point that differs in X and Y from point first. The points after it
         ' are kept as they are.
-        keepIndex.Add(last)
         ' Pull 'last' to the first non-repeated point
         For i As Integer = last To first Step -1
             If Not MyBase.Item(first).EqualXY(MyBase.Item(i)) Then
@@ -1344,6 +1343,7 @@ Public Class PointMs
                 Exit For
             End If
         Next
+        keepIndex.Add(last)
         FilterDouglasPeucker(first, last, tolerance, keepIndex)
         For i As Integer = last + 1 To Me.Count - 1
             keepIndex.Add(i)
