@@ -200,7 +200,10 @@ Public Class TileCacheComputable
                 ' Terrain elevations are resampled onto the same grid, for ComputeSwitch to use.
                 terrain.Resample(newRaster, ngVals)
 
-                Dim pts As RASGeometryMapPoints = _map.Results.Geometry.MapPixels(newRaster)
+                ' Own map points, not the geometry's cached ones, which the map view recomputes
+                ' while this runs.
+                Dim pts As New RASGeometryMapPoints(_map.Results.Geometry)
+                pts.ComputeForRaster(newRaster)
                 _map.Results.ComputeSwitch(_map, pts, profileIdx, ngVals,
                                                                         cache, vals)
 

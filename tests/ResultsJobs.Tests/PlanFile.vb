@@ -47,10 +47,11 @@ Public Module PlanFile
     ''' <summary>
     ''' Writes Plan.p01.hdf in dir: a 2D area over (2, 2)-(18, 18) with 4 x 4 cells of 4, its
     ''' geometry associated with the terrain (when one is given), and two output times; the water
-    ''' surface of every cell is wse(time index, cell index). Without wse, the file is the plan as
+    ''' surface of every cell is wse(time index, cell index), and the normal velocity of
+    ''' every face faceVelocity(time index, face index) when given. Without wse, the file is the plan as
     ''' it stands before its computation (no output), under the given name.
     ''' </summary>
-    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf") As String
+    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf", Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing) As String
         Dim hdf As String = Path.Combine(dir, name)
         Dim geom As RASGeometry = RASGeometry.CreateEmpty(hdf, "Geom", SharedData.EnumUnits.SIUnits)
         If terrain IsNot Nothing Then geom.SetTerrain(New TerrainLayer("Terrain", terrain))
@@ -96,6 +97,15 @@ Public Module PlanFile
                 Next
             Next
             hw.WriteArray(Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(MeshName), ws)
+            If faceVelocity IsNot Nothing Then
+                Dim fv(ProfileNames.Length - 1, mesh.FaceCount - 1) As Single
+                For t = 0 To ProfileNames.Length - 1
+                    For f = 0 To mesh.FaceCount - 1
+                        fv(t, f) = faceVelocity(t, f)
+                    Next
+                Next
+                hw.WriteArray(Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(MeshName), fv)
+            End If
         End Using
         Return hdf
     End Function
@@ -105,5 +115,21 @@ Public Module PlanFile
         Dim prj As String = Path.Combine(dir, "Project.prj")
         Utm15N.ExportEsri(prj)
         Return prj
+    End Function
+
+    ''' <summary>
+    ''' A project file naming its projection, the terrain and the plan's results, with one Depth map at the
+    ''' second output time, as the program saves one.
+    ''' </summary>
+    Public Function WriteRasmap(dir As String) As String
+        Dim rasmap As String = Path.Combine(dir, "Project.rasmap")
+        Utm15N.ExportEsri(Path.Combine(dir, "Project.prj"))
+        File.WriteAllText(rasmap, "<RASMapper><Version>2.0.0</Version><RASProjectionFilename Filename="".\Project.prj"" />" &
+            "<Results Checked=""True"" Expanded=""True""><Layer Name=""Test Plan"" Type=""RASResults"" Checked=""True"" Filename="".\Plan.p01.hdf"">" &
+            "<Layer Name=""Depth"" Type=""RASResultsMap"" Checked=""True""><MapParameters MapType=""depth"" OutputMode=""Dynamic Surface"" ProfileIndex=""1"" ProfileName=""" & ProfileNames(1) & """ /></Layer>" &
+            "</Layer></Results>" &
+            "<Terrains Checked=""True""><Layer Name=""Terrain"" Type=""TerrainLayer"" Checked=""False"" Filename="".\Terrain.hdf"" /></Terrains>" &
+            "</RASMapper>")
+        Return rasmap
     End Function
 End Module
