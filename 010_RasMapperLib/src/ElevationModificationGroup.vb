@@ -269,7 +269,7 @@ Public Class ElevationModificationGroup
             ' started here. Layers already being edited are left alone.
             If model.FeatureEditor Is Nothing Then
                 'if the feature class is null, then the layer has not been populated and needs to be from the main file
-                model.OnStartEditSession()
+                model.StartEditing()
 
                 'If this is a ground liner then check to see if they need to be converted
                 If TypeOf (model) Is GroundLineModificationLayer Then

@@ -206,6 +206,9 @@ Public Class GroundLineEditor
         Using New WaitCursor(Me)
 
             _dtStaElev.Rows.Clear()
+            ' The entry row is taken off while the table is filled: with it, Mono's bound grid shows only the first added row.
+            Dim addRows = dgvStaElev.AllowUserToAddRows
+            dgvStaElev.AllowUserToAddRows = False
 
             AddControlPointsToStaElevDGV()
 
@@ -239,6 +242,7 @@ Public Class GroundLineEditor
                 row(2) = -1
                 _dtStaElev.Rows.Add(row)
             Next
+            dgvStaElev.AllowUserToAddRows = addRows
 
             StaElevDataChanged(True)
 
