@@ -706,7 +706,7 @@ Public Class DevelopmentTin
         ' triangle. Callers test IsDeleted.
         newT = .AdjacentTriangleIdx(pointIndex)
 
-        If tNumLast = newT Then
+        If newT <> -1 AndAlso tNumLast = newT Then
           'We are in a loop
           'This is a bail out point and means the point may or may not be inside of the tin.
           'This situation occurs when the point is outside of the extent

@@ -111,7 +111,7 @@ Public Class PolygonFeatureLayer
         If pgon Is Nothing OrElse pgon.Count <= 2 Then Return Nothing
         Dim tol = GetAreaTolerance(pgon)
         Dim fac As New DelaunayTINFactory(tol)
-        Dim result = fac.ComputeTIN(pgon)
+        Dim result = fac.ComputeTIN(pgon, removeDeletedTriangles:=False)
         sw.Stop()
 
         Return result
