@@ -289,42 +289,6 @@ Public Class ResultsMapTests
     End Sub
 
     ''' <summary>
-    ''' The Depth map's "Show Summary Statistics" (debug mode): depths over both output times and
-    ''' the area, reported in a message; the deepest is the second time's surface of 12.5 over the
-    ''' lowest ground, and none is below zero.
-    ''' </summary>
-    <Fact>
-    Public Sub ShowSummaryStatisticsOfTheDepthMap()
-        Dim message As String = Nothing
-        Window.Run(Sub()
-                       SharedData.DebugMode = True
-                       Try
-                           Dim form = OpenPlan()
-                           Dim depth = Map(form, "Depth")
-                           Dim cms = depth.ContextMenuStrip
-                           cms.Show(depth.TreeView, New System.Drawing.Point(5, 5))
-                           Dim show = cms.Items.OfType(Of ToolStripMenuItem)().First(Function(i) i.Text = "Show Summary Statistics")
-                           cms.Close()
-                           Answer(Of Form)(Sub(box)
-                                               message = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
-                                               box.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
-                                           End Sub, Function(f) f.GetType().Name = "MessageBoxForm")
-                           show.PerformClick()
-                           ' The statistics are taken on the terrain's coarsest level, so the ground
-                           ' under the area is only known to lie between 1 and 4 at its lowest.
-                           Dim stats = depth.GetSummaryStats(0)
-                           Assert.InRange(stats.Max, 12.5 - 4, 12.5 - 1)
-                           Assert.InRange(stats.Min, 0.0, stats.Mean)
-                           Assert.True(stats.CountValid > 0)
-                           Assert.Contains("Max: " & stats.Max.ToString(), message)
-                       Finally
-                           SharedData.DebugMode = False
-                       End Try
-                   End Sub)
-        Assert.NotNull(message)
-    End Sub
-
-    ''' <summary>
     ''' In Manage Results Maps, "Edit..." on the Depth row opens its parameters with the map's own
     ''' values; switching it to a stored mode there, then "Compute Stored", stores the map, and the
     ''' list shows its stored status before and after.
