@@ -8,14 +8,14 @@
 Public Class TerrainModificationMenuTests
 
     ' a.tif holds 100 + column, b.tif (to its east) 200 + column; cells are 10 m, rows run down from y = 4000000.
-    Private Shared ReadOnly Centre As New PointM(500055, 3999955)
-    Private Shared ReadOnly FarAway As New PointM(500155, 3999955)
+    Friend Shared ReadOnly Centre As New PointM(500055, 3999955)
+    Friend Shared ReadOnly FarAway As New PointM(500155, 3999955)
 
     ''' <summary>
     ''' The terrain as the map draws it (modifications included) on a 10 m grid whose cell centres
     ''' fall on the centres of the source cells: 10 rows by 20 columns from (500000, 4000000).
     ''' </summary>
-    Private Shared Function Drawn(terrain As TerrainLayer, ByRef raster As RasterM) As Single()
+    Friend Shared Function Drawn(terrain As TerrainLayer, ByRef raster As RasterM) As Single()
         raster = New RasterM(New PointM(500000, 4000000), 10, 20, 10)
         Dim values() As Single = Nothing
         Assert.True(terrain.Resample(raster, values))
@@ -23,7 +23,7 @@ Public Class TerrainModificationMenuTests
     End Function
 
     ''' <summary>Presses, then releases, the left button on the map at the point, as a user clicks.</summary>
-    Private Shared Sub ClickMap(form As RASMapper, pt As PointM)
+    Friend Shared Sub ClickMap(form As RASMapper, pt As PointM)
         Dim px = form.Raster.CreatePixelPoint(pt)
         Dim pic = AllControls(form).First(Function(c) c.Name = "pic")
         Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
@@ -47,7 +47,7 @@ Public Class TerrainModificationMenuTests
     End Sub
 
     ''' <summary>Names the new layer in the name prompt the menu item opens.</summary>
-    Private Shared Sub AnswerName(name As String)
+    Friend Shared Sub AnswerName(name As String)
         WhenShown(Function(f) TypeOf f Is ShowGetInput,
                   Sub(f)
                       CType(f, ShowGetInput).txtInput.Text = name
@@ -55,7 +55,7 @@ Public Class TerrainModificationMenuTests
                   End Sub)
     End Sub
 
-    Private Shared Sub StopEditingAndSave(mods As ElevationModificationGroup)
+    Friend Shared Sub StopEditingAndSave(mods As ElevationModificationGroup)
         WhenShown(Function(f) f.Text = "Stop Editing",
                   Sub(f) AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick())
         ContextItem(mods, "Stop Editing").PerformClick()

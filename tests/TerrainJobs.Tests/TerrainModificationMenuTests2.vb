@@ -7,41 +7,7 @@
 <Collection("Window")>
 Public Class TerrainModificationMenuTests2
 
-    ' a.tif holds 100 + column, b.tif (to its east) 200 + column; cells are 10 m, rows run down from y = 4000000.
-    Private Shared ReadOnly Centre As New PointM(500055, 3999955)
-    Private Shared ReadOnly FarAway As New PointM(500155, 3999955)
-
-    Private Shared Function Drawn(terrain As TerrainLayer, ByRef raster As RasterM) As Single()
-        raster = New RasterM(New PointM(500000, 4000000), 10, 20, 10)
-        Dim values() As Single = Nothing
-        Assert.True(terrain.Resample(raster, values))
-        Return values
-    End Function
-
-    ''' <summary>Presses, then releases, the left button on the map at the point, as a user clicks.</summary>
-    Private Shared Sub ClickMap(form As RASMapper, pt As PointM)
-        Dim px = form.Raster.CreatePixelPoint(pt)
-        Dim pic = AllControls(form).First(Function(c) c.Name = "pic")
-        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-        For Each name In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
-            Dim button = If(name = "OnMouseMove", MouseButtons.None, MouseButtons.Left)
-            GetType(Control).GetMethod(name, flags).Invoke(pic, {New MouseEventArgs(button, If(name = "OnMouseMove", 0, 1), px.X, px.Y, 0)})
-        Next
-    End Sub
-
-    Private Shared Sub AnswerName(name As String)
-        WhenShown(Function(f) TypeOf f Is ShowGetInput,
-                  Sub(f)
-                      CType(f, ShowGetInput).txtInput.Text = name
-                      Button(f, "OK").PerformClick()
-                  End Sub)
-    End Sub
-
-    Private Shared Sub StopEditingAndSave(mods As ElevationModificationGroup)
-        WhenShown(Function(f) f.Text = "Stop Editing",
-                  Sub(f) AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick())
-        ContextItem(mods, "Stop Editing").PerformClick()
-    End Sub
+    ' The terrain, points and steps are those of TerrainModificationMenuTests.
 
     <Fact>
     Public Sub TrianglePlacedFromTheShapesMenuAndSetInTheTriangleEditorSetsTheTerrainInsideIt()
@@ -54,9 +20,9 @@ Public Class TerrainModificationMenuTests2
                        ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
-                       Dim before = Drawn(terrain, grid)
+                       Dim before = TerrainModificationMenuTests.Drawn(terrain, grid)
 
-                       AnswerName("Wedge")
+                       TerrainModificationMenuTests.AnswerName("Wedge")
                        ContextItem(mods, "Add Modification", "Shapes", "Triangle").PerformClick()
                        Dim wedge = Assert.IsType(Of TriangleElevationModificationLayer)(mods.AllModifiers().Single())
                        Assert.Equal("Wedge", wedge.Name)
@@ -71,20 +37,20 @@ Public Class TerrainModificationMenuTests2
                                      c("tbRotation").Text = "0"
                                      Button(f, "OK").PerformClick()
                                  End Sub)
-                       ClickMap(form, Centre)
+                       TerrainModificationMenuTests.ClickMap(form, TerrainModificationMenuTests.Centre)
                        Assert.Equal(1, wedge.FeatureCount)
 
-                       StopEditingAndSave(mods)
-                       Dim after = Drawn(terrain, grid)
+                       TerrainModificationMenuTests.StopEditingAndSave(mods)
+                       Dim after = TerrainModificationMenuTests.Drawn(terrain, grid)
                        ' The 40 m by 40 m triangle stands on its base with its apex to the north: near the
                        ' base it takes three cells of a row, near the apex only the middle one.
-                       Assert.Equal(105.0F, before(grid.CellIndex(Centre)))
-                       Assert.Equal(300.0F, after(grid.CellIndex(Centre)))
+                       Assert.Equal(105.0F, before(grid.CellIndex(TerrainModificationMenuTests.Centre)))
+                       Assert.Equal(300.0F, after(grid.CellIndex(TerrainModificationMenuTests.Centre)))
                        Assert.Equal(300.0F, after(grid.CellIndex(New PointM(500045, 3999945))))
                        Assert.Equal(300.0F, after(grid.CellIndex(New PointM(500055, 3999965))))
                        Assert.Equal(before(grid.CellIndex(New PointM(500045, 3999965))), after(grid.CellIndex(New PointM(500045, 3999965))))
                        Assert.Equal(before(grid.CellIndex(New PointM(500065, 3999965))), after(grid.CellIndex(New PointM(500065, 3999965))))
-                       Assert.Equal(before(grid.CellIndex(FarAway)), after(grid.CellIndex(FarAway)))
+                       Assert.Equal(before(grid.CellIndex(TerrainModificationMenuTests.FarAway)), after(grid.CellIndex(TerrainModificationMenuTests.FarAway)))
                    End Sub)
     End Sub
 
@@ -99,9 +65,9 @@ Public Class TerrainModificationMenuTests2
                        ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
-                       Dim before = Drawn(terrain, grid)
+                       Dim before = TerrainModificationMenuTests.Drawn(terrain, grid)
 
-                       AnswerName("Pier A")
+                       TerrainModificationMenuTests.AnswerName("Pier A")
                        ContextItem(mods, "Add Modification", "Shapes", "Elongated Pier").PerformClick()
                        Dim pier = Assert.IsType(Of PierElevationModificationLayer)(mods.AllModifiers().Single())
                        Assert.Equal("Pier A", pier.Name)
@@ -119,21 +85,21 @@ Public Class TerrainModificationMenuTests2
                                      CType(c("chbBotCap"), CheckBox).Checked = False
                                      Button(f, "OK").PerformClick()
                                  End Sub)
-                       ClickMap(form, Centre)
+                       TerrainModificationMenuTests.ClickMap(form, TerrainModificationMenuTests.Centre)
                        Assert.Equal(1, pier.FeatureCount)
 
-                       StopEditingAndSave(mods)
-                       Dim after = Drawn(terrain, grid)
+                       TerrainModificationMenuTests.StopEditingAndSave(mods)
+                       Dim after = TerrainModificationMenuTests.Drawn(terrain, grid)
                        ' The 8 m wide, 30 m long body runs north-south: it takes the centre cell and the
                        ' cells 10 m north and south of it, not those beside it or 20 m along.
-                       Assert.Equal(105.0F, before(grid.CellIndex(Centre)))
+                       Assert.Equal(105.0F, before(grid.CellIndex(TerrainModificationMenuTests.Centre)))
                        Assert.Equal(3, after.Count(Function(v) v = 400.0F))
-                       Assert.Equal(400.0F, after(grid.CellIndex(Centre)))
+                       Assert.Equal(400.0F, after(grid.CellIndex(TerrainModificationMenuTests.Centre)))
                        Assert.Equal(400.0F, after(grid.CellIndex(New PointM(500055, 3999965))))
                        Assert.Equal(400.0F, after(grid.CellIndex(New PointM(500055, 3999945))))
                        Assert.Equal(before(grid.CellIndex(New PointM(500065, 3999955))), after(grid.CellIndex(New PointM(500065, 3999955))))
                        Assert.Equal(before(grid.CellIndex(New PointM(500055, 3999975))), after(grid.CellIndex(New PointM(500055, 3999975))))
-                       Assert.Equal(before(grid.CellIndex(FarAway)), after(grid.CellIndex(FarAway)))
+                       Assert.Equal(before(grid.CellIndex(TerrainModificationMenuTests.FarAway)), after(grid.CellIndex(TerrainModificationMenuTests.FarAway)))
                    End Sub)
     End Sub
 End Class
