@@ -581,7 +581,12 @@ Public Class CalculatedLayer
 
   Public Sub EditRASterScript()
     Dim editRasForm As New RasterCalculator(SharedData.RasMapper.TerrainsGroup, SharedData.RasMapper.ResultsGroup, SharedData.RasMapper)
-    editRasForm.ShowDialog()
+    editRasForm.rtfCode.Text = _codeBase
+    editRasForm.txtName.Text = Name
+    editRasForm.txtFilename.Text = System.IO.Path.GetDirectoryName(SourceFilename)
+    If editRasForm.ShowDialog() <> DialogResult.OK Then Exit Sub
+    ' The layer keeps its maps, with any added; its terrains are those left in the calculator's list.
+    Update(editRasForm.txtFilename.Text, editRasForm.txtName.Text, _mapDefinitions.Concat(editRasForm.RasterMapDefinitions).ToList, editRasForm.TerrainNames, _rasterFilenames, editRasForm.rtfCode.Text)
   End Sub
 
   Public Sub SaveLayerAs()
@@ -968,8 +973,9 @@ Public Class CalculatedLayer
   '''  Returns true if any of the results geometry overlaps the raster tile.  Used to determine if the raster tile will be calculated.
   ''' </summary>
   Public Function GeometryOverlapsTile(tileRaster As RasterM) As Boolean
+    ' A layer of terrains and rasters only has no geometry to limit it, so every tile is calculated.
+    If _mapLayers.Count = 0 Then Return True
     For Each ml In _mapLayers
-      ' With no map layers this is always False, so every tile is written as NoData.
       If ml.Results.Geometry.Overlaps(tileRaster) Then Return True
     Next
     Return False

@@ -540,6 +540,28 @@ Public Class FeatureEditorToolbar
         SharedData.RasMapper.PlotLayers()
     End Sub
 
+    ''' <summary>
+    ''' Sets the cross sections to cut their profiles from the geometry's terrain: all of them when
+    ''' none is selected, otherwise the selected ones. Nothing is cut without a terrain whose files
+    ''' exist.
+    ''' </summary>
+    Private Sub ElevationProfileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ElevationProfileToolStripMenuItem.Click
+        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        Dim xs As RASXS = fl.XS
+        Dim btr As TerrainLayer = fl.Terrain
+        If btr Is Nothing OrElse Not btr.AllSourceFilesExist Then
+            SharedData.ReportMessage("Error cutting from terrain - check Geometry/Terrain association, and make sure the terrain files exist.", False, False)
+            Return
+        End If
+        If xs.SelectedFeatures.Count = 0 Then
+            xs.SetAllProfilesTrackTerrain()
+        Else
+            xs.SetProfileTrackTerrain(xs.SelectedFeatures.CopyFIDs())
+        End If
+
+        SharedData.RasMapper.PlotLayers()
+    End Sub
+
     Private Sub tsiGenerateBankLines_Click(sender As Object, e As EventArgs) Handles tsiGenerateBankLines.Click
 
         Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
@@ -565,6 +587,36 @@ Public Class FeatureEditorToolbar
     Private Sub XSInterpolationSurfaceToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles tsiComputeXSInterpolationSurface.Click
         Dim XSInterp As RASXSInterpolationSurface = CType(_editor.ActiveLayer, IGeometryLayer).Geometry.XSInterpolationSurface
         XSInterp.ComputeInterpolationSurface()
+    End Sub
+
+    ''' <summary>
+    ''' With no storage area selected, the elevation-volume curve of every storage area is taken
+    ''' from the terrain; otherwise only those of the selected ones.
+    ''' </summary>
+    Private Sub ExtractElevationVolumeCurveToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ExtractElevationVolumeCurveToolStripMenuItem.Click
+        Dim sa As RASStorageArea = CType(_editor.ActiveLayer, IGeometryLayer).Geometry.StorageArea
+        If sa.SelectedFeatures.Count = 0 Then
+            For fid As Integer = 0 To sa.FeatureCount - 1
+                sa.SetVolumeElevationCurveTrackTerrain(fid)
+            Next
+        Else
+            For Each fid In sa.SelectedFeatures.FIDs()
+                sa.SetVolumeElevationCurveTrackTerrain(fid)
+            Next
+        End If
+    End Sub
+
+    Private Sub RecomputeConnectionsToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles RecomputeConnectionsToolStripMenuItem.Click
+        Dim bc As RASBoundaryConditionLines = CType(_editor.ActiveLayer, IGeometryLayer).Geometry.BoundaryConditionLines
+        Using New WaitCursor(Me)
+            bc.ComputeConnectivity(Global.Utility.Progress.ProgressReporter.DebugPrint)
+        End Using
+        SharedData.RASMapperReplot()
+    End Sub
+
+    Private Sub ValidateGeometryToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ValidateGeometryToolStripMenuItem.Click
+        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        fl.ValidateGeometry(True)
     End Sub
 
     ''' <summary>

@@ -49,9 +49,49 @@ Public Class RasterCalculator
 
     End Sub
 
+    ''' <summary>The terrains still listed among the layers, by name.</summary>
+    Public ReadOnly Property TerrainNames As List(Of String)
+        Get
+            Return _terrainGroup.FindAllTerrains.Select(Function(t) t.TerrainName).Where(Function(n) lbLayers.Items.Contains(n)).ToList
+        End Get
+    End Property
+
+    ''' <summary>The result maps added with Add Layer.</summary>
+    Public ReadOnly Property RasterMapDefinitions As List(Of RasterMapDefinition)
+        Get
+            Return _rasterList
+        End Get
+    End Property
+
     Private Sub btnExecute_Click(sender As Object, e As EventArgs) Handles btnExecute.Click
-        ' Hiding keeps the form and its lists alive for reuse.
-        Me.Hide()
+        ' OK ends the dialog; the form and its lists stay alive (hidden) for the caller to read.
+        Me.DialogResult = DialogResult.OK
+    End Sub
+
+    Private Sub rtfCode_TextChanged(sender As Object, e As EventArgs) Handles rtfCode.TextChanged
+        btnExecute.Enabled = rtfCode.Text.Trim <> ""
+    End Sub
+
+    Private Sub btnSaveCalc_Click(sender As Object, e As EventArgs) Handles btnSaveCalc.Click
+        Using sfd As New SaveFileDialog With {.Filter = "Raster Script (*.rasscript)|*.rasscript", .InitialDirectory = txtFilename.Text, .FileName = txtName.Text}
+            If sfd.ShowDialog(Me) = DialogResult.OK Then IO.File.WriteAllText(sfd.FileName, rtfCode.Text)
+        End Using
+    End Sub
+
+    Private Sub btnLoadCalc_Click(sender As Object, e As EventArgs) Handles btnLoadCalc.Click
+        Using ofd As New OpenFileDialog With {.Filter = "Raster Script (*.rasscript)|*.rasscript", .InitialDirectory = txtFilename.Text}
+            If ofd.ShowDialog(Me) = DialogResult.OK Then rtfCode.Text = IO.File.ReadAllText(ofd.FileName)
+        End Using
+    End Sub
+
+    Private Sub cmdBrowseFile_Click(sender As Object, e As EventArgs) Handles cmdBrowseFile.Click
+        Using fbd As New FolderBrowserDialog With {.SelectedPath = txtFilename.Text}
+            If fbd.ShowDialog(Me) = DialogResult.OK Then txtFilename.Text = fbd.SelectedPath
+        End Using
+    End Sub
+
+    Private Sub btnHelpCalc_Click(sender As Object, e As EventArgs) Handles btnHelpCalc.Click
+        Call New RasterCalculator_Help(Me).Show()
     End Sub
 
     Private Sub btnClose_Click(sender As Object, e As EventArgs) Handles btnClose.Click

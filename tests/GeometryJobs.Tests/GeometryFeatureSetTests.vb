@@ -136,7 +136,7 @@ Public Class GeometryFeatureSetTests
             End Sub)
     End Sub
 
-    <Fact(Skip:="Passes after the other tests of this class but fails when run alone: after ""Enforce All Regions"" regenerates the points (593), MeshRegions.StopEditing(True) leaves the 100 saved ones, apparently a reload of the shared geometry file after the save. Left for the layer-saving code.")>
+    <Fact>
     Public Sub RefinementRegionIsEnforcedInTheMeshAndSaved()
         WithMapper(
             Sub(dir)
@@ -154,8 +154,10 @@ Public Class GeometryFeatureSetTests
                 geom.MeshRegions.StopEditing(True)
                 geom.MeshRegions.AfterStoppedEditing()
 
-                ' The middle of the region, one 50 m point before, gets 10 m points.
-                Assert.InRange(PointsIn(geom, 2100, 140, 2160, 200), 10, 40)
+                ' The middle of the region, one 50 m point before, gets 10 m points, saved with the regions.
+                Dim inRegion = PointsIn(geom, 2100, 140, 2160, 200)
+                Assert.InRange(inRegion, 10, 40)
+                Assert.Equal(inRegion, PointsIn(New RasMapperLib.RASGeometry(geom.SourceFilename), 2100, 140, 2160, 200))
 
                 geom.D2FlowArea.ComputeMeshesFromInputs(Nothing, False)
                 Dim mesh = DirectCast(geom.D2FlowArea.Feature(0), RasMapperLib.MeshFV2D)

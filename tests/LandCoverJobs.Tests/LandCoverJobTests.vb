@@ -23,7 +23,7 @@ Public Class LandCoverJobTests
     ''' <summary>The dialog's control of that name (a WithEvents control is kept in a field named with a leading "_").</summary>
     Private Shared Function Field(Of T)(dlg As Form, name As String) As T
         Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-        Dim f = If(GetType(CreateLandCoverLayer).GetField(name, flags), GetType(CreateLandCoverLayer).GetField("_" & name, flags))
+        Dim f = If(dlg.GetType().GetField(name, flags), dlg.GetType().GetField("_" & name, flags))
         Return CType(f.GetValue(dlg), T)
     End Function
 
@@ -98,9 +98,94 @@ Public Class LandCoverJobTests
         Assert.True(layer.Save())
 
         Dim lyr = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "LC.hdf"), LandCoverLayer.LandCoverType.LandCover, shp, "Class", 1.0)
-        Assert.Equal({"Forest"}, lyr.Classification.Classes.ToArray())
+        Assert.Equal({"NoData", "Forest"}, lyr.Classification.Classes.ToArray())
         Dim ids = ReadBand(lyr.TiffFilename)
         Assert.Equal(CSng(lyr.Classification.GetID("Forest")), ids(2, 5))
         Assert.Equal(0.0F, ids(17, 5))
+    End Sub
+
+    ' Tools > New Land Cover with its default "empty" choice: the new layer holds class 0 "NoData" (the
+    ' class of cells outside every classification polygon), saves, and its table edited in "Edit Land
+    ' Cover Data Table" is saved with it.
+    <Fact>
+    Public Sub ToolsNewEmptyLandCoverHasNoDataClassAndSavesEditedTable()
+        Dim dir = NewFolder()
+        Dim hdf = Path.Combine(dir, "Land Classification", "Empty.hdf")
+        Window.Run(Sub()
+                       Dim form = OpenWindow(dir)
+                       SharedData.SRSFilename = WritePrj(dir)
+                       WhenShown(Function(f) TypeOf f Is CreateLandCoverLayer,
+                                 Sub(dlg)
+                                     Field(Of TextBox)(dlg, "tbFilename").Text = hdf
+                                     Button(dlg, "Create").PerformClick()
+                                 End Sub)
+                       MenuItem(form, "Tools", "New Land Cover ...").PerformClick()
+                       If MessageFault IsNot Nothing Then Throw New Exception("dialog", MessageFault)
+                       Dim lyr = form.MapLayersGroup.Nodes.OfType(Of LandCoverLayer)().Single()
+                       Assert.Equal("NoData", lyr.Classification.GetName(LandCoverLayer.NoData))
+
+                       ' A classification polygon drawn and named "Forest", then n set in the table editor.
+                       Dim polys = lyr.Nodes.OfType(Of PolygonFeatureLayer)().Single()
+                       polys.AddFeature(Square(0, 0, 10))
+                       polys.SetFeatureName(0, "Forest")
+                       lyr.Save()
+                       WhenShown(Function(f) TypeOf f Is DataTableEditor,
+                                 Sub(dlg)
+                                     Dim tbl = CType(Field(Of DataGridView)(dlg, "dgv").DataSource, System.Data.DataTable)
+                                     tbl.Select("Name = 'Forest'")(0)(LandCoverLayer.MANNINGS_HDF) = 0.08F
+                                     Field(Of Button)(dlg, "OK_Button").PerformClick()
+                                 End Sub)
+                       ContextItem(lyr, "Edit Land Cover Data Table").PerformClick()
+                   End Sub)
+
+        Dim back As LandCoverLayer = Nothing
+        Dim err As String = ""
+        Assert.True(LandCoverLayer.TryLoadLayer(hdf, back, err), err)
+        Assert.Equal(0.08F, back.Parameters(LandCoverLayer.MANNINGS_HDF).Values("Forest"))
+    End Sub
+
+    ' Tools > New Land Cover, an infiltration layer merged from a land cover layer and a soils layer:
+    ' each land cover : soil pair is a class, with its values in the layer's table. The geometry's
+    ' infiltration and soils associations (RasProcess SetGeometryAssociation) then give those values.
+    <Fact>
+    Public Sub ToolsNewLandCoverMergesLandCoverAndSoilsIntoTheGeometrysInfiltrationLayer()
+        Dim dir = NewFolder()
+        Dim lc = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "LC.hdf"), LandCoverLayer.LandCoverType.LandCover, WriteCoverShapefile(dir), "Class", 10)
+        Dim soilShp = Path.Combine(dir, "Soil.shp")
+        Dim soil As New PolygonFeatureLayer("Soil", soilShp)
+        soil.AddAttributeColumn("Group", GetType(String))
+        soil.AddFeature(Square(500000, 4000000, 200))("Group") = "B"
+        Assert.True(soil.Save())
+        Dim soils = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "Soils.hdf"), LandCoverLayer.LandCoverType.Soils, soilShp, "Group", 10)
+        Dim inf = Path.Combine(dir, "Infiltration.hdf")
+        Window.Run(Sub()
+                       Dim form = OpenWindow(dir)
+                       SharedData.SRSFilename = WritePrj(dir)
+                       WhenShown(Function(f) TypeOf f Is CreateLandCoverLayer,
+                                 Sub(dlg)
+                                     Field(Of TextBox)(dlg, "tbFilename").Text = inf
+                                     Field(Of ComboBox)(dlg, "cboType").SelectedItem = LandCoverLayer.LandCoverType.InfiltrationDeficitConstantLoss
+                                     Field(Of RadioButton)(dlg, "rbMerge").Checked = True
+                                     Field(Of TextBox)(dlg, "tbInputA").Text = lc.SourceFilename
+                                     Field(Of TextBox)(dlg, "tbInputB").Text = soils.SourceFilename
+                                     Button(dlg, "Create").PerformClick()
+                                 End Sub)
+                       MenuItem(form, "Tools", "New Land Cover ...").PerformClick()
+                       If MessageFault IsNot Nothing Then Throw New Exception("dialog", MessageFault)
+
+                       Dim lyr = form.MapLayersGroup.Nodes.OfType(Of LandCoverLayer)().Single(Function(l) l.Name = "Infiltration")
+                       Assert.Equal({"NoData", "Forest : B", "Grass : B"}, lyr.Classification.Classes.ToArray())
+                       Dim tbl = LandCoverLayer.GetClassificationVariablesAsDataTable(lyr.Classification, lyr.Parameters)
+                       tbl.Select("Name = 'Forest : B'")(0)("Maximum Deficit") = 2.5F
+                       Assert.True(lyr.TryAssigningNewParamtersUsingTable(tbl, True))
+                   End Sub)
+
+        Dim geo = Path.Combine(dir, "G.g01.hdf")
+        RASGeometry.CreateEmpty(geo, "G", SharedData.EnumUnits.SIUnits)
+        Call New Scripting.SetGeometryAssociationCommand().ExecuteWith(New Dictionary(Of String, String) From {
+            {"GeometryFilename", geo}, {"InfiltrationFilename", inf}, {"SedimentSoilsFilename", soils.SourceFilename}}, New List(Of String))
+        Dim g As New RASGeometry(geo)
+        Assert.Equal(soils.SourceFilename, g.SedimentSoilsLayer.SourceFilename)
+        Assert.Equal(2.5F, g.InfiltrationLayer.GetTileValues(New Single(0) {}, New RasterM(1, 1, 500021, 500020, 4000051, 4000050), "Maximum Deficit")(0))
     End Sub
 End Class

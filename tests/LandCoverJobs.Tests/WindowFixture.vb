@@ -75,6 +75,19 @@ Public Module Window
         Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
     End Function
 
+    ''' <summary>The item of the layer's context menu (as a right click opens it) at the given texts (menu, submenu...).</summary>
+    Public Function ContextItem(node As TreeNode, ParamArray texts As String()) As ToolStripMenuItem
+        node.ContextMenuStrip.Show(node.TreeView, New System.Drawing.Point(5, 5))
+        node.ContextMenuStrip.Close()
+        Dim item As ToolStripMenuItem = Nothing
+        Dim items = node.ContextMenuStrip.Items
+        For Each t In texts
+            item = items.OfType(Of ToolStripMenuItem)().First(Function(i) i.Text = t)
+            items = item.DropDownItems
+        Next
+        Return item
+    End Function
+
     Public Function Button(f As Form, text As String) As Button
         Return AllControls(f).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = text)
     End Function

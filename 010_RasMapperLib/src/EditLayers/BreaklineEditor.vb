@@ -158,6 +158,16 @@ Public Class BreaklineEditor
     End Function
 
 
+    ''' <summary>
+    ''' "Enforce" regenerates the computation points, which are saved with the breaklines unless
+    ''' their own edit session saves them (see MeshRegionEditor).
+    ''' </summary>
+    Protected Overrides Sub OnFeatureEditorSaving()
+        MyBase.OnFeatureEditorSaving()
+        Dim pts = _blineLayer.Geometry?.MeshPoints
+        If pts IsNot Nothing AndAlso Not pts.IsEditingData Then pts.Save()
+    End Sub
+
     Private Sub InvalidatePartialMesh(Optional ByVal ev As FeatureChangedEventArgs = Nothing)
         _blineLayer.Geometry.D2FlowArea.NotifyMeshInputsChanged()
     End Sub

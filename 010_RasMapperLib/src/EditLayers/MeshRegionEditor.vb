@@ -133,6 +133,17 @@ Namespace EditLayers
             Return actions
         End Function
 
+        ''' <summary>
+        ''' "Enforce" regenerates the computation points, which are saved with the regions unless
+        ''' their own edit session saves them: the regions' write to the shared geometry file would
+        ''' otherwise make the points layer reload the old points from it.
+        ''' </summary>
+        Protected Overrides Sub OnFeatureEditorSaving()
+            MyBase.OnFeatureEditorSaving()
+            Dim pts = _meshRegion.Geometry?.MeshPoints
+            If pts IsNot Nothing AndAlso Not pts.IsEditingData Then pts.Save()
+        End Sub
+
         Public Function GetRefinementRegionsEditorAction() As CustomEditAction
             Dim properties = New CustomEditAction(My.Resources.Edit_table_16, "Edit Refinement Region Properties",
                 Sub()

@@ -23,7 +23,8 @@ namespace Geospatial.Rasters.Classifications
     {
         private readonly SortedDictionary<int, string> _classes = new SortedDictionary<int, string>();
 
-        public Classification() { }
+        /// <summary>An empty classification holds class 0, "NoData": the class of cells that have none.</summary>
+        public Classification() { _classes[0] = "NoData"; }
 
         public Classification(IDictionary<int, string> classes)
         {
@@ -90,7 +91,9 @@ namespace Geospatial.Rasters.Classifications
         public override string ToString() => string.Join(", ", _classes.Select(kv => kv.Key + "=" + kv.Value));
     }
 
-    /// <summary>Several classifications combined: each merged class is one combination of source classes.</summary>
+    /// <summary>Several classifications combined: each merged class is one combination of source classes. Every
+    /// combination of the sources' classes has its ID from the start (so the layer's class list and parameter table
+    /// hold them all); a combination with a NoData (0) part is class 0, NoData.</summary>
     public class MergedClassification : IClassification
     {
         private readonly List<IClassification> _sources;
@@ -100,6 +103,15 @@ namespace Geospatial.Rasters.Classifications
         public MergedClassification(params IClassification[] sources)
         {
             _sources = sources.ToList();
+            IEnumerable<int[]> all = new[] { new int[0] };
+            foreach (var src in _sources)
+            {
+                var ids = src.GetAllClassifications().Keys.Where(id => id != 0).OrderBy(id => id).ToList();
+                all = all.SelectMany(c => ids.Select(id => c.Concat(new[] { id }).ToArray())).ToList();
+            }
+            _combos[0] = new int[_sources.Count];
+            _byKey[string.Join(",", _combos[0])] = 0;
+            foreach (var combo in all) GetOrAdd(combo);
         }
 
         /// <summary>Registers the combination of source IDs (one per source) and returns its merged ID.</summary>
@@ -109,14 +121,15 @@ namespace Geospatial.Rasters.Classifications
             lock (_byKey)
             {
                 if (_byKey.TryGetValue(key, out int found)) return found;
-                int id = _combos.Count + 1;
+                if (sourceIds.Contains(0)) return 0;
+                int id = _combos.Count;
                 _combos[id] = (int[])sourceIds.Clone();
                 _byKey[key] = id;
                 return id;
             }
         }
 
-        private string Name(int[] combo, string separator) =>
+        private string Name(int[] combo, string separator) => combo.All(id => id == 0) ? "NoData" :
             string.Join(separator, combo.Select((id, i) => _sources[i].GetName(id)));
 
         public IEnumerable<string> Classes => _combos.OrderBy(kv => kv.Key).Select(kv => Name(kv.Value, " : "));
