@@ -919,9 +919,9 @@ Public Class ContourBandRaster
 
 
     Dim fiCombine = New FileInfo(combinedXY)
-    ' Nothing is returned for empty input. The old shapefile has already been deleted at this
-    ' point.
-    If fiCombine.Length = 0 Then
+    ' Nothing is returned for empty input (no band and no contained polygons). The old shapefile
+    ' has already been deleted at this point.
+    If fiCombine.Length = 0 AndAlso inclFilenames.All(Function(f) Not File.Exists(f) OrElse New FileInfo(f).Length = 0) Then
       fl = Nothing
     Else
       Scripting.MergePolygonCommand.ExecuteOutOfProcess(combinedXY)

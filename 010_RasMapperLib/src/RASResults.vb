@@ -233,6 +233,8 @@ Partial Public Class RASResults
                 '1. Reload metadata and geometries
                 Nodes.Remove(Geometry)
                 Geometry = Nothing
+                ' An error of the file as it stood before (e.g. not yet computed) is not kept.
+                ErrorMessage = ""
                 LoadFileStructure()
                 EnsureGeometry()
 
