@@ -689,6 +689,7 @@ Public Class FeatureEditorToolbar
                 tsmiReverse.Enabled = True
                 tsmiClipDiscard.Enabled = True
                 tsmiClipPreserve.Enabled = True
+                tsmiBufferPolygon.Enabled = True
 
             ElseIf selCount > 1 Then
                 ' With 3 selected, for example, the copy item reads "Copy Features (3)".

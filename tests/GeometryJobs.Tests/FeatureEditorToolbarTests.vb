@@ -290,11 +290,11 @@ Public Class FeatureEditorToolbarTests
                    End Sub)
     End Sub
 
-    ' Buffer Polygon (the polygon's right-click item; the toolbar's item is never enabled) asks
+    ' Buffer Polygon (the polygon's right-click item, or the toolbar's with one polygon selected) asks
     ' for a distance: a 10 x 10 square grown by 1 gains four 10 x 1 strips and four square-joined
     ' corners (a 1 x 1 square less the triangle cut off 1 from the vertex, legs 2 - sqrt 2).
     <Fact>
-    Public Sub PolygonIsBufferedFromItsRightClickMenu()
+    Public Sub PolygonIsBufferedFromItsRightClickMenuAndTheToolbar()
         WithMapper(Sub(mapper)
                        Dim layer = NewLayer(Of RasMapperLib.Polygon)(mapper, "Areas")
                        layer.AddFeature(Square(0, 0, 10))
@@ -307,6 +307,11 @@ Public Class FeatureEditorToolbarTests
                        Assert.Equal(100 + 40 + 4 * (1 - (2 - Math.Sqrt(2)) ^ 2 / 2), area, 2)
                        Click(mapper, "btnUndo")
                        Assert.Equal(100.0, Math.Abs(CType(layer.Feature(0), RasMapperLib.Polygon).Area), 3)
+                       ' The toolbar's Buffer Polygon does the same for the one selected polygon.
+                       If layer.SelectedFeatures.Count = 0 Then layer.SelectedFeatures.Add(0)
+                       AnswerInputBox("1")
+                       Click(mapper, "tsmiBufferPolygon")
+                       Assert.Equal(area, Math.Abs(CType(layer.Feature(0), RasMapperLib.Polygon).Area), 3)
                    End Sub)
     End Sub
 
