@@ -124,7 +124,7 @@ Public Class FeatureEditorToolbarTests
     ''' button, as a user does. Mono's file dialog can deadlock with its thumbnail thread when
     ''' answered at once, so the answer waits about a second after the dialog shows.
     ''' </summary>
-    Private Shared Sub AnswerFileDialog(owner As System.Windows.Forms.Form, filename As String)
+    Friend Shared Sub AnswerFileDialog(owner As System.Windows.Forms.Form, filename As String)
         Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
         Dim seen As Integer = 0
         AddHandler t.Tick, Sub()

@@ -18,7 +18,7 @@ Public Class GeometryFeatureSetTests
     End Function
 
     ''' <summary>An empty geometry from the CreateGeometry command, as "Add New Geometry" makes it.</summary>
-    Private Shared Function NewGeometry(dir As String) As RasMapperLib.RASGeometry
+    Friend Shared Function NewGeometry(dir As String) As RasMapperLib.RASGeometry
         Dim geomFile As String = Path.Combine(dir, "Project.g01.hdf")
         Dim cmd As New RasMapperLib.Scripting.CreateGeometryCommand()
         cmd.ExecuteWith(New Dictionary(Of String, String) From {{"GeometryFilename", geomFile}, {"Title", "Creek"}, {"UnitSystem", "si"}}, New List(Of String))
@@ -26,13 +26,13 @@ Public Class GeometryFeatureSetTests
     End Function
 
     ''' <summary>A terrain sloping 0.01 per cell eastwards, 100 at x = 1990, cells of 1, over x 1990..2510, y -10..510.</summary>
-    Private Shared Function SlopingTerrain(dir As String) As RasMapperLib.TerrainLayer
+    Friend Shared Function SlopingTerrain(dir As String) As RasMapperLib.TerrainLayer
         Dim tif = WriteTiff(Path.Combine(dir, "dem.tif"), 1990, 510, 520, 520, Function(r, c) 100 + c * 0.01F)
         Return New RasMapperLib.TerrainLayer("Terrain", CreateTerrain(dir, tif))
     End Function
 
     ''' <summary>Opens the layer's right-click menu (as the layer tree does) and clicks the named item.</summary>
-    Private Shared Sub ClickLayerMenu(layer As RasMapperLib.Layer, text As String)
+    Friend Shared Sub ClickLayerMenu(layer As RasMapperLib.Layer, text As String)
         Dim cms = layer.ContextMenuStrip
         cms.Show(New System.Drawing.Point(0, 0))
         Dim item = cms.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().FirstOrDefault(Function(i) i.Text.Trim() = text)
@@ -42,7 +42,7 @@ Public Class GeometryFeatureSetTests
         item.PerformClick()
     End Sub
 
-    Private Shared Sub WithMapper(body As Action(Of String))
+    Friend Shared Sub WithMapper(body As Action(Of String))
         Dim dir As String = NewFolder()
         RasMapperLib.SharedData.RasMapFilename = Path.Combine(dir, "Project.rasmap")
         RasMapperLib.SharedData.RasMapper = New RasMapperLib.RASMapper()
@@ -86,7 +86,7 @@ Public Class GeometryFeatureSetTests
     End Sub
 
     ''' <summary>A 500 x 500 2D flow area of 50 m cells over x 2000..2500, y 0..500, with its computation points.</summary>
-    Private Shared Sub Add2DArea(geom As RasMapperLib.RASGeometry)
+    Friend Shared Sub Add2DArea(geom As RasMapperLib.RASGeometry)
         geom.MeshPerimeters.AddFeature(Box(2000, 0, 2500, 500))
         geom.MeshPerimeters.SetCellSize(0, 50)
         RasMapperLib.EditLayers.PointGenerator.RegenerateMeshPoints(geom)
@@ -285,7 +285,7 @@ Public Class GeometryFeatureSetTests
     End Sub
 
     ''' <summary>Runs the job on its own STA thread; one still running after the limit is aborted and fails.</summary>
-    Private Shared Sub RunWithin(seconds As Integer, job As Action)
+    Friend Shared Sub RunWithin(seconds As Integer, job As Action)
         Dim fault As Exception = Nothing
         Dim t As New Threading.Thread(Sub()
                                           Try

@@ -63,4 +63,33 @@ Public Class LoadResultsTests
             SharedData.RasMapFilename = ""
         End Try
     End Sub
+
+    ' The results menu's "Show Compute Messages ..." (RASMapperCom.ShowComputeMessages) lists the plan
+    ' and shows the compute messages stored in its results summary.
+    <Fact>
+    Public Sub ResultsMenuShowsTheComputeMessages()
+        Dim dir As String = PlanFile.NewFolder()
+        Dim hdf As String = PlanFile.Write(dir, Nothing, Function(t, c) 5.0F, computeMessages:="{\rtf1\ansi Computations Summary\par Unsteady Finished Successfully\par}")
+        SharedData.RasMapFilename = Path.Combine(dir, "Project.rasmap")
+        Dim mapper As New RASMapper()
+        Try
+            Dim res = mapper.ResultsGroup.EnsureResult(hdf)
+            Dim cms = res.ContextMenuStrip
+            cms.Show(New Drawing.Point(0, 0))
+            Dim item = cms.Items.OfType(Of Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = "Show Compute Messages ...")
+            cms.Close()
+            item.PerformClick()
+            Using msgs = Windows.Forms.Application.OpenForms.OfType(Of RTFMessages)().Single()
+                Assert.Equal("Plan.p01   P01", CType(msgs.Controls.Find("lstFiles", True).Single(), Windows.Forms.ListBox).Items(0))
+                Dim text As String = msgs.Controls.Find("rtb", True).Single().Text
+                Assert.Contains("Computations Summary", text)
+                Assert.Contains("Unsteady Finished Successfully", text)
+                Assert.DoesNotContain("rtf1", text)
+            End Using
+        Finally
+            mapper.Dispose()
+            SharedData.RasMapper = Nothing
+            SharedData.RasMapFilename = ""
+        End Try
+    End Sub
 End Class

@@ -49,9 +49,10 @@ Public Module PlanFile
     ''' geometry associated with the terrain (when one is given), and two output times; the water
     ''' surface of every cell is wse(time index, cell index), and the normal velocity of
     ''' every face faceVelocity(time index, face index) when given. Without wse, the file is the plan as
-    ''' it stands before its computation (no output), under the given name.
+    ''' it stands before its computation (no output), under the given name. With output, the compute
+    ''' messages (rich text) are written to the results summary when given.
     ''' </summary>
-    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf", Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing) As String
+    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf", Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing, Optional computeMessages As String = Nothing) As String
         Dim hdf As String = Path.Combine(dir, name)
         Dim geom As RASGeometry = RASGeometry.CreateEmpty(hdf, "Geom", SharedData.EnumUnits.SIUnits)
         If terrain IsNot Nothing Then geom.SetTerrain(New TerrainLayer("Terrain", terrain))
@@ -105,6 +106,10 @@ Public Module PlanFile
                     Next
                 Next
                 hw.WriteArray(Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(MeshName), fv)
+            End If
+            If computeMessages IsNot Nothing Then
+                hw.CreateGroup("Results/Summary")
+                hw.WriteArray("Results/Summary/Compute Messages (rtf)", {computeMessages})
             End If
         End Using
         Return hdf
