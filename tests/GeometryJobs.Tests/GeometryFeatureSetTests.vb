@@ -110,12 +110,14 @@ Public Class GeometryFeatureSetTests
                 geom.BreakLines.FeatureRow(0)(geom.BreakLines.FarSpacingColumnName) = 50.0F
                 ' Editing starts from the saved geometry.
                 geom.LoadSaveAllLayers()
+                Settle()
                 Assert.Equal(0, PointsIn(geom, 2120, 240, 2380, 260))
 
                 geom.BreakLines.StartEditing()
                 ClickLayerMenu(geom.BreakLines, "Enforce All Breaklines")
                 geom.BreakLines.StopEditing(True)
                 geom.BreakLines.AfterStoppedEditing()
+                Settle()
 
                 ' Rows 5 m either side of the line, one point per 10 m: about 2 * 26 between x 2120 and 2380.
                 Dim nearLine = PointsIn(geom, 2120, 240, 2380, 260)
@@ -147,12 +149,14 @@ Public Class GeometryFeatureSetTests
                 geom.MeshRegions.SetFeatureName(0, "Town")
                 geom.MeshRegions.SetCellSize(0, 10)
                 geom.LoadSaveAllLayers()
+                Settle()
                 Assert.Equal(1, PointsIn(geom, 2100, 140, 2160, 200))
 
                 geom.MeshRegions.StartEditing()
                 ClickLayerMenu(geom.MeshRegions, "Enforce All Regions")
                 geom.MeshRegions.StopEditing(True)
                 geom.MeshRegions.AfterStoppedEditing()
+                Settle()
 
                 ' The middle of the region, one 50 m point before, gets 10 m points, saved with the regions.
                 Dim inRegion = PointsIn(geom, 2100, 140, 2160, 200)
@@ -222,10 +226,12 @@ Public Class GeometryFeatureSetTests
                     geom.XS.AddFeature(Line(x, 100, x, 400))
                 Next
                 geom.LoadSaveAllLayers()
+                Settle()
                 geom.XS.StartEditing()
                 geom.XS.ComputeSetRRRSAll()
                 geom.XS.StopEditing(True)
                 geom.XS.AfterStoppedEditing()
+                Settle()
 
                 ' Export > "Create Terrain GeoTiff from XS's (Overbanks and Channel)" with a 10 m cell.
                 Dim tif = Path.Combine(dir, "xs.tif")
@@ -282,6 +288,14 @@ Public Class GeometryFeatureSetTests
                 Assert.NotNull(dsMesh)
                 Assert.Equal(DirectCast(geom.D2FlowArea.Feature(0), RasMapperLib.MeshFV2D).CellCount, dsMesh.CellCount)
             End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Waits out the file watchers' late reports (a few hundred ms under Mono) of the geometry file just
+    ''' saved, and lets each layer reload from it then, not in the middle of the next step.
+    ''' </summary>
+    Private Shared Sub Settle()
+        Threading.Thread.Sleep(800)
     End Sub
 
     ''' <summary>Runs the job on its own STA thread; one still running after the limit is aborted and fails.</summary>

@@ -1,0 +1,47 @@
+''' <summary>Dialog answers and inputs of the terrain job tests only.</summary>
+Public Module TerrainHelpers
+
+    ''' <summary>Presses the button of the next message box (or other dialog) with that caption.</summary>
+    Public Sub AnswerMessage(caption As String, buttonText As String)
+        WhenShown(Function(f) f.Text = caption, Sub(dlg) Button(dlg, buttonText).PerformClick())
+    End Sub
+
+    ''' <summary>When the progress window's button reads Close (its job is done), presses it.</summary>
+    Public Sub CloseProgressWhenDone(windowType As String)
+        WhenShown(Function(f) f.GetType().Name = windowType AndAlso Button(f, "Close") IsNot Nothing,
+                  Sub(dlg) Button(dlg, "Close").PerformClick())
+    End Sub
+
+    ''' <summary>
+    ''' A 10 x 10 float GeoTIFF in UTM 15N with cells of 10 m, its top-left corner at (left, 4000000),
+    ''' valued f(row, column).
+    ''' </summary>
+    Public Function WriteTiff(dir As String, name As String, left As Double, f As Func(Of Integer, Integer, Single)) As String
+        Dim tif As String = Path.Combine(dir, name & ".tif")
+        TiffAssist.FloatTiffWriter.Write(tif, 10, 10, f, New TiffAssist.TiffMetadata(Of Single)(-9999, TiffAssist.RoundTo.None))
+        Geospatial.GDALAssist.Metadata.SetLocationInfo(tif, left, 4000000, 10)
+        Geospatial.GDALAssist.Metadata.SetProjectionInfo(tif, New Geospatial.GDALAssist.EPSGProjection(26915))
+        Return tif
+    End Function
+
+    ''' <summary>Two side-by-side rasters: a.tif (x 500000..500100) of 100 + column, b.tif (x 500100..500200) of 200 + column.</summary>
+    Public Function WriteTwoTiffs(dir As String) As String()
+        Return {WriteTiff(dir, "a", 500000, Function(r, c) 100 + c), WriteTiff(dir, "b", 500100, Function(r, c) 200 + c)}
+    End Function
+
+    ''' <summary>Makes a terrain through the library call the programs make (TerrainComputable).</summary>
+    Public Function MakeTerrain(dir As String, name As String) As String
+        Dim md As New TiffAssist.TiffMetadata(Of Single)(-9999.0F, TiffAssist.RoundTo.Thousandths)
+        md.DataType = "Elevation"
+        md.DataUnits = "Meters"
+        Dim comp As New TerrainComputable(md, True, New Geospatial.GDALAssist.EPSGProjection(26915), WriteTwoTiffs(dir).ToList(),
+                                          Path.Combine(dir, "Terrain"), name, Single.NaN, False, False, False)
+        comp.Run(CType(Nothing, Global.Utility.Progress.ProgressReporter))
+        Assert.True(comp.Succeeded)
+        Return comp.TerrainFilename
+    End Function
+
+    Public Function Terrains(form As RASMapper) As List(Of TerrainLayer)
+        Return form.TerrainsGroup.Nodes.OfType(Of TerrainLayer)().ToList()
+    End Function
+End Module
