@@ -252,5 +252,59 @@ namespace RasProcess.Tests
             var merged = ReadPolygons(RasMapperLib.ContourBandRaster.CreateOutputFilename(bin));
             Assert.Equal(new[] { 100e6, 150e6 }, merged.Select(Area).OrderBy(a => a));
         }
+
+        [Fact]
+        public void ComputePropertyTablesWritesTheTablesOfTheGeometrys2DArea()
+        {
+            // Ground rising 0.01 per metre eastwards (cells of 1 m from x 1990), under a 500 x 500 2D area of 50 m cells.
+            string dem = _in.GeoTiff("ground.tif", 520, 520, (r, c) => 100 + 0.01f * c, Utm15N, 1990, 510, 1);
+            var md = new TiffAssist.TiffMetadata<float>(-9999, TiffAssist.RoundTo.Thousandths) { DataType = "Elevation", DataUnits = "Meters" };
+            var terrain = new RasMapperLib.TerrainComputable(md, true, Utm15N, new List<string> { dem }, _in.Dir, "Ground", float.NaN, false, false, false);
+            terrain.Run(Utility.Progress.ProgressReporter.None());
+            string geo = _in.PathOf("tables.g01.hdf");
+            RasMapperLib.RASGeometry.CreateEmpty(geo, "Creek", RasMapperLib.SharedData.EnumUnits.SIUnits);
+            var geom = new RasMapperLib.RASGeometry(geo);
+            geom.Terrain = new RasMapperLib.TerrainLayer("Ground", terrain.TerrainFilename);
+            geom.MeshPerimeters.AddFeature(new RasMapperLib.Polygon(new RasMapperLib.PointMs(new double[] { 2000, 2500, 2500, 2000 }, new double[] { 0, 0, 500, 500 })));
+            geom.MeshPerimeters.SetCellSize(0, 50);
+            RasMapperLib.EditLayers.PointGenerator.RegenerateMeshPoints(geom);
+            geom.D2FlowArea.ComputeMeshesFromInputs(null, false);
+            geom.LoadSaveAllLayers();
+            Assert.NotEqual(RasMapperLib.TablesStatus.Good, geom.D2FlowArea.ContainsCurrentTables(0).Status);
+
+            // ComputePropertyTables has no argument parser of its own: its key=value arguments are read as its XML tags.
+            var res = Run("RasProcess.exe", "ComputePropertyTables Geometry=" + Q(geo), 120);
+
+            var back = new RasMapperLib.RASGeometry(geo);
+            Assert.True(back.D2FlowArea.ContainsCurrentTables(0).Status == RasMapperLib.TablesStatus.Good, res.All);
+            var mesh = back.D2FlowArea.Mesh(0);
+            Assert.Equal(100, mesh.NonVirtualCellCount);
+            string group = RasMapperLib.RASD2FlowArea.MakeMeshGroupName(back.D2FlowArea.GetFeatureName(0));
+            using (var r = new H5Assist.H5Reader(geo))
+            {
+                float[] faceMin = null;
+                r.ReadDataset(group + "/Faces Minimum Elevation", ref faceMin);
+                Assert.Equal(mesh.FaceCount, faceMin.Length);
+                // A face's lowest ground is at its west end: 100 + 0.01 (x - 1990.5).
+                for (int f = 0; f < mesh.FaceCount; f++)
+                {
+                    double ground = 100 + 0.01 * (mesh.FaceSegment(f).MinX - 1990.5);
+                    Assert.InRange(faceMin[f], ground - 0.01, ground + 0.01);
+                }
+                int[,] cellInfo = null;
+                float[,] cellVolume = null;
+                r.ReadDataset(group + "/Cells Volume Elevation Info", ref cellInfo);
+                r.ReadDataset(group + "/Cells Volume Elevation Values", ref cellVolume);
+                Assert.Equal(mesh.CellCount, cellInfo.GetLength(0));
+                // At the top of its table a cell is wet all over: its volume is its area times the depth over its centroid.
+                for (int c = 0; c < mesh.NonVirtualCellCount; c++)
+                {
+                    int top = cellInfo[c, 0] + cellInfo[c, 1] - 1;
+                    var cell = mesh.CellPolygon(c);
+                    double full = System.Math.Abs(cell.Area) * (cellVolume[top, 0] - (100 + 0.01 * (cell.Centroid().X - 1990.5)));
+                    Assert.InRange(cellVolume[top, 1], full * 0.99, full * 1.01);
+                }
+            }
+        }
     }
 }
