@@ -1348,7 +1348,9 @@ Public Class RASResultsMap
             Dim currRow As Integer = 0
 
             Dim computeCB As Action(Of RasterM, Single()) = Sub(tileRasterM As RasterM, terrainData As Single())
-                                                                Dim geomPointsRenderTile As RASGeometryMapPoints = geo.MapPixels(tileRasterM)
+                                                                ' Points of its own: the geometry's cached ones are remapped meanwhile when the map is redrawn on the window thread.
+                                                                Dim geomPointsRenderTile As New RASGeometryMapPoints(geo)
+                                                                geomPointsRenderTile.ComputeForRaster(tileRasterM)
                                                                 If geomPointsRenderTile.MappedPixelCount <> 0 Then
                                                                     Dim localStatsList As New List(Of Stats)
                                                                     If MapType.CanAnimate Then
@@ -1374,6 +1376,9 @@ Public Class RASResultsMap
     Private _stats As Stats
 
     Public Sub ComputeSummaryStatisticsWithProgressPopup(nLevelsFromTop As Integer)
+        ' The post-process file the time series read is written here, on the window thread: its
+        ' progress window can't be shown from the statistics' own thread.
+        Results.GetPostProcessor().EnsurePostProcessPopup()
         SimpleComputeWindow.Compute(Sub(reporter) _stats = ComputeSummaryStats(nLevelsFromTop, reporter), "Computing '" & MapType.Description & "' Statistics", SharedData.RasMapper, False)
     End Sub
 

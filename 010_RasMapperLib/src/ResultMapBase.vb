@@ -543,7 +543,9 @@ Public MustInherit Class ResultMapBase
                 nLevelsFromTop,
                 Sub(tileRasterM As RasterM, terrainData As Single())
                     'raster extents from summary results are LargestMinCell?  Transform is smallest min cell.
-                    Dim summaryData = geom.MapPixels(tileRasterM)
+                    ' Points of its own: the geometry's cached ones are remapped meanwhile when the map is redrawn on the window thread.
+                    Dim summaryData As New RASGeometryMapPoints(geom)
+                    summaryData.ComputeForRaster(tileRasterM)
                     ' Tiles with no mapped pixels add nothing to allResults.
                     If (summaryData.MappedPixelCount <> 0) Then
                         Dim tileResults As List(Of Global.Utility.Stats) = New List(Of Global.Utility.Stats)
@@ -584,6 +586,9 @@ Public MustInherit Class ResultMapBase
 
     Public Sub ComputeSummaryStatisticsPopup(nLevelsFromTop As Integer)
 
+        ' The post-process file the time series read is written here, on the window thread: its
+        ' progress window can't be shown from the statistics' own thread.
+        Results.GetPostProcessor().EnsurePostProcessPopup()
         SimpleComputeWindow.Compute(
                         Sub(reporter As Global.Utility.Progress.ProgressReporter)
                             ' The result is stored in _stats for reuse by mnuShowSummaryStats.

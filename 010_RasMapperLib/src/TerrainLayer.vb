@@ -681,7 +681,8 @@ Public Class TerrainLayer
                 ' temptile and tileValues are the same objects for every tile, so perTileAction
                 ' must not keep references to them.
                 For t = 0 To tileCount - 1
-                    RasterFileRenderTile(r, level, t, temptile)
+                    ' The plain tile: its cell centres are where the tile's values stand.
+                    RasterFilePlainTile(r, level, t, temptile)
                     If mustOverlapWith Is Nothing OrElse mustOverlapWith.Any(Function(ext As Extent) temptile.Overlaps(ext)) Then
                         ftr.GetTile(level, t, tileValues)
                         perTileAction(temptile, tileValues)

@@ -8,7 +8,7 @@
 Public Class ResultsMapTests
 
     ''' <summary>Opens the plan's project in the main window and draws the whole terrain grid.</summary>
-    Private Shared Function OpenPlan(Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing) As RASMapper
+    Friend Shared Function OpenPlan(Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing) As RASMapper
         Dim dir = PlanFile.NewFolder()
         Dim terrain = PlanFile.CreateTerrain(dir)
         PlanFile.Write(dir, terrain, Function(t, c) If(t = 0, 5.0F, 12.5F), faceVelocity:=faceVelocity)
@@ -23,7 +23,7 @@ Public Class ResultsMapTests
         Return form.ResultsGroup.FindAllResults().Single()
     End Function
 
-    Private Shared Function Map(form As RASMapper, name As String) As RASResultsMap
+    Friend Shared Function Map(form As RASMapper, name As String) As RASResultsMap
         Return Results(form).FindAllMaps().Single(Function(m) m.LayerName = name)
     End Function
 
