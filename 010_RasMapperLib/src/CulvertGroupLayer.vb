@@ -365,8 +365,7 @@ Public Class CulvertGroupLayer
     ''' no structure in the geometry matches.
     ''' </summary>
     Public Function TryGetStructureIndex(fid As Integer) As Integer Implements Structures.IStructureElementLayer.TryGetStructureIndex
-        If Geometry.Structures Is Nothing Then Return -1
-        Return Geometry.Structures.FindStructure(Me.GetStructureIdentifier(fid))
+        Return Structures.StructureElementLayerExtensions.FindStructureIndex(Me, Geometry.Structures, fid)
     End Function
 
     Public Function GetAssociatedStructureLayer() As IStructureLayer Implements Structures.IStructureElementLayer.GetAssociatedStructureLayer

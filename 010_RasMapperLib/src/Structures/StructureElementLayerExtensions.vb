@@ -122,5 +122,15 @@ Public Module StructureElementLayerExtensions
         Return fid
     End Function
 
+    ''' <summary>
+    ''' The index in structures of the structure named by the element's River, Reach, RS and Connection columns;
+    ''' -1 when there is no structure layer or no structure matches.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function FindStructureIndex(Of T As {FeatureLayer, IStructureElementLayer})(ByVal lyr As T, ByVal structures As StructureLayer, ByVal fid As Integer) As Integer
+        If structures Is Nothing Then Return -1
+        Return structures.FindStructure(Global.RasMapperLib.StructureElementLayerExtensions.GetStructureIdentifier(lyr, fid))
+    End Function
+
 End Module
 End Namespace
