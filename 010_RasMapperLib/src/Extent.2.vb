@@ -292,14 +292,14 @@ Public Class Extent
     End Sub
 
     Public Sub New(firstPoint As PointM, secondPoint As PointM)
-        _maxX = Utility.Math.GetMaxValue(firstPoint.X, secondPoint.X, True)
-        _minX = Utility.Math.GetMinValue(firstPoint.X, secondPoint.X, True)
-        _maxY = Utility.Math.GetMaxValue(firstPoint.Y, secondPoint.Y, True)
-        _minY = Utility.Math.GetMinValue(firstPoint.Y, secondPoint.Y, True)
-        _maxZ = Utility.Math.GetMaxValue(firstPoint.Z, secondPoint.Z, True)
-        _minZ = Utility.Math.GetMinValue(firstPoint.Z, secondPoint.Z, True)
-        _maxM = Utility.Math.GetMaxValue(firstPoint.M, secondPoint.M, True)
-        _minM = Utility.Math.GetMinValue(firstPoint.M, secondPoint.M, True)
+        _maxX = Utilities.Math.GetMaxValue(firstPoint.X, secondPoint.X, True)
+        _minX = Utilities.Math.GetMinValue(firstPoint.X, secondPoint.X, True)
+        _maxY = Utilities.Math.GetMaxValue(firstPoint.Y, secondPoint.Y, True)
+        _minY = Utilities.Math.GetMinValue(firstPoint.Y, secondPoint.Y, True)
+        _maxZ = Utilities.Math.GetMaxValue(firstPoint.Z, secondPoint.Z, True)
+        _minZ = Utilities.Math.GetMinValue(firstPoint.Z, secondPoint.Z, True)
+        _maxM = Utilities.Math.GetMaxValue(firstPoint.M, secondPoint.M, True)
+        _minM = Utilities.Math.GetMinValue(firstPoint.M, secondPoint.M, True)
     End Sub
 
     ''' <summary>
@@ -326,14 +326,14 @@ Public Class Extent
 
         For Each ext In extents
             If ext Is Nothing Then Continue For
-            _maxX = Utility.Math.GetMaxValue(_maxX, ext.MaxX, True)
-            _minX = Utility.Math.GetMinValue(_minX, ext.MinX, True)
-            _maxY = Utility.Math.GetMaxValue(_maxY, ext.MaxY, True)
-            _minY = Utility.Math.GetMinValue(_minY, ext.MinY, True)
-            _maxZ = Utility.Math.GetMaxValue(_maxZ, ext.MaxZ, True)
-            _minZ = Utility.Math.GetMinValue(_minZ, ext.MinZ, True)
-            _maxM = Utility.Math.GetMaxValue(_maxM, ext.MaxM, True)
-            _minM = Utility.Math.GetMinValue(_minM, ext.MinM, True)
+            _maxX = Utilities.Math.GetMaxValue(_maxX, ext.MaxX, True)
+            _minX = Utilities.Math.GetMinValue(_minX, ext.MinX, True)
+            _maxY = Utilities.Math.GetMaxValue(_maxY, ext.MaxY, True)
+            _minY = Utilities.Math.GetMinValue(_minY, ext.MinY, True)
+            _maxZ = Utilities.Math.GetMaxValue(_maxZ, ext.MaxZ, True)
+            _minZ = Utilities.Math.GetMinValue(_minZ, ext.MinZ, True)
+            _maxM = Utilities.Math.GetMaxValue(_maxM, ext.MaxM, True)
+            _minM = Utilities.Math.GetMinValue(_minM, ext.MinM, True)
         Next
 
         If _maxX = Double.MinValue Then _maxX = Double.NaN
@@ -1111,8 +1111,8 @@ Public Class Extent
     ''' left, then right. For example, with X and Y both 0..10, point (2,5) maps to (0,5).
     ''' </summary>
     Public Function NearestPointInPerimeter(pt As PointM) As PointM
-        Dim closeX As Double = Utility.Math.Clamp(pt.X, Left, Right)
-        Dim closeY As Double = Utility.Math.Clamp(pt.Y, Bottom, Top)
+        Dim closeX As Double = Utilities.Math.Clamp(pt.X, Left, Right)
+        Dim closeY As Double = Utilities.Math.Clamp(pt.Y, Bottom, Top)
         Dim dLeft As Double = System.Math.Abs(closeX - Left)
         Dim dRight As Double = System.Math.Abs(closeX - Right)
         Dim dTop As Double = System.Math.Abs(closeY - Top)
