@@ -159,13 +159,11 @@ Public Class BreaklineEditor
 
 
     ''' <summary>
-    ''' "Enforce" regenerates the computation points, which are saved with the breaklines unless
-    ''' their own edit session saves them (see MeshRegionEditor).
+    ''' "Enforce" regenerates the computation points, which are saved with the breaklines.
     ''' </summary>
     Protected Overrides Sub OnFeatureEditorSaving()
         MyBase.OnFeatureEditorSaving()
-        Dim pts = _blineLayer.Geometry?.MeshPoints
-        If pts IsNot Nothing AndAlso Not pts.IsEditingData Then pts.Save()
+        PointGenerator.SaveRegeneratedPoints(_blineLayer.Geometry)
     End Sub
 
     Private Sub InvalidatePartialMesh(Optional ByVal ev As FeatureChangedEventArgs = Nothing)

@@ -134,14 +134,11 @@ Namespace EditLayers
         End Function
 
         ''' <summary>
-        ''' "Enforce" regenerates the computation points, which are saved with the regions unless
-        ''' their own edit session saves them: the regions' write to the shared geometry file would
-        ''' otherwise make the points layer reload the old points from it.
+        ''' "Enforce" regenerates the computation points, which are saved with the regions.
         ''' </summary>
         Protected Overrides Sub OnFeatureEditorSaving()
             MyBase.OnFeatureEditorSaving()
-            Dim pts = _meshRegion.Geometry?.MeshPoints
-            If pts IsNot Nothing AndAlso Not pts.IsEditingData Then pts.Save()
+            PointGenerator.SaveRegeneratedPoints(_meshRegion.Geometry)
         End Sub
 
         Public Function GetRefinementRegionsEditorAction() As CustomEditAction

@@ -197,6 +197,16 @@ Public Class PointGenerator
     End Sub
 
     ''' <summary>
+    ''' Saves the computation points that RegenerateMeshPoints changed, for an editor of a layer that
+    ''' regenerates them, unless the points' own edit session saves them. That editor's write to the
+    ''' shared geometry file would otherwise make the points layer reload the old points from it.
+    ''' </summary>
+    Public Shared Sub SaveRegeneratedPoints(geom As RASGeometry)
+        Dim pts = geom?.MeshPoints
+        If pts IsNot Nothing AndAlso Not pts.IsEditingData Then pts.Save()
+    End Sub
+
+    ''' <summary>
     ''' The debug layers are shared, so each instance in debug mode clears what the previous run
     ''' drew. The layers are added to the map only once.
     ''' </summary>
