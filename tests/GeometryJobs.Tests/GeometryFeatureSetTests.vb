@@ -85,6 +85,15 @@ Public Class GeometryFeatureSetTests
             End Sub)
     End Sub
 
+    ''' <summary>A new geometry on the sloping terrain with the 2D area below and its mesh computed.</summary>
+    Friend Shared Function MeshedGeometry(dir As String) As RasMapperLib.RASGeometry
+        Dim geom = NewGeometry(dir)
+        geom.Terrain = SlopingTerrain(dir)
+        Add2DArea(geom)
+        geom.D2FlowArea.ComputeMeshesFromInputs(Nothing, False)
+        Return geom
+    End Function
+
     ''' <summary>A 500 x 500 2D flow area of 50 m cells over x 2000..2500, y 0..500, with its computation points.</summary>
     Friend Shared Sub Add2DArea(geom As RasMapperLib.RASGeometry)
         geom.MeshPerimeters.AddFeature(Box(2000, 0, 2500, 500))
@@ -257,10 +266,7 @@ Public Class GeometryFeatureSetTests
     Public Sub StructureConnectingAStorageAreaToThe2DAreaIsSavedAndFindsItsMesh()
         WithMapper(
             Sub(dir)
-                Dim geom = NewGeometry(dir)
-                geom.Terrain = SlopingTerrain(dir)
-                Add2DArea(geom)
-                geom.D2FlowArea.ComputeMeshesFromInputs(Nothing, False)
+                Dim geom = MeshedGeometry(dir)
                 geom.StorageArea.AddFeature(Box(2100, 520, 2300, 600))
                 geom.StorageArea.SetFeatureName(0, "Pond")
                 ' A weir along the north edge between the pond and the 2D area, with the

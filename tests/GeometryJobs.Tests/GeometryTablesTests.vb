@@ -18,10 +18,7 @@ Public Class GeometryTablesTests
             Sub()
                 GeometryFeatureSetTests.WithMapper(
                     Sub(dir)
-                        Dim geom = GeometryFeatureSetTests.NewGeometry(dir)
-                        geom.Terrain = GeometryFeatureSetTests.SlopingTerrain(dir)
-                        GeometryFeatureSetTests.Add2DArea(geom)
-                        geom.D2FlowArea.ComputeMeshesFromInputs(Nothing, False)
+                        Dim geom = GeometryFeatureSetTests.MeshedGeometry(dir)
                         geom.LoadSaveAllLayers()
                         Assert.NotEqual(RasMapperLib.TablesStatus.Good, geom.D2FlowArea.ContainsCurrentTables(0).Status)
 

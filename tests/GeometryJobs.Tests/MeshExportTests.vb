@@ -22,10 +22,7 @@ Public Class MeshExportTests
             Sub()
                 GeometryFeatureSetTests.WithMapper(
                     Sub(dir)
-                        Dim geom = GeometryFeatureSetTests.NewGeometry(dir)
-                        geom.Terrain = GeometryFeatureSetTests.SlopingTerrain(dir)
-                        GeometryFeatureSetTests.Add2DArea(geom)
-                        geom.D2FlowArea.ComputeMeshesFromInputs(Nothing, False)
+                        Dim geom = GeometryFeatureSetTests.MeshedGeometry(dir)
                         geom.LoadSaveAllLayers()
                         Assert.True(geom.CompleteForComputations())
                         Dim mesh = DirectCast(geom.D2FlowArea.Feature(0), RasMapperLib.MeshFV2D)
