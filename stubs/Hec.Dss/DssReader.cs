@@ -1,5 +1,5 @@
 // Stand-in for the outside library Hec.Dss, written from its callers in 010_RasMapperLib.
-// No library that reads HEC-DSS files can be had here, so opening a DSS file throws a
+// No library that reads DSS files can be had here, so opening a DSS file throws a
 // DssNotAvailableException that says so; nothing returns made-up records.
 using System;
 using System.Collections.Generic;
@@ -10,7 +10,7 @@ namespace Hec.Dss
     public class DssNotAvailableException : NotSupportedException
     {
         public DssNotAvailableException(string filename)
-            : base("HEC-DSS files can't be read in this build (no DSS library is available): " + filename)
+            : base("DSS files can't be read in this build (no DSS library is available): " + filename)
         {
         }
     }
