@@ -370,6 +370,7 @@ Public Class EditGISDataTable
                 Dim rowIn As DataRow = shapefile.FeatureRow(i)
 
                 Dim rowOut As DataRow = _dtFeatures.NewRow
+                rowOut(_fidCol) = _dtFeatures.Rows.Count
                 rowOut(1) = importedFeature
                 For Each pair In importFieldList
                     rowOut(pair.Value) = rowIn(pair.Key)

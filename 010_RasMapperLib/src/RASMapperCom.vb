@@ -454,10 +454,10 @@ Public Class RASMapperCom
                     Case "Geometries", "Results"
                     Case Else
                         If n.Attributes IsNot Nothing Then
-                            Dim filenameAtt = n.Attributes.Item("Filename")
+                            Dim filenameAtt = n.Attributes.ItemOf("Filename")
                             If filenameAtt IsNot Nothing Then
 
-                                Dim typeAtt = n.Attributes.Item("Type")
+                                Dim typeAtt = n.Attributes.ItemOf("Type")
                                 ' A WMSLayer Filename is left as it is.
                                 If typeAtt Is Nothing OrElse typeAtt.Value <> "WMSLayer" Then
 
@@ -2514,7 +2514,7 @@ Public Class RASMapperCom
                 For i As Integer = 0 To polylinesCount - 1
                     ' A missing or empty profile leaves its start and count at 0.
                     If profile(i) IsNot Nothing AndAlso profile(i).Count > 0 Then
-                        profile(i).ExportToArrays(station_0, elevation_0)
+                        profile(i).ExportToArrays(pcount, station_0, elevation_0)
                         profileStartIndex(i) = pcount
                         profileCount(i) = profile(i).Count
                         pcount = pcount + profile(i).Count

@@ -47,6 +47,12 @@ namespace HDF.PInvoke
         [DllImport(Native.Lib, EntryPoint = "H5Tget_sign")]
         public static extern sign_t get_sign(long type_id);
 
+        [DllImport(Native.Lib, EntryPoint = "H5Tget_precision")]
+        public static extern IntPtr get_precision(long type_id);
+
+        [DllImport(Native.Lib, EntryPoint = "H5Tset_precision")]
+        public static extern int set_precision(long type_id, IntPtr prec);
+
         [DllImport(Native.Lib, EntryPoint = "H5Tget_native_type")]
         public static extern long get_native_type(long type_id, direction_t direction);
 

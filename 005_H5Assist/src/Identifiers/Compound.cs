@@ -83,6 +83,8 @@ namespace H5Assist.Identifiers
             foreach (var field in Fields)
             {
                 long member = H5DataTypeID.CreateType(field.Type, field.Size);
+                // A bool field keeps 1 bit of its byte, which tells it from a byte field on reading.
+                if (field.Type == typeof(bool)) H5T.set_precision(member, (IntPtr)1);
                 H5T.insert(type, field.Name, (IntPtr)field.Offset, member);
                 H5T.close(member);
             }

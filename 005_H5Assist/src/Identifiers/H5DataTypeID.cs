@@ -67,7 +67,7 @@ namespace H5Assist.Identifiers
             {
                 case H5T.class_t.INTEGER:
                     bool signed = H5T.get_sign(typeId) != H5T.sign_t.NONE;
-                    if (size == 1) element = signed ? typeof(sbyte) : typeof(byte);
+                    if (size == 1) element = signed ? typeof(sbyte) : (int)H5T.get_precision(typeId) == 1 ? typeof(bool) : typeof(byte);
                     else if (size == 2) element = signed ? typeof(short) : typeof(ushort);
                     else if (size == 4) element = signed ? typeof(int) : typeof(uint);
                     else if (size == 8) element = signed ? typeof(long) : typeof(ulong);
