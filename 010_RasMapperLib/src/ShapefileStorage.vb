@@ -1121,7 +1121,7 @@ Public Class ShapefileStorage
             End If
 
             Dim dir As String = IO.Path.GetDirectoryName(currFilename)
-            If IO.Directory.Exists(dir) = False Then IO.Directory.CreateDirectory(dir)
+            If dir <> "" AndAlso IO.Directory.Exists(dir) = False Then IO.Directory.CreateDirectory(dir)
 
             Dim shxFilename As String = ShapefileStorage.MakeShxFilename(currFilename)
             Dim dbfFilename As String = ShapefileStorage.MakeDbfFilename(currFilename)

@@ -58,7 +58,8 @@ namespace TiffBinaryReader
                 short count = _tiff.NumberOfDirectories();
                 for (short i = 0; i < count; i++)
                 {
-                    if (!_tiff.SetDirectory(i))
+                    // Open has already read the first directory: reading it again would repeat its warnings.
+                    if (i > 0 && !_tiff.SetDirectory(i))
                         break;
                     Directories.Add(new TiffDirectory(this, _tiff, i));
                 }
@@ -175,7 +176,7 @@ namespace TiffBinaryReader
                 try
                 {
                     FieldValue[] values = tiff.GetField((TiffTag)code);
-                    value = values == null ? "" : Format(values, (TiffType)type == TiffType.ASCII);
+                    value = values == null ? "" : Format(values, (TiffType)type);
                 }
                 catch (Exception ex)
                 {
@@ -185,11 +186,12 @@ namespace TiffBinaryReader
             }
         }
 
-        private static string Format(FieldValue[] values, bool ascii)
+        private static string Format(FieldValue[] values, TiffType type)
         {
-            if (ascii)
+            if (type == TiffType.ASCII)
                 return string.Join("; ", values.Select(v => v.Value is byte[] bytes ? Encoding.ASCII.GetString(bytes).TrimEnd('\0') : FormatValue(v.Value)));
-            return string.Join("; ", values.Select(v => FormatValue(v.Value)));
+            // The reader holds the values of tags it doesn't know as raw bytes.
+            return string.Join("; ", values.Select(v => FormatValue(type == TiffType.DOUBLE && v.Value is byte[] ? v.ToDoubleArray() : v.Value)));
         }
 
         private static string FormatValue(object value)

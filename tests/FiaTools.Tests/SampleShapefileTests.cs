@@ -62,5 +62,13 @@ namespace FiaTools.Tests
             var terrain = Column(new PointFeatureLayer("g", outShp), "Terrain").Select(Convert.ToSingle).ToArray();
             Assert.Equal(100 + 0.1f * 99.5f - 0.05f * 99.5f, terrain[0], 2);
         }
+
+        [Fact]
+        public void ABareOutputNameIsWrittenInTheWorkingFolder()
+        {
+            var run = Run("FiaTools.exe", "SampleShapefile -i " + Q(_res.Points) + " -o bare.shp -r " + Q(_res.Plan), 120, _res.Dir);
+
+            Assert.True(run.ExitCode == 0 && File.Exists(Path.Combine(_res.Dir, "bare.shp")), run.All);
+        }
     }
 }

@@ -68,6 +68,16 @@ namespace RasProcess.Tests
         }
 
         [Fact]
+        public void DirectorySummaryOfAMissingFolderSaysSoAndWritesNothing()
+        {
+            var res = Run("RasProcess.exe", "DirectorySummary " + Q(_in.PathOf("nosuchdir")) + " " + Q(_in.PathOf("missing.hdf")));
+
+            Assert.Contains("does not exist", res.All);
+            Assert.DoesNotContain("Unhandled", res.All);
+            Assert.False(File.Exists(_in.PathOf("missing.hdf")));
+        }
+
+        [Fact]
         public void DiffH5ReportsTheDatasetsThatDiffer()
         {
             string a = _in.PathOf("base.hdf"), b = _in.PathOf("new.hdf");
@@ -168,6 +178,23 @@ namespace RasProcess.Tests
             string v = "";
             using (var r = new H5Assist.H5Reader(file)) r.ReadAttributeScalar(obj, name, ref v);
             return v;
+        }
+
+        [Fact]
+        public void RemoveResultsWithRelativePathsKeepsTheTerrainRelativeToTheCopy()
+        {
+            Directory.CreateDirectory(_in.PathOf("rel/geo"));
+            Directory.CreateDirectory(_in.PathOf("rel/rr"));
+            using (var w = new H5Assist.H5Writer(_in.PathOf("rel/geo/m.g01.hdf")))
+            {
+                w.CreateGroup("Geometry");
+                w.WriteAttribute("Geometry", "Terrain Filename", "../terr/T.hdf");
+            }
+
+            var res = Run("RasProcess.exe", "RemoveResults Source=rel/geo/m.g01.hdf Destination=rel/rr/m.g01.hdf", workingDirectory: _in.Dir);
+
+            Assert.True(File.Exists(_in.PathOf("rel/rr/m.g01.hdf")), res.All);
+            Assert.Equal("../terr/T.hdf", Attr(_in.PathOf("rel/rr/m.g01.hdf"), "Geometry", "Terrain Filename"));
         }
 
         [Fact]

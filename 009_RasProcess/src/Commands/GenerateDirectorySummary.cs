@@ -94,6 +94,9 @@ namespace RasProcess.Commands
             DirectoryName = otherArgs[0];
             OutputFilename = otherArgs[1];
 
+            if (!ValidateArguments(prog))
+                return;
+
             // Execute
             Execute(prog);
         }
