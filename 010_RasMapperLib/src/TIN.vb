@@ -1766,14 +1766,14 @@ Public Class TIN
     End Function
 
     ''' <summary>
-    ''' profiles(i) becomes the TIN's profile under polylines(i): the Z where the line's vertices lie
-    ''' on triangles and where it crosses triangle edges, by station along the line. Lines that miss
-    ''' the TIN get Nothing.
+    ''' The TIN's profile under polylines(i) is added to profiles(i) (a new profile where that is
+    ''' Nothing): the Z where the line's vertices lie on triangles and where it crosses triangle
+    ''' edges, by station along the line. Lines that miss the TIN keep what they had.
     ''' </summary>
     Public Sub ComputeProfiles(ByVal polylines As IList(Of Polyline), ByVal profiles() As Profile, Optional ByVal tolerance As Double = 0)
         EnsureTriangleSpatialIndex()
         For i As Integer = 0 To polylines.Count - 1
-            profiles(i) = ComputeProfile(polylines(i), tolerance)
+            profiles(i) = ComputeProfile(polylines(i), tolerance, profiles(i))
         Next
     End Sub
 
@@ -1782,12 +1782,12 @@ Public Class TIN
     ''' </summary>
     Public Sub ComputeProfilesParallel(ByVal polylines As IList(Of Polyline), ByVal profiles() As Profile, Optional ByVal tolerance As Double = 0)
         EnsureTriangleSpatialIndex()
-        System.Threading.Tasks.Parallel.For(0, polylines.Count, Sub(i) profiles(i) = ComputeProfile(polylines(i), tolerance))
+        System.Threading.Tasks.Parallel.For(0, polylines.Count, Sub(i) profiles(i) = ComputeProfile(polylines(i), tolerance, profiles(i)))
     End Sub
 
-    Private Function ComputeProfile(ByVal pline As Polyline, ByVal tolerance As Double) As Profile
-        If pline Is Nothing OrElse Not pline.MBROverlaps(CType(Me, Feature)) Then Return Nothing
-        Dim prof As New Profile
+    Private Function ComputeProfile(ByVal pline As Polyline, ByVal tolerance As Double, ByVal existing As Profile) As Profile
+        If pline Is Nothing OrElse Not pline.MBROverlaps(CType(Me, Feature)) Then Return existing
+        Dim prof As Profile = If(existing, New Profile)
         Dim station As Double = 0
         For s As Integer = 0 To pline.SegmentCount - 1
             Dim seg As SegmentM = pline.Segment(s)
@@ -1806,7 +1806,7 @@ Public Class TIN
             Next
             station += seg.Length
         Next
-        If prof.Count = 0 Then Return Nothing
+        If prof.Count = 0 Then Return existing
         prof.SortByStation()
         Return prof.CloneDedupe()
     End Function

@@ -185,7 +185,8 @@ Public Class TerrainComputable
             prog.ReportMessage("Creating VRT", Global.Utility.Progress.MessageType.Status)
             Try
                 If Not IO.File.Exists(VRTFilename) Then
-                    InterpolatedLayer.CreateVRT(_tiffFilenames.ToArray(), VRTFilename, Nothing)
+                    ' GDAL draws later sources over earlier ones, so the highest priority goes last.
+                    InterpolatedLayer.CreateVRT(_tiffFilenames.AsEnumerable().Reverse().ToArray(), VRTFilename, Nothing)
                 End If
             Catch ex As Exception
                 ' The terrain is complete without it: the layer builds a missing VRT when it opens.
@@ -330,7 +331,6 @@ Public Class TerrainComputable
 
         ' Higher-priority sources own the ground they cover.
         Dim earlier = grids.Take(index).ToList()
-        Dim others = grids.Where(Function(g, i) i <> index).ToList()
 
         Dim level As Integer = 0
         Dim lvl = src
@@ -338,7 +338,7 @@ Public Class TerrainComputable
             ' Level 0 rounds the values in place as the tiles are written, so masks and perimeters
             ' use the stored values.
             WriteLevel(tifPath, lvl, level)
-            WriteLevelDatasets(hw, group, lvl, level, earlier, others, stitches)
+            WriteLevelDatasets(hw, group, lvl, level, earlier, stitches)
             If lvl.Cols <= TileSize AndAlso lvl.Rows <= TileSize Then Exit Do
             lvl = Downsample(lvl)
             level += 1
@@ -382,11 +382,13 @@ Public Class TerrainComputable
     ''' <summary>
     ''' Mask bit 0x1 marks a render block (between the centres of cells (r, c) and (r + 1, c + 1))
     ''' that this raster draws: all four corners hold data and no higher-priority raster covers it.
-    ''' At level 0 the bits 0x8 (D-A), 0x10 (A-B), 0x4 (B-C) and 0x2 (C-D) mark sides that meet
-    ''' ground drawn by another raster, and those sides become stitch segments.
+    ''' At level 0 the bits 0x8 (D-A), 0x10 (A-B), 0x4 (B-C) and 0x2 (C-D) mark the outer sides of
+    ''' the ground this raster draws, and those sides become stitch segments: the stitch TIN made
+    ''' of them fills the gaps between rasters, such as the cell between the last cell centres of
+    ''' two rasters that meet edge to edge.
     ''' </summary>
     Private Sub WriteLevelDatasets(hw As H5Assist.H5Writer, group As String, g As SourceGrid, level As Integer,
-                                   earlier As List(Of SourceGrid), others As List(Of SourceGrid), stitches As List(Of SegmentM))
+                                   earlier As List(Of SourceGrid), stitches As List(Of SegmentM))
         Dim tilesWide = CInt(Math.Ceiling(g.Cols / TileSize))
         Dim tilesTall = CInt(Math.Ceiling(g.Rows / TileSize))
         Dim tileCount = tilesWide * tilesTall
@@ -405,14 +407,6 @@ Public Class TerrainComputable
                                     Next
                                 End Sub)
         Dim isOwned = Function(r As Integer, c As Integer) r >= 0 AndAlso c >= 0 AndAlso r < g.Rows AndAlso c < g.Cols AndAlso owned(r * g.Cols + c)
-        Dim drawnByOther = Function(r As Integer, c As Integer) As Boolean
-                               Dim x = g.Left + (c + 1) * cs
-                               Dim y = g.Top - (r + 1) * cs
-                               For Each o In others
-                                   If o.CoversPoint(x, y) Then Return True
-                               Next
-                               Return False
-                           End Function
 
         Dim mask(tileCount - 1, TileSize * TileSize - 1) As Byte
         Dim perimeter(tileCount - 1, 2 * TileSize) As Single
@@ -430,10 +424,10 @@ Public Class TerrainComputable
                         If Not isOwned(r, c) Then Continue For
                         Dim flags As Byte = 1
                         If level = 0 AndAlso _useStitches Then
-                            If Not isOwned(r, c - 1) AndAlso drawnByOther(r, c - 1) Then flags = flags Or CByte(&H8)
-                            If Not isOwned(r - 1, c) AndAlso drawnByOther(r - 1, c) Then flags = flags Or CByte(&H10)
-                            If Not isOwned(r, c + 1) AndAlso drawnByOther(r, c + 1) Then flags = flags Or CByte(&H4)
-                            If Not isOwned(r + 1, c) AndAlso drawnByOther(r + 1, c) Then flags = flags Or CByte(&H2)
+                            If Not isOwned(r, c - 1) Then flags = flags Or CByte(&H8)
+                            If Not isOwned(r - 1, c) Then flags = flags Or CByte(&H10)
+                            If Not isOwned(r, c + 1) Then flags = flags Or CByte(&H4)
+                            If Not isOwned(r + 1, c) Then flags = flags Or CByte(&H2)
                             If flags <> 1 Then AddStitches(g, r, c, flags, stitches)
                         End If
                         mask(t, rr * TileSize + cc) = flags
