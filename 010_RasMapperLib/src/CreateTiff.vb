@@ -65,7 +65,7 @@ Public Class CreateTiff
     ''' <summary>The chosen parameter, or Nothing when no list was given.</summary>
     Public ReadOnly Property SelectedParameter As String
         Get
-            If Not cboParameter.Visible Then Return Nothing
+            If cboParameter.Items.Count = 0 Then Return Nothing
             Return CStr(cboParameter.SelectedItem)
         End Get
     End Property

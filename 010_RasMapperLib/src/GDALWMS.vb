@@ -125,7 +125,7 @@ Public Class GDALWMS
         Dim filename = IO.Path.Combine(folder, name & ".xml")
         If IO.File.Exists(filename) AndAlso
            MessageBox.Show(Me, filename & " already exists. Replace it?", Text, MessageBoxButtons.YesNo) <> DialogResult.Yes Then Return
-        BuildDescription().Save(filename)
+        IO.File.WriteAllText(filename, BuildDescription().ToString())
 
         If SharedData.RasMapper IsNot Nothing Then
             Dim lyr As New WMSLayer(name, filename)

@@ -837,6 +837,7 @@ Public Class LayerProperties
   End Sub
 
   Private Sub UpdateContours()
+    If _loadingData OrElse _layer Is Nothing Then Exit Sub
     ' Write new values
     Dim interval As Single
     If Single.TryParse(cboContourInterval.Text, interval) Then

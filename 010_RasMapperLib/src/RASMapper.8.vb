@@ -681,8 +681,8 @@ Partial Public Class RASMapper
             Case MoveAction.Down
                 ' After the Remove, the next sibling has moved into the old index. Inserting at
                 ' index + 1 puts the layer after it. For example, a layer at 3 lands at 4, and the
-                ' node that was at 4 is now at 3.
-                index += 1
+                ' node that was at 4 is now at 3. The last node stays last.
+                index = Math.Min(index + 1, nodes.Count)
                 nodes.Insert(index, layer)
             Case MoveAction.Bottom
                 nodes.Add(layer)

@@ -10,7 +10,7 @@ Public Class LandCoverJobTests
     End Function
 
     ''' <summary>Forest (x 500000..500100) beside grass (x 500100..500200), y 4000000..4000100, saved by the feature layer.</summary>
-    Private Shared Function WriteCoverShapefile(dir As String) As String
+    Friend Shared Function WriteCoverShapefile(dir As String) As String
         Dim shp As String = Path.Combine(dir, "Cover.shp")
         Dim layer As New PolygonFeatureLayer("Cover", shp)
         layer.AddAttributeColumn("Class", GetType(String))
@@ -21,14 +21,14 @@ Public Class LandCoverJobTests
     End Function
 
     ''' <summary>The dialog's control of that name (a WithEvents control is kept in a field named with a leading "_").</summary>
-    Private Shared Function Field(Of T)(dlg As Form, name As String) As T
+    Friend Shared Function Field(Of T)(dlg As Form, name As String) As T
         Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim f = If(dlg.GetType().GetField(name, flags), dlg.GetType().GetField("_" & name, flags))
         Return CType(f.GetValue(dlg), T)
     End Function
 
     ''' <summary>Band 1 of the GeoTIFF as grid(column, row).</summary>
-    Private Shared Function ReadBand(tif As String) As Single(,)
+    Friend Shared Function ReadBand(tif As String) As Single(,)
         Using r As New Geospatial.GDALAssist.GDALRaster(tif)
             Dim rd = r.GetNativeRaster()
             Dim grid(rd.Cols - 1, rd.Rows - 1) As Single

@@ -8,7 +8,7 @@ Imports System.Reflection
 Public Class MapLayerTests
 
     ''' <summary>A polyline shapefile of two lines inside x 2..6, y 3..5, saved through the feature layer.</summary>
-    Private Shared Function WriteLines(dir As String) As String
+    Friend Shared Function WriteLines(dir As String) As String
         Dim shp As String = Path.Combine(dir, "lines.shp")
         Dim layer As New PolylineFeatureLayer("lines", shp)
         layer.AddFeature(New Polyline(New PointMs({2.0, 6.0}, {3.0, 5.0})))

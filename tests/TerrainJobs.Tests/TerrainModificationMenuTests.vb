@@ -34,7 +34,7 @@ Public Class TerrainModificationMenuTests
     End Sub
 
     ''' <summary>Clicks each vertex in turn and double-clicks the last, which ends the shape.</summary>
-    Private Shared Sub DrawOnMap(form As RASMapper, ParamArray vertices As PointM())
+    Friend Shared Sub DrawOnMap(form As RASMapper, ParamArray vertices As PointM())
         For Each v In vertices
             ClickMap(form, v)
         Next
@@ -65,7 +65,7 @@ Public Class TerrainModificationMenuTests
     ''' Shapes > Circle/Ellipse: names the layer "Mound", clicks the map at Centre, sets a circle of
     ''' radius 12 at elevation 500 (Set Value) in EllipseEditor and saves with Stop Editing.
     ''' </summary>
-    Private Shared Sub AddCircleAndSave(form As RASMapper, mods As ElevationModificationGroup)
+    Friend Shared Sub AddCircleAndSave(form As RASMapper, mods As ElevationModificationGroup)
         AnswerName("Mound")
         ContextItem(mods, "Add Modification", "Shapes", "Circle/Ellipse").PerformClick()
         Dim mound = Assert.IsType(Of EllipseElevationModificationLayer)(mods.AllModifiers().Single())

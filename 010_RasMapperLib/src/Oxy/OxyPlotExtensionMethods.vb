@@ -183,6 +183,7 @@ Namespace Oxy
 
 #End Region
 
+        <Extension()> _
         Public Sub SetMultiProfileSeries(ByVal oxy As IPlotOxy, ByVal seriesTitles As IList(Of String), ByVal xAxisTitle As String, ByVal xAxisUnits As String, ByVal yAxisTitle As String, ByVal yAxisUnits As String, ByVal profiles As IList(Of Point2DCollection), Optional ByVal colors As IList(Of OxyColor) = Nothing)
             Dim xVals As New List(Of Single())
             Dim yVals As New List(Of Single())
