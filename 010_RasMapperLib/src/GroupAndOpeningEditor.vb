@@ -199,7 +199,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
             lblLength.Visible = False
 
             'This is because for a pump, PopulateOpeningList doesn't have two points
-            btnCopy.Enabled = False
+            btnCopy.Enabled = True ' btnCopy_Click copies the pump's line as it is, whatever its points
             _tbUSElevOK = True
             _tbDSElevOK = True
             _tbLengthOK = True
@@ -862,7 +862,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
         Dim toGroupFID As Integer = otherFIDs(selectFromDropdown.SelectedIndex)
 
         Using RefreshLock As New PlotLayerConsolidator(SharedData.RasMapper)
-            _openingLayer.UpdateAssociations(groupFID, toGroupFID)
+            MoveOpeningToGroup(_openingLayer.FindElementsWithinGroup(groupFID), toGroupFID, Nothing)
             _groupLayer.DeleteFeature(groupFID)
         End Using
         ' Deleting the group shifts every later group down by one.
@@ -1466,7 +1466,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
     ''' <summary>
     ''' Adds a copy of each selected opening to the current group: same points, and a name unique
     ''' within the group given by MoveOpeningToGroup. The copies can then be moved with the edit
-    ''' column. Pumps have no copy (the button is disabled for them).
+    ''' column. Pumps are copied the same way.
     ''' </summary>
     Private Sub btnCopy_Click(sender As Object, e As EventArgs) Handles btnCopy.Click
         Dim rowsToCopy As New SortedSet(Of Integer)

@@ -196,6 +196,17 @@ Partial Public Class RASGeometry
         GateGroups.Nodes.Add(GateOpenings)
         Layers.Add(GateOpenings)
 
+        ' Pump Stations
+        _PumpStations = New PumpStationLayer(Me)
+        Me.Nodes.Add(PumpStations)
+        Layers.Add(PumpStations)
+        _PumpGroups = New PumpGroupLayer(Me)
+        PumpStations.Nodes.Add(PumpGroups)
+        Layers.Add(PumpGroups)
+        _Pumps = New PumpLayer(Me)
+        PumpGroups.Nodes.Add(Pumps)
+        Layers.Add(Pumps)
+
         ' Manning's n's
         _ManningsGroup = New ManningsGroupLayer(Me)
         Me.Nodes.Add(ManningsGroup)
