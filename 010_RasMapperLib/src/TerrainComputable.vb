@@ -331,6 +331,7 @@ Public Class TerrainComputable
 
         ' Higher-priority sources own the ground they cover.
         Dim earlier = grids.Take(index).ToList()
+        Dim others = grids.Where(Function(g, i) i <> index).ToList()
 
         Dim level As Integer = 0
         Dim lvl = src
@@ -338,7 +339,7 @@ Public Class TerrainComputable
             ' Level 0 rounds the values in place as the tiles are written, so masks and perimeters
             ' use the stored values.
             WriteLevel(tifPath, lvl, level)
-            WriteLevelDatasets(hw, group, lvl, level, earlier, stitches)
+            WriteLevelDatasets(hw, group, lvl, level, earlier, others, stitches)
             If lvl.Cols <= TileSize AndAlso lvl.Rows <= TileSize Then Exit Do
             lvl = Downsample(lvl)
             level += 1
@@ -383,12 +384,13 @@ Public Class TerrainComputable
     ''' Mask bit 0x1 marks a render block (between the centres of cells (r, c) and (r + 1, c + 1))
     ''' that this raster draws: all four corners hold data and no higher-priority raster covers it.
     ''' At level 0 the bits 0x8 (D-A), 0x10 (A-B), 0x4 (B-C) and 0x2 (C-D) mark the outer sides of
-    ''' the ground this raster draws, and those sides become stitch segments: the stitch TIN made
+    ''' the ground this raster draws that face data of another raster (not its own NoData holes),
+    ''' and those sides become stitch segments: the stitch TIN made
     ''' of them fills the gaps between rasters, such as the cell between the last cell centres of
     ''' two rasters that meet edge to edge.
     ''' </summary>
     Private Sub WriteLevelDatasets(hw As H5Assist.H5Writer, group As String, g As SourceGrid, level As Integer,
-                                   earlier As List(Of SourceGrid), stitches As List(Of SegmentM))
+                                   earlier As List(Of SourceGrid), others As List(Of SourceGrid), stitches As List(Of SegmentM))
         Dim tilesWide = CInt(Math.Ceiling(g.Cols / TileSize))
         Dim tilesTall = CInt(Math.Ceiling(g.Rows / TileSize))
         Dim tileCount = tilesWide * tilesTall
@@ -407,6 +409,8 @@ Public Class TerrainComputable
                                     Next
                                 End Sub)
         Dim isOwned = Function(r As Integer, c As Integer) r >= 0 AndAlso c >= 0 AndAlso r < g.Rows AndAlso c < g.Cols AndAlso owned(r * g.Cols + c)
+        ' True when another raster holds data at a corner (cell centre) of block (r, c).
+        Dim otherHasData = Function(r As Integer, c As Integer) others.Any(Function(o) {0, 1, 2, 3}.Any(Function(k) o.ValueAt(g.Left + (c + 0.5 + k Mod 2) * cs, g.Top - (r + 0.5 + k \ 2) * cs) <> NoData))
 
         Dim mask(tileCount - 1, TileSize * TileSize - 1) As Byte
         Dim perimeter(tileCount - 1, 2 * TileSize) As Single
@@ -424,10 +428,10 @@ Public Class TerrainComputable
                         If Not isOwned(r, c) Then Continue For
                         Dim flags As Byte = 1
                         If level = 0 AndAlso _useStitches Then
-                            If Not isOwned(r, c - 1) Then flags = flags Or CByte(&H8)
-                            If Not isOwned(r - 1, c) Then flags = flags Or CByte(&H10)
-                            If Not isOwned(r, c + 1) Then flags = flags Or CByte(&H4)
-                            If Not isOwned(r + 1, c) Then flags = flags Or CByte(&H2)
+                            If Not isOwned(r, c - 1) AndAlso otherHasData(r, c - 1) Then flags = flags Or CByte(&H8)
+                            If Not isOwned(r - 1, c) AndAlso otherHasData(r - 1, c) Then flags = flags Or CByte(&H10)
+                            If Not isOwned(r, c + 1) AndAlso otherHasData(r, c + 1) Then flags = flags Or CByte(&H4)
+                            If Not isOwned(r + 1, c) AndAlso otherHasData(r + 1, c) Then flags = flags Or CByte(&H2)
                             If flags <> 1 Then AddStitches(g, r, c, flags, stitches)
                         End If
                         mask(t, rr * TileSize + cc) = flags
