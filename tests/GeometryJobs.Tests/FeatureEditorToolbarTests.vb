@@ -18,28 +18,6 @@ Public Class FeatureEditorToolbarTests
         Return Enumerable.Range(0, p.Count).Select(Function(i) Math.Round(p.X(i), 6)).ToArray()
     End Function
 
-    ''' <summary>Runs the job on a new STA thread; a job still running after the limit is aborted and fails.</summary>
-    Private Shared Sub RunSta(job As Action, Optional seconds As Integer = 60)
-        Dim fault As Exception = Nothing
-        Dim t As New System.Threading.Thread(Sub()
-                                                 Try
-                                                     job()
-                                                 Catch ex As Exception
-                                                     fault = ex
-                                                 End Try
-                                             End Sub)
-        t.SetApartmentState(System.Threading.ApartmentState.STA)
-        t.IsBackground = True
-        t.Start()
-        If Not t.Join(TimeSpan.FromSeconds(seconds)) Then
-            Dim open As String = String.Join("; ", System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().
-                Select(Function(f) f.Text & ": " & String.Join(" | ", f.Controls.Cast(Of System.Windows.Forms.Control)().Select(Function(c) c.Text))))
-            t.Abort()
-            Assert.Fail("The job did not finish within " & seconds & " s. Open windows: " & open)
-        End If
-        If fault IsNot Nothing Then System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(fault).Throw()
-    End Sub
-
     ''' <summary>
     ''' A project with a new layer made as Features group > Create New Layer makes it: created in
     ''' edit mode, added to the group and selected in the tree, so the toolbar drives its editor.
@@ -348,20 +326,15 @@ Public Class FeatureEditorToolbarTests
                        Dim layer = NewLayer(Of RasMapperLib.Polyline)(mapper, "Lines")
                        layer.AddFeature(Line({0, 10, 20}, {0, 0, 0}))
                        layer.SelectedFeatures.Add(0)
-                       Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
-                       AddHandler t.Tick, Sub()
-                                              Dim dlg = System.Windows.Forms.Application.OpenForms.OfType(Of RasMapperLib.EditPoints)().FirstOrDefault(Function(f) f.Visible)
-                                              If dlg Is Nothing Then Return
-                                              t.Stop()
-                                              t.Dispose()
-                                              Dim grid = DirectCast(dlg.Controls.Find("dgv", True).Single(), System.Windows.Forms.DataGridView)
-                                              grid.CurrentCell = grid.Rows(1).Cells(0)
-                                              grid.BeginEdit(True)
-                                              grid.EditingControl.Text = "12.5"
-                                              grid.EndEdit()
-                                              DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
-                                          End Sub
-                       t.Start()
+                       WhenShown(Function(f) TypeOf f Is RasMapperLib.EditPoints,
+                                 Sub(dlg)
+                                     Dim grid = DirectCast(dlg.Controls.Find("dgv", True).Single(), System.Windows.Forms.DataGridView)
+                                     grid.CurrentCell = grid.Rows(1).Cells(0)
+                                     grid.BeginEdit(True)
+                                     grid.EditingControl.Text = "12.5"
+                                     grid.EndEdit()
+                                     DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                 End Sub)
                        Click(mapper, "tsmiEditPoints")
                        Assert.Equal({0.0, 12.5, 20.0}, Xs(layer.Feature(0)))
                        Click(mapper, "btnUndo")
@@ -423,20 +396,15 @@ Public Class FeatureEditorToolbarTests
         Dim y() As Double = {0, 0, 5, 5, 5}
         Dim ok As Boolean
         RunSta(Sub()
-                   Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
-                   AddHandler t.Tick, Sub()
-                                          Dim dlg = System.Windows.Forms.Application.OpenForms.OfType(Of RasMapperLib.EditGISDataTable)().FirstOrDefault(Function(f) f.Visible)
-                                          If dlg Is Nothing Then Return
-                                          t.Stop()
-                                          t.Dispose()
-                                          Dim grid = DirectCast(dlg.Controls.Find("dgvFeatures", True).Single(), System.Windows.Forms.DataGridView)
-                                          grid.CurrentCell = grid.Rows(1).Cells(4)
-                                          grid.BeginEdit(True)
-                                          grid.EditingControl.Text = "Lower"
-                                          grid.EndEdit()
-                                          DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
-                                      End Sub
-                   t.Start()
+                   WhenShown(Function(f) TypeOf f Is RasMapperLib.EditGISDataTable,
+                             Sub(dlg)
+                                 Dim grid = DirectCast(dlg.Controls.Find("dgvFeatures", True).Single(), System.Windows.Forms.DataGridView)
+                                 grid.CurrentCell = grid.Rows(1).Cells(4)
+                                 grid.BeginEdit(True)
+                                 grid.EditingControl.Text = "Lower"
+                                 grid.EndEdit()
+                                 DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
+                             End Sub)
                    Dim com As New RasMapperLib.RASMapperCom()
                    ok = com.EditGISDataTable(rows, 1, {"Name"}, New String(,) {{"Upper"}, {"Middle"}}, {1}, fids, edited, counts, x, y)
                End Sub)

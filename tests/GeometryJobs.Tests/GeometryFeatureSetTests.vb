@@ -304,26 +304,6 @@ Public Class GeometryFeatureSetTests
         Threading.Thread.Sleep(800)
     End Sub
 
-    ''' <summary>Runs the job on its own STA thread; one still running after the limit is aborted and fails.</summary>
-    Friend Shared Sub RunWithin(seconds As Integer, job As Action)
-        Dim fault As Exception = Nothing
-        Dim t As New Threading.Thread(Sub()
-                                          Try
-                                              job()
-                                          Catch ex As Exception
-                                              fault = ex
-                                          End Try
-                                      End Sub)
-        t.SetApartmentState(Threading.ApartmentState.STA)
-        t.IsBackground = True
-        t.Start()
-        If Not t.Join(TimeSpan.FromSeconds(seconds)) Then
-            t.Abort()
-            Assert.Fail("The job did not finish within " & seconds & " s.")
-        End If
-        If fault IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(fault).Throw()
-    End Sub
-
     ''' <summary>Presses the given buttons, in turn, on the message boxes shown next on this thread, as a user does.</summary>
     Private Shared Sub AnswerMessageBoxes(answered As List(Of String), ParamArray buttons As String())
         Dim queue As New Queue(Of String)(buttons)
@@ -346,7 +326,7 @@ Public Class GeometryFeatureSetTests
 
     <Fact>
     Public Sub GeometryAddedForTheHostIsDeletedFromItsMenu()
-        RunWithin(60,
+        RunSta(
             Sub()
                 WithMapper(
                     Sub(dir)

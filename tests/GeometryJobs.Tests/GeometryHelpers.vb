@@ -16,4 +16,26 @@ Public Module GeometryHelpers
         Assert.True(create.Succeeded)
         Return create.TerrainFilename
     End Function
+
+    ''' <summary>Runs the job on a new STA thread; a job still running after the limit is aborted and fails.</summary>
+    Public Sub RunSta(job As Action, Optional seconds As Integer = 60)
+        Dim fault As Exception = Nothing
+        Dim t As New System.Threading.Thread(Sub()
+                                                 Try
+                                                     job()
+                                                 Catch ex As Exception
+                                                     fault = ex
+                                                 End Try
+                                             End Sub)
+        t.SetApartmentState(System.Threading.ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+        If Not t.Join(TimeSpan.FromSeconds(seconds)) Then
+            Dim open As String = String.Join("; ", System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().
+                Select(Function(f) f.Text & ": " & String.Join(" | ", f.Controls.Cast(Of System.Windows.Forms.Control)().Select(Function(c) c.Text))))
+            t.Abort()
+            Assert.Fail("The job did not finish within " & seconds & " s. Open windows: " & open)
+        End If
+        If fault IsNot Nothing Then System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(fault).Throw()
+    End Sub
 End Module

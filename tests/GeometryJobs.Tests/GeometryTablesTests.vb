@@ -14,7 +14,7 @@ Public Class GeometryTablesTests
 
     <Fact>
     Public Sub CellVolumeTableIsComputedFromTheMenuAndPlottedAtTheCell()
-        GeometryFeatureSetTests.RunWithin(60,
+        RunSta(
             Sub()
                 GeometryFeatureSetTests.WithMapper(
                     Sub(dir)
@@ -86,7 +86,7 @@ Public Class GeometryTablesTests
 
     <Fact>
     Public Sub TerrainChosenInTheAssociationsDialogIsKeptInTheGeometryFile()
-        GeometryFeatureSetTests.RunWithin(60,
+        RunSta(
             Sub()
                 GeometryFeatureSetTests.WithMapper(
                     Sub(dir)

@@ -13,7 +13,7 @@ Public Class HostCallTests
                                   "<MapLayers><Layer Name=""Web"" Type=""WMSLayer"" Filename=""http://tiles"" /></MapLayers></RASMapper>")
         Dim copy As String = Path.Combine(Directory.CreateDirectory(Path.Combine(dir, "Copy")).FullName, "Project.rasmap")
         Dim ok As Boolean
-        GeometryFeatureSetTests.RunWithin(30, Sub() ok = New RasMapperLib.RASMapperCom().SaveRasmapToNewFolder(rasmap, copy))
+        RunSta(Sub() ok = New RasMapperLib.RASMapperCom().SaveRasmapToNewFolder(rasmap, copy), 30)
 
         Assert.True(ok)
         Dim doc As New Xml.XmlDocument()
@@ -34,7 +34,7 @@ Public Class HostCallTests
         Dim station() As Single = Nothing, elevation() As Single = Nothing
         Dim err As String = Nothing
         ' Across the slope along y = 10.5, then down the column x = 15.5.
-        GeometryFeatureSetTests.RunWithin(60, Sub() Call New RasMapperLib.RASMapperCom().TerrainProfiles(rasmap, "", 2, {0, 2}, {2, 2}, {0.5, 10.5, 15.5, 15.5}, {10.5, 10.5, 18.5, 2.5}, 0.0, starts, counts, station, elevation, err))
+        RunSta(Sub() Call New RasMapperLib.RASMapperCom().TerrainProfiles(rasmap, "", 2, {0, 2}, {2, 2}, {0.5, 10.5, 15.5, 15.5}, {10.5, 10.5, 18.5, 2.5}, 0.0, starts, counts, station, elevation, err))
 
         Assert.Equal("", err)
         Assert.Equal(counts(0), starts(1))
@@ -49,7 +49,7 @@ Public Class HostCallTests
         Dim hdf As String = Path.Combine(NewFolder(), "Table.hdf")
         Dim flags() As Boolean = {False, False, False}
         Dim ok As Boolean, rows As Integer
-        GeometryFeatureSetTests.RunWithin(30,
+        RunSta(
             Sub()
                 Dim com As New RasMapperLib.RASMapperCom()
                 Assert.True(com.H5_Open(hdf, True, True))
@@ -62,7 +62,7 @@ Public Class HostCallTests
                 rows = com.H5_CompoundReadDataset("Table")
                 ok = com.H5_CompoundReadBooleanColumn("Flag", flags)
                 com.H5_Close()
-            End Sub)
+            End Sub, 30)
 
         Assert.Equal(3, rows)
         Assert.True(ok)
@@ -81,19 +81,14 @@ Public Class HostCallTests
         Dim edited(,) As String = Nothing
         Dim x() As Double = {0, 10}, y() As Double = {0, 0}
         Dim ok As Boolean
-        GeometryFeatureSetTests.RunWithin(60,
+        RunSta(
             Sub()
-                Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
-                AddHandler t.Tick, Sub()
-                                       Dim dlg = System.Windows.Forms.Application.OpenForms.OfType(Of RasMapperLib.EditGISDataTable)().FirstOrDefault(Function(f) f.Visible)
-                                       If dlg Is Nothing Then Return
-                                       t.Stop()
-                                       t.Dispose()
-                                       FeatureEditorToolbarTests.AnswerFileDialog(dlg, shp)
-                                       DirectCast(dlg.Controls.Find("btnImport", True).Single(), System.Windows.Forms.Button).PerformClick()
-                                       DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
-                                   End Sub
-                t.Start()
+                FeatureEditorToolbarTests.WhenShown(Function(f) TypeOf f Is RasMapperLib.EditGISDataTable,
+                                    Sub(dlg)
+                                        FeatureEditorToolbarTests.AnswerFileDialog(dlg, shp)
+                                        DirectCast(dlg.Controls.Find("btnImport", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                        DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                    End Sub)
                 ok = New RasMapperLib.RASMapperCom().EditGISDataTable(rows, 1, {"Name"}, New String(,) {{"Upper"}}, {0}, fids, edited, counts, x, y)
             End Sub)
 

@@ -18,7 +18,7 @@ Public Class MeshExportTests
 
     <Fact>
     Public Sub CellPolygonsPointsAndFlowPathsAreExportedToShapefiles()
-        GeometryFeatureSetTests.RunWithin(60,
+        RunSta(
             Sub()
                 GeometryFeatureSetTests.WithMapper(
                     Sub(dir)

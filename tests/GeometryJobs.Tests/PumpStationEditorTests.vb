@@ -6,7 +6,7 @@
 Partial Public Class FeatureEditorToolbarTests
 
     ''' <summary>Runs the action once on the first visible window that fits, as a user answers it.</summary>
-    Private Shared Sub WhenShown(fits As Func(Of System.Windows.Forms.Form, Boolean), act As Action(Of System.Windows.Forms.Form))
+    Friend Shared Sub WhenShown(fits As Func(Of System.Windows.Forms.Form, Boolean), act As Action(Of System.Windows.Forms.Form))
         Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                Dim f = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().LastOrDefault(Function(x) x.Visible AndAlso fits(x))

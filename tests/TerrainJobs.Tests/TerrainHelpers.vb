@@ -29,12 +29,15 @@ Public Module TerrainHelpers
         Return {WriteTiff(dir, "a", 500000, Function(r, c) 100 + c), WriteTiff(dir, "b", 500100, Function(r, c) 200 + c)}
     End Function
 
-    ''' <summary>Makes a terrain through the library call the programs make (TerrainComputable).</summary>
-    Public Function MakeTerrain(dir As String, name As String) As String
+    ''' <summary>
+    ''' Makes a terrain of the GeoTIFFs (highest priority first; WriteTwoTiffs when none are given)
+    ''' through the library call the programs make (TerrainComputable).
+    ''' </summary>
+    Public Function MakeTerrain(dir As String, name As String, Optional tifs As IList(Of String) = Nothing) As String
         Dim md As New TiffAssist.TiffMetadata(Of Single)(-9999.0F, TiffAssist.RoundTo.Thousandths)
         md.DataType = "Elevation"
         md.DataUnits = "Meters"
-        Dim comp As New TerrainComputable(md, True, New Geospatial.GDALAssist.EPSGProjection(26915), WriteTwoTiffs(dir).ToList(),
+        Dim comp As New TerrainComputable(md, True, New Geospatial.GDALAssist.EPSGProjection(26915), If(tifs, WriteTwoTiffs(dir)).ToList(),
                                           Path.Combine(dir, "Terrain"), name, Single.NaN, False, False, False)
         comp.Run(CType(Nothing, Global.Utility.Progress.ProgressReporter))
         Assert.True(comp.Succeeded)
@@ -44,4 +47,33 @@ Public Module TerrainHelpers
     Public Function Terrains(form As RASMapper) As List(Of TerrainLayer)
         Return form.TerrainsGroup.Nodes.OfType(Of TerrainLayer)().ToList()
     End Function
+
+    ''' <summary>
+    ''' Makes terrain T of WriteTwoTiffs in a new folder, opens the window there with T added and
+    ''' zoomed to, and runs the job on the window thread; returns T's file.
+    ''' </summary>
+    Public Function RunOnTerrain(job As Action(Of RASMapper, TerrainLayer)) As String
+        Dim dir = NewFolder()
+        Dim hdf = MakeTerrain(dir, "T")
+        Window.Run(Sub()
+                       Dim form = OpenWindow(dir)
+                       form.AddFiles({hdf})
+                       Dim terrain = Terrains(form).Single()
+                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+                       job(form, terrain)
+                   End Sub)
+        Return hdf
+    End Function
+
+    ''' <summary>Exports the terrain to tif at 10 m through "Resample entire terrain to single GeoTiff ...".</summary>
+    Public Sub ExportSingleGeoTiff(terrain As TerrainLayer, tif As String)
+        WhenShown(Function(f) TypeOf f Is CreateTiff,
+                  Sub(f)
+                      Dim boxes = AllControls(f).OfType(Of TextBox)().ToList()
+                      boxes(0).Text = tif
+                      boxes(1).Text = "10"
+                      Button(f, "OK").PerformClick()
+                  End Sub)
+        ContextItem(terrain, "Export Layer", "Resample entire terrain to single GeoTiff ...").PerformClick()
+    End Sub
 End Module

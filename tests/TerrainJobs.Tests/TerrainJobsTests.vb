@@ -164,14 +164,7 @@ Public Class TerrainJobsTests
                        form.AddFiles({hdf})
                        Dim terrain = Terrains(form).Single()
 
-                       WhenShown(Function(f) TypeOf f Is CreateTiff,
-                                 Sub(f)
-                                     Dim boxes = AllControls(f).OfType(Of TextBox)().ToList()
-                                     boxes(0).Text = tif
-                                     boxes(1).Text = "10"
-                                     Button(f, "OK").PerformClick()
-                                 End Sub)
-                       ContextItem(terrain, "Export Layer", "Resample entire terrain to single GeoTiff ...").PerformClick()
+                       ExportSingleGeoTiff(terrain, tif)
                        Using gr As New Geospatial.GDALAssist.GDALRaster(tif)
                            Assert.Equal(New Double() {500000, 10, 0, 4000000, 0, -10}, gr.GetGeoTransform())
                            Dim values As Single() = Nothing

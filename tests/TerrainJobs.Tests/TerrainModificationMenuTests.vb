@@ -88,13 +88,7 @@ Public Class TerrainModificationMenuTests
 
     <Fact>
     Public Sub CircleAddedFromTheMenuAndSetInItsEditorRaisesTheTerrainWhenSaved()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
                        Dim before = Drawn(terrain, grid)
@@ -112,13 +106,7 @@ Public Class TerrainModificationMenuTests
 
     <Fact>
     Public Sub PolygonDrawnFromTheMenuAndSetInThePolygonEditorSetsTheTerrainInsideIt()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
                        Dim before = Drawn(terrain, grid)
@@ -150,13 +138,7 @@ Public Class TerrainModificationMenuTests
 
     <Fact>
     Public Sub RectanglePlacedFromThePolygonsMenuAndSetInTheRectangleEditorTakesTheHigherElevation()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
                        Dim before = Drawn(terrain, grid)
@@ -196,13 +178,7 @@ Public Class TerrainModificationMenuTests
 
     <Fact>
     Public Sub HighGroundLineDrawnFromTheMenuWithItsProfileSetInTheGroundLineEditorRaisesTheTerrainAlongIt()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
                        Dim before = Drawn(terrain, grid)

@@ -11,13 +11,7 @@ Public Class TerrainModificationMenuTests2
 
     <Fact>
     Public Sub TrianglePlacedFromTheShapesMenuAndSetInTheTriangleEditorSetsTheTerrainInsideIt()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
                        Dim before = TerrainModificationMenuTests.Drawn(terrain, grid)
@@ -56,13 +50,7 @@ Public Class TerrainModificationMenuTests2
 
     <Fact>
     Public Sub ElongatedPierPlacedFromTheShapesMenuAndSetInThePierEditorSetsTheTerrainInsideIt()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        Dim grid As RasterM = Nothing
                        Dim before = TerrainModificationMenuTests.Drawn(terrain, grid)

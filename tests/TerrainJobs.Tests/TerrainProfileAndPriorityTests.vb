@@ -35,13 +35,7 @@ Public Class TerrainProfileAndPriorityTests
 
     <Fact>
     Public Sub MovePriorityDownOnTheLastModificationKeepsIt()
-        Dim dir = NewFolder()
-        Dim hdf = MakeTerrain(dir, "T")
-        Window.Run(Sub()
-                       Dim form = OpenWindow(dir)
-                       form.AddFiles({hdf})
-                       Dim terrain = Terrains(form).Single()
-                       ContextItem(terrain, Layer.sZoomToLayer).PerformClick()
+        Dim hdf = RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications
                        TerrainModificationMenuTests.AddCircleAndSave(form, mods)
                        Dim mound = CType(mods.AllModifiers().Single(), Layer)
