@@ -198,7 +198,6 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
             tbLength.Visible = False
             lblLength.Visible = False
 
-            'This is because for a pump, PopulateOpeningList doesn't have two points
             btnCopy.Enabled = True ' btnCopy_Click copies the pump's line as it is, whatever its points
             _tbUSElevOK = True
             _tbDSElevOK = True
