@@ -34,8 +34,19 @@ namespace HDF.PInvoke
         [DllImport(Native.Lib, EntryPoint = "H5Pset_chunk")]
         public static extern int set_chunk(long plist_id, int ndims, ulong[] dims);
 
+        [DllImport(Native.Lib, EntryPoint = "H5Pget_layout")]
+        private static extern int get_layout(long plist_id);
+
         [DllImport(Native.Lib, EntryPoint = "H5Pget_chunk")]
-        public static extern int get_chunk(long plist_id, int max_ndims, [In, Out] ulong[] dims);
+        private static extern int H5Pget_chunk(long plist_id, int max_ndims, [In, Out] ulong[] dims);
+
+        /// <summary>Fills the chunk shape; throws for a dataset that isn't chunked (layout other than H5D_CHUNKED, 2).</summary>
+        public static int get_chunk(long plist_id, int max_ndims, ulong[] dims)
+        {
+            if (get_layout(plist_id) != 2)
+                throw new InvalidOperationException("H5Pget_chunk: not a chunked storage layout");
+            return H5Pget_chunk(plist_id, max_ndims, dims);
+        }
 
         [DllImport(Native.Lib, EntryPoint = "H5Pset_deflate")]
         public static extern int set_deflate(long plist_id, uint level);

@@ -190,8 +190,21 @@ namespace TiffBinaryReader
         {
             if (type == TiffType.ASCII)
                 return string.Join("; ", values.Select(v => v.Value is byte[] bytes ? Encoding.ASCII.GetString(bytes).TrimEnd('\0') : FormatValue(v.Value)));
-            // The reader holds the values of tags it doesn't know as raw bytes.
-            return string.Join("; ", values.Select(v => FormatValue(type == TiffType.DOUBLE && v.Value is byte[] ? v.ToDoubleArray() : v.Value)));
+            return string.Join("; ", values.Select(v => FormatValue(v.Value is byte[] ? Numbers(v, type) : v.Value)));
+        }
+
+        // The reader holds the values of tags it doesn't know as raw bytes.
+        private static object Numbers(FieldValue v, TiffType type)
+        {
+            switch (type)
+            {
+                case TiffType.SHORT: return v.ToUShortArray();
+                case TiffType.SSHORT: return v.ToShortArray();
+                case TiffType.LONG: return v.ToUIntArray();
+                case TiffType.SLONG: return v.ToIntArray();
+                case TiffType.DOUBLE: return v.ToDoubleArray();
+                default: return v.Value;
+            }
         }
 
         private static string FormatValue(object value)

@@ -38,6 +38,8 @@ namespace RasProcess.Tests
             // The dump walks the directories down to the GeoTIFF keys.
             Assert.Contains("Directories", res.StdOut);
             Assert.Contains("NAD83 / UTM zone 15N", res.StdOut);
+            // GeoKeyDirectory (SHORT), unknown to the TIFF library, as numbers: version 1.1.0, key count, first key 1024.
+            Assert.Matches(@"\[1, 1, 0, \d+, 1024, ", res.StdOut);
         }
 
         [Fact]
@@ -181,20 +183,24 @@ namespace RasProcess.Tests
         }
 
         [Fact]
-        public void RemoveResultsWithRelativePathsKeepsTheTerrainRelativeToTheCopy()
+        public void RemoveResultsWithRelativePathsKeepsTheTerrainAndLandCoverRelativeToTheCopy()
         {
             Directory.CreateDirectory(_in.PathOf("rel/geo"));
             Directory.CreateDirectory(_in.PathOf("rel/rr"));
             using (var w = new H5Assist.H5Writer(_in.PathOf("rel/geo/m.g01.hdf")))
             {
                 w.CreateGroup("Geometry");
-                w.WriteAttribute("Geometry", "Terrain Filename", "../terr/T.hdf");
+                w.WriteAttribute("Geometry", "Terrain Filename", "..\\terr\\T.hdf");
+                w.WriteAttribute("Geometry", "Land Cover Filename", ".\\lc\\LandCover.hdf");
             }
 
-            var res = Run("RasProcess.exe", "RemoveResults Source=rel/geo/m.g01.hdf Destination=rel/rr/m.g01.hdf", workingDirectory: _in.Dir);
+            // Run from the plan's own folder, with names as a user types them.
+            var res = Run("RasProcess.exe", "RemoveResults Source=m.g01.hdf Destination=../rr/m.g01.hdf", workingDirectory: _in.PathOf("rel/geo"));
 
-            Assert.True(File.Exists(_in.PathOf("rel/rr/m.g01.hdf")), res.All);
-            Assert.Equal("../terr/T.hdf", Attr(_in.PathOf("rel/rr/m.g01.hdf"), "Geometry", "Terrain Filename"));
+            string copy = _in.PathOf("rel/rr/m.g01.hdf");
+            Assert.True(File.Exists(copy), res.All);
+            Assert.Equal("../terr/T.hdf", Attr(copy, "Geometry", "Terrain Filename"));
+            Assert.Equal("../geo/lc/LandCover.hdf", Attr(copy, "Geometry", "Land Cover Filename"));
         }
 
         [Fact]

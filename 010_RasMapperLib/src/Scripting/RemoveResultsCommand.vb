@@ -66,7 +66,7 @@ Namespace Scripting
                 If System.IO.Path.GetDirectoryName(SourceFilename).ToLower = System.IO.Path.GetDirectoryName(DestinationFilename).ToLower Then
                     'Nothing more to do, we don't need to change locations of associations
                 Else
-                    RASGeometry.UpdateAssociatedFilenames(SourceFilename, DestinationFilename)
+                    RASGeometry.UpdateAssociatedFilenames(IO.Path.GetFullPath(SourceFilename), IO.Path.GetFullPath(DestinationFilename))
                 End If
 
             Catch ex As Exception

@@ -189,10 +189,10 @@ Public MustInherit Class Path
             ' Example: base folder "C:\p\q\r" and file "..\s\f.tif". After the increment,
             ' hiEndIndex is 1, the count of leading "..". The root "C:\" plus base segments 1 to
             ' 4-1-1=2 gives "C:\p\q", then "s" and "f.tif" are appended. Segment 0 is skipped
-            ' because GetPathRoot already supplies it; a relative base has no root and keeps it.
+            ' because GetPathRoot already supplies it.
             r = IO.Path.GetPathRoot(basePath)
             hiEndIndex += 1
-            For i As Integer = If(r = "", 0, 1) To basePathParts.Count - 1 - hiEndIndex
+            For i As Integer = 1 To basePathParts.Count - 1 - hiEndIndex
                 r = IO.Path.Combine(r, basePathParts(i))
             Next
             For i As Integer = hiEndIndex To pathParts.Count - 1
