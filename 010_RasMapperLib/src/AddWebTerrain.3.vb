@@ -498,10 +498,10 @@ Partial Public Class AddWebTerrain
         If _dgvMode = WebSource.USGS Then
             Dim webColumn = New DataGridViewLinkColumn()
             webColumn.Name = sWeb
+            dgv.Columns.Add(webColumn)
             webColumn.UseColumnTextForLinkValue = True
             webColumn.Text = sLink
             webColumn.AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
-            dgv.Columns.Add(webColumn)
             ' Rows from an earlier binding no longer exist, so their links are dropped before the
             ' new rows are mapped.
             _rowToLink.Clear()

@@ -505,10 +505,10 @@ Partial Public Class AddWebTerrain
         ' closed form.
         If Not _allAvailableWebPolygonLayer Is Nothing Then
             RemoveHandler _allAvailableWebPolygonLayer.SelectedFeatures.SelectionChanged, AddressOf AllAvailableWebPolygonLayerSelectionChanged
-            SharedData.RasMapper.tvw.Nodes.Remove(_allAvailableWebPolygonLayer)
+            _allAvailableWebPolygonLayer.Remove()
         End If
         If Not _selectedForDownloadWebPolygonLayer Is Nothing Then
-            SharedData.RasMapper.tvw.Nodes.Remove(_selectedForDownloadWebPolygonLayer)
+            _selectedForDownloadWebPolygonLayer.Remove()
         End If
         SharedData.RasMapper.QueueReplot()
     End Sub

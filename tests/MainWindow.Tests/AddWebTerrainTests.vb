@@ -43,6 +43,13 @@ Public Class AddWebTerrainTests
                        request.Invoke(usgs, args)
                        Assert.True(CBool(args(0)))
                        Assert.Contains("Lat/long is invalid.", CStr(args(1)))
+
+                       ' A GRiD query over the Current View (the stand-in finds no products) adds its product layers to Map Layers; closing the form takes them out.
+                       WhenShown(Function(f) f.Text = "Unable to query GRiD.", Sub(d) Button(d, "OK").PerformClick())
+                       Button(grid, "Query Products").PerformClick()
+                       Assert.Contains("GRiD Products Available", LayerNames(form.MapLayersGroup))
+                       Button(grid, "Close").PerformClick()
+                       Assert.Equal({"terrain"}, LayerNames(form.MapLayersGroup))
                    End Sub)
     End Sub
 End Class
