@@ -65,7 +65,9 @@ Friend Module GDALAssistExtensions
         Next
 
         ' Results are read back from pts, so the transform works in place.
-        Projector.TransformPoints(fromProj, toProj, pts)
+        Dim geoPts = pts.Select(Function(pt) Utilities.Converter.Convert(pt)).ToArray()
+        Projector.TransformPoints(fromProj, toProj, geoPts)
+        pts = geoPts.Select(Function(pt) Utilities.Converter.Convert(pt)).ToArray()
 
         k = 0
         ' Slices the same fixed-size blocks, so output order matches input order.
