@@ -42,7 +42,7 @@ Friend Module GDALAssistExtensions
             If pts(i).Y < ymax Then ymax = pts(i).Y
         Next
 
-        Return New Extent(xmin, xmax, ymax, ymin)
+        Return New Extent(xmax, xmin, ymin, ymax)
     End Function
 
     <Runtime.CompilerServices.Extension>
