@@ -18,6 +18,16 @@ Public Class FeatureEditorToolbarTests
         Return Enumerable.Range(0, p.Count).Select(Function(i) Math.Round(p.X(i), 6)).ToArray()
     End Function
 
+    ''' <summary>Types text into a cell of the dialog's grid, as a user edits a table, and presses OK.</summary>
+    Private Shared Sub TypeIntoCellAndPressOK(dlg As System.Windows.Forms.Form, gridName As String, row As Integer, col As Integer, text As String)
+        Dim grid = DirectCast(dlg.Controls.Find(gridName, True).Single(), System.Windows.Forms.DataGridView)
+        grid.CurrentCell = grid.Rows(row).Cells(col)
+        grid.BeginEdit(True)
+        grid.EditingControl.Text = text
+        grid.EndEdit()
+        DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
+    End Sub
+
     ''' <summary>
     ''' A project with a new layer made as Features group > Create New Layer makes it: created in
     ''' edit mode, added to the group and selected in the tree, so the toolbar drives its editor.
@@ -327,14 +337,7 @@ Public Class FeatureEditorToolbarTests
                        layer.AddFeature(Line({0, 10, 20}, {0, 0, 0}))
                        layer.SelectedFeatures.Add(0)
                        WhenShown(Function(f) TypeOf f Is RasMapperLib.EditPoints,
-                                 Sub(dlg)
-                                     Dim grid = DirectCast(dlg.Controls.Find("dgv", True).Single(), System.Windows.Forms.DataGridView)
-                                     grid.CurrentCell = grid.Rows(1).Cells(0)
-                                     grid.BeginEdit(True)
-                                     grid.EditingControl.Text = "12.5"
-                                     grid.EndEdit()
-                                     DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
-                                 End Sub)
+                                 Sub(dlg) TypeIntoCellAndPressOK(dlg, "dgv", 1, 0, "12.5"))
                        Click(mapper, "tsmiEditPoints")
                        Assert.Equal({0.0, 12.5, 20.0}, Xs(layer.Feature(0)))
                        Click(mapper, "btnUndo")
@@ -397,14 +400,7 @@ Public Class FeatureEditorToolbarTests
         Dim ok As Boolean
         RunSta(Sub()
                    WhenShown(Function(f) TypeOf f Is RasMapperLib.EditGISDataTable,
-                             Sub(dlg)
-                                 Dim grid = DirectCast(dlg.Controls.Find("dgvFeatures", True).Single(), System.Windows.Forms.DataGridView)
-                                 grid.CurrentCell = grid.Rows(1).Cells(4)
-                                 grid.BeginEdit(True)
-                                 grid.EditingControl.Text = "Lower"
-                                 grid.EndEdit()
-                                 DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
-                             End Sub)
+                             Sub(dlg) TypeIntoCellAndPressOK(dlg, "dgvFeatures", 1, 4, "Lower"))
                    Dim com As New RasMapperLib.RASMapperCom()
                    ok = com.EditGISDataTable(rows, 1, {"Name"}, New String(,) {{"Upper"}, {"Middle"}}, {1}, fids, edited, counts, x, y)
                End Sub)
