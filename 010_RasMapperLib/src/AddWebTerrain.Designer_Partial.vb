@@ -41,7 +41,7 @@ Partial Public Class AddWebTerrain
                 End If
             End If
 
-            If e.ColumnIndex = dgv.Columns("Download").Index Then
+            If e.ColumnIndex = dgv.Columns(ChrW(30)).Index Then
                 ' The cell value must be a Boolean for Not to toggle it.
                 dgv.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = Not dgv.Rows(e.RowIndex).Cells(e.ColumnIndex).Value
                 DownloadCellStateChanged()
@@ -52,7 +52,7 @@ Partial Public Class AddWebTerrain
     Private Sub dgv_ColumnHeaderMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles dgv.ColumnHeaderMouseClick
         ' Clicking the Download header must not sort. Sorting is switched off and the grid moves
         ' to column selection; a later row or cell click switches back to full-row selection.
-        If e.ColumnIndex = dgv.Columns("Download").Index Then
+        If e.ColumnIndex = dgv.Columns(ChrW(30)).Index Then
             For i As Integer = 0 To dgv.Columns.Count - 1
                 dgv.Columns(i).SortMode = DataGridViewColumnSortMode.NotSortable
             Next
@@ -66,7 +66,7 @@ Partial Public Class AddWebTerrain
             If e.Button = MouseButtons.Right Then
                 For i As Integer = 0 To dgv.Rows.Count - 1
                     If dgv.Rows(i).Visible Then
-                        dgv.Rows(i).Cells("Download").Value = Not _downloadAllChecked
+                        dgv.Rows(i).Cells(ChrW(30)).Value = Not _downloadAllChecked
                     End If
                 Next
                 DownloadCellStateChanged()
@@ -202,12 +202,12 @@ Partial Public Class AddWebTerrain
         btnCheckSelectedRows.Text = "Add Selected"
         btnUncheckSelectedRows.Text = "Remove Selected"
         ' The Download column exists only after the grid has been bound.
-        If dgv.Columns("Download") IsNot Nothing Then
+        If dgv.Columns(ChrW(30)) IsNot Nothing Then
             Dim selectedForAdd As Integer = 0
             Dim selectedForRemove As Integer = 0
             For i As Integer = 0 To dgv.Rows.Count - 1
                 If dgv.Rows(i).Selected Then
-                    If Not dgv.Rows(i).Cells("Download").Value Then
+                    If Not dgv.Rows(i).Cells(ChrW(30)).Value Then
                         selectedForAdd += 1
                     Else
                         selectedForRemove += 1
@@ -409,6 +409,9 @@ Partial Public Class AddWebTerrain
                     Case WebSource.USGS
                         visibleItems = New List(Of USGSRequests.Product)
                         visibleItemsSelected = New List(Of USGSRequests.Product)
+                    Case WebSource.Mapzen
+                        visibleItems = New List(Of MapZenProduct)
+                        visibleItemsSelected = New List(Of MapZenProduct)
                     Case Else
                         Throw New NotImplementedException
                 End Select
@@ -418,7 +421,7 @@ Partial Public Class AddWebTerrain
                 Dim itemsSelectedForDownload As New HashSet(Of Object)
                 Dim selectedItemSet As New HashSet(Of Object)
                 For Each row As DataGridViewRow In dgv.Rows
-                    If CBool(row.Cells("Download").Value) Then
+                    If CBool(row.Cells(ChrW(30)).Value) Then
                         itemsSelectedForDownload.Add(row.DataBoundItem)
                     End If
                     If row.Selected Then
@@ -571,7 +574,7 @@ Partial Public Class AddWebTerrain
                 ' Set the selected and download.
                 For Each row As DataGridViewRow In dgv.Rows
                     If itemsSelectedForDownload.Contains(row.DataBoundItem) Then
-                        row.Cells("Download").Value = True
+                        row.Cells(ChrW(30)).Value = True
                     End If
                     If selectedItemSet.Contains(row.DataBoundItem) Then
                         row.Selected = True

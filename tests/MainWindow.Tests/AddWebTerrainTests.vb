@@ -50,6 +50,19 @@ Public Class AddWebTerrainTests
                        Assert.Contains("GRiD Products Available", LayerNames(form.MapLayersGroup))
                        Button(grid, "Close").PerformClick()
                        Assert.Equal({"terrain"}, LayerNames(form.MapLayersGroup))
+
+                       ' A Mapzen query gives its one default row and one product feature over the request extent, the map's view; closing takes it out.
+                       Dim mapzen = AddWebTerrain.ShowAddWebTerrain(AddWebTerrain.WebSource.Mapzen)
+                       Button(mapzen, "Query Products").PerformClick()
+                       Assert.Equal("Default Product", DirectCast(AllControls(mapzen).First(Function(c) c.Name = "dgv"), DataGridView).Rows(0).Cells("Name").Value)
+                       Assert.True(Button(mapzen, "Query Products").Enabled)
+                       Assert.False(AllControls(mapzen).First(Function(c) c.Name = "pbQueryProducts").Visible)
+                       Dim products = form.MapLayersGroup.Nodes.OfType(Of WebPolygonLayer)().Single(Function(l) l.Text = "Mapzen Products Available")
+                       Assert.Equal(1, products.FeatureCount())
+                       Dim area = products.Polygon(0)
+                       Assert.Equal({view.MinX, view.MaxX, view.MinY, view.MaxY}, {area.MinX, area.MaxX, area.MinY, area.MaxY})
+                       Button(mapzen, "Close").PerformClick()
+                       Assert.Equal({"terrain"}, LayerNames(form.MapLayersGroup))
                    End Sub)
     End Sub
 End Class
