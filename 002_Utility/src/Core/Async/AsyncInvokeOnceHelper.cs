@@ -98,13 +98,18 @@ namespace Utility.Core.Async
             Reporter.ClearCancellationRequest();
             _threadIsRunning = true;
             _runningThreadOutOfDate = false;
-            await Task.Run(() =>
+            try
             {
-                _doWork(Reporter);
-            });
-            // Reached only if the work does not throw. An exception leaves the flag set, and every
-            // later call then only requests cancellation.
-            _threadIsRunning = false;
+                await Task.Run(() =>
+                {
+                    _doWork(Reporter);
+                });
+            }
+            finally
+            {
+                // Cleared even if the work throws, so a later call can start a fresh pass.
+                _threadIsRunning = false;
+            }
 
             if (!_runningThreadOutOfDate)
             {
@@ -140,11 +145,18 @@ namespace Utility.Core.Async
             _runningThreadOutOfDate = false;
             // A result from a pass that was superseded is thrown away, and onSuccess only sees a
             // result from an up-to-date pass.
-            T res = await Task.Run<T>(() =>
+            T res;
+            try
             {
-                return _doWork2(Reporter);
-            });
-            _threadIsRunning = false;
+                res = await Task.Run<T>(() =>
+                {
+                    return _doWork2(Reporter);
+                });
+            }
+            finally
+            {
+                _threadIsRunning = false;
+            }
 
             if (!_runningThreadOutOfDate)
             {
