@@ -43,11 +43,6 @@ namespace Utility.DataStructures
             _counts = new List<int>();
             _bins = new List<T[]>();
 
-            // A leading start index 0 and count 0 are added before the first bin, so these lists
-            // hold one more entry than _bins.
-            _startIndexes.Add(0);
-            _counts.Add(0);
-
             AddNextBin();
         }
 
@@ -176,10 +171,12 @@ namespace Utility.DataStructures
                 // 1.a. Check if currBin is full
                 if (currCt == BinSize)
                 {
-                    // 2.1. If currBin is full && is the last bin
-                    if (binIndex == _bins.Count - 1)
+                    // 2.1. If currBin is full, open a new bin right after it
                     {
-                        AddNextBin();
+                        if (binIndex == _bins.Count - 1)
+                            AddNextBin();
+                        else
+                            InsertBinBefore(binIndex + 1);
 
                         // 3.1. Copy all elements in currBin [pointIndex, BinSize) to nextBin[0, BinSize)
                         var currBin = _bins[binIndex];
@@ -194,10 +191,11 @@ namespace Utility.DataStructures
                         // 4.1. Set currBin[binSubIndex] to item
                         currBin[binSubIndex] = item;
 
-                        // 5.1. Update the counts of both bins and increment nextStartIndex by binSubIndex
+                        // 5.1. Update the counts of both bins and set nextStartIndex to the split point
                         _counts[binIndex] = binSubIndex + 1;
                         _counts[binIndex + 1] = BinSize - binSubIndex;
-                        _startIndexes[binIndex + 1] += binSubIndex;
+                        _startIndexes[binIndex + 1] = _startIndexes[binIndex] + binSubIndex + 1;
+                        IncrementAllStartIndexesAfter(binIndex + 1, 1);
                     }
                 }
                 // 1.b. currBin has space
