@@ -28,9 +28,9 @@ namespace Utility.Extensions
 			int size = arr.Length;
 			bw.Write(size);
 
-			// Marshal.SizeOf gives the unmanaged size, which BlockCopy relies on to match the
-			// in-memory element size for primitive types.
-			int bytesPerT = Marshal.SizeOf(default(T));
+			// Marshal.SizeOf gives the unmanaged size, which matches the in-memory element size
+			// for primitive types other than char (1 against 2), so char uses sizeof.
+			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
 			byte[] data = new byte[size * bytesPerT];
 			Buffer.BlockCopy(arr, 0, data, 0, data.Length);
 
@@ -53,7 +53,7 @@ namespace Utility.Extensions
 				return new T[0];
 			}
 
-			int bytesPerT = Marshal.SizeOf(default(T));
+			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
 			// Checks the count against int overflow and against the bytes left in a seekable
 			// stream before allocating.
 			int byteCount = GetPayloadLength(br, size, bytesPerT);
@@ -88,7 +88,7 @@ namespace Utility.Extensions
 			bw.Write(sizeX);
 			bw.Write(sizeY);
 
-			int bytesPerT = Marshal.SizeOf(default(T));
+			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
 			byte[] data = new byte[sizeX * sizeY * bytesPerT];
 			Buffer.BlockCopy(arr, 0, data, 0, data.Length);
 
@@ -110,7 +110,7 @@ namespace Utility.Extensions
 				throw new InvalidDataException("Array length in stream is out of range.");
 			}
 
-			int bytesPerT = Marshal.SizeOf(default(T));
+			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
 			int byteCount = GetPayloadLength(br, (long)sizeX * sizeY, bytesPerT);
 			arr = new T[sizeX, sizeY];
 
