@@ -247,18 +247,18 @@ namespace Utility.Extensions
 				int j = name.Length - 2;
 				string toInt = "";
 				// Gathers the characters between the last ')' and the nearest '(' before it.
-				while (name[j] != '(')
+				while (j >= 0 && name[j] != '(')
 				{
 					toInt = toInt.Insert(0, name[j].ToString());
 					j--;
 				}
-				if (!int.TryParse(toInt, out int result))
+				if (j < 0 || !int.TryParse(toInt, out int result))
 				{
 					name += " (1)";
 					return name;
 				};
-				// Cuts from the first occurrence of " (n)", not necessarily the trailing one.
-				name = name.Remove(name.IndexOf(" (" + result.ToString() + ")"));
+				// Cuts the trailing "(n)" together with one space before it, if present.
+				name = name.Remove(j > 0 && name[j - 1] == ' ' ? j - 1 : j);
 				name += " (" + (result + 1).ToString() + ")";
 				return name;
 			}
