@@ -47,17 +47,17 @@ namespace Utility.Files {
 				if (pathWithoutExtension[pathWithoutExtension.Length - 1] == ')') {
 					int i = pathWithoutExtension.Length - 2;
 					string num = "";
-					while (pathWithoutExtension[i] != '(') {
+					while (i >= 0 && pathWithoutExtension[i] != '(') {
 						num = num.Insert(0, pathWithoutExtension[i].ToString());
 						i--;
 					}
-					if (int.TryParse(num, out var n) == false) {
+					if (i < 0 || int.TryParse(num, out var n) == false) {
 						pathWithoutExtension += " (1)";
 						continue;
 					}
 
 					// Drops the old counter before appending the next one.
-					pathWithoutExtension = pathWithoutExtension.Remove(pathWithoutExtension.IndexOf(" (" + n + ")"));
+					pathWithoutExtension = pathWithoutExtension.Remove(i > 0 && pathWithoutExtension[i - 1] == ' ' ? i - 1 : i);
 					pathWithoutExtension = pathWithoutExtension + " (" + (n + 1) + ")";
 					continue;
 				}
