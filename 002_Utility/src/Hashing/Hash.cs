@@ -66,7 +66,7 @@ namespace Utility.Hashing
         {
             // Raw bytes of the elements, e.g. 3 ints give 12 bytes. BlockCopy accepts only
             // primitive element types, so other structs throw.
-            var ash = new byte[buf.Length * Marshal.SizeOf(new T())];
+            var ash = new byte[System.Buffer.ByteLength(buf)];
             System.Buffer.BlockCopy(buf, 0, ash, 0, ash.Length);
             _buffers.Add(ash);
         }
@@ -93,12 +93,12 @@ namespace Utility.Hashing
             if (Environment.OSVersion.Version.Major >= 6)
             {
                 var cryptoTransformSHA1 = new SHA256CryptoServiceProvider();
-                return cryptoTransformSHA1.ComputeHash(ms.GetBuffer());
+                return cryptoTransformSHA1.ComputeHash(ms.GetBuffer(), 0, (int)ms.Length);
             }
             else
             {
                 var cryptoTransformSHA1 = new SHA256Managed();
-                return cryptoTransformSHA1.ComputeHash(ms.GetBuffer());
+                return cryptoTransformSHA1.ComputeHash(ms.GetBuffer(), 0, (int)ms.Length);
             }
         }
         public string HashString()
