@@ -1235,6 +1235,7 @@ namespace Utility
                             else if (iv[k] > 0) throw new Exception("Matrix is singular");
                         }
                 }
+                if (amax == 0.0) throw new Exception("Matrix is singular");
                 iv[jr] = iv[jr] + 1;
                 if (ir != jr)
                     for (k = 0; k <= bw_1; k++)
@@ -1364,10 +1365,18 @@ namespace Utility
             var dum = a.Length / 1024;
             var rem = a.Length - dum * 1024;
 
+            if (!typeof(T).IsPrimitive)
+            {
+                for (var i = 1024; i < a.Length; i++)
+                    a[i] = v;
+                return;
+            }
+
             int tSize;
-            // Marshal.SizeOf reports 4 for bool, its marshaled size, while the array uses one byte
-            // per bool, so bool is special-cased.
+            // Marshal.SizeOf reports marshaled sizes (4 for bool, 1 for char), while the array
+            // uses one byte per bool and two per char, so both are special-cased.
             if (a[0] is bool) tSize = sizeof(bool);
+            else if (a[0] is char) tSize = sizeof(char);
             else tSize = Marshal.SizeOf(a[0]);
             var ta = a;
             // Block 0 is copied onto itself; the other blocks only read from it, so parallel
@@ -1395,9 +1404,9 @@ namespace Utility
             var l = source.Length;
             EnsureArraySize(ref dest, l);
             if (l == 0) return;
-            // The byte count uses the marshaled size, so this assumes T is a primitive type whose
-            // marshaled and in-memory sizes agree.
-            var tSize = Marshal.SizeOf<T>();
+            // The element size comes from the array's byte length, so this assumes T is a
+            // primitive type.
+            var tSize = Buffer.ByteLength(source) / l;
             Buffer.BlockCopy(source, 0, dest, 0, tSize * l);
         }
 
@@ -1412,7 +1421,7 @@ namespace Utility
             var l = source.Length;
             EnsureArraySize(ref dest, l);
             if (l == 0) return;
-            var tSize = Marshal.SizeOf<T>();
+            var tSize = Buffer.ByteLength(source) / l;
             Buffer.BlockCopy(source, 0, dest, 0, tSize * l);
         }
 

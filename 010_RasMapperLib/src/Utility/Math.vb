@@ -825,6 +825,7 @@ Public MustInherit Class Math
                     Next k
                 End If
             Next j
+            If big = 0.0 Then Throw New Exception("Matrix is singular")
             '
             ipiv(col) = ipiv(col) + 1
 
