@@ -52,6 +52,10 @@ namespace Utility.Memory
 
         public override bool Equals(object obj)
         {
+            if (obj is LRUCachePrimitiveItemArray<T>)
+            {
+                obj = ((LRUCachePrimitiveItemArray<T>)obj).Item;
+            }
             return Item.Equals(obj);
         }
 
@@ -87,7 +91,7 @@ namespace Utility.Memory
 
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            return _item == null ? 0 : _item.GetHashCode();
         }
     }
 }
