@@ -24,7 +24,7 @@ namespace Utility.Memory
                 // length counts bytes, e.g. 3 floats give 12.
                 byte* byteBuffer = (byte*)(void*)(IntPtr)this._handle.AddrOfPinnedObject();
                 UIntPtr* arrayLengthPointer = (UIntPtr*)(byteBuffer - Reinterpreter.PTR_SIZE);
-                UIntPtr* type = (UIntPtr*)(byteBuffer - 2*Reinterpreter.PTR_SIZE);
+                UIntPtr* type = (UIntPtr*)(byteBuffer - Reinterpreter.TYPE_OFFSET);
                 *(IntPtr*)arrayLengthPointer = (IntPtr)(uint)(this._union.FloatArray.Length * sizeof(float));
                 *type = Reinterpreter.BYTE_ARRAY;
                 return this._union.ByteArray;
@@ -52,6 +52,19 @@ namespace Utility.Memory
         private static readonly UIntPtr BYTE_ARRAY;
         private static readonly UIntPtr FLOAT_ARRAY;
         private static readonly int PTR_SIZE;
+        private static readonly int TYPE_OFFSET;
+
+        static unsafe Reinterpreter()
+        {
+            Reinterpreter.PTR_SIZE = IntPtr.Size;
+            // The type word is 2 words before the data on .NET (type, length) and 4 on Mono
+            // (vtable, sync, bounds, length).
+            Reinterpreter.TYPE_OFFSET = (Type.GetType("Mono.Runtime") != null ? 4 : 2) * Reinterpreter.PTR_SIZE;
+            GCHandle handle = GCHandle.Alloc(new byte[1], GCHandleType.Pinned);
+            byte* data = (byte*)(void*)handle.AddrOfPinnedObject();
+            Reinterpreter.BYTE_ARRAY = *(UIntPtr*)(data - Reinterpreter.TYPE_OFFSET);
+            handle.Free();
+        }
     }
 
 }
