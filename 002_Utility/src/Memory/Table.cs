@@ -69,6 +69,7 @@ namespace Utility.Memory
         public TableRow AddNewRow()
         {
             var newRow = new TableRow(this);
+            _rowIndexMap[newRow] = _rows.Count;
             _rows.Add(newRow);
             return newRow;
         }
@@ -79,6 +80,7 @@ namespace Utility.Memory
         public TableRow AddNewRow(object[] data)
         {
             var newRow = new TableRow(this, data);
+            _rowIndexMap[newRow] = _rows.Count;
             _rows.Add(newRow);
             return newRow;
         }
@@ -90,7 +92,9 @@ namespace Utility.Memory
         public void SetRow(int rowIdx, object[] data)
         {
             var newRow = new TableRow(this, data);
+            if (_rows[rowIdx] != null) _rowIndexMap.Remove(_rows[rowIdx]);
             _rows[rowIdx] = newRow;
+            _rowIndexMap[newRow] = rowIdx;
         }
         
         public int GetFID(TableRow row)
