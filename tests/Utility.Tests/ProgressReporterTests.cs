@@ -1,4 +1,6 @@
 using System.Collections.Generic;
+using System.Threading.Tasks;
+using Utility.Processes;
 using Utility.Progress;
 using Xunit;
 
@@ -43,6 +45,15 @@ namespace Utility.Tests
             foreach (int p in new[] { 3, 7, 12, 45, 46, 38, 100 })
                 limited.ReportProgress(p);
             Assert.Equal(new[] { 0, 10, 20, 30, 40, 30, 40, 50, 60, 70, 80, 90, 100 }, progress);
+        }
+
+        [Fact]
+        public void ProcessWithoutReporterEndsThoughItWritesMoreThanAPipeHolds()
+        {
+            // About 1 MB on each stream, far more than a pipe buffer holds.
+            string args = "-c \"seq 150000; seq 150000 >&2\"";
+            Assert.True(Task.Run(() => ProcessHelper.Run("sh", args)).Wait(30000), "Run did not return");
+            Assert.True(ProcessHelper.RunAsync("sh", args).Wait(30000), "RunAsync did not complete");
         }
     }
 }

@@ -260,10 +260,12 @@ namespace Utility.Processes
 			p.StartInfo = psi;
 			p.Start();
 
-			// Without a reporter or with either stream not redirected, output is not read and the
-			// call just waits for exit.
+			// Without a reporter or with either stream not redirected, redirected output is read and
+			// discarded while the call waits for exit.
 			if (reporter == null || !psi.RedirectStandardOutput || !psi.RedirectStandardError || psi.UseShellExecute)
 			{
+				if (psi.RedirectStandardOutput) p.BeginOutputReadLine();
+				if (psi.RedirectStandardError) p.BeginErrorReadLine();
 				p.WaitForExit();
 				return;
 			}
@@ -299,11 +301,14 @@ namespace Utility.Processes
 
 			var tcs = new TaskCompletionSource<bool>();
 
-			// Exited can fire before this handler is attached, in which case the task never
-			// completes.
+			// Exited can fire before this handler is attached, so the exit state is checked again
+			// afterwards.
 			if (reporter == null || !psi.RedirectStandardOutput || !psi.RedirectStandardError || psi.UseShellExecute)
 			{
+				if (psi.RedirectStandardOutput) p.BeginOutputReadLine();
+				if (psi.RedirectStandardError) p.BeginErrorReadLine();
 				p.Exited += (s, a) => tcs.TrySetResult(true);
+				if (p.HasExited) tcs.TrySetResult(true);
 				return tcs.Task;
 			}
 
