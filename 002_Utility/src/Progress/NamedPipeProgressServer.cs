@@ -53,7 +53,8 @@ namespace Utility.Progress
 
     public void Dispose()
     {
-      server.Disconnect();
+      if (server.IsConnected)
+        server.Disconnect();
       server.Dispose();
     }
   }
