@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using Utility.Windows;
 
 namespace Utility.Progress
@@ -26,7 +27,7 @@ namespace Utility.Progress
           var strProg = parse[2];
 
           float prog;
-          if (float.TryParse(strProg, out prog))
+          if (float.TryParse(strProg, NumberStyles.Float, CultureInfo.InvariantCulture, out prog))
           {
             // The cast truncates, so 0.999 gives 99.
             ReportProgress((int)(100.0f * prog));
