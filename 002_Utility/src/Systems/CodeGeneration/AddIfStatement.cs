@@ -17,6 +17,8 @@ namespace Utility.Systems.CodeGeneration
             _cm.Append(CodeBuilder.ToLang(KeywordExtras.If, _cm.Language));
             if(_cm.Language == Language.CSharp)
                 _cm.Append("(");
+            else
+                _cm.Append(" ");
             for(int n = 0; n < comparisons.Count; n++)
             {
                 _cm.Append(comparisons[n].ToLang(_cm.Language));
