@@ -171,7 +171,7 @@ namespace Utility.Systems.CodeGeneration
             case InstanceModifier.Static:
                return "Shared";
             case InstanceModifier.Constant:
-               return "Constant";
+               return "Const";
             default:
                return "";
          }

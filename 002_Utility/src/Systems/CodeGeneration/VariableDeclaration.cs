@@ -47,7 +47,7 @@ namespace Utility.Systems.CodeGeneration
       public string DeclareVB()
       {
          var decl = "Dim ";
-         // Replaces "Dim " entirely, so a constant becomes e.g. "Constant x as Integer".
+         // Replaces "Dim " entirely, so a constant becomes e.g. "Const x as Integer".
          if (IMod == InstanceModifier.Constant)
          {
             decl = $"{IMod.ToVB()} ";
