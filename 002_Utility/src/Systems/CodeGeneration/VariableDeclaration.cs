@@ -64,7 +64,7 @@ namespace Utility.Systems.CodeGeneration
       {
          // The C# declaration's type has empty bounds, e.g. rank 2 with sizes 3 and 4 gives
          // "int[,] x = new int[3,4]".
-         return $"{this.DeclareCS()} = {KeywordExtras.New.ToCS()} {TypeNameWithBoundsCS()}{ArrayBoundsCS(lenParams)}";
+         return $"{this.DeclareCS()} = {KeywordExtras.New.ToCS()} {TypeNameWithBoundsCS(lenParams)}";
       }
       public string DeclareInitializeArrayVB(IList<string> lenParams)
       {
