@@ -46,6 +46,8 @@ namespace Utility.Systems
 
             foreach (PropertyInfo prop in type.GetProperties())
             {
+                if (prop.GetIndexParameters().Length > 0)
+                    continue;
                 PrintProp(obj, prop, hs, TabOnce(prog));
             }
 
