@@ -62,6 +62,12 @@ namespace Utility.Tests
             Assert.Throws<EndOfStreamException>(() => Pipe.ReadArray<int>(Reader(w => { w.Write(4); w.Write(7); })));
         }
 
+        [Fact]
+        public void CharArraysRoundTrip()
+        {
+            Assert.Equal("Perimeter 1".ToCharArray(), Pipe.ReadArray<char>(Reader(w => Pipe.WriteArray(w, "Perimeter 1".ToCharArray()))));
+        }
+
         static BinaryReader Reader(Action<BinaryWriter> write)
         {
             var ms = new MemoryStream();
