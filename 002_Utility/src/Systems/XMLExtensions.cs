@@ -14,7 +14,7 @@ namespace Utility.Systems
         {
             var fnd = element.Element(name);
             return fnd ?? (from e in element.Elements()
-                    where e.Name.LocalName.ToString().ToLowerInvariant() == name.ToString().ToLowerInvariant()
+                    where e.Name.LocalName.ToString().ToLowerInvariant() == name.LocalName.ToLowerInvariant()
                     select e).FirstOrDefault();
         }
     }
