@@ -9,8 +9,8 @@ namespace Utility
         /// </summary>
         public static bool Matches<T>(System.Type other)
         {
-            // The is test applies to the Type object passed in; a null argument gives false.
-            return ((object)other is T);
+            // The test applies to the type described by "other"; a null argument gives false.
+            return other != null && typeof(T).IsAssignableFrom(other);
         }
     }
 }
