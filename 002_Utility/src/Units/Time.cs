@@ -238,8 +238,8 @@ namespace Utility.Units {
                 // which is year+1 and February. The day is kept, so the 31st can land in a shorter
                 // month and fail.
                 int monthsToAdd = dt.Month - 1 + value;
-                int yearsToAdd = monthsToAdd / 12;
-                int newMonthsToAdd = monthsToAdd % 12;
+                int yearsToAdd = (int)System.Math.Floor(monthsToAdd / 12.0);
+                int newMonthsToAdd = monthsToAdd - yearsToAdd * 12;
                 newMonthsToAdd++;
                 return new DateTime(dt.Year + yearsToAdd, newMonthsToAdd, dt.Day, dt.Hour, dt.Minute, dt.Second);
             } else if (interval == DateAxisInterval.Years) {
@@ -276,20 +276,24 @@ namespace Utility.Units {
             }
 
             if (interval == DateAxisInterval.Seconds) {
+                dt = dt.AddTicks(-(dt.Ticks % TimeSpan.TicksPerSecond));
                 int curSecond = dt.Second;
                 // The unit is moved by a difference, so rolling into the next minute or hour is
                 // handled by AddSeconds and its kin.
                 int roundBy = (Round(curSecond, value) - curSecond);
                 return dt.AddSeconds(roundBy);
             } else if (interval == DateAxisInterval.Minutes) {
+                dt = dt.AddTicks(-(dt.Ticks % TimeSpan.TicksPerMinute));
                 int curMinute = dt.Minute;
                 int roundBy = (Round(curMinute, value) - curMinute);
                 return dt.AddMinutes(roundBy);
             } else if (interval == DateAxisInterval.Hours) {
+                dt = dt.AddTicks(-(dt.Ticks % TimeSpan.TicksPerHour));
                 int curHour = dt.Hour;
                 int roundBy = (Round(curHour, value) - curHour);
                 return dt.AddHours(roundBy);
             } else if (interval == DateAxisInterval.Days) {
+                dt = dt.Date;
                 int curDay = dt.Day;
                 int roundBy = (Round(curDay, value) - curDay);
                 return dt.AddDays(roundBy);
