@@ -12,7 +12,9 @@ namespace Utility.Units
     {
         public static readonly Volume CubicFeet = new Volume("ft^3", new string[] { "ft3", "cu-ft", "cu ft", "cubic feet" });
 
-        public static readonly Volume AcreFeet = new Volume("acrefeet", new string[] { "ft3", "cu-ft", "cu ft", "cubic feet" });
+        public static readonly Volume AcreFeet = new Volume("acrefeet", new string[] { "acre-ft", "acre-feet", "acre feet" },
+            convertToBase: (acreFeet) => acreFeet * 43560.0,
+            convertFromBase: (cuFeet) => cuFeet / 43560.0);
 
         /// <summary>
         /// Worked example: 2 m^3 becomes 2 * 35.3147 = 70.6294 ft^3 on the way to the base unit.
