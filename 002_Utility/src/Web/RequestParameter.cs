@@ -15,8 +15,8 @@ namespace Utility.Web
 
         public override string ToString()
         {
-            // Key and value are joined as given, with no URL encoding.
-            return Key + "=" + Value;
+            // Key is joined as given; the value is URL encoded.
+            return Key + "=" + System.Uri.EscapeDataString(Value ?? string.Empty);
         }
     }
 }
