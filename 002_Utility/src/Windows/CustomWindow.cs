@@ -35,11 +35,18 @@ namespace Utility.Windows
         private string _clsName;
         private Action<string> _wndProcOverride = null;
         /// <summary>
-        /// Held in a field so the delegate stays reachable for as long as native code may call the
-        /// function pointer made from it; a collected delegate would leave Windows calling freed
-        /// code.
+        /// Held in a field so the delegate stays reachable for as long as this window may receive
+        /// messages through the shared window procedure.
         /// </summary>
         private WndProc m_wnd_proc_delegate;
+        /// <summary>
+        /// Registered for the class and held in a static field so every window sharing the class
+        /// name routes its messages to its own instance.
+        /// </summary>
+        private static readonly WndProc s_wnd_proc_delegate = SharedWndProc;
+        private static readonly Dictionary<IntPtr, CustomWindow> s_windows = new Dictionary<IntPtr, CustomWindow>();
+        [ThreadStatic]
+        private static CustomWindow s_creating;
         private static bool DEBUG = false;
         /// <summary>
         /// A delegate used by CustomWndProc
@@ -122,6 +129,8 @@ namespace Utility.Windows
             {
                 // Zeroing the handle afterwards keeps HWND from returning a destroyed window.
                 DestroyWindow(_hwnd);
+                lock (s_windows)
+                    s_windows.Remove(_hwnd);
                 _hwnd = IntPtr.Zero;
             }
 
@@ -145,14 +154,14 @@ namespace Utility.Windows
             // kept whole.
             _shortClsName = class_name.Length > 5 ? class_name.Substring(0, 5) : class_name;
             _wndProcOverride = wndProcMessage;
-            // The delegate is stored before its function pointer is taken so the field and the
-            // registered pointer refer to the same instance.
+            // The delegate is stored in a field; the shared window procedure routes this window's
+            // messages to it.
             m_wnd_proc_delegate = CustomWndProc;
 
             // Create WNDCLASS
             WNDCLASS wind_class = new WNDCLASS();
             wind_class.lpszClassName = class_name;
-            wind_class.lpfnWndProc = Marshal.GetFunctionPointerForDelegate(m_wnd_proc_delegate);
+            wind_class.lpfnWndProc = Marshal.GetFunctionPointerForDelegate(s_wnd_proc_delegate);
             UInt16 class_atom = RegisterClassW(ref wind_class);
 
             // Read straight after the call, before any other interop call can overwrite the last
@@ -164,6 +173,7 @@ namespace Utility.Windows
             }
 
             // Create window
+            s_creating = this;
             _hwnd = CreateWindowExW(
                 0,
                 class_name,
@@ -175,6 +185,7 @@ namespace Utility.Windows
                 IntPtr.Zero,
                 IntPtr.Zero
                 );
+            s_creating = null;
 
         }
         
@@ -197,9 +208,9 @@ namespace Utility.Windows
                 _commandMap.TryGetValue(msg, out cmdName);
             }
 
-            // Every message, whatever its type, is handed to the callback with lParam read as a
-            // string, and is then still passed to the default handler.
-            _wndProcOverride?.Invoke(Marshal.PtrToStringAuto(lParam));
+            // Every message is handed to the callback, with lParam read as a string only for
+            // WM_SETTEXT and null otherwise, and is then still passed to the default handler.
+            _wndProcOverride?.Invoke(msg == 0x000C ? Marshal.PtrToStringAuto(lParam) : null);
             return DefWindowProcW(hWnd, msg, wParam, lParam);
         }
 
@@ -215,6 +226,22 @@ namespace Utility.Windows
         private static IntPtr DefaultWndProc(IntPtr hWnd, UInt32 msg, IntPtr wParam, IntPtr lParam)
         {
             return DefWindowProcW(hWnd, msg, wParam, lParam);
+        }
+
+        private static IntPtr SharedWndProc(IntPtr hWnd, UInt32 msg, IntPtr wParam, IntPtr lParam)
+        {
+            CustomWindow window;
+            lock (s_windows)
+            {
+                if (!s_windows.TryGetValue(hWnd, out window) && s_creating != null)
+                {
+                    window = s_creating;
+                    s_windows[hWnd] = window;
+                }
+            }
+            return window != null
+                ? window.m_wnd_proc_delegate(hWnd, msg, wParam, lParam)
+                : DefWindowProcW(hWnd, msg, wParam, lParam);
         }
     }
 }
