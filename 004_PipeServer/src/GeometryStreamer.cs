@@ -33,6 +33,10 @@ namespace PipeServer
                         RASGeometry g = new RASGeometry(filename);
                         g.StreamOut(bw);
                     }
+                    catch (IOException)
+                    {
+                        break;
+                    }
                     catch { }
                 }
             }
