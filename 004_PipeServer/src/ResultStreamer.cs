@@ -34,6 +34,10 @@ namespace PipeServer
                         RASResults result = new RASResults(filename);
                         result.StreamOut(bw);
                     }
+                    catch (IOException)
+                    {
+                        break;
+                    }
                     catch { }
                 }
             }

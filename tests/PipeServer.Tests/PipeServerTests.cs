@@ -149,6 +149,18 @@ namespace PipeServer.Tests
             Assert.False(us.SIUnits);
         }
 
+        [Theory]
+        [InlineData("StreamGeometry")]
+        [InlineData("StreamResult")]
+        public void StreamServerExitsWhenTheClientDisconnects(string command)
+        {
+            int pid;
+            // The client goes away without sending the stop name.
+            using (Client.StartRemoteServer(Guid.NewGuid().ToString(), command, out pid)) { }
+
+            Assert.True(System.Diagnostics.Process.GetProcessById(pid).WaitForExit(30000), "The server did not exit.");
+        }
+
         [Fact]
         public void GenerateMeshReturnsTheMeshOfAGridOfCells()
         {
