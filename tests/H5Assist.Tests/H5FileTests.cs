@@ -278,6 +278,23 @@ namespace H5Assist.Tests
         }
 
         [Fact]
+        public void ParallelRequestsForOneFileGetTheSameCache()
+        {
+            string file = NewFile("shared.h5");
+            using (var writer = new H5Writer(file))
+                writer.WriteArray("/Values", new float[,] { { 1 } });
+
+            for (int round = 0; round < 20; round++)
+            {
+                var caches = new CacheCollection();
+                var got = new H5ColumnCache<float>[8];
+                // Each request builds its own copy of the file name, as callers do.
+                System.Threading.Tasks.Parallel.For(0, got.Length, i => got[i] = caches.GetColumnCache<float>(new string(file.ToCharArray())));
+                Assert.All(got, c => Assert.Same(got[0], c));
+            }
+        }
+
+        [Fact]
         public void DiffReportsTheOneValueThatDiffers()
         {
             string fileA = NewFile("base.h5");

@@ -35,19 +35,22 @@ namespace H5Assist.Caching
         /// </summary>
         private int EnsureAddFile(string fn)
         {
-            int fileFn = _filenames.IndexOf(fn);
-            if (fileFn == -1)
+            lock (_cachesToClear)
             {
-                _filenames.Add(fn);
-                fileFn = _filenames.IndexOf(fn);
+                int fileFn = _filenames.IndexOf(fn);
                 if (fileFn == -1)
                 {
-                    throw new Exception("Could not add " + fn);
+                    _filenames.Add(fn);
+                    fileFn = _filenames.IndexOf(fn);
+                    if (fileFn == -1)
+                    {
+                        throw new Exception("Could not add " + fn);
+                    }
+
                 }
 
+                return fileFn;
             }
-
-            return fileFn;
         }
 
         #region public
@@ -60,8 +63,8 @@ namespace H5Assist.Caching
             // This is verbose because I was having difficulties making the Dictionary<T1,T2> work in the use case. 
             // Once it's done, probably don't need to change.
 
-            // Locks the name of the file.
-            lock (fn)
+            // Locks the collection's shared state.
+            lock (_cachesToClear)
             {
                 Dictionary<Type, object> dict = null;
                 // Caches are keyed first by file name, then by element type, so the same file read
@@ -106,7 +109,7 @@ namespace H5Assist.Caching
             EnsureAddFile(fn);
 
             // Same lookup-or-create pattern as GetRowCache, using the column cache dictionary.
-            lock (fn)
+            lock (_cachesToClear)
             {
                 Dictionary<Type, object> dict = null;
                 if (_columnCaches.TryGetValue(fn, out dict))    // File has been previously loaded
@@ -153,7 +156,7 @@ namespace H5Assist.Caching
             EnsureAddFile(fn);
 
             // Same lookup-or-create pattern as GetRowCache, using the 1D cache dictionary.
-            lock (fn)
+            lock (_cachesToClear)
             {
                 Dictionary<Type, object> dict = null;
                 if (_1DCaches.TryGetValue(fn, out dict))    // File has been previously loaded
@@ -192,7 +195,7 @@ namespace H5Assist.Caching
             EnsureAddFile(fn);
 
             // Same lookup-or-create pattern as GetRowCache, using the indexed cache dictionary.
-            lock (fn)
+            lock (_cachesToClear)
             {
                 Dictionary<Type, object> dict = null;
                 if (_indexedCaches.TryGetValue(fn, out dict))    // File has been previously loaded
@@ -232,9 +235,12 @@ namespace H5Assist.Caching
         /// </summary>
         public void Clear()
         {
-            foreach (IH5Cache cache in _cachesToClear)
+            lock (_cachesToClear)
             {
-                cache.Clear();
+                foreach (IH5Cache cache in _cachesToClear)
+                {
+                    cache.Clear();
+                }
             }
         }
 
@@ -244,9 +250,12 @@ namespace H5Assist.Caching
         /// </summary>
         public void VerifyFileDate()
         {
-            foreach (IH5Cache cache in _cachesToClear)
+            lock (_cachesToClear)
             {
-                cache.VerifyFileDate();
+                foreach (IH5Cache cache in _cachesToClear)
+                {
+                    cache.VerifyFileDate();
+                }
             }
         }
 
