@@ -295,6 +295,26 @@ namespace H5Assist.Tests
         }
 
         [Fact]
+        public void OneDimensionalCacheServesParallelReadersWhileEvicting()
+        {
+            string file = NewFile("series.h5");
+            using (var writer = new H5Writer(file))
+            {
+                writer.Create1dExtendibleDataset<int>("/Series", 10);
+                writer.AddElements("/Series", Enumerable.Range(0, 400).ToArray());
+            }
+
+            // Room for one chunk only, so most reads evict while others are reading.
+            var cache = new H5Cache1D<int>(file) { CacheSizePerDataset = 0 };
+            cache.EnsureDataset("/Series");
+            int index = cache.GetIndex("/Series");
+            var reads = System.Threading.Tasks.Task.Run(() => System.Threading.Tasks.Parallel.For(0, 2000,
+                new System.Threading.Tasks.ParallelOptions { MaxDegreeOfParallelism = 8 },
+                i => Assert.Equal(i * 37 % 400, cache.Item(index, i * 37 % 400))));
+            Assert.True(reads.Wait(TimeSpan.FromSeconds(60)), "The reads did not finish.");
+        }
+
+        [Fact]
         public void DiffReportsTheOneValueThatDiffers()
         {
             string fileA = NewFile("base.h5");

@@ -268,10 +268,11 @@ namespace H5Assist.Caching
                     // Prevent pending threads from succeeding in lock requests.
                     _datasetParameters[dsetIndex].EvictionActive = true;
 
-                    // Leaves EvictionActive set and returns without evicting while readers are
+                    // Clears EvictionActive and returns without evicting while readers are
                     // active.
                     if (_datasetParameters[dsetIndex].ActiveThreadCount != 0)
                     {
+                        _datasetParameters[dsetIndex].EvictionActive = false;
                         return;
                     }
 
@@ -516,13 +517,13 @@ namespace H5Assist.Caching
             int chunkIdx = ChunkIndex(chunkDims, itemIndex);
             int chunkSize = Convert.ToInt32(chunkDims[0]);
 
+            // Test: Let's make everything wait when we are doing an eviction operation.
+            WaitUntilEvictionInactive(dsetIndex);
+
             // Holding the chunk's lock keeps another thread from loading or evicting this chunk
             // during the read.
             lock (CacheChunkLocks[dsetIndex][chunkIdx])
             {
-                // Test: Let's make everything wait when we are doing an eviction operation.
-                WaitUntilEvictionInactive(dsetIndex);
-
                 Chunk1D<T> chunk = null;
 
                 if (Cache[dsetIndex].TryGetValue(chunkIdx, out chunk))
