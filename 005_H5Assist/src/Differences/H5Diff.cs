@@ -2,6 +2,7 @@ using H5Assist.Identifiers; //CompoundFieldDefinition
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using Utility.Extensions;
 using Utility.Files;
@@ -18,7 +19,12 @@ namespace H5Assist.Differences
     {
       // The console buffer height must stay below Int16.MaxValue, so this is the tallest allowed.
       // It lets a long report be scrolled back in full instead of losing its first lines.
-      Console.SetBufferSize(Console.BufferWidth, short.MaxValue - 1);
+      try
+      {
+        Console.SetBufferSize(Console.BufferWidth, short.MaxValue - 1);
+      }
+      catch (IOException) { }
+      catch (PlatformNotSupportedException) { }
 
       // A null argument list is treated like an empty one, so the whole file is compared from the
       // root.
