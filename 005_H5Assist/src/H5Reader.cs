@@ -413,9 +413,10 @@ namespace H5Assist
 			ulong[] listBuf = new ulong[nDims];
 			try
 			{ 
-				// get_chunk fills the shape only for chunked datasets. If the call throws, an
+				// get_chunk fills the shape only for chunked datasets. If the call fails, an
 				// empty array is returned instead.
-				H5P.get_chunk(pListId, nDims, listBuf);
+				if (H5P.get_chunk(pListId, nDims, listBuf) < 0)
+					listBuf = new ulong[0];
 			}
 			catch
 			{
@@ -1882,7 +1883,8 @@ namespace H5Assist
 					this.RowColArgCheck (row, 1, 0, (int)size[1], size, datasetName);
 				ulong[] hyperslabDims, offset;
 				this.GetHyperslabRowDims (row, 1, size, out hyperslabDims, out offset);
-				this.RedimIfNecessary (ref values, hyperslabDims);
+				ulong[] tmpDims = {hyperslabDims[1]};
+				this.RedimIfNecessary (ref values, tmpDims);
 				byte[] byteValues = null;
 				int strLengthInBytes = (int)H5T.get_size (dset.DataType.TypeId);
 				using (var hyperslab = H5HyperslabID.Open(dset.SpaceId, hyperslabDims, offset))
@@ -1891,9 +1893,8 @@ namespace H5Assist
 						Convert.ToInt32(hyperslabDims[1]) * strLengthInBytes];
 					this.H5DReadInternal (dset.DatasetId, dset.DataType.TypeId, dset.SpaceId, hyperslab.SpaceId, byteValues);
 				}
-				this.ParseString (hyperslabDims, byteValues, strLengthInBytes, values);
+				this.ParseString (tmpDims, byteValues, strLengthInBytes, values);
 			}
-			throw new NotImplementedException ();
 		}
 
 		/// <summary>
@@ -2160,11 +2161,11 @@ namespace H5Assist
 			if(startElements == null || numElements == null || startElements.Count != numElements.Count)
 				throw new ArgumentException ("StartElements/NumElements are invalid.");
 
-			// The pre-check and integrity check use string as the element type regardless of T.
-			this.DatasetPreCheck<string>(datasetName);
+			// The pre-check and integrity check use T as the element type.
+			this.DatasetPreCheck<T>(datasetName);
 			using (var dset = H5DatasetID.Open(this.FileId, datasetName))
 			{
-				this.DatasetIntegrityCheck<string>(dset, 1);
+				this.DatasetIntegrityCheck<T>(dset, 1);
 				ulong[] size = GetDimensions(dset.SpaceId);
 				if ((_log &Log.SafetyChecks) > 0)
 				{
@@ -2426,9 +2427,11 @@ namespace H5Assist
 			{
 				using (var zipper = new DeflateStream(compStream, CompressionMode.Decompress))
 				{
-					// A single Read call is made. The bytes are then copied into the typed array
+					// Read is repeated until the buffer is full or the stream ends. The bytes are then copied into the typed array
 					// with BlockCopy, which treats the target as raw memory in row-major order.
-					zipper.Read(tmpStore, 0, tmpStore.Length);
+					int total = 0, n;
+					while (total < tmpStore.Length && (n = zipper.Read(tmpStore, total, tmpStore.Length - total)) > 0)
+						total += n;
 					Buffer.BlockCopy(tmpStore, 0, buf, 0, tmpStore.Length);
 
 				}
@@ -2455,13 +2458,14 @@ namespace H5Assist
 			ulong[] eleIdx = new ulong[chunkSize.Length];
 			using(var set = this.OpenDataset(dsetName))
 			{
+				bool first = true;
 				while (true)
 				{
 					bool atEnd = false;
 					// The chunk index is advanced like an odometer: the last dimension moves
 					// fastest, and every dimension after the one that stepped is reset to zero.
 					// Once every digit is at its maximum, atEnd stops the loop.
-					for (int i = index.Length - 1; i >= 0; i--)
+					for (int i = index.Length - 1; i >= 0 && !first; i--)
 					{
 						if (index[i] == chunksInDim[i] - 1)
 						{
@@ -2476,6 +2480,7 @@ namespace H5Assist
 					}
 					if (atEnd)
 						break;
+					first = false;
 
 					for (int i = 0; i < index.Length; i++)
 						eleIdx[i] = (ulong)(index[i] * chunkSize[i]);

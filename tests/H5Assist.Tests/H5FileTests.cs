@@ -315,6 +315,28 @@ namespace H5Assist.Tests
         }
 
         [Fact]
+        public void StringTableRowsAndNumericElementRunsAreRead()
+        {
+            string file = NewFile("reads.h5");
+            using (var writer = new H5Writer(file))
+            {
+                writer.WriteArray("/Names", new[,] { { "a", "bb" }, { "ccc", "d" } });
+                writer.WriteArray("/Flow", new[] { 1.0, 2.0, 3.0, 4.0, 5.0 });
+            }
+
+            using (var reader = new H5Reader(file))
+            {
+                string[] row = null;
+                reader.ReadRow("/Names", 1, ref row);
+                Assert.Equal(new[] { "ccc", "d" }, row);
+
+                double[] picked = null;
+                reader.MultiReadElements("/Flow", new List<int> { 0, 3 }, new List<int> { 1, 2 }, ref picked);
+                Assert.Equal(new[] { 1.0, 4.0, 5.0 }, picked);
+            }
+        }
+
+        [Fact]
         public void DiffReportsTheOneValueThatDiffers()
         {
             string fileA = NewFile("base.h5");
