@@ -2095,7 +2095,7 @@ namespace H5Assist
                 {
                     byte[] ascBytes = ascii.GetBytes(values[i, j]);
                     int k = 0;
-                    for (; k < ascBytes.GetLength(0); k++)
+                    for (; k < Math.Min(ascBytes.GetLength(0), setSize); k++)
                     {
                         bytes[i, (j * setSize) + k] = ascBytes[k];
                     }

@@ -337,6 +337,24 @@ namespace H5Assist.Tests
         }
 
         [Fact]
+        public void AppendedStringLongerThanTheStoredWidthIsCut()
+        {
+            string file = NewFile("labels.h5");
+            using (var writer = new H5Writer(file))
+            {
+                writer.Create2dExtendibleStringDataset("/Labels", 2, 2, 4);
+                writer.AddStringRows("/Labels", new[,] { { "Up", "Downstream" } });
+            }
+
+            using (var reader = new H5Reader(file))
+            {
+                string[,] labels = null;
+                reader.ReadDataset("/Labels", ref labels);
+                Assert.Equal(new[,] { { "Up", "Down" } }, labels);
+            }
+        }
+
+        [Fact]
         public void DiffReportsTheOneValueThatDiffers()
         {
             string fileA = NewFile("base.h5");
