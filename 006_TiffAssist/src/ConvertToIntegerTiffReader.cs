@@ -15,6 +15,7 @@ namespace TiffAssist
         /// </summary>
         ByteTiffReader _btr;
         TiffReader<short> _str;
+        bool _unsigned;
         IntTiffReader _itr;
 
         public ConvertToIntegerTiffReader(string filename)
@@ -27,6 +28,7 @@ namespace TiffAssist
             SampleFormat format = TiffBase.GetFormat(filename);
             if (format != SampleFormat.INT && format != SampleFormat.UINT)
                 throw new NotImplementedException("File needs to be an integer type (byte/short/int/long) at the moment.");
+            _unsigned = format == SampleFormat.UINT;
 
             // 8 bits maps to byte, 16 to short, 32 to int; any other width, such as 64, throws.
             int bits = TiffBase.BitsPerSample(filename);
@@ -83,7 +85,7 @@ namespace TiffAssist
                     arr = new int[_short.Length];
 
                 for (int i = 0; i < _short.Length; i++)
-                    arr[i] = _short[i];
+                    arr[i] = _unsigned ? (ushort)_short[i] : _short[i];
             }
             else if (_itr != null)
                 _itr.GetTileFillOOB(DirectoryNumber, TileNumber, fillValue, ref arr);
