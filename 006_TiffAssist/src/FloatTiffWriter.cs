@@ -1,5 +1,6 @@
 using BitMiracle.LibTiff.Classic;
 using System;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text;
@@ -117,6 +118,7 @@ namespace TiffAssist
             // NaN here means the header did not give a no-data value. It is used that way when the
             // cells are remapped below.
             float noDataInFile = float.NaN;
+            bool swapBytes = false;
 
             for (int i = 0; i < lines.Length; i++)
             {
@@ -136,6 +138,7 @@ namespace TiffAssist
                 else if (s.Length >= ByteOrderHDRTag.Length && s.Substring(0, ByteOrderHDRTag.Length) == ByteOrderHDRTag)
                 {
                     s = s.Substring(ByteOrderHDRTag.Length).Trim();
+                    swapBytes = string.Equals(s, "MSBFIRST", StringComparison.OrdinalIgnoreCase) == BitConverter.IsLittleEndian;
                 }
                 else if (s.Length >= NoDataHDRTag.Length && s.Substring(0, NoDataHDRTag.Length) == NoDataHDRTag)
                 {
@@ -199,8 +202,11 @@ namespace TiffAssist
                             // .flt body, at 4 bytes per float. For example, with ncols=1000 and
                             // tiles of 256, tile y=1, x=3 and row i=2 give pixel row 258 and
                             // column 768, so the offset is 4*(258*1000+768) = 1035072.
-                            filestream.Position = 4 * ((y * Metadata.TileHeight + i) * ncols + x * Metadata.TileWidth);
+                            filestream.Position = 4L * ((long)(y * Metadata.TileHeight + i) * ncols + x * Metadata.TileWidth);
                             filestream.Read(data, i * Metadata.TileWidth * 4, readWidth);
+                            if (swapBytes)
+                                for (int k = 0; k < readWidth; k += 4)
+                                    Array.Reverse(data, i * Metadata.TileWidth * 4 + k, 4);
                         }
 
                         Buffer.BlockCopy(data, 0, byteArr, 0, data.Length);
@@ -1044,7 +1050,7 @@ namespace TiffAssist
                 }
                 else
                 {
-                    FloatTiffWriter.SetCustomTag(this._tiffFileName, currDir, CustomTags.NODATA, this.Metadata.NoDataValue.ToString());
+                    FloatTiffWriter.SetCustomTag(this._tiffFileName, currDir, CustomTags.NODATA, this.Metadata.NoDataValue.ToString(CultureInfo.InvariantCulture));
                 }
                 //This is the GDAL version of NoData in MOST cases. (Not Band 1)
 
@@ -1054,11 +1060,11 @@ namespace TiffAssist
                     // File-wide statistics are merged from the per-tile stats. ComputeSetHistogram
                     // reads these later as its min and max.
                     var stats = Utility.Stats.Combine(TileStats.Values.ToArray());
-                    this.SetGDALTagMin(stats.Min.ToString());
-                    this.SetGDALTagMax(stats.Max.ToString());
-                    this.SetGDALTagMean(stats.Mean.ToString());
-                    this.SetGDALTagStdDev(stats.StdDev.ToString());
-                    this.SetGDALTagFracNodata(stats.FractionNoData.ToString());
+                    this.SetGDALTagMin(stats.Min.ToString(CultureInfo.InvariantCulture));
+                    this.SetGDALTagMax(stats.Max.ToString(CultureInfo.InvariantCulture));
+                    this.SetGDALTagMean(stats.Mean.ToString(CultureInfo.InvariantCulture));
+                    this.SetGDALTagStdDev(stats.StdDev.ToString(CultureInfo.InvariantCulture));
+                    this.SetGDALTagFracNodata(stats.FractionNoData.ToString(CultureInfo.InvariantCulture));
                     this.SetGDALTagDataType(this.Metadata.DataType);
                     this.SetGDALTagDataUnits(this.Metadata.DataUnits);
                     this.SetGDALTagRounding(this.Metadata.Rounding.ToString());
