@@ -1029,7 +1029,7 @@ namespace TiffAssist
 
         protected override void Dispose(bool isDisposing)
         {
-            if (this._isDisposed)
+            if (this._isDisposed || this._tiffImage == null)
                 return;
 
             // The directory count is taken before base.Dispose, and the tags below are written to

@@ -33,7 +33,7 @@ namespace TiffAssist
 
             // A missing folder is created so that opening a new file path can succeed.
             string directory = Path.GetDirectoryName(filename);
-            if (!Directory.Exists(directory))
+            if (!string.IsNullOrEmpty(directory) && !Directory.Exists(directory))
             {
                 Directory.CreateDirectory(directory);
             }
@@ -538,7 +538,10 @@ namespace TiffAssist
             // Guards against disposing twice, since both Dispose and the finalizer call this.
             if (!_isDisposed)
             {
-                _tiffImage.Dispose();
+                if (_tiffImage != null)
+                {
+                    _tiffImage.Dispose();
+                }
                 _isDisposed = true;
             }
         }
