@@ -143,7 +143,7 @@ namespace TiffAssist
                 else if (s.Length >= NoDataHDRTag.Length && s.Substring(0, NoDataHDRTag.Length) == NoDataHDRTag)
                 {
                     s = s.Substring(NoDataHDRTag.Length).Trim();
-                    noDataInFile = Convert.ToSingle(s);
+                    noDataInFile = Convert.ToSingle(s, CultureInfo.InvariantCulture);
                 }
             }
 

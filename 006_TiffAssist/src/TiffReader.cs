@@ -46,7 +46,7 @@ namespace TiffAssist
 
                 var ASCII = new System.Text.ASCIIEncoding();
                 string strVal = ASCII.GetString(bytes);
-                return (T)Convert.ChangeType(strVal, typeof(T));
+                return (T)Convert.ChangeType(strVal, typeof(T), System.Globalization.CultureInfo.InvariantCulture);
             }
             catch
             {
@@ -68,7 +68,7 @@ namespace TiffAssist
 
                 var ASCII = new System.Text.ASCIIEncoding();
                 string strVal = ASCII.GetString(rawbytes);
-                nodata = (T)Convert.ChangeType(strVal, typeof(T));
+                nodata = (T)Convert.ChangeType(strVal, typeof(T), System.Globalization.CultureInfo.InvariantCulture);
                 return true;
             }
             catch
@@ -367,12 +367,12 @@ namespace TiffAssist
         protected static double ParseGdalXMLDouble(System.Xml.Linq.XElement root, string matchingName)
         {
             // Exactly one matching item is required. Zero or duplicates give NaN, as does text
-            // that does not parse under the current culture.
+            // that does not parse under the invariant culture.
             var xlem = root.Elements("Item").Where(el => (string)el.Attribute("name") == matchingName);
             if (xlem.Count() == 1)
             {
                 double result;
-                if (double.TryParse(xlem.ElementAt(0).Value, out result))
+                if (double.TryParse(xlem.ElementAt(0).Value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out result))
                 {
                     return result;
                 }
@@ -468,7 +468,9 @@ namespace TiffAssist
             using (FloatTiffReader reader = new FloatTiffReader(tiffFilename))
             {
                 // Reads the histogram of directory 0 only.
-                var gdalMetadataString = ParseGdalXMLString(reader.GetGDALXML(0), TiffBase.HISTOGRAM_NAME);
+                var gdalXml = reader.GetGDALXML(0);
+                if (gdalXml == null) { return new int[0]; }
+                var gdalMetadataString = ParseGdalXMLString(gdalXml, TiffBase.HISTOGRAM_NAME);
                 // Bins are separated by '|', and empty entries are dropped. For example,
                 // "278|8|1308|" gives [278, 8, 1308].
                 var splitString = gdalMetadataString.Split(new char[]{'|'}, StringSplitOptions.RemoveEmptyEntries);
@@ -485,6 +487,7 @@ namespace TiffAssist
             CustomTags CustomTag) where K : struct
         {
             var rawBytes = TiffReader<T>.GetCustomTagValueAsBytes(tiffFilename, DirectoryNumber, CustomTag);
+            if (rawBytes == null) { return new K[0]; }
             // Reinterprets the tag bytes as K. The byte count should be a multiple of K's size;
             // for example, 12 bytes as int gives 3 values.
             var retVal = new K[rawBytes.Length / System.Runtime.InteropServices.Marshal.SizeOf(new K())];
@@ -496,6 +499,7 @@ namespace TiffAssist
                     CustomTags CustomTag)
         {
             var bytes = TiffReader<T>.GetCustomTagValueAsBytes(Filename, DirectoryNumber, CustomTag);
+            if (bytes == null) { return null; }
             var ASCII = new System.Text.ASCIIEncoding();
             return ASCII.GetString(bytes);
         }

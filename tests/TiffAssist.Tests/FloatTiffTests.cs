@@ -1,5 +1,7 @@
 using System;
+using System.Globalization;
 using System.IO;
+using System.Threading;
 using TiffAssist;
 using Xunit;
 
@@ -89,6 +91,30 @@ namespace TiffAssist.Tests
             }
 
             Assert.Throws<ArgumentException>(() => FloatTiffWriter.Write(Path.Combine(_dir, "nan.tif"), data, new TiffMetadata<float>(float.NaN, RoundTo.None)));
+        }
+
+        [Fact]
+        public void StatisticsAndNoDataWrittenUnderCommaCultureReadBack()
+        {
+            string file = Path.Combine(_dir, "comma.tif");
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                FloatTiffWriter.Write(file, new float[,] { { 1.5f, 2.25f, -9999.5f } }, new TiffMetadata<float>(-9999.5f, RoundTo.None) { TileWidth = 16, TileHeight = 16 });
+
+                using (var reader = new FloatTiffReader(file))
+                {
+                    Assert.Equal(-9999.5f, reader.GetNoData(0));
+                    reader.ReadGDALStats(0, out double min, out double max, out _, out _, out _);
+                    Assert.Equal(1.5, min);
+                    Assert.Equal(2.25, max);
+                }
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
     }
 }
