@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
@@ -355,6 +356,8 @@ namespace TiffAssist
                 m_parentExtender =
                     Tiff.SetTagExtender(TagExtender);
 
+                try
+                {
                 string mode = "a";
                 using (var tiff = TiffOpenCheckMode(TiffFilename, ref mode))
                 {
@@ -439,10 +442,13 @@ namespace TiffAssist
                     // Writes the updated directory to the file while it is still open.
                     tiff.CheckpointDirectory();
                 }
-
+                }
+                finally
+                {
                 // Restores the previous extender so later opens elsewhere are not given this
                 // custom tag.
                 Tiff.SetTagExtender(m_parentExtender);
+                }
             }
         }
 
@@ -591,15 +597,15 @@ namespace TiffAssist
             int CellSize,
             float NoData)
         {
-            // Written with "\n" line ends and the culture's number format, so the decimal
-            // separator follows the current culture.
+            // Written with "\n" line ends and the invariant number format, so the decimal
+            // separator is always a period.
             return
                 "ncols\t" + NumCols.ToString() + "\n" +
                 "nrows\t" + NumRows.ToString() + "\n" +
-                "xllcorner\t" + XLLCorner.ToString() + "\n" +
-                "yllcorner\t" + YLLCorner.ToString() + "\n" +
+                "xllcorner\t" + XLLCorner.ToString(CultureInfo.InvariantCulture) + "\n" +
+                "yllcorner\t" + YLLCorner.ToString(CultureInfo.InvariantCulture) + "\n" +
                 "cellsize\t" + CellSize.ToString() + "\n" +
-                "NODATA_value\t" + NoData.ToString() + "\n" +
+                "NODATA_value\t" + NoData.ToString(CultureInfo.InvariantCulture) + "\n" +
                 "byteorder\tLSBFIRST";
         }
 
