@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Concurrent;
+using System.Collections.Generic;
 using System.Threading;
 using System.Threading.Tasks;
 
@@ -83,6 +84,7 @@ namespace TiffAssist
         {
             var numTiles = reader.GetNumTiles(0);
             int tasksActive = 0;
+            var tasks = new List<Task>();
 
             for (int ii = 0; ii < numTiles; ii++)
             {
@@ -96,16 +98,24 @@ namespace TiffAssist
                     Thread.Sleep(SLEEPYTIME);
                 }
 
-                Task.Factory.StartNew(() =>
+                tasks.Add(Task.Factory.StartNew(() =>
                 {
-                    tileAction.Invoke(tileIndex, currentTile);
-                    Interlocked.Decrement(ref tasksActive);
-                });
+                    try
+                    {
+                        tileAction.Invoke(tileIndex, currentTile);
+                    }
+                    finally
+                    {
+                        Interlocked.Decrement(ref tasksActive);
+                    }
+                }));
 
                 // The count rises after the task starts, so a quick task may decrement first and
                 // the count can dip below zero for a moment.
                 Interlocked.Increment(ref tasksActive);
             }
+
+            Task.WaitAll(tasks.ToArray());
         }
 
 
@@ -120,8 +130,8 @@ namespace TiffAssist
             string filename,
             Action<int, T[,]> tileAction)
         {
-            // The reader is disposed as soon as ForEach returns, which can happen while actions
-            // are still running on their tiles.
+            // The reader is disposed as soon as ForEach returns, once all actions on their
+            // tiles have finished.
             using (var reader = new TiffReader<T>(filename))
             {
                 ForEach(reader, tileAction);
