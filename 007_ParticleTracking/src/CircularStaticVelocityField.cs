@@ -41,9 +41,9 @@ namespace ParticleTracking
         {
             int clockwise = 1;
 
-            // The angle and position are taken about the origin, not Center, while the radius is
-            // measured from Center.
-            double ogAng = Math.Atan2(start.Y, start.X);
+            // The angle, position and radius are all taken about Center.
+            Vector2D rel = Center.To(start);
+            double ogAng = Math.Atan2(rel.Y, rel.X);
 
             double ogDist = Center.DistTo(start);
 
@@ -51,7 +51,7 @@ namespace ParticleTracking
 
             double position = GetVelocity(start).Length() * time / length;
 
-            double moveAng = (position - Math.Truncate(position)) * 2 * Math.PI * ogDist;
+            double moveAng = (position - Math.Truncate(position)) * 2 * Math.PI;
 
 
             double nextAng = double.NaN;
@@ -64,7 +64,7 @@ namespace ParticleTracking
             double xNew = Math.Cos(nextAng) * ogDist;
             double yNew = Math.Sin(nextAng) * ogDist;
 
-            return new Point2D((float)xNew, (float)yNew);
+            return new Point2D((float)(Center.X + xNew), (float)(Center.Y + yNew));
         }
 
     }
