@@ -175,8 +175,8 @@ namespace ParticleTracking
             });
             var max_vel = max_arr.Max();
             var min_vel = min_arr.Min();
-            // If every valid cell has the same speed the range is zero and val becomes NaN or
-            // infinite, so the colour is not defined.
+            // If every valid cell has the same speed the range is zero and every valid cell is
+            // drawn in the minimum colour.
             var range = max_vel - min_vel;
 
             byte min_r = 50, min_g = 50, min_b = 200;
@@ -199,7 +199,7 @@ namespace ParticleTracking
                     }
                     else
                     {
-                        float val = (mag[row, col] - min_vel) / range;
+                        float val = range > 0 ? (mag[row, col] - min_vel) / range : 0;
 
                         byte r = (byte)Math.Min(255, Math.Max(0, val * max_r + (1 - val) * min_r));
                         byte g = (byte)Math.Min(255, Math.Max(0, val * max_g + (1 - val) * min_g));
