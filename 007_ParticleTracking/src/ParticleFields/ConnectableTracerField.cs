@@ -188,9 +188,6 @@ namespace ParticleTracking.ParticleFields
                 ownRands[i] = _r.NextDouble();
             }
 
-            int threads2 = 100;
-            int chunk2 = VisitingParticles.Count / threads2;
-
             double[] visitingRands = new double[VisitingParticles.Count];
             for (int i = 0; i < visitingRands.Length; i++)
             {
@@ -348,9 +345,8 @@ namespace ParticleTracking.ParticleFields
             };
 
             process(0, ParticlesThisFieldOwns.Count);
-            // With 100 chunks the start is Count rounded down to a multiple of 100, e.g. 250
-            // visitors start at 200.
-            processVisiting(chunk2 * threads2, VisitingParticles.Count);
+            // All visitors are processed, starting from the first one.
+            processVisiting(0, VisitingParticles.Count);
 
             return false;
         }
