@@ -106,6 +106,7 @@ namespace ParticleTracking
             ParticlesPer1kPixels = DEFAULT_DENSITY;
             LineRadius = DEFAULT_LINE_RADIUS;
             HeatmapEnabled = enableHeatMap;
+            _tsQueueValue = TimeStep;
             // The integrator keeps its own reference to Velocities and TimeStep, so it has to be
             // rebuilt whenever either of them changes.
             RungeKuttaMethod = new RasterRungeKutta(DEFAULT_RK, Velocities, TimeStep);
@@ -279,7 +280,8 @@ namespace ParticleTracking
 
             // Runs on every frame while enabled and rescales the last queued timestep by pixels
             // per world unit. Example: Width 800 over a 4-unit-wide window gives 200, so a queued
-            // step of 1 becomes 0.005. Before any timestep has been queued, _tsQueueValue is 0.
+            // step of 1 becomes 0.005. Before any timestep has been queued, _tsQueueValue holds the
+            // constructor's timestep.
             if (TimestepRelativeToZoom)
             {
                 TimeStep = _tsQueueValue;
