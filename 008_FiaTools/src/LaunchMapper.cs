@@ -23,7 +23,7 @@ namespace FiaTools
             TextWriter writer = Console.Out;
 
             //  Display RAS Mapper
-            string[] files = MapList.Split(new[] { ", " }, StringSplitOptions.RemoveEmptyEntries);
+            string[] files = MapList.Split(new[] { ", ", "," }, StringSplitOptions.RemoveEmptyEntries);
 
             RASMapperCom mm = new RASMapperCom();
             mm.ShowRasMapper("", "");
