@@ -70,6 +70,29 @@ namespace RasProcess.Tests
         }
 
         [Fact]
+        public void DirectorySummaryKeepsFoldersThatDifferOnlyAfterADotApart()
+        {
+            string root = _in.PathOf("versions");
+            Directory.CreateDirectory(Path.Combine(root, "v1.1"));
+            Directory.CreateDirectory(Path.Combine(root, "v1.2"));
+            File.WriteAllText(Path.Combine(root, "v1.1", "a.txt"), "abc");
+            File.WriteAllText(Path.Combine(root, "v1.2", "a.txt"), "abcdef");
+            string hdf = _in.PathOf("versions.hdf");
+
+            var res = Run("RasProcess.exe", "DirectorySummary " + Q(root) + " " + Q(hdf));
+
+            Assert.True(File.Exists(hdf), res.All);
+            using (var r = new H5Assist.H5Reader(hdf))
+            {
+                long length = 0;
+                r.ReadAttributeScalar("/v1.1/a.txt", "Length", ref length);
+                Assert.Equal(3L, length);
+                r.ReadAttributeScalar("/v1.2/a.txt", "Length", ref length);
+                Assert.Equal(6L, length);
+            }
+        }
+
+        [Fact]
         public void DirectorySummaryOfAMissingFolderSaysSoAndWritesNothing()
         {
             var res = Run("RasProcess.exe", "DirectorySummary " + Q(_in.PathOf("nosuchdir")) + " " + Q(_in.PathOf("missing.hdf")));

@@ -57,9 +57,9 @@ namespace RasProcess.Commands
         {
             foreach (string dir in Directory.GetDirectories(rootDir))
             {
-                // Directory group names drop anything after the last dot, so "v1.2" becomes "v1".
-                // Two folders that differ only there map to the same group.
-                string name = Path.GetFileNameWithoutExtension(dir);
+                // Directory group names keep the full folder name, dots included, so "v1.2" stays
+                // "v1.2" and each folder maps to its own group.
+                string name = Path.GetFileName(dir);
                 RecurseDiff(h5w, dir, relative + "/" + name);
             }
 
