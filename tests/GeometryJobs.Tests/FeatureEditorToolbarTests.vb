@@ -1,4 +1,4 @@
-' RM36/RM37: features edited through the map's FeatureEditorToolbar (its own buttons and Tools menu
+' Features edited through the map's FeatureEditorToolbar (its own buttons and Tools menu
 ' items, enabled as they are when the pointer enters the toolbar) on polyline and polygon layers made
 ' as the Features group's "Create New Layer" makes them, and the attribute table (EditGISDataTable)
 ' as the host opens it. The jobs run on an STA thread with a time limit; the prompts they open

@@ -1,4 +1,4 @@
-' RM35-RM37: a new polygon layer made as the Features group's "Create New Layer" > "Polygon Layer"
+' A new polygon layer made as the Features group's "Create New Layer" > "Polygon Layer"
 ' makes it (RASMapper.AddNewFeatureLayer, which starts editing), features pasted and undone/redone
 ' through its editor, saved by "Stop Editing" and read back, then exported to KML as "Save
 ' Features to KML" does (through a temporary shapefile).
@@ -55,7 +55,7 @@ Public Class FeatureLayerJobTests
         End Try
     End Sub
 
-    ' RM38: LayerProperties > Features > "Import Features" appends another shapefile's features
+    ' LayerProperties > Features > "Import Features" appends another shapefile's features
     ' (ShapefileStorage.LoadFeatureLayerShell, FeatureLayer.AppendFeatureTable) to a layer in edit
     ' mode; ImportShapefileFeatures then lists a display column through GetValuesFromColumn.
     <Fact>

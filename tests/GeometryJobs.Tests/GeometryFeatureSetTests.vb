@@ -1,4 +1,4 @@
-' RM39, RM43, RM44, RM45, RM47, RM48: the geometry's other feature sets, each added through the
+' The geometry's other feature sets, each added through the
 ' geometry's own layer and run through the method its menu calls, then saved and read back:
 ' a storage area's elevation-volume data ("Compute Elevation-Volume Data"), a breakline and a
 ' refinement region enforced in the 2D mesh ("Enforce All Breaklines" / "Enforce All Regions"),

@@ -1,4 +1,4 @@
-' RM39, RM42, RM45: an empty geometry made by the CreateGeometry command (RASGeometry.CreateEmpty,
+' An empty geometry made by the CreateGeometry command (RASGeometry.CreateEmpty,
 ' as "Add New Geometry" and RasProcess make it), a river, cross sections and a 2D flow area added
 ' through the geometry's own layers, XS river stations computed from the XS editor, computation points generated as the 2D Flow Area editor's
 ' "Generate" does (PointGenerator.RegenerateMeshPoints), the mesh computed as "Force Recompute of

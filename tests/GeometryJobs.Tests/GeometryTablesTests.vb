@@ -1,7 +1,7 @@
-' RM46: a 2D flow area's hydraulic property tables computed from its menu ("Compute 2D Flow Areas
+' A 2D flow area's hydraulic property tables computed from its menu ("Compute 2D Flow Areas
 ' Hydraulic Tables") and opened at a cell from the map's right-click menu ("Plot Property Table" >
 ' "Cell: Volume - Elevation", MeshTablesPlot), whose table shows the cell's volume against
-' elevation over the terrain. RM40: the geometry's terrain association shown by "RAS Geometry
+' elevation over the terrain. The geometry's terrain association shown by "RAS Geometry
 ' Properties" and changed in the Geometries group's "Manage Geometry Associations..." dialog
 ' (ManageGeometryTerrains), and kept in the geometry file. This class uses the project window,
 ' STA runner and helpers of GeometryFeatureSetTests.

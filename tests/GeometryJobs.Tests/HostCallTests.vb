@@ -1,4 +1,4 @@
-' Issue 23: RASMapperCom members called as the host calls them (a new RASMapperCom on an STA
+' RASMapperCom members called as the host calls them (a new RASMapperCom on an STA
 ' thread, GDAL set up), on small inputs made here: the project copied to a new folder, terrain
 ' profiles along two lines, a Boolean column of a compound table, and attribute-table rows
 ' imported from a shapefile.

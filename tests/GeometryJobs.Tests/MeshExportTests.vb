@@ -1,4 +1,4 @@
-' RM45: the 2D flow area's Export menu, "Create Polygon Shapefile for 2D Cells", "Create Point
+' The 2D flow area's Export menu, "Create Polygon Shapefile for 2D Cells", "Create Point
 ' Shapefile for 2D Cells" and "Create Flow Paths Shapefile for 2D meshes", on a geometry with a
 ' meshed 2D area over a terrain and its hydraulic tables; each asks for the shapefile name, writes
 ' it and adds it to the map layers.

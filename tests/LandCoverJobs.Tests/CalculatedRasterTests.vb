@@ -1,4 +1,4 @@
-' Issue 13, RM63: a calculated layer (a .rasscript of raster math over the map's layers). Its menu
+' A calculated layer (a .rasscript of raster math over the map's layers). Its menu
 ' "Edit Script" opens the Raster Calculator on the layer's script, "Save Calculated Layer As..."
 ' writes the script to a new .rasscript, and Export Layer > "Export Raster" writes its values on
 ' the template terrain's grid to a GeoTIFF (with a .vrt) in the project's "Calculated Layers" folder.

@@ -1,4 +1,4 @@
-' Issue 13, RM30: Tools > "New Land Cover ..." opens CreateLandCoverLayer; its "From a polygon
+' Tools > "New Land Cover ..." opens CreateLandCoverLayer; its "From a polygon
 ' shapefile" choice names each classification polygon by the shapefile's class field, saves the
 ' layer and exports its class IDs to the GeoTIFF beside the HDF. Manning's n is then set per class
 ' in the layer's data table (what "Edit Land Cover Data Table" edits).

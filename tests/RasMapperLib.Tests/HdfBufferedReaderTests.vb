@@ -1,4 +1,4 @@
-' Issue 27: a plan written by another program may hold contiguous (not chunked) datasets; the
+' A plan written by another program may hold contiguous (not chunked) datasets; the
 ' buffered reader that results sampling reads them through must still get every row.
 Public Class HdfBufferedReaderTests
 

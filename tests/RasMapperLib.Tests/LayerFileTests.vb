@@ -1,6 +1,6 @@
 Imports System.Xml
 
-' Issue 7: a .rasmap naming a terrain and a shapefile layer is opened by the main window the way
+' A .rasmap naming a terrain and a shapefile layer is opened by the main window the way
 ' RASMapperCom.LoadRasMap opens it (LoadRASMapFile: each group through Layer.LoadLayersNew) and
 ' written back by File > Save (SaveRASMapFile: each layer's XMLSave); layers are made from files as
 ' Tools > Add Map Layers does (Layer.FromFiles).

@@ -1,4 +1,4 @@
-' RM29, terrain modifications: a modification layer under a terrain is saved in the terrain's own file,
+' Terrain modifications: a modification layer under a terrain is saved in the terrain's own file,
 ' comes back with the terrain (TerrainLayer.Modifications) and is rasterized onto the terrain.
 <Collection("GDAL")>
 Public Class TerrainModificationTests

@@ -1,4 +1,4 @@
-' Issue 12: a terrain made from an elevation raster (as RasProcess CreateTerrain makes it), then
+' A terrain made from an elevation raster (as RasProcess CreateTerrain makes it), then
 ' queried: elevations at points, a profile, and an export of the whole terrain to one GeoTIFF.
 <Collection("GDAL")>
 Public Class TerrainTests

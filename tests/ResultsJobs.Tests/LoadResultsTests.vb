@@ -1,6 +1,6 @@
 Imports RasMapperLib
 
-' Issue 14: a .rasmap naming a terrain and a plan's results is opened by the main window as
+' A .rasmap naming a terrain and a plan's results is opened by the main window as
 ' RASMapperCom.LoadRasMap opens it (LoadRASMapFile), which loads the plan through the Results
 ' group; "RAS Results Information"; then "Plot Time Series" > Depth at a clicked point (RASResultsMap.ParseMultipleUnsteadyResults).
 <Collection("GDAL")>

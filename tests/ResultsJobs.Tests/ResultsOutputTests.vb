@@ -4,7 +4,7 @@ Imports RasMapperLib
 Public Class ResultsOutputTests
 
     ''' <summary>
-    ''' Issue 14, polygon output of a results map: RasProcess StoreAllMaps on a .rasmap whose depth
+    ''' Polygon output of a results map: RasProcess StoreAllMaps on a .rasmap whose depth
     ''' map is stored as "Stored Polygon Specified Depth" contours the depth over every terrain tile,
     ''' merges the pieces through RasProcess MergePolygon in another process, and writes the wet
     ''' area's boundary as a shapefile in the plan's output folder.

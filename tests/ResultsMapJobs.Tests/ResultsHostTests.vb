@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 14, the host's messages: the host program writes its commands into the main window's
+''' The host's messages: the host program writes its commands into the main window's
 ''' messenger box (WM_SETTEXT on the handle the window sends it), carriage-return separated;
 ''' under Mono the message is the box's text being set, which raises the window's TextChanged handler.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 14, results map layers: the plan made by PlanFile (one 2D area, a water surface of 5 at
+''' Results map layers: the plan made by PlanFile (one 2D area, a water surface of 5 at
 ''' the first output time and 12.5 at the second) over a terrain of elevation column + 1, opened
 ''' in the main window from a .rasmap as RASMapperCom.ShowRasMapper opens one, and worked through
 ''' the window's own menus, tree and animation controls.

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 14, results along a line and over the map: the plan made by PlanFile (water surface 5 at
+''' Results along a line and over the map: the plan made by PlanFile (water surface 5 at
 ''' the first output time, 12.5 at the second, over ground of column + 1) opened in the main window
 ''' with its Depth map, as ResultsMapTests opens it.
 ''' </summary>

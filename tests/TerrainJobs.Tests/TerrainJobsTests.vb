@@ -1,5 +1,5 @@
 ''' <summary>
-''' The terrain jobs of the main window (issue 12), each run from its menu item on a terrain made
+''' The terrain jobs of the main window, each run from its menu item on a terrain made
 ''' here: opening the terrain RasProcess CreateTerrain writes, Tools > New Terrain, Rename Terrain,
 ''' and the Export items (single GeoTIFF, new resampled terrain, current view as .flt, DEBUG explode to GeoTIFFs).
 ''' </summary>

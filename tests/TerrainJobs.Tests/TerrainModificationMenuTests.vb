@@ -1,5 +1,5 @@
 ''' <summary>
-''' RM29, terrain modifications made from the terrain's Modifications group menu in the main window
+''' Terrain modifications made from the terrain's Modifications group menu in the main window
 ''' ("Add Modification" ...): the layer is named in ShowGetInput, the shape is drawn with the mouse
 ''' on the map, its elevation is set in the shape's own editor, and "Stop Editing" saves it into
 ''' the terrain, whose point elevations then change.

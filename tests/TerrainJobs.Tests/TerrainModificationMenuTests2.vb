@@ -1,5 +1,5 @@
 ''' <summary>
-''' RM29, the two remaining shapes of the terrain's Modifications group menu ("Add Modification" >
+''' The two remaining shapes of the terrain's Modifications group menu ("Add Modification" >
 ''' "Shapes"): a triangle set in TriangleEditor and an elongated pier set in PierEditor. Each is
 ''' placed with a click on the map and saved with "Stop Editing"; the terrain then changes inside
 ''' the shape and nowhere else.
