@@ -5,7 +5,7 @@
 ''' the shape and nowhere else.
 ''' </summary>
 <Collection("Window")>
-Public Class TerrainModificationMenuTests2
+Public Class TerrainModificationShapesMenuTests
 
     ' The terrain, points and steps are those of TerrainModificationMenuTests.
 
