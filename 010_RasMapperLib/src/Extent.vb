@@ -13,7 +13,7 @@ Imports System.Linq
 Partial Public Class Extent
     Inherits Feature
 
-    ' The fields, as Extent.2.vb declares them (that copy of the class stays out of the build).
+    ' The fields, as Extent.Repeat.vb declares them (that copy of the class stays out of the build).
     Private ReadOnly _maxY As Double
     Private ReadOnly _minY As Double
     Private ReadOnly _maxX As Double
@@ -1303,7 +1303,7 @@ Partial Public Class Extent
         Return New List(Of PlotOption)
     End Function
 
-    ' Members that callers use, as Extent.2.vb has them (that copy of the class stays out of the build).
+    ' Members that callers use, as Extent.Repeat.vb has them (that copy of the class stays out of the build).
     Public ReadOnly Property UpperLeft As PointM
         Get
             Return New PointM(_minX, _maxY)

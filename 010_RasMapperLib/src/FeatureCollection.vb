@@ -3,7 +3,7 @@ Imports System.Xml
 Imports RasMapperLib.utilMath
 
 
-' This copy of Extent repeats the class that Extent.vb builds (Extent.2.vb is another); it stays out of the
+' This copy of Extent repeats the class that Extent.vb builds (Extent.Repeat.vb is another); it stays out of the
 ' build. FeatureCollection(Of FeatureType) below is built.
 #If False Then
 ''' <summary>
