@@ -1,4 +1,4 @@
-// Stand-in for the outside library ClipperLib (the Clipper 6 names that 010_RasMapperLib calls),
+// Stand-in for the outside library ClipperLib (the Clipper 6 names that RasMapperLib calls),
 // written from its callers. Polygon clipping and offsetting are handed on to NuGet Clipper2.
 using System.Collections.Generic;
 using Clipper2Lib;

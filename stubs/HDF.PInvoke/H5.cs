@@ -1,4 +1,4 @@
-// Stand-in for the outside library HDF.PInvoke (the names that 005_H5Assist calls), written from its callers.
+// Stand-in for the outside library HDF.PInvoke (the names that H5Assist calls), written from its callers.
 // Every function is a DllImport onto Debian's libhdf5 (libhdf5_serial.so.103, HDF5 1.10); the library's
 // global ids (H5T.NATIVE_*, H5P class ids ...) are read from the loaded library after H5open.
 using System;

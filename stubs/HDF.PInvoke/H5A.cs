@@ -1,4 +1,4 @@
-// Stand-in for the outside library HDF.PInvoke: attribute functions (H5A), written from the callers in 005_H5Assist,
+// Stand-in for the outside library HDF.PInvoke: attribute functions (H5A), written from the callers in H5Assist,
 // as DllImport onto Debian's libhdf5 (libhdf5_serial.so.103).
 using System;
 using System.Runtime.InteropServices;

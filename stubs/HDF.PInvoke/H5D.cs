@@ -1,5 +1,5 @@
 // Stand-in for the outside library HDF.PInvoke: dataset functions (H5D, H5DO), written from the callers in
-// 005_H5Assist, as DllImport onto Debian's libhdf5 (libhdf5_serial.so.103).
+// H5Assist, as DllImport onto Debian's libhdf5 (libhdf5_serial.so.103).
 using System;
 using System.Runtime.InteropServices;
 

@@ -1,4 +1,4 @@
-// Stand-in for the outside library HDF.PInvoke: object functions (H5O), written from the callers in 005_H5Assist,
+// Stand-in for the outside library HDF.PInvoke: object functions (H5O), written from the callers in H5Assist,
 // as DllImport onto Debian's libhdf5 (libhdf5_serial.so.103). info_t follows the HDF5 1.10 H5O_info_t layout.
 using System.Runtime.InteropServices;
 

@@ -1,4 +1,4 @@
-// Stand-in for the outside library HDF.PInvoke: property lists (H5P), written from the callers in 005_H5Assist,
+// Stand-in for the outside library HDF.PInvoke: property lists (H5P), written from the callers in H5Assist,
 // as DllImport onto Debian's libhdf5 (libhdf5_serial.so.103). The class ids are read from the loaded library.
 using System;
 using System.Runtime.InteropServices;

@@ -1,4 +1,4 @@
-// Stand-in for the outside library HECTerrain, written from its callers in 010_RasMapperLib
+// Stand-in for the outside library HECTerrain, written from its callers in RasMapperLib
 // (TerrainLayer, Terrain/RasterFileInfo). A terrain HDF file holds one group "Terrain/<raster>"
 // per source GeoTIFF, with per-level datasets "<group>/<level>/Mask" and ".../Perimeter" that
 // TerrainLayer reads by those paths; the names below follow the same layout.

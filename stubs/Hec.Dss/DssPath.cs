@@ -1,5 +1,5 @@
 // Stand-in for the outside library Hec.Dss (pathnames and path lists), written from its callers
-// in 010_RasMapperLib. A DSS pathname has six parts: /A/B/C/D/E/F/.
+// in RasMapperLib. A DSS pathname has six parts: /A/B/C/D/E/F/.
 using System;
 using System.Collections;
 using System.Collections.Generic;

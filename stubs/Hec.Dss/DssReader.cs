@@ -1,4 +1,4 @@
-// Stand-in for the outside library Hec.Dss, written from its callers in 010_RasMapperLib.
+// Stand-in for the outside library Hec.Dss, written from its callers in RasMapperLib.
 // No library that reads DSS files can be had here, so opening a DSS file throws a
 // DssNotAvailableException that says so; nothing returns made-up records.
 using System;

@@ -1,5 +1,5 @@
 // Stand-in for the outside library Hec.Dss (HEC date and time text), written from its callers in
-// 010_RasMapperLib. HEC dates read like "08MAY1990", times like "11:15:50" or "1115"; hour 24
+// RasMapperLib. HEC dates read like "08MAY1990", times like "11:15:50" or "1115"; hour 24
 // is midnight at the end of the day.
 using System;
 using System.Globalization;

@@ -1,5 +1,5 @@
 // Stand-in for the outside library OxyPlot.WindowsForms, written from its callers in
-// 010_RasMapperLib. PlotView is a plain control that holds a PlotModel (built by the project's
+// RasMapperLib. PlotView is a plain control that holds a PlotModel (built by the project's
 // code with OxyPlot.Core), keeps it updated when the model asks, and shows the model's title
 // with a note that plots are not drawn here: the renderer is not rebuilt.
 using System.Drawing;

@@ -1,4 +1,4 @@
-// Stand-in for the outside library TiffBinaryReader, written from its caller in 009_RasProcess
+// Stand-in for the outside library TiffBinaryReader, written from its caller in RasProcess
 // (TiffDiagnostic, the TiffDiag command), which prints every public property of a TiffFile
 // recursively. The header and the directory entries are read here; tag names and values come
 // from BitMiracle.LibTiff.NET.

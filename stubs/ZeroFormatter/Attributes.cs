@@ -1,4 +1,4 @@
-// Stand-in for the outside library ZeroFormatter, written from its callers in 010_RasMapperLib
+// Stand-in for the outside library ZeroFormatter, written from its callers in RasMapperLib
 // (Render/RowInfo.vb). Only the markers are used: a type marked ZeroFormattable lays its fields
 // out by their Index values. Nothing in the code base serializes with it.
 using System;

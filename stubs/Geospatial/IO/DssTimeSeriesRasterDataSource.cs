@@ -1,4 +1,4 @@
-// Stand-in for the outside Geospatial library, written from its callers in 010_RasMapperLib.
+// Stand-in for the outside Geospatial library, written from its callers in RasMapperLib.
 // Gridded DSS time series need a DSS reader, which can't be had here (see stubs/Hec.Dss): opening one says so.
 using System;
 using Geospatial.Rasters;
