@@ -8,6 +8,16 @@ namespace Utility.Extensions
 {
 	public static class BinaryReaderWriterExtensions
 	{
+		/// <summary>
+		/// Bytes per element of a primitive array, as BlockCopy counts them. Marshal.SizeOf gives the
+		/// unmanaged size, which matches for primitive types other than char (1 against 2), so char
+		/// uses sizeof.
+		/// </summary>
+		internal static int BytesPerElement<T>() where T : struct
+		{
+			return typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+		}
+
 		public static void WriteArray<T>(this BinaryWriter bw, T[] arr) where T : struct
 		{
 			// Null and empty both write a count of 0, so they read back alike as an empty array.
@@ -28,9 +38,7 @@ namespace Utility.Extensions
 			int size = arr.Length;
 			bw.Write(size);
 
-			// Marshal.SizeOf gives the unmanaged size, which matches the in-memory element size
-			// for primitive types other than char (1 against 2), so char uses sizeof.
-			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+			int bytesPerT = BytesPerElement<T>();
 			byte[] data = new byte[size * bytesPerT];
 			Buffer.BlockCopy(arr, 0, data, 0, data.Length);
 
@@ -53,7 +61,7 @@ namespace Utility.Extensions
 				return new T[0];
 			}
 
-			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+			int bytesPerT = BytesPerElement<T>();
 			// Checks the count against int overflow and against the bytes left in a seekable
 			// stream before allocating.
 			int byteCount = GetPayloadLength(br, size, bytesPerT);
@@ -88,7 +96,7 @@ namespace Utility.Extensions
 			bw.Write(sizeX);
 			bw.Write(sizeY);
 
-			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+			int bytesPerT = BytesPerElement<T>();
 			byte[] data = new byte[sizeX * sizeY * bytesPerT];
 			Buffer.BlockCopy(arr, 0, data, 0, data.Length);
 
@@ -110,7 +118,7 @@ namespace Utility.Extensions
 				throw new InvalidDataException("Array length in stream is out of range.");
 			}
 
-			int bytesPerT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+			int bytesPerT = BytesPerElement<T>();
 			int byteCount = GetPayloadLength(br, (long)sizeX * sizeY, bytesPerT);
 			arr = new T[sizeX, sizeY];
 

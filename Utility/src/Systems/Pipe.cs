@@ -38,10 +38,7 @@ namespace Utility.Systems
             if (lenArr < 0)
                 throw new InvalidDataException("Array length read from the pipe is negative.");
 
-            // Marshal.SizeOf gives the unmanaged size. For the primitive types that BlockCopy
-            // accepts other than char, this is the same as the managed size, e.g. 8 bytes for a
-            // double; char uses its managed size of 2 bytes.
-            int numOfBytesInT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+            int numOfBytesInT = BinaryReaderWriterExtensions.BytesPerElement<T>();
             // The product is computed as a long so that a large count from the pipe cannot
             // overflow before it is checked. For example, 300,000,000 doubles is 2.4e9 bytes,
             // which is over int.MaxValue and is rejected.
@@ -137,7 +134,7 @@ namespace Utility.Systems
             int lenArr = arr.Length;
             writer.Write(lenArr);
 
-            int numOfBytesInT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+            int numOfBytesInT = BinaryReaderWriterExtensions.BytesPerElement<T>();
 
             // Worked example: 1000 ints take 4000 bytes after the 4-byte count.
             byte[] bytArr = new byte[lenArr * numOfBytesInT];
@@ -173,7 +170,7 @@ namespace Utility.Systems
 
             writer.Write(lenArr);
 
-            int numOfBytesInT = typeof(T) == typeof(char) ? sizeof(char) : Marshal.SizeOf(default(T));
+            int numOfBytesInT = BinaryReaderWriterExtensions.BytesPerElement<T>();
             byte[] bytArr = new byte[lenArr * numOfBytesInT];
 
             Buffer.BlockCopy(arr, 0, bytArr, 0, bytArr.Length);
