@@ -275,7 +275,7 @@ Public Class AccumulatedPrecipitationLayer
 
     Public Sub TrySetProfile(profile As String) Implements IAnimatingLayer.TrySetProfile
         ' An unknown profile name leaves the current profile unchanged.
-        Dim index = Me.AvailableProfiles.IndexOf(profile)
+        Dim index = If(Me.AvailableProfiles?.IndexOf(profile), -1)
         If index <> -1 Then
             Me.CurrentProfileIndex = index
         End If
@@ -284,7 +284,7 @@ Public Class AccumulatedPrecipitationLayer
     Public Sub SetToMaxProfile() Implements IAnimatingLayer.SetToMaxProfile
         ' Selects the last profile, the latest accumulation time. With no profiles this gives -1,
         ' the null profile.
-        Me.CurrentProfileIndex = Me.AvailableProfiles.Count - 1
+        Me.CurrentProfileIndex = Me.ProfileCount - 1
     End Sub
 
     Public Sub SetToMinProfile() Implements IAnimatingLayer.SetToMinProfile
