@@ -45,8 +45,8 @@ Partial Public Class AddWebTerrain
         If SharedData.SRSProjection Is Nothing Then
             For Each Control As System.Windows.Forms.Control In Me.Controls
                 Control.Enabled = False
-                Me.Text = Me.Text + " (Projection is needed for downloading web data)"
             Next
+            Me.Text = Me.Text + " (Projection is needed for downloading web data)"
         Else
             Dim geometries As New List(Of String)
             For Each geom As Layer In SharedData.RasMapper.GeometriesGroup.Nodes
@@ -538,13 +538,14 @@ Partial Public Class AddWebTerrain
         If e.ColumnIndex = dgv.Columns(ChrW(30)).Index AndAlso e.RowIndex = -1 Then
             e.PaintBackground(e.ClipBounds, False)
             Dim p As System.Drawing.Point = e.CellBounds.Location
-            Dim bmp As Bitmap = My.Resources.download_16
+            Using bmp As Bitmap = My.Resources.download_16
             ' Centres the icon, e.g. a 16 px image in the 30 px column gives an offset of 7.
             Dim xOffset As Int32 = (e.CellBounds.Width - bmp.Width) / 2
             Dim yOffset As Int32 = (e.CellBounds.Height - bmp.Height) / 2
             p.X += xOffset
             p.Y += yOffset
             e.Graphics.DrawImage(bmp, p)
+            End Using
             ' Without this the default header painting would draw over the icon.
             e.Handled = True
         End If
