@@ -129,6 +129,8 @@ Partial Public Class AddWebTerrain
                                Dim c As Boolean = StringCompare AndAlso TypeOf xValue Is String AndAlso TypeOf yValue Is String
                                If c Then
                                    Return StrComp(CStr(xValue), CStr(yValue))
+                               ElseIf xValue IsNot Nothing AndAlso yValue IsNot Nothing AndAlso TypeOf xValue Is IComparable AndAlso xValue.GetType() Is yValue.GetType() Then
+                                   Return DirectCast(xValue, IComparable).CompareTo(yValue)
                                Else
                                    Return StrComp(xValue Is Nothing, yValue Is Nothing)
                                End If
@@ -396,11 +398,6 @@ Partial Public Class AddWebTerrain
     Private Sub FilterDGVRows()
         If dgv.DataSource IsNot Nothing Then
             Using New WaitCursor(Me)
-                ' Drawing is suspended while the data source and columns are replaced, and resumed
-                ' at the end.
-                Utilities.Form.SuspendDrawing(Me)
-                dgv.SuspendLayout()
-
                 Dim visibleItems As IList, visibleItemsSelected As IList
                 Select Case _dgvMode
                     Case WebSource.GRiD
@@ -415,6 +412,10 @@ Partial Public Class AddWebTerrain
                     Case Else
                         Throw New NotImplementedException
                 End Select
+                ' Drawing is suspended while the data source and columns are replaced, and resumed
+                ' at the end.
+                Utilities.Form.SuspendDrawing(Me)
+                dgv.SuspendLayout()
                 ' Download marks and row selection are captured by bound item before the data
                 ' source is replaced. They are restored after the rebind, which relies on the same
                 ' product objects coming back from _lastProductQueryDataSource.
