@@ -89,7 +89,7 @@ Public MustInherit Class AffineFeatureEditor
                 Return MouseHoverState.Scale
             End If
         End If
-        Return MouseHoverState.None
+        Return state
     End Function
     ''' <summary>
     ''' Picks a resize cursor from the handle index plus the feature rotation. Handles 2 to 7 add 45
