@@ -24,10 +24,11 @@ Public Class AnimationContext
     Public ReadOnly Property CanProvideMinMax As Boolean Implements IAnimatingLayer.CanProvideMinMax
     Private _profiles As List(Of String)
     Public Sub New(profiles As IList(Of String), allowMinMax As Boolean, Optional startingProfile As Integer = 0)
-        ' Copies the caller's list, so later changes to it are not seen. The index starts at 0,
-        ' which counts as the null profile when the list is empty.
+        ' Copies the caller's list, so later changes to it are not seen. The index starts at
+        ' startingProfile, which becomes the null profile when it is out of range.
         _profiles = profiles.ToList
         _CanProvideMinMax = allowMinMax
+        CurrentProfileIndex = startingProfile
     End Sub
     Public Sub New(getProfiles As Func(Of IList(Of String)))
 
