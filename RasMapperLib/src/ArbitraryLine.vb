@@ -57,7 +57,10 @@ Public Class ArbitraryLine
     ''' reversed line is not equal.
     ''' </summary>
     Public Overrides Function Equals(other As Object) As Boolean
-        Dim typedO As ArbitraryLine = CType(other, ArbitraryLine)
+        Dim typedO As ArbitraryLine = TryCast(other, ArbitraryLine)
+        If typedO Is Nothing Then
+            Return False
+        End If
         If Not Me.A.EqualXY(typedO.A) Then
             Return False
         End If
