@@ -79,8 +79,9 @@ Public Class BankProperties
                 np2d.Add(New Point2D(xVal - 2, pt.Y))
                 Continue For
             Else
-                Dim xVal = pt.X
+                Dim xVal = (1 - (LeftBankStation - pt.X) / LeftBankStation)
                 Dim bff = RightBankStation
+                np2d.Add(New Point2D(xVal - 2, pt.Y))
                 Continue For
             End If
         Next
