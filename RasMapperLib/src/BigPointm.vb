@@ -55,7 +55,7 @@ Public Structure BigPointM
     End Function
     ''' <summary>
     ''' Starts from the Double square root, then refines it with Newton steps. With epsilon 0, the
-    ''' loop runs until two guesses are identical. A negative X makes the seed NaN, and CDec then
+    ''' loop runs until two guesses are identical or alternate. A negative X makes the seed NaN, and CDec then
     ''' throws.
     ''' </summary>
     Public Shared Function DecimalSQRT( _
@@ -63,12 +63,14 @@ Public Structure BigPointM
             Optional ByVal epsilon As Decimal = 0.0D) As Decimal
         Dim guess As Decimal = CDec(Math.Sqrt(CDbl(X)))
         Dim lastGuess As Decimal = 0.0D
+        Dim olderGuess As Decimal = 0.0D
         Do
+            olderGuess = lastGuess
             lastGuess = guess
             ' A zero guess, from a zero or tiny X, returns 0 instead of dividing by zero.
             If lastGuess = 0.0D Then Return 0D
             guess = (lastGuess + (X / lastGuess)) / 2
-        Loop While (Math.Abs(lastGuess - guess) > epsilon)
+        Loop While (Math.Abs(lastGuess - guess) > epsilon) AndAlso guess <> olderGuess
         Return guess
     End Function
     Public Shared Function DecimalLength( _
