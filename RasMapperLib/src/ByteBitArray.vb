@@ -27,11 +27,16 @@ Public Class ByteBitArray
         ' Sizes the buffer from the stored Length before decompressing, so the restored array
         ' matches the original size.
         Me.New(cd.Length)
-        ' The count is taken from the stored data; Item and SetAll never update it.
+        ' The count is taken from the stored data; Item and SetAll keep it current afterwards.
         _countOn = cd.CountOn
         Using inputStream As New MemoryStream(cd.CompressedBytes)
             Using ds As New IO.Compression.DeflateStream(inputStream, IO.Compression.CompressionMode.Decompress)
-                ds.Read(_array, 0, _array.Count)
+                Dim offset As Integer = 0
+                Dim bytesRead As Integer
+                Do
+                    bytesRead = ds.Read(_array, offset, _array.Count - offset)
+                    offset += bytesRead
+                Loop While bytesRead > 0 AndAlso offset < _array.Count
             End Using
         End Using
     End Sub
@@ -65,6 +70,7 @@ Public Class ByteBitArray
         End Get
         Set(ByVal value As Boolean)
             If index < 0 OrElse index >= _length Then Throw New ArgumentOutOfRangeException("index")
+            If Me.Item(index) <> value Then _countOn += If(value, 1, -1)
             If value Then
                 _array(index \ 8) = _array(index \ 8) Or (1 << (index Mod 8))
             Else
@@ -84,6 +90,7 @@ Public Class ByteBitArray
         For i As Integer = 0 To _array.Count() - 1
             _array(i) = b
         Next
+        _countOn = If(value, _length, 0)
     End Sub
 
 #End Region
