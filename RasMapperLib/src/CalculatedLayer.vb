@@ -266,6 +266,7 @@ Public Class CalculatedLayer
     ' Clearing the flag forces a recompile and a rebuild of the maps, profiles and terrains from
     ' the new definitions.
     _hasDataLoaded = False
+    _extent = Nothing
     EnsureDataLoaded()
     ' Forces a redraw even if the profile did not change.
     ResetBitmap = True
@@ -424,6 +425,7 @@ Public Class CalculatedLayer
 
     For i As Integer = 0 To _terrainLayers.Count - 1
       Dim terrainMapData As TerrainLayer = _terrainLayers(i)
+      If terrainMapData Is Nothing Then Return False
       terrainMapData.EnsureCurrentPlot(raster)
       ' ToArray gives the script its own copy of the terrain values.
       data.Add(terrainMapData.CurrentPlottedValues.ToArray)
@@ -504,6 +506,7 @@ Public Class CalculatedLayer
 
     For i As Integer = 0 To _terrainLayers.Count - 1
       Dim layer As TerrainLayer = _terrainLayers(i)
+      If layer Is Nothing Then Return False
       'Check to see if this terrain Layer is the same terrain that is used by maps
       '  used in this calculated layer.  If it is, then we want to just use it, rather
       '  than resampling the raster geometry to the resampled terrain again.  This
@@ -726,7 +729,12 @@ Public Class CalculatedLayer
       Return False
     End If
     Dim mapBaseFilename As String = GetMapBaseFileName(baseFileName)
-    StoreCalculated(terrain, extent, mapBaseFilename, reporter)
+    Dim saveCutoff As Integer = MeshFV2D.PixelRenderingCutoff
+    Try
+      StoreCalculated(terrain, extent, mapBaseFilename, reporter)
+    Finally
+      MeshFV2D.PixelRenderingCutoff = saveCutoff
+    End Try
     If ErrorMessage = "" Then
       reporter.ReportMessage("Raster file '" & System.IO.Path.GetFileName(mapBaseFilename) & "' created.", Global.Utility.Progress.MessageType.Info)
       MessageBox.Show("Raster file '" & System.IO.Path.GetFileName(mapBaseFilename) & "' created.", "Success", MessageBoxButtons.OK, MessageBoxIcon.Information)
