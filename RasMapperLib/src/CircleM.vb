@@ -75,7 +75,7 @@ End Structure
         ''' <param name="C"></param>
         ''' <remarks></remarks>
         Public Sub Compute(ByVal A As BigPointM, ByVal B As BigPointM, ByVal C As BigPointM)
-            ComputeCenter(A, B, C, X, Y)
+            ComputeCenterExact(A, B, C, X, Y)
             R = A.DistanceTo(X, Y)
         End Sub
 
@@ -89,6 +89,14 @@ End Structure
         ''' <param name="Y1"></param>
         ''' <remarks></remarks>
         Public Shared Sub ComputeCenter(ByVal A As BigPointM, ByVal B As BigPointM, ByVal C As BigPointM, ByRef X1 As Double, ByRef Y1 As Double)
+            Dim cx As Decimal
+            Dim cy As Decimal
+            ComputeCenterExact(A, B, C, cx, cy)
+            X1 = cx
+            Y1 = cy
+        End Sub
+
+        Private Shared Sub ComputeCenterExact(ByVal A As BigPointM, ByVal B As BigPointM, ByVal C As BigPointM, ByRef X1 As Decimal, ByRef Y1 As Decimal)
             ' Decimal keeps 28 to 29 significant digits, but squaring large coordinates can throw
             ' OverflowException.
             Dim ax As Decimal = B.X - A.X
