@@ -49,9 +49,10 @@ Public NotInheritable Class ColorMap
             shouldDispose = True
         End If
         'Draw name for the color map
-        Dim sf As New Drawing.StringFormat
-        sf.Alignment = Drawing.StringAlignment.Near
-        g.DrawString(valuesName, font, Drawing.Brushes.Black, rect.X, rect.Y, sf)
+        Using sf As New Drawing.StringFormat
+            sf.Alignment = Drawing.StringAlignment.Near
+            g.DrawString(valuesName, font, Drawing.Brushes.Black, rect.X, rect.Y, sf)
+        End Using
         If shouldDispose Then font.Dispose()
     End Sub
 
