@@ -37,7 +37,7 @@ Public Class ColorScale
             ReDim p(Colors.Count)
         End If
         For i As Integer = 0 To p.Count - 1
-            p(i) = CSng(i / (p.Count - 1))
+            p(i) = If(p.Count > 1, CSng(i / (p.Count - 1)), 0.0F)
         Next
         Return p
     End Function
