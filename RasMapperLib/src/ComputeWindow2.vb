@@ -29,7 +29,12 @@ Public Class ComputeWindow2
     Public Shared Sub Run(workTask As Action(Of ProgressReporter), Optional blocking As Boolean = True, Optional centerOn As Form = Nothing)
         Dim weatherLoader As New ComputeWindow2(workTask)
         If centerOn IsNot Nothing Then weatherLoader.CenterOn(centerOn)
-        If blocking Then weatherLoader.ShowDialog() Else weatherLoader.Show()
+        If blocking Then
+            weatherLoader.ShowDialog()
+            weatherLoader.Dispose()
+        Else
+            weatherLoader.Show()
+        End If
     End Sub
 
     ''' <summary>
@@ -96,9 +101,15 @@ Public Class ComputeWindow2
     Protected Sub Computable_Completed(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
         ' A finished run keeps the log open for reading, and a cancelled run closes the window.
         If Not e.Cancelled AndAlso Not _processCancelled Then
+            If e.Error IsNot Nothing Then
+                Utilities.Form.RichTextBoxAppendTextColor(rtb, e.Error.Message & Environment.NewLine, Color.Red)
+                rtb.ScrollToCaret()
+            End If
             Utilities.Form.FlashWindow(Me)
             btnClose.Text = "Close"
         Else
+            btnClose.Enabled = True
+            _clickedClose = True
             Me.Close()
         End If
     End Sub
