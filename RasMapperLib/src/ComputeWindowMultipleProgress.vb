@@ -39,7 +39,7 @@ Public Class ComputeWindowMultipleProgress
             centerLoc = New System.Drawing.Point(200, 200)
         End If
 
-        Compute(operation, subTaskNames, title, centerLoc, canCancel, Nothing)
+        Compute(operation, subTaskNames, title, centerLoc, canCancel, parentWindow)
     End Sub
 
     ''' <summary>
@@ -66,6 +66,8 @@ Public Class ComputeWindowMultipleProgress
         End If
 
         w.Close()
+        w._bw.Dispose()
+        w.Dispose()
 
         If w.ExceptionThrown IsNot Nothing Then
             ' The operation's exception reaches the caller of Compute here, on the caller's
@@ -283,6 +285,10 @@ Public Class ComputeWindowMultipleProgress
             End If
             subBtnCancel_Click(item.Key, Nothing)
         Next
+
+        If Me._bw.IsBusy Then
+            e.Cancel = True
+        End If
 
 
     End Sub
