@@ -12,9 +12,9 @@ Public Class ConfirmFileReplaceForm
     End Enum
 
     ''' <summary>
-    ''' The field starts at Yes, the enum's first member; NotSet is never assigned here.
+    ''' The field starts at Cancel, so closing the window without a button reports Cancel; NotSet is never assigned here.
     ''' </summary>
-    Private _dialogResult As DialogResult
+    Private _dialogResult As DialogResult = DialogResult.Cancel
     Private _conflictingFilepath As String
     Private _newFileSizeBytes As Long
     Public ReadOnly Property CustomDialogResult() As DialogResult
@@ -50,7 +50,9 @@ Public Class ConfirmFileReplaceForm
         Dim fi As New IO.FileInfo(Me._conflictingFilepath)
         Me.lblExistingFilesize.Text = Global.Utility.StringHelpers.FormatBytes(fi.Length)
         Me.lblExistingLastModified.Text = fi.LastWriteTime.ToString
-        Me.pbExistingIcon.Image = System.Drawing.Bitmap.FromHicon(System.Drawing.Icon.ExtractAssociatedIcon(Me._conflictingFilepath).Handle)
+        Using existingIcon As System.Drawing.Icon = System.Drawing.Icon.ExtractAssociatedIcon(Me._conflictingFilepath)
+            Me.pbExistingIcon.Image = System.Drawing.Bitmap.FromHicon(existingIcon.Handle)
+        End Using
 
         ' The new file takes the same name, so only that name is shown, not its folder.
         Me.lblNewFilename.Text = IO.Path.GetFileName(Me._conflictingFilepath)
