@@ -279,6 +279,7 @@ Inherits InterpolatedLayer
         Utility.Math.ArraySetAll(vx, _vx)
         Utility.Math.ArraySetAll(vy, _vy)
         Dim velocityMagnitude = CSng(Math.Sqrt(_vx * _vx + _vy * _vy)) * Ratio
+        If velMag Is Nothing OrElse velMag.Length <> raster.CellCount Then ReDim velMag(raster.CellCount - 1)
         Utility.Math.ArraySetAll(velMag, velocityMagnitude)
     End Sub
 
