@@ -75,6 +75,7 @@ Public Class ConvertCoordinates
                     dt.Rows.RemoveAt(r)
                 Next
                 dgv.DataSource = dt
+                DataGridViewSetupForEditing(dgv)
             Else
                 Dim stRow As Integer, enRow As Integer, stCol As Integer, enCol As Integer
                 ' figure out range of cells selected
@@ -84,6 +85,7 @@ Public Class ConvertCoordinates
                 dgv.DataSource = Nothing
                 DeleteRange(dt, stRow, enRow, stCol, enCol)
                 dgv.DataSource = dt
+                DataGridViewSetupForEditing(dgv)
             End If
 
             dgv.ResumeLayout()
@@ -132,6 +134,7 @@ Public Class ConvertCoordinates
                 dgv.DataSource = Nothing
                 RemoveEmptyRows(dt)
                 dgv.DataSource = dt
+                DataGridViewSetupForEditing(dgv)
             End If
         ElseIf e.Control AndAlso e.KeyCode = Keys.V Then
             ' Rows are split on CR only, matching the vbCr that copy writes after each row. With
@@ -145,6 +148,8 @@ Public Class ConvertCoordinates
 
             ' figure out range of cells selected
             DataGridViewSelectedRange(dgv, stRow, enRow, stCol, enCol)
+
+            If stRow > enRow Then Exit Sub
 
             ' add new rows as needed if we're going to run out of space during the paste
             dgv.DataSource = Nothing
@@ -214,6 +219,7 @@ Public Class ConvertCoordinates
             Next
             e.Handled = True
             dgv.DataSource = dt
+            DataGridViewSetupForEditing(dgv)
         End If
 
     End Sub
