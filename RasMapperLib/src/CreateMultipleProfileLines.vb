@@ -233,6 +233,10 @@ Public Class CreateMultipleProfileLines
         'Revalidate only when the profile line name changes
         If e.RowIndex <> -1 AndAlso e.ColumnIndex <> -1 AndAlso e.ColumnIndex = dgv.Columns(_sProfileLineName).Index Then
             ValidateRow(e.RowIndex, True)
+            'Other flagged rows may no longer clash with the edited row
+            For i As Integer = 0 To _okArr.Length - 1
+                If i <> e.RowIndex AndAlso Not _okArr(i) Then ValidateRow(i, True)
+            Next
         End If
     End Sub
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
