@@ -11,7 +11,7 @@ Public Class CreateRasterPlane
 
     Private Sub cmdBrowseFolder_Click(sender As Object, e As EventArgs) Handles cmdBrowseFile.Click
 
-        Dim dlg As New SaveFileDialog
+        Using dlg As New SaveFileDialog
 
         If IO.Directory.Exists(SharedData.TerrainDestinationFolder) Then
             dlg.InitialDirectory = SharedData.TerrainDestinationFolder
@@ -25,10 +25,12 @@ Public Class CreateRasterPlane
         If dlg.ShowDialog() <> Windows.Forms.DialogResult.OK Then Return
 
         Dim s As String = dlg.FileName
-        ' The check is case-sensitive, so "plane.TIF" becomes "plane.TIF.tif".
-        If Not s.EndsWith(".tif") Then s = s & ".tif"
+        ' The check ignores case, so "plane.TIF" is kept as chosen.
+        If Not s.EndsWith(".tif", StringComparison.OrdinalIgnoreCase) Then s = s & ".tif"
 
         tbFilename.Text = s
+
+        End Using
 
     End Sub
 
@@ -67,7 +69,7 @@ Public Class CreateRasterPlane
             Return
         End If
 
-        If cellval < 0 Then
+        If cellval <= 0 Then
             MessageBox.Show("Bad arguments.")
             Return
         End If
