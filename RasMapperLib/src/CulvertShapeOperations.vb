@@ -110,7 +110,7 @@ Public Module CulvertShapeOperations
     ''' span must be one of the table values. Any other value leaves every n at zero, so no arc
     ''' points are generated.
     ''' </summary>
-    Sub ConspanCulvertArch(span As Single, archRise As Single, dxy As List(Of Point2Double))
+    Sub ConspanCulvertArch(span As Single, ByRef archRise As Single, dxy As List(Of Point2Double))
 
         'Compute Conspan culvert shape.  Conspan is essentially a series of arch culverts stacked on each other
         Dim nc As Long = 25 'Number of coordinates for each quadrant of arch
@@ -369,8 +369,8 @@ Public Module CulvertShapeOperations
         'fill out remaining points for dx,dy to create full culvert
         'Populate the next n points with zeros (they will be filled in with correct values in following step)
         Dim iStart As Long = dxy.Count
-        ' Pads to 2 * nc = 50 slots, which the mirror loop below fills with the left half.
-        For i = dxy.Count To cupperSpan - 1
+        ' Pads to 2 * nc + 1 = 51 slots: the apex at nc, then the left half from the mirror loop below.
+        For i = dxy.Count To cupperSpan
             dxy.Add(New Point2Double())
         Next
 
