@@ -286,12 +286,12 @@ Public Class DSSPathFilter
         EPartCBox.SelectedIndex = EPartCBox.Items.IndexOf(EPartCBox.Text)
         FPartCBox.SelectedIndex = FPartCBox.Items.IndexOf(FPartCBox.Text)
 
-        APartCBox.SelectedItem = APartCBox.Items(APartCBox.SelectedIndex)
-        BPartCBox.SelectedItem = BPartCBox.Items(BPartCBox.SelectedIndex)
-        CPartCBox.SelectedItem = CPartCBox.Items(CPartCBox.SelectedIndex)
-        DPartCBox.SelectedItem = DPartCBox.Items(DPartCBox.SelectedIndex)
-        EPartCBox.SelectedItem = EPartCBox.Items(EPartCBox.SelectedIndex)
-        FPartCBox.SelectedItem = FPartCBox.Items(FPartCBox.SelectedIndex)
+        If APartCBox.SelectedIndex >= 0 Then APartCBox.SelectedItem = APartCBox.Items(APartCBox.SelectedIndex)
+        If BPartCBox.SelectedIndex >= 0 Then BPartCBox.SelectedItem = BPartCBox.Items(BPartCBox.SelectedIndex)
+        If CPartCBox.SelectedIndex >= 0 Then CPartCBox.SelectedItem = CPartCBox.Items(CPartCBox.SelectedIndex)
+        If DPartCBox.SelectedIndex >= 0 Then DPartCBox.SelectedItem = DPartCBox.Items(DPartCBox.SelectedIndex)
+        If EPartCBox.SelectedIndex >= 0 Then EPartCBox.SelectedItem = EPartCBox.Items(EPartCBox.SelectedIndex)
+        If FPartCBox.SelectedIndex >= 0 Then FPartCBox.SelectedItem = FPartCBox.Items(FPartCBox.SelectedIndex)
 
         AddHandler APartCBox.SelectedIndexChanged, AddressOf APartCBox_SelectedIndexChanged
         AddHandler BPartCBox.SelectedIndexChanged, AddressOf BPartCBox_SelectedIndexChanged
@@ -394,6 +394,8 @@ Public Class DSSPathFilter
         Else
             LBSelectedPaths.DataSource = Nothing
             LBSelectedPaths.DataSource = New List(Of String)
+            ChangeSelectedItemsWithoutEvent(New String() {"", "", "", "", "", ""})
+            SelectedIndexChanged()
         End If
     End Sub
 End Class
