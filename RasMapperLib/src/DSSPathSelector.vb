@@ -88,9 +88,9 @@ Public Class DSSPathSelector
 
         Me.ShowDialog()
         If _exitMode = DialogResult.OK Then
-            _selectedFile = "Need to allow to change Filenames"
+            _selectedFile = _initialFile
             If LCase(_initialFile) <> LCase(_selectedFile) Or _
-            Hec.Dss.DssPath.EqualsDateLess(_initialPath, _selectedPath) Then
+            Not Hec.Dss.DssPath.EqualsDateLess(_initialPath, _selectedPath) Then
                 filename = _selectedFile
                 pathname = _selectedPath.FullPath
                 Return True
