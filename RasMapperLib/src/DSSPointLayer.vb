@@ -86,6 +86,9 @@ Public Class DSSPointLayer
         If value Is Nothing OrElse IsDBNull(value) Then
             Return CType(7, RecordType)
         End If
+        If TypeOf value Is String Then
+            Return CType([Enum].Parse(GetType(RecordType), CStr(value)), RecordType)
+        End If
         Return CType(value, RecordType)
     End Function
     Public Sub SetRecordType(fID As Integer, rt As RecordType)
