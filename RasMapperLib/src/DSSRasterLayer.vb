@@ -182,7 +182,7 @@ Public Class DSSRasterLayer
         ' cell under the cursor.
         _raster = raster
 
-        Resample(raster, _currentProfileIndex, _values)
+        If Not Resample(raster, _currentProfileIndex, _values) Then _values = Nothing : Exit Sub
 
         If _values Is Nothing Then
             Me.ErrorMessage = "Error resampling layer"
