@@ -77,7 +77,7 @@ Friend Module DataGridViewExtensionMethods
         Next
 
         ' Can't move if the last item is selected
-        If lastSelectedRow <> -1 AndAlso lastSelectedRow <> dgv.Rows.Count - 1 Then
+        If lastSelectedRow <> -1 AndAlso lastSelectedRow <> dgv.Rows.Count - 1 AndAlso lastSelectedRow + 1 <> dgv.NewRowIndex Then
 
             ' Move each selected row down one
             For row As Integer = dgv.Rows.Count - 2 To 0 Step -1
@@ -217,13 +217,15 @@ Friend Module DataGridViewExtensionMethods
             ' blank rows. Blank lines inside the text are dropped as well.
             Dim tableVals As String() = clipboardtext.Split(lineChars, StringSplitOptions.RemoveEmptyEntries)
             If tableVals.IsNullOrEmpty Then Return False
+            If dgv.SelectedCells.Count = 0 Then Return False
             Dim currentRow As Integer = dgv.SelectedCells(0).RowIndex
             Dim currentCol As Integer = dgv.SelectedCells(0).ColumnIndex
             Dim totalRows As Integer = tableVals.Length
             If dgv.AllowUserToAddRows Then
                 'Add rows as necessary.
-                If dgv.Rows.Count < currentRow + totalRows Then
-                    dgv.Rows.Add(currentRow + totalRows - dgv.Rows.Count)
+                Dim dataRowCount As Integer = If(dgv.NewRowIndex = -1, dgv.Rows.Count, dgv.NewRowIndex)
+                If dataRowCount < currentRow + totalRows Then
+                    dgv.Rows.Add(currentRow + totalRows - dataRowCount)
                 End If
             Else
                 ' Without add-rows, extra lines are cut. Pasting from row 3 with 5 lines into 6
