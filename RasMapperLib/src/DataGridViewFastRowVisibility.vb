@@ -15,7 +15,7 @@ Public Class DataGridViewFastRowVisibility
                 Me._suspended = value
                 ' On suspending, row 0 visibility is flipped and restored with binding suspended,
                 ' ending as it started. DataSource must be set whenever rows exist.
-                If Me._suspended AndAlso Me.Rows.Count > 0 Then
+                If Me._suspended AndAlso Me.Rows.Count > 0 AndAlso Not Me.Rows(0).IsNewRow Then
                     Dim manager As System.Windows.Forms.CurrencyManager = CType(Me.BindingContext(Me.DataSource), System.Windows.Forms.CurrencyManager)
                     manager.SuspendBinding()
                     Dim visible As Boolean = Me.Rows(0).Visible
