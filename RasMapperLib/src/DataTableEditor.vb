@@ -295,6 +295,11 @@ Public Class DataTableEditor
         ' existing column.
         If dctype Is Nothing Then dctype = resultingDT.Columns(resultingDT.Columns.Count - 1).DataType
         resultingDT.Columns.Add(New DataColumn(colName, dctype))
+        For Each col As DataGridViewColumn In dgv.Columns
+            If col.DataPropertyName <> colName Then Continue For
+            _columnNameWithUnitsToColumnName(col.HeaderText) = colName
+            col.SortMode = DataGridViewColumnSortMode.NotSortable
+        Next
         ResetOKArray()
         dgv.Refresh()
     End Sub
@@ -433,6 +438,7 @@ Public Class DataTableEditor
         Dim Value As Integer
         ' Math.Round accepts 0 to 15 digits and throws for any other count.
         If Not Integer.TryParse(str, Value) Then MsgBox("Error reading user entered Value") : Exit Sub
+        If Value < 0 OrElse Value > 15 Then MsgBox("The number of decimal places must be between 0 and 15") : Exit Sub
         Using New WaitCursor(Me)
             Dim rowVPtr As DataGridViewRow
             Dim dblValue As Double
@@ -441,6 +447,7 @@ Public Class DataTableEditor
                 If r >= dgv.Rows.Count Then Exit For
                 rowVPtr = dgv.Rows(r)
                 For c As Integer = _stCol To _enCol
+                    If rowVPtr.Cells(c).ReadOnly Then Continue For
                     If Double.TryParse(rowVPtr.Cells(c).Value.ToString, dblValue) Then
                         ' Set this value
                         dblValue = Math.Round(dblValue, Value)
@@ -542,7 +549,7 @@ Public Class DataTableEditor
                         _dgvCellOK(i)(colIdx) = False
                         changedDgvCols.Add(dgv.Rows(i).Cells(colIdx))
                     Else
-                        _dgvCellOK(i)(colIdx) = True
+                        _dgvCellOK(i)(colIdx) = Integer.TryParse(dgv.Rows(i).Cells(colIdx).Value.ToString(), r)
                     End If
                 Next
             End If
@@ -571,12 +578,12 @@ Public Class DataTableEditor
 
             Dim cellValue As String = dgv.Rows(rowIdx).Cells(colIdx).Value.ToString()
             Dim r As Single
-            ' Any other column is valid when blank or when it parses as a Single.
-            _dgvCellOK(rowIdx)(colIdx) = String.IsNullOrEmpty(cellValue) OrElse Single.TryParse(cellValue, r)
+            ' Any other column is valid when it is Boolean, when blank or when it parses as a Single.
+            _dgvCellOK(rowIdx)(colIdx) = dgv.Columns(colIdx).ValueType Is GetType(Boolean) OrElse String.IsNullOrEmpty(cellValue) OrElse Single.TryParse(cellValue, r)
         End If
-        ' Repaints only when this cell's flag changed. Cells changed by the duplicate scan are
-        ' invalidated as well.
-        If refresh AndAlso _dgvCellOK(rowIdx)(colIdx) <> oldValue Then
+        ' Repaints when this cell's flag changed or the duplicate scan found duplicates. Cells
+        ' changed by the duplicate scan are invalidated as well.
+        If refresh AndAlso (_dgvCellOK(rowIdx)(colIdx) <> oldValue OrElse changedDgvCols.Count > 0) Then
             dgv.Refresh()
             dgv.InvalidateCell(dgv.Rows(rowIdx).Cells(colIdx))
             For i = 0 To changedDgvCols.Count - 1
@@ -632,9 +639,9 @@ Public Class DataTableEditor
         If _associatedColumnNamesPerParameter Is Nothing Then
             For i = 0 To dgv.Columns.Count - 1
                 If HideColumnNames.Contains(_columnNameWithUnitsToColumnName(dgv.Columns(i).HeaderText)) Then Continue For
-                ' Headers shorter than the override prefix are left out of the parameter sets
+                ' Column names shorter than the override prefix are left out of the parameter sets
                 ' entirely.
-                If dgv.Columns(i).HeaderText.Length < "Base Override - ".Length Then Continue For
+                If _columnNameWithUnitsToColumnName(dgv.Columns(i).HeaderText).Length < "Base Override - ".Length Then Continue For
                 If _columnNameWithUnitsToColumnName(dgv.Columns(i).HeaderText).Substring(0, "Base Override - ".Length) = "Base Override - " AndAlso Not chbBaseOverride.Checked Then
                     toNotVisibleColumns.Add(_columnNameWithUnitsToColumnName(dgv.Columns(i).HeaderText))
                 Else
@@ -666,9 +673,9 @@ Public Class DataTableEditor
         For i = 0 To dgv.Columns.Count - 1
             Dim colName = _columnNameWithUnitsToColumnName(dgv.Columns(i).HeaderText)
             Dim AddToVisible = toVisibleColumns.Contains(colName)
-            ' ID, Name, parameter-named columns and the "All Regions" choice always pass the
-            ' region filter. This check comes before the override rule.
-            If cbRegions.SelectedIndex = 0 OrElse colName = "ID" OrElse colName = "Name" OrElse cbParameter.Items.Contains(colName) Then
+            ' ID, Name, parameter-named columns, the "All Regions" choice and an empty region
+            ' selection always pass the region filter. This check comes before the override rule.
+            If cbRegions.SelectedIndex <= 0 OrElse colName = "ID" OrElse colName = "Name" OrElse cbParameter.Items.Contains(colName) Then
                 AddToVisible = True
             ElseIf colName.StartsWith("Base Override - ") Then
                 AddToVisible = chbBaseOverride.Checked
