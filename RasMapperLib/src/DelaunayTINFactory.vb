@@ -30,7 +30,7 @@ Public Class DelaunayTINFactory
     ' used by computeTIN and reset to double.NaN at the end of the process.
     Private _maxEdgeLen As Double = Double.NaN
 
-    ' Callback to mark duplicate points to caller; set when ComputeTIN() is called.
+    ' Callback to mark duplicate points to caller; set while ComputeTIN() inserts mass points.
     Private _markDupes As Action(Of Integer)
 
     ' When using MBRs, permits the data to be positioned near the origin to avoid
@@ -98,7 +98,7 @@ Public Class DelaunayTINFactory
         _massPoints = massPoints
         _stitches = stitches
         _maxEdgeLen = edgeLen
-        _markDupes = MarkDuplicates
+        _markDupes = Nothing
         ' An empty stitch cache is treated as none, so it neither satisfies the input check below
         ' nor takes a share of the progress range.
         If _stitches IsNot Nothing AndAlso _stitches.Count = 0 Then
@@ -176,7 +176,9 @@ Public Class DelaunayTINFactory
         ' and the breakline points went in, so moving those inserts after it would change its
         ' meaning. Mass-point progress is scaled by lessenedPortion into the first part of the
         ' range.
+        _markDupes = MarkDuplicates
         InsertMassPoints(Sub(i) ProgressReport(CInt(i * lessenedPortion)))
+        _markDupes = Nothing
 
         ' The algorithm always withstands the inclusion of a new point, returning a 
         ' False if the new point collapsed to an existing point.
@@ -273,7 +275,7 @@ Public Class DelaunayTINFactory
         Try
             EnforcePerimeterEdges()
         Catch exp As Exception
-
+            Throw
         End Try
 
 
@@ -377,8 +379,8 @@ Public Class DelaunayTINFactory
         If points IsNot Nothing Then
             For i As Integer = 0 To points.PointMCount() - 1
                 ' _currentIndex is set only here, to the index within the batch being inserted.
-                ' Single insertions made elsewhere leave it as it was, so a duplicate found then
-                ' reports the last batch index.
+                ' Single insertions made elsewhere leave it as it was; the duplicate callback is
+                ' set only while mass points are inserted.
                 _currentIndex = i
                 Dim pointM As PointM = points.PointM(i)
                 ' The result is ignored because a duplicate has already been merged into the
@@ -919,6 +921,7 @@ Public Class DelaunayTINFactory
         ' Move the triangle in the CCW direction of the starting triangle around the center point pt and delete the triangles along the way
         reached = False
         t = tStart
+        triangle = _triangles(tStart)
         Do
             t = triangle.GetCCWTriangle(pt, reached)
             If reached OrElse (t = -1) OrElse (t = tStart) Then
