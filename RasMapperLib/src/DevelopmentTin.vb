@@ -1223,6 +1223,7 @@ Public Class DevelopmentTin
     'create a graphics variable from the bitmap using FromImage
     Dim g As Graphics = Graphics.FromImage(bm)
     Dim font As New Font("Verdana", 10, FontStyle.Regular)
+    Try
     Dim raster As New RasterM(height, width, e.MaxX, e.MinX, e.MaxY, e.MinY)
 
     'Write the world file for future reference
@@ -1273,6 +1274,11 @@ Public Class DevelopmentTin
     'Save the bit map
     g.Dispose()
     bm.Save(filename)
+    Finally
+      font.Dispose()
+      g.Dispose()
+      bm.Dispose()
+    End Try
     bm = Nothing
 
   End Sub
