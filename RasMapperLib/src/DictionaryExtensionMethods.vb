@@ -61,8 +61,8 @@ Module DictionaryExtensionMethods
   <Runtime.CompilerServices.Extension()>
   Public Function ContainsAndMatchesValue(Of T, K)(dic As Dictionary(Of T, K), key As T, value As K) As Boolean
     If dic Is Nothing Then Throw New ArgumentNullException("me")
-    ' A stored Nothing value makes Equals throw for reference types.
-    If dic.ContainsKey(key) Then Return (dic(key).Equals(value))
+    ' A stored Nothing value matches only a Nothing value.
+    If dic.ContainsKey(key) Then Return (Object.Equals(dic(key), value))
     Return False
   End Function
 
