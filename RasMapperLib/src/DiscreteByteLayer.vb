@@ -173,6 +173,7 @@ Public Class DiscreteByteLayer
                     values(index) = rd.Bands(0)(index)
                 Next
             Next
+            ErrorMessage = ""
             Return True
         Catch e As Exception
             ErrorMessage = "Error getting byte data from file: '" & SourceFilename & "'" & e.Message
