@@ -137,7 +137,7 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
               Return False
           End If
           Using gdr As GDALRaster = New GDALRaster(SourceFilename)
-              Return Rasterize(gdr, raster, values, validRegion)
+              Return Rasterize(gdr, raster, values, validRegion, ErrorMessage)
           End Using
       Catch ex As Exception
           ErrorMessage = "Error getting data from file: " & SourceFilename.InSingleQuotes & ex.Message
@@ -181,6 +181,7 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
           End If
 
           If rasterData Is Nothing Then
+              errorMessage = "No data read from file: " & gdr.Filename.InSingleQuotes
               Return False
           End If
 
@@ -242,12 +243,15 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
 
       'Preserve nodata areas by NOT writing colors to them.
       If _hasNoData Then
-          ' The whole array is scanned here, not just the valid region. Cells equal to the no-data
-          ' value keep whatever color the incoming array already holds.
-          For i As Integer = 0 To _mapValues.Count - 1
-              If Not _mapValues(i).Equals(_noDataValue) Then
-                  colors(i) = colorMap.GetColor(_mapValues(i)).ToArgb
-              End If
+          ' Only the valid region is scanned here. Cells equal to the no-data value keep whatever
+          ' color the incoming array already holds.
+          For row As Integer = validRegion.Top To validRegion.Bottom - 1
+              For col As Integer = validRegion.Left To validRegion.Right - 1
+                  Dim i As Integer = row * raster.Cols + col
+                  If Not _mapValues(i).Equals(_noDataValue) Then
+                      colors(i) = colorMap.GetColor(_mapValues(i)).ToArgb
+                  End If
+              Next
           Next
       Else
           'Only write in areas where we have data.
