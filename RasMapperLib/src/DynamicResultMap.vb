@@ -294,7 +294,7 @@ Public Class DynamicResultMap
                 Next
 
                 If uniqueFaces.Count > 10000 Then
-                    Return
+                    Continue For
                 End If
 
                 ' Centroid distances are cached once per mesh before the loop reads them for each
