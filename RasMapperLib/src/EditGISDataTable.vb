@@ -146,7 +146,7 @@ Public Class EditGISDataTable
         ' Points are written back in the same flat row-order layout the constructor reads.
         For irow = 0 To featureRows - 1
             Dim row As DataRow = _dtFeatures.Rows(irow)
-            editedFID(irow) = row(_fidCol)
+            editedFID(irow) = If(TypeOf row(_fidCol) Is DBNull, irow, CInt(row(_fidCol)))
             Dim line As Polyline = Nothing
             If Not TypeOf row(_featureCol) Is DBNull Then
                 line = row(_featureCol)
@@ -249,7 +249,8 @@ Public Class EditGISDataTable
                 ' This skips the grid's blank new-row placeholder, which has no DataRow behind it.
                 If irow < _dtFeatures.Rows.Count Then
                     Dim row As DataRow = _dtFeatures.Rows(irow)
-                    Dim fid As Int32 = row(0)
+                    If TypeOf row(1) Is DBNull Then Continue For
+                    Dim fid As Int32 = If(TypeOf row(0) Is DBNull, irow, CInt(row(0)))
                     Dim line As Polyline = row(1)
                     For ipoint = 0 To line.Count - 1
                         Dim rowNew As DataRow = _dtPoints.NewRow
@@ -279,10 +280,12 @@ Public Class EditGISDataTable
 
     Private Sub dgvFeatures_RowsAdded(sender As Object, e As DataGridViewRowsAddedEventArgs) Handles dgvFeatures.RowsAdded
         If Not _loadOrSave Then
+            FixedColumnsEditable()
             For irow As Integer = 0 To _dtFeatures.Rows.Count - 1
                 Dim grow As DataRow = _dtFeatures.Rows(irow)
                 If TypeOf grow(0) Is DBNull Then grow(0) = irow
             Next
+            FixedColumnsReadonly()
         End If
     End Sub
 
@@ -323,6 +326,7 @@ Public Class EditGISDataTable
                 If irow < _dtFeatures.Rows.Count Then
                     If dgvFeatures.Rows(irow).Selected Then
                         Dim row As DataRow = _dtFeatures.Rows(irow)
+                        If TypeOf row(_featureCol) Is DBNull Then Continue For
                         Dim pline As Polyline = row(_featureCol)
                         Dim pline_filtered As Polyline = pline.FilterXY(dist)
                         AddPolyline(row, pline_filtered)
@@ -371,7 +375,7 @@ Public Class EditGISDataTable
 
                 Dim rowOut As DataRow = _dtFeatures.NewRow
                 rowOut(_fidCol) = _dtFeatures.Rows.Count
-                rowOut(1) = importedFeature
+                AddPolyline(rowOut, DirectCast(importedFeature, Polyline))
                 For Each pair In importFieldList
                     rowOut(pair.Value) = rowIn(pair.Key)
                 Next
