@@ -74,6 +74,7 @@ Public Class CulvertBarrelFeatureEditor
                                                                                                              Me._culvBarrelLayer.Geometry, Me._culvBarrelLayer, Me._culvBarrelLayer.Geometry.CulvertGroups, Me, New List(Of Integer) From {fid}, Me._culvBarrelLayer.TryGetStructureIndex(fid), Me._culvBarrelLayer.TryGetGroupIndex(fid), False
                                                                   )
                                                                                                          g.ShowDialog()
+                                                                                                         g.Dispose()
                                                                                                          ActiveLayer.ValidateSelectedFeatures()
                                                                                                      End Sub
                              )
