@@ -57,7 +57,7 @@ Public Class InsertPointsOnFeature
             ' Undo reports the same index range and also passes the removed points along.
             _ftEditor.ActiveLayer.NotifyFeatureChanged(
                 New FeatureChangedEventArgs(_fid, FeatureChangedType.FeatureModified,
-                                            Enumerable.Range(_startIndex, _points.Count), FeatureChangedType.FeatureAdded, _points.Select(Function(p) New Point(p))))
+                                            Enumerable.Range(_startIndex, _points.Count), FeatureChangedType.FeatureDeleted, _points.Select(Function(p) New Point(p))))
         End If
     End Sub
 End Class
