@@ -192,8 +192,8 @@ Namespace EditLayers
             For Each fid In fids
                 Dim e = _ellipseLayer.Ellipse(fid)
                 Dim pt = e.Center
-                Dim mod_x = pt.X Mod align
-                Dim mod_y = pt.Y Mod align
+                Dim mod_x = ((pt.X Mod align) + align) Mod align
+                Dim mod_y = ((pt.Y Mod align) + align) Mod align
                 If mod_x < align / 2 Then
                     pt.X -= mod_x
                 Else
@@ -349,11 +349,11 @@ Namespace EditLayers
                     Next
                 Else
                     For iteration As Integer = 1 To CInt(Math.Abs(e.Delta / 120))
-                        _overlayRadiusX -= 1
-                        _overlayRadiusX = Math.Round(_overlayRadiusX, 3)
+                        OverlayRadiusX -= 1
+                        OverlayRadiusX = Math.Round(_overlayRadiusX, 3)
                     Next
                 End If
-                ' This bypasses the property setter, so the radius can reach 0 here.
+                ' The decrements go through the property setter, so the radius stays above 0 here.
                 If _overlayRadiusX < 0.0 Then
                     _overlayRadiusX = 0.0
                 End If
