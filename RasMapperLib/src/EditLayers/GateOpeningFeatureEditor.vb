@@ -52,7 +52,9 @@ Namespace EditLayers
             If _lastGroupIDPerStructureType(StructureTypeWeAreEditing) = -1 Then
                 _lastGroupIDPerStructureType(StructureTypeWeAreEditing) = 0
             End If
-            Return gpe.Result
+            Dim result = gpe.Result
+            gpe.Dispose()
+            Return result
         End Function
 
         Public Overrides Sub OnFeatureRightClicked(fid As Integer,
@@ -84,6 +86,7 @@ Namespace EditLayers
                                                 ' opening's own structure and group indices.
                                                 Dim gopEditor As New GroupAndOpeningEditor(Of GateOpeningLayer, GateGroupLayer)(_gateOpeningLayer.Geometry, _gateOpeningLayer, _gateOpeningLayer.Geometry.GateGroups, Me, {fid}.ToList(), _gateOpeningLayer.TryGetStructureIndex(fid), _gateOpeningLayer.TryGetGroupIndex(fid), False)
                                                 gopEditor.ShowDialog()
+                                                gopEditor.Dispose()
                                                 Me.ActiveLayer().ValidateSelectedFeatures()
                                             End Sub)
             cms.Items().Insert(i, rename)
