@@ -118,9 +118,8 @@ Public Class GroundLineFeatureEditor
         ' Only added features are stamped. Modified features keep their own values.
         If ev.ChangeType = FeatureChangedType.FeatureAdded Then
             For Each fid In ev.FeatureIndicesChanged
-                ' The mode comes from the layer default, while the other values come from the
-                ' editor's Current* properties.
-                _groundLineLayer.SetElevationModificationType(fid, _groundLineLayer.DefaultModificationType)
+                ' The mode and the other values come from the editor's Current* properties.
+                _groundLineLayer.SetElevationModificationType(fid, Me.CurrentElevationMode)
                 _groundLineLayer.SetTopElevation(fid, Me.CurrentElevationValue)
                 _groundLineLayer.SetTopWidth(fid, Me.CurrentWidth)
                 _groundLineLayer.SetLeftSlope(fid, Me.CurrentLeftSlope)
