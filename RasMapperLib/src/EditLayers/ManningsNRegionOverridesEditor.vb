@@ -40,6 +40,7 @@ Namespace EditLayers
 
             Dim pltableForm As PolylineEditorTable = New PolylineEditorTable(Me, fid, headers)
             pltableForm.ShowDialog()
+            pltableForm.Dispose()
 
         End Sub
 
@@ -64,7 +65,9 @@ Namespace EditLayers
                     _nRegions.SetManningNValue(fid, CSng(nrDlg.nValue))
                 End If
 
-                Return nrDlg.Result
+                Dim accepted As Boolean = nrDlg.Result
+                nrDlg.Dispose()
+                Return accepted
             Else
                 Return True
             End If
