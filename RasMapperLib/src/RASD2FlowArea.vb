@@ -1852,8 +1852,9 @@ Public Class RASD2FlowArea
         If Not Me.Geometry.IsResultFile Then
             If Me.Geometry.IsEditingData Then
                 Dim d2editoritem = New ToolStripMenuItem("2D Flow Area Editor", My.Resources.Edit_table_16, Sub(ob, ev)
-                                                                                                                Dim editorDialog As New D2Editor(Geometry, "")
-                                                                                                                editorDialog.ShowDialog()
+                                                                                                                Using editorDialog As New D2Editor(Geometry, "")
+                                                                                                                    editorDialog.ShowDialog()
+                                                                                                                End Using
                                                                                                             End Sub)
 
                 Dim recomputeItem = New ToolStripMenuItem("Force Recompute of All Meshes", My.Resources.MeshRecompute_16, Sub(ob, ev) Me.ComputeMeshesFromInputs(Nothing, True))

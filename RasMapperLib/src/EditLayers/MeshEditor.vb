@@ -87,8 +87,9 @@ Namespace EditLayers
             Return New CustomEditAction(My.Resources.Edit_table_16,
                                         "Edit Mesh Properties",
                                         Sub()
-                                            Dim ed = New D2Editor(g, "")
-                                            ed.ShowDialog()
+                                            Using ed = New D2Editor(g, "")
+                                                ed.ShowDialog()
+                                            End Using
                                         End Sub)
         End Function
 
