@@ -35,8 +35,9 @@ Namespace EditLayers
 
             Dim insertPropertiesMenuItem = New ToolStripMenuItem("Edit 2D Area Properties", My.Resources.Edit_table_16,
                 Sub(ob As Object, ev As EventArgs)
-                    Dim ed = New D2Editor(_meshPerim.Geometry, _meshPerim.GetFeatureName(selFT))
-                    ed.ShowDialog()
+                    Using ed = New D2Editor(_meshPerim.Geometry, _meshPerim.GetFeatureName(selFT))
+                        ed.ShowDialog()
+                    End Using
                 End Sub)
 
             insertAt += 1
@@ -126,6 +127,7 @@ Namespace EditLayers
                                                                If addedC.Count = 0 AndAlso delC.Count = 0 Then
                                                                    Dim modStr As String = "Mesh: " & _meshPerim.Geometry.D2FlowArea.GetFeatureName(mid) & " No fixes could be found."
                                                                    modStrList.Add(modStr)
+                                                                   Continue For
                                                                Else
 
                                                                    Dim mpEditor As MeshPointEditor = Nothing
@@ -193,8 +195,9 @@ Namespace EditLayers
                 '' Add properties edit
                 Dim insertPropertiesMenuItem = New ToolStripMenuItem("  Edit 2D Area Properties", My.Resources.Edit_table_16,
                     Sub(ob As Object, ev As EventArgs)
-                        Dim ed = New D2Editor(_meshPerim.Geometry, _meshPerim.GetFeatureName(fid))
-                        ed.ShowDialog()
+                        Using ed = New D2Editor(_meshPerim.Geometry, _meshPerim.GetFeatureName(fid))
+                            ed.ShowDialog()
+                        End Using
                     End Sub)
 
                 cms.Items.Insert(insertAt, insertPropertiesMenuItem)
