@@ -14,7 +14,7 @@ Public Class NamedPolylineFeatureEditor
         If (_editorToolBar.IsAddNewFeatureMode = False) Then Return True
 
         Dim reason As String = "Provide a unique name for the " & _polylineLayer.SimpleFeatureTypeName
-        Dim sginput As New ShowGetInput
+        Using sginput As New ShowGetInput
         sginput.Text = "Name " & _polylineLayer.SimpleFeatureTypeName
         sginput.lblMessage.Text = reason
         ' The current name is filled in as the starting text.
@@ -26,6 +26,7 @@ Public Class NamedPolylineFeatureEditor
         Else
             Return False
         End If
+        End Using
     End Function
 
 End Class
