@@ -1409,10 +1409,11 @@ Namespace EditLayers
         End Function
 
         ''' <summary>
-        ''' Removes the feature added last (the layer's last feature) as an undoable delete.
+        ''' Removes the feature added last (the layer's last feature, unless fid names it) as an
+        ''' undoable delete.
         ''' </summary>
-        Public Sub CancelLastFeatureAdded()
-            Dim fid As Integer = Me._ftLayer.FeatureCount() - 1
+        Public Sub CancelLastFeatureAdded(Optional fid As Integer = -1)
+            If fid = -1 Then fid = Me._ftLayer.FeatureCount() - 1
             If fid < 0 Then Return
             Dim ft As New SelectedFeature(fid)
             ft.OpenFeature()

@@ -33,8 +33,8 @@ Namespace EditLayers
             Dim ielev As Single = 0.0!
             ' Single.MinValue means no profile point was found, and the suggestion then stays 0.
             Dim maxObsElev As Single = Single.MinValue
-            ' The polygon just finished is taken to be the last feature.
-            Dim fid As Integer = _layer.FeatureCount - 1
+            ' The polygon just finished is taken to be the first open selected feature.
+            Dim fid As Integer = _layer.SelectedFeatures.GetFirstOpenFID
             Dim xslayer As RASXS = _layer.Geometry.XS
             Dim xsFIDs As List(Of Integer) = DirectCast(xslayer, PolylineFeatureLayer).SpatialQueryFIDs(_layer.Polygon(fid).GetExtent)
             Dim st1 As Single, st2 As Single
@@ -78,7 +78,7 @@ Namespace EditLayers
             Else
                 ' The method still returns True after a cancel, so the base finish step is not
                 ' repeated.
-                CancelLastFeatureAdded()
+                CancelLastFeatureAdded(fid)
             End If
             Return True
         End Function
