@@ -527,25 +527,27 @@ Public Class PierFeatureEditor
             ' cap gives its Width, and its Height / 2 becomes the radiusY.
             If newBody IsNot Nothing Then
                 newWidth = newBody.Width
-            ElseIf newTopCap IsNot Nothing Then
+            End If
+            If newTopCap IsNot Nothing Then
                 If TypeOf newTopCap Is Ellipse Then
-                    newWidth = 2 * DirectCast(newTopCap, Ellipse).RadiusX
+                    If newBody Is Nothing Then newWidth = 2 * DirectCast(newTopCap, Ellipse).RadiusX
                     newTopCapRadiusY = DirectCast(newTopCap, Ellipse).RadiusY
                     newTopCapType = GetType(Ellipse)
                 ElseIf TypeOf newTopCap Is Triangle Then
-                    newWidth = DirectCast(newTopCap, Triangle).Width
+                    If newBody Is Nothing Then newWidth = DirectCast(newTopCap, Triangle).Width
                     newTopCapRadiusY = DirectCast(newTopCap, Triangle).Height / 2
                     newTopCapType = GetType(Triangle)
                 Else
                     Throw New NotImplementedException("Unsupported type for top cap")
                 End If
-            ElseIf newBottomCap IsNot Nothing Then
+            End If
+            If newBottomCap IsNot Nothing Then
                 If TypeOf newBottomCap Is Ellipse Then
-                    newWidth = 2 * DirectCast(newBottomCap, Ellipse).RadiusX
+                    If newBody Is Nothing AndAlso newTopCap Is Nothing Then newWidth = 2 * DirectCast(newBottomCap, Ellipse).RadiusX
                     newBotCapRadiusY = DirectCast(newBottomCap, Ellipse).RadiusY
                     newBotCapType = GetType(Ellipse)
                 ElseIf TypeOf newBottomCap Is Triangle Then
-                    newWidth = DirectCast(newBottomCap, Triangle).Width
+                    If newBody Is Nothing AndAlso newTopCap Is Nothing Then newWidth = DirectCast(newBottomCap, Triangle).Width
                     newBotCapRadiusY = DirectCast(newBottomCap, Triangle).Height / 2
                     newBotCapType = GetType(Triangle)
                 Else
@@ -610,8 +612,8 @@ Public Class PierFeatureEditor
         For Each fid In fids
             Dim p As Pier = _pierLayer.Pier(fid)
             Dim pc As PointM = p.Center
-            Dim errorx As Double = pc.X Mod align
-            Dim errory As Double = pc.Y Mod align
+            Dim errorx As Double = pc.X - align * Math.Floor(pc.X / align)
+            Dim errory As Double = pc.Y - align * Math.Floor(pc.Y / align)
             If errorx < align / 2 Then
                 pc.X -= errorx
             Else
