@@ -63,6 +63,8 @@ Namespace EditLayers
             If Transformer IsNot Nothing Then
                 Transformer.TransformPointM(screenPt)
             End If
+
+            screenPt.PlotGraphic(raster, g, ActionSymbology)
         End Sub
 
         Public Overrides Sub OnTreeviewLayerRightClicked(cms As ContextMenuStrip)
