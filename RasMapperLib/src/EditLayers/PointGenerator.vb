@@ -255,7 +255,7 @@ Public Class PointGenerator
     ''' Order matters here. Protection zones must exist before any deletion or generation, because
     ''' both consult them. Perimeters are filled first, then each region clears and refills its
     ''' overlap with each perimeter. Breaklines run last so the grid steps cannot clear their rows.
-    ''' Any exception ends the run silently, without the modify notice or the replot.
+    ''' Any exception ends the run without the modify notice or the replot and is passed on.
     ''' </summary>
     Private Sub RegenerateMeshPoints(
         Optional activeBlines As IList(Of Integer) = Nothing,
@@ -298,7 +298,7 @@ Public Class PointGenerator
             _geom.MeshPoints.NotifyFeatureModified(PointLayerFID)
             SharedData.RASMapperReplot(Nothing)
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -462,9 +462,14 @@ Public Class PointGenerator
                             Dim bufPgons As Polygon() = {innerBuf, outerBuf}
                             Dim dmz As Polygon = Polygon.MergeToMultipartPolygon(bufPgons)
                             If dmz IsNot Nothing Then
-                                result.Add(GetPolygonConstraint(dmz))
-                                _protectionPolys.AddFeature(dmz)
-                                _protectionTINs.AddFeature(result.Last.DevelopmentTIN.MakeCleanTin)
+                                Dim dmzPkg As PolygonSpatialPackage = GetPolygonConstraint(dmz)
+                                If dmzPkg IsNot Nothing Then
+                                    result.Add(dmzPkg)
+                                    If SharedData.DebugMode AndAlso _trackingDebug Then
+                                        _protectionPolys.AddFeature(dmz)
+                                        _protectionTINs.AddFeature(dmzPkg.DevelopmentTIN.MakeCleanTin)
+                                    End If
+                                End If
                             End If
                         Else
                             Dim ipg As Polygon = Nothing
@@ -475,9 +480,14 @@ Public Class PointGenerator
                             Dim bufPgons As Polygon() = {ipg, opg}
                             Dim dmz As Polygon = Polygon.MergeToMultipartPolygon(bufPgons)
                             If dmz IsNot Nothing Then
-                                result.Add(GetPolygonConstraint(dmz))
-                                _protectionPolys.AddFeature(dmz)
-                                _protectionTINs.AddFeature(result.Last.DevelopmentTIN.MakeCleanTin)
+                                Dim dmzPkg As PolygonSpatialPackage = GetPolygonConstraint(dmz)
+                                If dmzPkg IsNot Nothing Then
+                                    result.Add(dmzPkg)
+                                    If SharedData.DebugMode AndAlso _trackingDebug Then
+                                        _protectionPolys.AddFeature(dmz)
+                                        _protectionTINs.AddFeature(dmzPkg.DevelopmentTIN.MakeCleanTin)
+                                    End If
+                                End If
                             End If
                         End If
 
@@ -939,8 +949,10 @@ Public Class PointGenerator
             ' part.
             If Single.IsNaN(cellSpacing) OrElse cellSpacing <= 0 OrElse cellSpacing = Single.MaxValue Then cellSpacing = 0
 
-            Dim devTin As DevelopmentTin = _perimeterSpatialPackages(prmFid).DevelopmentTIN
-            Dim segSpIdx As SpatialIndex(Of Integer) = _perimeterSpatialPackages(prmFid).SegmentSpatialIndex
+            Dim perimPkg As PolygonSpatialPackage = _perimeterSpatialPackages(prmFid)
+            If perimPkg Is Nothing Then Continue For
+            Dim devTin As DevelopmentTin = perimPkg.DevelopmentTIN
+            Dim segSpIdx As SpatialIndex(Of Integer) = perimPkg.SegmentSpatialIndex
 
 
             Dim bLineParams() As BreaklineParameters = DiscretizeBreaklines_Step1(activeBlines, activeRegions, feat, cellSpacing)
@@ -1507,14 +1519,14 @@ Public Class PointGenerator
                 GenerateMeshPointsAddBLPoint(perimeter, perimeterTIN, perimeterSpatialIndex, edgeBufferDistance, newBreaklinePoints, BLPointsSpatialIndex, blnkDist, perpSeg, isOutside)
                 ' End extensions are added only on the first row. In this branch the first row
                 ' always has factor 1, so sIdx does reach bnd.Count - 2. With a two-vertex line
-                ' both tests match index 0, and because of the ElseIf only the before-first point
-                ' is added.
+                ' both tests match index 0, so both extension points are added.
                 If offsetStep = 0 Then
                     If sIdx = 0 AndAlso doBeforeFirst Then
                         lastSeg = currSeg.StepBack
                         perpSeg = lastSeg.PerpendicularSegment(curCellOffset * 2)
                         GenerateMeshPointsAddBLPoint(perimeter, perimeterTIN, perimeterSpatialIndex, edgeBufferDistance, newBreaklinePoints, BLPointsSpatialIndex, blnkDist, perpSeg, isOutside)
-                    ElseIf sIdx = bnd.Count - 2 Then
+                    End If
+                    If sIdx = bnd.Count - 2 Then
                         If doAfterLast Then
                             lastSeg = currSeg.StepForward
                             perpSeg = lastSeg.PerpendicularSegment(curCellOffset * 2)
@@ -1541,7 +1553,8 @@ Public Class PointGenerator
 
                             perpSeg = beforeSeg.PerpendicularSegment(curCellOffset * 2)
                             GenerateMeshPointsAddBLPoint(perimeter, perimeterTIN, perimeterSpatialIndex, edgeBufferDistance, newBreaklinePoints, BLPointsSpatialIndex, blnkDist, perpSeg, isOutside)
-                        ElseIf sIdx = bnd.Count - 2 Then
+                        End If
+                        If sIdx = bnd.Count - 2 Then
                             If doAfterLast Then
                                 perpSeg = interSeg.StepForward.PerpendicularSegment(curCellOffset * 2)
                                 GenerateMeshPointsAddBLPoint(perimeter, perimeterTIN, perimeterSpatialIndex, edgeBufferDistance, newBreaklinePoints, BLPointsSpatialIndex, blnkDist, perpSeg, isOutside)
