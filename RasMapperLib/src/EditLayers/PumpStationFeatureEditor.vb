@@ -128,6 +128,7 @@ Namespace EditLayers
                 ' feature.
                 SetPumpStationProperties(_layer.FeatureCount - 1, okDialog.txtInput.Text)
             End If
+            okDialog.Dispose()
             Return True
         End Function
 
