@@ -196,8 +196,8 @@ Namespace EditLayers
             For Each fid In fids
                 Dim r As RectangleFeature = _rectangleLayer.Rectangle(fid)
                 Dim c As PointM = r.Center
-                Dim dx = c.X Mod align
-                Dim dy = c.Y Mod align
+                Dim dx = c.X - align * Math.Floor(c.X / align)
+                Dim dy = c.Y - align * Math.Floor(c.Y / align)
 
                 If dx < align / 2 Then
                     c.X -= dx
@@ -335,10 +335,13 @@ Namespace EditLayers
                         Dim oldWidth = _overlayWidth
                         _overlayWidth -= 1
                         _overlayWidth = Math.Round(_overlayWidth, 3)
+                        If _overlayWidth <= 0 Then
+                            _overlayWidth = oldWidth
+                        End If
                     Next
                 End If
                 ' The field is written directly, so the property's positive-only check is
-                ' bypassed. The width is clamped at 0 instead.
+                ' bypassed. A step that would leave it non-positive keeps the previous width instead.
                 If _overlayWidth < 0 Then
                     _overlayWidth = 0
                 End If
