@@ -113,6 +113,7 @@ Public Class RegionsOverridesEditor
             ' Raised once, after all features, even if some of them failed to parse.
             ioLayer.DataChanged()
         End If
+        deRegions.Dispose()
     End Sub
 
     Public Shared Sub EditRegionsInTable(ByVal rlcRegions As RasLandCoverRegions, Optional ByVal showFID As Integer = -1, Optional ByVal onlyRead As Boolean = False)
@@ -196,6 +197,7 @@ NextFID:
                     End If
                 Next
             End If
+            deRegions.Dispose()
         End If
     End Sub
 
@@ -382,7 +384,7 @@ NextFID:
         ' own name, which holds its classification.
         Dim ClassificationValue As String = If(useLastClassification, _lastUsedLCClassification, _lcLayer.OverridePolygonLayer.GetFeatureName(fId))
 
-        Dim dlg As New ManningsNValuePolygonEditorDialog(_lcLayer, ClassificationValue)
+        Using dlg As New ManningsNValuePolygonEditorDialog(_lcLayer, ClassificationValue)
         dlg.ShowDialog()
 
         If dlg.Result Then
@@ -418,6 +420,7 @@ NextFID:
         End If
 
         Return dlg.Result
+        End Using
 
     End Function
 
