@@ -270,17 +270,19 @@ Public Class StructureLayerEditor
           Case DialogResult.Yes
             confirmedDeletionList.Add(fid)
           Case DialogResult.Cancel
-            ' The count shown is the number of structures answered Yes before Cancel.
+            ' The count shown is the number of structures kept for deletion before Cancel.
             If confirmedDeletionList.Count > 0 Then
               MessageBox.Show(confirmedDeletionList.Count.ToString & " of the structures you said you wanted to delete were not deleted because you cancelled.", "Deletion Cancelled", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
             Return False
         End Select
+      Else
+        confirmedDeletionList.Add(fid)
       End If
     Next
 
-    ' confirmed is set whenever any structure had children. If every prompt was answered No, this
-    ' returns False and nothing in the selection is deleted.
+    ' confirmed is set whenever any structure had children. If every prompt was answered No and
+    ' every structure had children, this returns False and nothing in the selection is deleted.
     If confirmedDeletionList.Count = 0 Then
       If confirmed Then
         Return False 'Return false because we had kids and deleted the structures no problem
@@ -667,14 +669,16 @@ Public Class StructureLayerEditor
 
           ComputeAndSetUSDSXS(fid)
           If _structLayer.GetDSRiverName(fid) = "" OrElse _structLayer.GetDSReachName(fid) = "" OrElse _structLayer.GetDSRiverStationName(fid) = "" OrElse
-             _structLayer.GetUSRiverName(fid) = "" OrElse _structLayer.GetUSReachName(fid) = "" OrElse _structLayer.GetUSRiverName(fid) = "" Then
+             _structLayer.GetUSRiverName(fid) = "" OrElse _structLayer.GetUSReachName(fid) = "" OrElse _structLayer.GetUSRiverStationName(fid) = "" Then
             If _structLayer.GetDSRiverName(fid) = "" OrElse _structLayer.GetDSReachName(fid) = "" OrElse _structLayer.GetDSRiverStationName(fid) = "" Then
               errorMessage = errorMessage + " The structure Is missing a downstream cross section.  It must have a downstream cross section."
             Else
               errorMessage = errorMessage + " The structure Is missing an upstream cross section.  It must have an upstream cross section."
             End If
 
-            MessageBox.Show(errorMessage, "Error Placing Structure", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            If showMessageBoxes Then
+              MessageBox.Show(errorMessage, "Error Placing Structure", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End If
             Return False
           End If
 
@@ -813,7 +817,7 @@ Public Class StructureLayerEditor
 
     Dim str As SegmentM = _structLayer.Geometry.XS.GetPolyline(usXSFID).Segment(param.SegmentIndex)
     Dim extensionLength As Double = dist
-    Dim lastLen As Double = Double.NaN
+    Dim lastLen As Double = Double.MaxValue
     Dim newDist As Double
     Do While (Math.Abs(lastLen - newDist) > 0.001)
       lastLen = newDist
@@ -907,8 +911,8 @@ Public Class StructureLayerEditor
 
       Dim nonMinusOne = _structLayer.Geometry.StorageArea(i).NearestPointOnPolyline(startP.PointM, distToPoly)
 
-      If Utilities.Vector.CrossProduct(CType(_structLayer.Geometry.StorageArea(i).Segment(startP.SegmentIndex).A, PointM),
-                                       CType(_structLayer.Geometry.StorageArea(i).Segment(startP.SegmentIndex).B, PointM),
+      If Utilities.Vector.CrossProduct(CType(tmpPolyline.Segment(startP.SegmentIndex).A, PointM),
+                                       CType(tmpPolyline.Segment(startP.SegmentIndex).B, PointM),
                                        CType(nonMinusOne.PointM, PointM)) < 0 Then
         If distToPoly < bestUSDist Then
           bestUSDist = distToPoly
@@ -931,8 +935,8 @@ Public Class StructureLayerEditor
       Dim distToPoly As Double
       Dim nonMinusOne = _structLayer.Geometry.MeshPerimeters(i).NearestPointOnPolyline(startP.PointM, distToPoly)
 
-      If Utilities.Vector.CrossProduct(CType(_structLayer.Geometry.MeshPerimeters(i).Segment(startP.SegmentIndex).A, PointM),
-                                       CType(_structLayer.Geometry.MeshPerimeters(i).Segment(startP.SegmentIndex).B, PointM),
+      If Utilities.Vector.CrossProduct(CType(tmpPolyline.Segment(startP.SegmentIndex).A, PointM),
+                                       CType(tmpPolyline.Segment(startP.SegmentIndex).B, PointM),
                                        CType(nonMinusOne.PointM, PointM)) < 0 Then
         If distToPoly < bestUSDist Then
           bestUSDist = distToPoly
