@@ -16,7 +16,7 @@ Namespace EditLayers
         Private _overlayWidth As Double = TriangleFeatureEditor.DefaultWidth
         ''' <summary>
         ''' Values of zero or less are ignored, so the old width stays. MouseWheel writes the field
-        ''' directly and can leave it at 0.
+        ''' directly and keeps it above 0.
         ''' </summary>
         Public Property OverlayWidth() As Double
             Set(value As Double)
@@ -179,8 +179,8 @@ Namespace EditLayers
             For Each fid As Integer In fids
                 Dim curTriangle As Triangle = _triangleLayer.Triangle(fid)
                 Dim curCenter As PointM = curTriangle.Center
-                Dim dX As Double = curCenter.X Mod align
-                Dim dY As Double = curCenter.Y Mod align
+                Dim dX As Double = ((curCenter.X Mod align) + align) Mod align
+                Dim dY As Double = ((curCenter.Y Mod align) + align) Mod align
                 If dX < (align / 2) Then
                     curCenter.X -= dX
                 Else
@@ -191,9 +191,9 @@ Namespace EditLayers
                 Else
                     curCenter.Y += align - dY
                 End If
-                ' Only the centre, width and height go into this constructor; no rotation is
-                ' passed, unlike the other setters.
-                opList.Add(New EditOperations.ReplaceFeature(Me, fid, New Triangle(curCenter, curTriangle.Width, curTriangle.Height)))
+                ' The centre, width, height and rotation go into this constructor, like the other
+                ' setters.
+                opList.Add(New EditOperations.ReplaceFeature(Me, fid, New Triangle(curCenter, curTriangle.Width, curTriangle.Height, curTriangle.AngleRotation, False)))
             Next
             Me.Executepushundo(New EditOperations.MultiEditOperation(Me, opList), False)
         End Sub
@@ -309,12 +309,12 @@ Namespace EditLayers
                     Next
                 Else
                     For i As Integer = 1 To Math.Abs(e.Delta / 120)
+                        If _overlayWidth <= 1 Then Exit For
                         _overlayWidth -= 1
                         _overlayWidth = Math.Round(_overlayWidth, 3)
                     Next
                 End If
-                ' The floor is 0, not the property's positive rule, so a width of 0 can reach the
-                ' preview.
+                ' The loop above stops before the width reaches 0; this floor is only a fallback.
                 If _overlayWidth < 0 Then _overlayWidth = 0
                 ' The wheel always leaves height equal to width.
                 _overlayHeight = _overlayWidth
