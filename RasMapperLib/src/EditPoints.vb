@@ -295,11 +295,12 @@ Public Class EditPoints
         ' Draw number on each row header of the DataGridView control
         If (e.RowIndex < datTab.Rows.Count) Then
             Dim rowNumber As String = (e.RowIndex + 1).ToString()
-            Dim rowStrFormat As StringFormat = New StringFormat()
+            Using rowStrFormat As StringFormat = New StringFormat()
             rowStrFormat.Alignment = StringAlignment.Far
             rowStrFormat.LineAlignment = StringAlignment.Center
             Dim dragBox As Rectangle = New Rectangle(e.RowBounds.Left, e.RowBounds.Top, dgv1.RowHeadersWidth - 2, e.RowBounds.Height)
             e.Graphics.DrawString(rowNumber, dgv1.Font, SystemBrushes.ControlText, dragBox, rowStrFormat)
+            End Using
         End If
     End Sub
 
@@ -329,7 +330,7 @@ Public Class EditPoints
     End Sub
     ''' <summary>
     ''' Rows whose X or Y is empty are skipped, so the result can have fewer points than the table
-    ''' has rows. Z and M stay NaN when those columns are absent.
+    ''' has rows. Z and M stay NaN when those columns are absent or their cell is empty.
     ''' </summary>
     Private Function GetPointsFromDatatable() As PointMs
         Dim pnts As New PointMs
@@ -342,8 +343,8 @@ Public Class EditPoints
             If r(0).GetType IsNot GetType(DBNull) AndAlso r(1).GetType IsNot GetType(DBNull) Then
                 Double.TryParse(CStr(r(0)), X)
                 Double.TryParse(CStr(r(1)), Y)
-                If Not _zCol = 0 Then Double.TryParse(CStr(r(_zCol)), Z)
-                If Not _mCol = 0 Then Double.TryParse(CStr(r(_mCol)), M)
+                If Not _zCol = 0 Then Z = If(IsDBNull(r(_zCol)), Double.NaN, CDbl(r(_zCol)))
+                If Not _mCol = 0 Then M = If(IsDBNull(r(_mCol)), Double.NaN, CDbl(r(_mCol)))
                 pnts.Add(New PointM(X, Y, Z, M))
             End If
         Next
@@ -406,6 +407,7 @@ Public Class EditPoints
                 Dim row As DataRow = _dt.Rows(r)
 
                 For c As Integer = stCol To enCol
+                    If IsDBNull(row(c)) Then Continue For
                     Dim v As Double = CDbl(row(c))
                     v = v + value
                     row(c) = v
@@ -437,6 +439,7 @@ Public Class EditPoints
                 Dim row As DataRow = _dt.Rows(r)
 
                 For c As Integer = stCol To enCol
+                    If IsDBNull(row(c)) Then Continue For
                     Dim v As Double = CDbl(row(c))
                     v *= value
                     row(c) = v
@@ -467,7 +470,7 @@ Public Class EditPoints
                 Dim row As DataRow = _dt.Rows(r)
 
                 For c As Integer = stCol To enCol
-                    Dim v As Double = CDbl(row(c))
+                    Dim v As Double
                     v = value
                     row(c) = v
                 Next
@@ -502,6 +505,7 @@ Public Class EditPoints
                 Dim row As DataRow = _dt.Rows(r)
 
                 For c As Integer = stCol To enCol
+                    If IsDBNull(row(c)) Then Continue For
                     Dim v As Double = CDbl(row(c))
                     Dim t As String = CStr(v)
                     ' Replaces text in the number's string form, e.g. 12.5 with find "5" and
@@ -524,7 +528,7 @@ Public Class EditPoints
             Return
         End If
         Dim num As Integer
-        If Not Integer.TryParse(s, num) Then
+        If Not Integer.TryParse(s, num) OrElse num < 0 OrElse num > 15 Then
             MsgBox("Error reading user entered Value")
             Return
         End If
@@ -536,6 +540,7 @@ Public Class EditPoints
                 Dim row As DataRow = _dt.Rows(r)
 
                 For c As Integer = stCol To enCol
+                    If IsDBNull(row(c)) Then Continue For
                     Dim v As Double = CDbl(row(c))
                     ' Math.Round accepts only 0 to 15 decimal places and rounds halves to even,
                     ' e.g. 0.125 to 2 places gives 0.12.
@@ -595,6 +600,7 @@ Public Class EditPoints
     End Sub
 
     Private Sub dgv_EditingControlShowing(ByVal sender As Object, ByVal e As DataGridViewEditingControlShowingEventArgs) Handles dgv.EditingControlShowing
+        RemoveHandler e.Control.KeyPress, AddressOf CheckCellIsNumeric
         AddHandler e.Control.KeyPress, AddressOf CheckCellIsNumeric
     End Sub
 
