@@ -66,8 +66,8 @@ Public Class ElevationControlPointLayer : Inherits PointFeatureLayer
     End Sub
 
     Protected Overrides Sub LoadFeatureTable()
-        ' A missing file or any read error is ignored, leaving whatever features were already
-        ' loaded.
+        ' A missing file is ignored, leaving whatever features were already loaded; a read error
+        ' is passed on to the caller.
         If Not String.IsNullOrEmpty(SourceFilename) AndAlso SourceFileExists Then
             Try
                 If Path.GetExtension(SourceFilename).ToLowerInvariant = ".shp" Then
@@ -87,6 +87,7 @@ Public Class ElevationControlPointLayer : Inherits PointFeatureLayer
                     End Using
                 End If
             Catch ex As Exception
+                Throw
             End Try
         End If
     End Sub
