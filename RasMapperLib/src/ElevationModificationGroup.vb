@@ -493,7 +493,7 @@ Public Class ElevationModificationGroup
         For Each terrain As TerrainLayer In alllayers
             terrainNames.Add(terrain.Name)
         Next
-        Dim frm As New SelectFromDropdown(Of String)(terrainNames, 0)
+        Using frm As New SelectFromDropdown(Of String)(terrainNames, 0)
         frm.SetTitle("Select Recipient Terrain")
         frm.ShowDialog()
         If frm.Success Then
@@ -508,6 +508,7 @@ Public Class ElevationModificationGroup
             tlayer.Modifications.CopyModificationsFrom({Me})
             tlayer.Modifications.StartEditing()
         End If
+        End Using
     End Sub
 
     ''' <inheritdoc/>
