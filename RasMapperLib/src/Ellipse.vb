@@ -8,7 +8,7 @@ Public Class Ellipse
     Inherits AffineFeature
     'Center stored in _center
     'Radius stored in _radiusX & _radiusY.  However, if this is a circle both radiusX and radiusY will be equal.  Easy way to tell if this is a circle.
-    'Max and min x and y points in _maxX, _maxY, _minX, _minY.  These are the points when the ellipse is unrotated.  They define the mbrUnrotated.
+    'Max and min x and y points in _maxX, _maxY, _minX, _minY.  These bound the rotated ellipse.  The mbrUnrotated is made from the center and radii.
     'mbrRotated is stored in _modificationBoundingBox
     'EllpiseSection is stored in _ellipseSection
     Private _radiusX As Double
@@ -168,8 +168,7 @@ Public Class Ellipse
         Me._center = c
         Me._radiusX = rad
         Me._radiusY = rad
-        ' These bounds ignore rotation and Section. Example: radii 10 and 4 rotated 90 degrees
-        ' still report MaxX as center + 10, although the drawn shape reaches only center + 4.
+        ' These bounds ignore Section, so a half circle reports the bounds of the full circle.
         Me._maxX = c.X + rad
         Me._minX = c.X - rad
         Me._maxY = c.Y + rad
@@ -186,10 +185,12 @@ Public Class Ellipse
         Me._center = c
         Me._radiusX = radX
         Me._radiusY = radY
-        Me._maxX = c.X + radX
-        Me._minX = c.X - radX
-        Me._maxY = c.Y + radY
-        Me._minY = c.Y - radY
+        Dim halfWidth As Double = Sqrt((radX * Cos(angleRot * PI / 180)) ^ 2 + (radY * Sin(angleRot * PI / 180)) ^ 2)
+        Dim halfHeight As Double = Sqrt((radX * Sin(angleRot * PI / 180)) ^ 2 + (radY * Cos(angleRot * PI / 180)) ^ 2)
+        Me._maxX = c.X + halfWidth
+        Me._minX = c.X - halfWidth
+        Me._maxY = c.Y + halfHeight
+        Me._minY = c.Y - halfHeight
         Me._angleRotation = angleRot
         Me._ellipseSection = section
         MakeModificationBoundingBox(Me.Center)
@@ -246,11 +247,11 @@ Public Class Ellipse
         ' Extent arguments are (maxX, minX, maxY, minY). Halves keep the unrotated side of the
         ' center line.
         If Me._ellipseSection = EllipseSection.Top Then
-            Return New Extent(Me._maxX, Me._minX, Me._maxY, Me.Center.Y)
+            Return New Extent(Me.Center.X + Me.RadiusX, Me.Center.X - Me.RadiusX, Me.Center.Y + Me.RadiusY, Me.Center.Y)
         ElseIf Me._ellipseSection = EllipseSection.Bottom Then
-            Return New Extent(Me._maxX, Me._minX, Me.Center.Y, Me._minY)
+            Return New Extent(Me.Center.X + Me.RadiusX, Me.Center.X - Me.RadiusX, Me.Center.Y, Me.Center.Y - Me.RadiusY)
         End If
-        Return New Extent(Me._maxX, Me._minX, Me._maxY, Me._minY)
+        Return New Extent(Me.Center.X + Me.RadiusX, Me.Center.X - Me.RadiusX, Me.Center.Y + Me.RadiusY, Me.Center.Y - Me.RadiusY)
 
     End Function
 
@@ -584,23 +585,22 @@ Public Class Ellipse
         If Me._ellipseSection = EllipseSection.Top OrElse Me._ellipseSection = EllipseSection.Bottom Then
             Dim m As New System.Drawing.Drawing2D.Matrix()
             m.RotateAt(CSng(Me.AngleRotation), New PointF(CSng(Me.Center.X), CSng(Me.Center.Y)))
-            Dim destPoints(2) As PointF
-            destPoints(0) = New PointF(CSng(Me.Center.X - Me.RadiusX), CSng(Me.Center.Y))
-            destPoints(1) = New PointF(CSng(Me.Center.X + Me.RadiusX), CSng(Me.Center.Y))
-            destPoints(2) = New PointF(CSng(ptm.X), CSng(ptm.Y))
+            Dim destPoints(0) As PointF
+            destPoints(0) = New PointF(CSng(ptm.X), CSng(ptm.Y))
             m.TransformPoints(destPoints)
             m.Dispose()
-            Dim sgtRot As New SegmentM(New PointM(destPoints(0).X, destPoints(0).Y), New PointM(destPoints(1).X, destPoints(1).Y))
-            Dim ptmRot As New PointM(destPoints(2).X, destPoints(2).Y)
+            ' The rotated point is in the ellipse's own frame, where the cut lies on its x axis.
+            Dim sgtCut As New SegmentM(New PointM(Me.Center.X - Me.RadiusX, Me.Center.Y), New PointM(Me.Center.X + Me.RadiusX, Me.Center.Y))
+            Dim ptmRot As New PointM(destPoints(0).X, destPoints(0).Y)
             ' On the cut-off side, the straight cut through the center is taken as the nearest
             ' boundary.
             If Me._ellipseSection = EllipseSection.Top Then
                 If ptmRot.Y < Me.Center.Y Then
-                    Return sgtRot.DistanceToPoint(ptm)
+                    Return sgtCut.DistanceToPoint(ptmRot)
                 End If
             ElseIf Me._ellipseSection = EllipseSection.Bottom Then
                 If ptmRot.Y > Me.Center.Y Then
-                    Return sgtRot.DistanceToPoint(ptm)
+                    Return sgtCut.DistanceToPoint(ptmRot)
                 End If
             End If
         End If
@@ -840,13 +840,13 @@ Public Class Ellipse
             centerPt.Y += (deltaY / 2 * ratio)
             newRadiusY = 0
         End If
-        Me.Initialize(centerPt, newRadiusX, newRadiusY, AngleRotation)
+        Me.Initialize(centerPt, newRadiusX, newRadiusY, AngleRotation, Me._ellipseSection)
 
     End Sub
 
     Public Overrides Sub RotateFeature(transformer As Transform)
-        ' Circles keep angle 0, since rotation cannot change them.
-        If Me.IsCircle Then Return
+        ' Full circles keep angle 0, since rotation cannot change them.
+        If Me.IsCircle AndAlso Me._ellipseSection = EllipseSection.All Then Return
         ' Rotation is applied with the opposite sign to the Affine angle. VB Mod keeps the
         ' dividend's sign: 30 - 100 = -70, Mod 360 stays -70, then +360 gives 290.
         Dim newAngle = (Me._angleRotation - CType(transformer, Affine).AngleRotationDegrees) Mod 360
@@ -983,8 +983,9 @@ Public Class Ellipse
             'Solve the equation.
             Dim t As New List(Of Single)
             Dim discriminant As Single = b * b - 4 * a * c
-            ' A zero discriminant, a tangent line, yields one root and reaches the throw below.
+            ' A zero discriminant, a tangent line, yields the touching point as both roots.
             If discriminant = 0 Then
+                t.Add(-b / 2 / a)
                 t.Add(-b / 2 / a)
             ElseIf discriminant > 0 Then
                 t.Add(CSng((-b - Math.Sqrt(discriminant)) / 2 / a))
@@ -1085,6 +1086,8 @@ Public Class Ellipse
             Dim success As Boolean = Me.IntersectsSegment(seg2, intersect1, fractionAlongIntersect1,
                                                           intersect2, fractionAlongIntersect2)
             If success Then
+                fractionAlongIntersect1 = seg2.FractionAlong(intersect1)
+                fractionAlongIntersect2 = seg2.FractionAlong(intersect2)
                 If startNew Then
                     ' Fractions outside (0, 1) are crossings on the extended line beyond this
                     ' segment, so they are ignored.
@@ -1210,9 +1213,9 @@ Public Class Ellipse
     Public Overrides Function PlotFeature(raster As RasterM, g As IGraphics, symbology As Symbology, Optional plotOptions As PlotOptionCollection = Nothing) As Boolean
         'Only draw the points if at least part of it is in the visible extent.
         If Me.Intersects(raster.ComputeExtent) = False Then Return False
-        ' Pixel rows grow downward, so (_minX, _maxY) is the upper-left corner of the unrotated
-        ' box.
-        Dim pt As Drawing.Point = raster.CreatePixelPoint(New PointM(Me._minX, Me._maxY))
+        ' Pixel rows grow downward, so (center X - radiusX, center Y + radiusY) is the upper-left
+        ' corner of the unrotated box.
+        Dim pt As Drawing.Point = raster.CreatePixelPoint(New PointM(Me.Center.X - Me.RadiusX, Me.Center.Y + Me.RadiusY))
         Dim centerPixel As Drawing.Point = raster.CreatePixelPoint(New Point(Me.Center.X, Me.Center.Y))
         ' Radii are rounded to whole cells, with at least 1, so tiny ellipses still draw 2 pixels
         ' across. CInt rounds halves to even: 3 / 2 = 1.5 becomes 2.
