@@ -72,8 +72,8 @@ Public Class EllipseEditable
     End Function
 
     Public Function Save() As Feature Implements IEditableFeature.Save
-        ' The saved shape always uses EllipseSection.All, whatever Section this object holds.
-        Return New Ellipse(Center, RadiusX, RadiusY, AngleRotation, EllipseSection.All)
+        ' The saved shape keeps the Section this object holds.
+        Return New Ellipse(Center, RadiusX, RadiusY, AngleRotation, Section)
     End Function
 
 
