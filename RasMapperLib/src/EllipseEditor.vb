@@ -16,7 +16,7 @@ Public Class EllipseEditor
     Private _tbRadiusOK As Boolean = False
     Private _tbRadiusYOK As Boolean = False
     Private _tbRotationOK As Boolean = False
-    Private _tbNameOK As Boolean = False
+    Private _tbNameOK As Boolean = True
     Private _canApply As Boolean = False
 
     Public Sub New(featureEditor As EllipseElevationFeatureEditor,
@@ -213,11 +213,11 @@ Public Class EllipseEditor
         Dim radiiY As Double
         ' When the Y radius box does not parse, it falls back to the X radius. Rotation falls back
         ' to 0 in the same way.
-        If Not Double.TryParse(tbRadiusY.Text, radiiY) Then radiiY = radii
+        If rbCircle.Checked OrElse Not Double.TryParse(tbRadiusY.Text, radiiY) Then radiiY = radii
         If radiiY <> _layer.GetRadiusY(_fid) Then changed = True
 
         Dim rotation As Double
-        If Not Double.TryParse(tbRotation.Text, rotation) Then rotation = 0
+        If rbCircle.Checked OrElse Not Double.TryParse(tbRotation.Text, rotation) Then rotation = 0
         If rotation <> _layer.GetAngleRotation(_fid) Then changed = True
 
         ' A circle always stores the X radius for both axes and a rotation of 0, whatever the
