@@ -100,6 +100,7 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
             Dim rotatedPts(rng.Width * rng.Height - 1) As PointF
             Dim r As New System.Drawing.Drawing2D.Matrix
             r.RotateAt(CSng(pl.AngleRotation), New PointF(CSng(center.X), CSng(center.Y)))
+            r.Dispose()
             Dim ai = 0
             For i = rng.MinRow To rng.MaxRow
                 For j = rng.MinCol To rng.MaxCol
