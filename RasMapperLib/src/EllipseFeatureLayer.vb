@@ -81,6 +81,7 @@ Public Class EllipseFeatureLayer
             End Using
         Catch ex As Exception
             ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
         Return True
     End Function

@@ -76,6 +76,7 @@ Public Class PierFeatureLayer
             End Using
         Catch ex As Exception
             ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
         Return True
     End Function

@@ -71,9 +71,9 @@ Public Class RectangleFeatureLayer
 			End Using
 		Catch ex As Exception
 			ErrorMessage = "Could not save layer: " & ex.Message
+			Return False
 		End Try
 
-		' True is returned even after a caught write failure, so callers must check ErrorMessage.
 		Return True
 	End Function
 

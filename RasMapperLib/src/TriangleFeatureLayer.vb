@@ -79,9 +79,9 @@ Public Class TriangleFeatureLayer
             End Using
         Catch ex As Exception
             Me.ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
 
-        ' A caught write error still returns True; only ErrorMessage records it.
         Return True
     End Function
 
