@@ -91,7 +91,7 @@ Public Class EventGroup
                                              If sds.Count < 1 Then
 
                                              Else
-                                                 Dim gridFrm = New AddMultiBandRaster(file)
+                                                 Using gridFrm As New AddMultiBandRaster(file)
                                                  gridFrm.ShowDialog()
 
                                                  ' An empty selection adds no layer.
@@ -101,6 +101,7 @@ Public Class EventGroup
                                                      Dim newLayer = New MultiBandInterpolatedLayer(IO.Path.GetFileNameWithoutExtension(file), file, gridFrm.SelectedSubDataset)
                                                      RasMapper.MapLayersGroup.AddIfNotContains(newLayer)
                                                  End If
+                                                 End Using
                                              End If
 
                                          End Using
