@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Xml
 Imports RasMapperLib.Utilities
 
@@ -1147,7 +1148,7 @@ Public Class Extent
     ''' Writes max before min per axis. FromArgString relies on this order.
     ''' </summary>
     Public Function ToArgString() As String
-        Return MaxX.ToString & "," & MinX.ToString & ";" & MaxY.ToString() & "," & MinY.ToString()
+        Return MaxX.ToString(CultureInfo.InvariantCulture) & "," & MinX.ToString(CultureInfo.InvariantCulture) & ";" & MaxY.ToString(CultureInfo.InvariantCulture) & "," & MinY.ToString(CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -1162,7 +1163,8 @@ Public Class Extent
         Dim minY As Double
         Dim maxY As Double
         If args.Length = 4 Then
-            If Double.TryParse(args(0), maxX) AndAlso Double.TryParse(args(1), minX) AndAlso Double.TryParse(args(2), maxY) AndAlso Double.TryParse(args(3), minY) Then
+            Dim styles As NumberStyles = NumberStyles.Float Or NumberStyles.AllowThousands
+            If Double.TryParse(args(0), styles, CultureInfo.InvariantCulture, maxX) AndAlso Double.TryParse(args(1), styles, CultureInfo.InvariantCulture, minX) AndAlso Double.TryParse(args(2), styles, CultureInfo.InvariantCulture, maxY) AndAlso Double.TryParse(args(3), styles, CultureInfo.InvariantCulture, minY) Then
                 Return New Extent(maxX, minX, maxY, minY)
             End If
         End If
@@ -1305,10 +1307,10 @@ Public Class Extent
     End Function
 
     Public Overrides Function SetZPerVertex(zs As IList(Of Double)) As Feature
-        Return New Extent(MaxX, MinX, MaxY, MinY, zs(0), zs(1), MaxM, MinM)
+        Return New Extent(MaxX, MinX, MaxY, MinY, zs(1), zs(0), MaxM, MinM)
     End Function
 
     Public Overrides Function SetMPerVertex(ms As IList(Of Double)) As Feature
-        Return New Extent(MaxX, MinX, MaxY, MinY, MaxZ, MinZ, ms(0), ms(1))
+        Return New Extent(MaxX, MinX, MaxY, MinY, MaxZ, MinZ, ms(1), ms(0))
     End Function
 End Class
