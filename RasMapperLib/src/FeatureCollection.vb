@@ -219,7 +219,7 @@ Public Class Extent
   Public Overrides Function Transform(ByVal transformer As RasMapperLib.Transform) As Feature
     If TypeOf transformer Is Translate Then
       Dim translator As Translate = DirectCast(transformer, Translate)
-      Return Me.Offset(translator.DeltaX, translator.DeltaY, translator.DeltaZ, translator.DeltaM)
+      Return New Extent(_maxX + translator.DeltaX, _minX + translator.DeltaX, _maxY + translator.DeltaY, _minY + translator.DeltaY, _maxZ + translator.DeltaZ, _minZ + translator.DeltaZ, _maxM + translator.DeltaM, _minM + translator.DeltaM)
     Else
       ' The corners are listed in order around the box, starting at the upper left. They carry
       ' only X and Y, so the polygon has no Z or M.
@@ -260,6 +260,13 @@ Public Class Extent
     Dim CurPoint As Point
     Dim CurAspect As Double = plotRectangle.Height / plotRectangle.Width
     If Me.DeltaX = 0 Then
+      'pad the x side
+      CurPoint = Me.CenterPoint
+      Dim padDeltaX As Double = Me.DeltaY / CurAspect
+      newMaxX = CurPoint.X + (padDeltaX * 0.5)
+      newMinX = CurPoint.X - (padDeltaX * 0.5)
+      newMaxY = _maxY
+      newMinY = _minY
       Return New Extent(newMaxX, newMinX, newMaxY, newMinY)
     Else
       ' Example: a 200x100 plot has aspect 0.5. A 10x10 extent has aspect 1. Since 0.5 < 1, X is
