@@ -114,11 +114,11 @@ Partial Public Class FFMpegOptions
         Dim par As String = DefaultParams & CodecParam & CodecName(_codec) & CodecQualityParam(_codec) & _codecQuality.ToString
 
         Dim slf As Single
-        If Single.TryParse(tbSlowdownFactor.Text, slf) Then
+        If Single.TryParse(tbSlowdownFactor.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, slf) Then
             ' Text that does not parse, or exactly 1, adds no filter. A factor of 2 doubles
             ' each frame's timestamp, so playback runs at half speed.
             If slf <> 1.0 Then
-                par &= " -filter:v " & Chr(34) & "setpts=" & slf.ToString & "*PTS" & Chr(34) & " "
+                par &= " -filter:v " & Chr(34) & "setpts=" & slf.ToString(Globalization.CultureInfo.InvariantCulture) & "*PTS" & Chr(34) & " "
             End If
         End If
 

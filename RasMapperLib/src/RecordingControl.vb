@@ -56,7 +56,7 @@ Public Class RecordingControl
         OutputDir = _ffmpegoptions.TBBrowseOutput.Text
         SelectedCodec = _ffmpegoptions.CBCodecName.Text
         ' These are implicit text conversions, so non-numeric text throws here.
-        SlowFactor = _ffmpegoptions.TBSlowdownFactor.Text
+        SlowFactor = Single.Parse(_ffmpegoptions.TBSlowdownFactor.Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture)
         CodecQuality = _ffmpegoptions.CBCodecQuality.Text
         If FFMPEGLocation <> "" Then
             BtnRecord.Enabled = True
@@ -160,7 +160,7 @@ Public Class RecordingControl
         ' A factor of 1 adds no filter. A factor of 2 appends -filter:v "setpts=2*PTS", which
         ' doubles the duration.
         If Single.TryParse(SlowFactor, slow) AndAlso slow <> 1 Then
-            settings &= " -filter:v ""setpts=" & slow.ToString() & "*PTS"" "
+            settings &= " -filter:v ""setpts=" & slow.ToString(Globalization.CultureInfo.InvariantCulture) & "*PTS"" "
         End If
         Return settings
     End Function
