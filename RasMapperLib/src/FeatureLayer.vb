@@ -393,6 +393,10 @@ Public Class FeatureLayer
                     ' replaces it.
                     If _watcher IsNot Nothing Then
                         RemoveHandler _watcher.Changed, AddressOf OnSourceFileChanged
+                        RemoveHandler _watcher.Created, AddressOf OnSourceFileChanged
+                        RemoveHandler _watcher.Deleted, AddressOf OnSourceFileChanged
+                        _watcher.Dispose()
+                        _watcher = Nothing
                     End If
                     ' A watcher is created only for an existing file when listening is enabled.
                     ' The directory plus a file-name filter limits it to this one file.
@@ -877,6 +881,7 @@ Public Class FeatureLayer
                     Catch ex As Exception
                     End Try
                 Next
+                IO.File.Delete(SourceFilename)
             ElseIf IO.File.Exists(SourceFilename) Then
                 IO.File.Delete(SourceFilename)
             End If
@@ -1624,6 +1629,7 @@ Public Class FeatureLayer
             Next
             Drawing.DrawStringCheckOverlap(r, bufferMask, g, f, b, LabelFeaturePosition, c, rw, labels)
         Next
+        b.Dispose()
     End Sub
 
     Public Overridable Sub PlotSelectedFeatures(ByVal plot As Plot, ByVal g As Graphics)
@@ -2153,7 +2159,7 @@ Public Class FeatureLayer
         If String.IsNullOrEmpty(newName) Then Return GetUniqueFeatureName()
         For i As Integer = 0 To FeatureCount() - 1
             If i = fid Then Continue For
-            If GetFeatureName(i).Trim = newName.Trim Then Return GetUniqueFeatureName()
+            If If(GetFeatureName(i), "").Trim = newName.Trim Then Return GetUniqueFeatureName()
         Next
         Return newName
     End Function
@@ -2286,7 +2292,7 @@ Public Class FeatureLayer
         For i As Integer = 0 To pfts.Count - 1
             Dim ft As Feature = Feature(fid)
             If ft Is Nothing Then Continue For
-            If ft.SpatialSelect(ext) Then rv.Add(i)
+            If New Point(pfts.PointM(i)).SpatialSelect(ext) Then rv.Add(i)
         Next
 
         Return rv
@@ -2301,7 +2307,7 @@ Public Class FeatureLayer
         For i As Integer = 0 To pfts.Count - 1
             Dim ft As Feature = Feature(fid)
             If ft Is Nothing Then Continue For
-            If ft.SpatialSelect(pt, dist) Then rv.Add(i)
+            If pfts.PointM(i).CloseTo(pt, dist) Then rv.Add(i)
         Next
 
         Return rv
