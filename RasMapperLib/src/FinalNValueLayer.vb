@@ -161,7 +161,7 @@ Public Class FinalNValueLayer : Inherits InterpolatedLayer : Implements IGeometr
         EnsureCurrentData()
 
         ' For each tile, start from the land cover n values, paint the 2D flow area n, then let
-        ' table values win wherever the lookup is not Single.MaxValue.
+        ' table values win wherever the lookup is not Single.MaxValue, -9999 or below zero.
         lcLayer.Export(tiffFilename, cellSize, Function(mann As Single(), tile As RasterM)
                                                    'start with base manning's n values from this FinalNValue array
                                                    Dim mValues As Single() = mann
@@ -185,14 +185,14 @@ Public Class FinalNValueLayer : Inherits InterpolatedLayer : Implements IGeometr
 
                                                    'get the landcover and region FID layers
                                                    Dim lcLayerIDRaster As Int32() = Nothing
-                                                   lcLayer.Rasterize(tile, lcLayerIDRaster)
+                                                   If lcLayer.Rasterize(tile, lcLayerIDRaster) = False Then Return mValues
                                                    Dim regionFIDRaster As Int32() = Geometry.LandCoverRegions.Rasterize(tile)
                                                    For i = 0 To CType(regionFIDRaster.Length, Integer) - 1
                                                        Dim lcID As Integer = lcLayerIDRaster(i)
                                                        Dim regionFID As Integer = regionFIDRaster(i)
 
                                                        Dim n As Single = GetManningsFromTable(lcID, regionFID)
-                                                       If n <> Single.MaxValue Then
+                                                       If n <> Single.MaxValue AndAlso n <> -9999 AndAlso n >= 0 Then
                                                            mValues(i) = n
                                                        End If
                                                    Next
