@@ -76,14 +76,15 @@ Partial Public Class FindBar
             ' send "" to keep positions aligned.
             For i As Integer = 0 To layer.GetNumberOfFilters - 1
                 Dim currentFilters As New List(Of String)
-                For Each cboControl As ComboBox In _filterControls
-                    currentFilters.Add(If(cboControl.SelectedItem IsNot Nothing, cboControl.SelectedItem.ToString(), ""))
+                For k As Integer = 0 To i - 1
+                    currentFilters.Add(If(FilterComboFor(k)?.SelectedItem IsNot Nothing, FilterComboFor(k).SelectedItem.ToString(), ""))
                 Next
                 Dim filters() As String = layer.GetFilters(i, currentFilters.ToArray(), _overrideFeatureRowFilter)
-                ' A Nothing list skips the filter entirely. From then on a combo's index in
-                ' _filterControls no longer equals its filter number.
+                ' A Nothing list skips the filter entirely; it gets no combo and sends "".
                 If filters IsNot Nothing Then
                     Dim cbFilter As New ComboBox
+                    ' Tag holds the filter number this combo belongs to.
+                    cbFilter.Tag = i
                     ' The handler is detached around DataSource binding so that building the form
                     ' does not call back into the layer.
                     RemoveHandler cbFilter.SelectedValueChanged, AddressOf cbFilter_ItemChanged
@@ -109,7 +110,10 @@ Partial Public Class FindBar
 
 
                     cbFilter.Location = New System.Drawing.Point(tbExpPosX, _startFilterY)
-                    Dim lblFilterLength As SizeF = IGraphics.ConvertGraphics(lblFilter.CreateGraphics()).MeasureString(lblFilter.Text, lblFilter.Font)
+                    Dim lblFilterLength As SizeF
+                    Using g As IGraphics = IGraphics.ConvertGraphics(lblFilter.CreateGraphics())
+                        lblFilterLength = g.MeasureString(lblFilter.Text, lblFilter.Font)
+                    End Using
                     ' Combo width is the wider of the longest item + 20 and the label text + 5.
                     ' For example, items 80 px and label 50 px give max(100, 55) = 100.
                     Dim maxCBFilterLengthPadding As Integer = maxFilterLength + 20
@@ -127,7 +131,7 @@ Partial Public Class FindBar
                     AddHandler cbFilter.SelectedValueChanged, AddressOf cbFilter_ItemChanged
 
                     lblFilter.Location = New System.Drawing.Point(tbExpPosX, _startFilterLblY)
-                    lblFilter.Size = New Size(maxTextFilterLengthPadding, Me.lblInstructions.Size.Height)
+                    lblFilter.Size = New Size(maxTextFilterLengthPadding, _lblInstructionsSizeY)
                     _filterLabels.Add(lblFilter)
                     Me.Controls.Add(lblFilter)
                     AddHandler cbFilter.KeyDown, AddressOf cbFilter_KeyDown
@@ -147,6 +151,7 @@ Partial Public Class FindBar
 
             lblInstructions.Text = layer.GetInstructions
             tbExpression.Text = _layer.DefaultExpression
+            ValidateExpression()
             ' Selecting the default text lets typing replace it.
             tbExpression.SelectAll()
             tbExpression.Focus()
@@ -195,21 +200,21 @@ Partial Public Class FindBar
 
 #Region "FindBar Event Handling"
     ''' <summary>
-    ''' Sends the layer the full selection set and the position of the changed combo. The layer
+    ''' Sends the layer the full selection set and the filter number of the changed combo. The layer
     ''' answers with the filter indices whose lists must be reloaded.
     ''' </summary>
     Private Sub cbFilter_ItemChanged(sender As Object, e As EventArgs)
         Dim tmpIndex As Integer = 0, selectedFilterIndex As Integer = 0
 
         Dim currentFilters As New List(Of String)
-        For Each filterControl As Control In _filterControls
-            If (CType(filterControl, ComboBox).SelectedItem IsNot Nothing) Then
-                currentFilters.Add(CType(filterControl, ComboBox).SelectedItem.ToString())
+        For tmpIndex = 0 To _layer.GetNumberOfFilters - 1
+            Dim filterControl As ComboBox = FilterComboFor(tmpIndex)
+            If (filterControl IsNot Nothing AndAlso filterControl.SelectedItem IsNot Nothing) Then
+                currentFilters.Add(filterControl.SelectedItem.ToString())
             Else
                 currentFilters.Add("")
             End If
-            If (filterControl.Equals(sender)) Then selectedFilterIndex = tmpIndex
-            tmpIndex = tmpIndex + 1
+            If (filterControl IsNot Nothing AndAlso filterControl.Equals(sender)) Then selectedFilterIndex = tmpIndex
         Next
 
         Dim changedFilterIndexes As List(Of Integer) = _layer.ReactToFilterChanged(currentFilters.ToArray(), selectedFilterIndex,
@@ -218,10 +223,10 @@ Partial Public Class FindBar
         If changedFilterIndexes.Count > 0 Then
             Dim filters As New List(Of String)()
             ' Positions with no combo are sent as "".
-            For i As Integer = 0 To _layer.GetNumberOfFilters
-                If (i < _filterControls.Count) Then
-                    filters.Add(If(CType(_filterControls(i), ComboBox).SelectedItem IsNot Nothing,
-                                   CType(_filterControls(i), ComboBox).SelectedItem.ToString(), ""))
+            For i As Integer = 0 To _layer.GetNumberOfFilters - 1
+                If (FilterComboFor(i) IsNot Nothing) Then
+                    filters.Add(If(FilterComboFor(i).SelectedItem IsNot Nothing,
+                                   FilterComboFor(i).SelectedItem.ToString(), ""))
                 Else
                     filters.Add("")
                 End If
@@ -229,11 +234,12 @@ Partial Public Class FindBar
 
             For i As Integer = 0 To changedFilterIndexes.Count - 1
                 Dim changedFilters() As String = _layer.GetFilters(changedFilterIndexes(i), filters.ToArray(), _overrideFeatureRowFilter)
-                ' Indices past the existing combos are ignored.
-                If ((changedFilterIndexes(i)) < _filterControls.Count) Then
+                ' Indices with no combo are ignored.
+                Dim changedCombo As ComboBox = FilterComboFor(changedFilterIndexes(i))
+                If (changedCombo IsNot Nothing) Then
                     ' The handler stays attached here, so the new list can raise this handler
                     ' again for that combo.
-                    CType(_filterControls.Item(changedFilterIndexes(i)), ComboBox).DataSource = changedFilters
+                    changedCombo.DataSource = changedFilters
                 End If
             Next
         End If
@@ -241,6 +247,13 @@ Partial Public Class FindBar
         Me.Refresh()
     End Sub
 
+
+    Private Function FilterComboFor(filterNumber As Integer) As ComboBox
+        For Each filterCombo As Control In _filterControls
+            If CInt(filterCombo.Tag) = filterNumber Then Return CType(filterCombo, ComboBox)
+        Next
+        Return Nothing
+    End Function
 
     Private Sub cbFilter_KeyDown(sender As Object, e As KeyEventArgs)
         FindBar_KeyDown(sender, e)
@@ -278,9 +291,9 @@ Partial Public Class FindBar
     Private Sub btnFind_Click(sender As Object, e As EventArgs) Handles btnFind.Click
 
         Dim currentFilters As New List(Of String)
-        For i As Integer = 0 To _filterControls.Count - 1
-            If (CType(_filterControls.Item(i), ComboBox).SelectedItem IsNot Nothing) Then
-                currentFilters.Add(CType(_filterControls.Item(i), ComboBox).SelectedItem.ToString())
+        For i As Integer = 0 To _layer.GetNumberOfFilters - 1
+            If (FilterComboFor(i)?.SelectedItem IsNot Nothing) Then
+                currentFilters.Add(FilterComboFor(i).SelectedItem.ToString())
             Else
                 currentFilters.Add("")
             End If
@@ -307,9 +320,9 @@ Partial Public Class FindBar
 
     Private Sub ValidateExpression()
         Dim currentFilters As New List(Of String)
-        For i As Integer = 0 To _filterControls.Count - 1
-            If (CType(_filterControls.Item(i), ComboBox).SelectedItem IsNot Nothing) Then
-                currentFilters.Add(CType(_filterControls.Item(i), ComboBox).SelectedItem.ToString())
+        For i As Integer = 0 To _layer.GetNumberOfFilters - 1
+            If (FilterComboFor(i)?.SelectedItem IsNot Nothing) Then
+                currentFilters.Add(FilterComboFor(i).SelectedItem.ToString())
             Else
                 currentFilters.Add("")
             End If
