@@ -220,6 +220,7 @@ Public Class FloodplainMapping
       ' "Terrain" is only the default name offered in the prompt.
       Dim Name As String = "Terrain"
       Name = InputBox("Specify new terrain layer name:", "Terrain Layer Name", Name)
+      If Name = "" Then Return
       Dim layer As New Layer(Name)
 
       For Each file As String In files
@@ -227,9 +228,9 @@ Public Class FloodplainMapping
       Next
 
       ' The new layer name is stored on the plan and selected, so it becomes the plan's terrain.
-      _plan.TerrainName = Name
+      If _plan IsNot Nothing Then _plan.TerrainName = Name
       cboTerrain.Items.Add(Name)
-      cboTerrain.SelectedItem = _plan.TerrainName
+      cboTerrain.SelectedItem = Name
 
       SharedData.RasMapper.Plot.LayerAdd(layer, False, True, False)
       SharedData.RasMapper.Plot.PlotFeatures()
@@ -315,6 +316,11 @@ Public Class FloodplainMapping
   ' A new plan was selected. 
   '---------------------------------------------------------------------------
   Private Sub cboPlan_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboPlan.SelectedIndexChanged
+    ' While the compute thread runs it reads _plan, so the selection stays on the current plan.
+    If _ComputeThread IsNot Nothing AndAlso _ComputeThread.IsAlive Then
+      If cboPlan.SelectedIndex <> SharedData.PlanSelected Then cboPlan.SelectedIndex = SharedData.PlanSelected
+      Return
+    End If
     ' Must run before PlanSelected changes, because SavePlan writes _plan back at the PlanSelected
     ' index.
     SavePlan()                                  'Save settings for the current plan
@@ -573,6 +579,7 @@ Public Class FloodplainMapping
   Private _ComputeThread As Thread = Nothing
 
   Private Sub cmdGenerateLayers_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnGenerateLayers.Click
+    If _ComputeThread IsNot Nothing AndAlso _ComputeThread.IsAlive Then Return
 
     ' Saving happens on the UI thread before the worker starts, because the worker reads only
     ' _plan and not the controls.
