@@ -66,7 +66,7 @@ Public Module FlowHydrographExtensions
             tss(i) = i * outputTsSeconds
         Next
 
-        Dim fpd As New FunctionalPairedDataF(flows, tss)
+        Dim fpd As New FunctionalPairedDataF(tss, flows)
         fpd.ComputeForShape(Sub(s)
                                 vols(s.NextPointIdx) += s.Area * System.Math.Sign(s.CenterOfMass.Y) 'Y value will be negative as we're running under the curve
                             End Sub)
