@@ -105,19 +105,19 @@ Public Class FlowPaths
                 For i = 0 To xsecs.FeatureCount - 1
                     Dim props = xsecs.GetBankProperties(i)
                     If Single.IsNaN(props.LeftBankFraction) AndAlso Single.IsNaN(props.RightBankFraction) Then
-                        Geometry.Errors.AddError(New GeometryErrorCollection(Me,
+                        Geometry.Errors.AddError(New GeometryErrorCollection(xsecs,
                                                                           i,
                                                                           {New GeometryError("Missing both left and right bank stations",
                                                                                              bnkStaErrorCategory,
                                                                                              GeometryErrorLevel.Fatal)}))
                     ElseIf Single.IsNaN(props.LeftBankFraction) Then
-                        Geometry.Errors.AddError(New GeometryErrorCollection(Me,
+                        Geometry.Errors.AddError(New GeometryErrorCollection(xsecs,
                                                                           i,
                                                                           {New GeometryError("Missing left bank station",
                                                                                              bnkStaErrorCategory,
                                                                                              GeometryErrorLevel.Fatal)}))
                     ElseIf Single.IsNaN(props.RightBankFraction) Then
-                        Geometry.Errors.AddError(New GeometryErrorCollection(Me,
+                        Geometry.Errors.AddError(New GeometryErrorCollection(xsecs,
                                                                           i,
                                                                           {New GeometryError("Missing right bank station",
                                                                                              bnkStaErrorCategory,

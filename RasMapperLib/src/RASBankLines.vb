@@ -141,13 +141,13 @@ Public Class RASBankLines
                     For intCount As Integer = 0 To RasXS.FeatureCount - 1
                         Dim bankProps As BankProperties = RasXS.GetBankProperties(intCount)
                         If Single.IsNaN(bankProps.LeftBankFraction) AndAlso Single.IsNaN(bankProps.RightBankFraction) Then
-                            Me.Geometry.Errors.AddError(New GeometryErrorCollection(Me, intCount,
+                            Me.Geometry.Errors.AddError(New GeometryErrorCollection(RasXS, intCount,
                                                                                     {New GeometryError("Missing both left and right bank stations", errLevel, GeometryErrorLevel.Fatal)}))
                         ElseIf Single.IsNaN(bankProps.LeftBankFraction) Then
-                            Me.Geometry.Errors.AddError(New GeometryErrorCollection(Me, intCount,
+                            Me.Geometry.Errors.AddError(New GeometryErrorCollection(RasXS, intCount,
                                                                                     {New GeometryError("Missing left bank station", errLevel, GeometryErrorLevel.Fatal)}))
                         ElseIf Single.IsNaN(bankProps.RightBankFraction) Then
-                            Me.Geometry.Errors.AddError(New GeometryErrorCollection(Me, intCount,
+                            Me.Geometry.Errors.AddError(New GeometryErrorCollection(RasXS, intCount,
                                                                                     {New GeometryError("Missing right bank station", errLevel, GeometryErrorLevel.Fatal)}))
 
                         End If
