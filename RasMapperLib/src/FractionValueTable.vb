@@ -32,11 +32,11 @@ Public Class FractionValueTable
             _value = Nothing
             Exit Sub
         End If
-        _resultsExist = True
 
-        ' Split with no delimiter breaks on spaces; each token is a "fraction,value" pair. A part
-        ' that fails to parse becomes 0.
-        Dim text() As String = Split(tableXML.InnerText)
+        ' The text breaks on spaces, empty tokens dropped; each token is a "fraction,value" pair. A
+        ' part that fails to parse becomes 0. An empty table holds no results.
+        Dim text() As String = tableXML.InnerText.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        _resultsExist = text.Length > 0
         ReDim _fraction(0 To text.Length - 1)
         ReDim _value(0 To text.Length - 1)
 
@@ -44,7 +44,7 @@ Public Class FractionValueTable
         For lineNum As Integer = 0 To text.Length - 1
             line = Split(text(lineNum), ",")
             Single.TryParse(line(0), _fraction(lineNum))
-            Single.TryParse(line(1), _value(lineNum))
+            If line.Length > 1 Then Single.TryParse(line(1), _value(lineNum))
         Next
     End Sub
 
