@@ -3,8 +3,9 @@ Imports Geospatial.GDALAssist
 Public Class GdalFileDisplay
 
     Shared Sub Start()
-        Dim gfd As New GdalFileDisplay
-        gfd.ShowDialog()
+        Using gfd As New GdalFileDisplay
+            gfd.ShowDialog()
+        End Using
     End Sub
 
     Sub New(Optional fn As String = "")
