@@ -201,6 +201,7 @@ Public Class GeometryAssociation
         If Not String.IsNullOrEmpty(_layerName) Then hw.WriteAttribute(group, LayerNameAttribute(_associationName), _layerName)
     End Sub
     Public Sub LoadAssociation(hr As H5Reader, group As String, Optional ensureIsHDF5Filename As Boolean = True)
+        _resolvedLayer = Nothing
         hr.TryReadAttributeScalar(group, FileNameAttribute(_associationName), _relativeFilename)
         ' Extensions other than .hdf or .h5 are replaced, for example "landcover.tif" becomes
         ' "landcover.hdf".
@@ -210,6 +211,7 @@ Public Class GeometryAssociation
         hr.TryReadAttributeScalar(group, LayerNameAttribute(_associationName), _layerName)
     End Sub
     Public Sub LoadAssociation(hr As H5Reader, group As String, filenameModifier As Func(Of String, String))
+        _resolvedLayer = Nothing
         hr.TryReadAttributeScalar(group, FileNameAttribute(_associationName), _relativeFilename)
         ' The modifier is applied only to a non-empty name.
         If Not String.IsNullOrEmpty(_relativeFilename) Then _relativeFilename = filenameModifier.Invoke(_relativeFilename)
