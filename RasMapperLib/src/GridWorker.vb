@@ -281,12 +281,12 @@ Public Class GridWorker
                     ReadRow(row, rowValue, -1, -1)
 
                     ' The left-to-right sweep grows from the left neighbour and from the rows
-                    ' above and below. Column 0 has no left neighbour, so it is reached only by
-                    ' the right-to-left sweep.
-                    For c = 1 To Cols - 1
+                    ' above and below. Column 0 has no left neighbour, so here it grows only from
+                    ' the rows above and below.
+                    For c = 0 To Cols - 1
                         If rowValue(c) <> NoDataValue AndAlso rowValue(c) > keepMin And rowValue(c) < keepMax AndAlso Not _mask(row)(c) Then
 
-                            If _mask(row)(c - 1) Then
+                            If c > 0 AndAlso _mask(row)(c - 1) Then
                                 _mask(row)(c) = True
                                 RowChanged = True
                             ElseIf row > 0 AndAlso _mask(row - 1)(c) Then
@@ -386,7 +386,7 @@ Public Class GridWorker
                 Else
                     r1 = _PolygonCell(i2).r
                     c1 = _PolygonCell(i2).c
-                    _rowData(r1).Add(c1)
+                    If r1 >= 0 AndAlso r1 < Rows Then _rowData(r1).Add(c1)
 
                     ' Walks backward from i1, wrapping to the end, to find the nearest earlier
                     ' cell on a different row. This skips horizontal runs so the true direction
@@ -403,7 +403,7 @@ Public Class GridWorker
                     If (Math.Sign(_PolygonCell(i1).r - _PolygonCell(i).r) = Math.Sign(_PolygonCell(i1).r - _PolygonCell(i2).r)) Then
                         r1 = _PolygonCell(i1).r
                         c1 = _PolygonCell(i1).c
-                        _rowData(r1).Add(c1)
+                        If r1 >= 0 AndAlso r1 < Rows Then _rowData(r1).Add(c1)
                     End If
 
                 End If
@@ -434,8 +434,8 @@ Public Class GridWorker
                 ' Entries are taken two at a time as an inclusive column span. This relies on
                 ' PolygonSetup leaving an even count in each row.
                 For i = 0 To _rowData(r).Count - 1 Step 2
-                    iStart = _rowData(r)(i)
-                    iEnd = _rowData(r)(i + 1)
+                    iStart = Math.Max(_rowData(r)(i), 0)
+                    iEnd = Math.Min(_rowData(r)(i + 1), Cols - 1)
                     For c = iStart To iEnd
                         rowValue(c) = value
                     Next
@@ -456,8 +456,8 @@ Public Class GridWorker
         For r = 0 To Rows - 1
             If _rowData(r).Count Then
                 For i = 0 To _rowData(r).Count - 1 Step 2
-                    iStart = _rowData(r)(i)
-                    iEnd = _rowData(r)(i + 1)
+                    iStart = Math.Max(_rowData(r)(i), 0)
+                    iEnd = Math.Min(_rowData(r)(i + 1), Cols - 1)
                     For c = iStart To iEnd
                         _mask(r)(c) = value
                     Next
@@ -562,6 +562,7 @@ Public Class GridWorker
                                     ' value is below. Such cells are never overwritten.
                                     If val < val2 Then
                                         WriteCell(r, c, BytesVal)
+                                        count += 1
                                     End If
                                 End If
                             End If
