@@ -92,7 +92,7 @@ Public Class GroundLineEditor
             cbElevationModificationType.SelectedItem = ElevationStringToModtype.GetDescription(layer.GetElevationModificationType(0))
         End If
 
-        If String.IsNullOrEmpty(layer.GetFeatureName(0)) Then
+        If String.IsNullOrEmpty(layer.GetFeatureName(_fid)) Then
             If layer.GetElevationModificationType(_fid) = ElevationModificationType.TakeHigher Then
                 ' The default name uses the feature count, so with three features the name is
                 ' "Levee 3".
@@ -103,7 +103,7 @@ Public Class GroundLineEditor
                 tbName.Text = "GroundLine " & layer.FeatureCount.ToString
             End If
         Else
-            tbName.Text = layer.GetFeatureName(0)
+            tbName.Text = layer.GetFeatureName(_fid)
         End If
 
         PlotProfile()
@@ -843,6 +843,11 @@ Public Class GroundLineEditor
         _clickedCancel = False
     End Sub
 
+    Private Sub Me_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        RemoveHandler _layer.FeatureChanged, AddressOf ReactToFeatureChanged
+        RemoveHandler _layer.ControlPoints.FeatureChanged, AddressOf ReactToFeatureChanged
+    End Sub
+
     Private Sub btnImport_Click(sender As Object, e As EventArgs) Handles btnImport.Click, btnImport2.Click
 
 
@@ -852,7 +857,7 @@ Public Class GroundLineEditor
                         MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.No Then Exit Sub
         End If
 
-        Dim ImportXYFrm As New ImportShapefileFeatures(_layer._associatedTerrainLayer, ImportShapefileFeatures.SelectionMode.SingleOnly, _layer, True, False)
+        Using ImportXYFrm As New ImportShapefileFeatures(_layer._associatedTerrainLayer, ImportShapefileFeatures.SelectionMode.SingleOnly, _layer, True, False)
 
         ImportXYFrm.ShowDialog()
 
@@ -901,6 +906,7 @@ Public Class GroundLineEditor
             End If
 
         End If
+        End Using
 
     End Sub
 
@@ -1098,6 +1104,7 @@ Public Class GroundLineEditor
                     Dim j As Integer = 0
                     Dim zCounter As Integer = 0
                     Dim z0Added As Boolean = False
+                    Dim zEndAdded As Boolean = False
                     For Each pt In ln
                         ' Z points are matched to polyline vertices in order by XY. j advances
                         ' only on a match, so a vertex with no matching Z point is skipped and
@@ -1113,6 +1120,9 @@ Public Class GroundLineEditor
                             If zCounter = 0 Then
                                 z0Added = True
                             End If
+                            If zCounter = ln.Count - 1 Then
+                                zEndAdded = True
+                            End If
                             j += 1
                         End If
                         zCounter += 1
@@ -1124,14 +1134,14 @@ Public Class GroundLineEditor
                     If Not z0Added AndAlso _dtStaElev.Rows.Count - _numCtrlPtsAffecting > 0 Then
                         Dim row As DataRow = _dtStaElev.NewRow
                         row(0) = 0
-                        row(1) = CDbl(_dtStaElev.Rows(0)(1))
+                        row(1) = CDbl(_dtStaElev.Rows(_numCtrlPtsAffecting)(1))
                         row(2) = -1
                         _dtStaElev.Rows.Add(row)
                     End If
-                    If Not z0Added AndAlso _dtStaElev.Rows.Count - _numCtrlPtsAffecting > 0 Then
+                    If Not zEndAdded AndAlso _dtStaElev.Rows.Count - _numCtrlPtsAffecting > 0 Then
                         Dim row As DataRow = _dtStaElev.NewRow
                         row(0) = ln.Length
-                        row(1) = CDbl(_dtStaElev.Rows(_dtStaElev.Rows.Count - 1)(1))
+                        row(1) = CDbl(_dtStaElev.Rows(_numCtrlPtsAffecting + j - 1)(1))
                         row(2) = -1
                         _dtStaElev.Rows.Add(row)
                     End If
@@ -1186,7 +1196,7 @@ Public Class GroundLineEditor
 
     Private Sub BtnRoundStaElev_Click(sender As Object, e As EventArgs) Handles btnSetDecimalXY.Click, btnSetDecimalStaElev.Click
 
-        If dgvStaElev.SelectedCells.Count > 0 Then
+        If DirectCast(sender, Button).Equals(btnSetDecimalXY) OrElse dgvStaElev.SelectedCells.Count > 0 Then
 
             Dim temp As String = InputBox("Enter the number of decimal places for the data table.", "Set Value", "2")
             If Not Trim(temp) = "" Then
