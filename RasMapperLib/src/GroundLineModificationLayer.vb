@@ -302,7 +302,7 @@ Public Class GroundLineModificationLayer
             'Write Profiles
             Try
                 ' Profiles are written only when features exist. An exception while writing them
-                ' is caught, so the type attributes below are still written.
+                ' is caught and the save reports failure.
                 If FeatureCount() > 0 Then
                     Dim pfs As New List(Of Point2DCollection)
                     For c As Integer = 0 To FeatureCount() - 1
@@ -311,7 +311,7 @@ Public Class GroundLineModificationLayer
                     HDF5Storage.WritePointCollection(HDF5file, HDFGroup & "/Profile", pfs, "X", "Y")
                 End If
             Catch ex As Exception
-
+                Return False
             End Try
             ' XMLTypeAttr is "Levee" for both subtypes; the Subtype attribute tells them apart.
             HDF5file.WriteAttribute(Of String)(HDFGroup, XMLTypeAttr, LeveeType)
@@ -683,8 +683,14 @@ Public Class GroundLineModificationLayer
                 Dim originalProfile As Profile = profiles(prlIdx)
                 Dim devTinProfile As Profile = devProfiles(prlIdx)
                 Dim originalLength As Single = polylineToObstruct.Length
-                If originalProfile.IsNullOrEmpty Then profiles(prlIdx) = devTinProfile
-                If devTinProfile.IsNullOrEmpty Then profiles(prlIdx) = originalProfile
+                If originalProfile.IsNullOrEmpty Then
+                    profiles(prlIdx) = devTinProfile
+                    Continue For
+                End If
+                If devTinProfile.IsNullOrEmpty Then
+                    profiles(prlIdx) = originalProfile
+                    Continue For
+                End If
                 'need to sort the profile in case it is unsorted
                 If Not profileIsSorted(prlIdx) Then
                     originalProfile.SortByStation()
@@ -1234,6 +1240,7 @@ Public Class GroundLineModificationLayer
                      Next
                      If polyProfile.Count > 0 Then
                          polyProfile.SortByStation()
+                         profiles(polyID) = polyProfile
                      End If
                  Next
              End Sub, 4000)
@@ -1277,7 +1284,7 @@ Public Class GroundLineModificationLayer
                 Dim newPt As New Point2D
                 newPt.X = oldPt.X + diffInStation
                 newPt.Y = oldPt.Y
-                If oldPt.X > GetPolyline(fid).Length Then
+                If newPt.X > GetPolyline(fid).Length Then
                     newPt.X = GetPolyline(fid).Length
                 End If
                 If Not allStationsInProfileHash.Contains(newPt.X) Then
@@ -1367,7 +1374,7 @@ Public Class GroundLineModificationLayer
             If Not controlPointObstructed AndAlso Me.ControlPoints.FeatureCount > 0 Then
                 If existingLeveeProfile Is Nothing OrElse existingLeveeProfile.Count = 0 Then
                     If Not allStationsInProfileHash.Contains(0) Then
-                        devtinLeveeProfile.Add(0, elevAtStart)
+                        devtinLeveeProfile.Add(0, If(minDistance = Double.MaxValue, GetLayerValueAtPoint(leveePolyline(0), False), elevAtStart))
                         allStationsInProfileHash.Add(0)
                     End If
                 End If
@@ -1381,7 +1388,7 @@ Public Class GroundLineModificationLayer
                     Dim endPoint As PointOnPolyline = leveePolyline.NearestPointOnPolyline(leveePolyline(leveePolyline.Count - 1), endTolerance)
                     Dim theDistance As Double = leveePolyline.DistanceAlong(endPoint)
                     If Not allStationsInProfileHash.Contains(theDistance) Then
-                        devtinLeveeProfile.Add(theDistance, elevAtEnd)
+                        devtinLeveeProfile.Add(theDistance, If(maxDistance = Double.MinValue, GetLayerValueAtPoint(leveePolyline(leveePolyline.Count - 1), False), elevAtEnd))
                         allStationsInProfileHash.Add(theDistance)
 
                     End If
