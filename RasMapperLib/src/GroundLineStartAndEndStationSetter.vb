@@ -61,6 +61,18 @@ Public Class GroundLineStartAndEndStationSetter
         Dim dgvRow = 0
         Dim modifiedFeatures As New HashSet(Of Integer)
         Dim hadInvalidRows = False
+        For Each rowOK In _dgvCellOK
+            If Array.IndexOf(rowOK, False) >= 0 Then hadInvalidRows = True
+        Next
+        ' The warning is shown before anything is written. No or Cancel leaves the dialog open
+        ' with no changes made.
+        If hadInvalidRows Then
+            Dim t As String = "Any row with an invalid cell will not be saved.  Do you wish to proceed?"
+            Select Case MessageBox.Show(t, "Invalid Rows Will Not Save", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning)
+                Case DialogResult.Cancel, DialogResult.No
+                    Exit Sub
+            End Select
+        End If
         ' Row n of _dt, row n of the grid and row n of _dgvCellOK are all taken to be the nth fid,
         ' so _fids must enumerate in the same order here as in Load.
         For Each fid As Integer In _fids
@@ -116,15 +128,6 @@ Public Class GroundLineStartAndEndStationSetter
                 dgvRow += 1
             End Try
         Next
-        ' SetProfile has already run for the valid rows above. No or Cancel only skips the change
-        ' notification and leaves the dialog open.
-        If hadInvalidRows Then
-            Dim t As String = "Any row with an invalid cell will not be saved.  Do you wish to proceed?"
-            Select Case MessageBox.Show(t, "Invalid Rows Will Not Save", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning)
-                Case DialogResult.Cancel, DialogResult.No
-                    Exit Sub
-            End Select
-        End If
 
         _layer.ForceFeatureChange(New FeatureChangedEventArgs(modifiedFeatures, FeatureChangedType.FeatureModified), True)
 
@@ -269,7 +272,7 @@ Public Class GroundLineStartAndEndStationSetter
                             ' Any cell in the rectangle that parses as a number is changed,
                             ' including a name that looks like a number. Blank or non-numeric
                             ' cells are left as they are.
-                            If Single.TryParse(row.Cells(cIDX).Value, V) = True Then
+                            If Single.TryParse(System.Convert.ToString(row.Cells(cIDX).Value), V) = True Then
                                 V = V + myV
                                 row.Cells(cIDX).Value = V
                             End If
@@ -305,7 +308,7 @@ Public Class GroundLineStartAndEndStationSetter
                         For cIDX = stCol To enCol
                             Dim V As Single
 
-                            If Single.TryParse(row.Cells(cIDX).Value, V) = True Then
+                            If Single.TryParse(System.Convert.ToString(row.Cells(cIDX).Value), V) = True Then
                                 V = V * myV
                                 row.Cells(cIDX).Value = V
                             End If
@@ -370,14 +373,15 @@ Public Class GroundLineStartAndEndStationSetter
                             Dim row As DataGridViewRow = dgv.Rows(RowID)
                             For cIDX = stCol To enCol
                                 Dim V As Single
-                                If Single.TryParse(row.Cells(cIDX).Value, V) = True Then
+                                If Single.TryParse(System.Convert.ToString(row.Cells(cIDX).Value), V) = True Then
                                     ' The replacement works on the number's text form and then
                                     ' parses it again. For example, 102.5 with find "2" and
                                     ' replace "7" becomes 107.5. If the new text does not parse,
-                                    ' TryParse leaves V at 0.
+                                    ' the cell is left as it is.
                                     Dim s As String = V
-                                    Single.TryParse(Replace(V, findV, replV), V)
-                                    row.Cells(cIDX).Value = V
+                                    If Single.TryParse(Replace(V, findV, replV), V) Then
+                                        row.Cells(cIDX).Value = V
+                                    End If
                                 End If
                             Next
                         End If
@@ -400,7 +404,7 @@ Public Class GroundLineStartAndEndStationSetter
 
             Dim numDec As Integer
             ' Math.Round accepts 0 to 15 decimal places and throws outside that range.
-            If Integer.TryParse(s, numDec) = False Then
+            If Integer.TryParse(s, numDec) = False OrElse numDec < 0 OrElse numDec > 15 Then
                 MsgBox("Error reading user entered Value")
                 Exit Sub
             End If
@@ -415,7 +419,7 @@ Public Class GroundLineStartAndEndStationSetter
                         For cIDX = stCol To enCol
                             Dim V As Single
 
-                            If Single.TryParse(row.Cells(cIDX).Value, V) = True Then
+                            If Single.TryParse(System.Convert.ToString(row.Cells(cIDX).Value), V) = True Then
                                 ' V is widened to Double for rounding, then stored back as Single.
                                 ' For example, 123.456 rounded to 2 places gives 123.46.
                                 V = System.Math.Round(V, numDec)
