@@ -914,6 +914,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
             For i As Integer = 0 To openingFIDs.Count - 1
 
                 Dim openingFID As Integer = openingFIDs(i)
+                dgvRow = -1
                 'Find the grid row, I doubt we will loop enough to make it worth it to make an index array and then use IndexOf
                 For rowIdx As Integer = 0 To dgvGrouped.Rows.Count - 1
                     If dgvGrouped.Rows(rowIdx).IsNewRow Then Continue For
@@ -1096,7 +1097,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
 
             For rowIdx As Integer = 0 To dgvGrouped.Rows.Count - 1
                 If dgvGrouped.Rows(rowIdx).IsNewRow Then Continue For
-                If _groupedFids.Contains(_groupedFIDFromRowIdx(rowIdx)) Then
+                If _groupedFIDFromRowIdx(rowIdx) = fid Then
                     dgvGrouped.Rows(rowIdx).Selected = True
                     Exit For
                 End If
