@@ -610,6 +610,9 @@ Public Class HDF5MemoryDiskMap
 
         Next
 
+        hmap._readExecutions.AddRange(Me._readExecutions)
+        hmap._readExecutions.AddRange(other._readExecutions)
+
         Return hmap
 
     End Function
