@@ -165,6 +165,7 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
     Private _values As Single()
 
     Private Sub RebuildAccumulators()
+        If _nativeAccumulator Is Nothing Then Return
         ' The scale factor already combines Ratio and the unit conversion, so callers of the
         ' scaled accumulator never convert again.
         _scaledNativeAccumulator = _nativeAccumulator.WithValueTransformer_Raster(New ScaleValueTransformer(GetConversionFactor()), Global.Utility.Units.Time.Hours)
@@ -341,7 +342,10 @@ Public Class HDF5RasterPrecipLayerTODO_REMOVE
         ' Kept together with the values so that the highlight and popup methods read the grid last
         ' drawn.
         _raster = raster 'ensure raster caching
-        Resample(raster, _curIdx, _values)
+        If Not Resample(raster, _curIdx, _values) Then
+            _values = Nothing
+            Return
+        End If
         If _values Is Nothing Then
             ErrorMessage = "Error resampling layer"
             Return
