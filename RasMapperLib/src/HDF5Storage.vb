@@ -784,6 +784,7 @@ Public Class HDF5Storage
         If hw.ExistsAsDataset(datasetName) Then
             hw.Delete(datasetName)
         End If
+        DeletePointsDataset(hw, datasetName)
         Dim dt As DataTable = ftl.FeatureTable
         If dt.Rows.Count > 0 Then
             ' The extent is computed if it is missing, because HasZ and HasM decide the point
@@ -1033,7 +1034,7 @@ Public Class HDF5Storage
                         WritePointHelper(extent, pointsBhw, tinFeature.PointM(iPoint))
                     Next
                 Else
-                    infoBhw.AddRow(pointsBhw.RowsWritten, 0)
+                    infoBhw.AddRow(pointsBhw.RowsWritten, 0, triBhw.RowsWritten, 0)
                 End If
             Next
 
