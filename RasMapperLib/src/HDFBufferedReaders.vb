@@ -36,17 +36,21 @@ Public Class HDFBufferedReader(Of T)
         ' An empty dataset allocates no buffer and reads nothing, so ReadRow must not be called
         ' when Rows or Cols is zero.
         If _rows > 0 And _cols > 0 Then
-            ' Each type gets about 64 KB of elements: 8192 x 8 bytes, or 16384 x 4 bytes.
+            ' Each type gets about 64 KB of elements: 8192 x 8 bytes, or 16384 x 4 bytes. Any
+            ' other type gets 8192 elements.
             If GetType(T) Is GetType(Double) Then
                 _bufferRows = 8192
             ElseIf GetType(T) Is GetType(Single) Then
                 _bufferRows = 16384
             ElseIf GetType(T) Is GetType(Int32) Then
                 _bufferRows = 16384
+            Else
+                _bufferRows = 8192
             End If
             ' The element budget is shared across the columns. For example, Double with 3 columns
-            ' gives 8192 \ 3 = 2730 rows per block.
+            ' gives 8192 \ 3 = 2730 rows per block. A block always holds at least one row.
             _bufferRows = _bufferRows \ _cols
+            If _bufferRows < 1 Then _bufferRows = 1
             Dim chunks As Int64() = hr.GetChunkSize(datasetName)
             ' A block never spans more rows than one chunk along the first dimension, and never
             ' more rows than the dataset holds.
@@ -105,7 +109,7 @@ Public Class HDFBufferedReader(Of T)
     Public Sub ReadRow(ByRef col0 As T)
         ' Callers must stop after Rows calls, because nothing is refilled once every row has been
         ' read.
-        If _cols = 1 Then
+        If _buffer1D IsNot Nothing Then
             col0 = _buffer1D(_bufferRow)
         Else
             col0 = _buffer2D(_bufferRow, 0)
@@ -176,7 +180,7 @@ Public Class HDFBufferedReader(Of T)
     ''' <param name="cols">reference variables to recieve array of column values</param>
     Public Sub ReadRow(cols As T())
 
-        If _cols = 1 Then
+        If _buffer1D IsNot Nothing Then
             cols(0) = _buffer1D(_bufferRow)
         Else
             ' A shorter array receives the first n columns. A longer array keeps its extra entries
@@ -211,7 +215,7 @@ Public Class HDFBufferedReader(Of T)
 
         ' Any nonzero count converts to True.
         If rowsLeftToRead Then
-            If _cols = 1 Then
+            If _buffer1D IsNot Nothing Then
                 _hr.ReadElements(_datasetName, _rowsRead, rowsLeftToRead, _buffer1D)
             Else
                 _hr.ReadRows(_datasetName, _rowsRead, rowsLeftToRead, _buffer2D)
