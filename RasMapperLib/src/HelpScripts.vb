@@ -154,6 +154,11 @@ Public Class HelpScripts
         Dim Terrain1 As TerrainLayer = AllResults(resultOneIndex).Geometry.Terrain
         Dim Terrain2 As TerrainLayer = AllResults(resultTwoIndex).Geometry.Terrain
 
+        If Not pRasMap.RanSuccessfully OrElse Terrain1 Is Nothing Then
+            MessageBox.Show("Cannot create a script!" & vbCrLf & vbCrLf & "Results or Terrain not available for Plan: " & pRasMap.Name, "Error loading script", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return "No code to show"
+        End If
+
         'Define the vars
         Dim varName As String = RasterCalculator.RGXValues.Replace(Terrain1.Name, "")
         Dim var2Name As String = RasterCalculator.RGXValues.Replace(Terrain2.Name, "")
@@ -265,6 +270,10 @@ Public Class HelpScripts
 
         'Define the terrains
         Dim Terrain As TerrainLayer = AllResults(DefaultResultIndex).Geometry.Terrain
+        If Terrain Is Nothing Then
+            MessageBox.Show("Cannot create a script!" & vbCrLf & vbCrLf & "Terrain is not Defined for Plan: " & pRasMap.Name, "Error loading script", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return "No code to show"
+        End If
 
         'Define the vars
         Dim varName As String = RasterCalculator.RGXValues.Replace(Terrain.Name, "")
@@ -292,7 +301,7 @@ Public Class HelpScripts
         code = code & "  If WSE = NoData OrElse v = NoData Then" & vbCrLf
         code = code & "    Output = NoData" & vbCrLf
         code = code & "  Else" & vbCrLf
-        code = code & "    d = WSE - " & Terrain.Name & vbCrLf
+        code = code & "    d = WSE - " & varName & vbCrLf
         code = code & "    '  Conversion from feet to meters for evaluation criteria" & vbCrLf
         ' The thresholds below are in meters and meters per second. For example, a depth of 5 ft
         ' becomes 1.524 m and a velocity of 4 ft/s becomes 1.2192 m/s.
@@ -404,6 +413,10 @@ Public Class HelpScripts
 
         'Define the terrains
         Dim Terrain As TerrainLayer = AllResults(DefaultResultIndex).Geometry.Terrain
+        If Terrain Is Nothing Then
+            MessageBox.Show("Cannot create a script!" & vbCrLf & vbCrLf & "Terrain is not Defined for Plan: " & pRasMap.Name, "Error loading script", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return "No code to show"
+        End If
 
         'Define the vars
         Dim varName As String = RasterCalculator.RGXValues.Replace(Terrain.Name, "")
