@@ -27,8 +27,8 @@ Public Class Hillshade
     Private _polarMousePos As System.Drawing.Point
     Private _layer As Layer
     ''' <summary>
-    ''' Captured once at construction; PlotHillshade and ZFactor for every update are taken from
-    ''' here.
+    ''' Captured at construction and again on reset; PlotHillshade and ZFactor for every update are
+    ''' taken from here.
     ''' </summary>
     Private _inputHillshade As HillshadeProperties
     Private _centerOn As Form
@@ -425,6 +425,7 @@ Public Class Hillshade
         ' Replaces the whole hillshade setting with the defaults, then reloads the pointers from
         ' the layer.
         _layer.Symbology = _layer.Symbology.GetModified(HillshadeProperties.DefaultHillshade)
+        _inputHillshade = _layer.Symbology.HillshadeProperties
         LoadHillShadeProperties()
         ' Re-draw the raster
         SharedData.RASMapperReplot(Nothing)
