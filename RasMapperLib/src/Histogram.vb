@@ -172,6 +172,10 @@ Public Class Histogram
         ' Every gap between consecutive quantiles holds an equal share of the area. For example,
         ' area 100 with 5 quantiles gives 25 per gap. Each gap's share is spread over bins in
         ' proportion to overlap.
+        If quantiles.Count = 1 Then
+            AddArea(quantiles(0), surfaceArea)
+            Return
+        End If
         Dim dCI = surfaceArea / (quantiles.Count - 1)
         Dim bini = BinIndex(quantiles(0))
         For i = 1 To quantiles.Count - 1
@@ -184,7 +188,7 @@ Public Class Histogram
                 Dim maxBi = minBi + _increment
                 Dim minOverlap = Math.Max(minBi, minQi)
                 Dim maxOverlap = Math.Min(maxBi, maxQi)
-                Dim dCb = (maxOverlap - minOverlap) / dQ * dCI
+                Dim dCb = If(dQ = 0, dCI, (maxOverlap - minOverlap) / dQ * dCI)
                 _bin(bi) += dCb
             Next
             bini = nexti
@@ -265,8 +269,8 @@ Public Class Histogram
         v1 = 0
         For i = 0 To _bin.Count - 1
             v1 += _bin(i)
-            ' X is the cumulative area through bin i, and Y is the lower bound of bin i.
-            pts.Add(New Point2D(v1, BinMinimum(i)))
+            ' X is the cumulative area through bin i, and Y is the upper bound of bin i.
+            pts.Add(New Point2D(v1, BinMaximum(i)))
         Next
     End Sub
 
