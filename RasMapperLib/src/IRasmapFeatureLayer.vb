@@ -163,6 +163,7 @@ Public Class RasmapPolylineLayer
 	''' </summary>
 	Protected Overrides Function CSVToFeature(ByVal featureCSV As String, ByVal typeName As String) As Feature
 		Dim values() As String = featureCSV.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+		If values.Length Mod 2 <> 0 Then Return Nothing
 		Dim pnts As New PointMs
 		For i As Integer = 0 To values.Length - 1 Step 2
 			Dim x As Double
@@ -305,6 +306,7 @@ Public Class RasmapPolygonLayer
 	''' </summary>
 	Protected Overrides Function CSVToFeature(ByVal featureCSV As String, ByVal typeName As String) As Feature
 		Dim values() As String = featureCSV.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+		If values.Length Mod 2 <> 0 Then Return Nothing
 		Dim pnts As New PointMs
 		For i As Integer = 0 To values.Length - 1 Step 2
 			Dim x As Double
