@@ -40,7 +40,7 @@ Public Class Image
 	Public Function ReadWorldFile() As Boolean
 		Dim worldFilename As String = GetWorldFilename(_filename)
 		Try
-			Dim myFile As New StreamReader(worldFilename)
+			Using myFile As New StreamReader(worldFilename)
 			_A = Double.Parse(myFile.ReadLine)
 			_B = Double.Parse(myFile.ReadLine)
 			_C = Double.Parse(myFile.ReadLine)
@@ -48,6 +48,7 @@ Public Class Image
 			_E = Double.Parse(myFile.ReadLine)
 			_F = Double.Parse(myFile.ReadLine)
 			myFile.Close()
+			End Using
 			Return True
 		Catch ex As Exception
 			Return False
