@@ -297,6 +297,7 @@ Public Class ImageLayer
             Me.Alpha = prop.Alpha
             SharedData.RASMapperReplot(Nothing)
         End If
+        prop.Dispose()
     End Sub
 
     Public Overridable Sub ShowInfo(sender As Object, e As EventArgs)
@@ -315,6 +316,7 @@ Public Class ImageLayer
 #Region "Export Image"
 
     Public Sub mnuExportToImageGeoTif(sender As Object, e As EventArgs)
+        If _bmp Is Nothing OrElse _currentPlottedRaster Is Nothing Then Exit Sub
         Dim fname As String = GetExportFilename("Enter TIF Filename", "TIF (*.tif)|*.tif")
         If fname <> "" Then
             _bmp.Save(fname, Imaging.ImageFormat.Tiff)
@@ -325,6 +327,7 @@ Public Class ImageLayer
     End Sub
 
     Public Sub mnuExportToJPG(sender As Object, e As EventArgs)
+        If _bmp Is Nothing OrElse _currentPlottedRaster Is Nothing Then Exit Sub
         Dim fname As String = GetExportFilename("Enter JPG Filename", "JPG (*.jpg)|*.jpg")
         If fname <> "" Then
             _bmp.Save(fname, Imaging.ImageFormat.Jpeg)
@@ -353,7 +356,7 @@ Public Class ImageLayer
             Dim indices(raster.CellCount - 1) As Integer
 
             Using gr As New GDALRaster(SourceFilename)
-                If gr.GetProjection.IsValid() = SRSValidation.Complete Or gr.GetProjection.IsValid() = SRSValidation.WKTOnly Then
+                If targetProj IsNot Nothing AndAlso (gr.GetProjection.IsValid() = SRSValidation.Complete Or gr.GetProjection.IsValid() = SRSValidation.WKTOnly) Then
                     ' The view box is converted into the image's own projection so that only the
                     ' covering part of the image is read, at the view's cell count. sourceRaster
                     ' then describes that box at the size actually returned.
@@ -609,6 +612,7 @@ Public Class ImageLayer
         g.DrawString(txt, textFont, Brushes.Black, (w - CInt(textSize.Width)) \ 2, 0)
         g.DrawRectangle(Pens.Black, 0, 0, w - 1, h - 1)
         g.Dispose()
+        textFont.Dispose()
         Return img
     End Function
 
