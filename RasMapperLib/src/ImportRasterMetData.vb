@@ -124,7 +124,7 @@ Public Class ImportRasterMetData
                     mapping.Add(_inputFilenames(i), s)
                 Next i
             Catch ex As Exception
-
+                MessageBox.Show("Could not read the driver of " & f1 & "." & Environment.NewLine & ex.Message)
             End Try
         Else
             For i = 0 To _inputFilenames.Count - 1
@@ -451,15 +451,16 @@ Public Class ImportRasterMetData
                                              Sub(m, t) If (t = MessageType.Error OrElse t = MessageType.CriticalError) Then msgs &= m & Environment.NewLine)
 
         GDALRaster.BuildMultibandVRT(retns, tmpF, Nothing, _gdrc, apr)
-        ' The collection is released as soon as the VRT is built. The null-conditional dispose on
-        ' close allows for this.
-        _gdrc.Dispose()
-        _gdrc = Nothing
 
         If Not Paths.FileExistsLong(tmpF) Then
             MessageBox.Show("Error creating VRT." & Environment.NewLine & msgs)
             Exit Sub
         End If
+
+        ' The collection is released as soon as the VRT is built. The null-conditional dispose on
+        ' close allows for this.
+        _gdrc.Dispose()
+        _gdrc = Nothing
 
         Dim dataType = cbDataType.SelectedItem.ToString
         Dim units = cbUnits.SelectedItem.ToString
