@@ -96,6 +96,7 @@ Public Class ImportShapefileFeatures
     Private Sub TrySetFile(fn As String)
         If FileExistsLong(fn) Then
             Dim shortFn As String = System.IO.Path.GetFileNameWithoutExtension(fn)
+            Dim previousLayer As FeatureLayer = Me.FeatureLayer
             Try
                 Dim importedLayer As Layer = Layer.FromFiles(New String() {fn}).FirstOrDefault
                 ' A file that loads but is not a feature layer returns silently and leaves the
@@ -104,14 +105,14 @@ Public Class ImportShapefileFeatures
                 Me.FeatureLayer = CType(importedLayer, FeatureLayer)
             Catch ex As Exception
                 MessageBox.Show("Invalid shapefile, could not read.")
-                Me.FeatureLayer = Nothing
+                Me.FeatureLayer = previousLayer
                 Exit Sub
             End Try
             ' An empty layer skips the extent check and is still accepted.
             If FeatureLayer.FeatureCount > 0 Then
                 If Extent.IsNullOrInfinite(FeatureLayer.Extent) Then
                     MessageBox.Show("There may be an issue with the projection file.  Cannot use this shapefile with the given projection file.")
-                    Me.FeatureLayer = Nothing
+                    Me.FeatureLayer = previousLayer
                     Exit Sub
                 End If
             End If
@@ -404,9 +405,9 @@ Public Class ImportShapefileFeatures
                 y.ComputeBitmap(rMap, bmap, New Integer(values.Length - 1) {}, values, originalBmap, values)
 
                 ' This finds the furthest column and row holding a non-transparent pixel. When
-                ' both are above zero, the picture becomes the top-left maxAlphaX by maxAlphaY
-                ' part of originalBmap. For example, a last opaque pixel at (399, 250) gives a 399
-                ' by 250 bitmap.
+                ' both are above zero, the picture becomes the top-left maxAlphaX + 1 by maxAlphaY + 1
+                ' part of originalBmap. For example, a last opaque pixel at (399, 250) gives a 400
+                ' by 251 bitmap.
                 Dim maxAlphaX As Integer = 0
                 Dim maxAlphaY As Integer = 0
                 For i As Integer = 0 To originalBmap.Width - 1
@@ -418,22 +419,30 @@ Public Class ImportShapefileFeatures
                     Next
                 Next
                 If Not maxAlphaX = 0 AndAlso Not maxAlphaY = 0 Then
-                    Dim bmpNew As New Bitmap(maxAlphaX, maxAlphaY)
+                    Dim bmpNew As New Bitmap(maxAlphaX + 1, maxAlphaY + 1)
                     For i As Integer = 0 To bmpNew.Width - 1
                         For j As Integer = 0 To bmpNew.Height - 1
                             bmpNew.SetPixel(i, j, originalBmap.GetPixel(i, j))
                         Next
                     Next
+                    bmap.Dispose()
                     bmap = bmpNew
                 End If
+                originalBmap.Dispose()
 
             End If
             If Me.FeatureLayer IsNot Nothing Then
                 Dim mapPlot As New Plot(rMap)
-                Me.FeatureLayer.PlotLayer(mapPlot, IGraphics.FromImage(bmap))
-                Me.FeatureLayer.PlotSelectedFeatures(mapPlot, IGraphics.FromImage(bmap))
+                Dim layerGraphics As IGraphics = IGraphics.FromImage(bmap)
+                Me.FeatureLayer.PlotLayer(mapPlot, layerGraphics)
+                Dim selectedGraphics As IGraphics = IGraphics.FromImage(bmap)
+                Me.FeatureLayer.PlotSelectedFeatures(mapPlot, selectedGraphics)
+                layerGraphics.Dispose()
+                selectedGraphics.Dispose()
             End If
+            Dim oldImage As Image = Me.PBMap.Image
             Me.PBMap.Image = bmap
+            If oldImage IsNot Nothing Then oldImage.Dispose()
         End Using
     End Sub
 
