@@ -146,9 +146,23 @@ Public Class InitialConditionState
                         forCrossSectionFlow(ixs) = flows(PlanIDX)
                     End If
 
-                    ' The result is read by the cross section's position in forGeometry, so both
-                    ' geometries must list cross sections in the same order.
-                    forCrossSectionWaterSurface(ixs) = result.ReadXS_WSEL(ixs, PlanIDX)
+                    ' The result is read at the cross section with the same name in the result's
+                    ' geometry; -9999 marks a cross section that the result does not have.
+                    Dim xsName As String = forGeometry.XS.GetFeatureName(ixs).ToString
+                    Dim resultXS As Integer = -1
+                    If result.Geometry.XS IsNot Nothing Then
+                        For jxs As Integer = 0 To result.Geometry.XS.FeatureCount - 1
+                            If result.Geometry.XS.GetFeatureName(jxs).ToString = xsName Then
+                                resultXS = jxs
+                                Exit For
+                            End If
+                        Next
+                    End If
+                    If resultXS = -1 Then
+                        forCrossSectionWaterSurface(ixs) = -9999
+                    Else
+                        forCrossSectionWaterSurface(ixs) = result.ReadXS_WSEL(resultXS, PlanIDX)
+                    End If
                 Next
                 i += 1
             End If
