@@ -17,10 +17,10 @@ Public Class InitialConstantLossEditor
 #End Region
 
     ''' <summary>
-    ''' Index of the row skipped during validation. It stays 0 when no name matches, so row 0 is
+    ''' Index of the row skipped during validation. It stays -1 when no name matches, so no row is
     ''' then skipped.
     ''' </summary>
-    Private _ndRow As Integer = 0
+    Private _ndRow As Integer = -1
     Private _dt As System.Data.DataTable
     Private _soils As LandCoverLayer
 
