@@ -352,17 +352,20 @@ Partial Public Class InterpolatedLayer
 
         'Transfer data from neighbor points to boundary cells
         For col As Integer = 0 To cols - 1
-            ' Row 0 takes the shade of row 1, so the top edge matches its inner neighbour.
+            ' Row 0 takes the shade of row 1, so the top edge matches its inner neighbour. The last
+            ' row likewise takes the shade of the row above it.
             Dim j As Integer = cols + col
             outputGreyscaleBuffer(col) = outputGreyscaleBuffer(j)
+            outputGreyscaleBuffer((rows - 1) * cols + col) = outputGreyscaleBuffer((rows - 2) * cols + col)
         Next
 
         For row As Integer = 0 To rows - 1
             ' Column 0 of every row copies column 1. This runs after the top-row copy, so the
             ' corner gets the value already copied into row 0.
             Dim j As Integer = row * cols + 1
-            Dim jjj As Integer = j
+            Dim jjj As Integer = row * cols + cols - 2
             outputGreyscaleBuffer(j - 1) = outputGreyscaleBuffer(j)
+            outputGreyscaleBuffer(jjj + 1) = outputGreyscaleBuffer(jjj)
         Next
 
     End Sub
@@ -545,7 +548,7 @@ Partial Public Class InterpolatedLayer
                                 Dim i As Integer = row * raster.Cols + col
                                 ' Earlier sources win. A later source fills a cell only while it
                                 ' is still NoData.
-                                If filledVals(i) = NoData Then
+                                If filledVals(i) = NoData AndAlso sourceVals(i) <> noDataValue Then
                                     filledVals(i) = sourceVals(i)
 
                                 End If
@@ -566,7 +569,7 @@ Partial Public Class InterpolatedLayer
                                      For col As Integer = sourceRegion.Left To sourceRegion.Right - 1
                                          Dim i As Integer = row * raster.Cols + col
 
-                                         If vals(i) <> noDataValue Then
+                                         If vals(i) <> NoData Then
                                              colors(i) = sf.ColorARGB(vals(i))
                                          End If
                                      Next
@@ -689,9 +692,11 @@ Partial Public Class InterpolatedLayer
         If fltFilename <> "" Then
             Dim raster As RasterM = SharedData.RasMapper.Raster
             Dim rasterValues() As Single = Nothing
-            Resample(raster, rasterValues)
-
-            WriteFLT(fltFilename, raster, rasterValues)
+            If Resample(raster, rasterValues) Then
+                WriteFLT(fltFilename, raster, rasterValues)
+            Else
+                MessageBox.Show("Error reading values for export.")
+            End If
         End If
 
     End Sub
@@ -739,6 +744,8 @@ Partial Public Class InterpolatedLayer
                     End If
                     ' The world file is written beside the image so the image opens georeferenced.
                     sRaster.WriteWorldFile(imageFilename)
+                    buffer.Dispose()
+                    bmp.Dispose()
                 Else
                     ' Non-numeric or non-positive input exits without changing the cursor.
                     Exit Sub
