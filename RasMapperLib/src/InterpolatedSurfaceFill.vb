@@ -114,10 +114,10 @@ Public Class InterpolatedSurfaceFill
         Return New InterpolatedSurfaceFill(Me.ColorScale, Values, Me.IsStretchedRamp, shouldRegenForScreen)
     End Function
     Public Function GetModified(isStretched As Boolean) As ISurfaceFill
-        Return New InterpolatedSurfaceFill(Me.ColorScale, Values, (isStretched), Me.RegenerateForScreen)
+        Return New InterpolatedSurfaceFill(Me.ColorScale, Values, (isStretched), Me.RegenerateForScreen, Me.Alpha, Me.UseDatasetMinMax)
     End Function
     Public Function GetModified(newCS As ColorScale) As ISurfaceFill
-        Return New InterpolatedSurfaceFill(newCS, Values, Me.IsStretchedRamp, Me.RegenerateForScreen)
+        Return New InterpolatedSurfaceFill(newCS, Values, Me.IsStretchedRamp, Me.RegenerateForScreen, Me.Alpha, Me.UseDatasetMinMax)
     End Function
     Public Function GetModified(alpha As Byte) As ISurfaceFill
         ' The alpha goes into the new color scale, and the fill's own Alpha stays at the default
@@ -248,8 +248,9 @@ Public Class InterpolatedSurfaceFill
         If Not IsStretchedRamp Then
             ' create last band (and save the index for next step)
             For i As Integer = 0 To 255
-                ' The last band takes the last color with the same Alpha scaling. Its entries in
-                ' _interpolationValues are never written here.
+                ' The last band takes the last color with the same Alpha scaling, and the top break
+                ' as its value so the table stays in order.
+                _interpolationValues(ind) = Values(Me.ColorScale.Colors.Count - 1)
                 _interpolationColors(ind) = System.Drawing.Color.FromArgb(Me.Alpha / 255 * Me.ColorScale.Colors.Last.A, Me.ColorScale.Colors.Last)
                 _interpolationColorsARGB(ind) = _interpolationColors(ind).ToArgb
                 ind += 1
@@ -269,11 +270,15 @@ Public Class InterpolatedSurfaceFill
         ' ascend.
         Dim indFound As Integer = Array.BinarySearch(_interpolationValues, value)
         If indFound < 0 Then
-            ' A miss gives the complement of the first larger entry, so the color comes from the
-            ' next higher sample, not the nearest one. A value above every sample is clamped to
-            ' the last entry.
+            ' A miss gives the complement of the first larger entry. A stretched ramp takes the
+            ' color from that next higher sample; discrete bands take the entry below it, which is
+            ' the band the value falls in. A value above every sample is clamped to the last entry.
             indFound = Not indFound
-            If indFound = _interpolationValues.Length Then indFound -= 1
+            If Not IsStretchedRamp AndAlso indFound > 0 Then
+                indFound -= 1
+            ElseIf indFound = _interpolationValues.Length Then
+                indFound -= 1
+            End If
         End If
         Return _interpolationColors(indFound)
     End Function
@@ -445,6 +450,7 @@ Public Class InterpolatedSurfaceFill
           _legendBmp.Width <> width OrElse
           _legendBmp.Height <> height OrElse
           _plottedVertical Then
+            _legendBmp?.Dispose()
             _legendBmp = New Bitmap(width, height)
             _plottedVertical = False
             Using g As IGraphics = IGraphics.FromImage(_legendBmp)
@@ -480,6 +486,7 @@ Public Class InterpolatedSurfaceFill
            Not _plottedVertical Then
             ' Bitmap throws on a zero or negative size, so nothing is drawn then.
             If width <= 0 OrElse height <= 0 Then Exit Sub
+            _legendBmp?.Dispose()
             _legendBmp = New Bitmap(width, height)
             _plottedVertical = True
             Using g As IGraphics = IGraphics.FromImage(_legendBmp)
@@ -510,8 +517,10 @@ Public Class InterpolatedSurfaceFill
 
     Private Sub PlotLegendValuesHorizontal(g As IGraphics, ByVal rect As Rectangle, Optional font As Font = Nothing, Optional fontHeight As Integer = 8)
 
+        Dim disposeFont = False
         If font Is Nothing Then
             font = New Font("Arial", fontHeight, FontStyle.Regular, GraphicsUnit.Point)
+            disposeFont = True
         End If
         Dim positions() As Single = Me.ColorScale.GetPositions(True)
         Dim strfor As New StringFormat()
@@ -534,8 +543,8 @@ Public Class InterpolatedSurfaceFill
             If System.Math.Abs(value) = Double.MaxValue Then
                 'Do nothing we're in river data mesh where the first and last colors are placeholders only
             Else
-                ' Positions are read in reverse, so the first value is drawn at the last position.
-                Dim lineY As Integer = rect.Top + (rect.Height - 1) * positions(positions.Count - ind - 1)
+                ' Positions run left to right, so the first value is drawn at the left end.
+                Dim lineX As Integer = rect.Left + (rect.Width - 1) * positions(ind)
                 Dim s As String
                 s = Format(value, "0")
                 If decimalPlaces = 1 Then
@@ -559,10 +568,11 @@ Public Class InterpolatedSurfaceFill
                     'Just leave the number as is.
                 End If
 
-                g.DrawString(s, font, Brushes.Black, rect.Left - 6, lineY - 7, strfor)
-                g.DrawLine(Pens.Black, rect.Left, lineY, rect.Left - 6, lineY)
+                g.DrawString(s, font, Brushes.Black, lineX, rect.Bottom + 6, strfor)
+                g.DrawLine(Pens.Black, lineX, rect.Bottom, lineX, rect.Bottom + 6)
             End If
         Next
+        If disposeFont Then font.Dispose()
     End Sub
     Public Sub PlotLegendValuesVertical(g As IGraphics, ByVal rect As Rectangle, Optional font As Font = Nothing, Optional fontHeight As Integer = 8, Optional valueToStringShim As Func(Of Double, String) = Nothing) Implements ISurfaceFill.PlotLegendValuesVertical
         Dim disposeFont = False
@@ -627,14 +637,14 @@ Public Class InterpolatedSurfaceFill
 
     Public Function GetStringFormat() As String Implements ISurfaceFill.GetStringFormat
 
-        Dim locMaxValue As Double = Me.GetMostRecentValuesForDisplay.First
-        Dim locMinValue As Double = Me.GetMostRecentValuesForDisplay.Last
+        Dim locMaxValue As Double = Me.GetMostRecentValuesForDisplay.Last
+        Dim locMinValue As Double = Me.GetMostRecentValuesForDisplay.First
 
         Dim allIntegers As Boolean = True
         For i = 0 To Me.Values.Count - 1
-            ' Values above Integer.MaxValue count as non-integers so that CInt is not reached for
+            ' Values outside the Integer range count as non-integers so that CInt is not reached for
             ' them.
-            If Me.Values(i) > Integer.MaxValue OrElse Me.Values(i) <> CInt(Me.Values(i)) Then
+            If Me.Values(i) > Integer.MaxValue OrElse Me.Values(i) < Integer.MinValue OrElse Me.Values(i) <> CInt(Me.Values(i)) Then
                 allIntegers = False
                 Exit For
             End If
