@@ -286,7 +286,7 @@ Public Class InterpretationOverrideLayer
 
         ' The loop runs over the merged set, so land-cover variables with no base override are
         ' written too. Features lacking a variable get -9999 in every field.
-        For Each v As Parameter In Me.BaseInterpretationMergedWithLC
+        For Each v As Parameter In If(Me.BaseInterpretationMergedWithLC, New ParameterSet)
             Dim varname As String = v.VariableName
             Dim sPath As String = VariableFolder & "/" & varname
             hw.Create1DCompoundDataset(sPath, 100, ctd)
