@@ -90,7 +90,6 @@ Public Class InterpretationRasterizerLayer
             ' The flag makes this happen once, even if the name is not found.
             If _initialSelectedParameter IsNot Nothing AndAlso Not _setInitialSelectedParameter Then
                 SetInitialSelectedParameter()
-                _setInitialSelectedParameter = True
             End If
             Return _pfIdx
         End Get
@@ -130,7 +129,10 @@ Public Class InterpretationRasterizerLayer
 
     Private Sub SetInitialSelectedParameter()
         If _initialSelectedParameter IsNot Nothing Then
-            Dim idx = AvailableProfiles.IndexOf(_initialSelectedParameter)
+            Dim profiles = AvailableProfiles
+            If profiles Is Nothing Then Return
+            _setInitialSelectedParameter = True
+            Dim idx = profiles.IndexOf(_initialSelectedParameter)
             ' An unknown name leaves the current index unchanged.
             If idx <> -1 Then
                 CurrentProfileIndex = idx
@@ -190,7 +192,7 @@ Public Class InterpretationRasterizerLayer
                         Sub(ob As Object, ev As EventArgs)
                             ' "ID" is appended so the classification ID can be exported alongside
                             ' the named parameters.
-                            Dim paramNames = _override.BaseInterpretationMergedWithLC.Parameters?.Select(Function(x) x.VariableName).ToList()
+                            Dim paramNames = If(_override.BaseInterpretationMergedWithLC.Parameters?.Select(Function(x) x.VariableName).ToList(), New List(Of String)())
                             paramNames.Add("ID")
                             Dim ct As New CreateTiff(paramNames)
                             ct.GetParameters(lc.Extent)
