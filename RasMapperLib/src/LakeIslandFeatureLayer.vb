@@ -215,6 +215,8 @@ Public Class LakeIslandFeatureLayer
                         ' stored with a positive area.
                         SetFeature(fid, Polygon(fid).Reverse)
                         _lakes.Add(Polygon(fid))
+                    Else
+                        _lakes.Add(Polygon(fid))
                     End If
                 ElseIf IsInIslandMode Then
                     If Polygon(fid).Area > 0 Then ' NEED TO REVERSE Orientation
@@ -224,6 +226,8 @@ Public Class LakeIslandFeatureLayer
                         ' Reversing the vertex order flips the sign of the area, so the island is
                         ' stored with a negative area.
                         SetFeature(fid, Polygon(fid).Reverse)
+                        _islands.Add(Polygon(fid))
+                    Else
                         _islands.Add(Polygon(fid))
                     End If
                 End If
