@@ -144,7 +144,7 @@ Public Class LandCover
         Return 0
     End Function
     Public Function GetManningsN(id As Byte) As Single
-        If _IDs Is Nothing Then Return UndefinedMann
+        If _IDs Is Nothing OrElse _ManningsN Is Nothing Then Return UndefinedMann
         ' The index in _IDs selects the n. With IDs {11, 41} and n {0.035, 0.1}, ID 41 gives 0.1.
         Dim t As Integer = _IDs.IndexOf(id)
         If t = -1 Then Return UndefinedMann
