@@ -120,7 +120,7 @@ Partial Public Class LandCoverLayer
             End If
         Next
         If Not foundInvalid Then
-            If showErrorMsg Then ErrorMessage = ErrorMessage.Replace(errMessage, "").Trim()
+            If showErrorMsg AndAlso ErrorMessage IsNot Nothing Then ErrorMessage = ErrorMessage.Replace(errMessage, "").Trim()
             Return True
         End If
         Return False
