@@ -73,7 +73,7 @@ Partial Public Class LandCoverLayer
             Dim result = MessageBox.Show("Could not find required data file " & depPath.InSingleQuotes() & ", does this file exist somewhere else?", "Could not find required data file", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             If (result = DialogResult.Yes) Then
                 While True
-                    Dim ofd = New OpenFileDialog()
+                    Using ofd = New OpenFileDialog()
                     ' An empty path never exists, so the dialog starts in SharedData.RasMapFolder
                     ' when that folder exists.
                     Dim pathToCheck = ""
@@ -84,7 +84,7 @@ Partial Public Class LandCoverLayer
                     If (ofd.ShowDialog() <> DialogResult.OK) Then Exit While
                     Dim mismatchMsg As String = ""
                     ' Other extensions skip the checks and reopen the dialog with no message.
-                    If (ofd.FileName.EndsWith(".h5") OrElse ofd.FileName.EndsWith(".hdf")) Then
+                    If (ofd.FileName.EndsWith(".h5", StringComparison.OrdinalIgnoreCase) OrElse ofd.FileName.EndsWith(".hdf", StringComparison.OrdinalIgnoreCase)) Then
                         Try
                             Dim fileType As String
                             Using typeReader = New H5Reader(ofd.FileName)
@@ -118,6 +118,7 @@ Partial Public Class LandCoverLayer
                             Exit While
                         End If
                     End If
+                    End Using
                 End While
 
                 errMessage = "Import cancelled"
