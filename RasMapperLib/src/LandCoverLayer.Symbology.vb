@@ -142,7 +142,7 @@ Partial Public Class LandCoverLayer
         Set(ByVal Value As ISurfaceFill)
             If SurfaceFillDiscrete IsNot Nothing Then RemoveHandler SurfaceFillDiscrete.ColorValuesChanged, AddressOf HandleColorValuesChanged
             MyBase.SurfaceFill = Value
-            AddHandler SurfaceFillDiscrete.ColorValuesChanged, AddressOf HandleColorValuesChanged
+            If SurfaceFillDiscrete IsNot Nothing Then AddHandler SurfaceFillDiscrete.ColorValuesChanged, AddressOf HandleColorValuesChanged
         End Set
     End Property
 
@@ -151,7 +151,6 @@ Partial Public Class LandCoverLayer
             Return MyBase.Symbology
         End Get
         Set(ByVal Value As Symbology)
-            MyBase.Symbology = Value
             If SurfaceFillDiscrete IsNot Nothing Then RemoveHandler SurfaceFillDiscrete.ColorValuesChanged, AddressOf HandleColorValuesChanged
             MyBase.Symbology = Value
             If SurfaceFillDiscrete IsNot Nothing Then AddHandler SurfaceFillDiscrete.ColorValuesChanged, AddressOf HandleColorValuesChanged
@@ -168,16 +167,17 @@ Partial Public Class LandCoverLayer
         For Each kvp In Classification.GetAllClassifications()
             labels.Add(kvp.Key, kvp.Value)
         Next
-        Dim dlg As New SetSurfaceFill(SurfaceFillDiscrete, False, Nothing, labels)
-        Utilities.Form.PositionDialog(ownerForm, dlg)
-        If DialogResult.OK = dlg.ShowDialog(ownerForm) Then
-            Dim labelFunc = SurfaceFillDiscrete.GetLabelForValueFunc
-            SurfaceFill = dlg.GetColorMap(GetType(Integer))
-            SurfaceFillDiscrete.GetLabelForValueFunc = labelFunc
-            Return True
-        Else
-            Return False
-        End If
+        Using dlg As New SetSurfaceFill(SurfaceFillDiscrete, False, Nothing, labels)
+            Utilities.Form.PositionDialog(ownerForm, dlg)
+            If DialogResult.OK = dlg.ShowDialog(ownerForm) Then
+                Dim labelFunc = SurfaceFillDiscrete.GetLabelForValueFunc
+                SurfaceFill = dlg.GetColorMap(GetType(Integer))
+                SurfaceFillDiscrete.GetLabelForValueFunc = labelFunc
+                Return True
+            Else
+                Return False
+            End If
+        End Using
     End Function
 
 #Region "Properties"
