@@ -38,11 +38,14 @@ Public Class LandCoverStack
             ' Reuses a map layer with the same source file, or else creates one and adds it to the
             ' group. The result is Nothing while the file is missing, and the lookup is retried on
             ' the next read.
-            If _landCover Is Nothing Then _landCover = TryFindOrCreateLayer(_filename, SharedData.RasMapper.MapLayersGroup,
+            If _landCover Is Nothing Then
+                _landCover = TryFindOrCreateLayer(_filename, SharedData.RasMapper.MapLayersGroup,
                                                                             Function()
                                                                                 Return New LandCoverLayer(IO.Path.GetFileNameWithoutExtension(_filename), _filename,
                                                                                                LandCoverLayer.LandCoverType.LandCover)
                                                                             End Function)
+                If _landCover IsNot Nothing Then AddHandler _landCover.DataChanged, AddressOf OnDataChanged
+            End If
             Return _landCover
         End Get
         Set(value As LandCoverLayer)
