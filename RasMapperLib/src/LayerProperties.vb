@@ -138,10 +138,12 @@ Public Class LayerProperties
       ' GetIsStretched and in cboStretch_SelectedIndexChanged. Setting SelectedIndex raises
       ' cboStretch_SelectedIndexChanged, which has no _loadingData check and so also runs during
       ' construction.
-      If sFill.IsStretchedRamp Then cboStretch.SelectedIndex = 0 Else cboStretch.SelectedIndex = 1
+      If sFill IsNot Nothing Then
+        If sFill.IsStretchedRamp Then cboStretch.SelectedIndex = 0 Else cboStretch.SelectedIndex = 1
+      End If
 
       cbScreenHistogram.Visible = True
-      cbScreenHistogram.Checked = sFill.RegenerateForScreen
+      If sFill IsNot Nothing Then cbScreenHistogram.Checked = sFill.RegenerateForScreen
 
       If TypeOf _layer Is InterpolatedLayer Then
         Dim rm As InterpolatedLayer = CType(_layer, InterpolatedLayer)
@@ -176,7 +178,7 @@ Public Class LayerProperties
   Private Sub dgvFeature_CellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs)
     ' Abort processing if data not initialized
     If e.RowIndex = -1 Then Exit Sub
-    ' RefreshDGVFromSource rebinds the grid without updating _dt, so _dt can be an earlier table.
+    ' RefreshDGVFromSource updates _dt when it rebinds the grid.
     ' The bound check keeps the index inside it.
     If e.ColumnIndex = -1 OrElse e.ColumnIndex > _dt.Columns.Count - 1 Then Exit Sub
     ' Get the data type of the column
@@ -196,6 +198,7 @@ Public Class LayerProperties
     _featureContextMenu = New ContextMenu
     _featureContextMenu.MenuItems.Add("Zoom to Selected Feature(s)", AddressOf mnuZoomToLayer)
     _featureContextMenu.MenuItems.Add("Copy Selected Feature(s) points to Clipboard", AddressOf mnuCopyFeaturePointsToClipboard)
+    dgvFeature.ContextMenu = _featureContextMenu
 
     ' Position and size the forms
     If _ownerForm IsNot Nothing Then
@@ -272,7 +275,9 @@ Public Class LayerProperties
       If dgvFeature.DataSource IsNot newTable Then
         ' This is a reference comparison: a new table object is rebound, while the same table only
         ' needs a repaint of its changed values.
+        _dt = newTable
         dgvFeature.DataSource = newTable ' Table has changed (this check enables the new table event to draw!)
+        TurnDGVColumnsOnOff()
       Else
         dgvFeature.Refresh() ' Table values have changed
       End If
@@ -323,11 +328,13 @@ Public Class LayerProperties
   End Function
 
   ''' <summary>
-  ''' The grid row's position is used as the FID, so this method and every caller rely on the grid
-  ''' rows staying in feature order. It scans linearly and returns -1 when the row is not in the
-  ''' grid.
+  ''' The bound table row's position is used as the FID, so grid sorting does not change it. Rows
+  ''' without a bound table row fall back to a linear scan, which returns -1 when the row is not
+  ''' in the grid.
   ''' </summary>
   Private Function DGVIndexOf(ByVal dgvRow As DataGridViewRow) As Integer
+    Dim drv As DataRowView = TryCast(dgvRow.DataBoundItem, DataRowView)
+    If drv IsNot Nothing AndAlso _dt IsNot Nothing Then Return _dt.Rows.IndexOf(drv.Row)
     For i As Integer = 0 To dgvFeature.Rows.Count - 1
       If dgvRow.Equals(dgvFeature.Rows(i)) Then
         Return i
@@ -423,10 +430,9 @@ Public Class LayerProperties
       row.Selected = False
     Next
 
-    For Each FID As Integer In featLayer.SelectedFeatures.FIDs
-      ' Uses the FID directly as a row index, the reverse of DGVIndexOf, so each selected FID must
-      ' be below Rows.Count.
-      dgvFeature.Rows(FID).Selected = True
+    ' Rows are matched through DGVIndexOf, so a sorted grid still selects the right rows.
+    For Each row As DataGridViewRow In dgvFeature.Rows
+      If featLayer.SelectedFeatures.Contains(DGVIndexOf(row)) Then row.Selected = True
     Next
   End Sub
 
@@ -877,12 +883,14 @@ Public Class LayerProperties
     Dim rect As Rectangle = New Rectangle(8, 8, btnContour.ClientSize.Width - 16, btnContour.ClientSize.Height - 16)
     Dim fillBrush As New SolidBrush(_layer.ContourProperties.Color)
     g.FillRectangle(fillBrush, rect)
+    fillBrush.Dispose()
     Dim borderWidth As Integer = 1
     ' The white border starts 1 px outside the swatch. On a 100 x 28 button, the swatch is (8, 8,
     ' 84, 12) and the border is (7, 7, 85, 14).
     Dim ccb As Rectangle = New Rectangle(8 - borderWidth, 8 - borderWidth, btnContour.ClientSize.Width - 16 + borderWidth, btnContour.ClientSize.Height - 16 + 2 * borderWidth)
     Dim pn As Pen = New Pen(Color.White, borderWidth)
     g.DrawRectangle(pn, ccb)
+    pn.Dispose()
   End Sub
 
 #Region "Raster Sources"
