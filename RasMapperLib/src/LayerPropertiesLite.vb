@@ -73,8 +73,7 @@ Public Class LayerPropertiesLite
                 defaultAlpha = sf.Alpha
             End If
             ' Alpha 0-255 becomes percent: 128 gives 50.2, shown as 50. The ValueChanged handler
-            ' does not check _loadingData, so when the value changes here it already writes the
-            ' rounded alpha back to the fill.
+            ' checks _loadingData, so the rounded alpha is not written back to the fill here.
             tbTransparency.Value = CInt(100 * (defaultAlpha / 255.0!))
 
             ''Set the Surface Fill Type (stretched continuous, discrete band)
@@ -197,7 +196,7 @@ Public Class LayerPropertiesLite
             Return
         End If
         If _layer Is Nothing Then Return
-        If _layer.UsesSurfaceFill Then
+        If _layer.UsesSurfaceFill AndAlso TypeOf _layer.SurfaceFill Is InterpolatedSurfaceFill Then
             ' CType throws unless the fill is an InterpolatedSurfaceFill. The returned fill is
             ' stored back on the layer.
             _layer.SurfaceFill = CType(_layer.SurfaceFill(), InterpolatedSurfaceFill).ModifyRegenrate(cbScreenHistogram.Checked)
@@ -328,7 +327,9 @@ Public Class LayerPropertiesLite
     End Sub
 
     Private Sub tbTransparency_ValueChanged(sneder As System.Object, e As EventArgs) Handles tbTransparency.ValueChanged
-        UpdateLegend()
+        If Not _loadingData Then
+            UpdateLegend()
+        End If
         lblTransparencyValue.Text = tbTransparency.Value.ToString & "%"
     End Sub
 
@@ -390,7 +391,11 @@ Public Class LayerPropertiesLite
             Dim xMldoc As New XmlDocument
             Dim xElem = xMldoc.CreateElement("Symbology")
             ' Clipboard text that is not valid XML makes the InnerXml assignment throw.
-            xElem.InnerXml = Clipboard.GetText()
+            Try
+                xElem.InnerXml = Clipboard.GetText()
+            Catch ex As XmlException
+                Return
+            End Try
             ' Starts from the layer's user-defined symbology, then applies the pasted XML over it.
             Dim symbology As Symbology = Symbology.XMLLoad(xElem, Symbology.GetUserDefinedSymbology(_layer))
             UpdateSymbology(symbology)
