@@ -65,8 +65,9 @@ Public Class LinePreserverProfileInfo
 
     Public ReadOnly Property Count As Integer Implements IProfileInfo.Count
         Get
-            ' Reads the cached profile only, so GetProfile must run first.
-            Return _profile.Count
+            ' Reads the cached profile only, and returns 0 until GetProfile has run.
+            If _profile IsNot Nothing Then Return _profile.Count
+            Return 0
         End Get
     End Property
     Public ReadOnly Property FirstStation As Single Implements IProfileInfo.FirstStation
