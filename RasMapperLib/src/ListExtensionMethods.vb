@@ -14,6 +14,8 @@ Module ListExtensionMethods
 
     If output Is Nothing OrElse output.Count <> newLen Then
       output = New List(Of T)(newLen)
+    Else
+      output.Clear()
     End If
 
     For i = 0 To start - 1
@@ -81,6 +83,8 @@ Module ListExtensionMethods
     Dim newLen As Integer = input.Count + range.Count
     If output Is Nothing OrElse output.Count <> newLen Then
       output = New List(Of T)(newLen)
+    Else
+      output.Clear()
     End If
 
     For i = 0 To start - 1
@@ -277,7 +281,6 @@ Module ListExtensionMethods
   ''' </summary>
   <Runtime.CompilerServices.Extension()>
   Public Function MutuallyExclusiveStreaksIndexed(Of T)(input As IList(Of T), ParamArray cases() As Func(Of Integer, Boolean)) As List(Of Streak)
-    Const hasnt As Integer = -1
     Dim list As New List(Of Streak)
 
     If input.Count = 0 Then Return list
@@ -297,7 +300,7 @@ Module ListExtensionMethods
 
     ' The cases receive the item's index, not the item.
     Dim lastParamValue As Integer = comparison(0)
-    Dim lastStreakStart As Integer = hasnt
+    Dim lastStreakStart As Integer = 0
     For i = 0 To input.Count - 1
       Dim curParamValue As Integer = comparison(i)
       If curParamValue <> lastParamValue Then
