@@ -91,7 +91,7 @@ Public Class ManageGeometryAssociation
         dgv.Columns.Add(_sedCol)
 
         dgv.AllowUserToAddRows = False
-        dgv.AllowUserToDeleteRows = True
+        dgv.AllowUserToDeleteRows = False
         dgv.AllowUserToOrderColumns = False
         dgv.RowHeadersWidth = 20
 
