@@ -45,7 +45,7 @@ Public Class ManageGeometryTerrains
     dgv.Columns.Add(_landCoverCol)
 
     dgv.AllowUserToAddRows = False
-    dgv.AllowUserToDeleteRows = True
+    dgv.AllowUserToDeleteRows = False
     dgv.AllowUserToOrderColumns = False
     dgv.Columns(0).ReadOnly = True
     dgv.RowHeadersWidth = 20
