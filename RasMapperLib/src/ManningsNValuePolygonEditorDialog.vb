@@ -162,9 +162,10 @@ Public Class ManningsNValuePolygonEditorDialog
     Private Sub DoIt()
         ' If either box is empty nothing happens, and the dialog stays open with Result still
         ' False.
-        If cboName.Text <> "" AndAlso txtnValue.Text <> "" Then
+        Dim parsed As Single
+        If cboName.Text <> "" AndAlso txtnValue.Text <> "" AndAlso Single.TryParse(txtnValue.Text, parsed) Then
             _desc = cboName.Text
-            _val = CType(txtnValue.Text, Single)
+            _val = parsed
             _result = True
             Close()
         End If
@@ -175,13 +176,13 @@ Public Class ManningsNValuePolygonEditorDialog
     End Sub
 
     ''' <summary>
-    ''' Returns True to discard the key. When all text is selected the box is cleared first, so the
+    ''' Returns True to discard the key. When all text is selected the box is cleared first (except for Enter), so the
     ''' period check sees an empty box.
     ''' </summary>
     Private Function isKeyPressNumericOK(ByVal e As KeyPressEventArgs) As Boolean
         ' accept only numerics, the period, backspaces and enter key
 
-        If (txtnValue.SelectionLength = txtnValue.Text.Length) Then
+        If (txtnValue.SelectionLength = txtnValue.Text.Length) AndAlso e.KeyChar <> Chr(Keys.Enter) Then
             ' clear the textbox
             txtnValue.Text = ""
         End If
