@@ -176,7 +176,7 @@ Public Class MapLayersGroup : Inherits BaseGroup
 
     Private Sub FindLayerBySourceFilenameRecurse(treeNodes As TreeNodeCollection, filename As String, ByRef layer As Layer)
         For Each N As TreeNode In treeNodes
-            If TryCast(N, Layer).SourceFilename.ToLower() = filename.ToLower() Then
+            If TypeOf N Is Layer AndAlso DirectCast(N, Layer).SourceFilename IsNot Nothing AndAlso DirectCast(N, Layer).SourceFilename.ToLower() = filename.ToLower() Then
                 layer = TryCast(N, Layer)
                 Exit Sub
             Else
