@@ -87,6 +87,8 @@ Public Class MapperOptionEditor
 
             SharedData.RASMapperReplot(Nothing)
         End If
+        dlg.Dispose()
+        If initBrush IsNot Nothing Then initBrush.Dispose()
 
         lblActionColor.Focus()
 
@@ -101,6 +103,7 @@ Public Class MapperOptionEditor
         Dim br As New SolidBrush(Color.FromArgb(255, Color.Magenta))
         Select Case b.Name
             Case "btnActionColor"
+                br.Dispose()
                 br = New SolidBrush(_actionColor)
         End Select
 
@@ -114,6 +117,8 @@ Public Class MapperOptionEditor
 
         g.DrawRectangle(pen, r)
         g.FillRectangle(br, r)
+        pen.Dispose()
+        br.Dispose()
 
     End Sub
 
@@ -127,6 +132,7 @@ Public Class MapperOptionEditor
             SharedData.RasMapper.ReplotLegend()
             SharedData.RASMapperReplot(Nothing)
         End If
+        dlg.Dispose()
 
         lblActionColor.Focus()
 
@@ -154,6 +160,7 @@ Public Class MapperOptionEditor
             SharedData.RasMapper.ReplotLegend()
             SharedData.RASMapperReplot(Nothing)
         End If
+        dlg.Dispose()
 
         lblActionColor.Focus()
 
@@ -178,6 +185,7 @@ Public Class MapperOptionEditor
             SharedData.RasMapper.ReplotLegend()
             SharedData.RASMapperReplot(Nothing)
         End If
+        dlg.Dispose()
 
         lblActionColor.Focus()
 
@@ -197,6 +205,7 @@ Public Class MapperOptionEditor
 
         g.DrawRectangle(pen, r)
         g.FillRectangle(_editSymbol.PolygonBrush, r)
+        pen.Dispose()
 
     End Sub
 
