@@ -86,6 +86,7 @@ Public Class MapperOptionGeneral
             End Select
             SharedData.RASMapperReplot(Nothing)
         End If
+        f.Dispose()
         lblSelectionColor.Focus()
     End Sub
 
@@ -97,10 +98,13 @@ Public Class MapperOptionGeneral
 
         Select Case btn.Name
             Case "btnSelectionColor"
+                brush.Dispose()
                 brush = New SolidBrush(_selectedColor)
             Case "btnHighlightColor"
+                brush.Dispose()
                 brush = New SolidBrush(_highlightColor)
             Case "btnZoomFill"
+                brush.Dispose()
                 brush = _zoomBoxFill
         End Select
         Dim g As Graphics = e.Graphics
@@ -113,6 +117,8 @@ Public Class MapperOptionGeneral
         Dim outline As New Pen(Color.White, inside)
         g.DrawRectangle(outline, boxRect)
         g.FillRectangle(brush, boxRect)
+        outline.Dispose()
+        If brush IsNot _zoomBoxFill Then brush.Dispose()
     End Sub
 
     Private Sub btnZoomOutline_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnZoomOutline.Click
@@ -123,6 +129,7 @@ Public Class MapperOptionGeneral
             SharedData.RasMapper.ReplotLegend()
             SharedData.RASMapperReplot(Nothing)
         End If
+        f.Dispose()
         lblZoomOutline.Focus()
     End Sub
 
@@ -138,11 +145,13 @@ Public Class MapperOptionGeneral
             Dim boxRect As New Rectangle(margin, margin, .ClientSize.Width - 2 * margin, .ClientSize.Height - 2 * margin)
             Dim p As New Pen(_zoomBoxPen.Color, _zoomBoxPen.Width)
             g.DrawRectangle(p, boxRect)
+            p.Dispose()
         End With
     End Sub
 
     Private Sub btnDefaults_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDefaults.Click
         SetDefaults()
+        Me.numDecimalPlaces.Value = _outputDecimalPlaces
         ' Refresh repaints every swatch from the default values.
         Me.Refresh()
     End Sub
@@ -161,6 +170,7 @@ Public Class MapperOptionGeneral
         If (DialogResult.OK = f.ShowDialog(Me)) Then
             _measurePen = f.Pen
         End If
+        f.Dispose()
         lblMeasure.Focus()
     End Sub
 
