@@ -94,6 +94,7 @@ Public Class MapperOptionRASLayers
         SharedData.LayerSymbology.InterpolationSurfaceZ = _interpZ
         SharedData.LayerSymbology.InterpolationSurfaceM = _interpM
 
+        PushSymbologyToAllCurrentLayers()
     End Sub
 
     Private Sub PushSymbologyToAllCurrentLayers()
@@ -257,6 +258,7 @@ Public Class MapperOptionRASLayers
         Dim r0 As New Rectangle(bb, bb, b.ClientSize.Width - 2 * bb, b.ClientSize.Height - 2 * bb)
         Dim white As New Pen(Color.White, oi)
         yy.DrawRectangle(white, r0)
+        white.Dispose()
         bb = CInt(bb + borwd / 2)
         Dim r1 As New Rectangle(bb, bb, b.ClientSize.Width - 2 * bb, b.ClientSize.Height - 2 * bb)
         yy.FillRectangle(s.PolygonBrush, r1)
@@ -264,6 +266,7 @@ Public Class MapperOptionRASLayers
         ' translucent.
         white = New Pen(Color.FromArgb(255, s.PolygonBrush.Color.R, s.PolygonBrush.Color.G, s.PolygonBrush.Color.B), s.Pen.Width)
         yy.DrawRectangle(white, r1)
+        white.Dispose()
     End Sub
 #End Region
 
