@@ -142,7 +142,7 @@ Public Class Generic2DMapParameters
                     If IsValid(hr, fullPath) Then
 
                         Dim dataParams As Generic2DMapParameters = Nothing
-                        Parse(hr, fullPath, dataParams)
+                        If Not Parse(hr, fullPath, dataParams) Then Continue For
 
                         ' Datasets sharing a Group attribute collect in one list; ungrouped ones
                         ' get a list keyed by their dataset name.
@@ -209,8 +209,7 @@ Public Class Generic2DMapParameters
             ' The dataset name must match exactly; the first valid match is returned.
             If dsetName = dataset AndAlso IsValid(hr, fullDset) Then
                 Dim dataParams As Generic2DMapParameters = Nothing
-                Parse(hr, fullDset, dataParams)
-                Return dataParams
+                If Parse(hr, fullDset, dataParams) Then Return dataParams
             End If
         Next
 
@@ -346,7 +345,7 @@ Public Class Generic2DMapParameters
     Public Shared Function Parse(hr As H5Reader, d2FlowAreaName As String, dsetName As String, ByRef mapParams As Generic2DMapParameters) As Boolean
 
         ' Always looks under Base Output and Unsteady Time Series.
-        Dim fullpath As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/2D Flow Areas//" & d2FlowAreaName & "/" & dsetName
+        Dim fullpath As String = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/2D Flow Areas/" & d2FlowAreaName & "/" & dsetName
 
         Return Parse(hr, fullpath, mapParams)
 
