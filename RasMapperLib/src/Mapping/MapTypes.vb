@@ -54,7 +54,7 @@ Public Class MapTypes
     Public Shared ReadOnly ArrivalTimeMax As New MapTypes("arrival time max", "Arrival Time (Max)", "Arrival Time (Max)", "The time (from a specified Start Time) for water to reach its maximum flood depth", False, False, False, False, True, True, True, UnitType.Time, ColorScales.ArrivalTime, ArrivalTimeDefaultValues)
     Public Shared ReadOnly Duration As New MapTypes("duration", "Duration", "Duration", "Length of Time a location is inundated to a specified flood depth", False, False, False, True, True, True, True, UnitType.Time, ColorScales.Duration, DurationDefaultValues)
     Public Shared ReadOnly Recession As New MapTypes("recession", "Recession", "Recession", "Length of Time until a location ceases to be inundated to a specified flood depth", False, False, False, True, True, True, True, UnitType.Time, ColorScales.Duration, DurationDefaultValues)
-    Public Shared ReadOnly FractionInundated As New MapTypes("fraction inundated", "Percent Time Inundated", "Percent Time Inundated", "Percent of Time a location is inundated during the simulation", False, False, False, True, True, True, True, UnitType.Time, ColorScales.GreenRed, {0, 100})
+    Public Shared ReadOnly FractionInundated As New MapTypes("fraction inundated", "Percent Time Inundated", "Percent Time Inundated", "Percent of Time a location is inundated during the simulation", False, False, False, True, True, True, True, UnitType.Percent, ColorScales.GreenRed, {0, 100})
     Public Shared ReadOnly ShearStress As New MapTypes("Shear", "Shear Stress", "Shear Stress", "Shear Stress", True, True, True, False, True, False, True, UnitType.PoundsPerArea, ColorScales.Shear, ShearDefaultValues)
     Public Shared ReadOnly StreamPower As New MapTypes("stream power", "Stream Power", "Stream Power", "Stream Power", True, True, True, False, True, False, True, UnitType.PoundsPerLengthTime, ColorScales.StreamPower, StreamPowerDefaultValues)
     Public Shared ReadOnly CellWet As New MapTypes("wet cells", "Wet Cells", "Wet Cells", "Fill cell with wet/dry value", True, True, True, True, True, True, True, UnitType.Length, ColorScales.Depth, DepthDefaultValues)
@@ -67,7 +67,7 @@ Public Class MapTypes
     ''' DepthRange, VelocityRange and ArrivalRange are absent from AvailableTypes. As a result,
     ''' LoadFromXMLName returns Unknown for them and LoadFromDescription returns Nothing.
     ''' </summary>
-    Public Shared ReadOnly DepthRange As New MapTypes("depth range", "Depth Range", "Depth Range", "Depth Range", True, True, True, False, True, True, True, UnitType.Speed, ColorScales.Depth, New Double() {0, 1})
+    Public Shared ReadOnly DepthRange As New MapTypes("depth range", "Depth Range", "Depth Range", "Depth Range", True, True, True, False, True, True, True, UnitType.Length, ColorScales.Depth, New Double() {0, 1})
     Public Shared ReadOnly VelocityRange As New MapTypes("velocity range", "Velocity Range", "Velocity Range", "Velocity Range", True, True, True, False, True, True, True, UnitType.Speed, ColorScales.Depth, New Double() {0, 1})
     Public Shared ReadOnly ArrivalRange As New MapTypes("arrival time range", "Arrival Time Range", "Arrival Time Range", "Arrival Time Range", False, False, False, True, True, True, True, UnitType.Time, ColorScales.Depth, New Double() {0, 1})
     ''' <summary>
