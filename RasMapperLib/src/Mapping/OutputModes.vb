@@ -32,6 +32,7 @@ Public Class OutputModes
         Me._isDynamic = dynamic
         Me._isVector = isVector
         Me._useAlternateTerrain = useAlternateTerrain
+        Me._isPoint = isPoint
     End Sub
 
     Public Shared Operator =(a As OutputModes, b As OutputModes) As Boolean
@@ -104,7 +105,7 @@ Public Class OutputModes
 
     Public ReadOnly Property IsPoint As Boolean
         Get
-            Return Not _isPoint
+            Return _isPoint
         End Get
     End Property
     Private _isPoint As Boolean
