@@ -323,7 +323,7 @@ Partial Public Class MeshFV2D
                         If flowPaths(otherCell).DownstreamCell = curCell Then
                             flowPaths(otherCell).SinkCell = c
                             cellStack.Push(otherCell)
-                            sink.AddCell(CellPolygonArea(c), cellMinElev(c))
+                            sink.AddCell(CellPolygonArea(otherCell), cellMinElev(otherCell))
                         End If
                     Next
                 End While
@@ -551,9 +551,9 @@ Partial Public Class MeshFV2D
             updated = swap
         Next
 
-        ' Keeps the caller's list itself, so later edits to that list change what the next call
-        ' compares against.
-        prevPts = pts
+        ' Keeps a copy of the caller's list, so later edits to that list do not change what the
+        ' next call compares against.
+        prevPts = New List(Of PointM)(pts)
         prevPolys = boundingPolys
         prevICSln = current
         prevApprFactor = approachFactor
@@ -679,7 +679,7 @@ Partial Public Class MeshFV2D
         Public Sub AddCell(cellArea As Double, cellElevation As Double)
             ContributingCellCount += 1
             _ContributingArea += cellArea
-            _ContributingAreaElevation += (cellArea + cellElevation)
+            _ContributingAreaElevation += (cellArea * cellElevation)
         End Sub
     End Structure
 
