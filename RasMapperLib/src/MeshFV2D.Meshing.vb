@@ -120,11 +120,11 @@ Partial Public Class MeshFV2D
         Dim extPnts As New PointMs(8)
 
         ' Boundary edges keep each triangle's vertex order, so the chain follows Item1 to Item2.
-        ' Starting at the start point of the last edge and stopping at its end point lists every
+        ' Starting at the end point of the last edge and stopping at its start point lists every
         ' boundary vertex once; the closing edge is implied.
         Dim currentTuple As Tuple(Of Integer, Integer) = extPntHlpr.Last
-        Dim currentExtPnt1 As Integer = currentTuple.Item1
-        Dim ept1 As Integer = currentTuple.Item2
+        Dim currentExtPnt1 As Integer = currentTuple.Item2
+        Dim ept1 As Integer = currentTuple.Item1
 
         extPnts.Add(devTin.Points(currentExtPnt1))
         extPntHlpr.RemoveAt(extPntHlpr.Count - 1)
@@ -795,6 +795,9 @@ Partial Public Class MeshFV2D
                         biggestExpansion = expansionArea
                     End If
                 Next
+
+                ' Remove the candidate slot before scoring the next face
+                splitCenterList.RemoveAt(nxtFpIdx)
 
             End If
 
