@@ -719,10 +719,9 @@ Partial Public Class MeshFV2D
                 AndAlso meshA.FaceSegment(a(i).Item2).MidPoint.DistanceTo(meshB.FaceSegment(a(i + 1).Item2).MidPoint) <= tol Then
                     'a match, set the match arrays
                     faceMatchArr(a(i).Item2) = Tuple.Create(a(i + 1).Item2, True)
-                    faceMatchArr(a(i + 1).Item2) = Tuple.Create(a(i).Item2, False)
                     i += 1  'skip next loop (just processed inner loop too)
-                Else
-                    ' An entry without a partner is marked -1 with its own side flag.
+                ElseIf a(i).Item1 Then
+                    ' A meshA entry without a partner is marked -1 with its own side flag.
                     faceMatchArr(a(i).Item2) = Tuple.Create(-1, a(i).Item1)
                 End If
                 i += 1
@@ -750,9 +749,10 @@ Partial Public Class MeshFV2D
                 AndAlso meshA.Cell(a(i).Item2).Point.DistanceTo(meshB.Cell(a(i + 1).Item2).Point) <= tol Then
                     'a match, set the match arrays
                     cellMatchArr(a(i).Item2) = a(i + 1).Item2
-                    ' Cells without a partner are never written, so they keep the array default of
-                    ' 0.
+                    ' MeshA cells without a partner are marked -1 below.
                     i += 1 'skip next bin (just processed inner loop as well)
+                ElseIf a(i).Item1 Then
+                    cellMatchArr(a(i).Item2) = -1
                 End If
                 i += 1
             End While
