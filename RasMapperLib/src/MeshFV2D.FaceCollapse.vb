@@ -139,7 +139,7 @@ Partial Public Class MeshFV2D
                             result.Add(fpidx, New Tuple(Of Integer, Integer)(minTup.Item1, minTup.Item2))
                             Exit Do
                         End If
-                        frac += 0.1
+                        frac = CSng(System.Math.Round(frac + 0.1, 1))
                     Loop While frac <= 0.9
                 ElseIf ValidateFacepointMove(fpidx, p2d) Then
                     fp.Point = p2d
@@ -420,6 +420,11 @@ Partial Public Class MeshFV2D
 
         Dim fpAIdx As Integer = fcFace.fpA
         Dim fpBIdx As Integer = fcFace.fpB
+        ' A perimeter face point takes the fpA role so its index survives the merge.
+        If FacePointIsPerimeter(fpBIdx) AndAlso Not FacePointIsPerimeter(fpAIdx) Then
+            fpAIdx = fcFace.fpB
+            fpBIdx = fcFace.fpA
+        End If
         Dim fpA As FacePoint = FacePoints(fpAIdx)
         Dim fpB As FacePoint = FacePoints(fpBIdx)
 
