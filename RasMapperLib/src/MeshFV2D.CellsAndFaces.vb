@@ -907,7 +907,7 @@ Partial Public Class MeshFV2D
 
         ' When start, middle and end all snap to one face, a single range is returned.
         ' Example: the start projects 3 along a face of length 10, giving tBegin -3 and tEnd
-        ' 10.
+        ' 7.
         If fIdxBegin = fIdxEnd AndAlso fIdxBegin = fIdxMid Then
 
             ' Invert its polyline if heading CW to encode the correct direction
@@ -918,7 +918,7 @@ Partial Public Class MeshFV2D
             Dim pt = magnetizedPline.FirstPointM()
             Dim startPf = fPline.NearestPointOnPolyline(pt)
             Dim tBegin As Double = -1.0# * fPline.DistanceAlong(startPf)
-            Dim tEnd As Double = fPline.Length
+            Dim tEnd As Double = tBegin + fPline.Length
             out.Add(New ProfileFaceRange(fIdxBegin, fpActive, fpEnd, tBegin, tEnd))
 
         Else
