@@ -664,16 +664,13 @@ Partial Public Class MeshFV2D
         ' Returns Nothing for an invalid perimeter. Callers must check for this.
         If Not _perimeter.IsValid Then Return Nothing
         Dim lnLayer As New PolylineFeatureLayer(name)
+        ' The ring repeats its first point at the end, so this loop also draws the closing segment.
         For i = 0 To _perimeter.Count - 2
             Dim seg As New PointMs
             seg.Add(_perimeter.PointM(i))
             seg.Add(_perimeter.PointM(i + 1))
             lnLayer.AddFeature(New Polyline(seg))
         Next
-        Dim lastSeg As New PointMs
-        lastSeg.Add(_perimeter.PointM(_perimeter.Count - 2))
-        lastSeg.Add(_perimeter.PointM(_perimeter.Count - 1))
-        lnLayer.AddFeature(New Polyline(lastSeg))
 
         lnLayer.ChangeSymbology(New PointSymbol(PointSymbolType.Circle, 7, Color.Black, Color.Red))
         lnLayer.ChangeSymbology(New Pen(Brushes.Black, 3))
