@@ -493,7 +493,7 @@ Partial Public Class MeshFV2D
         For fidx As Integer = 0 To cel.Faces.Count - 1
             Dim faceIdx As Integer = cel.Faces(fidx)
             Dim nvec As ParticleTracking.Vector2D = FaceNormal(faceIdx)
-            Dim v As Single = localFaceVelocities(c)
+            Dim v As Single = localFaceVelocities(fidx)
             sumPx += nvec.X * v
             sumPy += nvec.Y * v
         Next
