@@ -252,10 +252,9 @@ Partial Public Class MeshFV2D
         Dim dff As Single = up - eFace ' Difference between Upstream WSEL and adjacent face elevation (based on EG formula)
 
         Dim wasCritCapUsed As Boolean
-        ' Only the wasCritCapUsed flag from this call feeds the branches below. Every estimate in
-        ' this method starts from the upstream level eEst.
-        AvgWaterSurfaceWithCritCheck(cellWSA, cellWSB, up, eFace, wasCritCapUsed)
-        Dim eEst As Single = up
+        ' The average or critical-capped value eEst and the wasCritCapUsed flag from this call
+        ' feed the branches below.
+        Dim eEst As Single = AvgWaterSurfaceWithCritCheck(cellWSA, cellWSB, up, eFace, wasCritCapUsed)
 
         ' Check for levee scenario
         If wasCritCapUsed AndAlso du2 / dff > 2 Then
@@ -499,11 +498,13 @@ Partial Public Class MeshFV2D
                         Dim centerLine As SegmentM = New SegmentM(_cells(f.cellA).Point, _cells(f.cellB).Point)
                         Dim intersect As PointIntersect = perim.GetLineIntersection(centerLine)
 
-                        ' Unlike the uncached path in GetFaceMidSide, this accepts the centre-line
-                        ' crossing anywhere along the face, without the DefaultMinFaceLengthRatio
-                        ' limit.
+                        ' As in the uncached path in GetFaceMidSide, the centre-line crossing is
+                        ' accepted only within the DefaultMinFaceLengthRatio limit.
                         If intersect IsNot Nothing Then
-                            midPoint = intersect.APointOnPolyline
+                            Dim lenFrac As Double = perim.DistanceAlong(intersect.APointOnPolyline) / perim.Length
+                            If lenFrac > DefaultMinFaceLengthRatio And lenFrac < (1 - DefaultMinFaceLengthRatio) Then
+                                midPoint = intersect.APointOnPolyline
+                            End If
                         End If
 
                     End If
@@ -558,7 +559,8 @@ Partial Public Class MeshFV2D
     Public Function FaceCentroidPoint(fidx As Integer) As PointM
         Dim segment As SegmentM = FaceSegment(fidx)
         Dim dist As Single = FaceCentroidDistance(fidx)
-        Return FaceSegment(fidx).MidPoint()
+        Dim segLen As Double = System.Math.Sqrt((segment.B.X - segment.A.X) ^ 2 + (segment.B.Y - segment.A.Y) ^ 2)
+        Return segment.Portion(0, dist / segLen).B
     End Function
 
 
