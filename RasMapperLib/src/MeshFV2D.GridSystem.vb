@@ -259,10 +259,10 @@ Partial Public Class MeshFV2D
         If hr.ExistsAsDataset(CellMinimumDatset(meshgroup)) Then
             Using cellMinReader As HDFBufferedReader(Of Single) = New HDFBufferedReader(Of Single)(hr, CellMinimumDatset(meshgroup))
 
-                ' Values are read only when the dataset has strictly more rows than the array. For
-                ' example, 100 cells need at least 101 rows, and exactly 100 rows returns False.
+                ' Values are read only when the dataset has at least as many rows as the array. For
+                ' example, 100 cells need at least 100 rows, and 99 rows returns False.
                 ' The first cellMinimum.Count rows are read in order.
-                If cellMinReader.Rows > cellMinimum.Count Then
+                If cellMinReader.Rows >= cellMinimum.Count Then
                     For CellMinElev As Integer = 0 To cellMinimum.Count - 1
                         cellMinReader.ReadRow(cellMinimum(CellMinElev))
                     Next
@@ -451,6 +451,7 @@ Partial Public Class MeshFV2D
 
         ' The returned mesh is rebuilt with the perimeter and breakline only; the naive face
         ' segments are not enforced in it.
+        counter.Clear()
         meshTin = del.ComputeTIN(perim, New List(Of Polyline)(New Polyline() {breakline}), cellCenters, Nothing, False, Double.NaN, ReportProgress, Nothing, GetMassPoint_DeleteDupl, MBR, Double.NaN)
 
         Return ValidateDuplicatePoints(meshTin, cellCenters, counter)
