@@ -525,9 +525,9 @@ Partial Public Class MeshFV2D
         If GetType(T) Is GetType(Polygon) Then
             layer = New PolygonFeatureLayer(layerName)
         ElseIf GetType(T) Is GetType(Polyline) Then
-            layer = New PolygonFeatureLayer(layerName)
+            layer = New PolylineFeatureLayer(layerName)
         ElseIf GetType(T) Is GetType(Points) Then
-            layer = New PolygonFeatureLayer(layerName)
+            layer = New MultiPointFeatureLayer(layerName)
         Else
             ' Any other feature type is ignored and nothing is exported.
             Return
