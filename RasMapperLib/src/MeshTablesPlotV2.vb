@@ -107,6 +107,7 @@ Public Class MeshTablesPlotV2
 
         For i As Integer = 0 To 5
             Dim dgv = _dgvs(i)
+            Dim plt = _plots(i)
             dgv.ContextMenuStrip = New System.Windows.Forms.ContextMenuStrip
             ' SetupTable reads this item as Items(0), so it must stay the first entry of each
             ' grid's menu.
@@ -119,7 +120,7 @@ Public Class MeshTablesPlotV2
                                                                                                                            ' rebuilt.
                                                                                                                            tsi.Checked = Not tsi.Checked
                                                                                                                        End If
-                                                                                                                       SetupTable(_dgvs(i), _plots(i))
+                                                                                                                       SetupTable(dgv, plt)
                                                                                                                    End Sub)
         Next i
 
