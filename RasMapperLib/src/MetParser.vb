@@ -75,6 +75,7 @@ Public Class MetParser
                 End If
             Catch ex As Exception 'Parsing the 1 point met time series doesn't make or break the whole run, so just move on
                 prog.ReportError(ex.Message)
+                results.Add(Nothing)
             End Try
         Next
         'I think we want to close the DSS readers at this point, and clear things out.
@@ -129,6 +130,7 @@ Public Class MetParser
                 End If
             Catch ex As Exception 'Parsing the 1 point met Paired Data doesn't make or break the whole run, so just move on
                 prog.ReportError(ex.Message)
+                results.Add(Nothing)
             End Try
         Next
         'I think we want to close the DSS readers at this point, and clear things out.
@@ -460,7 +462,7 @@ Public Class MetParser
                 prog.ReportError($"{pathDSS}: Could not parse a value of type {colTypes(1).InSingleQuotes} {colNames(1).InParentheses} from {paired.UnitsDependent.InSingleQuotes} or {paired.UnitsIndependent.InSingleQuotes}")
                 Return Nothing
             Else
-                Return New MetPairedData(ordinates, values, paired.UnitsDependent, paired.TypeDependent, paired.UnitsIndependent, paired.TypeIndependent)
+                Return New MetPairedData(values, ordinates, paired.UnitsDependent, paired.TypeDependent, paired.UnitsIndependent, paired.TypeIndependent)
             End If
         Else
             Return New MetPairedData(ordinates, values, paired.UnitsIndependent, paired.TypeIndependent, paired.UnitsDependent, paired.TypeDependent)
