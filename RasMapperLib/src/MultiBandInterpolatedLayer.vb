@@ -103,7 +103,7 @@ Public Class MultiBandInterpolatedLayer
     Public ReadOnly Property CurrentProfileName As String
         Get
             Me.EnsureMetadataLoaded()
-            If _currentBandIndex < 0 OrElse _currentBandIndex >= _loadedBands.Count Then
+            If _loadedBands Is Nothing OrElse _currentBandIndex < 0 OrElse _currentBandIndex >= _loadedBands.Count Then
                 Return "None"
             Else
                 Return _loadedBands(_currentBandIndex)
@@ -114,7 +114,9 @@ Public Class MultiBandInterpolatedLayer
     Public ReadOnly Property AvailableProfiles As IList(Of String) Implements IAnimatingLayer.AvailableProfiles
         Get
             Me.EnsureMetadataLoaded()
-            ' Returns a copy, so callers cannot change the layer's own band list.
+            ' Returns a copy, so callers cannot change the layer's own band list. The list is
+            ' still Nothing when the source file does not exist.
+            If _loadedBands Is Nothing Then Return New List(Of String)
             Return _loadedBands.ToList()
         End Get
     End Property
@@ -256,7 +258,7 @@ Public Class MultiBandInterpolatedLayer
             ' The band's own nodata value is swapped for the layer's NoData, so later code
             ' only has one sentinel to check.
             Dim noData = CSng(gdr.GetNoData(profileIndex))
-            values = rasterData.Bands(profileIndex)
+            values = rasterData.Bands(0)
 
             Dim region = rasterData.ValidRegion
             ' values may already hold the band read above even when this returns False.
@@ -322,7 +324,7 @@ Public Class MultiBandInterpolatedLayer
             Next
         Else
             Dim xy() As Double = New Double() {pt.X, pt.Y}
-            Projector.TransformPoints(Me._dataProjection, SharedData.SRSProjection, xy)
+            Projector.TransformPoints(SharedData.SRSProjection, Me._dataProjection, xy)
             Dim ptC = New PointM(xy(0), xy(1))
             If Not Me._dataRaster.Contains(ptC) Then Return False
             Dim idx = Me._dataRaster.CellIndex(ptC)
@@ -396,7 +398,7 @@ Public Class MultiBandInterpolatedLayer
         For i = 0 To dtToIndex.Count - 1
             Dim dt = dtToIndex.Keys(i)
             Dim x = dtToIndex.Values(i)
-            If dt >= startTime AndAlso dt <= endTime Then
+            If dt >= startTime AndAlso (dt <= endTime OrElse inRangeDTs.Count > 0) Then
                 ' The band just before the plan start is kept too, so the written series
                 ' begins at or before the start. With bands at hours 0, 1 and 2 and a start at
                 ' 1.5, it writes 1 and then 2.
@@ -518,7 +520,7 @@ Public Class MultiBandInterpolatedLayer
         Me.EnsureMetadataLoaded()
         ' An unknown name gives -1. The field is set directly, so OnCurrentBandChanged is not
         ' raised.
-        Me._currentBandIndex = Me._loadedBands.IndexOf(profile)
+        Me._currentBandIndex = If(Me._loadedBands Is Nothing, -1, Me._loadedBands.IndexOf(profile))
     End Sub
     Public Sub SetToMaxProfile() Implements IAnimatingLayer.SetToMaxProfile
         _currentBandIndex = -1
