@@ -368,7 +368,7 @@ Public Class MultiPoint
         If points.Count = 0 Then Exit Sub
 
         Dim newPoints As List(Of PointM) = Nothing
-        ListExtensionMethods.InsertRange(Of PointM)(_pointM, newPoints, _pointM.Count, points)
+        ListExtensionMethods.InsertRange(Of PointM)(_pointM, newPoints, startIdx, points)
         If newPoints Is Nothing Then
             _pointM = New List(Of PointM)
         Else
@@ -392,6 +392,7 @@ Public Class MultiPoint
         Next
 
         '/// Remove from the point col - just copy into copy col if not marked for deletion.
+        If TypeOf _pointM Is PointM() Then _pointM = New List(Of PointM)(_pointM)
         If indexes.Count <= 2 Then
             ' Removing from the back keeps the remaining lower marked indexes valid.
             For i As Integer = _pointM.Count - 1 To 0 Step -1
@@ -1047,7 +1048,9 @@ Public Class MultiPoint
 
                     Dim poly As Polygon = New Polygon(binAsPolygon)
                     ' An alpha of 0 makes the fill invisible, so only the bin outlines are drawn.
-                    poly.PlotFeature(raster, g, New Pen(Color.Black, 1), New SolidBrush(Color.FromArgb(0, Color.Black)), Nothing)
+                    Using binPen As New Pen(Color.Black, 1), binBrush As New SolidBrush(Color.FromArgb(0, Color.Black))
+                        poly.PlotFeature(raster, g, binPen, binBrush, Nothing)
+                    End Using
                 Next
             End If
 
