@@ -103,6 +103,7 @@ Public Class MultiPointEditable
             End If
         Next
         PointDataChanged()
+        If hadspatialindex Then RefreshSpatialIndex()
     End Sub
 
     Public Sub InsertPoint(point As PointM, index As Integer) Implements EditLayers.IEditableFeature.InsertPoint
@@ -159,12 +160,13 @@ Public Class MultiPointEditable
     End Sub
 
     Public Sub SetPoint(idx As Integer, pt As PointM)
+        Dim oldpoint = _pointM(idx)
+        _pointM(idx) = pt
+        PointDataChanged()
         If Not EnsureSpatialIndex() Then
-            Dim oldpoint = _pointM(idx)
             _pointQuadTree.RemoveCoordinate(oldpoint.X, oldpoint.Y)
             _pointQuadTree.Insert(pt.X, pt.Y, idx)
         End If
-        _pointM(idx) = pt
     End Sub
 
     Public Sub DeletePoints(indexes As IList(Of Integer)) Implements EditLayers.IEditableFeature.DeletePoints
