@@ -84,4 +84,20 @@ Public Class CalculatedRasterTests
             Assert.Equal(3 * 109.0F, grid(9, 4))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A calculated layer whose script names a terrain the project no longer has: drawing it gives
+    ''' no values instead of failing on every redraw.
+    ''' </summary>
+    <Fact>
+    Public Sub LayerNamingAMissingTerrainDrawsNothing()
+        Dim dir = NewFolder()
+        Dim script1 = Path.Combine(dir, "Calculated Layers", "Gone.rasscript")
+        Window.Run(Sub()
+                       OpenWindow(dir)
+                       Dim calc As New CalculatedLayer(script1, New List(Of RasterMapDefinition), New List(Of String) From {"Removed Terrain"}, New List(Of String), Script("2"))
+                       Dim values() As Single = Nothing
+                       Assert.False(calc.Resample(New RasterM(New PointM(500000, 4000100), 10, 10, 10), values))
+                   End Sub)
+    End Sub
 End Class

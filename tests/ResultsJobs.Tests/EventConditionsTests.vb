@@ -45,4 +45,33 @@ Public Class EventConditionsTests
             Assert.All(cells.Take(16), Sub(c) Assert.Equal(0, c))
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A constant wind asked for its velocities without a magnitude array, as the optional argument
+    ''' allows: the magnitude comes back filled for every cell of the grid.
+    ''' </summary>
+    <Fact>
+    Public Sub ConstantWindGivesMagnitudesWithoutAnArrayFromTheCaller()
+        Dim wind As New ConstantWindLayer("Wind", 3.0F, 4.0F)
+        Dim vx() As Single = Nothing, vy() As Single = Nothing, mag() As Single = Nothing
+        wind.ResampleVelocities(New RasterM(2, 3, 30, 0, 20, 0), vx, vy, mag)
+        Assert.Equal(6, mag.Length)
+        Assert.All(mag, Sub(m) Assert.Equal(5.0F, m))
+        Assert.All(vx, Sub(v) Assert.Equal(3.0F, v))
+    End Sub
+
+    ''' <summary>
+    ''' Accumulated precipitation over a constant precipitation, which has no profiles: the animation
+    ''' controls' max profile and a profile name both leave it on the null profile.
+    ''' </summary>
+    <Fact>
+    Public Sub AccumulatedConstantPrecipitationStaysOnTheNullProfile()
+        Dim acc As New AccumulatedPrecipitationLayer(New ConstantPrecipitationLayer("Precipitation", 2.0F))
+        acc.SetToMinProfile()
+        acc.TrySetProfile("01JAN2000 01:00:00")
+        Assert.True(acc.IsNullProfile)
+        acc.SetToMaxProfile()
+        Assert.True(acc.IsNullProfile)
+        Assert.Equal("None", acc.CurrentProfileName)
+    End Sub
 End Class
