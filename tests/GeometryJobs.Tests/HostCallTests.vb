@@ -98,4 +98,42 @@ Public Class HostCallTests
         Assert.Equal({2, 2, 3}, counts)
         Assert.Equal({0.0, 10.0, 20.0, 30.0, 40.0, 50.0, 60.0}, x)
     End Sub
+    ' A feature row the user adds in the grid has no line yet: it gets the next FID, can be selected,
+    ' and comes back with no points when OK is pressed.
+    <Fact>
+    Public Sub EditGISDataTableTakesARowAddedInTheGrid()
+        Dim rows As Integer = 1
+        Dim fids() As Integer = Nothing, counts() As Integer = {2}
+        Dim edited(,) As String = Nothing
+        Dim x() As Double = {0, 10}, y() As Double = {0, 0}
+        Dim ok As Boolean
+        Dim fault As Exception = Nothing
+        RunSta(
+            Sub()
+                FeatureEditorToolbarTests.WhenShown(Function(f) TypeOf f Is RasMapperLib.EditGISDataTable,
+                                    Sub(dlg)
+                                        Try
+                                            Dim grid = DirectCast(dlg.Controls.Find("dgvFeatures", True).Single(), System.Windows.Forms.DataGridView)
+                                            Dim tbl = DirectCast(grid.DataSource, System.Data.DataTable)
+                                            Dim added = tbl.NewRow()
+                                            added(4) = "Lower"
+                                            tbl.Rows.Add(added)
+                                            grid.ClearSelection()
+                                            grid.Rows(1).Selected = True
+                                            DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                        Catch ex As Exception
+                                            fault = ex
+                                            dlg.Close()
+                                        End Try
+                                    End Sub)
+                ok = New RasMapperLib.RASMapperCom().EditGISDataTable(rows, 1, {"Name"}, New String(,) {{"Upper"}}, {0}, fids, edited, counts, x, y)
+            End Sub)
+
+        Assert.Null(fault)
+        Assert.True(ok)
+        Assert.Equal(2, rows)
+        Assert.Equal({0, 1}, fids)
+        Assert.Equal("Lower", edited(1, 0))
+        Assert.Equal({2, 0}, counts)
+    End Sub
 End Class
