@@ -345,6 +345,31 @@ Public Class FeatureEditorToolbarTests
                    End Sub)
     End Sub
 
+    ' A row added in the View/Edit Points table of a line with Z, with X and Y typed and Z left
+    ' empty: the table's Add Value passes over the empty cell, and OK gives a point with no Z.
+    <Fact>
+    Public Sub LinePointWithAnEmptyZCellIsAddedFromTheToolbar()
+        WithMapper(Sub(mapper)
+                       Dim layer = NewLayer(Of RasMapperLib.Polyline)(mapper, "Lines")
+                       layer.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({New RasMapperLib.PointM(0, 0, 5), New RasMapperLib.PointM(10, 0, 6)})))
+                       layer.SelectedFeatures.Add(0)
+                       WhenShown(Function(f) TypeOf f Is RasMapperLib.EditPoints,
+                                 Sub(dlg)
+                                     Dim grid = DirectCast(dlg.Controls.Find("dgv", True).Single(), System.Windows.Forms.DataGridView)
+                                     DirectCast(grid.DataSource, System.Data.DataTable).Rows.Add(20.0, 0.0)
+                                     grid.SelectAll()
+                                     AnswerInputBox("1")
+                                     DirectCast(dlg.Controls.Find("btnAdd", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                     DirectCast(dlg.Controls.Find("btnOK", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                 End Sub)
+                       Click(mapper, "tsmiEditPoints")
+                       Dim pts = CType(layer.Feature(0), RasMapperLib.Polyline).CopyPoints()
+                       Assert.Equal({1.0, 11.0, 21.0}, Xs(layer.Feature(0)))
+                       Assert.Equal({6.0, 7.0}, {pts(0).Z, pts(1).Z})
+                       Assert.True(Double.IsNaN(pts(2).Z))
+                   End Sub)
+    End Sub
+
     ' Copy, Delete and Paste from the Tools menu: copy takes the selection (or all features when
     ' none is selected), delete can be undone, paste adds the copies back; all of them pasted into
     ' another layer are saved by its "Save Features to Shapefile" and read back.
