@@ -5,19 +5,9 @@ Public Class TerrainModificationTests
 
     <Fact>
     Public Sub RectangleModificationSavedInTheTerrainFileRaisesTheResampledTerrain()
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
-        Dim asc As String = Path.Combine(dir, "ground.asc")
-        Dim lines As New List(Of String) From {"ncols 20", "nrows 20", "xllcorner 0", "yllcorner 0", "cellsize 1", "NODATA_value -9999"}
-        lines.AddRange(Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("5", 20)), 20))
-        File.WriteAllLines(asc, lines)
-        ' Saved here without an edit session, so the layer must not reload itself from the file it writes.
-        RasMapperLib.SharedData.ListenForSourceFileChanges = False
-        Dim create As New RasMapperLib.TerrainComputable(New TiffAssist.TiffMetadata(Of Single)(-9999), False, Nothing,
-                                                         New List(Of String) From {asc}, dir, "T", Single.NaN, False, True, False)
-        create.Run(CType(Nothing, Global.Utility.Progress.ProgressReporter))
-        Assert.True(create.Succeeded)
+        Dim terrainFile As String = FlatTerrain()
 
-        Dim terrain As New RasMapperLib.TerrainLayer("T", create.TerrainFilename)
+        Dim terrain As New RasMapperLib.TerrainLayer("T", terrainFile)
         Dim pads As New RasMapperLib.RectangleElevationModificationLayer("Pads")
         terrain.Modifications.Nodes.Insert(0, pads)
         pads.AddFeature(New RasMapperLib.RectangleFeature(New RasMapperLib.PointM(10, 10), 4, 4))
@@ -25,7 +15,7 @@ Public Class TerrainModificationTests
         pads.SetElevationModificationType(0, RasMapperLib.ElevationModificationType.TakeHigher)
         Assert.True(pads.Save())
 
-        Dim reopened As New RasMapperLib.TerrainLayer("T", create.TerrainFilename)
+        Dim reopened As New RasMapperLib.TerrainLayer("T", terrainFile)
         Dim readBack = Assert.IsType(Of RasMapperLib.RectangleElevationModificationLayer)(reopened.Modifications.AllModifiers.Single())
         Assert.Equal(RasMapperLib.ElevationModificationType.TakeHigher, readBack.GetElevationModificationType(0))
         ' 20 x 20 cells of size 1: the 4 x 4 pad centred on (10, 10) covers 16 cell centres.
@@ -39,4 +29,55 @@ Public Class TerrainModificationTests
         Assert.Equal(10.0F, reopened.ComputeProfile(line).Max(Function(p) p.Y))
         Assert.Equal(5.0F, reopened.ComputeProfile(line, Single.NaN, False).Max(Function(p) p.Y))
     End Sub
+
+    <Fact>
+    Public Sub CircleModificationRaisesTheProfileAlongTheWholeChordItCuts()
+        Dim terrainFile As String = FlatTerrain()
+
+        Dim terrain As New RasMapperLib.TerrainLayer("T", terrainFile)
+        Dim mounds As New RasMapperLib.EllipseElevationModificationLayer("Mounds")
+        terrain.Modifications.Nodes.Insert(0, mounds)
+        mounds.AddFeature(New RasMapperLib.Ellipse(New RasMapperLib.PointM(10, 10), 3))
+        mounds.SetElevationModificationValue(0, 10.0F)
+        mounds.SetElevationModificationType(0, RasMapperLib.ElevationModificationType.TakeHigher)
+
+        ' The line y = 10.5 from x = 0.5 crosses the circle of radius 3 at x = 10 -/+ sqrt(8.75),
+        ' that is at stations 9.5 -/+ 2.958.
+        Dim line As New RasMapperLib.Polyline(New RasMapperLib.PointMs From {New RasMapperLib.PointM(0.5, 10.5), New RasMapperLib.PointM(19.5, 10.5)})
+        Dim raised = terrain.ComputeProfile(line).Where(Function(p) p.Y = 10.0F).Select(Function(p) p.X).ToList()
+        Assert.NotEmpty(raised)
+        Assert.Equal(6.542, raised.Min(), 2)
+        Assert.Equal(12.458, raised.Max(), 2)
+    End Sub
+
+    <Fact>
+    Public Sub RotatedEllipseAndHalfEllipseMeetTheirShapeWhereTheyAreDrawn()
+        ' Radii 10 and 2 turned a quarter: the shape runs from y = 0 to y = 20 and x = 8 to 12.
+        Dim turned As New RasMapperLib.Ellipse(New RasMapperLib.PointM(10, 10), 10, 2, 90)
+        Assert.True(turned.Intersects(New RasMapperLib.Extent(11, 9, 19, 17)))
+        Assert.False(turned.Intersects(New RasMapperLib.Extent(19, 15, 11, 9)))
+
+        ' The top half of the same radii turned 45 degrees is drawn turned clockwise, so its cut
+        ' runs through the centre along (1, -1). The point (11, 7) lies on the cut-off side,
+        ' sqrt(2) from the cut, and 3 from the cut unturned.
+        Dim half As New RasMapperLib.Ellipse(New RasMapperLib.PointM(10, 10), 10, 2, 45, RasMapperLib.EllipseSection.Top)
+        Assert.False(half.Contains(New RasMapperLib.PointM(11, 7)))
+        Assert.Equal(Math.Sqrt(2), half.PerimeterDistanceToPoint(New RasMapperLib.PointM(11, 7)), 3)
+    End Sub
+
+    ''' <summary>A terrain of 20 x 20 cells of size 1 from (0, 0), all at elevation 5.</summary>
+    Private Shared Function FlatTerrain() As String
+        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+        Dim asc As String = Path.Combine(dir, "ground.asc")
+        Dim lines As New List(Of String) From {"ncols 20", "nrows 20", "xllcorner 0", "yllcorner 0", "cellsize 1", "NODATA_value -9999"}
+        lines.AddRange(Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("5", 20)), 20))
+        File.WriteAllLines(asc, lines)
+        ' Saved here without an edit session, so the layer must not reload itself from the file it writes.
+        RasMapperLib.SharedData.ListenForSourceFileChanges = False
+        Dim create As New RasMapperLib.TerrainComputable(New TiffAssist.TiffMetadata(Of Single)(-9999), False, Nothing,
+                                                         New List(Of String) From {asc}, dir, "T", Single.NaN, False, True, False)
+        create.Run(CType(Nothing, Global.Utility.Progress.ProgressReporter))
+        Assert.True(create.Succeeded)
+        Return create.TerrainFilename
+    End Function
 End Class
