@@ -352,4 +352,12 @@ Public Class GeometryFeatureSetTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub ComputationPointsInsertedAtTheStartComeFirst()
+        ' The 2D area's computation points as its editor holds them; an edit that inserts points
+        ' at an index puts them there.
+        Dim pts As New RasMapperLib.MultiPointEditable(New RasMapperLib.PointMs({10.0, 20.0, 30.0}, {0.0, 0.0, 0.0}))
+        pts.InsertPoints(0, New List(Of RasMapperLib.PointM) From {New RasMapperLib.PointM(5.0, 0.0)})
+        Assert.Equal({5.0, 10.0, 20.0, 30.0}, Enumerable.Range(0, pts.Count).Select(Function(i) pts.Point(i).X))
+    End Sub
 End Class

@@ -1,5 +1,6 @@
 ' A plan written by another program may hold contiguous (not chunked) datasets; the
-' buffered reader that results sampling reads them through must still get every row.
+' buffered reader that results sampling reads them through must still get every row, and a
+' geometry's cell minimum elevations, stored one row per cell, are read through it too.
 Public Class HdfBufferedReaderTests
 
     <Fact>
@@ -75,5 +76,22 @@ Public Class HdfBufferedReaderTests
 
         Assert.Equal(New Object() {3, 1.25}, read.Rows(0).ItemArray)
         Assert.Equal(New Object() {4, 2.5}, read.Rows(1).ItemArray)
+    End Sub
+
+    <Fact>
+    Public Sub CellMinimumIsReadFromADatasetWithOneRowPerCell()
+        Dim file As String = Path.Combine(NewFolder(), "geometry.hdf")
+        Using w As New H5Assist.H5Writer(file)
+            w.WriteUncompressed("/Cells Minimum Elevation", New Single() {10.5F, 11.5F, 12.5F})
+        End Using
+
+        Dim cellMinimum(2) As Single
+        Dim read As Boolean
+        Using r As New H5Assist.H5Reader(file)
+            read = RasMapperLib.MeshFV2D.GetCellMinimum(r, "", cellMinimum)
+        End Using
+
+        Assert.True(read)
+        Assert.Equal(New Single() {10.5F, 11.5F, 12.5F}, cellMinimum)
     End Sub
 End Class
