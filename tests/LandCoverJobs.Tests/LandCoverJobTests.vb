@@ -188,4 +188,48 @@ Public Class LandCoverJobTests
         Assert.Equal(soils.SourceFilename, g.SedimentSoilsLayer.SourceFilename)
         Assert.Equal(2.5F, g.InfiltrationLayer.GetTileValues(New Single(0) {}, New RasterM(1, 1, 500021, 500020, 4000051, 4000050), "Maximum Deficit")(0))
     End Sub
+
+    ' "Edit Classification Value" on a classification polygon opens ManningsNValuePolygonEditorDialog.
+    ' Its value box lets a lone period through; OK then leaves the dialog open with no result, and a
+    ' number typed after it is taken.
+    <Fact>
+    Public Sub ClassificationValueDialogRejectsALonePeriodAndTakesANumber()
+        Dim dir = NewFolder()
+        Dim lc = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "LC.hdf"), LandCoverLayer.LandCoverType.LandCover, WriteCoverShapefile(dir), "Class", 10)
+        Window.Run(Sub()
+                       Using dlg As New ManningsNValuePolygonEditorDialog(lc, "Forest")
+                           Dim periodLeftItOpen As Boolean = False
+                           WhenShown(Function(f) f Is dlg,
+                                     Sub(d)
+                                         Field(Of TextBox)(d, "txtnValue").Text = "."
+                                         Field(Of Button)(d, "btnOk").PerformClick()
+                                         periodLeftItOpen = d.Visible AndAlso Not dlg.Result
+                                         Field(Of TextBox)(d, "txtnValue").Text = "0.08"
+                                         Field(Of Button)(d, "btnOk").PerformClick()
+                                     End Sub)
+                           dlg.ShowDialog()
+                           Assert.True(periodLeftItOpen)
+                           Assert.True(dlg.Result)
+                           Assert.Equal("Forest", dlg.Classification)
+                           Assert.Equal({0.08F}, dlg.Values)
+                       End Using
+                   End Sub)
+    End Sub
+
+    ' An old Manning's n layer (LandCover, added by "Add existing land cover") whose HDF comes from
+    ' a RAS Beta version holds names and IDs but no n values: the n of a listed ID is undefined, as
+    ' the layer's properties table shows it.
+    <Fact>
+    Public Sub OldManningsNLayerWithoutNValuesGivesUndefinedN()
+        Dim dir = NewFolder()
+        Dim lc = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "LC.hdf"), LandCoverLayer.LandCoverType.LandCover, WriteCoverShapefile(dir), "Class", 10)
+        File.Copy(lc.TiffFilename, Path.Combine(dir, "Old.tif"))
+        Using w As New H5Assist.H5Writer(Path.Combine(dir, "Old.hdf"))
+            w.WriteArray(LandCover.NAMES_HDF, New String() {"Open Water", "Forest"})
+            w.WriteArray(LandCover.IDS_HDF, New Byte() {11, 41})
+        End Using
+        Dim old As New LandCover("Old", Path.Combine(dir, "Old.tif"))
+        Assert.Contains("old RAS Beta version", old.ErrorMessage)
+        Assert.Equal(LandCover.UndefinedMann, old.GetManningsN(41))
+    End Sub
 End Class
