@@ -570,7 +570,7 @@ Public Class Points
         End Get
     End Property
 
-    Public Overridable ReadOnly Property MaxZ As Double
+    Public Overrides ReadOnly Property MaxZ As Double
         Get
             If HasZ Then
                 Return _pointM(_maxZ).Z
@@ -580,7 +580,7 @@ Public Class Points
         End Get
     End Property
 
-    Public Overridable ReadOnly Property MinZ As Double
+    Public Overrides ReadOnly Property MinZ As Double
         Get
             If HasZ Then
                 Return _pointM(_minZ).Z
@@ -590,7 +590,7 @@ Public Class Points
         End Get
     End Property
 
-    Public Overridable ReadOnly Property MaxM As Double
+    Public Overrides ReadOnly Property MaxM As Double
         Get
             If HasM Then
                 Return _pointM(_maxM).M
@@ -600,7 +600,7 @@ Public Class Points
         End Get
     End Property
 
-    Public Overridable ReadOnly Property MinM As Double
+    Public Overrides ReadOnly Property MinM As Double
         Get
             If HasM Then
                 Return _pointM(_minM).M
