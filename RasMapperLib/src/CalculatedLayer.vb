@@ -758,7 +758,6 @@ Public Class CalculatedLayer
       Dim mapXStorageArea = results.Geometry.StorageArea
       mapXStorageArea.FeatureTable()
     Next
-    Dim save As Integer = MeshFV2D.PixelRenderingCutoff
     MeshFV2D.PixelRenderingCutoff = 0
     terrain.Level0StitchTIN()
 

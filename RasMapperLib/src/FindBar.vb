@@ -75,10 +75,7 @@ Partial Public Class FindBar
             ' combos already built, so filter i can depend on filters 0 to i-1. Unselected combos
             ' send "" to keep positions aligned.
             For i As Integer = 0 To layer.GetNumberOfFilters - 1
-                Dim currentFilters As New List(Of String)
-                For k As Integer = 0 To i - 1
-                    currentFilters.Add(If(FilterComboFor(k)?.SelectedItem IsNot Nothing, FilterComboFor(k).SelectedItem.ToString(), ""))
-                Next
+                Dim currentFilters As List(Of String) = FilterSelections(i)
                 Dim filters() As String = layer.GetFilters(i, currentFilters.ToArray(), _overrideFeatureRowFilter)
                 ' A Nothing list skips the filter entirely; it gets no combo and sends "".
                 If filters IsNot Nothing Then
@@ -206,31 +203,17 @@ Partial Public Class FindBar
     Private Sub cbFilter_ItemChanged(sender As Object, e As EventArgs)
         Dim tmpIndex As Integer = 0, selectedFilterIndex As Integer = 0
 
-        Dim currentFilters As New List(Of String)
         For tmpIndex = 0 To _layer.GetNumberOfFilters - 1
-            Dim filterControl As ComboBox = FilterComboFor(tmpIndex)
-            If (filterControl IsNot Nothing AndAlso filterControl.SelectedItem IsNot Nothing) Then
-                currentFilters.Add(filterControl.SelectedItem.ToString())
-            Else
-                currentFilters.Add("")
-            End If
-            If (filterControl IsNot Nothing AndAlso filterControl.Equals(sender)) Then selectedFilterIndex = tmpIndex
+            If sender.Equals(FilterComboFor(tmpIndex)) Then selectedFilterIndex = tmpIndex
         Next
+        Dim currentFilters As List(Of String) = FilterSelections(_layer.GetNumberOfFilters)
 
         Dim changedFilterIndexes As List(Of Integer) = _layer.ReactToFilterChanged(currentFilters.ToArray(), selectedFilterIndex,
                                                           CType(sender, ComboBox).SelectedItem?.ToString())
 
         If changedFilterIndexes.Count > 0 Then
-            Dim filters As New List(Of String)()
             ' Positions with no combo are sent as "".
-            For i As Integer = 0 To _layer.GetNumberOfFilters - 1
-                If (FilterComboFor(i) IsNot Nothing) Then
-                    filters.Add(If(FilterComboFor(i).SelectedItem IsNot Nothing,
-                                   FilterComboFor(i).SelectedItem.ToString(), ""))
-                Else
-                    filters.Add("")
-                End If
-            Next
+            Dim filters As List(Of String) = FilterSelections(_layer.GetNumberOfFilters)
 
             For i As Integer = 0 To changedFilterIndexes.Count - 1
                 Dim changedFilters() As String = _layer.GetFilters(changedFilterIndexes(i), filters.ToArray(), _overrideFeatureRowFilter)
@@ -253,6 +236,18 @@ Partial Public Class FindBar
             If CInt(filterCombo.Tag) = filterNumber Then Return CType(filterCombo, ComboBox)
         Next
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The selected text of each filter number below count, or "" where that filter has no combo
+    ''' or no selection.
+    ''' </summary>
+    Private Function FilterSelections(count As Integer) As List(Of String)
+        Dim selections As New List(Of String)
+        For i As Integer = 0 To count - 1
+            selections.Add(If(FilterComboFor(i)?.SelectedItem?.ToString(), ""))
+        Next
+        Return selections
     End Function
 
     Private Sub cbFilter_KeyDown(sender As Object, e As KeyEventArgs)
@@ -290,14 +285,7 @@ Partial Public Class FindBar
 
     Private Sub btnFind_Click(sender As Object, e As EventArgs) Handles btnFind.Click
 
-        Dim currentFilters As New List(Of String)
-        For i As Integer = 0 To _layer.GetNumberOfFilters - 1
-            If (FilterComboFor(i)?.SelectedItem IsNot Nothing) Then
-                currentFilters.Add(FilterComboFor(i).SelectedItem.ToString())
-            Else
-                currentFilters.Add("")
-            End If
-        Next
+        Dim currentFilters As List(Of String) = FilterSelections(_layer.GetNumberOfFilters)
 
         _layer.Find(currentFilters.ToArray(), tbExpression.Text)
     End Sub
@@ -319,14 +307,7 @@ Partial Public Class FindBar
     End Sub
 
     Private Sub ValidateExpression()
-        Dim currentFilters As New List(Of String)
-        For i As Integer = 0 To _layer.GetNumberOfFilters - 1
-            If (FilterComboFor(i)?.SelectedItem IsNot Nothing) Then
-                currentFilters.Add(FilterComboFor(i).SelectedItem.ToString())
-            Else
-                currentFilters.Add("")
-            End If
-        Next
+        Dim currentFilters As List(Of String) = FilterSelections(_layer.GetNumberOfFilters)
 
         _expressionErrorMsg = _layer.ValidateExpression(currentFilters.ToArray(), tbExpression.Text)
         ' An empty or Nothing message means the expression is valid.

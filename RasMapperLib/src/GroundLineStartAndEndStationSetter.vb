@@ -80,7 +80,6 @@ Public Class GroundLineStartAndEndStationSetter
                 Dim isRowOK = True
                 For c = 0 To _dgvCellOK(dgvRow).Length - 1
                     If Not _dgvCellOK(dgvRow)(c) Then
-                        hadInvalidRows = True
                         isRowOK = False
                         Exit For
                     End If

@@ -559,8 +559,7 @@ Partial Public Class MeshFV2D
     Public Function FaceCentroidPoint(fidx As Integer) As PointM
         Dim segment As SegmentM = FaceSegment(fidx)
         Dim dist As Single = FaceCentroidDistance(fidx)
-        Dim segLen As Double = System.Math.Sqrt((segment.B.X - segment.A.X) ^ 2 + (segment.B.Y - segment.A.Y) ^ 2)
-        Return segment.Portion(0, dist / segLen).B
+        Return segment.Portion(0, dist / segment.Length()).B
     End Function
 
 

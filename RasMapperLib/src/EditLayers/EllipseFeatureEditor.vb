@@ -192,8 +192,8 @@ Namespace EditLayers
             For Each fid In fids
                 Dim e = _ellipseLayer.Ellipse(fid)
                 Dim pt = e.Center
-                Dim mod_x = ((pt.X Mod align) + align) Mod align
-                Dim mod_y = ((pt.Y Mod align) + align) Mod align
+                Dim mod_x = pt.X - align * Math.Floor(pt.X / align)
+                Dim mod_y = pt.Y - align * Math.Floor(pt.Y / align)
                 If mod_x < align / 2 Then
                     pt.X -= mod_x
                 Else

@@ -453,40 +453,30 @@ Public Class PointGenerator
                         If bLineParam Is Nothing OrElse Not bLineParam.EnforceOneCellRadius Then Continue For
                         Dim sp As Double = bLineParam.NearSpacing
 
+                        Dim bufPgons As Polygon()
                         If TypeOf bLineParam.OriginalFeature Is Polygon Then
                             Dim pgon As Polygon = bLineParam.OriginalFeature
                             ' For a region outline, the zone merges a polygon grown by the near
                             ' spacing and one shrunk by it into a multipart polygon.
                             Dim innerBuf As Polygon = GeoProcessing.BufferPolygon(pgon, sp, 1000.0)
                             Dim outerBuf As Polygon = GeoProcessing.BufferPolygon(pgon, -sp, 1000.0)
-                            Dim bufPgons As Polygon() = {innerBuf, outerBuf}
-                            Dim dmz As Polygon = Polygon.MergeToMultipartPolygon(bufPgons)
-                            If dmz IsNot Nothing Then
-                                Dim dmzPkg As PolygonSpatialPackage = GetPolygonConstraint(dmz)
-                                If dmzPkg IsNot Nothing Then
-                                    result.Add(dmzPkg)
-                                    If SharedData.DebugMode AndAlso _trackingDebug Then
-                                        _protectionPolys.AddFeature(dmz)
-                                        _protectionTINs.AddFeature(dmzPkg.DevelopmentTIN.MakeCleanTin)
-                                    End If
-                                End If
-                            End If
+                            bufPgons = {innerBuf, outerBuf}
                         Else
                             Dim ipg As Polygon = Nothing
                             Dim opg As Polygon = Nothing
                             ' For an open line, the zone uses the offset polygons at the near
                             ' spacing on both sides.
                             bLineParam.OriginalFeature.GetOffsetPolygons(CSng(sp), CSng(sp), opg, ipg)
-                            Dim bufPgons As Polygon() = {ipg, opg}
-                            Dim dmz As Polygon = Polygon.MergeToMultipartPolygon(bufPgons)
-                            If dmz IsNot Nothing Then
-                                Dim dmzPkg As PolygonSpatialPackage = GetPolygonConstraint(dmz)
-                                If dmzPkg IsNot Nothing Then
-                                    result.Add(dmzPkg)
-                                    If SharedData.DebugMode AndAlso _trackingDebug Then
-                                        _protectionPolys.AddFeature(dmz)
-                                        _protectionTINs.AddFeature(dmzPkg.DevelopmentTIN.MakeCleanTin)
-                                    End If
+                            bufPgons = {ipg, opg}
+                        End If
+                        Dim dmz As Polygon = Polygon.MergeToMultipartPolygon(bufPgons)
+                        If dmz IsNot Nothing Then
+                            Dim dmzPkg As PolygonSpatialPackage = GetPolygonConstraint(dmz)
+                            If dmzPkg IsNot Nothing Then
+                                result.Add(dmzPkg)
+                                If SharedData.DebugMode AndAlso _trackingDebug Then
+                                    _protectionPolys.AddFeature(dmz)
+                                    _protectionTINs.AddFeature(dmzPkg.DevelopmentTIN.MakeCleanTin)
                                 End If
                             End If
                         End If

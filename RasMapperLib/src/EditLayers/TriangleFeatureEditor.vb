@@ -179,8 +179,8 @@ Namespace EditLayers
             For Each fid As Integer In fids
                 Dim curTriangle As Triangle = _triangleLayer.Triangle(fid)
                 Dim curCenter As PointM = curTriangle.Center
-                Dim dX As Double = ((curCenter.X Mod align) + align) Mod align
-                Dim dY As Double = ((curCenter.Y Mod align) + align) Mod align
+                Dim dX As Double = curCenter.X - align * Math.Floor(curCenter.X / align)
+                Dim dY As Double = curCenter.Y - align * Math.Floor(curCenter.Y / align)
                 If dX < (align / 2) Then
                     curCenter.X -= dX
                 Else
