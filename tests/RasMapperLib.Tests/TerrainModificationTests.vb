@@ -67,7 +67,7 @@ Public Class TerrainModificationTests
 
     ''' <summary>A terrain of 20 x 20 cells of size 1 from (0, 0), all at elevation 5.</summary>
     Private Shared Function FlatTerrain() As String
-        Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+        Dim dir As String = NewFolder()
         Dim asc As String = Path.Combine(dir, "ground.asc")
         Dim lines As New List(Of String) From {"ncols 20", "nrows 20", "xllcorner 0", "yllcorner 0", "cellsize 1", "NODATA_value -9999"}
         lines.AddRange(Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("5", 20)), 20))
