@@ -86,7 +86,7 @@ Public Class MultiPointFeatureLayer
         Me.ComputeExtent()
         Dim ext As Extent = Me.Extent
 
-        _spatialIndexNew = New Global.Utility.Spatial.QuadTree(Of Tuple(Of Integer, Integer))(New Global.Utility.Spatial.Point(ext.Left, ext.Bottom), New Global.Utility.Spatial.Point(ext.Left, ext.Bottom), 1024, 100, 4096)
+        _spatialIndexNew = New Global.Utility.Spatial.QuadTree(Of Tuple(Of Integer, Integer))(New Global.Utility.Spatial.Point(ext.Left, ext.Bottom), New Global.Utility.Spatial.Point(ext.Right, ext.Top), 1024, 100, 4096)
         ' Each key is (feature index, point index), so a hit maps back through
         ' Points(featureIndex).PointM(ptIndex).
         For featureIndex As Integer = 0 To FeatureCount() - 1
