@@ -607,7 +607,7 @@ Public Class ResultsDatasets
             Public Const ProgramName As String = "Program Name"
             Public Const ProgramVersion As String = "Program Version"
             Public Const ProjectFileName As String = "Project File Name"
-            Public Const ProjectTitle As String = "ProjectTitle"
+            Public Const ProjectTitle As String = "Project Title"
             Public Const ShortID As String = "Short ID"
             Public Const SimTimeWindow As String = "Simulation Time Window"
             Public Const TypeOfRun As String = "Type of Run"
