@@ -106,7 +106,7 @@ Public Class NetCDFRasterLayer
         Get
             EnsureFileInfo()
             ' Both -1 and an index past the last time step show as "None" rather than throwing.
-            If CurrentProfileIndex = -1 OrElse CurrentProfileIndex >= _fileDesc.DateTimes.Count Then
+            If CurrentProfileIndex = -1 OrElse _fileDesc.DateTimes Is Nothing OrElse CurrentProfileIndex >= _fileDesc.DateTimes.Count Then
                 Return "None"
             Else
                 Return AvailableProfiles(CurrentProfileIndex)
@@ -122,6 +122,7 @@ Public Class NetCDFRasterLayer
             EnsureFileInfo()
             ' Profile names use Date.ToString, so their text follows the current culture. List
             ' position matches DateTimes, which is what CurrentProfileIndex indexes.
+            If _fileDesc.DateTimes Is Nothing Then Return New List(Of String)
             Return _fileDesc.DateTimes.Select(Function(dt) dt.ToString()).ToList()
         End Get
     End Property
@@ -167,7 +168,7 @@ Public Class NetCDFRasterLayer
         MyBase.PlotLayer(plot, g)
         EnsureFileInfo()
         ' Data is read only when a time step is selected.
-        If IsProfile() Then
+        If IsProfile() AndAlso _fileDesc.GetRawDataAsDouble IsNot Nothing Then
             Using gdal As New GDALRaster(SourceFilename)
             End Using
             Using h5r As New H5Assist.H5Reader(SourceFilename)
@@ -191,7 +192,7 @@ Public Class NetCDFRasterLayer
 
                 Dim raster As New RasterM(New PointM(minx, miny), y.Length, x.Length, dx)
 
-                If String.IsNullOrEmpty(_fileDesc.WKT) Then
+                If Not String.IsNullOrEmpty(_fileDesc.WKT) Then
                     Dim projection As New WKTProjection(_fileDesc.WKT)
                 End If
             End Using
@@ -529,7 +530,8 @@ Public Class NetCDFDescription
     Public Function GetTransformedData(h5r As H5Reader, pfIdx As Integer) As Double(,)
         ' The whole three-dimensional dataset is read again on every call, although only one slice
         ' is kept.
-        Dim raw = Me.GetRawDataAsDouble(h5r)
+        Dim raw = If(Me.GetRawDataAsDouble Is Nothing, Nothing, Me.GetRawDataAsDouble(h5r))
+        If raw Is Nothing Then Return Nothing
         ' The raw array is ordered time, then the two grid axes. A 24 x 100 x 200 dataset with
         ' pfIdx 3 yields the 100 x 200 slice for the fourth time step. pfIdx must lie from 0 to
         ' the time count minus 1.
@@ -556,8 +558,8 @@ Public Class NetCDFDescription
                     ' Cells equal to the fill value keep the raw fill value and get no offset or
                     ' scale. The match is exact Double equality.
                     If hasNoData AndAlso value = Me.NoData Then Continue For
-                    If hasOffset Then value += Me.Offset
                     If hasScaleFactor Then value *= Me.ScaleFactor
+                    If hasOffset Then value += Me.Offset
                     result(i, j) = value
                 Next
             Next
