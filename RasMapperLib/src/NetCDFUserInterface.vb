@@ -14,7 +14,7 @@ Public Class NetCDFUserInterface
         ' Clearing the parser first makes the check below always true, so each chosen file
         ' gets a new description instead of showing the previous file's values.
         Me.parser = Nothing
-        Dim file = New OpenFileDialog()
+        Using file = New OpenFileDialog()
         file.Filter = "NetCDF files (*.nc)|*.nc|All files (*.*)|*.*"
         file.FilterIndex = 1
         file.RestoreDirectory = True
@@ -66,6 +66,7 @@ Public Class NetCDFUserInterface
             ' earlier values.
             Me.TBBrowse.Text = ""
         End If
+        End Using
     End Sub
 
     Private Sub BtnCancel_Click(sender As System.Object, e As System.EventArgs) Handles BtnCancel.Click
@@ -167,7 +168,7 @@ Public Class NetCDFUserInterface
     End Sub
 
     Private Sub BtnBrowsePRJ_Click(sender As System.Object, e As System.EventArgs) Handles BtnBrowsePRJ.Click
-        Dim file = New OpenFileDialog()
+        Using file = New OpenFileDialog()
         file.Filter = "Projection files (*.prj)|*.prj|All files (*.*)|*.*"
         file.FilterIndex = 1
         file.RestoreDirectory = True
@@ -175,6 +176,7 @@ Public Class NetCDFUserInterface
             TBPRJ.Text = file.FileName
             Return
         End If
+        End Using
         ' Cancelling the dialog clears any earlier projection file path.
         TBPRJ.Text = ""
     End Sub
