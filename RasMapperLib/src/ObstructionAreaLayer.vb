@@ -63,7 +63,7 @@ Public MustInherit Class ObstructionAreaLayer
 					SetAutoUpdate(i, False)
 				Next
 			Catch ex As Exception
-
+				Throw
 			End Try
 		End If
 	End Sub
@@ -77,7 +77,7 @@ Public MustInherit Class ObstructionAreaLayer
 			Using New FeatureTableReloadSuppressor(Me)
 				If ext = ".shp" Then
 					Dim errMsg As String = ""
-					ShapefileStorage.WriteShapefile(Me, SourceFilename, errMsg)
+					If Not ShapefileStorage.WriteShapefile(Me, SourceFilename, errMsg) Then Throw New IOException("Could not write '" & SourceFilename & "'. " & errMsg)
 				ElseIf ext = ".h5" OrElse ext = ".hdf" Then
 					Using hdf As New H5Writer(SourceFilename)
 						' With zero features the whole group is removed rather than written
@@ -88,7 +88,7 @@ Public MustInherit Class ObstructionAreaLayer
 						End If
 						Dim atrPath As String = HDFGroupName & "/Attributes"
 						WriteManagedColumns(hdf, atrPath)
-						HDF5Storage.WritePolygonFeatures(Me, hw, HDFGroupName & "/Polygon")
+						HDF5Storage.WritePolygonFeatures(Me, hdf, HDFGroupName & "/Polygon")
 					End Using
 				End If
 			End Using
