@@ -184,9 +184,9 @@ Partial Public Class OutputBlockCollection
       errMessage = "No known results types found."
       Return Nothing
     Catch ex As Exception
-      ' Holds the stack trace, not the exception message. errMessage is set only when Nothing is
+      ' Holds the exception message followed by the stack trace. errMessage is set only when Nothing is
       ' returned.
-      errMessage = ex.StackTrace
+      errMessage = ex.Message & Environment.NewLine & ex.StackTrace
       Return Nothing
     End Try
   End Function
