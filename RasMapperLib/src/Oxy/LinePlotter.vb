@@ -308,6 +308,7 @@ Namespace Oxy
             Dim trDict As Dictionary(Of TerrainLayer, Profile) = Nothing
             Dim terrainSeries As New List(Of OxyPlot.Series.Series)
             Dim lineComputer = GetWSELAgainstOtherComputer(pline, resMap, otherMapType, trDict)
+            If lineComputer Is Nothing Then Return
             Dim plm = lineComputer.Invoke
 
             '*** Add Terrain Plot
@@ -672,6 +673,7 @@ Namespace Oxy
             If res Is Nothing Then Return Nothing
             ' There is no river profile without cross-section intersection points.
             If xsIntersectionPoints.IsNullOrEmpty Then Return Nothing
+            If tr Is Nothing Then Return Nothing
 
             computePts = New RASGeometryMapPoints(geo)
             Dim riverStations As Single() = Nothing
@@ -779,9 +781,15 @@ Namespace Oxy
                 lines.Add(GetLineSeries("XS " & xs.GetRiverStationName(xsID), SharedData.LengthUnits, SharedData.LengthUnits, wStations, wElevations, OxyColors.Green, False))
 
                 If deckProf.IsNullOrEmpty = False Then
+                    For pN = 0 To deckProf.Count - 1
+                        deckProf(pN) = New Point2D(deckProf(pN).X - shift, deckProf(pN).Y)
+                    Next
                     lines.Add(GetLineSeries("Deck Lid (High)", SharedData.LengthUnits, SharedData.LengthUnits, deckProf, OxyColors.Black, True))
                 End If
                 If deckProf2.IsNullOrEmpty = False Then
+                    For pN = 0 To deckProf2.Count - 1
+                        deckProf2(pN) = New Point2D(deckProf2(pN).X - shift, deckProf2(pN).Y)
+                    Next
                     lines.Add(GetLineSeries("Deck Lid (Low)", SharedData.LengthUnits, SharedData.LengthUnits, deckProf2, OxyColors.Black, True))
                 End If
 
@@ -882,7 +890,7 @@ Namespace Oxy
             ComputeFlowVolumeTimeSeries_NEW(pline, results, resFlows, , , polylinesUsed, True, False)
             Dim hasComputeEngineFlow = False
             Dim resFlowsComputeEngine As List(Of Single()) = Nothing
-            ComputeFlowVolumeTimeSeries_NEW(pline, results, resFlowsComputeEngine, , , , False, False, hasComputeEngineFlow)
+            ComputeFlowVolumeTimeSeries_NEW(pline, results, resFlowsComputeEngine, , , , False, True, hasComputeEngineFlow)
 
             '*** Build Contributors
             Dim sumFlowCollec As New List(Of Single())
@@ -929,7 +937,7 @@ Namespace Oxy
             Dim sVal As Single = 1
 
             Dim flowUnits As String
-            If SharedData.Units = SharedData.EnumUnits.SIUnits Then flowUnits = "m^3" Else flowUnits = "CFS"
+            If SharedData.Units = SharedData.EnumUnits.SIUnits Then flowUnits = "m^3/s" Else flowUnits = "CFS"
 
             '*** Build Contributors
             For rN = 0 To results.Count - 1
@@ -989,7 +997,7 @@ Namespace Oxy
             ' uses compute engine values for 2D only. Their labels below follow this order.
             ComputeFlowVolumeTimeSeries_NEW(pline, results, Nothing, resVolsAccum_ComputeAllocated, , polylinesUsed, True, False)
             Dim hasComputeEngineFlow = False
-            ComputeFlowVolumeTimeSeries_NEW(pline, results, Nothing, resVolsAccum, , , False, False, hasComputeEngineFlow)
+            ComputeFlowVolumeTimeSeries_NEW(pline, results, Nothing, resVolsAccum, , , False, True, hasComputeEngineFlow)
 
             '*** Build Contributors
             Dim sumFlowCollec As New List(Of Single())
@@ -1033,7 +1041,7 @@ Namespace Oxy
         ''' <param name="results">Results for which to compute.</param>
         ''' <param name="perResultInstFlowTimeSeries">Resulting flow time series, one per result.</param>
         ''' <param name="perResultVolumeAccumTimeSeries">Resulting volume time series, one per result.</param>
-        ''' <param name="perResultFaceWaterSurfaceAvg">Resulting face water surface time series, one per result with 2D flow areas.</param>
+        ''' <param name="perResultFaceWaterSurfaceAvg">Resulting face water surface time series, one per result.</param>
         ''' <param name="polylinesUsed">Polylines of faces and XS considered.  Useful if you wish to highlight them.</param>
         ''' <param name="usePostProcessFaceMethod">Whether to compute face flows from post processed data or from the compute engine values.</param>
         ''' <param name="use2DOnly">Whether to skip the 1D river contributions.</param>
@@ -1061,11 +1069,13 @@ Namespace Oxy
                 Dim pFlowArea = res.Geometry.D2FlowArea
 
                 ' A result with one profile or fewer, or with no 2D mesh, still gets a Nothing
-                ' entry in the flow and volume lists, so those lists stay index-aligned with
-                ' results; callers read them by result index and skip the Nothing entries.
+                ' entry in the flow, volume and water surface lists, so those lists stay
+                ' index-aligned with results; callers read them by result index and skip the
+                ' Nothing entries.
                 If res.ProfileCount <= 1 OrElse pFlowArea Is Nothing OrElse pFlowArea.MeshCount = 0 Then
                     perResultInstFlowTimeSeries.Add(Nothing)
                     perResultVolumeAccumTimeSeries.Add(Nothing)
+                    perResultFaceWaterSurfaceAvg.Add(Nothing)
                     Continue For
                 End If
 
