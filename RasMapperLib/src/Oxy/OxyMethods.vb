@@ -59,6 +59,7 @@ Public Class OxyMethods
             Dim pointSeries As ScatterSeries = New ScatterSeries()
             pointSeries.Title = label
             pointSeries.MarkerType = MarkerType.Circle
+            pointSeries.MarkerFill = color
             pointSeries.TrackerFormatString = "{0}" & vbLf & "Time: {2:MM-dd-yyyy HH:mm}" & vbLf & "Value: {4:0.00} " & units
             For i As Integer = 0 To values.Count - 1
                 pointSeries.Points.Add(New OxyPlot.Series.ScatterPoint(DateTimeAxis.ToDouble(dates(i)), values(i)))
@@ -394,6 +395,7 @@ Public Class OxyMethods
                 ElseIf TypeOf serie Is TwoColorAreaSeries Then
                     AxisMinMax(DirectCast(serie, TwoColorAreaSeries), thisMinX, thisMaxX, thisMinY, thisMaxY)
                 ElseIf TypeOf serie Is HeatMapSeries Then
+                    Continue For
                 Else
                     ' Any series type not listed here throws, so new series types need their own
                     ' AxisMinMax overload and branch.
