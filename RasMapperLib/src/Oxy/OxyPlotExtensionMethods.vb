@@ -136,6 +136,10 @@ Namespace Oxy
                 Exit Sub
             End If
 
+            If colors IsNot Nothing AndAlso colors.Count < seriesTitles.Count Then
+                Exit Sub
+            End If
+
             oxy.ClearPlot()
             Dim pm As PlotModel = oxy.GetPlotModel
 
@@ -171,7 +175,7 @@ Namespace Oxy
 
             For i As Integer = 0 To seriesTitles.Count - 1
                 ' Titles, dates, values and colors are matched by index, and the count checks
-                ' above guarantee equal lengths.
+                ' above guarantee an entry in each list for every title.
                 Dim _ls = OxyMethods.GetTimeSeries(seriesTitles(i), yAxisUnits, dates(i), values(i), colors(i))
                 If _ls IsNot Nothing Then
                     pm.Series.Add(_ls)
