@@ -466,7 +466,7 @@ Public Class OxyPlotHEC
                         _zoomRegion.MaximumX = dXCoord
                         _zoomRegion.MaximumY = dYCoord
                         _isZoomByRegion = True
-                    Else
+                    ElseIf Not _isMeasuring Then
                         _isPanning = True
                         Me.Cursor = Cursors.SizeAll
                     End If
@@ -546,6 +546,10 @@ Public Class OxyPlotHEC
                             _htText.Text = "X: " & Format(pt.X, "0.00") & "  Y: " & Format(pt.Y, "0.00")
                             _htText.TextPosition = pt
                             ' The marker annotation is added only once and reused afterward.
+                            _htPoint.X = pt.X
+                            _htPoint.Y = pt.Y
+                            _htPoint.Width = Math.Abs(xAxis.InverseTransform(_MouseMovePt.X + 2) - xAxis.InverseTransform(_MouseMovePt.X - 2))
+                            _htPoint.Height = Math.Abs(yAxis.InverseTransform(_MouseMovePt.Y + 2) - yAxis.InverseTransform(_MouseMovePt.Y - 2))
                             If Not _plotModel.Annotations.Contains(_htPoint) Then
                                 _plotModel.Annotations.Add(_htPoint)
                             End If
@@ -555,6 +559,7 @@ Public Class OxyPlotHEC
                 End If
                 If (Not _measureLine Is Nothing) AndAlso (Not _measureLine.Count = 0) Then
                     _nextLineAnno.Text = ""
+                    _nextLineAnno.Points.Clear()
                     _nextLineAnno.Points.Add(New DataPoint(_measureLine.Last.X, _measureLine.Last.Y))
                     _nextLineAnno.Points.Add(New DataPoint(dXCoord, dYCoord))
                     _nextLineAnno.Color = OxyPlot.OxyColor.FromArgb(255, 0, 255, 255)
@@ -589,7 +594,8 @@ Public Class OxyPlotHEC
                         If (Not _measureLine Is Nothing) AndAlso (Not _measureLine.Count = 0) Then
                             _measureLineAnno.Text = ""
                             _measureLineAnno.Tag = "Measure"
-                            For i As Integer = 0 To _measureLineAnno.Points.Count - 1
+                            _measureLineAnno.Points.Clear()
+                            For i As Integer = 0 To _measureLine.Count - 1
                                 _measureLineAnno.Points.Add(New DataPoint(_measureLine(i).X, _measureLine(i).Y))
                             Next
                             _measureLineAnno.Color = OxyColors.Magenta
@@ -619,6 +625,8 @@ Public Class OxyPlotHEC
                         _isZoomByAxis = False
                     Else
                         _isZoomByAxis = False
+                        ZoomRegionReset(xAxis, yAxis)
+                        _plotModel.InvalidatePlot(False)
                         e.Handled = True
                     End If
                 End If
@@ -771,7 +779,7 @@ Public Class OxyPlotHEC
                 Dim objSeries As LineSeries = seriesCol(i)
                 Dim objSeriesName As String = objSeries.Title
                 Dim objAxisName As String = objSeries.XAxis.Title
-                If Me.Name = "" Then Me.Name = "Series" & i.ToString
+                If objSeriesName = "" Then objSeriesName = "Series" & i.ToString
                 oSB.Append(objAxisName & vbTab & objSeriesName & vbTab)
             Next
             oSB.Append(vbCrLf)
@@ -790,7 +798,7 @@ Public Class OxyPlotHEC
                     If i < numberOfPoints Then
                         oSB.Append(currentSeries.Points(i).X & vbTab & currentSeries.Points(i).Y & vbTab)
                     Else
-                        oSB.Append(vbTab & vbTab & vbTab & vbTab)
+                        oSB.Append(vbTab & vbTab)
                     End If
                 Next
                 oSB.Append(vbCrLf)
