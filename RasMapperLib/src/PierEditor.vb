@@ -21,6 +21,7 @@ Public Class PierEditor
     Dim _canApply As Boolean = False
     Dim _clickedOK As Boolean = False
     Dim _clickedCancel As Boolean = False
+    Dim _initializing As Boolean = True
 
     Public Sub New(featureEditor As EditLayers.PierElevationFeatureEditor, ByVal layer As PierElevationModificationLayer, ByVal fid As Integer, ByVal affectEditorOverlay As Boolean, Optional ByVal isNew As Boolean = False)
         InitializeComponent() ' This call is required by the designer.
@@ -54,8 +55,8 @@ Public Class PierEditor
             tbRotation.Text = layer.GetAngleRotation(fid).ToString()
             If Not layer.Pier(fid).Body Is Nothing Then
                 ' Assigning controls here raises their change handlers. Once every required field
-                ' validates, those handlers call ApplyFields, so the layer can be written before
-                ' the dialog is shown.
+                ' validates, those handlers call ApplyFields, which writes nothing until the
+                ' constructor has finished.
                 chbBody.Checked = True
                 tbWidth.Text = layer.Pier(fid).Body.Width.ToString()
                 tbLength.Text = layer.Pier(fid).Body.Height.ToString()
@@ -158,6 +159,7 @@ Public Class PierEditor
             tbName.Text = layer.SimpleFeatureTypeName & " " & layer.FeatureCount.ToString()
         End If
 
+        _initializing = False
     End Sub
     Private Sub chbBody_CheckedChanged(sender As Object, e As EventArgs) Handles chbBody.CheckedChanged
         If chbBody.Checked Then
@@ -301,6 +303,7 @@ Public Class PierEditor
         Close()
     End Sub
     Private Sub ApplyFields()
+        If _initializing Then Return
         Dim changed As Boolean = False
         _layer.SetFeatureName(_fid, tbName.Text)
         Dim selectedModleId As ElevationModificationType = ElevationStringToModtype.GetModEnum(cbElevationModificationType.SelectedValue.ToString)
