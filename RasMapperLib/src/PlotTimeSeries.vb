@@ -123,6 +123,7 @@ Public Class PlotTimeSeries
             SetMultiSeries("Station", SharedData.LengthUnits, "Value", "Units", lst, _maintainAxisBoundsOnUpdate)
         Else
             model.Series.Clear()
+            lstSeries.Items.Clear()
         End If
 
         ' Annotations are replaced on every refresh, so ones added through AddAnnotations or
@@ -312,9 +313,9 @@ Public Class PlotTimeSeries
                     ' On a date axis, X is stored as an OLE Automation date.
                     dr(1) = DateTime.FromOADate(series.Points(i).X)
                 Else
-                    dr(1) = Math.Round(series.Points(i).X, places)
+                    dr(1) = If(_tsiNoRounding.Checked, series.Points(i).X, Math.Round(series.Points(i).X, places))
                 End If
-                dr(2) = Math.Round(series.Points(i).Y, places)
+                dr(2) = If(_tsiNoRounding.Checked, series.Points(i).Y, Math.Round(series.Points(i).Y, places))
                 dt.Rows.Add(dr)
 
             Next
@@ -351,9 +352,9 @@ Public Class PlotTimeSeries
                 If isDates Then
                     dr(1) = DateTime.FromOADate(series.Points(i).X)
                 Else
-                    dr(1) = Math.Round(series.Points(i).X, places)
+                    dr(1) = If(_tsiNoRounding.Checked, series.Points(i).X, Math.Round(series.Points(i).X, places))
                 End If
-                dr(2) = Math.Round(series.Points(i).Y, places)
+                dr(2) = If(_tsiNoRounding.Checked, series.Points(i).Y, Math.Round(series.Points(i).Y, places))
                 dt.Rows.Add(dr)
 
             Next
@@ -383,8 +384,8 @@ Public Class PlotTimeSeries
             dt.Columns.Add(new DataColumn( _plt.Model.Axes(0).Title & " (" & _plt.Model.Axes(0).Unit & ")", GetType(Double)))
         End If
 
-        For ii = 0 To _plt.Model.Series.Count - 1
-            Dim newTitle As String = (_plt.Model.Series(ii)).Title & " (" & _plt.Model.Axes(1).Unit & ")"
+        For ii = 0 To lines.Count - 1
+            Dim newTitle As String = (lines(ii)).Title & " (" & _plt.Model.Axes(1).Unit & ")"
             ' Duplicate titles get a counter suffix, e.g. a second "Depth (ft)" becomes "Depth
             ' (ft) (1)".
             If dt.Columns.Contains(newTitle) Then
@@ -426,7 +427,7 @@ Public Class PlotTimeSeries
             If isDates Then
                 dr(1) = DateTime.FromOADate(minX)
             Else
-                dr(1) = Math.Round(minX, places)
+                dr(1) = If(_tsiNoRounding.Checked, minX, Math.Round(minX, places))
             End If
 
             For i = 0 To series_count - 1
@@ -434,8 +435,8 @@ Public Class PlotTimeSeries
                     ' The match is exact, so X values that differ only by rounding land in
                     ' separate rows.
                     If minX = lines(i).Points(indices(i)).X Then
-                        Dim val As Single = lines(i).Points(indices(i)).Y
-                        dr(2 + i) = Math.Round(val, places)
+                        Dim val As Double = lines(i).Points(indices(i)).Y
+                        dr(2 + i) = If(_tsiNoRounding.Checked, val, Math.Round(val, places))
                         indices(i) += 1
                         If indices(i) = lines(i).Points.Count Then seriesComplete(i) = True
                     Else
