@@ -212,7 +212,8 @@ Public Class PlotXY
 
         ' The list index matches the series index because the list is filled in Model.Series
         ' order.
-        Dim ls As LineSeries = plt.Model.Series(lstSeries.SelectedIndex)
+        Dim ls As LineSeries = Nothing
+        If lstSeries.SelectedIndex >= 0 Then ls = plt.Model.Series(lstSeries.SelectedIndex)
         If Not ls Is Nothing Then
             For i = 0 To ls.Points.Count - 1
                 Dim row As DataRow = dt.NewRow()
@@ -246,7 +247,7 @@ Public Class PlotXY
 
     End Sub
     Private Sub tabcntrl_SelectedIndexChanged(sender As Object, e As EventArgs) Handles tabcntrl.SelectedIndexChanged
-        If tabcntrl.TabIndex = 1 AndAlso lstSeries.SelectedIndex = -1 AndAlso lstSeries.Items.Count > 0 Then
+        If tabcntrl.SelectedIndex = 1 AndAlso lstSeries.SelectedIndex = -1 AndAlso lstSeries.Items.Count > 0 Then
             ' Setting the index fires lstSeries_SelectedIndexChanged, which fills the table.
             lstSeries.SelectedIndex = 0
         End If
