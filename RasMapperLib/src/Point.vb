@@ -670,9 +670,8 @@ Public Class PointEditable
     End Function
 
     Public Function GetPoints(ByVal indices() As Integer) As PointM() Implements EditLayers.IEditableFeature.GetPoints
-        Dim output(1) As PointM
+        Dim output(0) As PointM
         output(0) = Me.PointM
-        output(1) = New PointM()
         Return output
     End Function
 
