@@ -132,10 +132,8 @@ Public Class Point2DCollection
     Public Overloads Sub AddRange(ByVal values As Single(,), ByVal xcol As Integer, ByVal ycol As Integer)
         If values Is Nothing Then Return
         If values.Rank <> 2 Then Return
-        ' Capacity is set to the row count, not Count plus rows. Setting Capacity below the
-        ' current Count throws, so the collection must not already hold more points than values
-        ' has rows.
-        Me.Capacity = values.GetUpperBound(0) + 1
+        ' Capacity is set to Count plus the row count, so it never falls below the current Count.
+        Me.Capacity = Count + values.GetUpperBound(0) + 1
         For i As Integer = 0 To values.GetUpperBound(0)
             Add(values(i, xcol), values(i, ycol))
         Next
@@ -519,12 +517,13 @@ Public Class Point2DCollection
         Dim index As Integer = 0
         ' The numerator is twice the area of the triangle (first, i, last), so dividing by the
         ' base gives the distance to the line through the ends. For ends (0,0) and (4,0) with i at
-        ' (2,3), the result is 12 / 4 = 3. When the ends coincide, as in a closed ring, every
-        ' distance is 0/0 = NaN, which never exceeds dmax, so no interior point is kept.
+        ' (2,3), the result is 12 / 4 = 3. When the ends coincide, as in a closed ring, the
+        ' distance to the shared end point is used instead.
         Dim distanceDenom As Single = (Me(first).DistanceTo(Me(last)))
         For i As Integer = first + 1 To last - 1
             'Calculate the distance of the pixel to the line segment created by the ends
             Dim Distance As Single = Math.Abs(Me(first).X * Me(last).Y + Me(last).X * Me(i).Y + Me(i).X * Me(first).Y - Me(last).X * Me(first).Y - Me(i).X * Me(last).Y - Me(first).X * Me(i).Y) / distanceDenom
+            If distanceDenom = 0 Then Distance = CSng(Me(first).DistanceTo(Me(i)))
             ' dmax starts at 0 and the comparison is strict. Points exactly on the line are never
             ' chosen, and among ties the earliest point wins.
             If Distance > dmax Then
@@ -571,6 +570,7 @@ Public Class Point2DCollection
             Dim XP As Double = Me(i).X
             Dim YP As Double = Me(i).Y
             Dim Distance As Double = Math.Abs(XA * YB + XB * YP + XP * YA - XB * YA - XP * YB - XA * YP) / distanceDenom
+            If distanceDenom = 0 Then Distance = ptA.DistanceTo(XP, YP)
             If Distance > dmax Then
                 ' dmax is held as a Single, so the next comparison works against the narrowed
                 ' value.
