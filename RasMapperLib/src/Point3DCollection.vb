@@ -349,7 +349,7 @@ Imports System.Text
                 End If
             End If
         Next
-        If (maxVal < Single.MaxValue) Then
+        If (maxVal > Single.MinValue) Then
             Return maxVal
         Else
             Return Single.NaN
@@ -394,7 +394,7 @@ Imports System.Text
                 End If
             End If
         Next
-        If (maxVal < Single.MaxValue) Then
+        If (maxVal > Single.MinValue) Then
             Return maxVal
         Else
             Return Single.NaN
