@@ -368,7 +368,7 @@ Imports System.Text
                 End If
             End If
         Next
-        If (maxVal < Single.MaxValue) Then
+        If (maxVal > Single.MinValue) Then
             Return maxVal
         Else
             Return Single.NaN
@@ -413,7 +413,7 @@ Imports System.Text
                 End If
             End If
         Next
-        If (maxVal < Single.MaxValue) Then
+        If (maxVal > Single.MinValue) Then
             Return maxVal
         Else
             Return Single.NaN
