@@ -87,15 +87,15 @@ Public Class RasmapPointLayer
 		End If
 		Dim x As Double
 		Dim y As Double
-		' Z and M stay NaN when absent. "1,2,3" gives Z=3 and M=NaN. Five or more values also
-		' leave M as NaN, because M is read only at exactly four.
+		' Z and M stay NaN when absent. "1,2,3" gives Z=3 and M=NaN. Values beyond the fourth are
+		' ignored.
 		Dim z As Double = Double.NaN
 		Dim m As Double = Double.NaN
 		If Double.TryParse(values(0), x) AndAlso Double.TryParse(values(1), y) Then
 			' A failed TryParse sets its output to 0, so a non-numeric Z becomes 0 rather than
 			' NaN.
 			If values.Length >= 3 Then Call Double.TryParse(values(2), z)
-			If values.Length = 4 Then Call Double.TryParse(values(3), m)
+			If values.Length >= 4 Then Call Double.TryParse(values(3), m)
 			Return New Point(x, y, z, m)
 		Else
 			Return Nothing

@@ -74,9 +74,8 @@ Public Class PointFeatureLayer
         ' Z and M stay NaN only when absent; a field that is present but fails TryParse sets the
         ' value to 0.
         If vals.Length >= 3 Then Double.TryParse(vals(2), z)
-        ' M is read only when there are exactly four values; five or more still read Z but leave M
-        ' as NaN.
-        If vals.Length = 4 Then Double.TryParse(vals(3), m)
+        ' M is read when there are four or more values; any values beyond the fourth are ignored.
+        If vals.Length >= 4 Then Double.TryParse(vals(3), m)
         Return New RasMapperLib.Point(x, y, z, m)
     End Function
 
