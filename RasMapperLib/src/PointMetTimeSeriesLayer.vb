@@ -371,6 +371,9 @@ Public Class PointMetTimeSeriesLayer
                     For t As Integer = 0 To idxs.Count - 1
                         Dim profileIndex As Integer = idxs(t).Item1
                         ReadNativeRaster(profileIndex, rasterValues)
+                        If Me.Ratio <> 1.0F Then
+                            Global.Utility.Math.ArrayMultiplyAll(rasterValues, Me.Ratio)
+                        End If
                         h5.AddRow(Of Single)(dataValueDset, rasterValues)
                     Next
                 End Using
@@ -392,7 +395,7 @@ Public Class PointMetTimeSeriesLayer
         If Not _resampler.ValidExtent.Contains(mpt) Then Return False
         Dim ts As TimeSeries = _resampler.SamplePointTimeSeries(mpt)
         values = ts.Values.Select(Function(d) CSng(d)).ToArray()
-        ' Ratio scales point queries only; the gridded profiles and saved rows are not scaled.
+        ' Ratio scales point queries and saved rows; the gridded profiles are not scaled.
         If Me.Ratio <> 1.0F Then
             Global.Utility.Math.ArrayMultiplyAll(values, Me.Ratio)
         End If
