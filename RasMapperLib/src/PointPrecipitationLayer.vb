@@ -402,11 +402,12 @@ Public Class PointPrecipitationLayer
 	Public Overrides Sub PlotRaster(plot As Plot, g As Graphics)
 		If IsNullProfile Then Exit Sub
 		If _loadedBands Is Nothing OrElse _loadedBands.Count = 0 Then
-			If ErrorMessage <> "" Then
+			If ErrorMessage = "" Then
 				ErrorMessage = "No bands could be loaded from " & SourceFilename
 			End If
 			Exit Sub
 		End If
+		If Not IsProfile Then Exit Sub
 		Dim raster As RasterM = plot.Raster
 		_raster = raster
 		' -9999 marks cells without data, and painting passes over them.
@@ -562,7 +563,7 @@ Public Class PointPrecipitationLayer
 
 	Public Sub ChangeRasterization(ByVal newValue As GaugeMethod)
 		' With no gauges, the call does nothing and the selected method stays unchanged.
-		If _gauges.Count = 0 Then Exit Sub
+		If _gauges Is Nothing OrElse _gauges.Count = 0 Then Exit Sub
 		_gaugeMethod = newValue
 		_rasterizer = GetRasterizer(newValue, _resampler)
 	End Sub
@@ -620,7 +621,7 @@ Public Class PointPrecipitationLayer
 		Dim rv As New Dictionary(Of String, IAccumulatedResampler(Of Single))
 		For Each kvp As KeyValuePair(Of GaugeMethod, IAccumulatedRasterizer(Of Single)) In allRasterizers
 			Dim gm As GaugeMethod = kvp.Key
-			If Not SharedData.DebugMode OrElse _
+			If SharedData.DebugMode OrElse _
 				 (gm <> GaugeMethod.InvDist AndAlso _
 					gm <> GaugeMethod.McCormack AndAlso _
 					gm <> GaugeMethod.Triangulation) Then
@@ -760,10 +761,12 @@ Public Class PointPrecipitationLayer
 			Dim vals As List(Of Single) = Nothing
 			' The export uses each station's complete series from the event start, not the clipped
 			' window used for the map.
-			natProfile.GetCompleteTimeSeries(_eventLayer.StartTime, vals, times)
-			For i As Integer = 0 To vals.Count - 1
-				sb.AppendLine(times(i).ToString & ", " & vals(i).ToString)
-			Next
+			If natProfile IsNot Nothing Then
+				natProfile.GetCompleteTimeSeries(_eventLayer.StartTime, vals, times)
+				For i As Integer = 0 To vals.Count - 1
+					sb.AppendLine(times(i).ToString & ", " & vals(i).ToString)
+				Next
+			End If
 			sb.AppendLine()
 		Next
 		Return sb.ToString
