@@ -164,12 +164,17 @@ Public Class PointSymbol
                             g.FillPath(brushFill, g2)
                             g.DrawPath(penOutline, g2)
                         End Using
+                    Case PointSymbolType.X
+                        g.DrawLine(penOutline, 0, 0, nSizePx - 1, nSizePx - 1)
+                        g.DrawLine(penOutline, 0, nSizePx - 1, nSizePx - 1, 0)
                     Case PointSymbolType.Triangle
                         g.DrawLine(penOutline, halfSize, 0, nSizePx - 1, nSizePx - 1)
                         g.DrawLine(penOutline, nSizePx - 1, nSizePx - 1, 1, nSizePx - 1)
                         g.DrawLine(penOutline, 1, nSizePx - 1, halfSize, 0)
                 End Select
             End Using
+            penOutline.Dispose()
+            brushFill.Dispose()
         End If
     End Sub
 
