@@ -146,6 +146,7 @@ Public Class PointsEditable
 
     Public Sub SetPoint(idx As Integer, pt As PointM)
         Me._pointM(idx) = pt
+        PointDataChanged()
         _spatialIndex = Nothing ' Need to reset the spatial index. 
     End Sub
 
