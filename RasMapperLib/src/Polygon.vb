@@ -23,6 +23,8 @@ Public Class Polygon
    Private _UsesBrush As Boolean = True
    Private _UsesSurfaceFill As Boolean = False
 
+   Private Shared ReadOnly _whitePen As New Pen(Brushes.Black, 2)
+
    ''' <summary>
    ''' One shared empty instance is returned to every caller.
    ''' </summary>
@@ -70,6 +72,9 @@ Public Class Polygon
        _area = Double.NaN
        _centroid = Nothing
        _partSpIndex = Nothing
+       If _partArea IsNot Nothing Then
+           Utility.Math.ArrayToNan(_partArea)
+       End If
    End Sub
 
    ''' <summary>
@@ -289,11 +294,11 @@ Public Class Polygon
                    cy += f * e
                    sumArea += f
                Next
-               '// compute the resulting polygon centroid
-               cx = cx / (3 * sumArea)
-               cy = cy / (3 * sumArea)
 
            Next
+           '// compute the resulting polygon centroid
+           cx = cx / (3 * sumArea)
+           cy = cy / (3 * sumArea)
            _centroid = New Point(cx, cy)
        End If
        Return _centroid.PointM
@@ -1871,8 +1876,8 @@ Refine:
    End Sub
 
    Private Function PlotInternal(ByVal raster As RasterM, ByVal g As Graphics, ByVal pen As Pen, ByVal brush As System.Drawing.Brush, Optional ByVal transform As Transform = Nothing, Optional ByVal plotOptions As PlotOptionCollection = Nothing) As Boolean
-       ' Static keeps one pen for this instance across calls instead of creating one per draw.
-       Static whitePen As New Pen(Brushes.Black, 2)
+       ' One shared pen serves every instance and call instead of creating one per draw.
+       Dim whitePen As Pen = _whitePen
 
        If pen Is Nothing Then
            Throw New ArgumentNullException("Pen")
@@ -2061,9 +2066,10 @@ Refine:
                                ByVal g As Graphics, _
                                ByVal outlinePen As System.Drawing.Pen) As Boolean
 
-       Dim hb As New System.Drawing.Drawing2D.HatchBrush(System.Drawing.Drawing2D.HatchStyle.DiagonalCross, Color.Gray, Color.Transparent)
+       Using hb As New System.Drawing.Drawing2D.HatchBrush(System.Drawing.Drawing2D.HatchStyle.DiagonalCross, Color.Gray, Color.Transparent)
 
-       Return PlotFeature(plot, g, outlinePen, hb)
+           Return PlotFeature(plot, g, outlinePen, hb)
+       End Using
 
    End Function
 
@@ -2079,7 +2085,7 @@ Refine:
                                                   ByVal transform As Transform, _
                                                   ByVal symbology As Symbology) As Boolean
 
-       Return PlotInternal(raster, g, symbology.Pen, symbology.PolygonBrush)
+       Return PlotInternal(raster, g, symbology.Pen, symbology.PolygonBrush, transform)
 
    End Function
 
@@ -2282,11 +2288,12 @@ Refine:
                If Indexes(i) = idx Then
                    RemoveAndPull(i)
                    foundIt = True
-                   Return
+                   Exit For
                End If
            Next i
 
-           If foundIt = False Then
+           If foundIt = True Then
+               TryAdd(idx, newValue)
            ElseIf LastValidIndex > 0 Then
                Dim lastValInLst As Double = Values(LastValidIndex)
                If newValue < lastValInLst Then
