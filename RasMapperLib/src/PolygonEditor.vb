@@ -49,7 +49,7 @@ Public Class PolygonEditor
             Me.tbElevation.Text = layer.GetElevationModificationValue(0).ToString
             Me.cbElevationModificationType.SelectedItem = ElevationStringToModtype.GetDescription(layer.GetElevationModificationType(0))
             Me.tbElevPtTol.Text = layer.GetElevPtTolerance(0).ToString
-            Me.rbConstElev.Checked = Not layer.GetUseShapeFileZ(0) AndAlso Not layer.GetGenerateBoundaryElevs(fid)
+            Me.rbConstElev.Checked = Not layer.GetUseShapeFileZ(0) AndAlso Not layer.GetGenerateBoundaryElevs(0)
             Me.rbTerrainOrCtrlPts.Checked = layer.GetGenerateBoundaryElevs(0)
             Me.rbUseShapeZ.Enabled = layer.Polygon(0).HasZ
             ' When feature 0 has Z values, this selects Shapefile Z mode by default.
