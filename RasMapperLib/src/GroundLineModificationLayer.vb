@@ -491,11 +491,12 @@ Public Class GroundLineModificationLayer
         If SharedData.DebugMode = True Then
             cms.Items.Add(" Export as TIN (DEBUG)", Nothing, Sub(ob As Object, ev As EventArgs)
                                                                  Dim exportTin = ComputeTin(fid)
-                                                                 SharedData.RasMapper.DebugExport(exportTin, "TIN: " & fid.ToString)
+                                                                 If exportTin IsNot Nothing Then SharedData.RasMapper.DebugExport(exportTin, "TIN: " & fid.ToString)
                                                              End Sub)
             cms.Items.Add(" Export as TIN Polygon Feature Layer (DEBUG)", Nothing, Sub(ob As Object, ev As EventArgs)
                                                                                      Dim centerProfile As Profile = Nothing
                                                                                      Dim dev As DevelopmentTin = Me.ComputeDevTin(fid, centerProfile)
+                                                                                     If dev Is Nothing Then Return
                                                                                      Dim exlayer As New PolygonFeatureLayer("TIN: " & fid.ToString)
                                                                                      dev.ExportToPolygonFeatureLayer(exlayer)
                                                                                      SharedData.RasMapper.DebugExport(exlayer)
@@ -1052,7 +1053,9 @@ Public Class GroundLineModificationLayer
     ''' Builds a fresh TIN on each call, bypassing the cache.
     ''' </summary>
     Public Function ComputeTin(fid As Integer) As Tin
-        Return ComputeDevTin(fid).MakeCleanTin
+        Dim devT = ComputeDevTin(fid)
+        If devT Is Nothing Then Return Nothing
+        Return devT.MakeCleanTin
     End Function
 
 #Region "Accessors- Feature Properties"

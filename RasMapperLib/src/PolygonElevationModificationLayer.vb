@@ -210,7 +210,8 @@ Public Class PolygonElevationModificationLayer
 
         If SharedData.DebugMode Then
             cms.Items.Add(" Export as TIN (DEBUG)", Nothing, Sub(ob, ev)
-                                                                 SharedData.RasMapper.DebugExport(ComputeTin(fid), "TIN: " & fid.ToString)
+                                                                 Dim exportTin = ComputeTin(fid)
+                                                                 If exportTin IsNot Nothing Then SharedData.RasMapper.DebugExport(exportTin, "TIN: " & fid.ToString)
                                                              End Sub)
         End If
     End Sub
@@ -590,7 +591,9 @@ Public Class PolygonElevationModificationLayer
     ''' Computes a Tin bounded by the entire polygon extent.
     ''' </summary>
     Public Function ComputeTin(fid As Integer) As Tin
-        Return ComputeDevTin(fid).MakeCleanTin
+        Dim devT = ComputeDevTin(fid)
+        If devT Is Nothing Then Return Nothing
+        Return devT.MakeCleanTin
     End Function
 
     ''' <summary>
