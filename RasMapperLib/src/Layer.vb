@@ -911,9 +911,10 @@ Public MustInherit Class Layer
     Protected Sub DrawEditingPencil(g As Graphics)
         If g Is Nothing Then Return
         Dim r As Rectangle = GetNodeSymbologyRectangle()
-        Dim icon As Bitmap = My.Resources.edit_xy
-        If icon Is Nothing Then Return
-        g.DrawImage(icon, New Rectangle(r.Right + 2, r.Top, r.Height, r.Height))
+        Using icon As Bitmap = My.Resources.edit_xy
+            If icon Is Nothing Then Return
+            g.DrawImage(icon, New Rectangle(r.Right + 2, r.Top, r.Height, r.Height))
+        End Using
     End Sub
 
     ''' <summary>

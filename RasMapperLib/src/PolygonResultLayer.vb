@@ -93,8 +93,9 @@ Partial Public Class PolygonResultLayer
     Protected Overrides Sub DrawNodeInternal(g As System.Drawing.Graphics)
         If Not Me.IsVisible Then Return
 
-        Dim icon As Bitmap = My.Resources.save10x10
-        g.DrawImageUnscaled(icon, CInt(Me.Bounds.Left + Me.DrawNodeTextSize.Width), Me.Bounds.Top + 1)
+        Using icon As Bitmap = My.Resources.save10x10
+            g.DrawImageUnscaled(icon, CInt(Me.Bounds.Left + Me.DrawNodeTextSize.Width), Me.Bounds.Top + 1)
+        End Using
         If Not Me.NodeAndAllParentsChecked Then Return
 
         Dim symRect = Me.GetNodeSymbologyRectangle()

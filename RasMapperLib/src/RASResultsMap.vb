@@ -2388,8 +2388,9 @@ Public Class RASResultsMap
             ' The save icon marks stored maps. The legend is drawn only when this node and all
             ' parents are checked.
             If OutputModeIsStoredType Then
-                Dim icon As Bitmap = My.Resources.save10x10
-                g.DrawImageUnscaled(icon, Bounds.Left + DrawNodeTextSize.Width, Bounds.Top + 1)
+                Using icon As Bitmap = My.Resources.save10x10
+                    g.DrawImageUnscaled(icon, Bounds.Left + DrawNodeTextSize.Width, Bounds.Top + 1)
+                End Using
             End If
 
             If NodeAndAllParentsChecked() Then
