@@ -168,7 +168,7 @@ Public Class Polygons
 
     Public Function PlotPolygons(ByVal plot As Plot, ByVal layer As Layer, ByVal g As System.Drawing.Graphics, ByVal plotAsSelected As Boolean) As Boolean
         'Create path of the polygons
-        Dim gpath As New System.Drawing.Drawing2D.GraphicsPath()
+        Using gpath As New System.Drawing.Drawing2D.GraphicsPath()
         For Each polygon As Polygon In Me._collection
             ' Fully visible polygons go straight into the path. Partly visible ones are clipped to
             ' the extent first, and the rest are skipped.
@@ -209,6 +209,7 @@ Public Class Polygons
         g.FillPath(polygonBrush, gpath)
         g.DrawPath(polygonPen, gpath)
         Return True
+        End Using
     End Function
 
 #End Region
