@@ -450,7 +450,7 @@ Public Class Polyline
     Public Overloads Function SetLinearM(startM As Double, endM As Double) As Polyline
         Dim pts As New PointMs()
         Me.CopyTo(pts)
-        pts.SetLinearZ(startM, endM)
+        pts.SetLinearM(startM, endM)
         Return New Polyline(pts, _partStartIndex)
     End Function
     Public Overloads Function SetLinearZM(startZ As Double, endZ As Double, startM As Double, endM As Double) As Polyline
@@ -464,7 +464,12 @@ Public Class Polyline
         Dim pts As New PointMs()
         Me.CopyTo(pts)
         pts.Reverse()
-        Return New Polyline(pts, _partStartIndex)
+        If _partStartIndex Is Nothing Then Return New Polyline(pts)
+        Dim newPartStarts As New List(Of Integer)()
+        For p As Integer = PartsCount() - 1 To 0 Step -1
+            newPartStarts.Add(Count - 1 - PartEndIndex(p))
+        Next
+        Return New Polyline(pts, newPartStarts.ToArray())
     End Function
 
     ''' <summary>
@@ -924,10 +929,12 @@ Public Class Polyline
     ''' </summary>
     Public Function NearestPointIndex(ptOnPoly As PointOnPolyline, ByRef distance As Double) As Integer
         Dim closePointIdx As Integer = 0
+        Dim segStartIdx As Integer = ptOnPoly.SegmentIndex()
+        If _segmentPointAIndex IsNot Nothing Then segStartIdx = _segmentPointAIndex(ptOnPoly.SegmentIndex())
         If ptOnPoly.Fraction() < 0.5 Then
-            closePointIdx = ptOnPoly.SegmentIndex()
+            closePointIdx = segStartIdx
         Else
-            closePointIdx = ptOnPoly.SegmentIndex() + 1
+            closePointIdx = segStartIdx + 1
         End If
         distance = _pointM(closePointIdx).DistanceTo(ptOnPoly.PointM())
         Return closePointIdx
