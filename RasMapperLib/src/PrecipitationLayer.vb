@@ -585,8 +585,7 @@ Public Class ResultPrecipitationLayer
   Public Overrides Function Resample(raster As RasterM, ByRef values() As Single) As Boolean
     EnsureMetadataLoaded()
     Try
-      Resample(CurrentProfileIndex, raster, values)
-      Return True
+      Return Resample(CurrentProfileIndex, raster, values)
     Catch ex As Exception
       Return False
     End Try
