@@ -699,10 +699,11 @@ Public Class FloodplainMapping
           ' in-memory features are then replaced by that file as the layer's source.
           Dim fileNameFloodMap As String = outputDir & "\floodmap.shp"
           Dim warningMessage As String = ""
-          SourceShapefile.ExportFeatures(floodmapLayer, fileNameFloodMap, warningMessage)
-          SourceShapefile.CopyPRJ(SharedData.SRSFilename, fileNameFloodMap)
-          floodmapLayer.ClearFeatures()
-          floodmapLayer.AddSource(New SourceShapefile(fileNameFloodMap))
+          If SourceShapefile.ExportFeatures(floodmapLayer, fileNameFloodMap, warningMessage) Then
+            SourceShapefile.CopyPRJ(SharedData.SRSFilename, fileNameFloodMap)
+            floodmapLayer.ClearFeatures()
+            floodmapLayer.AddSource(New SourceShapefile(fileNameFloodMap))
+          End If
           plot.StatusMessageAdd("    Depth Grid and Boundary ... (Done " & utilForm.MillisecondsToString(Environment.TickCount - startTime) & ")", True)
 
         Else

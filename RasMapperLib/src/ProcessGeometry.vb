@@ -33,7 +33,7 @@ Public MustInherit Class ProcessGeometry
         Dim message As String = ""
         ' The result is written beside the geometry file, so "geometry.dat" gives
         ' "geometry.dat.transitions.shp". The returned layer is then reloaded from that file.
-        SourceShapefile.ExportFeatures(transitions, filename, message)
+        If Not SourceShapefile.ExportFeatures(transitions, filename, message) Then Return Nothing
         SourceShapefile.CopyPRJ(SharedData.SRSFilename, filename)
 
         Dim dataLayer As New Layer(transitions.Name)
@@ -340,13 +340,13 @@ Public MustInherit Class ProcessGeometry
             Dim xsRowUS As DataRow = xsDataTable.Rows(xr.xsus)
             Dim xsPolyUS As Polyline = xs.GetFeature(xsRowUS)
             Dim rivRchUSdr As DataRow = FindRiverReach(streamDataTable, xsRowUS(ProcessGeometry.sRiver), xsRowUS(ProcessGeometry.sReach))
-            Dim rch As Polyline = xs.GetFeature(rivRchUSdr)
+            Dim rch As Polyline = streamLayer.GetFeature(rivRchUSdr)
 
             'Downstream
             Dim xsRowDN As DataRow = xsDataTable.Rows(xr.xsds)
             Dim xsPolyDN As Polyline = xs.GetFeature(xsRowDN)
             Dim rivRchDNdr As DataRow = FindRiverReach(streamDataTable, xsRowDN(ProcessGeometry.sRiver), xsRowDN(ProcessGeometry.sReach))
-            Dim reachPolylineDN As Polyline = xs.GetFeature(rivRchDNdr)
+            Dim reachPolylineDN As Polyline = streamLayer.GetFeature(rivRchDNdr)
 
             'Bank stations
             Dim banksDR_USLT As PointOnPolyline = FindBankStation(banksDataTable, xsRowUS("FID"), "LB").Item("Feature")
