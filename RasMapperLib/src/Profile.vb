@@ -123,7 +123,7 @@ Public Class Profile
         ' whether something was added.
         Dim profileCountWas As Integer = profile.Count
         If Me.Count > 0 Then
-            If Me(0).X >= minX Then
+            If Me(0).X >= minX AndAlso Me(0).X <= maxX Then
                 profile.Add(Me(0))
             End If
             For i As Integer = 1 To Me.Count - 1
@@ -133,7 +133,12 @@ Public Class Profile
                     Dim slope As Single = (Me(i).Y - Me(i - 1).Y) / (Me(i).X - Me(i - 1).X)
                     Dim y = Me(i - 1).Y + slope * (minX - Me(i - 1).X)
                     profile.Add(minX, y)
-                    If Me(i).X <= maxX Then profile.Add(Me(i))
+                    If Me(i).X <= maxX Then
+                        profile.Add(Me(i))
+                    Else
+                        profile.Add(maxX, Me(i - 1).Y + slope * (maxX - Me(i - 1).X))
+                        Exit For
+                    End If
                 ElseIf Me(i).X >= minX AndAlso Me(i).X <= maxX Then
                     profile.Add(Me(i))
                 ElseIf Me(i).X > maxX Then
@@ -388,7 +393,7 @@ Public Class Profile
         ' Starts at tolerance 1 and halves or doubles it until the target count is bracketed. The
         ' search assumes a larger tolerance never yields more points.
         Dim filterTol As Single = 1
-        Dim filteredProfile = Filter(filterTol) 
+        Dim filteredProfile = cloned.Filter(filterTol)
         If filteredProfile.Count = targetPointCount Then Return filteredProfile
         If filteredProfile.Count < targetPointCount Then
             'need less filtering, lower the tolerance
@@ -482,6 +487,7 @@ Public Class Profile
             For i As Integer = 1 To cloned.Count - 1
                 If areas(i) < areas(minI) Then minI = i
             Next
+            If areas(minI) = Double.MaxValue Then Exit While
             cloned.RemoveAt(minI)
             areas.RemoveAt(minI)
             If areas(minI - 1) < Double.MaxValue Then areas(minI - 1) = GetArea(minI - 1, cloned)
