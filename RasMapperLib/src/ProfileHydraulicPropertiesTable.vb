@@ -520,10 +520,12 @@ Public Class ProfileHydraulicPropertiesTable
             'Look at the midpoint interpolated value...
             Dim targetK As Single = CSng((minK + maxK) * 0.5)
             Dim midHp As HydraulicProperties = minHP.MidPoint(maxHP, HydraulicProperties.AreaInterpolation.Trapazoidal)
-            ' Only the lower half is refined further. The midpoint itself is not added, only the
+            ' Both halves are refined further. The midpoint itself is not added, only the
             ' upper ends of the sub-intervals.
             If (ConveyanceTolRatio(targetK, midHp.Conveyance) > kTolRatio) Then
                 EnsureHPInterpolationTolerance(elevTol, kTolRatio, minHP, midHp, hydrProp)
+                EnsureHPInterpolationTolerance(elevTol, kTolRatio, midHp, maxHP, hydrProp)
+                Return
             End If
         End If
         ' Appending after the recursion keeps the list in ascending elevation. The caller adds the
