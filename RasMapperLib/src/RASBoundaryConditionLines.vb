@@ -337,6 +337,7 @@ Public Class RASBoundaryConditionLines
     Private Sub PlotFlowHydrograph(fid As Integer)
         Dim title = "Flow Across " & GetFeatureName(fid).InSingleQuotes
         Dim data As Single() = ReadAggregatedFlowHydrograph(fid)
+        If data Is Nothing Then Return
 
         Dim plt As New PlotTimeSeries("Flow Hydrograph", SharedData.RasMapper)
 
@@ -366,6 +367,7 @@ Public Class RASBoundaryConditionLines
         End If
 
         Dim data As Single() = ReadAggregatedVolumeAccumulationHydrograph(fid)
+        If data Is Nothing Then Return
         For datum = 0 To data.Count - 1
             data(datum) /= VolUnitConv
         Next
@@ -545,6 +547,7 @@ Public Class RASBoundaryConditionLines
         Dim data As Single(,) = Nothing
         Dim cells As Integer() = Nothing
         ReadFlowHydrograph(fid, data, cells)
+        If data Is Nothing Then Return Nothing
 
         ' Rows are time steps and columns are the cells on the line. Each time step is the sum of
         ' its row, e.g. a row of 2, 3, 5 gives a total flow of 10.
