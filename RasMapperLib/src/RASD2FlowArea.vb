@@ -608,14 +608,14 @@ Public Class RASD2FlowArea
 
         Dim meshName As String = GetFeatureName(meshIdx)
         Dim meshgroupname As String = MeshFV2D.MakeMeshGroupName(meshName)
-        Dim shouldRecompute = True
+        Dim shouldRecompute = False
         Dim changeMsg As String = "Tolerances have changed."
 
         Dim tol = Sub(tolName As String, cur As Single)
                       Dim hTol = hr.TryReadSingleAttributeScalar(meshgroupname, tolName, Single.NaN)
                       If hTol <> cur Then
                           changeMsg = changeMsg & Environment.NewLine & tolName & " changed from " & InSingleQuotes(hTol.ToString) & " to " & InSingleQuotes(cur.ToString)
-                          shouldRecompute = False
+                          shouldRecompute = True
                       End If
                   End Sub
 
@@ -849,6 +849,8 @@ Public Class RASD2FlowArea
             hw.WriteAttribute(meshgroupname, sFaceProfileTol, profileCompTol)
             hw.WriteAttribute(meshgroupname, sFaceElevAreaTol, areaElevCompTol)
             hw.WriteAttribute(meshgroupname, sFaceAreaConveyanceRatioTol, convRatio)
+            hw.WriteAttribute(meshgroupname, sCellMinAreaFraction, cellMinAreaFrac)
+            hw.WriteAttribute(meshgroupname, sFaceLaminarDepth, laminarDepth)
 
             Dim manning As Single = GetManningsN(meshIdx)
             ' A missing Manning's n (NaN) falls back to 0.06, both for the stored attribute and as
@@ -1479,7 +1481,7 @@ Public Class RASD2FlowArea
         For i = 0 To cellTables.Count - 1
             Dim table = cellTables(i)
 
-            If table.Count = 0 Then
+            If table Is Nothing OrElse table.Count = 0 Then
                 avgElev(i) = Single.NaN
             ElseIf table.Count = 1 Then
                 avgElev(i) = table.First.Y
