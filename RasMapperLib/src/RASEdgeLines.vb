@@ -326,9 +326,10 @@ Public Class RASEdgeLines
             End Using
 
         Catch ex As Exception
-            ' ResetFeatureTable has already run, so the layer keeps only the features added
-            ' before the failure, and nothing is saved.
-            SharedData.ReportMessage("Error generating edge lines", False, False)
+            ' Features added before the failure are cleared, so the layer is left empty,
+            ' and nothing is saved.
+            Me.ResetFeatureTable()
+            SharedData.ReportMessage("Error generating edge lines: " & ex.Message, False, False)
             Return False
         End Try
 
