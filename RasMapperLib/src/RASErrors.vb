@@ -156,6 +156,8 @@ Public Class RASErrors
     ''' Shows one message per line, unlike the comma-joined Description column.
     ''' </summary>
     Protected Overrides Function GetBalloonText(fid As Integer) As String
-        Return GetErrors(fid).GetParsedErrorDescription()
+        Dim errs = GetErrors(fid)
+        If errs Is Nothing Then Return GetDescription(fid)
+        Return errs.GetParsedErrorDescription()
     End Function
 End Class
