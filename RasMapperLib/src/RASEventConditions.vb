@@ -264,6 +264,7 @@ Public Class RASEventConditions
         ChangeActivePlanForVisualization(New SharedData.PlanStructure(Results))
 
         If Not LoadData(selectPlanTimeWindow:=False, prog:=prog) Then
+            If Paths.FileExistsLong(SourceFilename) Then WriteMetaAttributes(complete:=False)
             Return False
         End If
 
