@@ -279,7 +279,7 @@ Public Class RASGeometryMapPoints
                 Not _raster.Overlaps(raster) OrElse
                 _raster.MaxX = raster.MinX OrElse
                 raster.MaxX = _raster.MinX OrElse
-                _raster.MaxY = _raster.MinY OrElse
+                _raster.MaxY = raster.MinY OrElse
                 raster.MaxY = _raster.MinY Then
                 Dim polygonPixels As New List(Of SlopingCellPoint)
                 For Each sArea In _slopingAreas
@@ -563,10 +563,12 @@ Public Class RASGeometryMapPoints
                          Dim rowBaseIdx As Integer = _raster.CellIndex(j, 0)
                          For i = leftPixeI To rightPixelI
                              Dim pIdx = rowBaseIdx + i
-                             If mask(pIdx) = False Then
-                                 mask(pIdx) = True
-                                 mappedPixels.Add(pIdx)
-                             End If
+                             SyncLock mask
+                                 If mask(pIdx) = False Then
+                                     mask(pIdx) = True
+                                     mappedPixels.Add(pIdx)
+                                 End If
+                             End SyncLock
                          Next
                      Next
                  Else
@@ -575,10 +577,12 @@ Public Class RASGeometryMapPoints
 
                      Dim faceCoords As List(Of Segment2Double) = mesh.CellSegment2DoubleList(cIdx)
                      rasterizer.ComputeCells(faceCoords, Sub(n)
-                                                             If mask(n) = False Then
-                                                                 mappedPixels.Add(n)
-                                                                 mask(n) = True
-                                                             End If
+                                                             SyncLock mask
+                                                                 If mask(n) = False Then
+                                                                     mappedPixels.Add(n)
+                                                                     mask(n) = True
+                                                                 End If
+                                                             End SyncLock
                                                          End Sub)
                  End If
 
@@ -667,7 +671,9 @@ Public Class RASGeometryMapPoints
                          ' Translatable cells lie inside both rasters, so a shifted index should
                          ' be in range. The check keeps mask access from throwing if it is not.
                          If scp.Index >= 0 AndAlso scp.Index < mask.Length Then
-                             mask(scp.Index) = True
+                             SyncLock mask
+                                 mask(scp.Index) = True
+                             End SyncLock
                              mapPoints(iPt) = scp
                          End If
                      Next
@@ -689,10 +695,12 @@ Public Class RASGeometryMapPoints
                  Dim cptr As New PointM(mCell.Point.X, mCell.Point.Y)
                  Dim polygon = mesh.CellPolygon(cIdx)
                  rasterizer.ComputeCells(polygon, Sub(n)
-                                                      If mask(n) = False Then
-                                                          mappedCells.Add(n)
-                                                          mask(n) = True
-                                                      End If
+                                                      SyncLock mask
+                                                          If mask(n) = False Then
+                                                              mappedCells.Add(n)
+                                                              mask(n) = True
+                                                          End If
+                                                      End SyncLock
                                                   End Sub)
                  If mappedCells.Count = 0 Then Return
                  ' pScm is filled by position, so the parallel chunks write separate elements.
@@ -924,8 +932,14 @@ Public Class RASGeometryMapPoints
                 ' masked pixel leaves its slot unused rather than shifting later pixels.
                 Dim sqPtIdx = qIdx * nw + pIdx
                 Dim cellIdx = backgroundRaster.CellIndex(j, i)
-                If mask(cellIdx) = False Then
-                    mask(cellIdx) = True
+                Dim claimed As Boolean = False
+                SyncLock mask
+                    If mask(cellIdx) = False Then
+                        mask(cellIdx) = True
+                        claimed = True
+                    End If
+                End SyncLock
+                If claimed Then
                     Dim scp = reuseLst(reusedPointIdx + sqPtIdx)
                     scp.Index = cellIdx
                     Dim weights = scp.FPPrevWeights
@@ -1701,7 +1715,7 @@ Public Class RASGeometryMapPoints
                             ' give fractions 0.3005 and 0.2995.
                             fracX1 = (cumDist + tol) / lineLength
                             fracX2 = (cumDist - tol) / lineLength
-                            If fracX1 < 0 Then fracX1 = 0
+                            If fracX2 < 0 Then fracX2 = 0
                             If fracX1 > 1 Then fracX1 = 1
 
                             result.Add(pline.PointAtFraction(fracX1))
@@ -1732,7 +1746,7 @@ Public Class RASGeometryMapPoints
                 Dim fracX1, fracX2 As Double
                 fracX1 = (cumDist + tol) / lineLength
                 fracX2 = (cumDist - tol) / lineLength
-                If fracX1 < 0 Then fracX1 = 0
+                If fracX2 < 0 Then fracX2 = 0
                 If fracX1 > 1 Then fracX1 = 1
 
                 result.Add(pline.PointAtFraction(fracX1))
