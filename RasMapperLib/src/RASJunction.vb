@@ -313,14 +313,23 @@ Public Class RASJunction
                     repeat = True
                 End If
             Loop
+
+            If jxnName <> jxnNameOld AndAlso Not String.IsNullOrEmpty(jxnName) Then
+                For i As Integer = 0 To FeatureCount - 1
+                    If GetFeatureName(i) = jxnNameOld Then
+                        SetFeatureName(i, jxnName)
+                        Exit For
+                    End If
+                Next
+            End If
         End If
 
     End Sub
 
     ''' <summary>
     ''' Truncates to 16 characters, then trims. For example, "Confluence Junction A" (21 characters)
-    ''' becomes "Confluence Junct". The duplicate test uses the name as passed in, before
-    ''' truncation, and a duplicate is replaced by a generated unique name. jxnName must not be
+    ''' becomes "Confluence Junct". The duplicate test uses the name after truncation, and a
+    ''' duplicate is replaced by a generated unique name. jxnName must not be
     ''' Nothing.
     ''' </summary>
     Public Function EnsureValidJunctionName(ByVal jxnName As String) As String
@@ -331,7 +340,7 @@ Public Class RASJunction
         End If
 
         Dim jxnLayer As RASJunction = Geometry.Junctions
-        If jxnLayer.ContainsFeatureName(jxnName) Then
+        If jxnLayer.ContainsFeatureName(validName) Then
             validName = jxnLayer.GetUniqueFeatureName()
         End If
 
