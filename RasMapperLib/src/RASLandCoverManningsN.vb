@@ -577,7 +577,7 @@ Public Class RASLandCoverManningsN
 
         End If
 
-        If regID > 0 Then
+        If regID >= 0 Then
             balloonText &= " region=" &
                            Geometry.LandCoverRegions.GetFeatureName(regID).InSingleQuotes()
         End If
