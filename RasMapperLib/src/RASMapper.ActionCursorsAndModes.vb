@@ -15,6 +15,13 @@ Partial Public Class RASMapper
 #End Region
 
 #Region "Cursors"
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
+    ''' <summary>
+    ''' Icon handle behind the drag cursor built by MakeCursor.
+    ''' </summary>
+    Private _dragCursorIcon As IntPtr = IntPtr.Zero
+
     ''' <summary>
     ''' Width 0 means the bitmap is sized to the measured text. Any other width is scaled to 80%, so
     ''' 200 becomes 160. The resulting width must be at least 1, or the Bitmap constructor throws.
@@ -47,7 +54,21 @@ Partial Public Class RASMapper
                 ' negative, and the text is clipped on both sides.
                 g.DrawString(text, fnt, Brushes.White, (width - size.Width) / 2, 0)
             End Using
-            _dragCursor = New Cursor(cursorBmp.GetHicon())
+            Dim hIcon As IntPtr = cursorBmp.GetHicon()
+            Dim oldCursor As Cursor = _dragCursor
+            Dim oldIcon As IntPtr = _dragCursorIcon
+            _dragCursor = New Cursor(hIcon)
+            _dragCursorIcon = hIcon
+            If oldIcon <> IntPtr.Zero Then
+                If oldCursor IsNot Nothing AndAlso oldCursor.Handle = oldIcon Then
+                    oldCursor.Dispose()
+                End If
+                Try
+                    DestroyIcon(oldIcon)
+                Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+                    ' Without user32 (Mono off Windows) the icon handle is left to the runtime.
+                End Try
+            End If
         End Using
     End Sub
 
