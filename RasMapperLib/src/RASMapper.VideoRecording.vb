@@ -86,6 +86,13 @@ Partial Public Class RASMapper
             Dim errText As String = proc.StandardError.ReadToEnd()
             proc.WaitForExit()
             Dim outText As String = outTask.Result
+            Dim exitCode As Integer = proc.ExitCode
+            proc.Dispose()
+            If exitCode <> 0 Then
+                ' The recorded frames are kept so the video can be encoded again.
+                MessageBox.Show("Video could not be created (exit code " & exitCode.ToString() & "). Frames were kept in " & _saveRecordedPNGTo & Environment.NewLine & "Out: " & Environment.NewLine & outText & Environment.NewLine & "Error: " & Environment.NewLine & errText)
+                Return
+            End If
             MessageBox.Show("Video created at " & outFile & Environment.NewLine & "Out: " & Environment.NewLine & outText & Environment.NewLine & "Error: " & Environment.NewLine & errText)
             CleanVideoImages()
         End If
