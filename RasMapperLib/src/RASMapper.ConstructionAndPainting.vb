@@ -118,7 +118,9 @@ Partial Public Class RASMapper
                                            ' so only the background and focus rectangle are
                                            ' painted.
                                            If e.Index >= 0 Then
-                                               e.Graphics.DrawString(lstStatus.Items(e.Index).ToString, e.Font, New SolidBrush(e.ForeColor), e.Bounds)
+                                               Using br As New SolidBrush(e.ForeColor)
+                                                   e.Graphics.DrawString(lstStatus.Items(e.Index).ToString, e.Font, br, e.Bounds)
+                                               End Using
                                            End If
                                        End Sub
 
@@ -357,6 +359,7 @@ Partial Public Class RASMapper
                     End If
                 End If
             Catch ex As Exception
+                _lowerLeftErrorMessage = "Error: " & ex.Message
             End Try
         End Using
 
@@ -504,7 +507,7 @@ Partial Public Class RASMapper
 
 
         Catch ex As Exception
-
+            DrawStandardTextOverlay(g, frame.BitmapSnapshot, "Error: " & ex.Message, RenderPosition.BottomLeft, 0, -5, 0, 0, 7, 7, SharedData.ItalicFont, Brushes.Red)
         End Try
     End Sub
 
@@ -645,16 +648,16 @@ Partial Public Class RASMapper
 
     ''' <summary>
     ''' Runs on Application.Idle. Distinct makes a layer queued several times redraw only once, and
-    ''' the bag is then replaced with an empty one.
+    ''' the bag is replaced with an empty one before the queued layers are drawn.
     ''' </summary>
     Private Sub RedrawModifiedNodes(o As Object, e As EventArgs)
         If _nodesRequestingRedraw IsNot Nothing AndAlso Not _nodesRequestingRedraw.IsEmpty Then
-            For Each lyr In _nodesRequestingRedraw.Distinct
+            Dim pending = System.Threading.Interlocked.Exchange(_nodesRequestingRedraw, New ConcurrentBag(Of Layer))
+            For Each lyr In pending.Distinct
                 If lyr IsNot Nothing Then
                     lyr.DrawNode(Nothing)
                 End If
             Next
-            _nodesRequestingRedraw = New ConcurrentBag(Of Layer)
         End If
 
     End Sub
@@ -703,7 +706,7 @@ Partial Public Class RASMapper
     End Sub
 
     Public Sub RedrawAllTreeNodes()
-        Dim g = tvw.CreateGraphics
+        Using g = tvw.CreateGraphics
         Me.FeaturesGroup.DrawNode(g)
         Me.FeaturesGroup.DrawChildrenNodes(g)
 
@@ -718,6 +721,7 @@ Partial Public Class RASMapper
 
         Me.TerrainsGroup.DrawNode(g)
         Me.TerrainsGroup.DrawChildrenNodes(g)
+        End Using
     End Sub
 
 
