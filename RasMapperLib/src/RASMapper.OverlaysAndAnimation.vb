@@ -315,7 +315,7 @@ Partial Public Class RASMapper
                 If rsm.MapType = MapTypes.ArrivalTime OrElse rsm.MapType = MapTypes.ArrivalTimeMax Then
                     If rsm.SelectedPlotOptions("Display Arrival Times as Dates") = True Then
                         printMaxText = rsm.GetArrivalTimeProfile(CSng(sf.MaxValue))
-                        printMinText = rsm.GetArrivalTimeProfile(CSng(sf.MaxValue))
+                        printMinText = rsm.GetArrivalTimeProfile(CSng(sf.MinValue))
                         If rsm.UseHours Then
                             formatter = Function(val As Double) rsm.GetArrivalTimeFromValueHours(val)
 
@@ -925,7 +925,7 @@ Partial Public Class RASMapper
         ' While a wheel or pan action is active the bitmap is always reported invalid.
         If ActionModeHas(ActionMode.Wheel) Then Return False
         If ActionModeHas(ActionMode.Pan) Then Return False
-        If raster.EqualRasterM(raster) = False Then Return False
+        If raster.EqualRasterM(OnscreenFrame.Raster) = False Then Return False
 
         Return True
     End Function
