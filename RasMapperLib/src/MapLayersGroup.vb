@@ -52,7 +52,7 @@ Public Class MapLayersGroup : Inherits BaseGroup
                  ' An empty string is passed to AddNewManningsLayer; the returned layer goes under
                  ' this group.
                  Dim newlayer = SharedData.RasMapper.AddNewManningsLayer("")
-                 Me.Nodes.Add(newlayer)
+                 If newlayer IsNot Nothing Then Me.Nodes.Add(newlayer)
              End Sub)
 
             ' This menu entry exists only in debug mode.

@@ -491,7 +491,7 @@ Partial Public Class RASMapper
             DisablePlotLayers = True
 
             Dim added As List(Of Layer) = Layer.FromFiles(filenames)
-            If added Is Nothing Then Exit Sub
+            If added Is Nothing Then DisablePlotLayers = False : Exit Sub
             ' A layer whose BaseGroupType matches none of these groups is not put in the tree when
             ' addToNode is Nothing, but it is still checked.
             For Each lyr In added
@@ -542,6 +542,7 @@ Partial Public Class RASMapper
 
     Public Function AddNewManningsLayer(Optional rootFolderBeneathRM As String = "") As FeatureLayer
         Dim namestr As String = InputBox("New Manning's n Value Layer", "Provide a name for the Manning's n Value Layer:", "Base n Values")
+        If String.IsNullOrEmpty(namestr) Then Return Nothing
         Dim mLayer As New ManningsNPolygonLayer(namestr)
 
         mLayer.SourceFilename = SharedData.GetUniqueFilename(namestr, "shp", rootFolderBeneathRM)
