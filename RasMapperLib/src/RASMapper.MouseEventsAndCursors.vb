@@ -690,6 +690,9 @@ Partial Public Class RASMapper
                 ' A top-level layer is put back where it was.
                 If parent Is Nothing Then
                     nodes.Insert(index, layer)
+                Else
+                    Dim upperNodes As TreeNodeCollection = If(parent.Parent Is Nothing, tvw.Nodes, parent.Parent.Nodes)
+                    upperNodes.Insert(upperNodes.IndexOf(parent) + 1, layer)
                 End If
             Case MoveAction.LevelDown
                 If index = 0 Then
