@@ -108,6 +108,7 @@ Public Class RASPipeLinks
             WriteManagedColumnMetadata(hw, HDFGroupName & "/Managed Columns")
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -465,7 +466,7 @@ Public Class RASPipeLinks
                                                                                         ByRef msg As String) As Boolean
 
         Dim sN As String = sBaseSystem
-        Dim newState As Boolean = True
+        Dim newState As Boolean = False
         Dim message As String = "Tolerances have changed."
 
         Dim chkAndReport As New Action(Of String, Single)(
@@ -481,7 +482,7 @@ Public Class RASPipeLinks
 
                 If prev <> cur Then
                     message &= Environment.NewLine & tolName & " changed from " & prev.ToString.InSingleQuotes & " to " & cur.ToString.InSingleQuotes
-                    newState = False
+                    newState = True
                 End If
             End Sub
             )
