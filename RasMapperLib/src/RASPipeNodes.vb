@@ -89,6 +89,7 @@ Public Class RASPipeNodes
             WriteManagedColumnMetadata(hw, "Geometry/Pipe Nodes/Managed Columns")
         Catch ex As Exception
             ' oops.
+            Throw
         End Try
     End Sub
 
