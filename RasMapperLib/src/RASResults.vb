@@ -208,7 +208,13 @@ Partial Public Class RASResults
     Private Sub AttachFileSystemWatcher()
         ' Reattaching replaces the watcher. The filter is the results file name alone, so changes
         ' to other files in the folder do not trigger a reload.
-        If _watcher IsNot Nothing Then RemoveHandler _watcher.Changed, AddressOf OnSourceFileChanged
+        If _watcher IsNot Nothing Then
+            RemoveHandler _watcher.Changed, AddressOf OnSourceFileChanged
+            RemoveHandler _watcher.Created, AddressOf OnSourceFileChanged
+            _watcher.EnableRaisingEvents = False
+            _watcher.Dispose()
+            _watcher = Nothing
+        End If
 
         If Not String.IsNullOrEmpty(SourceFilename) Then
             Dim dirname = IO.Path.GetDirectoryName(SourceFilename)
@@ -250,10 +256,11 @@ Partial Public Class RASResults
                 '   - If results are steady, there is no Min/Max.
                 For Each layer In ChildrenOfType(Of RASResultsMap)
                     Dim pIndex = layer.ProfileIndex
-                    ' The Max and Min sentinels, -1, and any index at or past the new profile
-                    ' count all go back to profile 0. For example, with 5 profiles an index of 5
-                    ' becomes 0.
-                    If (pIndex = Integer.MinValue) OrElse (pIndex = Integer.MaxValue) OrElse (pIndex = -1) OrElse (pIndex >= ProfileCount) Then
+                    ' The Max and Min sentinels are kept unless the results are steady. -1 and any
+                    ' other index at or past the new profile count go back to profile 0. For
+                    ' example, with 5 profiles an index of 5 becomes 0.
+                    Dim isMinMax = (pIndex = Integer.MinValue) OrElse (pIndex = Integer.MaxValue)
+                    If (isMinMax AndAlso _steadyHydraulics) OrElse (pIndex = -1) OrElse (Not isMinMax AndAlso pIndex >= ProfileCount) Then
                         'setting the properties will fire events... tree views, viewing extents, animation toolbars will update automatically.
                         layer.ProfileIndex = 0
                     End If
@@ -506,9 +513,9 @@ Partial Public Class RASResults
                     End If
                 End If
 
-                ' Only these three run types record the write time and report success. Every other
+                ' Only these four run types record the write time and report success. Every other
                 ' structure clears the time profiles and sets ErrorMessage.
-                If _unsteadyHydraulics OrElse _steadyHydraulics OrElse _quasiUnsteadyHydraulics Then
+                If _unsteadyHydraulics OrElse _steadyHydraulics OrElse _quasiUnsteadyHydraulics OrElse _uncertaintyAnalysis Then
                     _structureTime = File.GetLastWriteTime(SourceFilename)
                     Return True
                 End If
@@ -925,9 +932,13 @@ Partial Public Class RASResults
 
             If D2 IsNot Nothing Then
                 Dim cnt = D2.FeatureCount()
-                ' A geometry with a 2D flow area object but no areas returns here before min and
-                ' max are assigned, so the caller's values stay as passed in.
-                If cnt = 0 Then Return
+                ' A geometry with a 2D flow area object but no areas returns here with the cross
+                ' section and storage area min and max already read.
+                If cnt = 0 Then
+                    min = iG
+                    max = aG
+                    Return
+                End If
                 Dim names As New List(Of String)
                 For i = 0 To cnt - 1
                     names.Add(D2.GetFeatureName(i))
