@@ -15,9 +15,10 @@ Public Class RASResultsInformation
 
 
     ''' <summary>
-    ''' Hide rather than close, so the same instance can be shown again.
+    ''' When the user closes it, hide rather than close, so the same instance can be shown again.
     ''' </summary>
     Private Sub LayerProperties_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+        If e.CloseReason <> System.Windows.Forms.CloseReason.UserClosing Then Return
         Me.Hide()
         e.Cancel = True
     End Sub
