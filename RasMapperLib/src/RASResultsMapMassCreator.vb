@@ -77,6 +77,7 @@ Public Class RASResultsMapMassCreator
                 lbProfiles.SetSelected(profileIndex, True)
             End If
         Next
+        _selectedProfiles = newSelectedProfiles
         AddHandler lbProfiles.SelectedIndexChanged, AddressOf lbProfiles_SelectedIndexChanged
 
         'Get map types 
@@ -126,6 +127,7 @@ Public Class RASResultsMapMassCreator
                 lbMapTypes.SetSelected(mapIndex, True)
             End If
         Next
+        _selectedMapTypes = newSelectedMapTypes
         AddHandler lbMapTypes.SelectedIndexChanged, AddressOf lbMapTypes_SelectedIndexChanged
     End Sub
 
@@ -222,13 +224,14 @@ Public Class RASResultsMapMassCreator
                     If cbAddMaps.Checked Then
                         rr.Nodes.Add(rasResultsMap)
                         rasResultsMap.Checked = True
+                        successfulAddition = True
                     End If
                     If cbCompute.Checked Then
                         If rasResultsMap.OutputMode <> Mapping.OutputModes.DynamicSurface Then
                             Try
                                 rasResultsMap.ComputeUpdateStoredMap(False)
-                                ' Only a finished compute counts as success. Maps that are only
-                                ' added to the tree, or that are dynamic, leave this False.
+                                ' A finished compute or an addition to the tree counts as
+                                ' success. Dynamic maps that are not added leave this False.
                                 successfulAddition = True
                             Catch ex As Exception
                                 exceptions.Add(ex.Message)
@@ -248,7 +251,7 @@ Public Class RASResultsMapMassCreator
             Windows.Forms.MessageBox.Show("Successfully created all maps", "Success", MessageBoxButtons.OK)
         ElseIf exceptions.Count = 0 AndAlso Not successfulAddition Then
             Dim missingInfo = "The following information is missing:"
-            ' Reached when nothing failed and nothing was computed. Each empty choice is listed.
+            ' Reached when nothing failed and nothing was computed or added. Each empty choice is listed.
             If lbPlans.SelectedIndices.Count = 0 Then
                 missingInfo += vbCrLf + "No plans were selected, select a plan"
             End If
