@@ -724,6 +724,8 @@ Public Class RASXS
             SaveManningsProfileData(hw)
 
         Catch ex As Exception
+            SetZeroBasedStationing()
+            Throw
         End Try
 
         ' Reset the offset
@@ -872,7 +874,7 @@ Public Class RASXS
                 pfs.Add(pinfo.GetProfile())
             End If
         Next
-        If tqpInfos.Count > 0 Then
+        If tqpInfos.Count > 0 AndAlso Geometry.Terrain IsNot Nothing Then
             ' The returned profiles are assumed to come back in the same order as the infos passed
             ' in.
             Dim newProfiles As List(Of Profile) = TerrainQueryProfileInfo.GetProfiles(tqpInfos, Geometry.Terrain)
@@ -884,6 +886,8 @@ Public Class RASXS
 
         For i As Integer = 0 To pfs.Count - 1
             Dim pf As Profile = pfs(i)
+            ' Without a terrain, a section tracking it keeps tracking and has no profile to save yet.
+            If pf Is Nothing AndAlso Geometry.Terrain Is Nothing AndAlso TypeOf GetProfileProperties(i) Is TerrainQueryProfileInfo Then Continue For
             ' SetProfile still replaces the info with an in-memory one holding pf, so the section
             ' stops tracking terrain even here.
             If pf Is Nothing OrElse pf.Count < 2 Then
@@ -1979,11 +1983,11 @@ Public Class RASXS
             If results.UnsteadyHydraulics Then
                 tsMenu.DropDownItems.Add("Stage", Nothing, Sub(ob, ev) PlotStageHydrograph(fid))
                 tsMenu.DropDownItems.Add("Flow", Nothing, Sub(ob, ev) PlotFlowHydrograph(fid))
-                cms.Items.Add(tsMenu)
             End If
             If results.UnsteadySediment Then
                 tsMenu.DropDownItems.Add("Sediment", Nothing, Sub(ob, ev) PlotSediment(fid))
             End If
+            If tsMenu.DropDownItems.Count > 0 Then cms.Items.Add(tsMenu)
         End If
     End Sub
 
