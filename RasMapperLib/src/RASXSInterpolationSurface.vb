@@ -116,6 +116,7 @@ Public Class RASXSInterpolationSurface
 
   Protected Overrides Sub OnFeatureChanged(ByVal args As FeatureChangedEventArgs)
     MyBase.OnFeatureChanged(args)
+    _renderOrder = Nothing
   End Sub
 
   ''' <summary>
@@ -160,7 +161,7 @@ Public Class RASXSInterpolationSurface
   Dim _renderOrder As List(Of Integer)
 
   Public Function GetRenderOrder() As List(Of Integer)
-    ' The order is computed once and reused on later calls.
+    ' The order is computed once and reused until the surfaces change.
     If _renderOrder Is Nothing Then _renderOrder = ComputeRenderOrder()
     Return _renderOrder
   End Function
@@ -768,6 +769,7 @@ Public Class RASXSInterpolationSurface
           sw.Stop()
           SharedData.ReportMessage("XS Interpolation Surface generated in " + CStr(sw.ElapsedMilliseconds) + " ms", True, False)
           LoadNormalizedMTIN()
+          _renderOrder = Nothing
           SaveFeatureTable()
           ' The hash is written only after a complete build. A run that throws never records a
           ' hash for this source data.
@@ -812,8 +814,8 @@ Public Class RASXSInterpolationSurface
       Dim usxsid As Integer = GetUpstreamXSID(fid)
       Dim dsxsid As Integer = GetDownstreamXSID(fid)
       ' When several surfaces share an XS, as at junctions, the highest fid is kept.
-      dsISID(usxsid) = fid
-      usISID(dsxsid) = fid
+      If usxsid >= 0 AndAlso usxsid < dsISID.Length Then dsISID(usxsid) = fid
+      If dsxsid >= 0 AndAlso dsxsid < usISID.Length Then usISID(dsxsid) = fid
     Next
   End Sub
 
