@@ -18,7 +18,7 @@ Public Class RTFMessages
     Private Sub lstFiles_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lstFiles.SelectedIndexChanged
         Try
             ' SelectedIndex is -1 when nothing is selected; this lookup then throws, and the Catch
-            ' ignores it.
+            ' clears the text box.
             Dim hdfLine As String = _files(lstFiles.SelectedIndex)
             Dim rtf As String = ""
             Dim txt As String = ""
@@ -29,7 +29,8 @@ Public Class RTFMessages
                 rtb.Text = txt
             End If
         Catch ex As Exception
-
+            rtb.Clear()
+            If lstFiles.SelectedIndex >= 0 Then rtb.Text = ex.Message
         End Try
     End Sub
 
