@@ -15,7 +15,7 @@ Public Class RTFViewer
         _fileNames = New List(Of String)
         _comboBoxItems = New List(Of String)
         Try
-            _zipFileStream = New IO.FileStream(zipFileName, IO.FileMode.Open)
+            _zipFileStream = New IO.FileStream(zipFileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             _zip = New IO.Compression.ZipArchive(_zipFileStream, IO.Compression.ZipArchiveMode.Read)
             ' Both lists are filled in the same order, so a combo box index also indexes
             ' _fileNames.
