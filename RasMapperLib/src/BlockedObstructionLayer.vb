@@ -54,7 +54,7 @@ Public Class BlockedObstructionLayer
         Dim layer = New BlockedObstructionLayer(geom)
         layer.InitializeEmptyFeatureTable()
         ' Table reloads and feature-changed events are suppressed so that adding each polygon does
-        ' not trigger them. They are not switched back on here.
+        ' not trigger them.
         layer.SuppressTableReload(True)
         layer.SuppressFeatureChanged(True)
         Dim count = br.ReadInt32
@@ -63,6 +63,8 @@ Public Class BlockedObstructionLayer
             Dim blockobs = RasMapperLib.Polygon.Stream(br)
             layer.AddFeature(blockobs)
         Next
+        layer.SuppressTableReload(False)
+        layer.SuppressFeatureChanged(False)
         Return layer
     End Function
 

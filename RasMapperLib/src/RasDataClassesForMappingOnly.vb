@@ -272,7 +272,9 @@ Public Class IneffectiveFlowAreaIndicatorLayer
                     ' 40 would give 400 and is capped to 250.
                     Dim offsetDistance As Single = Math.Min(CSng(10 * plot.Raster.CellSize), 250.0F)
                     Dim offsetPolygon As Polygon = subPLan.GetOffsetPolygon(offsetDistance)
-                    offsetPolygon.PlotHatched(plot.Raster, g, New Pen(Color.DarkGreen, 1), HatchStyle.ForwardDiagonal, Color.DarkGreen, Nothing)
+                    Using hatchPen As New Pen(Color.DarkGreen, 1)
+                        offsetPolygon.PlotHatched(plot.Raster, g, hatchPen, HatchStyle.ForwardDiagonal, Color.DarkGreen, Nothing)
+                    End Using
                 Next
 
             End If
@@ -363,6 +365,8 @@ Public Class IneffectiveFlowAreaLayer
             lyr.AddFeature(poly)
         Next
 
+        lyr.SuppressTableReload(False)
+        lyr.SuppressFeatureChanged(False)
         Return lyr
     End Function
 
