@@ -95,7 +95,9 @@ Partial Public Class RASGeometry
         Nodes.Clear()
 
         Call ReadParameters()
+        Dim paramError As String = ErrorMessage
         Call ReadAutoUpdateParameters()
+        If Not String.IsNullOrEmpty(paramError) Then ErrorMessage = paramError
 
         ' River Layers
         _River = New RASRiver(Me)
@@ -260,6 +262,7 @@ Partial Public Class RASGeometry
         Call ReadParameters()
         ' Cached map pixels are dropped so the next plot recomputes them.
         _mapPixels = Nothing
+        _extent = Nothing
 
         ' Feature tables are cleared so each feature layer rereads its data from the file.
         For Each featLyr In (From lyr In Layers Where TypeOf lyr Is FeatureLayer)
