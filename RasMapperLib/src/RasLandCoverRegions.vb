@@ -171,7 +171,7 @@ Public Class RasLandCoverRegions
         ' Names must be unique before writing, because each region becomes a calibration-table
         ' column named after it. The first occurrence keeps its name, and later duplicates are
         ' renamed on the layer itself.
-        Dim usedNames As New HashSet(Of String)
+        Dim usedNames As New HashSet(Of String)(StringComparer.CurrentCultureIgnoreCase)
         For iRegion = 0 To FeatureCount - 1
             Dim regName = GetFeatureName(iRegion)
             If Not usedNames.Add(regName) Then
