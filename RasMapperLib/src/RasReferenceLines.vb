@@ -155,9 +155,11 @@ Public Class RasReferenceLines
     Private Sub ComputeSetMeshConnectionElements()
         For idx As Integer = 0 To Me.FeatureCount - 1
             Dim Poly = Me.GetPolyline(idx)
+            Me.SetCellList(idx, Nothing)
+            Me.SetFaceList(idx, Nothing)
 
-            ' Skipped lines do not get SetCellList or SetFaceList, so their rows keep whatever
-            ' lists they already held, and the writes below still include those lists.
+            ' Lists are cleared first, so skipped lines end with no lists, and the writes below
+            ' leave them out.
             If Poly.IsValid = False Then Continue For
 
             Dim SA2DName As String = Me.GetSA2DName(idx)
