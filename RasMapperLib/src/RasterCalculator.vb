@@ -45,6 +45,7 @@ Public Class RasterCalculator
             _rasterList.Add(lb.GetRasterMapDefinition)
             lbLayers.Items.Add(lb.GetRasterMapDefinition.RasterInfo)
         End If
+        lb.Dispose()
 
 
     End Sub
@@ -103,6 +104,9 @@ Public Class RasterCalculator
         Dim selectedIndex As Integer = lbLayers.SelectedIndex
         ' A SelectedIndex of -1 means nothing is selected.
         If selectedIndex <> -1 Then
+            ' Added layers follow the terrain entries, in the same order as _rasterList.
+            Dim rasterIndex As Integer = selectedIndex - (lbLayers.Items.Count - _rasterList.Count)
+            If rasterIndex >= 0 Then _rasterList.RemoveAt(rasterIndex)
             lbLayers.Items.RemoveAt(selectedIndex)
             lbLayers.ClearSelected()
         End If
