@@ -262,7 +262,9 @@ Public Class RasterCalculatorLayerBuilder
                     textString = textString.Replace(tempChar, String.Empty)
                     ' Setting Text below raises this handler again. On that pass every character
                     ' is allowed, so the text comes back unchanged.
-                    invalidCharCount = 1
+                    If index < selectPos Then
+                        invalidCharCount += 1
+                    End If
 
                 End If
 
@@ -313,12 +315,12 @@ Public Class RasterCalculatorLayerBuilder
 
         ' Disable some buttons
         Dim namesAreGood As Boolean = True
-        If _rasterName = "" OrElse _planName = "" OrElse _mapType = "" OrElse _profile = "" OrElse _dynamicBehavoir = "" Then
+        If _rasterName.Trim = "" OrElse _planName = "" OrElse _mapType = "" OrElse _profile = "" OrElse _dynamicBehavoir = "" Then
             namesAreGood = False
         End If
 
-        ' The comparison uses the text as typed and is case sensitive.
-        If _rcNames.Contains(_rasterName) Then
+        ' The comparison uses the name as it will be saved and is case sensitive.
+        If _rcNames.Contains(_rasterName.Trim.Replace(" ", "_")) Then
             namesAreGood = False
         End If
 
