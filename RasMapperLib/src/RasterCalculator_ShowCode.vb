@@ -73,7 +73,6 @@ Public Class RasterCalculator_ShowCode
             ' Split(vbCrLf) breaks at the CR only, so every later line starts with the LF removed
             ' here.
             line = line.Replace(ControlChars.Lf, "")
-            line = line.Replace("&", "")
             rtfText(_lineNumber.ToString(), Color.Teal)
             rtfText(" ")
             ' Pads the code to one column for numbers below 1000: 7 gets three spaces, 42 two, 123
