@@ -158,8 +158,8 @@ Public Class RectangleFeature
             g.TranslateTransform(centerpt.X, centerpt.Y)
             g.RotateTransform(CSng(Me.AngleRotation))
             g.TranslateTransform(-centerpt.X, -centerpt.Y)
-            g.DrawRectangle(symbology.Pen, cornerA.X, cornerA.Y, pixelWidth, pixelHeight)
             g.FillRectangle(symbology.PolygonBrush, cornerA.X, cornerA.Y, pixelWidth, pixelHeight)
+            g.DrawRectangle(symbology.Pen, cornerA.X, cornerA.Y, pixelWidth, pixelHeight)
             ' Leaves g with an identity transform, whatever transform it held on entry.
             g.ResetTransform()
             Return True
