@@ -88,12 +88,12 @@ Public Class ArrivalTimeRenderer
 
         _postProcessor.EnsureXSRegionsLoaded()
 
-        _cache = cache
+        If cache IsNot Nothing Then _cache = cache
 
-        ' The cache collection must be supplied. Both caches are taken from it, keyed by the
+        ' Both caches are taken from the cache collection, keyed by the
         ' post-process file.
-        _indexedCache = cache.GetIndexedCache(Of Integer)(_postProcessFilename)
-        _colCache = cache.GetColumnCache(Of Single)(_postProcessFilename)
+        _indexedCache = _cache.GetIndexedCache(Of Integer)(_postProcessFilename)
+        _colCache = _cache.GetColumnCache(Of Single)(_postProcessFilename)
 
         ' HDF cache will contain entire datasets for 25 datasets.
         ' We will need potentially up to 25 2d ws datasets plus 25 1d xs datsets each with MAX/MIN.
@@ -1126,7 +1126,7 @@ Public Class ArrivalTimeRenderer
                                                  'If the midpoint is flooded and the next time is dry...
                                                  If midWet Then
                                                      If Not highWet Then
-                                                         writeValue(pixel, midPt + 1)
+                                                         writeValue(pixel, midPt)
 
                                                          ' We are done with the entire decision, return the result.
                                                          Return
@@ -1146,6 +1146,8 @@ Public Class ArrivalTimeRenderer
                                                      Throw New NotImplementedException
                                                  End If
                                              Loop
+                                             writeValue(pixel, floodCheckLow)
+                                             Return
 
                                          End If
 
