@@ -130,8 +130,12 @@ Public Class CourantRenderer
                 'This eliminates -9999 values getting into computations.
                 Dim dtt As Single = meshtimeSec(profile)
 
+                ' Only this mesh's velocities are passed, so each mesh is computed with its own time step.
+                Dim thisMeshVels As Single()() = New Single(meshVels.Length - 1)() {}
+                thisMeshVels(mesh) = meshVels(mesh)
+
                 If _useGarysMethod Then
-                    ComputeCourantByFaceValues(meshVels, meshWS, dtt, mps, depths, outCourant)
+                    ComputeCourantByFaceValues(thisMeshVels, meshWS, dtt, mps, depths, outCourant)
                     Continue For
                 End If
 
@@ -154,7 +158,7 @@ Public Class CourantRenderer
                     faceAreaTables(i).InvertXY()
                 Next
 
-                ComputeCourantByVolumeDelta(meshVels, meshWS, meshCellVolTableOffsets, meshFaceAreaTableOffsets, dtt, mps, depths, outCourant)
+                ComputeCourantByVolumeDelta(thisMeshVels, meshWS, meshCellVolTableOffsets, meshFaceAreaTableOffsets, dtt, mps, depths, outCourant)
             Next
         End If
     End Sub
@@ -253,6 +257,8 @@ Public Class CourantRenderer
             Dim mesh As MeshFV2D = Me._d2FlowArea.Meshes(meshIndex)
             Dim cell_wses As Single() = meshCellWS(meshIndex)
             Dim faceVels As Single() = meshFaceVelocities(meshIndex)
+            ' Meshes with no velocities passed are skipped.
+            If faceVels Is Nothing Then Continue For
             Dim faceAreaTables As List(Of Point2DCollection) = meshFaceAreaTables(meshIndex)
             Dim cellVolTables As List(Of Point2DCollection) = meshCellVolTables(meshIndex)
             Dim wsFaceFactor As RasMapperLib.Mesh.FaceValues() = SlopingFactors.ComputeSlopingWSFaceFactors(_d2FlowArea, cell_wses, slopingMap)
@@ -292,6 +298,8 @@ Public Class CourantRenderer
             Dim mesh As MeshFV2D = Me._d2FlowArea.Meshes(meshIndex)
             Dim cell_wses As Single() = meshCellWS(meshIndex)
             Dim faceVels As Single() = meshFaceVelocities(meshIndex)
+            ' Meshes with no velocities passed are skipped.
+            If faceVels Is Nothing Then Continue For
 
             Dim courantAcrossFaces As Single() = New Single(mesh.FaceCount - 1) {}
             For iFace As Integer = 0 To mesh.FaceCount - 1
