@@ -61,6 +61,8 @@ Namespace Render
                                                        ' gives a negative depth.
                                                        If ws <> -9999 AndAlso te <> -9999 Then
                                                          depths(n) = ws - te
+                                                       Else
+                                                         depths(n) = -9999
                                                        End If
                                                      Next
                                                    End Sub, 4000)
