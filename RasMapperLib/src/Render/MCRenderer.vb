@@ -13,7 +13,7 @@ Public Class MCRenderer
         _mcRuns = New List(Of MCRun)()
         ' The suffix is the last two dot-separated parts of the file name. Fewer than three parts
         ' throws.
-        Dim splits As String() = _hdfFilename.Split("."c)
+        Dim splits As String() = System.IO.Path.GetFileName(_hdfFilename).Split("."c)
         If splits.Count < 3 Then
             Throw New Exception("Bad results filename: " & _hdfFilename)
         End If
