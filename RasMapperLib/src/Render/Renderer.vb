@@ -1001,6 +1001,7 @@ Namespace Render
                                                                           Next
                                                                       End Sub)
             Catch ex As Exception
+                Throw
 
             End Try
         End Sub
