@@ -193,14 +193,14 @@ Namespace Render
                     ' through this local that refers to the same array.
                     Dim dxx As Single() = shearStress
 
-                    ' Overwrites every entry of shearStress: the magnitude of the vector, or -9999
-                    ' where no vector was written.
+                    ' Writes the magnitude of the vector where one was written; elsewhere the 1D
+                    ' result or preset no-data stays, and entries past InputCount get -9999.
                     Parallel.SmartFor(shearStress.Count, Sub(start, finish)
                                                              For i As Integer = start To finish
-                                                                 If dxw(i) = Vector2D.NoData Then
-                                                                     dxx(i) = -9999.0F
-                                                                 Else
+                                                                 If dxw(i) <> Vector2D.NoData Then
                                                                      dxx(i) = dxw(i).Magnitude
+                                                                 ElseIf i >= mps.InputCount Then
+                                                                     dxx(i) = -9999.0F
                                                                  End If
                                                              Next
                                                          End Sub, 4000)
