@@ -47,7 +47,7 @@ Public Class VelocityMC
         Dim maxVel As Single() = maxVelOccurred
         Dim minVel As Single() = minVelOccurred
         For Each run In _mcRuns
-            Render.VelocityRenderer.Compute(_result, profile, mps, terrain, Nothing, Nothing, dtm, Nothing, Nothing)
+            Render.VelocityRenderer.Compute(run.Result, profile, mps, terrain, Nothing, Nothing, dtm, Nothing, Nothing)
             Utility.Parallel.SmartFor(mps.InputCount,
                             Sub(start As Integer, finish As Integer)
                                 For i = start To finish
