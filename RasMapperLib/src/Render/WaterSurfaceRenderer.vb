@@ -70,6 +70,7 @@ Public Class WaterSurfaceRenderer
         _names.Get1D(profile, xis_dsn, num)
         Dim xs_wses As Single() = Nothing
         Dim xs_enc As Tuple(Of Single, Single)() = Nothing
+        Dim xs_err As Exception = Nothing
 
 
         Dim sa_dsn As String = Nothing
@@ -90,6 +91,7 @@ Public Class WaterSurfaceRenderer
                 xs_enc = _result.ReadXSEncroachments(profile)
             Catch ex As Exception
                 ' This must be a cross sections free Unsteady Result.
+                xs_err = ex
             End Try
         End If
 
@@ -133,6 +135,10 @@ Public Class WaterSurfaceRenderer
                    ' For each mapped XS interpolation surfaces, render the pixels into it
 
                    If Not String.IsNullOrEmpty(xis_dsn) AndAlso mps.MappedXSISs.Count > 0 Then
+                       If xs_err IsNot Nothing Then
+                           If ReturnReusableBuffer IsNot Nothing Then ReturnReusableBuffer(waterSurfaces)
+                           Throw New InvalidOperationException("Cross section results could not be read.", xs_err)
+                       End If
                        tasks.Add(Task.Factory.StartNew(
                            Sub()
                                Me.ComputeWaterSurface1DInternal(mps, xs_wses, xs_enc, waterSurfaces)
