@@ -279,6 +279,9 @@ Public Class WaterSurfaceTimeSeries
 
     Public Function Read2DCellTimeseries(ByVal meshIdx As Integer, ByVal cell As Integer) As Single()
         Dim results = Read2DCellTimeseries(meshIdx, New Integer() {cell}.ToList())
+        If results Is Nothing Then
+            Return Nothing
+        End If
         Return results(cell)
     End Function
 
