@@ -50,6 +50,7 @@ Public Class RenderCalculatedEdgeLineModifier
             Dim p As Polyline = GetPolyline(fIndex)
             p.PlotFeature(rast, g, sym)
         Next
+        edgePen.Dispose()
 
     End Sub
 End Class
