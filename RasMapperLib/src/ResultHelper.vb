@@ -153,8 +153,14 @@ Public Class ResultHelper
         rm.UnsteadySediment = dd.UnsteadySediment
         rm.UncertaintyAnalysis = dd.UncertaintyAnalysis
       Catch ex As Exception
+        rm.ErrorMessage = ex.Message
         ReDim rm.ProfileDateTimes(0)
         ReDim rm.ProfileNames(0)
+        rm.SteadyHydraulics = dd.SteadyHydraulics
+        rm.QuasiUnsteadyHydraulics = dd.QuasiUnsteadyHydraulics
+        rm.UnsteadyHydraulics = dd.UnsteadyHydraulics
+        rm.UnsteadySediment = dd.UnsteadySediment
+        rm.UncertaintyAnalysis = dd.UncertaintyAnalysis
       End Try
     End If
 
