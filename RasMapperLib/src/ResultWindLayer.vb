@@ -255,6 +255,8 @@ Public Class ResultWindLayer
 
        Public Overrides Function TryGetDatetimes() As System.Collections.Generic.List(Of Date)
            ' Returns a new list, so callers cannot change _loadedTimes through it.
+           EnsureMetadataLoaded()
+           If _loadedTimes Is Nothing Then Return New List(Of Date)
            Return _loadedTimes.ToList()
        End Function
 
@@ -278,7 +280,7 @@ Public Class ResultWindLayer
            If Not Me.Extent.Contains(pt) Then Return False
            ' The half-unit shift and unit cell size place pt at the middle of the single cell.
            Dim onePointRaster = New RasterM(pt.Translate(-0.5, -0.5), 1, 1, 1.0)
-           times = _loadedTimes.ToArray()
+           times = TryGetDatetimes().ToArray()
            ReDim magnitudes(times.Count - 1)
            ReDim directions(times.Count - 1)
            Dim vx As Single() = Nothing
