@@ -479,7 +479,7 @@ Public Class Results
 
         'm is in (-2,2), outside (-1,1) extrapolation is required
         If m < -1.0# Then
-            Return (1.0# + m) * LBank
+            Return (2.0# + m) * LBank
         ElseIf m < 1.0# Then
             Return LBank + (RBank - LBank) * (m + 1.0#) / 2.0#
         Else
