@@ -585,7 +585,7 @@ Public Class SA2DStructureLayer
                             Dim clipPolyList As New List(Of Polygon) From {polyOfBridgeOpening, topOfGroundPoly}
                             clipPolyList.AddRange(pierOnlyPolys)
 
-                            Dim pierAbutPoly As Polygon = GeoProcessing.ClipPolygon({polyOfBridgeOpening, topOfGroundPoly}.ToList(), pierPoly, 1000)
+                            Dim pierAbutPoly As Polygon = GeoProcessing.ClipPolygon(clipPolyList, pierPoly, 1000)
                             If pierAbutPoly Is Nothing Then
                                 Continue For
                             End If
