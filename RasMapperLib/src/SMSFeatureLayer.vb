@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Text
 Imports System.Xml
@@ -103,7 +104,7 @@ Public Class SMSFeatureLayer
             Dim pm As PointM = meshTin.PointM(i)
             ' Indices are written 1-based; point 0 at (10.5, 20, 3) gives tab, tab, "1 10.5 20",
             ' tab, "3".
-            sb.AppendLine(vbTab & vbTab & (i + 1).ToString() & " " & pm.X.ToString() & " " & pm.Y.ToString() & vbTab & pm.Z.ToString())
+            sb.AppendLine(vbTab & vbTab & (i + 1).ToString() & " " & pm.X.ToString(CultureInfo.InvariantCulture) & " " & pm.Y.ToString(CultureInfo.InvariantCulture) & vbTab & pm.Z.ToString(CultureInfo.InvariantCulture))
         Next
         For i As Integer = 0 To nTris - 1
             Dim tri As TinHelpers.TriangleStruct = meshTin.Triangle(i)
@@ -170,15 +171,15 @@ Public Class SMSFeatureLayer
                 Return
             End If
             Dim x As Single, y As Single, z As Single
-            If Not Single.TryParse(lineTokens(1), x) Then
+            If Not Single.TryParse(lineTokens(1), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, x) Then
                 ErrorMessage = "Malformed SMS Grid File"
                 Return
             End If
-            If Not Single.TryParse(lineTokens(2), y) Then
+            If Not Single.TryParse(lineTokens(2), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, y) Then
                 ErrorMessage = "Malformed SMS Grid File"
                 Return
             End If
-            If Not Single.TryParse(lineTokens(3), z) Then
+            If Not Single.TryParse(lineTokens(3), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, z) Then
                 ErrorMessage = "Malformed SMS Grid File"
                 Return
             End If

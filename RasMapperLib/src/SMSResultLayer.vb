@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports RasMapperLib.Render
 
 Public Class SMSResultLayer
@@ -580,16 +581,16 @@ Public Class SMSResultLayer
                 ' The header holds the time count, the node count, a fixed field and dt. The last
                 ' field is 1 here and 2 in fort.64, which matches the number of value columns
                 ' written per node below.
-                theText.AppendLine(vbTab & vbTab & profileTimesFort63.Count.ToString() & vbTab & vbTab & valuesfort63.GetLength(1).ToString() & " 1800 " & vbTab & dt.ToString() & vbTab & "1")
+                theText.AppendLine(vbTab & vbTab & profileTimesFort63.Count.ToString() & vbTab & vbTab & valuesfort63.GetLength(1).ToString() & " 1800 " & vbTab & dt.ToString(CultureInfo.InvariantCulture) & vbTab & "1")
 
                 For i As Integer = 0 To profileTimesFort63.Length - 1
-                    theText.AppendLine(vbTab & profileTimesFort63(i).ToString & vbTab & i.ToString)
+                    theText.AppendLine(vbTab & profileTimesFort63(i).ToString(CultureInfo.InvariantCulture) & vbTab & i.ToString)
 
                     For j As Integer = 0 To valuesfort63.GetLength(1) - 1
 
                         ' Node numbers start at 1 in the text file, while the time index on each
                         ' step line starts at 0.
-                        theText.AppendLine(vbTab & vbTab & (j + 1).ToString() & vbTab & valuesfort63(i, j).ToString())
+                        theText.AppendLine(vbTab & vbTab & (j + 1).ToString() & vbTab & valuesfort63(i, j).ToString(CultureInfo.InvariantCulture))
 
                     Next
                 Next
@@ -612,12 +613,12 @@ Public Class SMSResultLayer
 
                 dss.ReadDataset(VelocityValuesDataset, valuesfort64)
 
-                theText.AppendLine(vbTab & vbTab & profileTimesFort64.Count.ToString() & vbTab & vbTab & valuesfort64.GetLength(1).ToString() & " 1800 " & vbTab & dt.ToString() & vbTab & "2")
+                theText.AppendLine(vbTab & vbTab & profileTimesFort64.Count.ToString() & vbTab & vbTab & valuesfort64.GetLength(1).ToString() & " 1800 " & vbTab & dt.ToString(CultureInfo.InvariantCulture) & vbTab & "2")
 
                 For i As Integer = 0 To profileTimesFort64.Length - 1
-                    theText.AppendLine(vbTab & profileTimesFort64(i).ToString & vbTab & i.ToString)
+                    theText.AppendLine(vbTab & profileTimesFort64(i).ToString(CultureInfo.InvariantCulture) & vbTab & i.ToString)
                     For j As Integer = 0 To valuesfort64.GetLength(1) - 1
-                        theText.AppendLine(vbTab & vbTab & (j + 1).ToString() & vbTab & valuesfort64(i, j, 0).ToString() & vbTab & valuesfort64(i, j, 1).ToString())
+                        theText.AppendLine(vbTab & vbTab & (j + 1).ToString() & vbTab & valuesfort64(i, j, 0).ToString(CultureInfo.InvariantCulture) & vbTab & valuesfort64(i, j, 1).ToString(CultureInfo.InvariantCulture))
                     Next
                 Next
 
