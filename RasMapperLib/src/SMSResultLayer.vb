@@ -176,6 +176,11 @@ Public Class SMSResultLayer
 
         'Now that we know the HDF has everything, make sure we read the correct profile values from the HDF file
 
+        EnsureFileInfo()
+        If _availableProfiles Is Nothing Then
+            Return
+        End If
+
         Dim profIdx As Integer = _availableProfiles.Count - 1
 
         Dim fort63Values As Single() = Nothing
@@ -570,9 +575,9 @@ Public Class SMSResultLayer
                 Dim profileTimesFort63 As Double() = Nothing
                 dss.ReadDataset(Of Double)(WaterSurfaceTimesDataset, profileTimesFort63)
 
-                ' The header's time step comes from the first two stored times, so this needs at
-                ' least two time steps.
-                Dim dt As Double = profileTimesFort63(1) - profileTimesFort63(0)
+                ' The header's time step comes from the first two stored times. With a single
+                ' time step it is written as 0.
+                Dim dt As Double = If(profileTimesFort63.Length > 1, profileTimesFort63(1) - profileTimesFort63(0), 0)
 
                 Dim valuesfort63 As Single(,) = Nothing
 
@@ -605,9 +610,9 @@ Public Class SMSResultLayer
                 Dim profileTimesFort64 As Double() = Nothing
                 dss.ReadDataset(Of Double)(VelocityTimesDataset, profileTimesFort64)
 
-                ' As for fort.63, dt comes from the first two stored times and needs at least two
-                ' time steps.
-                Dim dt As Double = profileTimesFort64(1) - profileTimesFort64(0)
+                ' As for fort.63, dt comes from the first two stored times and is 0 for a single
+                ' time step.
+                Dim dt As Double = If(profileTimesFort64.Length > 1, profileTimesFort64(1) - profileTimesFort64(0), 0)
 
                 Dim valuesfort64 As Single(,,) = Nothing
 
