@@ -51,7 +51,11 @@ Public Class SRSDialog
 
     Private Sub txtSRSFilename_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSRSFilename.TextChanged
         If IO.File.Exists(txtSRSFilename.Text) Then
-            lblSRSData.Text = IO.File.ReadAllText(txtSRSFilename.Text)
+            Try
+                lblSRSData.Text = IO.File.ReadAllText(txtSRSFilename.Text)
+            Catch
+                lblSRSData.Text = "Unable to read file: " & txtSRSFilename.Text
+            End Try
         Else
             ' Whitespace-only input clears the preview instead of reporting a missing file.
             If txtSRSFilename.Text.Trim = "" Then
