@@ -34,7 +34,7 @@ Public Class LaunchRasMapperCommand
     Public Overrides Sub Execute(Optional prog As Global.Utility.Progress.ProgressReporter = Nothing)
         Dim p As Process = New Process()
 
-        Dim exe As String = "C:\Programs\5.x Development\rasmapper.exe"
+        Dim exe As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "rasmapper.exe")
         Dim args As String = " "
 
         ' Each file is quoted and joined with single spaces, e.g. a.tif and b.hdf become "a.tif"
@@ -43,7 +43,11 @@ Public Class LaunchRasMapperCommand
         psi.CreateNoWindow = True
         psi.UseShellExecute = False
         p.StartInfo = psi
-        p.Start()
+        Try
+            p.Start()
+        Finally
+            p.Dispose()
+        End Try
 
     End Sub
 
