@@ -70,7 +70,7 @@ Namespace Scripting
                 End If
 
             Catch ex As Exception
-
+                prog.ReportMessage("Error executing: " & CommandName & ": " & ex.Message, Global.Utility.Progress.MessageType.Error_)
             End Try
         End Sub
 
