@@ -51,6 +51,7 @@ Namespace Scripting
                 ' used as is.
                 If String.IsNullOrEmpty(Terrain) Then
                     layer = res.Geometry.Terrain
+                    If layer Is Nothing Then Throw New Exception("Invalid terrain - no terrain is associated with the result geometry.")
                 Else
                     ' A named terrain is attached to the geometry only temporarily so the stored
                     ' map is computed against it.
@@ -175,6 +176,9 @@ Namespace Scripting
         Public Overrides Function IsValid(messages As Generic.List(Of String)) As Boolean
             If RASResults.TryIdentifyResultsFile(Result) Is Nothing Then
                 messages.Add("No Result found from ResultIdentifier " & Result.InSingleQuotes)
+                Return False
+            ElseIf MapType Is Nothing Then
+                messages.Add("MapType was not provided.")
                 Return False
             ElseIf MapType.HasProfile Then
                 If String.IsNullOrEmpty(ProfileName) Then
