@@ -165,7 +165,7 @@ Namespace Scripting
 
             'Make a request to the webservice to generate the tag and retrieve the ID of the task and the ID for the export.
             prog.ReportMessage("Sending export request...", MessageType.Info)
-            Dim client As New HttpClient()
+            Using client As New HttpClient()
 
             ' The header and TLS 1.2 are set only when both scheme and parameter exist.
             ' ServicePointManager.SecurityProtocol is process-wide, so this affects every later
@@ -218,11 +218,11 @@ Namespace Scripting
             End If
 
             'Monitor the task until it is complete.
-            Dim taskURL As String = _getTaskURI.Replace(_taskURIFormatStr, taskIDAsObj.ToString())
-            ' The task URL is the GET task URI with every occurrence of the placeholder replaced
-            ' by the task ID, e.g. ".../tasks/{id}" with "{id}" and ID 42 gives ".../tasks/42".
             Dim state As String = ""
             Try
+                Dim taskURL As String = _getTaskURI.Replace(_taskURIFormatStr, taskIDAsObj.ToString())
+                ' The task URL is the GET task URI with every occurrence of the placeholder replaced
+                ' by the task ID, e.g. ".../tasks/{id}" with "{id}" and ID 42 gives ".../tasks/42".
                 ' Polling ends only when the state appears in one of the two lists; a state in
                 ' neither keeps polling with no attempt limit. Matching is exact and
                 ' case-sensitive.
@@ -290,7 +290,8 @@ Namespace Scripting
 
                 url = TryFindPropertyWithName(exportResult, _exportURLField, New HashSet(Of Type))?.ToString()
             Catch ex As Exception
-
+                prog.ReportError("Could not find url for export. Reason: " & ex.Message)
+                Exit Sub
             End Try
 
 
@@ -321,6 +322,7 @@ Namespace Scripting
                 prog.ReportMessage("Download manager will take over from here.  You can close this window now.", MessageType.Info)
                 cmd.ExecuteOutOfProcessShowComputeWindow(Nothing, True)
             End If
+            End Using
 
 
         End Sub
@@ -358,7 +360,7 @@ Namespace Scripting
                     ' primitives are not searched further.
                     If Not pi.PropertyType.IsPrimitive AndAlso pi.PropertyType IsNot GetType(String) Then
 
-                        If GetType(IEnumerable).IsAssignableFrom(pi.PropertyType) Then
+                        If val IsNot Nothing AndAlso GetType(IEnumerable).IsAssignableFrom(pi.PropertyType) Then
                             Dim tryVal As Object
                             For Each o As Object In CType(val, IEnumerable)
                                 tryVal = TryFindPropertyWithName(o, propName, seenTypes)
