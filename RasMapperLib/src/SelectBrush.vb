@@ -61,7 +61,9 @@ Public Class SelectBrush
 
         'Paint color rectangle 
         Dim rect As New Rectangle(r.Right - r.Height * 4, r.Top, r.Height * 4, r.Height)
-        g.FillRectangle(New SolidBrush(c), rect)
+        Using swatch As New SolidBrush(c)
+            g.FillRectangle(swatch, rect)
+        End Using
 
     End Sub
 
