@@ -57,10 +57,12 @@ Public Class SelectPen
             fgBrush = Brushes.Black
             G.FillRectangle(Brushes.White, R)
         End If
+        If e.Index < 0 Then Exit Sub
         Dim tempPen As Pen = New Pen(Color.Black, 2)
         tempPen.DashStyle = e.Index
         Dim YCenter As Integer = (e.Bounds.Top + (e.Bounds.Height / 2))
         G.DrawLine(tempPen, 5, YCenter, e.Bounds.Width - 10, YCenter)
+        tempPen.Dispose()
     End Sub
 
     Private Sub Control_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles tb.ValueChanged, cboColor.SelectedIndexChanged, cboWidth.SelectedIndexChanged, cboDash.SelectedIndexChanged
@@ -74,9 +76,14 @@ Public Class SelectPen
         ' There is one combo item per named colour, so the index addresses NameColors directly.
         Dim NewColor As Color = Utility.Drawing.NameColors.Item(cboColor.SelectedIndex).Color
         NewColor = Utility.Drawing.ChangeAlpha(CByte(tb.Value), NewColor)
-        Dim W As Single = CSng(cboWidth.Text)
+        Dim W As Single = If(cboWidth.SelectedIndex = -1, Pen.Width, CSng(cboWidth.Text))
+        Dim OldPen As Pen = Pen
         Pen = New Pen(NewColor, W)
-        Pen.DashStyle = cboDash.SelectedIndex
+        If cboDash.SelectedIndex = -1 Then
+            Pen.DashPattern = OldPen.DashPattern
+        Else
+            Pen.DashStyle = cboDash.SelectedIndex
+        End If
         pic.Invalidate()
     End Sub
 
