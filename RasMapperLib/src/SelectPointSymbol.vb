@@ -80,7 +80,9 @@ Public Class SelectPointSymbol
                                     rect.Height)
         ' The swatch is four times as wide as it is tall, e.g. a 13-pixel row gives a 52-pixel
         ' swatch.
-        g.FillRectangle(New SolidBrush(curColor), recColor)
+        Using swatchBrush As New SolidBrush(curColor)
+            g.FillRectangle(swatchBrush, recColor)
+        End Using
     End Sub
 
     Private Sub Control_ValueChanged(sender As Object, e As EventArgs) Handles cboSize.SelectedIndexChanged, _
