@@ -53,6 +53,7 @@ Public Class SelectSurfaceFill
         ' visible around it.
         itemBounds = New Rectangle(itemBounds.X + 1, itemBounds.Y + 1, itemBounds.Width - 2, itemBounds.Height - 2)
         g.FillRectangle(lgb, itemBounds)
+        lgb.Dispose()
 
         e.DrawFocusRectangle()
     End Sub
