@@ -30,7 +30,7 @@ Public Class SelectedFeature
         Dim sf As New SelectedFeature(FID)
         sf._isOpen = Me._isOpen
         ' Copies the indices, so the clone's selection changes independently of this one.
-        sf._selectedPoints.AddRange(_selectedPoints)
+        sf._selectedPoints.UnionWith(_selectedPoints)
         Return sf
     End Function
 
