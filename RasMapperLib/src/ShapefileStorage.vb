@@ -1108,6 +1108,7 @@ Public Class ShapefileStorage
         Dim hasZ As Boolean = False
         Dim hasM As Boolean = False
         Dim uniqueTypes As List(Of String) = GetUniqueExportTypes(ftLayer, hasZ, hasM)
+        Dim allWritten As Boolean = True
 
         For uniqueTypesCounter As Integer = 0 To uniqueTypes.Count - 1
             Dim currFilename As String
@@ -1216,11 +1217,15 @@ Public Class ShapefileStorage
                         Next
 
                         If defaultShapeType = SHP.MultiPoint.XYZM Then
+                            shpBinaryWriter.Write(ft.MinZ)      ' min z
+                            shpBinaryWriter.Write(ft.MaxZ)      ' max z
                             For pi As Integer = 0 To p.Count - 1
                                 shpBinaryWriter.Write(p.Z(pi))
                             Next
                         End If
                         If defaultShapeType = SHP.MultiPoint.XYZM OrElse defaultShapeType = SHP.MultiPoint.XYM Then
+                            shpBinaryWriter.Write(ft.MinM)      ' min m
+                            shpBinaryWriter.Write(ft.MaxM)      ' max m
                             For pi As Integer = 0 To p.Count - 1
                                 shpBinaryWriter.Write(p.M(pi))
                             Next
@@ -1253,11 +1258,15 @@ Public Class ShapefileStorage
                         Next
 
                         If defaultShapeType = SHP.Polyline.XYZM Then
+                            shpBinaryWriter.Write(ft.MinZ)      ' min z
+                            shpBinaryWriter.Write(ft.MaxZ)      ' max z
                             For ptsi As Integer = 0 To p.Count - 1
                                 shpBinaryWriter.Write(p.Z(ptsi))
                             Next
                         End If
                         If defaultShapeType = SHP.Polyline.XYZM OrElse defaultShapeType = SHP.Polyline.XYM Then
+                            shpBinaryWriter.Write(ft.MinM)      ' min m
+                            shpBinaryWriter.Write(ft.MaxM)      ' max m
                             For ptsi As Integer = 0 To p.Count - 1
                                 shpBinaryWriter.Write(p.M(ptsi))
                             Next
@@ -1289,12 +1298,16 @@ Public Class ShapefileStorage
                                 shpBinaryWriter.Write(p.Y(ptsi))
                             Next
 
-                            If defaultShapeType = SHP.Polyline.XYZM Then
+                            If defaultShapeType = SHP.Polygon.XYZM Then
+                                shpBinaryWriter.Write(ft.MinZ)      ' min z
+                                shpBinaryWriter.Write(ft.MaxZ)      ' max z
                                 For ptsi As Integer = 0 To p.Count - 1
                                     shpBinaryWriter.Write(p.Z(ptsi))
                                 Next
                             End If
-                            If defaultShapeType = SHP.Polyline.XYZM OrElse defaultShapeType = SHP.Polyline.XYM Then
+                            If defaultShapeType = SHP.Polygon.XYZM OrElse defaultShapeType = SHP.Polygon.XYM Then
+                                shpBinaryWriter.Write(ft.MinM)      ' min m
+                                shpBinaryWriter.Write(ft.MaxM)      ' max m
                                 For ptsi As Integer = 0 To p.Count - 1
                                     shpBinaryWriter.Write(p.M(ptsi))
                                 Next
@@ -1333,14 +1346,14 @@ Public Class ShapefileStorage
                             shpBinaryWriter.Write(ex.MinX)
                             shpBinaryWriter.Write(ex.MinY)
 
-                            If defaultShapeType = SHP.Polyline.XYZM Then
-                                For ptsi As Integer = 0 To 5
-                                    shpBinaryWriter.Write(CSng(0))
+                            If defaultShapeType = SHP.Polygon.XYZM Then
+                                For ptsi As Integer = 0 To 6     ' range and 5 points
+                                    shpBinaryWriter.Write(CDbl(0))
                                 Next
                             End If
-                            If defaultShapeType = SHP.Polyline.XYZM OrElse defaultShapeType = SHP.Polyline.XYM Then
-                                For ptsi As Integer = 0 To 5
-                                    shpBinaryWriter.Write(CSng(0))
+                            If defaultShapeType = SHP.Polygon.XYZM OrElse defaultShapeType = SHP.Polygon.XYM Then
+                                For ptsi As Integer = 0 To 6     ' range and 5 points
+                                    shpBinaryWriter.Write(CDbl(0))
                                 Next
                             End If
 
@@ -1374,7 +1387,9 @@ Public Class ShapefileStorage
                                 Next
                             Next
 
-                            If defaultShapeType = SHP.Polyline.XYZM Then
+                            If defaultShapeType = SHP.Polygon.XYZM Then
+                                shpBinaryWriter.Write(ft.MinZ)      ' min z
+                                shpBinaryWriter.Write(ft.MaxZ)      ' max z
                                 For prti As Integer = 0 To mfv.NonVirtualCellCount - 1
                                     Dim cpoly = mfv.CellPolygon(prti)
                                     For ptsi As Integer = 0 To cpoly.Count - 1
@@ -1382,7 +1397,9 @@ Public Class ShapefileStorage
                                     Next
                                 Next
                             End If
-                            If defaultShapeType = SHP.Polyline.XYZM OrElse defaultShapeType = SHP.Polyline.XYM Then
+                            If defaultShapeType = SHP.Polygon.XYZM OrElse defaultShapeType = SHP.Polygon.XYM Then
+                                shpBinaryWriter.Write(ft.MinM)      ' min m
+                                shpBinaryWriter.Write(ft.MaxM)      ' max m
                                 For prti As Integer = 0 To mfv.NonVirtualCellCount - 1
                                     Dim cpoly = mfv.CellPolygon(prti)
                                     For ptsi As Integer = 0 To cpoly.Count - 1
@@ -1497,7 +1514,7 @@ Public Class ShapefileStorage
                 fs.Write(shxHdr, 0, 100)
             End Using
 
-            WriteAttributes(ftLayer.FeatureTable(), dbfFilename, rec)
+            If Not WriteAttributes(ftLayer.FeatureTable(), dbfFilename, rec) Then allWritten = False
 
             If IO.File.Exists(SharedData.SRSFilename) AndAlso Not IO.File.Exists(prjFilename) Then
                 IO.File.Copy(SharedData.SRSFilename, prjFilename)
@@ -1521,7 +1538,7 @@ Public Class ShapefileStorage
 
             End Try
         Next
-        Return True
+        Return allWritten
     End Function
 
     ''' <summary>
@@ -1532,8 +1549,9 @@ Public Class ShapefileStorage
     ''' <param name="featureExported">Array of boolean indicating which rows have geometry.</param>
     ''' <returns>True on success</returns>
     Private Shared Function WriteAttributes(ByVal dt As DataTable, ByVal dbfFilename As String, ByVal featureExported() As Boolean) As Boolean
+        Dim sw As IO.FileStream = Nothing
         Try
-            Dim sw As New IO.FileStream(dbfFilename, IO.FileMode.Create)
+            sw = New IO.FileStream(dbfFilename, IO.FileMode.Create)
 
             Dim hdr(31) As Byte
             sw.Write(hdr, 0, 32)
@@ -1618,7 +1636,7 @@ Public Class ShapefileStorage
                     Next
 
                     flds(cidx).NumDecimal = 0
-                    flds(cidx).WriteField = (flds(cidx).Length <= 256)
+                    flds(cidx).WriteField = (flds(cidx).Length <= 255)
                 Else
                     flds(cidx).WriteField = False
                 End If
@@ -1689,6 +1707,7 @@ nextDtCol:
 
             Return True
         Catch
+            If sw IsNot Nothing Then sw.Close()
             MsgBox("An error writing shapefile attributes file: " + dbfFilename,
                    MsgBoxStyle.Exclamation)
         End Try
