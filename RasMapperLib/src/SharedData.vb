@@ -1156,9 +1156,8 @@ Public Class SharedData
                 _meshCellSpatialIndexCache.Add(mesh, mesh.ComputeCellSpatialIndex(True))
                 sw.Stop()
             End If
+            Return _meshCellSpatialIndexCache(mesh)
         End SyncLock
-
-        Return _meshCellSpatialIndexCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshCellSpatialIndex(mesh As MeshFV2D)
@@ -1188,9 +1187,8 @@ Public Class SharedData
                 _meshFaceSpatialIndexCache.Add(mesh, mesh.ComputeFaceSpatialIndex())
                 sw.Stop()
             End If
+            Return _meshFaceSpatialIndexCache(mesh)
         End SyncLock
-
-        Return _meshFaceSpatialIndexCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshFaceSpatialIndex(mesh As MeshFV2D)
@@ -1217,9 +1215,8 @@ Public Class SharedData
             If Not _meshFacepointSpatialIndexCache.ContainsKey(mesh) Then
                 _meshFacepointSpatialIndexCache.Add(mesh, mesh.ComputeFacepointSpatialIndex())
             End If
+            Return _meshFacepointSpatialIndexCache(mesh)
         End SyncLock
-
-        Return _meshFacepointSpatialIndexCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshFacePointSpatialIndex(mesh As MeshFV2D)
@@ -1293,9 +1290,8 @@ Public Class SharedData
 
                 _meshCellAreaCache.Add(mesh, mesh.ComputeAllCellAreas())
             End If
+            Return _meshCellAreaCache(mesh)
         End SyncLock
-
-        Return _meshCellAreaCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshCellAreas(mesh As MeshFV2D)
