@@ -1,7 +1,7 @@
 Public Class ShowPrompt
 
     Public Shared Function GetUserInput(ByVal header As String, ByVal label As String, Optional ByVal defaultAnswer As String = "") As String
-        Dim p As New ShowPrompt
+        Using p As New ShowPrompt
         p.Text = header
         p.lbPrompt.Text = label
         If defaultAnswer IsNot Nothing Then p.tbResponse.Text = defaultAnswer
@@ -11,6 +11,7 @@ Public Class ShowPrompt
             ' Cancel and an empty answer both return "", so callers cannot tell them apart.
             Return ""
         End If
+        End Using
     End Function
 
 
