@@ -91,6 +91,10 @@ Public Class SourceGML
     Public Sub XMLLoad(ByVal sourceElement As System.Xml.XmlElement) Implements ISource.XMLLoad
         _filename = utilXML.StringAttribute(sourceElement, "Filename")
         _groupname = utilXML.StringAttribute(sourceElement, "Groupname")
+        _doc = New System.Xml.XmlDocument
+        ' With no resolver, external DTDs and entities are not fetched while loading.
+        _doc.XmlResolver = Nothing
+        _doc.Load(_filename)
         LoadExtent()
     End Sub
     Public Function XMLSaveSource() As Boolean Implements ISource.XMLSaveSource
@@ -159,12 +163,12 @@ Public Class SourceGML
                         ' Only LineString and Polygon are imported. Other geometry types, and
                         ' empty coordinate text, add no row and are not counted.
                         Dim featureGeometry As System.Xml.XmlNode = geometryProperty.SelectSingleNode("gml:*", nsmgr)
-                        If featureGeometry.Name = "gml:LineString" Then
+                        If Not featureGeometry Is Nothing AndAlso featureGeometry.Name = "gml:LineString" Then
                             Dim coordinates As System.Xml.XmlNode = featureGeometry.SelectSingleNode("gml:coordinates", nsmgr)
                             If Not coordinates Is Nothing AndAlso Not coordinates.InnerText = "" Then
                                 importedFeature = New Polyline(Layer.GMLCoordinates(coordinates.InnerText))
                             End If
-                        ElseIf featureGeometry.Name = "gml:Polygon" Then
+                        ElseIf Not featureGeometry Is Nothing AndAlso featureGeometry.Name = "gml:Polygon" Then
                             Dim coordinates As System.Xml.XmlNode = featureGeometry.SelectSingleNode("gml:coordinates", nsmgr)
                             If Not coordinates Is Nothing AndAlso Not coordinates.InnerText = "" Then
                                 importedFeature = New Polygon(Layer.GMLCoordinates(coordinates.InnerText))
