@@ -65,7 +65,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
     Dim hdrfilename As String = Path.ChangeExtension(Filename, "hdr")
     If File.Exists(hdrfilename) Then
       Dim curline As String
-      Dim sr As New StreamReader(hdrfilename)
+      Using sr As New StreamReader(hdrfilename)
       Do
         curline = sr.ReadLine()
         If curline Is Nothing Then
@@ -87,7 +87,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
           NoDataValue = Single.Parse(Right(curline, curline.Length - 14))
         End If
       Loop Until curline Is Nothing
-      sr.Close()
+      End Using
     End If
   End Sub
 
@@ -139,7 +139,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
     If _param Is Nothing OrElse Not _param(row).Processed Then
       ' We haven't computed the start, end, values yet
       ' so read the entire row
-      _fs.Position = row * CInt(_rowBytes.Count)
+      _fs.Position = CLng(row) * _rowBytes.Count
       _fs.Read(_rowBytes, 0, _rowBytes.Count)
       Buffer.BlockCopy(_rowBytes, 0, rowValue, 0, _rowBytes.Count)
     ElseIf _param(row).Count = 0 OrElse startcol > _param(row).EndCol OrElse endcol < _param(row).StartCol Then
@@ -168,7 +168,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
       curindex = startcol * 4
       index = (endcol - startcol + 1) * 4
 
-      _fs.Position = row * CInt(_rowBytes.Count) + curindex
+      _fs.Position = CLng(row) * _rowBytes.Count + curindex
       _fs.Read(_rowBytes, curindex, index)
       Buffer.BlockCopy(_rowBytes, curindex, rowValue, curindex, index)
 
@@ -176,7 +176,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
   End Sub
 
   Public Function ReadCell(ByVal row As Int32, ByVal col As Int32) As Single
-    _fs.Position = row * CInt(_rowBytes.Count) + col * 4
+    _fs.Position = CLng(row) * _rowBytes.Count + col * 4
     _fs.Read(_cellBytes, 0, 4)
     ' BitConverter uses the machine's byte order, while the header declares LSBFIRST.
     ReadCell = BitConverter.ToSingle(_cellBytes, 0)
@@ -184,7 +184,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
 
   Public Sub WriteRow(ByVal row As Int32, ByVal rowValue() As Single)
     Buffer.BlockCopy(rowValue, 0, _rowBytes, 0, _rowBytes.Count)
-    _fs.Position = row * CInt(_rowBytes.Count)
+    _fs.Position = CLng(row) * _rowBytes.Count
     _fs.Write(_rowBytes, 0, _rowBytes.Count)
     ' Row bounds and counts may no longer match the file, so they are dropped, and the next
     ' ContourBand recomputes them. MinValue, MaxValue and the other statistics are not refreshed
@@ -199,7 +199,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
     ' Only bytes startcol * 4 through (endcol + 1) * 4 - 1 are staged and written; the rest of
     ' the file row is left as it was.
     Buffer.BlockCopy(rowValue, startindex, _rowBytes, startindex, count)
-    _fs.Position = row * CInt(_rowBytes.Count) + startindex
+    _fs.Position = CLng(row) * _rowBytes.Count + startindex
     _fs.Write(_rowBytes, startindex, count)
     If Not (_param Is Nothing) Then _param = Nothing
   End Sub
@@ -209,7 +209,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
   ''' valueBytes must hold at least four bytes, one Single in file byte order.
   ''' </summary>
   Public Sub WriteCell(ByVal row As Int32, ByVal col As Int32, ByVal valueBytes() As Byte)
-    _fs.Position = row * CInt(_rowBytes.Count) + col * 4
+    _fs.Position = CLng(row) * _rowBytes.Count + col * 4
     _fs.Write(valueBytes, 0, 4)
     If Not (_param Is Nothing) Then _param = Nothing
   End Sub
