@@ -160,7 +160,7 @@ Public Class SourceShapefile
                             'The Z range buffer
                             dblZPts = Nothing
                             dblMPts = Nothing
-                            If intShapeType = 13 Or intShapeType = 23 Then
+                            If intShapeType = 13 Then
                                 intRecordOffset += 16 'skip over the z range
                                 ReDim dblZPts(intNumPoints - 1)
                                 For intCurrentPoint = 0 To intNumPoints - 1
@@ -224,7 +224,7 @@ Public Class SourceShapefile
                             'The Z range buffer
                             dblZPts = Nothing
                             dblMPts = Nothing
-                            If intShapeType = 15 Or intShapeType = 25 Then
+                            If intShapeType = 15 Then
                                 intRecordOffset += 16 'skip over the z range
                                 ReDim dblZPts(intNumPoints - 1)
                                 For intCurrentPoint = 0 To intNumPoints - 1
@@ -497,6 +497,15 @@ Public Class SourceShapefile
                             dr(dbfFields(intFieldIndex).Name) = utilMath.String2Integer(strText)
                         ElseIf dbfFields(intFieldIndex).Type Is GetType(Double) Then
                             dr(dbfFields(intFieldIndex).Name) = utilMath.String2Double(strText)
+                        ElseIf dbfFields(intFieldIndex).Type Is GetType(Boolean) Then
+                            strText = strText.Trim().ToUpperInvariant()
+                            If strText = "T" OrElse strText = "Y" Then
+                                dr(dbfFields(intFieldIndex).Name) = True
+                            ElseIf strText = "F" OrElse strText = "N" Then
+                                dr(dbfFields(intFieldIndex).Name) = False
+                            Else
+                                dr(dbfFields(intFieldIndex).Name) = DBNull.Value
+                            End If
                         Else
                             dr(dbfFields(intFieldIndex).Name) = strText.Trim()
                         End If
@@ -944,7 +953,9 @@ Public Class SourceShapefile
             fsTemp.Write(buffer, 0, 100)
             fsTemp.Close()
 
-            ExportAttributes(dbfFilename, layer.FeatureTable, bFeatureExported)
+            If Not CBool(ExportAttributes(dbfFilename, layer.FeatureTable, bFeatureExported)) Then
+                Return False
+            End If
         Next j
 
         Return True
@@ -1007,8 +1018,8 @@ Public Class SourceShapefile
 
                 'Write the field name (assume first 10 characters are unique)
                 strText = dc.ColumnName
-                If strText.Length > 11 Then
-                    strText = Left(strText, 11)
+                If strText.Length > 10 Then
+                    strText = Left(strText, 10)
                 End If
 
                 utilMath.AddBytes(0, fieldBuffer, System.Text.Encoding.ASCII.GetBytes(strText))  'field name
@@ -1036,6 +1047,9 @@ Public Class SourceShapefile
                             dbfFields(iC).Length = dr(iC).length
                         End If
                     Next dr
+                    If dbfFields(iC).Length > 255 Then
+                        dbfFields(iC).Length = 255
+                    End If
                     dbfFields(iC).NumDecimal = 0
                     dbfFields(iC).WriteField = True
                 Else 'Don't write these fields to the attribute file
@@ -1102,6 +1116,9 @@ Public Class SourceShapefile
 
                             Else
                                 strText = CStr(dr(iC))
+                                If strText.Length > dbfFields(iC).Length Then
+                                    strText = Left(strText, dbfFields(iC).Length)
+                                End If
 
                             End If
 
@@ -1157,7 +1174,10 @@ Public Class SourceShapefile
             'Success
             Return True
         Catch ex As Exception
-            MsgBox("An error writing shapefile attributes file: " & dbfFilename, vbExclamation)
+            If fb IsNot Nothing Then
+                fb.Close()
+            End If
+            MsgBox("An error writing shapefile attributes file: " & dbfFilename & vbCrLf & ex.Message, vbExclamation)
             Return False
         End Try
     End Function
