@@ -283,8 +283,11 @@ Public Class SparseSolver
     Next j
 
     znrm = ComputeNorm(b)
-    ' A zero right-hand side returns at once with x unchanged. Iterations = -1 marks this exit.
+    ' A zero right-hand side returns at once with x set to zero. Iterations = -1 marks this exit.
     If znrm = 0 Then
+      For j = 0 To _n_1
+        x(j) = 0.0
+      Next j
       _iterations = -1
       _residual = 0.0
       _convergence = enumConvergenceResult.Converged
