@@ -58,9 +58,10 @@ Public MustInherit Class SpatialIndex
         If ext Is Nothing OrElse ext.HasNullValues Then Return Nothing
 
         'Create index:
-        Dim index = New SpatialIndex(Of Tuple(Of Integer, Integer))(ext, ReasonableBinCount(multiPts.Sum(Function(pl) pl.Count)))
+        Dim index = New SpatialIndex(Of Tuple(Of Integer, Integer))(ext, ReasonableBinCount(multiPts.Sum(Function(pl) If(pl Is Nothing, 0, pl.Count))))
         For plIndex = 0 To multiPts.Count - 1
             Dim pts = multiPts(plIndex)
+            If pts Is Nothing Then Continue For
             For ptIndex = 0 To pts.Count - 1
                 ' The value is (list index, point index), so a hit leads back to
                 ' multiPts(plIndex)(ptIndex).
@@ -78,15 +79,14 @@ Public MustInherit Class SpatialIndex
 
         'Compute extent:
         If ext Is Nothing Then
-            ext = polylines.First.ComputeExtent
             For Each pl In polylines
                 If pl IsNot Nothing Then
-                    ext = pl.ComputeExtent.UnionXY(ext)
+                    ext = If(ext Is Nothing, pl.ComputeExtent, pl.ComputeExtent.UnionXY(ext))
                 End If
             Next
             ' NaN bounds remain when no polyline yields coordinates. The fallback extent gives the
             ' index a finite size, so a bin size can be derived.
-            If Double.IsNaN(ext.MinX) OrElse Double.IsNaN(ext.MaxX) OrElse Double.IsNaN(ext.MinY) OrElse Double.IsNaN(ext.MaxY) Then
+            If ext Is Nothing OrElse Double.IsNaN(ext.MinX) OrElse Double.IsNaN(ext.MaxX) OrElse Double.IsNaN(ext.MinY) OrElse Double.IsNaN(ext.MaxY) Then
                 'Use a tiny extent for with some real-data size for the "bin size":
                 ext = New Extent(1.0, 0, 1.0, 0)
             End If
