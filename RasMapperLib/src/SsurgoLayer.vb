@@ -71,7 +71,7 @@ Public Class SsurgoLayer
     Private Sub LoadFeatureTableInternal(prog As ProgressReporter)
         If prog Is Nothing Then prog = ProgressReporter.None
         Dim sub1 As ActionProgressReporter = prog.WithProgressModifier(0, 0.37)
-        Dim sub2 As ActionProgressReporter = prog.WithProgressModifier(37, 62)
+        Dim sub2 As ActionProgressReporter = prog.WithProgressModifier(37, 0.62)
 
         ' A missing filename returns without an error message; the other checks below set one.
         If String.IsNullOrEmpty(Me.SourceFilename) Then Return
