@@ -957,8 +957,9 @@ Public Class RASResultsMap
         'Disable parallel for meshes and run only concurrent threads within
         Dim pixelRenderingCutoff As Integer = MeshFV2D.PixelRenderingCutoff
         ' Mesh-level pixel parallelism is turned off while tiles run in parallel, so threads are
-        ' not nested inside threads. The previous cutoff is put back near the end of this method.
+        ' not nested inside threads. The previous cutoff is put back when this method ends.
         MeshFV2D.PixelRenderingCutoff = 0
+        Try
 
         Dim processedPercent As Integer = 0
 
@@ -1209,7 +1210,6 @@ Public Class RASResultsMap
             reporter.ReportProgress(100)
         End If
 
-        MeshFV2D.PixelRenderingCutoff = pixelRenderingCutoff
         lgMapPointsGeoTLB.Dispose()
 
         contourBand.Dispose()
@@ -1224,6 +1224,9 @@ Public Class RASResultsMap
         ' All per-thread bands were created with SHPFilename, and they are merged here into one
         ' shapefile in a single serial pass.
         ContourBandRaster.MergeContoursWriteShapefile(contouredBands.ToList())
+        Finally
+            MeshFV2D.PixelRenderingCutoff = pixelRenderingCutoff
+        End Try
     End Sub
 
     ''' <summary>

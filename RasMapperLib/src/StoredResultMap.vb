@@ -313,10 +313,11 @@ Public Class StoredResultMap
         ' and 100 tiles out of 400 give 0.75 and 0.25.
         Dim numTilesTotal As Double = terrain.RasterFilesTileCount
         Dim progPctCmp As Integer = 0
-        ' Rendering cutoff is set to 0 for the whole store and put back after all files are
-        ' written.
+        ' Rendering cutoff is set to 0 for the whole store and put back when the store ends,
+        ' whether or not it succeeds.
         Dim prevMaxWidth As Integer = MeshFV2D.PixelRenderingCutoff
         MeshFV2D.PixelRenderingCutoff = 0
+        Try
 
         Dim rastFileTileCounts As Integer() = terrain.RasterFilesIndividualTileCount
         Dim tileCountProportion(rastFileTileCounts.Count - 1) As Single
@@ -672,11 +673,13 @@ Public Class StoredResultMap
         ' The map cache is cleared once all files are stored.
         cached.Clear()
 
-        ' Reset the MeshFV2D rendering parameters
-        MeshFV2D.PixelRenderingCutoff = prevMaxWidth
         mapPointTLS.Dispose()
         reporter.ReportProgress(100)
         stp.Stop()
+        Finally
+            ' Reset the MeshFV2D rendering parameters
+            MeshFV2D.PixelRenderingCutoff = prevMaxWidth
+        End Try
     End Sub
 
     ''' <summary>
