@@ -568,7 +568,7 @@ Public Class StructureLayer
     End Sub
 
     Friend Function TryReadBreachStartEnd(fid As Integer, profileIdx As Integer,
-                                           breachStartStation As Single, breachEndStation As Single) As Boolean
+                                           ByRef breachStartStation As Single, ByRef breachEndStation As Single) As Boolean
         Dim structurePath = GetStructureVariablesDataset(fid)
         Dim breachPath = GetBreachingVariablesDataset(fid)
 
@@ -610,7 +610,7 @@ Public Class StructureLayer
                 Return False
             End If
 
-            Dim bv = brchvars.FirstOrDefault(Function(tsv) tsv.VariableName = "Bottom-Elevation")
+            Dim bv = brchvars.FirstOrDefault(Function(tsv) tsv.VariableName = "Bottom-Width")
             If bv Is Nothing Then
                 Return False
             End If
