@@ -46,9 +46,10 @@ Public Module IGroupLayerExtensions
         lyr.SetActualStructureIndex(fid, newStructureIndex)
         Dim groupName As String = lyr.GetFeatureName(fid)
         Dim foundDupe As Boolean = False
-        ' The duplicate check spans every group in the layer, not just those in the new structure.
+        ' The duplicate check spans only the groups in the new structure.
         For i As Integer = 0 To lyr.FeatureCount - 1
             If i = fid Then Continue For
+            If lyr.TryGetStructureIndex(i) <> newStructureIndex Then Continue For
             If lyr.GetFeatureName(i) = groupName Then
                 foundDupe = True
                 Exit For
