@@ -36,7 +36,7 @@ Namespace Structures
         Public ReadOnly Property UpstreamProfile As Profile
             Get
                 Dim pfile = New Profile()
-                pfile.AddRange(_upstreamProfile)
+                If _upstreamProfile IsNot Nothing Then pfile.AddRange(_upstreamProfile)
                 Return pfile
             End Get
         End Property
@@ -44,7 +44,7 @@ Namespace Structures
         Public ReadOnly Property DownstreamProfile As Profile
             Get
                 Dim pfile = New Profile()
-                pfile.AddRange(_downstreamProfile)
+                If _downstreamProfile IsNot Nothing Then pfile.AddRange(_downstreamProfile)
                 Return pfile
             End Get
         End Property
