@@ -309,10 +309,11 @@ Public Class SurfaceFill
     End Sub
 
     Public Sub PlotLegendColorsVertical(gNode As Graphics, x As Integer, y As Integer, width As Integer, height As Integer)
-        ' The cached image is rebuilt only when the size changes or CreateColorsArray clears it. A
-        ' matching size reuses it as is.
-        If _legendBmp Is Nothing OrElse _legendBmp.Width <> width OrElse _legendBmp.Height <> height Then
+        ' The cached image is rebuilt only when the size or orientation changes or CreateColorsArray
+        ' clears it. A matching size and orientation reuses it as is.
+        If _legendBmp Is Nothing OrElse Not _legendIsVertical OrElse _legendBmp.Width <> width OrElse _legendBmp.Height <> height Then
             _legendBmp = New Bitmap(width, height)
+            _legendIsVertical = True
             Dim gr As Graphics = Graphics.FromImage(_legendBmp)
             If _interpolationColors IsNot Nothing AndAlso _interpolationColors.Count > 1 Then
                 Dim p As New Pen(_interpolationColors(0), 1)
@@ -325,18 +326,22 @@ Public Class SurfaceFill
                     p.Color = _interpolationColors(index)
                     gr.DrawLine(p, leftPos, i, rightPos, i)
                 Next
+                p.Dispose()
             Else
                 Dim b As New SolidBrush(Me.ColorScale.Colors.First)
                 gr.FillRectangle(b, 1, 1, width - 2, height - 2)
+                b.Dispose()
             End If
             gr.DrawRectangle(Pens.Black, 0, 0, width - 1, height - 1)
+            gr.Dispose()
         End If
         gNode.DrawImageUnscaled(_legendBmp, x, y)
     End Sub
 
     Public Sub PlotLegend(gNode As Graphics, x As Integer, y As Integer, width As Integer, height As Integer)
-        If _legendBmp Is Nothing OrElse _legendBmp.Width <> width OrElse _legendBmp.Height <> height Then
+        If _legendBmp Is Nothing OrElse _legendIsVertical OrElse _legendBmp.Width <> width OrElse _legendBmp.Height <> height Then
             _legendBmp = New Bitmap(width, height)
+            _legendIsVertical = False
             Dim gr As Graphics = Graphics.FromImage(_legendBmp)
             If _interpolationColors IsNot Nothing AndAlso _interpolationColors.Count > 1 Then
                 Dim p As New Pen(_interpolationColors(0), 1)
@@ -351,11 +356,14 @@ Public Class SurfaceFill
                     p.Color = _interpolationColors(index)
                     gr.DrawLine(p, i, topPos, i, bottomPos)
                 Next
+                p.Dispose()
             Else
                 Dim b As New SolidBrush(Me.ColorScale.Colors.First)
                 gr.FillRectangle(b, 1, 1, width - 2, height - 2)
+                b.Dispose()
             End If
             gr.DrawRectangle(Pens.Black, 0, 0, width - 1, height - 1)
+            gr.Dispose()
         End If
         gNode.DrawImageUnscaled(_legendBmp, x, y)
     End Sub
@@ -415,6 +423,7 @@ Public Class SurfaceFill
                 g.DrawLine(Pens.Black, rect.Left, yPos, rect.Left - 6, yPos)
             End If
         Next
+        sf.Dispose()
     End Sub
 
 #End Region
@@ -459,6 +468,8 @@ Public Class SurfaceFill
                 g.DrawLine(Pens.Black, rect.Left, yPos, rect.Left - 6, yPos)
             End If
         Next
+        labelFont.Dispose()
+        sf.Dispose()
     End Sub
 
     Private Sub PlotLegendValuesHorizontal(g As Graphics, rect As Rectangle, Optional fontHeight As Integer = 8)
@@ -480,6 +491,8 @@ Public Class SurfaceFill
                 g.DrawLine(Pens.Black, xPos, rect.Bottom, xPos, rect.Bottom + 4)
             End If
         Next
+        labelFont.Dispose()
+        sf.Dispose()
     End Sub
 
     Private Function MakeValuesArray(histogram As Histogram) As Double()
@@ -593,6 +606,7 @@ Public Class SurfaceFill
     Private _rawColorVals() As Color = Nothing
 
     Private _legendBmp As Bitmap = Nothing
+    Private _legendIsVertical As Boolean = False
 
     Private _plotContours As Boolean = False
     Private _contourInterval As Single = 5
