@@ -3,7 +3,7 @@ Imports System.Drawing
 Public Class TIN
     Inherits Points
 
-    Private _edge() As edgeStruct
+    Private _edge() As edgeStruct = New edgeStruct() {}
     Private _triangle() As TinHelpers.TriangleStruct
     Private _selected As Boolean
 
@@ -359,7 +359,7 @@ Public Class TIN
     ''' Rebuilds at0..at2 for every triangle and the list of unique edges. Each point keeps the
     ''' points it shares an edge with and, in a parallel list, the triangle that first produced that
     ''' edge. A later triangle on the same edge therefore finds its neighbour with one lookup. _edge
-    ''' is left unassigned when there are no points or no triangles.
+    ''' is left empty when there are no points or no triangles.
     ''' </summary>
     Private Sub ComputeConnectivityAndEdges()
         If ((_pt.Count > 0) And (_triangle.Count > 0)) Then
@@ -851,20 +851,22 @@ Public Class TIN
             MyBase.PlotFeature(plot, layer, g)
         End If
         If (layer.TriangleNumbers = True) Then
-            Dim font As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Point)
+            Using font As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Point)
             For t As Integer = 0 To _triangle.Count - 1
                 Dim c As Point = TriangleCenter(t)
                 Dim px As System.Drawing.Point = plot.CreatePixelPoint(c)
                 DrawStringTransluscentBackGround(g, plot.SelectedFont, Brushes.Cyan, (t + triangleZeroBased).ToString, px.X, px.Y)
             Next
+            End Using
         End If
         If (layer.TrianglePointNumbers = True) Then
-            Dim font As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Point)
+            Using font As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Point)
             For i As Integer = 0 To _pt.Count - 1
                 Dim px As System.Drawing.Point = plot.CreatePixelPoint(_pt(i).X, _pt(i).Y)
                 DrawStringTransluscentBackGround(g, plot.SelectedFont, _
                     Brushes.Violet, (i + triangleZeroBased).ToString, px.X, px.Y)
             Next
+            End Using
         End If
 
         Return plottedAnything
