@@ -328,8 +328,11 @@ Public MustInherit Class TINFactory
         End If
 
         Dim bmp As Bitmap = New Bitmap(h, w)
-        Dim g As Graphics = Graphics.FromImage(bmp)
-        Dim font_normal As Font = New Font("Verdana", 10, FontStyle.Regular)
+        Dim g As Graphics = Nothing
+        Dim font_normal As Font = Nothing
+        Try
+        g = Graphics.FromImage(bmp)
+        font_normal = New Font("Verdana", 10, FontStyle.Regular)
 
         Dim r As RasterM = New RasterM(w, h, ext.MaxX, ext.MinX, ext.MaxY, ext.MinY)
         Dim wf As String = Utilities.Path.CreateWorldFilename(filename)
@@ -366,6 +369,11 @@ Public MustInherit Class TINFactory
 
         g.Dispose()
         bmp.Save(filename)
+        Finally
+            If g IsNot Nothing Then g.Dispose()
+            If font_normal IsNot Nothing Then font_normal.Dispose()
+            bmp.Dispose()
+        End Try
         bmp = Nothing
     End Sub
 
