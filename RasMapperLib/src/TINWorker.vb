@@ -177,9 +177,11 @@ Public Class TINWorker
                         Dim newPt = seg.PtAtFraction(0.5)
                         Dim newPtNdx As Integer
                         DelaunayInsertPoint(newPt, newPtNdx)
-                        _breakLineEdge(ndx).p1 = newPtNdx
-                        AddBreakLineEdge(i1, newPtNdx)
-                        splitEdge = True
+                        If newPtNdx <> i0 AndAlso newPtNdx <> i1 Then
+                            _breakLineEdge(ndx).p1 = newPtNdx
+                            AddBreakLineEdge(i1, newPtNdx)
+                            splitEdge = True
+                        End If
                     End If
                 End If
             Next
@@ -426,11 +428,11 @@ Public Class TINWorker
             If _triangle(n).p0 < 4 Or _triangle(n).p1 < 4 Or _triangle(n).p2 < 4 Then
                 _triangleData(n).deleted = True
             Else
-                ' Other triangles are kept when their centroid lies inside the perimeter. Kept
+                ' Other triangles are kept when there is no perimeter or their centroid lies inside it. Kept
                 ' ones get final indices in ascending order, so finalIndex never exceeds n.
                 Dim x = (_pt(_triangle(n).p0).X + _pt(_triangle(n).p1).X + _pt(_triangle(n).p2).X) / 3.0#
                 Dim y = (_pt(_triangle(n).p0).Y + _pt(_triangle(n).p1).Y + _pt(_triangle(n).p2).Y) / 3.0#
-                If perimeter.Contains(x, y) Then
+                If perimeter Is Nothing OrElse perimeter.Contains(x, y) Then
                     _triangleData(n).deleted = False
                     _triangleData(n).finalIndex = finalTriangleCount
                     finalTriangleCount += 1
