@@ -247,7 +247,7 @@ Inherits InterpolatedLayer
     End Sub
 
     Public Overrides Function Resample(raster As RasterM, ByRef values As Single()) As Boolean
-        If raster Is Nothing Then Return False
+        If raster Is Nothing OrElse Me._raster Is Nothing Then Return False
         ' The buffer is sized to the cell count before it is passed on as velMag.
         If values Is Nothing OrElse values.Length <> raster.CellCount Then
             ReDim values(raster.CellCount - 1)
