@@ -62,8 +62,8 @@ Namespace Terrain
                 If rbCol = _maxCol Then
                     If rbRow = _maxRow Then
                         _b = _perimeterValues(0, rbRow)
-                        _c = _perimeterValues(0, rbCol + _tile.Cols + 1)
-                        _d = _perimeterValues(0, rbCol + _tile.Cols)
+                        _c = _perimeterValues(0, rbCol + _tile.Rows + 1)
+                        _d = _perimeterValues(0, rbCol + _tile.Rows)
                     Else
                         _b = _perimeterValues(0, rbRow)
                         _c = _perimeterValues(0, rbRow + 1)
