@@ -139,7 +139,7 @@ Public Class TerrainQueryProfileInfo
             End If
         Next
         If nonCachedProfileIndices.Count > 0 Then
-            If trLayer Is Nothing Then trLayer = pfInfos.First._trLayer
+            If trLayer Is Nothing Then trLayer = pfInfos.First.GetCurrentAssociatedTerrain
             Dim computedProfiles() As Profile = trLayer.ComputeProfiles(plines, CSng(pfInfos.First._filterTolerance), Nothing)
             Utility.Parallel.SmartFor(computedProfiles.Count,
                 Sub(start, fin)
