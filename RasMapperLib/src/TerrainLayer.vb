@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Xml
+Imports System.Globalization
 
 Imports H5Assist
 Imports RasMapperLib.TinHelpers
@@ -194,7 +195,7 @@ Public Class TerrainLayer
                 xmlObstruction.SetAttribute("Type", "Circular")
                 ' Center is written as "X,Y". The loader needs exactly two comma-separated parts
                 ' and drops the entry otherwise.
-                xmlObstruction.SetAttribute("Center", obstr.Item1.X.ToString & "," & obstr.Item1.Y.ToString)
+                xmlObstruction.SetAttribute("Center", obstr.Item1.X.ToString(CultureInfo.InvariantCulture) & "," & obstr.Item1.Y.ToString(CultureInfo.InvariantCulture))
                 xmlObstruction.SetAttribute("Radius", obstr.Item2.ToString)
                 xmlObstruction.SetAttribute("Elevation", obstr.Item3.ToString)
                 xmlObstructions.AppendChild(xmlObstruction)
@@ -202,7 +203,7 @@ Public Class TerrainLayer
             For Each obstr In _obstructionRects
                 Dim xmlObstruction = doc.CreateElement("Obstruction")
                 xmlObstruction.SetAttribute("Type", "Rectangular")
-                xmlObstruction.SetAttribute("Center", obstr.Item1.X.ToString & "," & obstr.Item1.Y.ToString)
+                xmlObstruction.SetAttribute("Center", obstr.Item1.X.ToString(CultureInfo.InvariantCulture) & "," & obstr.Item1.Y.ToString(CultureInfo.InvariantCulture))
                 xmlObstruction.SetAttribute("Width", obstr.Item2.ToString)
                 xmlObstruction.SetAttribute("Height", obstr.Item3.ToString)
                 xmlObstruction.SetAttribute("Elevation", obstr.Item4.ToString)
@@ -259,8 +260,8 @@ Public Class TerrainLayer
                                     Dim strx = xy(0)
                                     Dim stry = xy(1)
                                     Dim x As Single, y As Single, radius As Single, elev As Single
-                                    If Single.TryParse(strx, x) AndAlso
-                                        Single.TryParse(stry, y) AndAlso
+                                    If Single.TryParse(strx, NumberStyles.Float, CultureInfo.InvariantCulture, x) AndAlso
+                                        Single.TryParse(stry, NumberStyles.Float, CultureInfo.InvariantCulture, y) AndAlso
                                         Single.TryParse(strr, radius) AndAlso radius > 0 AndAlso
                                         Single.TryParse(stre, elev) Then
                                         AddObstructionCircleALPHA(New Point2Double(x, y), radius, elev)
@@ -285,8 +286,8 @@ Public Class TerrainLayer
                                     Dim strx = xy(0)
                                     Dim stry = xy(1)
                                     Dim x As Single, y As Single, wd As Single, ht As Single, elev As Single
-                                    If Single.TryParse(strx, x) AndAlso
-                                        Single.TryParse(stry, y) AndAlso
+                                    If Single.TryParse(strx, NumberStyles.Float, CultureInfo.InvariantCulture, x) AndAlso
+                                        Single.TryParse(stry, NumberStyles.Float, CultureInfo.InvariantCulture, y) AndAlso
                                         Single.TryParse(strW, wd) AndAlso wd > 0 AndAlso
                                         Single.TryParse(strH, ht) AndAlso ht > 0 AndAlso
                                         Single.TryParse(stre, elev) Then
@@ -920,7 +921,7 @@ Public Class TerrainLayer
                     ' Set the top of the left cells and bottom of right cell
                     For col = 0 To colL - 1
                         If rasterX.CellCenter(rowL, col).DistanceTo(ctr) < radius Then
-                            perim(0, rowL - 2 + col) = elev
+                            perim(0, rowL + col) = elev
                         End If
                     Next
                     ' If the bottom right is inside
@@ -993,7 +994,7 @@ Public Class TerrainLayer
                                 For col = 0 To colL - 1
                                     Dim pt = rasterX.CellCenter(rowL, col)
                                     If rasterXCellCenterTin.ContainsPoint(pt) Then
-                                        perim(0, rowL - 2 + col) = e
+                                        perim(0, rowL + col) = e
                                     End If
                                 Next
                                 ' If the bottom right is inside
@@ -2385,7 +2386,7 @@ Public Class TerrainLayer
     Public Sub PlotLayerStateless(plot As Plot, g As Graphics)
         If plot.Raster.Overlaps(Me.Extent) Then
             Dim ras As New RasterM
-            Dim bmp As New Bitmap(0, 0)
+            Dim bmp As New Bitmap(plot.Raster.Cols, plot.Raster.Rows)
             ras.Assign(plot.Raster)
             ras.EnsureBitmapSize(bmp)
             Dim plottedValues() As Single = Nothing
@@ -2434,26 +2435,29 @@ Public Class TerrainLayer
     End Sub
 
     Private Sub PlotRasterOutlines(plot As Plot, g As Graphics)
-        Dim outlinePen As New Pen(Brushes.Black, 2)
-        For Each rfi In _rasterFilesInfo
-            rfi.Extent.PlotGraphic(plot.Raster, g, outlinePen)
-        Next
+        Using outlinePen As New Pen(Brushes.Black, 2)
+            For Each rfi In _rasterFilesInfo
+                rfi.Extent.PlotGraphic(plot.Raster, g, outlinePen)
+            Next
+        End Using
     End Sub
 
     Private Sub PlotStitchTin(plot As Plot, g As Graphics)
         Dim ras = plot.Raster
         If _stitchTIN IsNot Nothing Then
-            Dim tinPen As New Pen(Brushes.LightPink, 3)
-            For n = 0 To _stitchTIN.EdgeCount - 1
-                Dim edge = _stitchTIN.Edge(n)
-                edge.PlotGraphic(ras, g, tinPen)
-            Next
+            Using tinPen As New Pen(Brushes.LightPink, 3)
+                For n = 0 To _stitchTIN.EdgeCount - 1
+                    Dim edge = _stitchTIN.Edge(n)
+                    edge.PlotGraphic(ras, g, tinPen)
+                Next
+            End Using
         End If
         If _stitches IsNot Nothing Then
-            Dim segPen As New Pen(Brushes.Black, 1)
-            For Each seg In _stitches
-                seg.PlotGraphic(ras, g, segPen)
-            Next
+            Using segPen As New Pen(Brushes.Black, 1)
+                For Each seg In _stitches
+                    seg.PlotGraphic(ras, g, segPen)
+                Next
+            End Using
         End If
     End Sub
 
