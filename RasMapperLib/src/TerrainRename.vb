@@ -5,6 +5,7 @@ Public Class TerrainRename
     Public Shared Sub Run(trLayer As TerrainLayer)
         Dim view As TerrainRename = New TerrainRename(trLayer)
         view.ShowDialog()
+        view.Dispose()
     End Sub
     Public Sub New(trLayer As TerrainLayer)
         InitializeComponent()
@@ -105,6 +106,7 @@ Public Class TerrainRename
     End Sub
     Private Sub dgv_EditingControlShowing(sender As Object, e As DataGridViewEditingControlShowingEventArgs) Handles dgv.EditingControlShowing
         ' Only the Tile Name column gets the key filter.
+        RemoveHandler CType(e.Control, TextBox).KeyPress, New KeyPressEventHandler(AddressOf My_KeyPress)
         If dgv.CurrentCell.ColumnIndex = 1 Then
             AddHandler CType(e.Control, TextBox).KeyPress, New KeyPressEventHandler(AddressOf My_KeyPress)
         End If
@@ -181,6 +183,7 @@ Public Class TerrainRename
 
         'Setup
         Dim renameMap As New Dictionary(Of String, String)
+        Dim filesToDelete As New List(Of String)
 
         ' Read again so the rename uses the text as it is at click time.
         _newTerrainName = tbNewTerrainName.Text
@@ -197,13 +200,16 @@ Public Class TerrainRename
             If IO.File.Exists(newFileName) Then
                 msg = "This file '" & newFileName & "' already exists!" & vbCrLf & vbCrLf & "Do you want to overwrite it?"
                 If MessageBox.Show(msg, "File Rename", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
-                    IO.File.Delete(newFileName)
+                    filesToDelete.Add(newFileName)
                 Else
                     Exit Sub
                 End If
             End If
             ' Keys and values are bare file names without the directory.
             renameMap.Add(IO.Path.GetFileName(fileName), IO.Path.GetFileName(newFileName))
+        Next
+        For Each f As String In filesToDelete
+            IO.File.Delete(f)
         Next
 
         If renameMap.Count = 0 Then
