@@ -19,6 +19,7 @@ Public Class Tridiagonal
         If n = -1 Then n = a.Count
 
         If n = 0 OrElse b.Count < n OrElse c.Count < n OrElse r.Count < n Then Return False
+        If n > 1 AndAlso a.Count < n Then Return False
 
 
         'Temporary storage'
@@ -63,6 +64,7 @@ Public Class Tridiagonal
         If n = -1 Then n = a.Count
 
         If n = 0 OrElse b.Count < n OrElse c.Count < n OrElse r.Count < n Then Return False
+        If n > 1 AndAlso a.Count < n Then Return False
 
 
         'Temporary storage'
