@@ -587,12 +587,12 @@ Public Class Triangle
         Return intersections
     End Function
     ''' <summary>
-    ''' Distance to the nearest of the three unrotated edges. Rotation is not applied here.
+    ''' Distance to the nearest of the three rotated edges, matching what Contains tests.
     ''' </summary>
     Private Function DistanceToPoint(pt As PointM) As Double
-        Dim dista = _segA.DistanceToPoint(pt)
-        Dim distb = _segB.DistanceToPoint(pt)
-        Dim distc = _segC.DistanceToPoint(pt)
+        Dim dista = New SegmentM(_ptARotated.PointM, _ptBRotated.PointM).DistanceToPoint(pt)
+        Dim distb = New SegmentM(_ptBRotated.PointM, _ptCRotated.PointM).DistanceToPoint(pt)
+        Dim distc = New SegmentM(_ptCRotated.PointM, _ptARotated.PointM).DistanceToPoint(pt)
         Return Utility.Math.Min3(dista, distb, distc)
     End Function
 
