@@ -258,6 +258,7 @@ Partial Public Class USGSRequests
                         Dim word As String = New String(CType(reversedWord.ToString(), Char()).Reverse().ToArray()) + "-scale"
                         CellSize = word
                         _dataType = DataType.TopoMap
+                        Exit For
                     End If
                     reversedWord.Append(lowerTitle(i))
                 Next
@@ -403,7 +404,7 @@ Partial Public Class USGSRequests
         conExtent = GDALAssist.Projector.GetBoundingBox(conExtent, projection, GDALAssist.WellKnownProjections.WGS84, 6)
 
         ' Order is minX,minY,maxX,maxY.
-        bboxQueryString &= conExtent.LowerLeft.X.ToString() & "," & conExtent.LowerLeft.Y.ToString() & "," & conExtent.UpperRight.X.ToString() & "," & conExtent.UpperRight.Y.ToString()
+        bboxQueryString &= conExtent.LowerLeft.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & conExtent.LowerLeft.Y.ToString(Globalization.CultureInfo.InvariantCulture) & "," & conExtent.UpperRight.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & conExtent.UpperRight.Y.ToString(Globalization.CultureInfo.InvariantCulture)
         baseQueryString &= bboxQueryString
 
         ' Each request returns at most this many items. Anything beyond that is fetched with
@@ -530,7 +531,7 @@ Partial Public Class USGSRequests
     ''' even if HTTPS requests would succeed.
     ''' </summary>
     Public Async Function ServerAvailable() As Task(Of Boolean)
-        Dim myProcess As New Net.NetworkInformation.Ping
+        Using myProcess As New Net.NetworkInformation.Ping
         Try
             Dim result As Net.NetworkInformation.PingReply = Await myProcess.SendPingAsync(USGSRequests._domain, 5000)
             If result.Status = Net.NetworkInformation.IPStatus.Success Then
@@ -541,6 +542,7 @@ Partial Public Class USGSRequests
         Catch ex As Exception
             Return False
         End Try
+        End Using
     End Function
 
 
