@@ -167,15 +167,16 @@ Public Class UserStationingComputer
             ' Here we are going to pad the bottom and the top of the list so that the result will be 
             ' calculation of segment upstream of the first returned marker and a segment to the 
             ' end of the pline.
-            markers = markers.OrderByDescending(Function(a) a.Item1).ToList
+            markers = markers.OrderBy(Function(a) a.Item1).ToList
             Dim topStation = markers.First.Item1
+            Dim lastMarker = markers.Last
             If Math.Abs(topStation) >= 0.01 Then
                 Dim ftopStation = markers.First.Item2 + topStation * SharedData.RSConversionFactor
                 markers.Add(New Tuple(Of Double, Double)(0.0, ftopStation))
             End If
-            Dim lowSlack As Double = pline.Length - markers.Last.Item1
+            Dim lowSlack As Double = pline.Length - lastMarker.Item1
             If lowSlack >= 0.01 Then
-                Dim flowStation = markers.Last.Item2 - lowSlack * SharedData.RSConversionFactor
+                Dim flowStation = lastMarker.Item2 - lowSlack * SharedData.RSConversionFactor
                 markers.Add(New Tuple(Of Double, Double)(pline.Length, flowStation))
             End If
         End If
