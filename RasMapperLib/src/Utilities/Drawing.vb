@@ -185,7 +185,7 @@ Namespace Utilities
                 For row As Integer = newImage.Size.Height - 1 To 0 Step -1
                     Dim pixel As Color = newImage.GetPixel(col, row)
                     For i As Integer = 0 To outColor.Length - 1
-                        If (CInt(outColor(i).R) - pixel.R < colorMinDistance AndAlso CInt(outColor(i).G) - pixel.G < colorMinDistance AndAlso CInt(outColor(i).B) - pixel.B < colorMinDistance) Then
+                        If (Math.Abs(CInt(outColor(i).R) - pixel.R) < colorMinDistance AndAlso Math.Abs(CInt(outColor(i).G) - pixel.G) < colorMinDistance AndAlso Math.Abs(CInt(outColor(i).B) - pixel.B) < colorMinDistance) Then
                             newImage.SetPixel(col, row, inColor)
                             Exit For
                         End If
@@ -227,7 +227,7 @@ Namespace Utilities
 
             'Draw Color indicator rectangle
             Dim colorRect As New Rectangle(rect.Right - rect.Height * 4, rect.Top, rect.Height * 4, rect.Height)
-            Dim solidBrush As New SolidBrush(color)
+            Dim solidBrush As SolidBrush = GetSolidBrushEquivalent(color)
             g.FillRectangle(solidBrush, colorRect)
         End Sub
 
@@ -639,7 +639,7 @@ Namespace Utilities
                 Next
                 totalW += colW(i) + bufferH
             Next
-            Dim totalH As Single = (maxRow + 1) * maxStrHt + bufferV + maxRow
+            Dim totalH As Single = (maxRow + 1) * maxStrHt + bufferV * maxRow
 
             'Find the top left corner of the grid.
             Dim topL, topT As Integer
@@ -797,15 +797,19 @@ Namespace Utilities
             Return pen
         End Function
         ''' <summary>
-        ''' Width is read as an integer, so "1.5" fails to parse and becomes 1. Dash is not read, so
-        ''' the pen stays solid.
+        ''' Width, colour and dash style are read here; a missing dash leaves the pen's own dash
+        ''' style.
         ''' </summary>
         Private Shared Function PenLoadXMLInternal(penEl As XElement) As Pen
             Dim widthAt As XAttribute = penEl.Attribute(WidthTag)
-            Dim width As Integer = 1
-            If widthAt IsNot Nothing Then Integer.TryParse(widthAt.Value, width)
+            Dim width As Single = 1
+            If widthAt IsNot Nothing Then Single.TryParse(widthAt.Value, width)
             If width <= 0 Then width = 1
-            Return New Pen(GetColorFromXML(penEl), width)
+            Dim pen As New Pen(GetColorFromXML(penEl), width)
+            Dim dashAt As XAttribute = penEl.Attribute(DashTag)
+            Dim dash As Integer = -1
+            If dashAt IsNot Nothing AndAlso Integer.TryParse(dashAt.Value, dash) AndAlso dash <> -1 Then pen.DashStyle = CType(dash, System.Drawing.Drawing2D.DashStyle)
+            Return pen
         End Function
 
         ''' <summary>
