@@ -48,14 +48,20 @@ Public Class Network
                 ' "". The buffer bound is length-1, so it holds exactly ContentLength bytes.
                 Dim a(CInt(response.ContentLength) - 1) As Byte
                 Using dataStream As Stream = response.GetResponseStream
-                    dataStream.Read(a, 0, CInt(response.ContentLength))
+                    Dim total As Integer = 0
+                    Dim n As Integer
+                    Do
+                        n = dataStream.Read(a, total, a.Length - total)
+                        total += n
+                    Loop While n > 0 AndAlso total < a.Length
                     ' The bytes are decoded as ASCII and returned without trimming.
-                    Dim serverName As String = New ASCIIEncoding().GetString(a)
+                    Dim serverName As String = New ASCIIEncoding().GetString(a, 0, total)
                     prog.ReportMessage("Server-name found:" & serverName, MessageType.Verbose)
                     Return serverName
                 End Using
             Else
                 prog.ReportError("Error reading server response.")
+                response.Close()
                 Return ""
             End If
 
