@@ -35,7 +35,7 @@ Public MustInherit Class Path
     Public Shared Function FolderName(ByVal filename As String) As String
         Dim r As String
         ' Only the last folder segment is returned: "C:\a\b\file.txt" gives "b".
-        Dim parts() As String = System.IO.Path.GetDirectoryName(filename).Split(New Char() {IO.Path.DirectorySeparatorChar}, StringSplitOptions.RemoveEmptyEntries)
+        Dim parts() As String = If(System.IO.Path.GetDirectoryName(filename), "").Split(New Char() {IO.Path.DirectorySeparatorChar}, StringSplitOptions.RemoveEmptyEntries)
         If parts IsNot Nothing AndAlso parts.Count <> 0 Then
             r = parts.Last
         Else
