@@ -90,7 +90,8 @@ Public MustInherit Class Vector
         Dim dp As Double = abx * acx + aby * acy                'DotProduct
         Dim abMag As Double = (abx * abx + aby * aby) ^ 0.5     'LeftVectorAbsValue
         Dim acMag As Double = (acx * acx + acy * acy) ^ 0.5     'RightVectorAbsValue
-        Dim angle As Double = Math.Acos(dp / (abMag * acMag))   'Angle
+        If abMag = 0.0 OrElse acMag = 0.0 Then Return 0
+        Dim angle As Double = Math.Acos(Math.Min(Math.Max(dp / (abMag * acMag), -1), 1))   'Angle
         If angle < 0.0 Then angle += Math.PI
         Return angle
     End Function
@@ -109,6 +110,7 @@ Public MustInherit Class Vector
         Dim dp As Double = abx * acx + aby * acy                'DotProduct
         Dim abMag As Double = (abx * abx + aby * aby) ^ 0.5     'LeftVectorAbsValue
         Dim acMag As Double = (acx * acx + acy * acy) ^ 0.5     'RightVectorAbsValue
+        If abMag = 0.0 OrElse acMag = 0.0 Then Return 0
         ' The clamp to [-1, 1] stops rounding, such as 1.0000000000000002 for collinear vectors,
         ' from making Acos return NaN.
         Dim angle As Double = Math.Acos(Math.Min(Math.Max(dp / (abMag * acMag), -1), 1))   'Angle
