@@ -61,6 +61,7 @@ Public Class Drawing
 
         ' The combo's items must be in the same order as NameColors, since e.Index picks the
         ' entry.
+        If e.Index < 0 Then Exit Sub
         Dim name As String = NameColors(e.Index).Name
         Dim itemColor As Color = NameColors(e.Index).Color
         g.DrawString(name, cboColor.Font, brsh, rect.Left, rect.Top)
@@ -68,7 +69,9 @@ Public Class Drawing
         ' The swatch is right-aligned and four times as wide as the inner height; an inner height
         ' of 14 gives 56×14.
         Dim colorRect As Rectangle = New Rectangle(rect.Right - rect.Height * 4, rect.Top, rect.Height * 4, rect.Height)
-        g.FillRectangle(New SolidBrush(itemColor), colorRect)
+        Using swatchBrush As New SolidBrush(itemColor)
+            g.FillRectangle(swatchBrush, colorRect)
+        End Using
 
     End Sub
 
@@ -394,7 +397,7 @@ Public Class Drawing
             Next
             totalWidth += width(r) + columnSpace
         Next
-        Dim totalHeight As Single = (mxC + 1) * ht + rowSpace + mxC '//row space
+        Dim totalHeight As Single = (mxC + 1) * ht + rowSpace * mxC '//row space
         Dim left As Integer
         Dim top As Integer
         Select Case sa
@@ -542,16 +545,19 @@ Public Class Drawing
         Return pen
     End Function
     ''' <summary>
-    ''' Only width and colour are read here; any dash attribute is ignored.
+    ''' Width, colour and dash style are read here; a missing dash leaves the pen's own dash style.
     ''' </summary>
     Private Shared Function PenLoadXMLInternal(penEl As XElement) As Pen
         Dim widthA As XAttribute = penEl.Attribute(WidthTag)
-        Dim w As Integer = 1
-        ' A failed parse, such as "1.5", sets w to 0; the next line turns zero or negative widths
+        Dim w As Single = 1
+        ' A failed parse sets w to 0; the next line turns zero or negative widths
         ' into 1.
-        If widthA IsNot Nothing Then Integer.TryParse(widthA.Value, w)
+        If widthA IsNot Nothing Then Single.TryParse(widthA.Value, w)
         If w <= 0 Then w = 1
         Dim pen As New Pen(GetColorFromXML(penEl), w)
+        Dim dashA As XAttribute = penEl.Attribute(DashTag)
+        Dim dash As Integer = -1
+        If dashA IsNot Nothing AndAlso Integer.TryParse(dashA.Value, dash) AndAlso dash <> -1 Then pen.DashStyle = CType(dash, DashStyle)
         Return pen
     End Function
 
