@@ -113,6 +113,7 @@ Public MustInherit Class Form
                 Exit For
             End If
         Next
+        g.Dispose()
         If SomeOmitted Then Return newPath & "\ ..." & tailPath
         Return newPath & tailPath
     End Function
@@ -556,7 +557,7 @@ Public MustInherit Class Form
     End Sub
 
     Public Shared Function BrowseForFile(ByVal title As String, ByVal filter As String) As String
-        Dim fd As New OpenFileDialog
+        Using fd As New OpenFileDialog
         With fd
             .Title = title
             Try
@@ -581,6 +582,7 @@ Public MustInherit Class Form
         Else
             Return ""
         End If
+        End Using
     End Function
 
     Public Shared Sub DrawControlBorderRedIfBad(ByVal g As IGraphics, ByVal okBool As Boolean, ByVal rec As Rectangle, Optional ByVal width As Integer = 2)
@@ -658,6 +660,7 @@ Public MustInherit Class Form
         strFormat.LineAlignment = StringAlignment.Center
         Dim headerBounds As New Rectangle(e.RowBounds.Left, e.RowBounds.Top, dgv.RowHeadersWidth - 2, e.RowBounds.Height)
         e.Graphics.DrawString(rowIdx, dgv.Font, SystemBrushes.ControlText, headerBounds, strFormat)
+        strFormat.Dispose()
     End Sub
 
     Private Shared Sub dgv_CellValidating(ByVal sender As Object, ByVal e As DataGridViewCellValidatingEventArgs)
@@ -802,7 +805,7 @@ Public MustInherit Class Form
                 End If
 
             Next
-            Clipboard.SetText(tempBuffer.ToString())
+            If tempBuffer.Length > 0 Then Clipboard.SetText(tempBuffer.ToString())
             e.Handled = True
             ' Rows that cut left with every visible cell DBNull are removed only when row deletion
             ' is allowed.
@@ -812,11 +815,12 @@ Public MustInherit Class Form
         ElseIf e.Control AndAlso e.KeyCode = Keys.V Then
             Dim rows() As String
             If dgvRules.AllowWhiteSpaceCells Then
-                ' Rows are split on CR alone, the terminator written by copy. With
-                ' AllowWhiteSpaceCells, empty lines are kept so they take up target rows.
-                rows = Clipboard.GetText().Split(vbCr)
+                ' Rows are split on CR, the terminator written by copy, after CR LF pairs are
+                ' folded to CR. With AllowWhiteSpaceCells, empty lines are kept so they take up
+                ' target rows.
+                rows = Clipboard.GetText().Replace(vbCrLf, vbCr).Split(vbCr)
             Else
-                rows = Clipboard.GetText().Split(New String() {vbCr}, StringSplitOptions.RemoveEmptyEntries) 'remove empty entries
+                rows = Clipboard.GetText().Replace(vbCrLf, vbCr).Split(New String() {vbCr}, StringSplitOptions.RemoveEmptyEntries) 'remove empty entries
             End If
             ' Without AllowWhiteSpaceCells the split has already dropped empty entries, so this
             ' trims only the empty piece after a final CR in whitespace mode.

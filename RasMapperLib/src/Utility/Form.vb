@@ -102,6 +102,7 @@ Public MustInherit Class Form
             End If
             i -= 1
         End While
+        gr.Dispose()
         If widen Then
             Return StrHead & "\ ..." & StrTail
         Else
@@ -517,7 +518,7 @@ Public MustInherit Class Form
 #Region "Multi-Purpose OpenFileDialogs"
 
     Public Shared Function BrowseForFile(ByVal title As String, ByVal filter As String) As String
-        Dim Browse As New OpenFileDialog()
+        Using Browse As New OpenFileDialog()
         With Browse
             .Title = title
             Dim initialDir As String
@@ -546,6 +547,7 @@ Public MustInherit Class Form
         Else
             Return ""
         End If
+        End Using
 
     End Function
 
@@ -587,6 +589,7 @@ Public MustInherit Class Form
             sf.LineAlignment = StringAlignment.Center
             Dim r As New Rectangle(e.RowBounds.Left, e.RowBounds.Top, gdv.RowHeadersWidth - 2, e.RowBounds.Height)
             e.Graphics.DrawString(s, gdv.Font, SystemBrushes.ControlText, r, sf)
+            sf.Dispose()
         End If
     End Sub
 
@@ -674,7 +677,7 @@ Public MustInherit Class Form
                     allText.Append(tt)
                 End If
             Next
-            Clipboard.SetText(allText.ToString)
+            If allText.Length > 0 Then Clipboard.SetText(allText.ToString)
             e.Handled = True
 
             ' A cut then removes every row of the table that is now entirely DBNull, including
@@ -683,10 +686,14 @@ Public MustInherit Class Form
                 RemoveEmptyRows(dt)
             End If
         ElseIf e.Control AndAlso e.KeyCode = Keys.V Then
-            ' CChar keeps only the first character of vbCrLf, so the text is split on carriage
-            ' returns, the same row terminator the copy branch writes. Blank and whitespace-only
+            If dgv.SelectedCells.Count = 0 Then
+                dgv.ResumeLayout()
+                Exit Sub
+            End If
+            ' The text is split on carriage returns and line feeds, so both the row terminator the
+            ' copy branch writes and CR LF line endings are handled. Blank and whitespace-only
             ' lines are discarded.
-            Dim s As String() = Clipboard.GetText.Split(New Char() {CChar(vbCrLf)}, StringSplitOptions.RemoveEmptyEntries).ToList.Where(Function(v) Not String.IsNullOrWhiteSpace(v)).ToArray
+            Dim s As String() = Clipboard.GetText.Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).ToList.Where(Function(v) Not String.IsNullOrWhiteSpace(v)).ToArray
             Dim StR As Integer : Dim EnR As Integer : Dim StC As Integer : Dim EnC As Integer
             DataGridViewSelectedRange(dgv, StR, EnR, StC, EnC)
             ' Rows are appended only when the grid allows adding rows; otherwise lines past the
