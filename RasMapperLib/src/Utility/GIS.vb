@@ -20,18 +20,18 @@ Namespace Utility
             Dim s As String = projectionText.ToUpper
             ' The check is case-insensitive because the text is upper-cased first. Nothing as
             ' projectionText throws on ToUpper.
-            If (s.Contains("GEOGCS")) Then
+            If (s.Contains("GEOGCS") AndAlso Not s.Contains("PROJCS")) Then
                 ' Geographic projection, such as latitude-longitude
                 Return (enumProjectionFileUnits.degrees)
             ElseIf (s.Contains("PROJCS")) Then
                 ' Linear projection
                 ' Probably the most common of these are State plane
                 ' and UTM.  We'll start with State Plane (feet, meters)
-                Dim pos As Int32 = s.IndexOf("UNIT[")
+                Dim pos As Int32 = s.LastIndexOf("UNIT[")
                 If (pos <> -1) Then
                     Dim pos_end As Int32 = s.IndexOf("]", pos)
                     If (pos_end <> -1) Then
-                        ' Takes the first UNIT clause up to its first "]", e.g. UNIT["US SURVEY
+                        ' Takes the last UNIT clause up to its first "]", e.g. UNIT["US SURVEY
                         ' FEET",0.3048 contains FEET. Only FEET or METER are matched, so FOOT
                         ' gives unknown.
                         Dim units As String = s.Substring(pos, (pos_end - pos))
