@@ -74,7 +74,7 @@ Namespace Utility
             StartInfo.RedirectStandardError = True
             StartInfo.CreateNoWindow = True
             StartInfo.UseShellExecute = False
-            Dim p As System.Diagnostics.Process = New System.Diagnostics.Process()
+            Using p As System.Diagnostics.Process = New System.Diagnostics.Process()
             p.StartInfo = StartInfo
             p.Start()
 
@@ -88,6 +88,7 @@ Namespace Utility
             StdErrWorker.RunWorkerAsync(p.StandardError)
 
             p.WaitForExit()
+            End Using
         End Sub
         ''' <summary>
         ''' Reads one character at a time and discards it until the child closes its output. The
