@@ -57,7 +57,7 @@ Namespace Utility
             _buffers.Clear()
         End Sub
         Public Function HashBytes() As Byte()
-            Dim ms As New MemoryStream()
+            Using ms As New MemoryStream()
             ' Buffers are joined in Add order with no separators, so Add("ab") then Add("c")
             ' hashes the same as Add("a") then Add("bc").
             For Each a In _buffers
@@ -66,13 +66,16 @@ Namespace Utility
             ' Both branches compute SHA-256 and return 32 bytes.
             If (Environment.OSVersion.Version.Major >= 6) Then
                 ' Windows Vista and later provide SHA256 through the OS
-                Dim sha As New SHA256CryptoServiceProvider()
-                Return (sha.ComputeHash(ms.GetBuffer()))
+                Using sha As New SHA256CryptoServiceProvider()
+                    Return (sha.ComputeHash(ms.GetBuffer()))
+                End Using
             Else
                 ' On earlier versions of Windows, leverage .Net for the SHA256
-                Dim sha As New SHA256Managed()
-                Return (sha.ComputeHash(ms.GetBuffer()))
+                Using sha As New SHA256Managed()
+                    Return (sha.ComputeHash(ms.GetBuffer()))
+                End Using
             End If
+            End Using
         End Function
         Public Function HashString() As String
             Dim a() As Byte = Me.HashBytes()

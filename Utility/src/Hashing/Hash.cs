@@ -83,7 +83,8 @@ namespace Utility.Hashing
         }
         public byte[] HashBytes()
         {
-            var ms = new MemoryStream();
+            using (var ms = new MemoryStream())
+            {
             // Buffers are joined with no separator, so adding "ab" then "c" matches adding "a"
             // then "bc".
             foreach (var b in _buffers)
@@ -92,13 +93,14 @@ namespace Utility.Hashing
             }
             if (Environment.OSVersion.Version.Major >= 6)
             {
-                var cryptoTransformSHA1 = new SHA256CryptoServiceProvider();
+                using (var cryptoTransformSHA1 = new SHA256CryptoServiceProvider())
                 return cryptoTransformSHA1.ComputeHash(ms.GetBuffer(), 0, (int)ms.Length);
             }
             else
             {
-                var cryptoTransformSHA1 = new SHA256Managed();
+                using (var cryptoTransformSHA1 = new SHA256Managed())
                 return cryptoTransformSHA1.ComputeHash(ms.GetBuffer(), 0, (int)ms.Length);
+            }
             }
         }
         public string HashString()
