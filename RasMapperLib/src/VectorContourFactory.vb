@@ -202,12 +202,12 @@ Public Class VectorContourFactory
 
             If depthAtCA <= RASResults.MinWSPlotTolerance Then
                 Dim shortFrac As Double = ContourValFraction(depthAtCA, depthAtCB, RASResults.MinWSPlotTolerance)
-                Dim pt As PointM = seg.PointAtFraction(1.0 - shortFrac)
-                seg = New SegmentM(ptCA.SetZ(contourVal), ptCB.SetZ(contourVal))
+                Dim pt As PointM = seg.PointAtFraction(shortFrac)
+                seg = New SegmentM(pt.SetZ(contourVal), ptCB.SetZ(contourVal))
             ElseIf depthAtCB <= RASResults.MinWSPlotTolerance Then
                 Dim shortFrac As Double = ContourValFraction(depthAtCB, depthAtCA, RASResults.MinWSPlotTolerance)
-                Dim pt As PointM = seg.PointAtFraction(shortFrac)
-                seg = New SegmentM(ptCA.SetZ(contourVal), ptCB.SetZ(contourVal))
+                Dim pt As PointM = seg.PointAtFraction(1.0 - shortFrac)
+                seg = New SegmentM(ptCA.SetZ(contourVal), pt.SetZ(contourVal))
             Else
                 'do nothing
             End If
