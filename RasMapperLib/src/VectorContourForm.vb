@@ -31,6 +31,7 @@ Public Class VectorContourForm
 
     Public Sub New()
         InitializeComponent()
+        Me.KeyPreview = True
         ' Setting the index raises SelectedIndexChanged, which fills _extent; without it Extent
         ' would stay Nothing until the user picks an item.
         cbExtent.SelectedIndex = 0
