@@ -132,6 +132,8 @@ Public Class VelocityController
             _frameInvalid = False
             If Me.RefreshParticleField Then
                 _bwParticleRenderer.RunWorkerAsync()
+            Else
+                Me.IsAnimating = False
             End If
         End If
     End Sub
@@ -185,7 +187,11 @@ Public Class VelocityController
     ''' </summary>
     Private Sub ParticleRenderCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If _exitRequested Then
-            ' Clears every flag so a later StartParticleTracing begins from a clean state.
+            ' Applies any deferred resize, then clears every flag so a later StartParticleTracing
+            ' begins from a clean state.
+            If _frameInvalid Then
+                EnsureBitmapSize(_particleBitmap, _particleRasterM)
+            End If
             Me.IsAnimating = False
             _exitRequested = False
             _frameInvalid = False
@@ -559,12 +565,15 @@ Public Class VelocityController
         Me.ParticleField?.QueueTimestepRelativeToZoomUpdate(value)
     End Sub
     Public Sub SetArrowColor(color As System.Drawing.Color)
-        Dim brushColor As New System.Drawing.SolidBrush(color)
-        Me.SetArrowColor(brushColor)
+        Using brushColor As New System.Drawing.SolidBrush(color)
+            Me.SetArrowColor(brushColor)
+        End Using
     End Sub
     Public Sub SetArrowColor(brush As System.Drawing.Brush)
         ' create a new pen with the given brush and redraw the arrows
+        Dim oldPen As System.Drawing.Pen = _arrowPen1
         Me._arrowPen1 = New System.Drawing.Pen(brush, ArrowPenWidth)
+        If oldPen IsNot Nothing Then oldPen.Dispose()
         ' The next GetStaticArrowBitmap call redraws the arrows with the new pen.
         Me._staticInvalid = True
     End Sub
