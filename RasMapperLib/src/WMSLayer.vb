@@ -92,6 +92,8 @@ Public Class WMSLayer
 			Dim g As Graphics = Graphics.FromImage(databmp)
 			g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
 			g.DrawImage(bmp, New Rectangle(0, 0, databmp.Width, databmp.Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel)
+			g.Dispose()
+			bmp.Dispose()
 			Return databmp
 		Else
 			Return bmp
