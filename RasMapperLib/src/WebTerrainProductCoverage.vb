@@ -14,6 +14,7 @@ Public Class WebTerrainProductCoverage
     Private _productGeometriesSelectionLayer As FeatureLayer
     Private _replotRequestedWhileReplotting As Boolean = False
     Private _replotTask As Task
+    Private ReadOnly _replotLock As New Object
 
     Private _geom As RASGeometry
     Private _shpLayer As FeatureLayer
@@ -53,17 +54,25 @@ Public Class WebTerrainProductCoverage
 
     Public Sub UpdatePBMapImage()
         ' At most one replot runs at a time. Requests made during a run are collapsed into a
-        ' single extra replot after it finishes, so a burst of changes costs at most two redraws.
-        If _replotTask Is Nothing OrElse _replotTask.IsCompleted Then
-            _replotTask = Task.Run(New Action(Sub()
-                                                    Call ReplotTaskInternal()
-                                                    Dim replotAgain = _replotRequestedWhileReplotting
-                                                    _replotRequestedWhileReplotting = False
-                                                    If replotAgain Then ReplotTaskInternal()
-                                                End Sub))
-        Else
-            _replotRequestedWhileReplotting = True
-        End If
+        ' single extra replot after it finishes, so a burst of changes during one run costs at most one extra redraw.
+        SyncLock _replotLock
+            If _replotTask Is Nothing OrElse _replotTask.IsCompleted Then
+                _replotTask = Task.Run(New Action(Sub()
+                                                        Do
+                                                            Call ReplotTaskInternal()
+                                                            SyncLock _replotLock
+                                                                If Not _replotRequestedWhileReplotting Then
+                                                                    _replotTask = Nothing
+                                                                    Exit Do
+                                                                End If
+                                                                _replotRequestedWhileReplotting = False
+                                                            End SyncLock
+                                                        Loop
+                                                    End Sub))
+            Else
+                _replotRequestedWhileReplotting = True
+            End If
+        End SyncLock
     End Sub
 
     Private Sub ReplotTaskInternal()
@@ -106,7 +115,11 @@ Public Class WebTerrainProductCoverage
                     End If
                     ' This runs on a worker thread, so the image is handed to the picture box on
                     ' the UI thread.
-                    Invoke(Sub() Me.pbMap.Image = bmp)
+                    Invoke(Sub()
+                               Dim oldImage = Me.pbMap.Image
+                               Me.pbMap.Image = bmp
+                               If oldImage IsNot Nothing Then oldImage.Dispose()
+                           End Sub)
                 End Using
             End If
         End If
