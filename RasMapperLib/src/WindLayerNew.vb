@@ -426,7 +426,7 @@ Public Class WindLayerNew
     Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RasResults, Optional prog As Global.Utility.Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
         If prog Is Nothing Then prog = Global.Utility.Progress.ProgressReporter.None
 
-        Dim geo = res.Geometry
+        Dim geo = If(res Is Nothing, Nothing, res.Geometry)
         If res Is Nothing OrElse geo Is Nothing Then
             prog.ReportError("Error: Result failed to load correctly.")
             Return False
