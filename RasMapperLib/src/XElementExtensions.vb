@@ -1,6 +1,7 @@
 Option Strict On
 Option Explicit On
 
+Imports System.Globalization
 Imports System.Runtime.CompilerServices
 Imports System.Xml.Linq
 
@@ -31,9 +32,9 @@ Module XElementExtensions
     Dim attr = el.Attribute(attrName)
     If attr Is Nothing Then Return fallbackValue
     Dim result As Single = fallbackValue
-    ' Single.TryParse uses the current culture, so the decimal separator read depends on the
-    ' machine's settings.
-    If Not Single.TryParse(attr.Value, result) Then result = fallbackValue
+    ' Values are parsed with the invariant culture, so the decimal separator read does not depend
+    ' on the machine's settings.
+    If Not Single.TryParse(attr.Value, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, result) Then result = fallbackValue
     Return result
   End Function
 
