@@ -8,6 +8,8 @@ Imports GeoSpatialPrimitives
 Public Class XSLSIntersectionData
     Private _xsFeatureChangeCount As Long = -1
     Private _lsFeatureChangeCount As Long = -1
+    Private _lsCacheXsChangeCount As Long = -1
+    Private _lsCacheLsChangeCount As Long = -1
     Private _xsIntersections() As List(Of PolylineIntersection)
     Private _lsIntersections() As List(Of PolylineIntersection)
     Private _ls As PolylineFeatureLayer
@@ -39,8 +41,10 @@ Public Class XSLSIntersectionData
     End Function
     Public Function LSIntersections(ByVal lsid As Integer) As List(Of PolylineIntersection)
         If _lsIntersections Is Nothing OrElse
-            _xs.FeatureChangedCount <> _xsFeatureChangeCount OrElse
-            _ls.FeatureChangedCount <> _lsFeatureChangeCount Then
+            _xs.FeatureChangedCount <> _lsCacheXsChangeCount OrElse
+            _ls.FeatureChangedCount <> _lsCacheLsChangeCount Then
+            _lsCacheXsChangeCount = _xs.FeatureChangedCount
+            _lsCacheLsChangeCount = _ls.FeatureChangedCount
             ' Every longitudinal line gets a list, left empty when nothing crosses it.
             ReDim Preserve _lsIntersections(_ls.FeatureCount - 1)
             For i As Integer = 0 To _ls.FeatureCount - 1
