@@ -78,11 +78,12 @@ Public Class d2AreaTolerances
     Private Sub NumericEntry_KeyPress(sender As Object,
                                       e As KeyPressEventArgs) _
           Handles txtTolCellVol.KeyPress, txtTolFaceProfileFilter.KeyPress,
-                  txtTolFaceElevArea.KeyPress, txtTolFaceConveyanceRatio.KeyPress
+                  txtTolFaceElevArea.KeyPress, txtTolFaceConveyanceRatio.KeyPress,
+                  txtTolCellMinAreaFrac.KeyPress, txtTolFaceLaminarDepth.KeyPress
         Dim _ctrl As TextBox = CType(sender, TextBox)
         ' Clear a fully selected value before filtering, so typing '.' over it is not blocked by
         ' the old decimal point.
-        If _ctrl.SelectionLength = _ctrl.Text.Length Then _ctrl.Text = ""
+        If _ctrl.SelectionLength = _ctrl.Text.Length AndAlso e.KeyChar = "."c Then _ctrl.Text = ""
         'allow numbers, backspace, decimals
         If (Not Char.IsNumber(e.KeyChar) And Not Char.IsDigit(e.KeyChar)) Then
             If e.KeyChar = "." Then
