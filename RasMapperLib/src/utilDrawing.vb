@@ -201,6 +201,7 @@ Public Class utilDrawing
         ' White background at alpha 212 of 255.
         Dim transluscentBackGround As New SolidBrush(Color.FromArgb(212, 255, 255, 255))
         g.FillRectangle(transluscentBackGround, textRect)
+        transluscentBackGround.Dispose()
         g.DrawString(text, font, brush, centerX - textSize.Width / 2, centerY - textSize.Height / 2)
     End Sub
 
