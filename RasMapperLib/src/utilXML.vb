@@ -8,10 +8,10 @@ Public MustInherit Class utilXML
     ''' <param name="value">The string to convert</param>
     ''' <returns>the double (or NaN)</returns>
     Public Shared Function DoubleVal(value As String) As Double
-        ' Empty input returns NaN without throwing. Parsing uses the current culture.
+        ' Empty input returns NaN without throwing. Parsing uses the invariant culture.
         If value = "" Then Return Double.NaN
         Try
-            Return Double.Parse(value)
+            Return Double.Parse(value, System.Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
             Return Double.NaN
         End Try
@@ -25,7 +25,7 @@ Public MustInherit Class utilXML
     Public Shared Function SingleVal(value As String) As Single
         If value = "" Then Return Single.NaN
         Try
-            Return Single.Parse(value)
+            Return Single.Parse(value, System.Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
             Return Single.NaN
         End Try
