@@ -1,0 +1,36 @@
+Imports RasMapperLib
+
+<Collection("GDAL")>
+Public Class EventConditionsRerunTests
+
+    ''' <summary>
+    ''' RasProcess CompleteEventConditions run again on a plan it has already completed, after the
+    ''' constant precipitation lost its value: the second run fails, and the file no longer reports
+    ''' complete with the first run's data.
+    ''' </summary>
+    <Fact>
+    Public Sub AFailedRerunNoLongerReportsTheEventFileComplete()
+        Dim dir As String = PlanFile.NewFolder()
+        Dim terrain As String = PlanFile.CreateTerrain(dir)
+        Dim hdf As String = PlanFile.Write(dir, terrain, Nothing, "Plan.p01.tmp.hdf")
+        Dim precip As String = PrecipitationLayer.HDFPrecipGroupName
+        Using hw As New H5Assist.H5Writer(hdf, True, False)
+            For Each g In {"Event Conditions", "Event Conditions/Meteorology", precip}
+                hw.CreateGroup(g)
+            Next
+            hw.WriteAttribute(Of String)(precip, "Mode", "Constant")
+            hw.WriteAttribute(Of Single)(precip, PrecipitationLayer.PrecipConstantAttribute, 2.0F)
+            hw.WriteAttribute(Of String)(precip, PrecipitationLayer.PrecipConstantUnitsAttribute, "mm/hr")
+        End Using
+        Dim first = ProgramRunner.Run("RasProcess.exe", "CompleteEventConditions ResultFilename=" & ProgramRunner.Q(hdf))
+        Assert.True(RASEventConditions.EventFileComplete(hdf), first.Item2)
+
+        Using hw As New H5Assist.H5Writer(hdf, True, False)
+            hw.DeleteAttribute(precip, PrecipitationLayer.PrecipConstantAttribute)
+        End Using
+        Dim second = ProgramRunner.Run("RasProcess.exe", "CompleteEventConditions ResultFilename=" & ProgramRunner.Q(hdf))
+
+        Assert.DoesNotContain("Completed Writing Event Condition Data", second.Item2)
+        Assert.False(RASEventConditions.EventFileComplete(hdf), second.Item2)
+    End Sub
+End Class
