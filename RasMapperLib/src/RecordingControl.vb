@@ -116,9 +116,11 @@ Public Class RecordingControl
         staInfo.RedirectStandardError = True
         proc.StartInfo = staInfo
         proc.Start()
-        proc.WaitForExit()
-        Dim errors = proc.StandardError.ReadToEnd
+        Dim errorsTask = proc.StandardError.ReadToEndAsync()
         Dim output = proc.StandardOutput.ReadToEnd 'both streams writes to "error" (e.g. command not found), even "output" (successful)
+        proc.WaitForExit()
+        Dim errors = errorsTask.Result
+        proc.Dispose()
 
         MessageBox.Show("Video created at " & vid & Environment.NewLine & "Out: " & Environment.NewLine & output & Environment.NewLine & "Error: " & Environment.NewLine & errors)
         'we cleanup the images
