@@ -4,7 +4,11 @@ Public Class PierFeatureLayer
     Inherits AffineFeatureLayer
     Public Const PierType As String = "Pier"
     Public Overridable ReadOnly Property HDFGroup As String = "/Piers"
-    Public Overridable ReadOnly Property HDFDataset As String = HDFGroup & "/Piers"
+    Public Overridable ReadOnly Property HDFDataset As String
+        Get
+            Return HDFGroup & "/Piers"
+        End Get
+    End Property
     Public Overrides ReadOnly Property CanExportAsShapefile As Boolean = False
     Public Overrides ReadOnly Property UsesBrush As Boolean = True
     Public Overrides Property SimpleFeatureTypeName As String = PierType

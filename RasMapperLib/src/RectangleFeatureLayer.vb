@@ -11,7 +11,11 @@ Public Class RectangleFeatureLayer
 	''' <summary>
 	''' With the default group, this gives "/Rectangles/Rectangles".
 	''' </summary>
-	Public Overridable ReadOnly Property HDFDataset As String = HDFGroup & "/Rectangles"
+	Public Overridable ReadOnly Property HDFDataset As String
+		Get
+			Return HDFGroup & "/Rectangles"
+		End Get
+	End Property
 
 	Public Overrides ReadOnly Property CanExportAsShapefile As Boolean = False
 	Public Overrides ReadOnly Property UsesBrush As Boolean = True

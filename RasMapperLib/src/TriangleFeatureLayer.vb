@@ -11,7 +11,11 @@ Public Class TriangleFeatureLayer
     Public Const TriangleType As String = "Triangle"
 
     Public Overridable Overloads ReadOnly Property HDFGroup As String = "/Triangles"
-    Public Overridable Overloads ReadOnly Property HDFDataset As String = HDFGroup & "/Triangles"
+    Public Overridable Overloads ReadOnly Property HDFDataset As String
+        Get
+            Return HDFGroup & "/Triangles"
+        End Get
+    End Property
     Public Overrides ReadOnly Property CanExportAsShapefile As Boolean = False
     Public Overrides ReadOnly Property UsesBrush As Boolean = True
     Public Overrides Property SimpleFeatureTypeName As String
