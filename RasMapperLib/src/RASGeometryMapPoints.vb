@@ -531,6 +531,18 @@ Public Class RASGeometryMapPoints
     End Sub
 
     ''' <summary>
+    ''' Marks pixel n as taken and returns True, or returns False when it was already taken. The
+    ''' cells are mapped in parallel and share the mask, so the test and set are made under its lock.
+    ''' </summary>
+    Private Shared Function ClaimPixel(mask As BitArray, n As Integer) As Boolean
+        SyncLock mask
+            If mask(n) Then Return False
+            mask(n) = True
+            Return True
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' Assigns unclaimed pixels to flat cells. Square cells fill the pixel rectangle
     ''' RasterizeRectangle reports, and other cells use polygon rasterizing. A cell that claims no
     ''' new pixel is left out. Each thread collects into its own list, merged at the end, so result
@@ -563,12 +575,7 @@ Public Class RASGeometryMapPoints
                          Dim rowBaseIdx As Integer = _raster.CellIndex(j, 0)
                          For i = leftPixeI To rightPixelI
                              Dim pIdx = rowBaseIdx + i
-                             SyncLock mask
-                                 If mask(pIdx) = False Then
-                                     mask(pIdx) = True
-                                     mappedPixels.Add(pIdx)
-                                 End If
-                             End SyncLock
+                             If ClaimPixel(mask, pIdx) Then mappedPixels.Add(pIdx)
                          Next
                      Next
                  Else
@@ -577,12 +584,7 @@ Public Class RASGeometryMapPoints
 
                      Dim faceCoords As List(Of Segment2Double) = mesh.CellSegment2DoubleList(cIdx)
                      rasterizer.ComputeCells(faceCoords, Sub(n)
-                                                             SyncLock mask
-                                                                 If mask(n) = False Then
-                                                                     mappedPixels.Add(n)
-                                                                     mask(n) = True
-                                                                 End If
-                                                             End SyncLock
+                                                             If ClaimPixel(mask, n) Then mappedPixels.Add(n)
                                                          End Sub)
                  End If
 
@@ -695,12 +697,7 @@ Public Class RASGeometryMapPoints
                  Dim cptr As New PointM(mCell.Point.X, mCell.Point.Y)
                  Dim polygon = mesh.CellPolygon(cIdx)
                  rasterizer.ComputeCells(polygon, Sub(n)
-                                                      SyncLock mask
-                                                          If mask(n) = False Then
-                                                              mappedCells.Add(n)
-                                                              mask(n) = True
-                                                          End If
-                                                      End SyncLock
+                                                      If ClaimPixel(mask, n) Then mappedCells.Add(n)
                                                   End Sub)
                  If mappedCells.Count = 0 Then Return
                  ' pScm is filled by position, so the parallel chunks write separate elements.
@@ -932,14 +929,7 @@ Public Class RASGeometryMapPoints
                 ' masked pixel leaves its slot unused rather than shifting later pixels.
                 Dim sqPtIdx = qIdx * nw + pIdx
                 Dim cellIdx = backgroundRaster.CellIndex(j, i)
-                Dim claimed As Boolean = False
-                SyncLock mask
-                    If mask(cellIdx) = False Then
-                        mask(cellIdx) = True
-                        claimed = True
-                    End If
-                End SyncLock
-                If claimed Then
+                If ClaimPixel(mask, cellIdx) Then
                     Dim scp = reuseLst(reusedPointIdx + sqPtIdx)
                     scp.Index = cellIdx
                     Dim weights = scp.FPPrevWeights
