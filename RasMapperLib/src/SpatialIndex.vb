@@ -784,7 +784,7 @@ Public Class SpatialIndex(Of T)
                 Dim pt As PointM = btree.Raster.CellCenter(j)
                 If interiorTin.ContainsPoint(pt) Then
                     completelyCoveredBins.Add(j)
-                ElseIf buffer > 0 AndAlso pgon.AreaIntersects(btree.Raster.CellExtent(j \ btree.Raster.Cols, j Mod btree.Raster.Cols).Extend(buffer)) Then
+                ElseIf buffer > 0 AndAlso pgon.AreaIntersects(btree.Raster.CellExtent(j).Extend(buffer)) Then
                     '' Bins within the buffer distance of the polygon are partially covered
                     partiallyCoveredBins.Add(j)
                 End If
