@@ -45,16 +45,8 @@ Public Module IGroupLayerExtensions
     Public Function ChangeStructureIdx(Of T As {FeatureLayer, IGroupLayer})(ByVal lyr As T, ByVal fid As Integer, ByVal newStructureIndex As Integer) As Boolean
         lyr.SetActualStructureIndex(fid, newStructureIndex)
         Dim groupName As String = lyr.GetFeatureName(fid)
-        Dim foundDupe As Boolean = False
         ' The duplicate check spans only the groups in the new structure.
-        For i As Integer = 0 To lyr.FeatureCount - 1
-            If i = fid Then Continue For
-            If lyr.TryGetStructureIndex(i) <> newStructureIndex Then Continue For
-            If lyr.GetFeatureName(i) = groupName Then
-                foundDupe = True
-                Exit For
-            End If
-        Next
+        Dim foundDupe As Boolean = lyr.FindElementsWithinStructure(newStructureIndex).Any(Function(i) i <> fid AndAlso lyr.GetFeatureName(i) = groupName)
         If foundDupe Then
             lyr.SetFeatureName(fid, lyr.GetUniqueNameWithinStructure(newStructureIndex))
         End If
