@@ -16,10 +16,13 @@ Public Class SourceGML
     Public Sub New(ByVal filename As String, ByVal groupname As String)
         _filename = filename
         _groupname = groupname
+        LoadFile()
+    End Sub
+    Private Sub LoadFile()
         _doc = New System.Xml.XmlDocument
         ' With no resolver, external DTDs and entities are not fetched while loading.
         _doc.XmlResolver = Nothing
-        _doc.Load(filename)
+        _doc.Load(_filename)
         LoadExtent()
     End Sub
     ''' <summary>
@@ -91,11 +94,7 @@ Public Class SourceGML
     Public Sub XMLLoad(ByVal sourceElement As System.Xml.XmlElement) Implements ISource.XMLLoad
         _filename = utilXML.StringAttribute(sourceElement, "Filename")
         _groupname = utilXML.StringAttribute(sourceElement, "Groupname")
-        _doc = New System.Xml.XmlDocument
-        ' With no resolver, external DTDs and entities are not fetched while loading.
-        _doc.XmlResolver = Nothing
-        _doc.Load(_filename)
-        LoadExtent()
+        LoadFile()
     End Sub
     Public Function XMLSaveSource() As Boolean Implements ISource.XMLSaveSource
         Return Not (_filename = "")
