@@ -327,12 +327,7 @@ Public MustInherit Class TINFactory
             h = CInt(w * (ext.DeltaX / ext.DeltaY))
         End If
 
-        Dim bmp As Bitmap = New Bitmap(h, w)
-        Dim g As Graphics = Nothing
-        Dim font_normal As Font = Nothing
-        Try
-        g = Graphics.FromImage(bmp)
-        font_normal = New Font("Verdana", 10, FontStyle.Regular)
+        Using bmp As New Bitmap(h, w), g As Graphics = Graphics.FromImage(bmp), font_normal As New Font("Verdana", 10, FontStyle.Regular)
 
         Dim r As RasterM = New RasterM(w, h, ext.MaxX, ext.MinX, ext.MaxY, ext.MinY)
         Dim wf As String = Utilities.Path.CreateWorldFilename(filename)
@@ -369,12 +364,7 @@ Public MustInherit Class TINFactory
 
         g.Dispose()
         bmp.Save(filename)
-        Finally
-            If g IsNot Nothing Then g.Dispose()
-            If font_normal IsNot Nothing Then font_normal.Dispose()
-            bmp.Dispose()
-        End Try
-        bmp = Nothing
+        End Using
     End Sub
 
     Protected Sub DebugExportShapefile(filename As String)
