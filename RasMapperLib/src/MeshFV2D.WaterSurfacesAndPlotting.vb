@@ -484,41 +484,7 @@ Partial Public Class MeshFV2D
             If _faceMidside Is Nothing Then
                 ReDim _faceMidside(Faces.Count - 1)
                 For fIdx As Integer = 0 To Faces.Count - 1
-
-                    Dim f As Mesh.Face = Faces(fIdx)
-
-                    Dim perim As Polyline = FacePolyline(fIdx)
-
-                    Dim midPoint As PointOnPolyline = Nothing
-
-                    'For Faces that are not on the perim, make sure you get a reasonable width face.
-                    If Not f.cellA = -1 AndAlso Not f.cellB = -1 Then
-
-                        'Check to see if the intersection of the 2 cell centers is contained over the face perim
-                        Dim centerLine As SegmentM = New SegmentM(_cells(f.cellA).Point, _cells(f.cellB).Point)
-                        Dim intersect As PointIntersect = perim.GetLineIntersection(centerLine)
-
-                        ' As in the uncached path in GetFaceMidSide, the centre-line crossing is
-                        ' accepted only within the DefaultMinFaceLengthRatio limit.
-                        If intersect IsNot Nothing Then
-                            Dim lenFrac As Double = perim.DistanceAlong(intersect.APointOnPolyline) / perim.Length
-                            If lenFrac > DefaultMinFaceLengthRatio And lenFrac < (1 - DefaultMinFaceLengthRatio) Then
-                                midPoint = intersect.APointOnPolyline
-                            End If
-                        End If
-
-                    End If
-
-                    If midPoint Is Nothing Then
-                        midPoint = perim.Midpoint()
-                    End If
-
-                    Dim outFaceMidside As Mesh.FaceMidside
-                    outFaceMidside.Point.X = midPoint.PointM.X
-                    outFaceMidside.Point.Y = midPoint.PointM.Y
-                    outFaceMidside.SegmentIndex = midPoint.SegmentIndex
-
-                    _faceMidside(fIdx) = outFaceMidside
+                    _faceMidside(fIdx) = ComputeFaceMidSide(fIdx)
                 Next
             End If
         End If
@@ -569,43 +535,47 @@ Partial Public Class MeshFV2D
             If _faceMidside Is Nothing Then EnsureFaceMidsideCached()
             Return _faceMidside(fIdx)
         Else
-
-            Dim f As Mesh.Face = Faces(fIdx)
-
-            Dim perim As Polyline = FacePolyline(fIdx)
-
-            Dim midPoint As PointOnPolyline = Nothing
-
-            'For Faces that are not on the perim, make sure you get a reasonable width face.
-            If Not f.cellA = -1 AndAlso Not f.cellB = -1 Then
-
-                'Check to see if the intersection of the 2 cell centers is contained over the face perim
-                Dim centerLine As SegmentM = New SegmentM(_cells(f.cellA).Point, _cells(f.cellB).Point)
-                Dim intersect As PointIntersect = perim.GetLineIntersection(centerLine)
-
-                If intersect IsNot Nothing Then
-                    Dim area As Double = perim.Length
-                    Dim lenFrac As Double = perim.DistanceAlong(intersect.APointOnPolyline) / area
-                    ' Example: on a 100 m face, a crossing at 3 m gives lenFrac 0.03 and is
-                    ' rejected, so the midpoint at 50 m is used. A crossing at 40 m is kept.
-                    If lenFrac > DefaultMinFaceLengthRatio And lenFrac < (1 - DefaultMinFaceLengthRatio) Then
-                        midPoint = intersect.APointOnPolyline
-                    End If
-                End If
-
-            End If
-
-            If midPoint Is Nothing Then
-                midPoint = perim.Midpoint()
-            End If
-
-            Dim outFaceMidside As Mesh.FaceMidside
-            outFaceMidside.Point.X = midPoint.PointM.X
-            outFaceMidside.Point.Y = midPoint.PointM.Y
-            outFaceMidside.SegmentIndex = midPoint.SegmentIndex
-
-            Return outFaceMidside
+            Return ComputeFaceMidSide(fIdx)
         End If
+
+    End Function
+
+    Private Function ComputeFaceMidSide(fIdx As Integer) As Mesh.FaceMidside
+
+        Dim f As Mesh.Face = Faces(fIdx)
+
+        Dim perim As Polyline = FacePolyline(fIdx)
+
+        Dim midPoint As PointOnPolyline = Nothing
+
+        'For Faces that are not on the perim, make sure you get a reasonable width face.
+        If Not f.cellA = -1 AndAlso Not f.cellB = -1 Then
+
+            'Check to see if the intersection of the 2 cell centers is contained over the face perim
+            Dim centerLine As SegmentM = New SegmentM(_cells(f.cellA).Point, _cells(f.cellB).Point)
+            Dim intersect As PointIntersect = perim.GetLineIntersection(centerLine)
+
+            If intersect IsNot Nothing Then
+                Dim lenFrac As Double = perim.DistanceAlong(intersect.APointOnPolyline) / perim.Length
+                ' Example: on a 100 m face, a crossing at 3 m gives lenFrac 0.03 and is
+                ' rejected, so the midpoint at 50 m is used. A crossing at 40 m is kept.
+                If lenFrac > DefaultMinFaceLengthRatio And lenFrac < (1 - DefaultMinFaceLengthRatio) Then
+                    midPoint = intersect.APointOnPolyline
+                End If
+            End If
+
+        End If
+
+        If midPoint Is Nothing Then
+            midPoint = perim.Midpoint()
+        End If
+
+        Dim outFaceMidside As Mesh.FaceMidside
+        outFaceMidside.Point.X = midPoint.PointM.X
+        outFaceMidside.Point.Y = midPoint.PointM.Y
+        outFaceMidside.SegmentIndex = midPoint.SegmentIndex
+
+        Return outFaceMidside
 
     End Function
 
