@@ -525,7 +525,7 @@ Partial Public Class MeshFV2D
     Public Function FaceCentroidPoint(fidx As Integer) As PointM
         Dim segment As SegmentM = FaceSegment(fidx)
         Dim dist As Single = FaceCentroidDistance(fidx)
-        Return segment.Portion(0, dist / segment.Length()).B
+        Return segment.PointAtDistance(dist)
     End Function
 
 
