@@ -214,10 +214,8 @@ Public Class LakeIslandFeatureLayer
                         ' Reversing the vertex order flips the sign of the area, so the lake is
                         ' stored with a positive area.
                         SetFeature(fid, Polygon(fid).Reverse)
-                        _lakes.Add(Polygon(fid))
-                    Else
-                        _lakes.Add(Polygon(fid))
                     End If
+                    _lakes.Add(Polygon(fid))
                 ElseIf IsInIslandMode Then
                     If Polygon(fid).Area > 0 Then ' NEED TO REVERSE Orientation
                         ' The old polygon instance is removed before SetFeature replaces it. The
@@ -226,10 +224,8 @@ Public Class LakeIslandFeatureLayer
                         ' Reversing the vertex order flips the sign of the area, so the island is
                         ' stored with a negative area.
                         SetFeature(fid, Polygon(fid).Reverse)
-                        _islands.Add(Polygon(fid))
-                    Else
-                        _islands.Add(Polygon(fid))
                     End If
+                    _islands.Add(Polygon(fid))
                 End If
             Next
         ElseIf args.ChangeType = FeatureChangedType.FeatureDeleted Then
