@@ -781,15 +781,11 @@ Namespace Oxy
                 lines.Add(GetLineSeries("XS " & xs.GetRiverStationName(xsID), SharedData.LengthUnits, SharedData.LengthUnits, wStations, wElevations, OxyColors.Green, False))
 
                 If deckProf.IsNullOrEmpty = False Then
-                    For pN = 0 To deckProf.Count - 1
-                        deckProf(pN) = New Point2D(deckProf(pN).X - shift, deckProf(pN).Y)
-                    Next
+                    deckProf.AdjustStationing(-shift)
                     lines.Add(GetLineSeries("Deck Lid (High)", SharedData.LengthUnits, SharedData.LengthUnits, deckProf, OxyColors.Black, True))
                 End If
                 If deckProf2.IsNullOrEmpty = False Then
-                    For pN = 0 To deckProf2.Count - 1
-                        deckProf2(pN) = New Point2D(deckProf2(pN).X - shift, deckProf2(pN).Y)
-                    Next
+                    deckProf2.AdjustStationing(-shift)
                     lines.Add(GetLineSeries("Deck Lid (Low)", SharedData.LengthUnits, SharedData.LengthUnits, deckProf2, OxyColors.Black, True))
                 End If
 
