@@ -147,7 +147,6 @@ Public Class PointsEditable
     Public Sub SetPoint(idx As Integer, pt As PointM)
         Me._pointM(idx) = pt
         PointDataChanged()
-        _spatialIndex = Nothing ' Need to reset the spatial index. 
     End Sub
 
     Public Sub DeletePoints(indexes As IList(Of Integer)) Implements IEditableFeature.DeletePoints
