@@ -1034,24 +1034,24 @@ Public Class MultiPoint
             ' changes which options are read.
             If plotOptions IsNot Nothing AndAlso plotOptions(sDisplayQuadTreeBins) = True Then 'Then display the bins
                 Dim allLeafBins As List(Of Bin(Of Integer)) = _pointQuadTree.GetAllLeafBins()
-                For Each leaf In allLeafBins
-                    Dim p As PointM = New PointM(leaf.Center.X - leaf.SideLen / 2, leaf.Center.Y - leaf.SideLen / 2)
-                    Dim q As PointM = New PointM(leaf.Center.X + leaf.SideLen / 2, leaf.Center.Y - leaf.SideLen / 2)
-                    Dim r As PointM = New PointM(leaf.Center.X - leaf.SideLen / 2, leaf.Center.Y + leaf.SideLen / 2)
-                    Dim s As PointM = New PointM(leaf.Center.X + leaf.SideLen / 2, leaf.Center.Y + leaf.SideLen / 2)
+                ' An alpha of 0 makes the fill invisible, so only the bin outlines are drawn.
+                Using binPen As New Pen(Color.Black, 1), binBrush As New SolidBrush(Color.FromArgb(0, Color.Black))
+                    For Each leaf In allLeafBins
+                        Dim p As PointM = New PointM(leaf.Center.X - leaf.SideLen / 2, leaf.Center.Y - leaf.SideLen / 2)
+                        Dim q As PointM = New PointM(leaf.Center.X + leaf.SideLen / 2, leaf.Center.Y - leaf.SideLen / 2)
+                        Dim r As PointM = New PointM(leaf.Center.X - leaf.SideLen / 2, leaf.Center.Y + leaf.SideLen / 2)
+                        Dim s As PointM = New PointM(leaf.Center.X + leaf.SideLen / 2, leaf.Center.Y + leaf.SideLen / 2)
 
-                    Dim binAsPolygon As PointMs = New PointMs()
-                    binAsPolygon.Add(q)
-                    binAsPolygon.Add(s)
-                    binAsPolygon.Add(r)
-                    binAsPolygon.Add(p)
+                        Dim binAsPolygon As PointMs = New PointMs()
+                        binAsPolygon.Add(q)
+                        binAsPolygon.Add(s)
+                        binAsPolygon.Add(r)
+                        binAsPolygon.Add(p)
 
-                    Dim poly As Polygon = New Polygon(binAsPolygon)
-                    ' An alpha of 0 makes the fill invisible, so only the bin outlines are drawn.
-                    Using binPen As New Pen(Color.Black, 1), binBrush As New SolidBrush(Color.FromArgb(0, Color.Black))
+                        Dim poly As Polygon = New Polygon(binAsPolygon)
                         poly.PlotFeature(raster, g, binPen, binBrush, Nothing)
-                    End Using
-                Next
+                    Next
+                End Using
             End If
 
 
