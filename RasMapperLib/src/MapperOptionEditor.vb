@@ -99,12 +99,13 @@ Public Class MapperOptionEditor
 
         Dim b As Button = DirectCast(sender, Button)
 
-        ' Magenta shows only when the sender matches no known name.
-        Dim br As New SolidBrush(Color.FromArgb(255, Color.Magenta))
+        Dim br As SolidBrush
         Select Case b.Name
             Case "btnActionColor"
-                br.Dispose()
                 br = New SolidBrush(_actionColor)
+            Case Else
+                ' Magenta shows only when the sender matches no known name.
+                br = New SolidBrush(Color.FromArgb(255, Color.Magenta))
         End Select
 
         Dim g As Graphics = e.Graphics

@@ -93,19 +93,18 @@ Public Class MapperOptionGeneral
     Private Sub btnSelectionColor_Paint(ByVal sender As Object, _
                                        ByVal e As PaintEventArgs) Handles btnSelectionColor.Paint, btnHighlightColor.Paint, btnZoomFill.Paint
         Dim btn As Button = CType(sender, Button)
-        ' Magenta shows only when the button Name matches none of the cases.
-        Dim brush As New SolidBrush(Color.FromArgb(255, Color.Magenta))
+        Dim brush As SolidBrush
 
         Select Case btn.Name
             Case "btnSelectionColor"
-                brush.Dispose()
                 brush = New SolidBrush(_selectedColor)
             Case "btnHighlightColor"
-                brush.Dispose()
                 brush = New SolidBrush(_highlightColor)
             Case "btnZoomFill"
-                brush.Dispose()
                 brush = _zoomBoxFill
+            Case Else
+                ' Magenta shows only when the button Name matches none of the cases.
+                brush = New SolidBrush(Color.FromArgb(255, Color.Magenta))
         End Select
         Dim g As Graphics = e.Graphics
         Dim inside As Integer = 2
