@@ -283,6 +283,11 @@ Public Class PlotTimeSeries
 
     End Function
 
+    ''' <summary>A table cell value: rounded to 4 places unless full precision is checked.</summary>
+    Private Function TableValue(v As Double) As Double
+        Return If(_tsiNoRounding.Checked, v, Math.Round(v, 4))
+    End Function
+
     Private Function CreateDataTable(series As OxyPlot.Series.LineSeries) As DataTable
 
         Dim dt As New DataTable
@@ -299,8 +304,6 @@ Public Class PlotTimeSeries
 
         dt.Columns.Add(New DataColumn(_plt.Model.Axes(1).Title & " (" & _plt.Model.Axes(1).Unit & ")", GetType(Double)))
 
-        Dim places As Integer = 4
-
         If series IsNot Nothing Then
             ' An empty series gives a loop from 0 to -1, so the table has headers but no rows.
             For i = 0 To CInt(series.Points.Count - 1)
@@ -313,9 +316,9 @@ Public Class PlotTimeSeries
                     ' On a date axis, X is stored as an OLE Automation date.
                     dr(1) = DateTime.FromOADate(series.Points(i).X)
                 Else
-                    dr(1) = If(_tsiNoRounding.Checked, series.Points(i).X, Math.Round(series.Points(i).X, places))
+                    dr(1) = TableValue(series.Points(i).X)
                 End If
-                dr(2) = If(_tsiNoRounding.Checked, series.Points(i).Y, Math.Round(series.Points(i).Y, places))
+                dr(2) = TableValue(series.Points(i).Y)
                 dt.Rows.Add(dr)
 
             Next
@@ -340,8 +343,6 @@ Public Class PlotTimeSeries
 
         dt.Columns.Add(new DataColumn( _plt.Model.Axes(1).Title & " (" & _plt.Model.Axes(1).Unit & ")", GetType(Double)))
 
-        Dim places As Integer = 4
-
         If series IsNot Nothing Then
             For i = 0 To CInt(series.Points.Count - 1)
 
@@ -352,9 +353,9 @@ Public Class PlotTimeSeries
                 If isDates Then
                     dr(1) = DateTime.FromOADate(series.Points(i).X)
                 Else
-                    dr(1) = If(_tsiNoRounding.Checked, series.Points(i).X, Math.Round(series.Points(i).X, places))
+                    dr(1) = TableValue(series.Points(i).X)
                 End If
-                dr(2) = If(_tsiNoRounding.Checked, series.Points(i).Y, Math.Round(series.Points(i).Y, places))
+                dr(2) = TableValue(series.Points(i).Y)
                 dt.Rows.Add(dr)
 
             Next
@@ -398,8 +399,6 @@ Public Class PlotTimeSeries
             dt.Columns.Add(New DataColumn(newTitle, GetType(Double)))
         Next
 
-        Dim places As Integer = 4
-
         Dim series_count As Integer = lines.Count
         Dim indices(series_count - 1) As Integer
         Dim seriesComplete(series_count - 1) As Boolean
@@ -427,7 +426,7 @@ Public Class PlotTimeSeries
             If isDates Then
                 dr(1) = DateTime.FromOADate(minX)
             Else
-                dr(1) = If(_tsiNoRounding.Checked, minX, Math.Round(minX, places))
+                dr(1) = TableValue(minX)
             End If
 
             For i = 0 To series_count - 1
@@ -436,7 +435,7 @@ Public Class PlotTimeSeries
                     ' separate rows.
                     If minX = lines(i).Points(indices(i)).X Then
                         Dim val As Double = lines(i).Points(indices(i)).Y
-                        dr(2 + i) = If(_tsiNoRounding.Checked, val, Math.Round(val, places))
+                        dr(2 + i) = TableValue(val)
                         indices(i) += 1
                         If indices(i) = lines(i).Points.Count Then seriesComplete(i) = True
                     Else
