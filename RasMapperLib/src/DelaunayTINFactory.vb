@@ -272,11 +272,7 @@ Public Class DelaunayTINFactory
 
         ' The perimeter is put last and should throw out triangles outside the perimeter even
         ' if that violates the above density condition. This is by design.
-        Try
-            EnforcePerimeterEdges()
-        Catch exp As Exception
-            Throw
-        End Try
+        EnforcePerimeterEdges()
 
 
         ' Now mark triangles as deleted outside the perimeter (when given) or crossing stitches.

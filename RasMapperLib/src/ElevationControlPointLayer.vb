@@ -69,26 +69,22 @@ Public Class ElevationControlPointLayer : Inherits PointFeatureLayer
         ' A missing file is ignored, leaving whatever features were already loaded; a read error
         ' is passed on to the caller.
         If Not String.IsNullOrEmpty(SourceFilename) AndAlso SourceFileExists Then
-            Try
-                If Path.GetExtension(SourceFilename).ToLowerInvariant = ".shp" Then
-                    ShapefileStorage.LoadFeatureTable(Me.SourceFilename, Me)
-                Else
-                    Using reader As New H5Reader(SourceFilename)
-                        If reader.ExistsAsGroup(HDFGroup) Then
-                            HDF5Storage.ReadPointFeatures(Me, reader, HDFGroup & "/Points")
+            If Path.GetExtension(SourceFilename).ToLowerInvariant = ".shp" Then
+                ShapefileStorage.LoadFeatureTable(Me.SourceFilename, Me)
+            Else
+                Using reader As New H5Reader(SourceFilename)
+                    If reader.ExistsAsGroup(HDFGroup) Then
+                        HDF5Storage.ReadPointFeatures(Me, reader, HDFGroup & "/Points")
 
-                            Dim dsetPath = HDFGroup & "/Attributes"
-                            ' Points without an attribute table keep the geometry and leave the
-                            ' managed columns empty.
-                            If Not reader.ExistsAsDataset(dsetPath) Then Return
+                        Dim dsetPath = HDFGroup & "/Attributes"
+                        ' Points without an attribute table keep the geometry and leave the
+                        ' managed columns empty.
+                        If Not reader.ExistsAsDataset(dsetPath) Then Return
 
-                            ReadManagedColumns(reader, dsetPath)
-                        End If
-                    End Using
-                End If
-            Catch ex As Exception
-                Throw
-            End Try
+                        ReadManagedColumns(reader, dsetPath)
+                    End If
+                End Using
+            End If
         End If
     End Sub
 

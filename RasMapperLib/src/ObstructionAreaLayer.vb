@@ -42,29 +42,25 @@ Public MustInherit Class ObstructionAreaLayer
 
 	Public Sub HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
 		If Not String.IsNullOrEmpty(SourceFilename) AndAlso SourceFileExists Then
-			Try
-				' The file extension picks the storage format, compared case-insensitively.
-				If Path.GetExtension(SourceFilename).ToLowerInvariant = ".shp" Then
-					ShapefileStorage.LoadFeatureTable(SourceFilename, Me)
-				Else
-					Using hdf As New H5Reader(SourceFilename)
-						If Not hdf.ExistsAsGroup(HDFGroupName) Then Return
+			' The file extension picks the storage format, compared case-insensitively.
+			If Path.GetExtension(SourceFilename).ToLowerInvariant = ".shp" Then
+				ShapefileStorage.LoadFeatureTable(SourceFilename, Me)
+			Else
+				Using hdf As New H5Reader(SourceFilename)
+					If Not hdf.ExistsAsGroup(HDFGroupName) Then Return
 
-						HDF5Storage.ReadPolyFeatures(Me, hdf, HDFGroupName & "/Polygon", False, False)
-						Dim atrPath As String = HDFGroupName & "/Attributes"
-						If Not hdf.ExistsAsDataset(atrPath) Then Return
+					HDF5Storage.ReadPolyFeatures(Me, hdf, HDFGroupName & "/Polygon", False, False)
+					Dim atrPath As String = HDFGroupName & "/Attributes"
+					If Not hdf.ExistsAsDataset(atrPath) Then Return
 
-						ReadManagedColumns(hdf, atrPath)
-					End Using
-				End If
-				' Features loaded from storage start with Auto Update off. Features added
-				' later are switched on in OnFeatureChanged.
-				For i As Integer = 0 To FeatureCount() - 1
-					SetAutoUpdate(i, False)
-				Next
-			Catch ex As Exception
-				Throw
-			End Try
+					ReadManagedColumns(hdf, atrPath)
+				End Using
+			End If
+			' Features loaded from storage start with Auto Update off. Features added
+			' later are switched on in OnFeatureChanged.
+			For i As Integer = 0 To FeatureCount() - 1
+				SetAutoUpdate(i, False)
+			Next
 		End If
 	End Sub
 

@@ -98,18 +98,13 @@ Public Class RASPipeLinks
             Return
         End If
 
-        Try
-            hw.CreateGroup(HDFGroupName)
+        hw.CreateGroup(HDFGroupName)
 
-            WritePolylineFeatures(Me, hw, PolylineDatasetName)
+        WritePolylineFeatures(Me, hw, PolylineDatasetName)
 
-            Dim attrPath As String = HDFGroupName & "/Attributes"
-            WriteManagedColumns(hw, attrPath)
-            WriteManagedColumnMetadata(hw, HDFGroupName & "/Managed Columns")
-
-        Catch ex As Exception
-            Throw
-        End Try
+        Dim attrPath As String = HDFGroupName & "/Attributes"
+        WriteManagedColumns(hw, attrPath)
+        WriteManagedColumnMetadata(hw, HDFGroupName & "/Managed Columns")
 
     End Sub
 

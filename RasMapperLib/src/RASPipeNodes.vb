@@ -82,15 +82,10 @@ Public Class RASPipeNodes
             Return
         End If
 
-        Try
-            hw.CreateGroup(HDFGroupName)
-            HDF5Storage.WritePointFeatures(Me, hw, PointDatasetName)
-            WriteManagedColumns(hw, "Geometry/Pipe Nodes/Attributes")
-            WriteManagedColumnMetadata(hw, "Geometry/Pipe Nodes/Managed Columns")
-        Catch ex As Exception
-            ' oops.
-            Throw
-        End Try
+        hw.CreateGroup(HDFGroupName)
+        HDF5Storage.WritePointFeatures(Me, hw, PointDatasetName)
+        WriteManagedColumns(hw, "Geometry/Pipe Nodes/Attributes")
+        WriteManagedColumnMetadata(hw, "Geometry/Pipe Nodes/Managed Columns")
     End Sub
 
     Public Shared Sub Migrate(h5r As H5Reader, h5w As H5Writer)

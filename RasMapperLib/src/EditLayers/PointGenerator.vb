@@ -262,44 +262,40 @@ Public Class PointGenerator
         Optional activeRegions As IList(Of Integer) = Nothing,
         Optional activePerims As IList(Of Integer) = Nothing,
         Optional regeneratePerims As IList(Of Integer) = Nothing)
-        Try
-            'We should run this with only one multipoint per layer
-            If _ptsLayer.FeatureCount > 1 Then
-                Throw New Exception("Can't call this function with multiple multipoints")
-            End If
-            If _ptsLayer.FeatureCount = 0 Then
-                _ptsLayer.AddFeature(New Points(New PointMs))
-            End If
-            ' A Nothing list selects every feature of that layer.
-            If activeBlines Is Nothing Then activeBlines = Enumerable.Range(0, _blineLayer.FeatureCount).ToList
-            If activeRegions Is Nothing Then activeRegions = Enumerable.Range(0, _regionLayer.FeatureCount).ToList
-            If activePerims Is Nothing Then activePerims = Enumerable.Range(0, _perimLayer.FeatureCount).ToList
-            If regeneratePerims Is Nothing Then regeneratePerims = Enumerable.Range(0, _perimLayer.FeatureCount).ToList
+        'We should run this with only one multipoint per layer
+        If _ptsLayer.FeatureCount > 1 Then
+            Throw New Exception("Can't call this function with multiple multipoints")
+        End If
+        If _ptsLayer.FeatureCount = 0 Then
+            _ptsLayer.AddFeature(New Points(New PointMs))
+        End If
+        ' A Nothing list selects every feature of that layer.
+        If activeBlines Is Nothing Then activeBlines = Enumerable.Range(0, _blineLayer.FeatureCount).ToList
+        If activeRegions Is Nothing Then activeRegions = Enumerable.Range(0, _regionLayer.FeatureCount).ToList
+        If activePerims Is Nothing Then activePerims = Enumerable.Range(0, _perimLayer.FeatureCount).ToList
+        If regeneratePerims Is Nothing Then regeneratePerims = Enumerable.Range(0, _perimLayer.FeatureCount).ToList
 
-            If activePerims.Count = 0 AndAlso regeneratePerims.Count = 0 Then
-                Exit Sub
-            End If
+        If activePerims.Count = 0 AndAlso regeneratePerims.Count = 0 Then
+            Exit Sub
+        End If
 
-            BuildSpatialPackages(activeBlines, activeRegions, activePerims, regeneratePerims)
-            BuildDMZ(activeBlines, activeRegions, activePerims, regeneratePerims)
+        BuildSpatialPackages(activeBlines, activeRegions, activePerims, regeneratePerims)
+        BuildDMZ(activeBlines, activeRegions, activePerims, regeneratePerims)
 
-            For Each perimIdx In regeneratePerims
-                GeneratePerimeterPoints(perimIdx, True)
+        For Each perimIdx In regeneratePerims
+            GeneratePerimeterPoints(perimIdx, True)
+        Next
+
+        For Each perimIdx In activePerims
+            For Each regionIdx In activeRegions
+                GenerateRegionPoints(regionIdx, perimIdx, True)
             Next
+        Next
 
-            For Each perimIdx In activePerims
-                For Each regionIdx In activeRegions
-                    GenerateRegionPoints(regionIdx, perimIdx, True)
-                Next
-            Next
+        EnforceBreaklines(activeBlines, activeRegions, activePerims)
 
-            EnforceBreaklines(activeBlines, activeRegions, activePerims)
-
-            _geom.MeshPoints.NotifyFeatureModified(PointLayerFID)
-            SharedData.RASMapperReplot(Nothing)
-        Catch ex As Exception
-            Throw
-        End Try
+        _geom.MeshPoints.NotifyFeatureModified(PointLayerFID)
+        SharedData.RASMapperReplot(Nothing)
 
     End Sub
 

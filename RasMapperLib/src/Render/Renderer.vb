@@ -934,76 +934,71 @@ Namespace Render
             Dim mesh = Me._d2FlowArea.Meshes(meshIdx)
 
             'Populate Sloping Cell Values
-            Try
-                Parallel.ForEach(Of SlopingCellMap)(slopedArea.Cells, Sub(mapCell)
-                                                                          Dim mapCellIdx = mapCell.Index
-                                                                          Dim cell = mesh.Cell(mapCellIdx)
-                                                                          Dim cellWS As Single = cellWaterSurface(mapCellIdx)
-                                                                          If cellWS <= cell.MinimumElevation + Me.MinWSPlotTolerance Then Exit Sub
+            Parallel.ForEach(Of SlopingCellMap)(slopedArea.Cells, Sub(mapCell)
+                                                                      Dim mapCellIdx = mapCell.Index
+                                                                      Dim cell = mesh.Cell(mapCellIdx)
+                                                                      Dim cellWS As Single = cellWaterSurface(mapCellIdx)
+                                                                      If cellWS <= cell.MinimumElevation + Me.MinWSPlotTolerance Then Exit Sub
 
-                                                                          ' Face values are taken from this cell's side of
-                                                                          ' each face, so the blend uses the water surface as
-                                                                          ' seen from this cell.
-                                                                          Dim count = cell.Faces.Count
-                                                                          Dim allHydroConnectedDegraded As Boolean = True
-                                                                          Dim faceLocalValues(count - 1) As Single
-                                                                          For i = 0 To count - 1
-                                                                              Dim fidx = cell.Faces(i)
-                                                                              Dim fv = faceWSValues(fidx)
-                                                                              If mapCellIdx = mesh.Faces(fidx).cellA Then
-                                                                                  faceLocalValues(i) = fv.ValueA
-                                                                              Else
-                                                                                  faceLocalValues(i) = fv.ValueB
-                                                                              End If
-                                                                              If fv.IsHydraulicallyConnected And fv.HydraulicConnection <> HydraulicConnection.DownhillShallow Then
-                                                                                  allHydroConnectedDegraded = False
-                                                                              End If
-                                                                          Next
-
-                                                                          ' A degraded cell is painted flat at its water
-                                                                          ' surface, and the facepoint blend below is skipped
-                                                                          ' for it.
-                                                                          If SharedData.ShallowBehaviorMode = SharedData.ShallowBehavior.ReduceToHorizontal AndAlso allHydroConnectedDegraded Then
-                                                                              'Force the point to the same value as the cell
-                                                                              For Each cellPoint In mapCell.MapPoints
-                                                                                  output(cellPoint.Index) = cellWS
-                                                                              Next
-                                                                              ' Return inside the loop body ends only this cell's
-                                                                              ' iteration, and Parallel.ForEach goes on with the
-                                                                              ' other cells.
-                                                                              Return 'break from this interation.
+                                                                      ' Face values are taken from this cell's side of
+                                                                      ' each face, so the blend uses the water surface as
+                                                                      ' seen from this cell.
+                                                                      Dim count = cell.Faces.Count
+                                                                      Dim allHydroConnectedDegraded As Boolean = True
+                                                                      Dim faceLocalValues(count - 1) As Single
+                                                                      For i = 0 To count - 1
+                                                                          Dim fidx = cell.Faces(i)
+                                                                          Dim fv = faceWSValues(fidx)
+                                                                          If mapCellIdx = mesh.Faces(fidx).cellA Then
+                                                                              faceLocalValues(i) = fv.ValueA
+                                                                          Else
+                                                                              faceLocalValues(i) = fv.ValueB
                                                                           End If
-
-                                                                          Dim fpValues(count - 1) As Single
-                                                                          For i = 0 To count - 1
-                                                                              Dim fidx = cell.Faces(i)
-                                                                              Dim fpPrevIdx = mesh.Faces(fidx).GetFPPrev(mapCellIdx)
-                                                                              fpValues(i) = facePointValues(fpPrevIdx)(mesh.FacePoints(fpPrevIdx).Faces.IndexOf(fidx))
-                                                                          Next
-
-                                                                          ' Adjust facepoint values.
-                                                                          If SharedData.FacepointAdjustmentMode = SharedData.FacepointAdjustmentMethod.DragAverage Then
-                                                                              DownwardAdjustFPValues(cellWS, fpValues)
+                                                                          If fv.IsHydraulicallyConnected And fv.HydraulicConnection <> HydraulicConnection.DownhillShallow Then
+                                                                              allHydroConnectedDegraded = False
                                                                           End If
+                                                                      Next
 
+                                                                      ' A degraded cell is painted flat at its water
+                                                                      ' surface, and the facepoint blend below is skipped
+                                                                      ' for it.
+                                                                      If SharedData.ShallowBehaviorMode = SharedData.ShallowBehavior.ReduceToHorizontal AndAlso allHydroConnectedDegraded Then
+                                                                          'Force the point to the same value as the cell
                                                                           For Each cellPoint In mapCell.MapPoints
-                                                                              Dim pIdx = cellPoint.Index
-                                                                              Dim value As Single = 0.0F
-                                                                              For i = 0 To count - 1
-                                                                                  ' No depth clip is applied here, so every point of a
-                                                                                  ' wet cell is written.
-                                                                                  value += fpValues(i) * cellPoint.VelocityWeights(i)
-                                                                              Next
-                                                                              For i = 0 To count - 1
-                                                                                  value += faceLocalValues(i) * cellPoint.VelocityWeights(count + i)
-                                                                              Next
-                                                                              output(pIdx) = value
+                                                                              output(cellPoint.Index) = cellWS
                                                                           Next
-                                                                      End Sub)
-            Catch ex As Exception
-                Throw
+                                                                          ' Return inside the loop body ends only this cell's
+                                                                          ' iteration, and Parallel.ForEach goes on with the
+                                                                          ' other cells.
+                                                                          Return 'break from this interation.
+                                                                      End If
 
-            End Try
+                                                                      Dim fpValues(count - 1) As Single
+                                                                      For i = 0 To count - 1
+                                                                          Dim fidx = cell.Faces(i)
+                                                                          Dim fpPrevIdx = mesh.Faces(fidx).GetFPPrev(mapCellIdx)
+                                                                          fpValues(i) = facePointValues(fpPrevIdx)(mesh.FacePoints(fpPrevIdx).Faces.IndexOf(fidx))
+                                                                      Next
+
+                                                                      ' Adjust facepoint values.
+                                                                      If SharedData.FacepointAdjustmentMode = SharedData.FacepointAdjustmentMethod.DragAverage Then
+                                                                          DownwardAdjustFPValues(cellWS, fpValues)
+                                                                      End If
+
+                                                                      For Each cellPoint In mapCell.MapPoints
+                                                                          Dim pIdx = cellPoint.Index
+                                                                          Dim value As Single = 0.0F
+                                                                          For i = 0 To count - 1
+                                                                              ' No depth clip is applied here, so every point of a
+                                                                              ' wet cell is written.
+                                                                              value += fpValues(i) * cellPoint.VelocityWeights(i)
+                                                                          Next
+                                                                          For i = 0 To count - 1
+                                                                              value += faceLocalValues(i) * cellPoint.VelocityWeights(count + i)
+                                                                          Next
+                                                                          output(pIdx) = value
+                                                                      Next
+                                                                  End Sub)
         End Sub
 
         ''' <summary>
