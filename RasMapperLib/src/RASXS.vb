@@ -723,15 +723,12 @@ Public Class RASXS
             SaveBlockedObstructions(hw)
             SaveManningsProfileData(hw)
 
-        Catch ex As Exception
+        Finally
+            ' Reset the offset
+            '
+            ' See comment above
             SetZeroBasedStationing()
-            Throw
         End Try
-
-        ' Reset the offset
-        '
-        ' See comment above
-        SetZeroBasedStationing()
     End Sub
 
     ''' <summary>
