@@ -88,8 +88,6 @@ Public Class ArrivalTimeRenderer
 
         _postProcessor.EnsureXSRegionsLoaded()
 
-        If cache IsNot Nothing Then _cache = cache
-
         ' Both caches are taken from the cache collection, keyed by the
         ' post-process file.
         _indexedCache = _cache.GetIndexedCache(Of Integer)(_postProcessFilename)
