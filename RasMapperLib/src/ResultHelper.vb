@@ -137,32 +137,22 @@ Public Class ResultHelper
       rm.ErrorMessage = dd.ErrorMessage
       ReDim rm.ProfileDateTimes(0)
       ReDim rm.ProfileNames(0)
-      rm.SteadyHydraulics = dd.SteadyHydraulics
-      rm.QuasiUnsteadyHydraulics = dd.QuasiUnsteadyHydraulics
-      rm.UnsteadyHydraulics = dd.UnsteadyHydraulics
-      rm.UnsteadySediment = dd.UnsteadySediment
-      rm.UncertaintyAnalysis = dd.UncertaintyAnalysis
     Else
       Try
         ' The arrays are cloned so the metadata does not share them with dd.
         rm.ProfileDateTimes = CType(dd.ProfileDateTimes.Clone, Date())
         rm.ProfileNames = CType(dd.ProfileNames.Clone, String())
-        rm.SteadyHydraulics = dd.SteadyHydraulics
-        rm.QuasiUnsteadyHydraulics = dd.QuasiUnsteadyHydraulics
-        rm.UnsteadyHydraulics = dd.UnsteadyHydraulics
-        rm.UnsteadySediment = dd.UnsteadySediment
-        rm.UncertaintyAnalysis = dd.UncertaintyAnalysis
       Catch ex As Exception
         rm.ErrorMessage = ex.Message
         ReDim rm.ProfileDateTimes(0)
         ReDim rm.ProfileNames(0)
-        rm.SteadyHydraulics = dd.SteadyHydraulics
-        rm.QuasiUnsteadyHydraulics = dd.QuasiUnsteadyHydraulics
-        rm.UnsteadyHydraulics = dd.UnsteadyHydraulics
-        rm.UnsteadySediment = dd.UnsteadySediment
-        rm.UncertaintyAnalysis = dd.UncertaintyAnalysis
       End Try
     End If
+    rm.SteadyHydraulics = dd.SteadyHydraulics
+    rm.QuasiUnsteadyHydraulics = dd.QuasiUnsteadyHydraulics
+    rm.UnsteadyHydraulics = dd.UnsteadyHydraulics
+    rm.UnsteadySediment = dd.UnsteadySediment
+    rm.UncertaintyAnalysis = dd.UncertaintyAnalysis
 
     Return rm
   End Function
