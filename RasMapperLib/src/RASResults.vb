@@ -932,13 +932,6 @@ Partial Public Class RASResults
 
             If D2 IsNot Nothing Then
                 Dim cnt = D2.FeatureCount()
-                ' A geometry with a 2D flow area object but no areas returns here with the cross
-                ' section and storage area min and max already read.
-                If cnt = 0 Then
-                    min = iG
-                    max = aG
-                    Return
-                End If
                 Dim names As New List(Of String)
                 For i = 0 To cnt - 1
                     names.Add(D2.GetFeatureName(i))
