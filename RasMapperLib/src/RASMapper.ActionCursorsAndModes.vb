@@ -18,11 +18,6 @@ Partial Public Class RASMapper
     Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
     ''' <summary>
-    ''' Icon handle behind the drag cursor built by MakeCursor.
-    ''' </summary>
-    Private _dragCursorIcon As IntPtr = IntPtr.Zero
-
-    ''' <summary>
     ''' Width 0 means the bitmap is sized to the measured text. Any other width is scaled to 80%, so
     ''' 200 becomes 160. The resulting width must be at least 1, or the Bitmap constructor throws.
     ''' </summary>
@@ -56,13 +51,11 @@ Partial Public Class RASMapper
             End Using
             Dim hIcon As IntPtr = cursorBmp.GetHicon()
             Dim oldCursor As Cursor = _dragCursor
-            Dim oldIcon As IntPtr = _dragCursorIcon
             _dragCursor = New Cursor(hIcon)
-            _dragCursorIcon = hIcon
+            ' The drag cursor is only ever made from an icon handle, so its Handle is that icon.
+            Dim oldIcon As IntPtr = If(oldCursor Is Nothing, IntPtr.Zero, oldCursor.Handle)
             If oldIcon <> IntPtr.Zero Then
-                If oldCursor IsNot Nothing AndAlso oldCursor.Handle = oldIcon Then
-                    oldCursor.Dispose()
-                End If
+                oldCursor.Dispose()
                 Try
                     DestroyIcon(oldIcon)
                 Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
