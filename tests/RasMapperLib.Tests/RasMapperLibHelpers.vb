@@ -24,4 +24,20 @@ Public Module RasMapperLibHelpers
         Assert.True(layer.Save())
         Return shp
     End Function
+
+    ''' <summary>A terrain of 20 x 20 cells of size 1 from (0, 0), all at elevation 5.</summary>
+    Public Function FlatTerrain() As String
+        Dim dir As String = NewFolder()
+        Dim asc As String = Path.Combine(dir, "ground.asc")
+        Dim lines As New List(Of String) From {"ncols 20", "nrows 20", "xllcorner 0", "yllcorner 0", "cellsize 1", "NODATA_value -9999"}
+        lines.AddRange(Enumerable.Repeat(String.Join(" ", Enumerable.Repeat("5", 20)), 20))
+        File.WriteAllLines(asc, lines)
+        ' Saved here without an edit session, so the layer must not reload itself from the file it writes.
+        RasMapperLib.SharedData.ListenForSourceFileChanges = False
+        Dim create As New RasMapperLib.TerrainComputable(New TiffAssist.TiffMetadata(Of Single)(-9999), False, Nothing,
+                                                         New List(Of String) From {asc}, dir, "T", Single.NaN, False, True, False)
+        create.Run(CType(Nothing, Global.Utility.Progress.ProgressReporter))
+        Assert.True(create.Succeeded)
+        Return create.TerrainFilename
+    End Function
 End Module
