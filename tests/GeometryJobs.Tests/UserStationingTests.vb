@@ -10,10 +10,7 @@ Public Class UserStationingTests
         RasMapperLib.SharedData.RasMapFilename = Path.Combine(dir, "Project.rasmap")
         RasMapperLib.SharedData.RasMapper = New RasMapperLib.RASMapper()
         Try
-            Dim geomFile As String = Path.Combine(dir, "Project.g01.hdf")
-            Dim cmd As New RasMapperLib.Scripting.CreateGeometryCommand()
-            cmd.ExecuteWith(New Dictionary(Of String, String) From {{"GeometryFilename", geomFile}, {"Title", "Creek"}, {"UnitSystem", "si"}}, New List(Of String))
-            Dim geom As New RasMapperLib.RASGeometry(geomFile)
+            Dim geom = GeometryFeatureSetTests.NewGeometry(dir)
             geom.River.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({0, 1000}, {500, 500})))
             geom.River.SetRiverName(0, "Creek")
             geom.River.SetReachName(0, "Upper")
