@@ -10,18 +10,8 @@ Public Class EventConditionsRerunTests
     ''' </summary>
     <Fact>
     Public Sub AFailedRerunNoLongerReportsTheEventFileComplete()
-        Dim dir As String = PlanFile.NewFolder()
-        Dim terrain As String = PlanFile.CreateTerrain(dir)
-        Dim hdf As String = PlanFile.Write(dir, terrain, Nothing, "Plan.p01.tmp.hdf")
+        Dim hdf As String = EventConditionsTests.PlanWithConstantPrecipitation()
         Dim precip As String = PrecipitationLayer.HDFPrecipGroupName
-        Using hw As New H5Assist.H5Writer(hdf, True, False)
-            For Each g In {"Event Conditions", "Event Conditions/Meteorology", precip}
-                hw.CreateGroup(g)
-            Next
-            hw.WriteAttribute(Of String)(precip, "Mode", "Constant")
-            hw.WriteAttribute(Of Single)(precip, PrecipitationLayer.PrecipConstantAttribute, 2.0F)
-            hw.WriteAttribute(Of String)(precip, PrecipitationLayer.PrecipConstantUnitsAttribute, "mm/hr")
-        End Using
         Dim first = ProgramRunner.Run("RasProcess.exe", "CompleteEventConditions ResultFilename=" & ProgramRunner.Q(hdf))
         Assert.True(RASEventConditions.EventFileComplete(hdf), first.Item2)
 

@@ -4,12 +4,10 @@ Imports RasMapperLib
 Public Class EventConditionsTests
 
     ''' <summary>
-    ''' RasProcess CompleteEventConditions, run on a plan before its computation: a constant
-    ''' precipitation of 2 mm/hr becomes hourly values over the simulation window (in in/hr) and the raster
-    ''' index of every 2D cell.
+    ''' A plan before its computation, Plan.p01.tmp.hdf in a new folder with its terrain, whose event
+    ''' conditions hold a constant precipitation of 2 mm/hr. Returns the plan file.
     ''' </summary>
-    <Fact>
-    Public Sub RasProcessWritesConstantPrecipitationForTheComputation()
+    Friend Shared Function PlanWithConstantPrecipitation() As String
         Dim dir As String = PlanFile.NewFolder()
         Dim terrain As String = PlanFile.CreateTerrain(dir)
         Dim hdf As String = PlanFile.Write(dir, terrain, Nothing, "Plan.p01.tmp.hdf")
@@ -21,6 +19,17 @@ Public Class EventConditionsTests
             hw.WriteAttribute(Of Single)(PrecipitationLayer.HDFPrecipGroupName, PrecipitationLayer.PrecipConstantAttribute, 2.0F)
             hw.WriteAttribute(Of String)(PrecipitationLayer.HDFPrecipGroupName, PrecipitationLayer.PrecipConstantUnitsAttribute, "mm/hr")
         End Using
+        Return hdf
+    End Function
+
+    ''' <summary>
+    ''' RasProcess CompleteEventConditions, run on a plan before its computation: a constant
+    ''' precipitation of 2 mm/hr becomes hourly values over the simulation window (in in/hr) and the raster
+    ''' index of every 2D cell.
+    ''' </summary>
+    <Fact>
+    Public Sub RasProcessWritesConstantPrecipitationForTheComputation()
+        Dim hdf As String = PlanWithConstantPrecipitation()
 
         Dim run = ProgramRunner.Run("RasProcess.exe", "CompleteEventConditions ResultFilename=" & ProgramRunner.Q(hdf))
 
