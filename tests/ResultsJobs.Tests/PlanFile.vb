@@ -46,13 +46,15 @@ Public Module PlanFile
 
     ''' <summary>
     ''' Writes Plan.p01.hdf in dir: a 2D area over (2, 2)-(18, 18) with 4 x 4 cells of 4, its
-    ''' geometry associated with the terrain (when one is given), and two output times; the water
-    ''' surface of every cell is wse(time index, cell index), and the normal velocity of
-    ''' every face faceVelocity(time index, face index) when given. Without wse, the file is the plan as
-    ''' it stands before its computation (no output), under the given name. With output, the compute
-    ''' messages (rich text) are written to the results summary when given.
+    ''' geometry associated with the terrain (when one is given), and output times one an hour
+    ''' (hours of them, two by default: ProfileNames); the water surface of every cell is
+    ''' wse(time index, cell index), and the normal velocity of every face faceVelocity(time index,
+    ''' face index) when given. The plan information's simulation window is the first two hours
+    ''' whatever the number of output times. Without wse, the file is the plan as it stands before its
+    ''' computation (no output), under the given name. With output, the compute messages (rich text)
+    ''' are written to the results summary when given.
     ''' </summary>
-    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf", Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing, Optional computeMessages As String = Nothing) As String
+    Public Function Write(dir As String, terrain As String, wse As Func(Of Integer, Integer, Single), Optional name As String = "Plan.p01.hdf", Optional faceVelocity As Func(Of Integer, Integer, Single) = Nothing, Optional computeMessages As String = Nothing, Optional hours As Integer = 2) As String
         Dim hdf As String = Path.Combine(dir, name)
         Dim geom As RASGeometry = RASGeometry.CreateEmpty(hdf, "Geom", SharedData.EnumUnits.SIUnits)
         If terrain IsNot Nothing Then geom.SetTerrain(New TerrainLayer("Terrain", terrain))
@@ -75,13 +77,7 @@ Public Module PlanFile
         Dim cellCount As Integer = mesh.CellCount
 
         Using hw As New H5Assist.H5Writer(hdf, True, False)
-            Dim info As String = "Plan Data/Plan Information"
-            hw.CreateGroup("Plan Data")
-            hw.CreateGroup(info)
-            hw.WriteAttribute(Of String)(info, "Plan Name", "Test Plan")
-            hw.WriteAttribute(Of String)(info, "Plan ShortID", "P01")
-            hw.WriteAttribute(Of String)(info, "Simulation Start Time", ProfileNames(0))
-            hw.WriteAttribute(Of String)(info, "Simulation End Time", ProfileNames(1))
+            WritePlanInformation(hw)
             If wse Is Nothing Then Return hdf
 
             Dim ts As String = RASResults.sUnsteadyProfileGroup
@@ -89,18 +85,17 @@ Public Module PlanFile
                            RASResults.sUnsteadyBaseOutput, ts, ts & RASResults.sD2FlowAreas, ts & RASResults.sD2FlowAreas & "/" & MeshName}
                 hw.CreateGroup(g)
             Next
-            hw.WriteArray(ts & "/Time", New Double() {0, 1 / 24.0})
-            hw.WriteArray(ts & "/Time Date Stamp", ProfileNames)
-            Dim ws(ProfileNames.Length - 1, cellCount - 1) As Single
-            For t = 0 To ProfileNames.Length - 1
+            WriteOutputTimes(hw, hours)
+            Dim ws(hours - 1, cellCount - 1) As Single
+            For t = 0 To hours - 1
                 For c = 0 To cellCount - 1
                     ws(t, c) = wse(t, c)
                 Next
             Next
             hw.WriteArray(Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(MeshName), ws)
             If faceVelocity IsNot Nothing Then
-                Dim fv(ProfileNames.Length - 1, mesh.FaceCount - 1) As Single
-                For t = 0 To ProfileNames.Length - 1
+                Dim fv(hours - 1, mesh.FaceCount - 1) As Single
+                For t = 0 To hours - 1
                     For f = 0 To mesh.FaceCount - 1
                         fv(t, f) = faceVelocity(t, f)
                     Next
@@ -114,6 +109,36 @@ Public Module PlanFile
         End Using
         Return hdf
     End Function
+
+    ''' <summary>
+    ''' The plan information group the compute engine writes: the plan's name and short ID and its
+    ''' simulation window, the first two output times (ProfileNames).
+    ''' </summary>
+    Friend Sub WritePlanInformation(hw As H5Assist.H5Writer)
+        Dim info As String = "Plan Data/Plan Information"
+        hw.CreateGroup("Plan Data")
+        hw.CreateGroup(info)
+        hw.WriteAttribute(Of String)(info, "Plan Name", "Test Plan")
+        hw.WriteAttribute(Of String)(info, "Plan ShortID", "P01")
+        hw.WriteAttribute(Of String)(info, "Simulation Start Time", ProfileNames(0))
+        hw.WriteAttribute(Of String)(info, "Simulation End Time", ProfileNames(1))
+    End Sub
+
+    ''' <summary>
+    ''' The output times, one an hour from 01JAN2000 00:00, as Time (days) and Time Date Stamp in the
+    ''' unsteady time series group, which must exist. Two hours give ProfileNames.
+    ''' </summary>
+    Friend Sub WriteOutputTimes(hw As H5Assist.H5Writer, hours As Integer)
+        Dim ts As String = RASResults.sUnsteadyProfileGroup
+        Dim times(hours - 1) As Double
+        Dim stamps(hours - 1) As String
+        For t = 0 To hours - 1
+            times(t) = t / 24.0
+            stamps(t) = New Date(2000, 1, 1).AddHours(t).ToString("ddMMMyyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture).ToUpperInvariant()
+        Next
+        hw.WriteArray(ts & "/Time", times)
+        hw.WriteArray(ts & "/Time Date Stamp", stamps)
+    End Sub
 
     ''' <summary>The project's projection as an ESRI .prj in dir.</summary>
     Public Function WritePrj(dir As String) As String

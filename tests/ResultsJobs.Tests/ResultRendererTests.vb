@@ -7,34 +7,11 @@ Imports RasMapperLib
 Public Class ResultRendererTests
 
     ''' <summary>
-    ''' The plan made by PlanFile, with its output replaced by one water surface per hour for every
-    ''' cell, wse(time index).
+    ''' The plan made by PlanFile with one output time an hour and one water surface per hour for
+    ''' every cell, wse(time index).
     ''' </summary>
     Private Shared Function WritePlan(dir As String, wse As Single()) As String
-        Dim hdf As String = PlanFile.Write(dir, Nothing, Function(t, c) wse(t))
-        Dim res As New RASResults(hdf)
-        Dim cellCount As Integer = res.Geometry.D2FlowArea.Mesh(0).CellCount
-        Dim ts As String = RASResults.sUnsteadyProfileGroup
-        Dim wsName As String = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(PlanFile.MeshName)
-        Dim times(wse.Length - 1) As Double
-        Dim stamps(wse.Length - 1) As String
-        Dim ws(wse.Length - 1, cellCount - 1) As Single
-        For t = 0 To wse.Length - 1
-            times(t) = t / 24.0
-            stamps(t) = New Date(2000, 1, 1).AddHours(t).ToString("ddMMMyyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture).ToUpperInvariant()
-            For c = 0 To cellCount - 1
-                ws(t, c) = wse(t)
-            Next
-        Next
-        Using hw As New H5Assist.H5Writer(hdf, True, False)
-            hw.Delete(ts & "/Time")
-            hw.Delete(ts & "/Time Date Stamp")
-            hw.Delete(wsName)
-            hw.WriteArray(ts & "/Time", times)
-            hw.WriteArray(ts & "/Time Date Stamp", stamps)
-            hw.WriteArray(wsName, ws)
-        End Using
-        Return hdf
+        Return PlanFile.Write(dir, Nothing, Function(t, c) wse(t), hours:=wse.Length)
     End Function
 
     Private Shared Function MapPoints(res As RASResults, ParamArray xy As Double()) As RASGeometryMapPoints
@@ -119,20 +96,13 @@ Public Class ResultRendererTests
         Assert.True(areas.SaveFeatureTable())
 
         Using hw As New H5Assist.H5Writer(hdf, True, False)
-            Dim info As String = "Plan Data/Plan Information"
-            hw.CreateGroup("Plan Data")
-            hw.CreateGroup(info)
-            hw.WriteAttribute(Of String)(info, "Plan Name", "Test Plan")
-            hw.WriteAttribute(Of String)(info, "Plan ShortID", "P01")
-            hw.WriteAttribute(Of String)(info, "Simulation Start Time", PlanFile.ProfileNames(0))
-            hw.WriteAttribute(Of String)(info, "Simulation End Time", PlanFile.ProfileNames(1))
+            PlanFile.WritePlanInformation(hw)
             Dim ts As String = RASResults.sUnsteadyProfileGroup
             For Each g In {"Results", "Results/Unsteady", "Results/Unsteady/Output", RASResults.sUnsteadyOutputBlocks,
                            RASResults.sUnsteadyBaseOutput, ts, ts & RASResults.sD2FlowAreas}
                 hw.CreateGroup(g)
             Next
-            hw.WriteArray(ts & "/Time", New Double() {0, 1 / 24.0})
-            hw.WriteArray(ts & "/Time Date Stamp", PlanFile.ProfileNames)
+            PlanFile.WriteOutputTimes(hw, 2)
             For i = 0 To 1
                 hw.CreateGroup(ts & RASResults.sD2FlowAreas & "/" & areaNames(i))
                 Dim mesh As MeshFV2D = areas.Mesh(i)
