@@ -202,6 +202,18 @@ Public MustInherit Class AffineFeatureEditor
         Return False
     End Function
 
+    ''' <summary>
+    ''' Snaps v to the nearest multiple of align; a remainder of exactly half rounds up. With
+    ''' align 10, 23 becomes 20, while 27 and 25 become 30.
+    ''' </summary>
+    Protected Shared Function SnapToGrid(v As Double, align As Double) As Double
+        Dim r As Double = v - align * Math.Floor(v / align)
+        If r < align / 2 Then
+            Return v - r
+        End If
+        Return v + (align - r)
+    End Function
+
     Protected MustOverride Sub RenderScaleOverlay(raster As RasterM, g As IGraphics)
     Protected MustOverride Sub RenderRotationOverlay(raster As RasterM, g As IGraphics)
 End Class

@@ -192,18 +192,8 @@ Namespace EditLayers
             For Each fid In fids
                 Dim e = _ellipseLayer.Ellipse(fid)
                 Dim pt = e.Center
-                Dim mod_x = pt.X - align * Math.Floor(pt.X / align)
-                Dim mod_y = pt.Y - align * Math.Floor(pt.Y / align)
-                If mod_x < align / 2 Then
-                    pt.X -= mod_x
-                Else
-                    pt.X += (align - mod_x)
-                End If
-                If mod_y < align / 2 Then
-                    pt.Y -= mod_y
-                Else
-                    pt.Y += (align - mod_y)
-                End If
+                pt.X = SnapToGrid(pt.X, align)
+                pt.Y = SnapToGrid(pt.Y, align)
                 Dim newEllipse = New Ellipse(pt, e.RadiusX, e.RadiusY, e.AngleRotation, EllipseSection.All)
                 Dim replaceCircleWSame As New ReplaceFeature(Me, fid, newEllipse)
                 eops.Add(replaceCircleWSame)

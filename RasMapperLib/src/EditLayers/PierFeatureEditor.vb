@@ -612,18 +612,8 @@ Public Class PierFeatureEditor
         For Each fid In fids
             Dim p As Pier = _pierLayer.Pier(fid)
             Dim pc As PointM = p.Center
-            Dim errorx As Double = pc.X - align * Math.Floor(pc.X / align)
-            Dim errory As Double = pc.Y - align * Math.Floor(pc.Y / align)
-            If errorx < align / 2 Then
-                pc.X -= errorx
-            Else
-                pc.X += (align - errorx)
-            End If
-            If errory < align / 2 Then
-                pc.Y -= errory
-            Else
-                pc.Y += (align - errory)
-            End If
+            pc.X = SnapToGrid(pc.X, align)
+            pc.Y = SnapToGrid(pc.Y, align)
             ' Only the center moves; body, caps and rotation are passed through unchanged, and all
             ' snapped piers go into one undo step.
             operation.Add(New ReplaceFeature(Me, fid, New Pier(pc, p.Body, p.TopCap, p.BottomCap, p.AngleRotation)))

@@ -188,7 +188,7 @@ Namespace EditLayers
         End Sub
         ''' <summary>
         ''' Each center snaps to the nearest multiple of align on each axis. For example, with align
-        ''' = 10, X = 23 gives dx = 3 and snaps down to 20, while X = 27 gives dx = 7 and snaps up
+        ''' = 10, X = 23 leaves 3 and snaps down to 20, while X = 27 leaves 7 and snaps up
         ''' to 30. A remainder of exactly half rounds up. Size and angle are kept.
         ''' </summary>
         Public Sub SetAlignment(fids As IList(Of Integer), align As Double)
@@ -196,19 +196,8 @@ Namespace EditLayers
             For Each fid In fids
                 Dim r As RectangleFeature = _rectangleLayer.Rectangle(fid)
                 Dim c As PointM = r.Center
-                Dim dx = c.X - align * Math.Floor(c.X / align)
-                Dim dy = c.Y - align * Math.Floor(c.Y / align)
-
-                If dx < align / 2 Then
-                    c.X -= dx
-                Else
-                    c.X += (align - dx)
-                End If
-                If dy < align / 2 Then
-                    c.Y -= dy
-                Else
-                    c.Y += (align - dy)
-                End If
+                c.X = SnapToGrid(c.X, align)
+                c.Y = SnapToGrid(c.Y, align)
                 editOpsList.Add(New EditOperations.ReplaceFeature(Me, fid, New RectangleFeature(c, r.Width, r.Height, r.AngleRotation)))
             Next
             ExecutePushUndo(New EditOperations.MultiEditOperation(Me, editOpsList), False)

@@ -173,24 +173,14 @@ Namespace EditLayers
         '-----------------------Set Alignment------------------------------
         Public Sub SetAlignment(fids As IList(Of Integer), align As Double)
             ' Snaps each centre to the nearest multiple of align. Worked example with align 10: X
-            ' 23 gives dX 3, below 5, so X becomes 20; X 27 gives dX 7, so X becomes 27 + 3 = 30.
+            ' 23 leaves 3, below 5, so X becomes 20; X 27 leaves 7, so X becomes 27 + 3 = 30.
             ' align must be non-zero.
             Dim opList As New List(Of EditOperations.EditOperation)
             For Each fid As Integer In fids
                 Dim curTriangle As Triangle = _triangleLayer.Triangle(fid)
                 Dim curCenter As PointM = curTriangle.Center
-                Dim dX As Double = curCenter.X - align * Math.Floor(curCenter.X / align)
-                Dim dY As Double = curCenter.Y - align * Math.Floor(curCenter.Y / align)
-                If dX < (align / 2) Then
-                    curCenter.X -= dX
-                Else
-                    curCenter.X += align - dX
-                End If
-                If dY < (align / 2) Then
-                    curCenter.Y -= dY
-                Else
-                    curCenter.Y += align - dY
-                End If
+                curCenter.X = SnapToGrid(curCenter.X, align)
+                curCenter.Y = SnapToGrid(curCenter.Y, align)
                 ' The centre, width, height and rotation go into this constructor, like the other
                 ' setters.
                 opList.Add(New EditOperations.ReplaceFeature(Me, fid, New Triangle(curCenter, curTriangle.Width, curTriangle.Height, curTriangle.AngleRotation, False)))
