@@ -343,10 +343,6 @@ Namespace EditLayers
                         OverlayRadiusX = Math.Round(_overlayRadiusX, 3)
                     Next
                 End If
-                ' The decrements go through the property setter, so the radius stays above 0 here.
-                If _overlayRadiusX < 0.0 Then
-                    _overlayRadiusX = 0.0
-                End If
                 _overlayRadiusY = _overlayRadiusX
                 Dim adjustedToolTipLoc = New System.Drawing.Point(CInt(e.Location.X + (SharedData.RasMapper.Cursor.Size.Width / 2)), e.Location.Y)
                 SharedData.RasMapper.DisplayToolTipAtLocation(adjustedToolTipLoc, _overlayRadiusX.ToString + SharedData.ShortLengthUnits, 1000)

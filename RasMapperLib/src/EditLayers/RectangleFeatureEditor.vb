@@ -321,18 +321,9 @@ Namespace EditLayers
                     'Backward Motion
                     incrementCount = CInt(Math.Abs(e.Delta / 120))
                     For i As Integer = 1 To incrementCount
-                        Dim oldWidth = _overlayWidth
-                        _overlayWidth -= 1
-                        _overlayWidth = Math.Round(_overlayWidth, 3)
-                        If _overlayWidth <= 0 Then
-                            _overlayWidth = oldWidth
-                        End If
+                        ' The setter ignores a non-positive result, so the previous width is kept.
+                        OverlayWidth = Math.Round(_overlayWidth - 1, 3)
                     Next
-                End If
-                ' The field is written directly, so the property's positive-only check is
-                ' bypassed. A step that would leave it non-positive keeps the previous width instead.
-                If _overlayWidth < 0 Then
-                    _overlayWidth = 0
                 End If
                 ' Height follows width, so wheel sizing always produces a square ghost.
                 Me._overlayHeight = _overlayWidth

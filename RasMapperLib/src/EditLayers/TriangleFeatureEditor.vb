@@ -304,8 +304,6 @@ Namespace EditLayers
                         _overlayWidth = Math.Round(_overlayWidth, 3)
                     Next
                 End If
-                ' The loop above stops before the width reaches 0; this floor is only a fallback.
-                If _overlayWidth < 0 Then _overlayWidth = 0
                 ' The wheel always leaves height equal to width.
                 _overlayHeight = _overlayWidth
                 ' The tooltip sits half a cursor width to the right of the pointer.
