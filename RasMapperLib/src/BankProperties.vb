@@ -65,24 +65,13 @@ Public Class BankProperties
                 Continue For
             End If
 
-            If pt.X < LeftBankStation Then
+            If pt.X = LeftBankStation Then
+                np2d.Add(New Point2D(-1, pt.Y))
+            Else
                 ' This is the station as a fraction of the left bank station, shifted by -2. With
                 ' the bank at 50, X = 25 gives 1 - 25/50 = 0.5, and 0.5 - 2 = -1.5.
                 Dim xVal = (1 - (LeftBankStation - pt.X) / LeftBankStation)
                 np2d.Add(New Point2D(xVal - 2, pt.Y))
-                Continue For
-            ElseIf pt.X = LeftBankStation Then
-                np2d.Add(New Point2D(-1, pt.Y))
-                Continue For
-            ElseIf pt.X < RightBankStation Then
-                Dim xVal = (1 - (LeftBankStation - pt.X) / LeftBankStation)
-                np2d.Add(New Point2D(xVal - 2, pt.Y))
-                Continue For
-            Else
-                Dim xVal = (1 - (LeftBankStation - pt.X) / LeftBankStation)
-                Dim bff = RightBankStation
-                np2d.Add(New Point2D(xVal - 2, pt.Y))
-                Continue For
             End If
         Next
 
