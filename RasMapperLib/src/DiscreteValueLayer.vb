@@ -234,34 +234,25 @@ Public Class DiscreteValueLayer : Inherits ImageLayer
           Return
       End If
 
-      ' The no-data lookup must run before the coloring below, because it decides which loop is
-      ' used.
+      ' The no-data lookup must run before the coloring below, because it decides which cells
+      ' are colored.
       If Not _checkedNoData Then
           _hasNoData = TryGetNoDataValue(_noDataValue)
           _checkedNoData = True
       End If
 
       'Preserve nodata areas by NOT writing colors to them.
-      If _hasNoData Then
-          ' Only the valid region is scanned here. Cells equal to the no-data value keep whatever
-          ' color the incoming array already holds.
-          For row As Integer = validRegion.Top To validRegion.Bottom - 1
-              For col As Integer = validRegion.Left To validRegion.Right - 1
-                  Dim i As Integer = row * raster.Cols + col
-                  If Not _mapValues(i).Equals(_noDataValue) Then
-                      colors(i) = colorMap.GetColor(_mapValues(i)).ToArgb
-                  End If
-              Next
+      ' Only the valid region is scanned here. When the layer has a no-data value, cells equal to
+      ' it keep whatever color the incoming array already holds.
+      Dim hasNoData As Boolean = _hasNoData
+      For row As Integer = validRegion.Top To validRegion.Bottom - 1
+          For col As Integer = validRegion.Left To validRegion.Right - 1
+              Dim i As Integer = row * raster.Cols + col
+              If Not hasNoData OrElse Not _mapValues(i).Equals(_noDataValue) Then
+                  colors(i) = colorMap.GetColor(_mapValues(i)).ToArgb
+              End If
           Next
-      Else
-          'Only write in areas where we have data.
-          For row As Integer = validRegion.Top To validRegion.Bottom - 1
-              For col As Integer = validRegion.Left To validRegion.Right - 1
-                  Dim cellIndex As Integer = row * raster.Cols + col
-                  colors(cellIndex) = colorMap.GetColor(_mapValues(cellIndex)).ToArgb
-              Next
-          Next
-      End If
+      Next
       raster.EnsureBitmapSize(bmp)
       Utilities.Drawing.CopyARGBsToBitmap(colors, bmp)
   End Sub
