@@ -856,9 +856,11 @@ Public Class Ellipse
 
     ''' <summary>
     ''' Both the circle and ellipse paths use the whole ellipse and ignore Section. t1 and t2 are
-    ''' fractions along seg after Extend, not along the segment as passed in.
+    ''' fractions along the segment as passed in, not along seg after Extend.
     ''' </summary>
     Public Function IntersectsSegment(seg As SegmentM, ByRef int1 As PointM, ByRef t1 As Double, ByRef int2 As PointM, ByRef t2 As Double) As Boolean
+        ' SegmentM is a Structure, so this copy keeps the segment as passed in when seg is extended.
+        Dim segAsPassed As SegmentM = seg
         ' [(x_2-x_1)^2 + (y_2-y_1)^2]t^2 
         '    + 2[(x_2-x_1)(x_1-h) + (y_2-y_1)(y_1-k)]t
         '    + (x_1-h)^2 + (y_1-k)^2 - r^2 = 0
@@ -907,14 +909,14 @@ Public Class Ellipse
                     xint = lfp1 * Dx + x1
                     yint = lfp1 * Dy + y1
                     int1 = New PointM(xint, yint)
-                    t1 = .FractionAlong(int1)
+                    t1 = segAsPassed.FractionAlong(int1)
 
                     Dim lfp2 As Double = Dp + ac
                     xint = lfp2 * Dx + x1
                     yint = lfp2 * Dy + y1
                     int2 = New PointM(xint, yint)
                     'determine the diection and distances of the intersections 
-                    t2 = .FractionAlong(int2)
+                    t2 = segAsPassed.FractionAlong(int2)
                     Return True
                 End If 'than the circles radius there is no intersection
                 Return False
@@ -1014,9 +1016,9 @@ Public Class Ellipse
             If possibleInt.Count > 0 Then
                 If possibleInt.Count = 1 Then Throw New Exception("We extended the segment, so there should be 2 points if there are any.")
                 int1 = New PointM(possibleInt(0).X, possibleInt(0).Y)
-                t1 = seg.FractionAlong(int1)
+                t1 = segAsPassed.FractionAlong(int1)
                 int2 = New PointM(possibleInt(1).X, possibleInt(1).Y)
-                t2 = seg.FractionAlong(int2)
+                t2 = segAsPassed.FractionAlong(int2)
                 Return True
             End If
             Return False
@@ -1086,8 +1088,6 @@ Public Class Ellipse
             Dim success As Boolean = Me.IntersectsSegment(seg2, intersect1, fractionAlongIntersect1,
                                                           intersect2, fractionAlongIntersect2)
             If success Then
-                fractionAlongIntersect1 = seg2.FractionAlong(intersect1)
-                fractionAlongIntersect2 = seg2.FractionAlong(intersect2)
                 If startNew Then
                     ' Fractions outside (0, 1) are crossings on the extended line beyond this
                     ' segment, so they are ignored.
