@@ -221,20 +221,12 @@ Public Class EllipseEditor
         If rotation <> _layer.GetAngleRotation(_fid) Then changed = True
 
         ' A circle always stores the X radius for both axes and a rotation of 0, whatever the
-        ' hidden boxes hold.
-        If rbCircle.Checked Then
-            If changed OrElse forceRedraw Then
-                _featureEditor.SetAll(_fid, radii, radii, 0)
-            End If
-            If _affectEditorOverlay Then _featureEditor.OverlayRadiusY = radii
-            If _affectEditorOverlay Then _featureEditor.OverlayAngleRotation = 0
-        Else
-            If changed OrElse forceRedraw Then
-                _featureEditor.SetAll(_fid, radii, radiiY, rotation)
-            End If
-            If _affectEditorOverlay Then _featureEditor.OverlayRadiusY = radiiY
-            If _affectEditorOverlay Then _featureEditor.OverlayAngleRotation = rotation
+        ' hidden boxes hold: radiiY and rotation were already set to those values above.
+        If changed OrElse forceRedraw Then
+            _featureEditor.SetAll(_fid, radii, radiiY, rotation)
         End If
+        If _affectEditorOverlay Then _featureEditor.OverlayRadiusY = radiiY
+        If _affectEditorOverlay Then _featureEditor.OverlayAngleRotation = rotation
 
     End Sub
 
