@@ -86,7 +86,6 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
             Dim pl = Ellipse(ellipseIndex)
             Dim w = pl.RadiusX
             Dim hM = pl.RadiusY
-            Dim center = pl.Center
             Dim val = CSng(GetElevationModificationValue(ellipseIndex))
             ' An ellipse with no elevation value changes nothing.
             If Single.IsNaN(val) Then Continue For
@@ -98,9 +97,6 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
             ' walks the same order, so ai points to the same cell. For example, 3 rows by 4
             ' columns gives 12 points.
             Dim rotatedPts(rng.Width * rng.Height - 1) As PointF
-            Dim r As New System.Drawing.Drawing2D.Matrix
-            r.RotateAt(CSng(pl.AngleRotation), New PointF(CSng(center.X), CSng(center.Y)))
-            r.Dispose()
             Dim ai = 0
             For i = rng.MinRow To rng.MaxRow
                 For j = rng.MinCol To rng.MaxCol
