@@ -2290,9 +2290,7 @@ Public Class FeatureLayer
         If pfts Is Nothing Then Return rv
 
         For i As Integer = 0 To pfts.Count - 1
-            Dim ft As Feature = Feature(fid)
-            If ft Is Nothing Then Continue For
-            If New Point(pfts.PointM(i)).SpatialSelect(ext) Then rv.Add(i)
+            If ext.Contains(pfts.PointM(i)) Then rv.Add(i)
         Next
 
         Return rv
@@ -2305,8 +2303,6 @@ Public Class FeatureLayer
         If pfts Is Nothing Then Return rv
 
         For i As Integer = 0 To pfts.Count - 1
-            Dim ft As Feature = Feature(fid)
-            If ft Is Nothing Then Continue For
             If pfts.PointM(i).CloseTo(pt, dist) Then rv.Add(i)
         Next
 
