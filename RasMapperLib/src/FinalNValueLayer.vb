@@ -192,7 +192,7 @@ Public Class FinalNValueLayer : Inherits InterpolatedLayer : Implements IGeometr
                                                        Dim regionFID As Integer = regionFIDRaster(i)
 
                                                        Dim n As Single = GetManningsFromTable(lcID, regionFID)
-                                                       If n <> Single.MaxValue AndAlso n <> -9999 AndAlso n >= 0 Then
+                                                       If n <> Single.MaxValue AndAlso n >= 0 Then
                                                            mValues(i) = n
                                                        End If
                                                    Next
