@@ -201,11 +201,8 @@ Partial Public Class FindBar
     ''' answers with the filter indices whose lists must be reloaded.
     ''' </summary>
     Private Sub cbFilter_ItemChanged(sender As Object, e As EventArgs)
-        Dim tmpIndex As Integer = 0, selectedFilterIndex As Integer = 0
-
-        For tmpIndex = 0 To _layer.GetNumberOfFilters - 1
-            If sender.Equals(FilterComboFor(tmpIndex)) Then selectedFilterIndex = tmpIndex
-        Next
+        ' The handler is attached only to the filter combos, whose Tag is their filter number.
+        Dim selectedFilterIndex As Integer = CInt(CType(sender, ComboBox).Tag)
         Dim currentFilters As List(Of String) = FilterSelections(_layer.GetNumberOfFilters)
 
         Dim changedFilterIndexes As List(Of Integer) = _layer.ReactToFilterChanged(currentFilters.ToArray(), selectedFilterIndex,
