@@ -124,6 +124,15 @@ Public Class InitialConditionState
                 prog.ReportMessage("Step " & i.ToString & ": Computing XS water surface...")
                 ReDim forCrossSectionFlow(forGeometry.XS.FeatureCount - 1)
                 ReDim forCrossSectionWaterSurface(forGeometry.XS.FeatureCount - 1)
+                ' Index of each cross section name in the result's geometry, looked up once. A repeated
+                ' name keeps its first index; with no result cross sections the map stays empty.
+                Dim resultXSByName As New Dictionary(Of String, Integer)
+                If result.Geometry.XS IsNot Nothing Then
+                    For jxs As Integer = 0 To result.Geometry.XS.FeatureCount - 1
+                        Dim resultXSName As String = result.Geometry.XS.GetFeatureName(jxs).ToString
+                        If Not resultXSByName.ContainsKey(resultXSName) Then resultXSByName.Add(resultXSName, jxs)
+                    Next
+                End If
                 For ixs As Integer = 0 To forGeometry.XS.FeatureCount - 1
                     Dim flowList As List(Of Single()) = Nothing
                     Dim velList As List(Of Single()) = Nothing
@@ -149,19 +158,11 @@ Public Class InitialConditionState
                     ' The result is read at the cross section with the same name in the result's
                     ' geometry; -9999 marks a cross section that the result does not have.
                     Dim xsName As String = forGeometry.XS.GetFeatureName(ixs).ToString
-                    Dim resultXS As Integer = -1
-                    If result.Geometry.XS IsNot Nothing Then
-                        For jxs As Integer = 0 To result.Geometry.XS.FeatureCount - 1
-                            If result.Geometry.XS.GetFeatureName(jxs).ToString = xsName Then
-                                resultXS = jxs
-                                Exit For
-                            End If
-                        Next
-                    End If
-                    If resultXS = -1 Then
-                        forCrossSectionWaterSurface(ixs) = -9999
-                    Else
+                    Dim resultXS As Integer
+                    If resultXSByName.TryGetValue(xsName, resultXS) Then
                         forCrossSectionWaterSurface(ixs) = result.ReadXS_WSEL(resultXS, PlanIDX)
+                    Else
+                        forCrossSectionWaterSurface(ixs) = -9999
                     End If
                 Next
                 i += 1
