@@ -77,17 +77,7 @@ Public Class GroundLineStartAndEndStationSetter
         ' so _fids must enumerate in the same order here as in Load.
         For Each fid As Integer In _fids
             Try
-                Dim isRowOK = True
-                For c = 0 To _dgvCellOK(dgvRow).Length - 1
-                    If Not _dgvCellOK(dgvRow)(c) Then
-                        isRowOK = False
-                        Exit For
-                    End If
-                Next
-
-                If Not isRowOK Then
-                    Continue For
-                End If
+                If Array.IndexOf(_dgvCellOK(dgvRow), False) >= 0 Then Continue For
 
                 Dim p = _layer.GetProfile(fid)
                 If p Is Nothing OrElse p.Count < 2 Then
