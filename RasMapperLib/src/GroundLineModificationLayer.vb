@@ -688,10 +688,7 @@ Public Class GroundLineModificationLayer
                     profiles(prlIdx) = devTinProfile
                     Continue For
                 End If
-                If devTinProfile.IsNullOrEmpty Then
-                    profiles(prlIdx) = originalProfile
-                    Continue For
-                End If
+                If devTinProfile.IsNullOrEmpty Then Continue For
                 'need to sort the profile in case it is unsorted
                 If Not profileIsSorted(prlIdx) Then
                     originalProfile.SortByStation()
