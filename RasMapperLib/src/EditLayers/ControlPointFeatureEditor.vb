@@ -62,7 +62,7 @@ Public Class ControlPointFeatureEditor
         Next
 
         addItemIdx += 1
-        Dim makeOccurInterim = New ToolStripMenuItem("  Edit Control Point Elevation", My.Resources.Edit_table_16, Sub(ob, ev)
+        Dim editElevationItem = New ToolStripMenuItem("  Edit Control Point Elevation", My.Resources.Edit_table_16, Sub(ob, ev)
                                                                                              ' The prompt is seeded with the current elevation.
                                                                                              ' Single.Parse below throws on non-numeric text, so
                                                                                              ' this depends on the RealNumber input mode.
@@ -77,7 +77,7 @@ Public Class ControlPointFeatureEditor
                                                                                          End Sub
                              )
 
-        cms.Items.Insert(addItemIdx, makeOccurInterim)
+        cms.Items.Insert(addItemIdx, editElevationItem)
 
 
         'Insert a separator after these tools
