@@ -133,12 +133,12 @@ Namespace EditLayers
             ' title. If no item matches, ml stays 0 and they are inserted at index 1.
             ml += 1
 
-            Dim ptoloe As New ToolStripMenuItem("  Edit Polygon Modification", My.Resources.Edit_table_16,
+            Dim editModificationItem As New ToolStripMenuItem("  Edit Polygon Modification", My.Resources.Edit_table_16,
                                                 Sub(ob As Object, ev As EventArgs)
                                                     Dim pme As New PolygonEditor(Me, _polyLayer, fid, False)
                                                     pme.ShowDialog()
                                                 End Sub)
-            cms.Items.Insert(ml, ptoloe)
+            cms.Items.Insert(ml, editModificationItem)
 
             ml += 1
             Dim ctfpTxt = "  Create Control Points from Polygon Profile"
