@@ -57,13 +57,13 @@ Namespace EditLayers
                 cmsIndex += 1
                 Dim SetElevationsText = "  Set Elevation for Selected"
                 Dim Setelevationvalue = New ToolStripMenuItem(SetElevationsText, Nothing, Sub(ob, ev)
-                                                                                              Dim SielWithLicence = New ShowGetInput("Set Elevation Value",
+                                                                                              Dim elevationDialog = New ShowGetInput("Set Elevation Value",
                                                                                                                                        "Enter an Elevation Value:",
                                                                                                                                        CurrentElevationValue.ToString,
                                                                                                                                        ShowGetInput.TextOrNumber.RealNumber, Nothing, 0)
-                                                                                              SielWithLicence.ShowDialog()
-                                                                                              If SielWithLicence.Success Then
-                                                                                                  Dim entry As String = SielWithLicence.txtInput.Text
+                                                                                              elevationDialog.ShowDialog()
+                                                                                              If elevationDialog.Success Then
+                                                                                                  Dim entry As String = elevationDialog.txtInput.Text
                                                                                                   If Not String.IsNullOrEmpty(entry) Then
                                                                                                       ' The text "nodata" is stored as -9999 before
                                                                                                       ' parsing.
