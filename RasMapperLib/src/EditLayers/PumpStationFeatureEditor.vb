@@ -56,13 +56,13 @@ Namespace EditLayers
         ''' </summary>
         Protected Overrides Function ConfirmDeletion(ByRef operation As RasMapperLib.EditLayers.EditOperations.DeleteFeatures) As Boolean
             Dim newlist As New List(Of Integer)
-            Dim yoda As Boolean = False
+            Dim anyHasGroups As Boolean = False
             For Each FID As Integer In operation.CopySelectedFeatures.FIDs
                 Dim hasGroups As Boolean = False
                 For j As Integer = 0 To _layer.Geometry.PumpGroups.FeatureCount - 1
                     If _layer.Geometry.PumpGroups.TryGetStructureIndex(j) = FID Then
                         hasGroups = True
-                        yoda = True
+                        anyHasGroups = True
                         Exit For
                     End If
                 Next
@@ -81,9 +81,9 @@ Namespace EditLayers
                 End If
             Next
             ' Nothing is left to delete but a prompt was answered, so the deletion is refused.
-            If newlist.Count = 0 AndAlso yoda <> False Then
+            If newlist.Count = 0 AndAlso anyHasGroups <> False Then
                 Return False
-            ElseIf newlist.Count = 0 AndAlso yoda = False Then
+            ElseIf newlist.Count = 0 AndAlso anyHasGroups = False Then
                 Return True
             Else
                 ' The operation is rebuilt only when the kept FIDs differ from the original
