@@ -471,12 +471,12 @@ Namespace EditLayers
             End If
             If Not rMap.ContainsReach(r, out) Then Return out
             Dim enough As Boolean = False
-            Dim trependNum As Integer = 0
+            Dim suffixNum As Integer = 0
             While Not enough
-                trependNum += 1
+                suffixNum += 1
                 Dim backoff As Integer = 3
-                If trependNum < 100 Then backoff = 2
-                If trependNum < 10 Then backoff = 1
+                If suffixNum < 100 Then backoff = 2
+                If suffixNum < 10 Then backoff = 1
                 out = reachName
                 ' Shortens the base name to keep room for the counter: one character for 1-9, two
                 ' for 10-99, three from 100. Example: a taken "MainChannelUpper" becomes
@@ -485,7 +485,7 @@ Namespace EditLayers
                 If reachName.Length > 16 - backoff Then
                     out = Trim(Left(reachName, 16 - backoff))
                 End If
-                out &= trependNum.ToString
+                out &= suffixNum.ToString
                 If Not rMap.ContainsReach(r, out) Then
                     enough = True
                 End If
