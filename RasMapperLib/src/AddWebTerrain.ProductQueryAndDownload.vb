@@ -285,10 +285,7 @@ Partial Public Class AddWebTerrain
     Private Async Function GetProductsFromExtentGRiD(ext As Extent, projection As Geospatial.GDALAssist.Projection,
                                                      polygonRegionsForFiltering As List(Of Polygon)) As Task(Of List(Of GRiDRequests.Product))
 
-        Dim GRiDServer As List(Of GRiDRequests.Product) =
-                Await _gridRequests.GetProductsFromExtent(ext, projection, polygonRegionsForFiltering)
-
-        Return GRiDServer
+        Return Await _gridRequests.GetProductsFromExtent(ext, projection, polygonRegionsForFiltering)
 
     End Function
 
@@ -305,8 +302,7 @@ Partial Public Class AddWebTerrain
         End If
 
         'Make call to USGS product query
-        Dim USGSServer As USGSRequests.QueryResults = Await _usgsRequests.GetProductsFromExtent(ext, projection, polygonRegionsForFiltering, product, Me)
-        Return USGSServer
+        Return Await _usgsRequests.GetProductsFromExtent(ext, projection, polygonRegionsForFiltering, product, Me)
 
     End Function
 
