@@ -73,8 +73,7 @@ Public Class BlockedObstructionLayer
     ''' </summary>
     Public Function EnsureBlockedObstructions() As Boolean
         NeedToRecompute()
-        Dim result = True
-        Return result
+        Return True
     End Function
 
     ''' <summary>
