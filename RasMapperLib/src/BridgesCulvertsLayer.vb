@@ -281,8 +281,7 @@ Public Class BridgesCulvertsLayer
         Dim rs = _structLayer.GetUSRiverStationName(bridgeFID)
 
         Dim xsName = RASXS.FormNameUsingRRRS(riv, rch, rs, "")
-        Dim fid = _structLayer.Geometry.XS.GetFeatureByName(xsName)
-        Return fid
+        Return _structLayer.Geometry.XS.GetFeatureByName(xsName)
     End Function
 
     Public Sub HDFLoadFeatureTable(hr As H5Assist.H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
