@@ -93,8 +93,7 @@ Public Class ColorByteMap
                 Dim values() As Tuple(Of Byte, Byte, Byte, Byte) = gr.GetColorMap(1)
                 If ListExtensionMethods.IsNullOrEmpty(values) Then Return Nothing
                 ' Alpha 255 makes every colour from the file opaque.
-                Dim cm As ColorByteMap = FromValues(255, values)
-                Return cm
+                Return FromValues(255, values)
             End Using
         Catch ex As Exception
             Return Nothing
@@ -108,8 +107,7 @@ Public Class ColorByteMap
                 'get the color table
                 Dim values() As Tuple(Of Byte, Byte, Byte) = tr.GetColorMap(0)
                 If ListExtensionMethods.IsNullOrEmpty(values) Then Return Nothing
-                Dim cm As ColorByteMap = FromValues(255, values)
-                Return cm
+                Return FromValues(255, values)
             End Using
         Catch ex As Exception
             Return Nothing
