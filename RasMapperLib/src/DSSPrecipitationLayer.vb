@@ -99,8 +99,7 @@ Public Class DSSPrecipitationLayer
     Dim nam = rs.FirstOrDefault
     If String.IsNullOrEmpty(nam) Then Return Nothing
 
-    Dim g = dssr.GetGrid(nam, False)
-    Return g
+    Return dssr.GetGrid(nam, False)
   End Function
 
   Private Function BuildResampler() As IAccumulatedResampler(Of Single)
