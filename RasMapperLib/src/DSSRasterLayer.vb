@@ -246,14 +246,12 @@ Public Class DSSRasterLayer
     End Function
 
     Public Overrides Function HighlightPaint(plot As Plot, g As IGraphics, row As Integer, col As Integer, point As PointM, nearDistance As Double, Optional ByRef balloonText As String = "") As Boolean
-        Dim p = InterpolatedLayer.RasterHighlightPaint(plot, g, _raster, _values, row, col, balloonText, Nothing)
-        Return p
+        Return InterpolatedLayer.RasterHighlightPaint(plot, g, _raster, _values, row, col, balloonText, Nothing)
     End Function
 
 
     Public Overrides Function GetBalloonText(row As Integer, col As Integer, point As PointM, nearDistance As Double) As String
-        Dim bt As String = InterpolatedLayer.GetBalloonText(_raster, _values, row, col, point, nearDistance, Nothing)
-        Return bt
+        Return InterpolatedLayer.GetBalloonText(_raster, _values, row, col, point, nearDistance, Nothing)
     End Function
 
 #End Region
