@@ -219,7 +219,7 @@ Public Class ControlPointFeatureEditor
                                                                                           ' The elevation is written directly and is not part
                                                                                           ' of the undo entry. Only XY moves go through the
                                                                                           ' undo stack.
-                                                                                          _controlPoints.SetElevation(CInt(rowIdx), newPt.Z)
+                                                                                          _controlPoints.SetElevation(rowIdx, newPt.Z)
                                                                                           _controlPoints.ForceFeatureChange(New FeatureChangedEventArgs(rowIdx, FeatureChangedType.FeatureModified, Nothing), False)
                                                                                       End If
 
@@ -231,7 +231,7 @@ Public Class ControlPointFeatureEditor
                                                                                           ' gives a translation of (3, -5).
                                                                                           Dim changeVector = newPt.Subtract(originalPt)
                                                                                           Dim t = New Translate(changeVector.X, changeVector.Y)
-                                                                                          Dim selectedFeature = New SelectedFeature(CInt(rowIdx))
+                                                                                          Dim selectedFeature = New SelectedFeature(rowIdx)
                                                                                           Dim selectedFeatures = New SelectedFeatureCollection
                                                                                           selectedFeatures.Add(selectedFeature)
                                                                                           ExecutePushUndo(New EditOperations.TransformFeatures(Me, selectedFeatures, t), False)
