@@ -309,8 +309,8 @@ Public Class DSSRasterLayer
         For j = 0 To grid.NumberOfCellsY - 1
             Dim invertedJ As Integer = grid.NumberOfCellsY - j - 1
             For i = 0 To grid.NumberOfCellsX - 1
-                Dim idxSrc = CInt((invertedJ * grid.NumberOfCellsX) + i)
-                Dim idxDst = CInt((j * grid.NumberOfCellsX) + i)
+                Dim idxSrc = (invertedJ * grid.NumberOfCellsX) + i
+                Dim idxDst = (j * grid.NumberOfCellsX) + i
                 Dim v = gValues(idxSrc)
                 If v = -9999 OrElse v = Single.MinValue Then
                     values(idxDst) = -9999
