@@ -83,27 +83,27 @@ Namespace ArrivalTime
                     ' closes the last interval is included.
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
-                        Dim environmentMinimum As Single = minimum(startTime, envelopeEndTime)
+                        Dim windowMinimum As Single = minimum(startTime, envelopeEndTime)
                         Dim environmentMaximum As Single = maximum(startTime, envelopeEndTime)
-                        windowSeries.Add(New Window(startTime, envelopeEndTime, environmentMinimum, environmentMaximum, Slope.Increasing))
+                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, environmentMaximum, Slope.Increasing))
                     End If
                 Next
                 For Each Streak As ListExtensionMethods.Streak In decreasingStreaks
                     Dim startTime As Integer = Streak.StartIndex
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
-                        Dim environmentMinimum As Single = minimum(startTime, envelopeEndTime)
+                        Dim windowMinimum As Single = minimum(startTime, envelopeEndTime)
                         Dim environmentMaximum As Single = maximum(startTime, envelopeEndTime)
-                        windowSeries.Add(New Window(startTime, envelopeEndTime, environmentMinimum, environmentMaximum, Slope.Decreasing))
+                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, environmentMaximum, Slope.Decreasing))
                     End If
                 Next
                 For Each Streak As ListExtensionMethods.Streak In indeterminateStreaks
                     Dim startTime As Integer = Streak.StartIndex
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
-                        Dim environmentMinimum As Single = minimum(startTime, envelopeEndTime)
+                        Dim windowMinimum As Single = minimum(startTime, envelopeEndTime)
                         Dim environmentMaximum As Single = maximum(startTime, envelopeEndTime)
-                        windowSeries.Add(New Window(startTime, envelopeEndTime, environmentMinimum, environmentMaximum, Slope.Indeterminate))
+                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, environmentMaximum, Slope.Indeterminate))
                     End If
                 Next
                 ' Windows were appended grouped by slope, so this sort, based on Window's
