@@ -84,8 +84,8 @@ Namespace ArrivalTime
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
                         Dim windowMinimum As Single = minimum(startTime, envelopeEndTime)
-                        Dim environmentMaximum As Single = maximum(startTime, envelopeEndTime)
-                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, environmentMaximum, Slope.Increasing))
+                        Dim windowMaximum As Single = maximum(startTime, envelopeEndTime)
+                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, windowMaximum, Slope.Increasing))
                     End If
                 Next
                 For Each Streak As ListExtensionMethods.Streak In decreasingStreaks
@@ -93,8 +93,8 @@ Namespace ArrivalTime
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
                         Dim windowMinimum As Single = minimum(startTime, envelopeEndTime)
-                        Dim environmentMaximum As Single = maximum(startTime, envelopeEndTime)
-                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, environmentMaximum, Slope.Decreasing))
+                        Dim windowMaximum As Single = maximum(startTime, envelopeEndTime)
+                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, windowMaximum, Slope.Decreasing))
                     End If
                 Next
                 For Each Streak As ListExtensionMethods.Streak In indeterminateStreaks
@@ -102,8 +102,8 @@ Namespace ArrivalTime
                     Dim envelopeEndTime As Integer = Streak.StopIndex + 1
                     If Streak.StreakType <> 0 Then
                         Dim windowMinimum As Single = minimum(startTime, envelopeEndTime)
-                        Dim environmentMaximum As Single = maximum(startTime, envelopeEndTime)
-                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, environmentMaximum, Slope.Indeterminate))
+                        Dim windowMaximum As Single = maximum(startTime, envelopeEndTime)
+                        windowSeries.Add(New Window(startTime, envelopeEndTime, windowMinimum, windowMaximum, Slope.Indeterminate))
                     End If
                 Next
                 ' Windows were appended grouped by slope, so this sort, based on Window's
