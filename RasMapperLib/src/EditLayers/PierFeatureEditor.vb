@@ -659,12 +659,12 @@ Public Class PierFeatureEditor
 
                     ' Scaling is applied to a new Pier built from the stored parts, not to the
                     ' stored pier, so the preview does not move the feature itself.
-                    Dim oltPier As New Pier(testPier.Center, testPier.Body, testPier.TopCap, testPier.BottomCap, testPier.AngleRotation)
+                    Dim scaledPier As New Pier(testPier.Center, testPier.Body, testPier.TopCap, testPier.BottomCap, testPier.AngleRotation)
                     ' The first selected point names which bounding-box handle is being dragged,
                     ' and that decides how the scale is applied.
-                    oltPier.ScaleFeature(Transformer, CType(_pierLayer.SelectedFeatures(idx).SelectedPoints(0), ModificationBoundingBoxIndices))
-                    oltPier.PlotFeature(raster, g, symbology, Nothing)
-                    oltPier.PlotModificationBoundingBox(raster, g)
+                    scaledPier.ScaleFeature(Transformer, CType(_pierLayer.SelectedFeatures(idx).SelectedPoints(0), ModificationBoundingBoxIndices))
+                    scaledPier.PlotFeature(raster, g, symbology, Nothing)
+                    scaledPier.PlotModificationBoundingBox(raster, g)
                 End If
 
                 idx += 1
