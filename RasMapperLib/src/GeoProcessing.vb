@@ -277,30 +277,30 @@ Public Module GeoProcessing
         Next
         Dim ptMs As New PointMs
         ptMs.Capacity = capacity
-        Dim ptissima As New PointMs 'one at a time
+        Dim ringPts As New PointMs 'one at a time
         Dim partitions As New List(Of Integer)
 
         For Each pts As List(Of ClipperLib.IntPoint) In mergedClip
             If pts.Count = 0 Then Continue For
             Dim pt As ClipperLib.IntPoint
-            ptissima.Clear()
-            If ptissima.Capacity < pts.Count Then ptissima.Capacity = pts.Count
+            ringPts.Clear()
+            If ringPts.Capacity < pts.Count Then ringPts.Capacity = pts.Count
             For i As Integer = 0 To pts.Count - 1
                 pt = pts(i)
-                ptissima.Add(pt.X * f + offsetX, pt.Y * f + offsetY)
+                ringPts.Add(pt.X * f + offsetX, pt.Y * f + offsetY)
             Next
             If Not Double.IsNaN(filterTolerance) Then
                 ' Filtering happens before the ring is closed, so the closing point copies the
                 ' first point that survives filtering.
-                ptissima.FilterXY(filterTolerance)
+                ringPts.FilterXY(filterTolerance)
             End If
-            ptissima.Add(ptissima.First)
+            ringPts.Add(ringPts.First)
             Dim addPart As Boolean = True
-            Dim area = ptissima.ComputeArea
+            Dim area = ringPts.ComputeArea
             ' Rings with a negative computed area are kept only when area divided by perimeter
             ' exceeds one grid step. Positive-area rings are always kept.
             If area < 0 Then
-                Dim length = ptissima.ComputeLength
+                Dim length = ringPts.ComputeLength
                 ' With the default shift f is 0.001. A 10 by 0.0005 ring has area 0.005 and
                 ' perimeter about 20, giving a ratio of 0.00025, so it is dropped.
                 addPart = (Math.Abs(area / length) > f)
@@ -308,7 +308,7 @@ Public Module GeoProcessing
             If addPart Then
                 ' Each partition entry is the start index of its ring in ptMs.
                 partitions.Add(ptMs.Count)
-                ptMs.AddRangeReverse(ptissima)
+                ptMs.AddRangeReverse(ringPts)
             End If
         Next
         If ptMs.Count > 0 Then
@@ -478,32 +478,32 @@ Public Module GeoProcessing
         Next
         Dim ptMs As New PointMs
         ptMs.Capacity = capacity
-        Dim ptissima As New PointMs 'one at a time
+        Dim ringPts As New PointMs 'one at a time
         Dim partitions As New List(Of Integer)
 
         For Each pts As List(Of ClipperLib.IntPoint) In mergedClip
             If pts.Count = 0 Then Continue For
             Dim pt As ClipperLib.IntPoint
-            ptissima.Clear()
-            If ptissima.Capacity < pts.Count Then ptissima.Capacity = pts.Count
+            ringPts.Clear()
+            If ringPts.Capacity < pts.Count Then ringPts.Capacity = pts.Count
             For i As Integer = 0 To pts.Count - 1
                 pt = pts(i)
-                ptissima.Add(pt.X * f, pt.Y * f)
+                ringPts.Add(pt.X * f, pt.Y * f)
             Next
             If Not Double.IsNaN(filterTolerance) Then
-                ptissima.FilterXY(filterTolerance)
+                ringPts.FilterXY(filterTolerance)
             End If
             ' Closing the ring here is what the area and length calls below work on.
-            ptissima.Add(ptissima.First)
+            ringPts.Add(ringPts.First)
             Dim addPart As Boolean = True
-            Dim area = ptissima.ComputeArea
+            Dim area = ringPts.ComputeArea
             If area < 0 Then
-                Dim length = ptissima.ComputeLength
+                Dim length = ringPts.ComputeLength
                 addPart = (Math.Abs(area / length) > f)
             End If
             If addPart Then
                 partitions.Add(ptMs.Count)
-                ptMs.AddRangeReverse(ptissima)
+                ptMs.AddRangeReverse(ringPts)
             End If
         Next
         If ptMs.Count > 0 Then
@@ -535,29 +535,29 @@ Public Module GeoProcessing
         Dim ptMs As List(Of PointM) = New List(Of PointM)(capacity)
         Dim partitions As New List(Of Integer)
 
-        Dim ptissima As PointMs = New PointMs  ' Make this one reusable too so we don't thrash memory allocations
+        Dim ringPts As PointMs = New PointMs  ' Make this one reusable too so we don't thrash memory allocations
         For Each pts As List(Of ClipperLib.IntPoint) In mergedClip
             If pts.Count = 0 Then Continue For
             Dim pt As ClipperLib.IntPoint
-            ptissima.Clear()
-            If ptissima.Capacity < pts.Count Then ptissima.Capacity = pts.Count
+            ringPts.Clear()
+            If ringPts.Capacity < pts.Count Then ringPts.Capacity = pts.Count
             For i As Integer = 0 To pts.Count - 1
                 pt = pts(i)
-                ptissima.Add(pt.X * f, pt.Y * f)
+                ringPts.Add(pt.X * f, pt.Y * f)
             Next
             If Not Double.IsNaN(filterTolerance) Then
-                ptissima.FilterXY(filterTolerance)
+                ringPts.FilterXY(filterTolerance)
             End If
-            ptissima.Add(ptissima.First)
+            ringPts.Add(ringPts.First)
             Dim addPart As Boolean = True
-            Dim area = ptissima.ComputeArea
+            Dim area = ringPts.ComputeArea
             If area < 0 Then
-                Dim length = ptissima.ComputeLength
+                Dim length = ringPts.ComputeLength
                 addPart = (Math.Abs(area / length) > f)
             End If
             If addPart Then
                 partitions.Add(ptMs.Count)
-                ptMs.AddRangeReverse(ptissima)
+                ptMs.AddRangeReverse(ringPts)
             End If
         Next
         If ptMs.Count > 0 Then
