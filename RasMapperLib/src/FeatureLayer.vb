@@ -1501,16 +1501,16 @@ Public Class FeatureLayer
         Dim tsvNames As New List(Of String)
 
         For i As Integer = 0 To tsvs.Count - 1
-            Dim saomaTs As TimeSeriesVariable = tsvs(i)
-            Dim ts As Single() = saomaTs.TimeSeries
+            Dim tsVar As TimeSeriesVariable = tsvs(i)
+            Dim ts As Single() = tsVar.TimeSeries
             If ts.IsNullOrEmpty Then Continue For
             ' Only the first value is tested against 3.0E+38. Series with a larger first value are
             ' left out of the plot.
             If ts.First > 3.0E+38 Then Continue For
             datasets.Add(ts)
             dateList.Add(dateTimes)
-            units.Add(saomaTs.Units)
-            tsvNames.Add(saomaTs.VariableName)
+            units.Add(tsVar.Units)
+            tsvNames.Add(tsVar.VariableName)
         Next
 
         Dim plot As New PlotTimeSeries(title, SharedData.RasMapper)
