@@ -14,7 +14,7 @@ Public Class GeometryIntersectionErrorCollection
     Public Row1 As DataRow
     Public Row2 As DataRow
     Public IntersectionPoints As Points
-    '#666: The error is between two layers. Need to store both.
+    'The error is between two layers, so both are stored.
     Public Sub New(lyr1 As FeatureLayer, lyr2 As FeatureLayer, fid1 As Integer, fid2 As Integer, intersectionPoints As Points, errs As IList(Of GeometryError))
         MyBase.New(errs)
         Layer1 = lyr1
