@@ -435,8 +435,8 @@ Public Class GroundLineEditor
             For Each changedFeatureIndex In e.FeatureIndicesChanged
                 ' A change to a control point replots the profile only when it changes elevation
                 ' on this line.
-                Dim blah As Dictionary(Of Integer, PointM) = _layer.GetElevationChangingPointOnAllPerimeters(changedFeatureIndex)
-                If blah.ContainsKey(_fid) Then
+                Dim elevChangingPts As Dictionary(Of Integer, PointM) = _layer.GetElevationChangingPointOnAllPerimeters(changedFeatureIndex)
+                If elevChangingPts.ContainsKey(_fid) Then
                     PlotProfile()
                 End If
             Next
