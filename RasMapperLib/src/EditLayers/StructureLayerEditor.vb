@@ -583,18 +583,18 @@ Public Class StructureLayerEditor
   End Function
 
   ''' <summary>
-  ''' dorf is true for auto-update structures or when force is set. The context-menu "River
+  ''' doUpdate is true for auto-update structures or when force is set. The context-menu "River
   ''' Stations" actions pass force, so they recompute regardless of the editor setting. Returns
   ''' False when the structure cannot be placed.
   ''' </summary>
   Public Function SetUpdateRiverStations(fid As Integer, ByRef errorMessage As String, showMessageBoxes As Boolean, force As Boolean) As Boolean
     Dim usXSFID As Integer, ignore As Integer
     errorMessage = "This structure is invalid for the following reasons:"
-    Dim dorf As Boolean = _structLayer.GetAutoUpdate(fid) OrElse force
+    Dim doUpdate As Boolean = _structLayer.GetAutoUpdate(fid) OrElse force
     Select Case _editingStructureType
       Case StructureLayer.StructureType.Lateral
         EnsureStructureOrientation(_editingStructureType, fid)
-        If dorf OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
+        If doUpdate OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
           Dim structracenew = _structLayer.FindBoundingRiverStationWithPoint(fid, _structLayer.GetPolyline(fid).PointM(0), usXSFID, ignore, _errorMessage, Nothing)
           ' A result of -1 means no bounding cross section was found for the first point.
           If structracenew = -1 Then
@@ -616,7 +616,7 @@ Public Class StructureLayerEditor
           _structLayer.SetUSReachName(fid, _structLayer.Geometry.XS.GetReachName(usXSFID))
           _structLayer.SetUSRiverStationName(fid, _structLayer.Geometry.XS.GetRiverStationName(usXSFID))
           _structLayer.SetUSType(fid, "XS")
-          If dorf OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
+          If doUpdate OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
             'XS must go first because the ComputeLateralDistanceToXS relies on upstream name being set
             ComputeConnectionEnds(fid, False, True, True)
             ComputeAndSetUSDistance(fid)
@@ -626,7 +626,7 @@ Public Class StructureLayerEditor
         End If
 
       Case StructureLayer.StructureType.Connection
-        If dorf OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
+        If doUpdate OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
 
           ComputeConnectionEnds(fid, True, True, False)
 
@@ -647,7 +647,7 @@ Public Class StructureLayerEditor
 
           Return False
         End If
-        If dorf OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
+        If doUpdate OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
           ComputeSetRRRS(fid, RiverMap)
 
           ' The message assumes these stay blank when the centerline does not cross a reach
@@ -665,7 +665,7 @@ Public Class StructureLayerEditor
         ' through an undoable operation.
         EnsureStructureOrientation(_editingStructureType, fid)
 
-        If dorf Then
+        If doUpdate Then
 
           ComputeAndSetUSDSXS(fid)
           If _structLayer.GetDSRiverName(fid) = "" OrElse _structLayer.GetDSReachName(fid) = "" OrElse _structLayer.GetDSRiverStationName(fid) = "" OrElse
