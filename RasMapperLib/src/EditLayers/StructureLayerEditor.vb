@@ -595,9 +595,9 @@ Public Class StructureLayerEditor
       Case StructureLayer.StructureType.Lateral
         EnsureStructureOrientation(_editingStructureType, fid)
         If doUpdate OrElse _structLayer.Geometry.EditorSettings.UpdateStructureRiverStations Then
-          Dim structracenew = _structLayer.FindBoundingRiverStationWithPoint(fid, _structLayer.GetPolyline(fid).PointM(0), usXSFID, ignore, _errorMessage, Nothing)
+          Dim newRiverStation = _structLayer.FindBoundingRiverStationWithPoint(fid, _structLayer.GetPolyline(fid).PointM(0), usXSFID, ignore, _errorMessage, Nothing)
           ' A result of -1 means no bounding cross section was found for the first point.
-          If structracenew = -1 Then
+          If newRiverStation = -1 Then
             If showMessageBoxes Then
               errorMessage = "To add a Lateral Structure, add Cross Sections to the geometry first. "
               MessageBox.Show(errorMessage, "Error Placing Structure", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -609,8 +609,8 @@ Public Class StructureLayerEditor
           ' station and its US end. The station name is the computed number as text.
           _structLayer.SetRiverName(fid, _structLayer.Geometry.XS.GetRiverName(usXSFID))
           _structLayer.SetReachName(fid, _structLayer.Geometry.XS.GetReachName(usXSFID))
-          _structLayer.SetRiverStationComputed(fid, structracenew)
-          _structLayer.SetRiverStationName(fid, structracenew.ToString)
+          _structLayer.SetRiverStationComputed(fid, newRiverStation)
+          _structLayer.SetRiverStationName(fid, newRiverStation.ToString)
 
           _structLayer.SetUSRiverName(fid, _structLayer.Geometry.XS.GetRiverName(usXSFID))
           _structLayer.SetUSReachName(fid, _structLayer.Geometry.XS.GetReachName(usXSFID))
