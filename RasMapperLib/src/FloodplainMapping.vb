@@ -672,7 +672,7 @@ Public Class FloodplainMapping
       Dim floodmapLayer As Layer = Nothing
       ' Reset for each profile, so a depth grid from one profile is never used for another.
       Dim depthLayer As Layer = Nothing
-      Dim hasteLayer As Layer = Nothing 'We're not using this layer any more
+      Dim encroachmentLayer As Layer = Nothing 'We're not using this layer any more
       plot.StatusMessageAdd("Processing WS Profile: " & profile, False)
       '--- Loop through each selected variable and process
       For Each variable As String In _plan.VariablesSelected
@@ -694,7 +694,7 @@ Public Class FloodplainMapping
           floodmapLayer = CreateOrClearLayer(plot, ProjectFolderName2 & " Floodplain", True)
           depthLayer = CreateOrClearLayer(plot, ProjectFolderName2 & " Depths", False)
           plot.StatusMessageAdd("    Depth Grid and Boundary ... ", False)
-          results.ComputeDepthAndFloodplain(plot, outputDir, riverLayer, xsLayer, leveeLayer, surfaceAreaLayer, interpolationSurfaceLayer, terrainLayer, worker, depthLayer, floodmapLayer, hasteLayer)
+          results.ComputeDepthAndFloodplain(plot, outputDir, riverLayer, xsLayer, leveeLayer, surfaceAreaLayer, interpolationSurfaceLayer, terrainLayer, worker, depthLayer, floodmapLayer, encroachmentLayer)
           ' The floodplain is exported to a shapefile with the project's projection file. The
           ' in-memory features are then replaced by that file as the layer's source.
           Dim fileNameFloodMap As String = outputDir & "\floodmap.shp"
