@@ -954,12 +954,12 @@ Public Class FeatureEditorToolbar
     Private Sub RecomputeMeshToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles RecomputeMeshToolStripMenuItem.Click
         Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
         Dim d2fa As RASD2FlowArea = fl.D2FlowArea
-        Dim melots As MeshPerimeterLayer = fl.MeshPerimeters
+        Dim meshPerimeters As MeshPerimeterLayer = fl.MeshPerimeters
         ' When no mesh perimeter is selected, Nothing is passed in place of a list of IDs.
-        If melots.SelectedFeatures.Count = 0 Then
+        If meshPerimeters.SelectedFeatures.Count = 0 Then
             d2fa.ComputeMeshesFromInputs(Nothing)
         Else
-            d2fa.ComputeMeshesFromInputs(melots.SelectedFeatures.FIDs)
+            d2fa.ComputeMeshesFromInputs(meshPerimeters.SelectedFeatures.FIDs)
         End If
     End Sub
 
