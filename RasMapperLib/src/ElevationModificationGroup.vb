@@ -245,13 +245,13 @@ Public Class ElevationModificationGroup
     End Sub
 
     Public Shared Sub InitializeElevationModTypeSerializer()
-        Dim toater As Func(Of Object, String) = Nothing
-        Dim toet As Func(Of String, Object) = Nothing
+        Dim toDisk As Func(Of Object, String) = Nothing
+        Dim fromDisk As Func(Of String, Object) = Nothing
         Dim dv As Integer
         ' SetValue is given as the default enum value. The resulting converters let
         ' HDF5MemoryDiskMap store ElevationModificationType values as strings.
-        Global.Utility.Extensions.DiskNameAttribute.GetDefaultEnumSerializers(Of ElevationModificationType)(toater, toet, dv, ElevationModificationType.SetValue)
-        HDF5MemoryDiskMap.SetTypeSerializer(Of ElevationModificationType)(toater, toet, dv)
+        Global.Utility.Extensions.DiskNameAttribute.GetDefaultEnumSerializers(Of ElevationModificationType)(toDisk, fromDisk, dv, ElevationModificationType.SetValue)
+        HDF5MemoryDiskMap.SetTypeSerializer(Of ElevationModificationType)(toDisk, fromDisk, dv)
     End Sub
 
     ''' <summary>The group is being edited while any of its modification layers is (a new one starts editing on its own).</summary>
