@@ -635,10 +635,10 @@ Public Class ImageLayer
 
         Dim deltaX As Double = imgBounds.DeltaX
         Dim deltaY As Double = imgBounds.DeltaY
-        Dim cellXdepr As Double = deltaX / tr.GetImageWidth(0)
-        Dim cellYdepr As Double = deltaY / tr.GetImageHeight(0)
+        Dim cellSizeX As Double = deltaX / tr.GetImageWidth(0)
+        Dim cellSizeY As Double = deltaY / tr.GetImageHeight(0)
 
-        Dim cellD As Double = System.Math.Max(cellXdepr, cellYdepr)
+        Dim cellD As Double = System.Math.Max(cellSizeX, cellSizeY)
 
         Dim tileWid As Double = tr.GetTileWidth(0) * cellD   'in map units
         Dim tileNumAcross As Integer = tr.GetNumTilesWide(0)
