@@ -1274,24 +1274,21 @@ Public Class StructureLayerEditor
                                        End If
                                        EditStructureBreaklines(firstFID)
                                      End Sub)
-    Dim ca As New CustomEditAction(My.Resources.Edit_table_16, "Edit 2D Connection Breakline Properties", tsAction)
-    Return ca
+    Return New CustomEditAction(My.Resources.Edit_table_16, "Edit 2D Connection Breakline Properties", tsAction)
   End Function
 
   Public Function GetEnforceBreaklineAction() As CustomEditAction
     Dim tsAction = New System.Action(Sub()
                                        EnforceSA2DAsBreaklines(ActiveLayer.SelectedFeatures.FIDs.ToList)
                                      End Sub)
-    Dim ca As New CustomEditAction(My.Resources.MeshBreakline_16, "Enforce Selected 2D Connection Breaklines", tsAction)
-    Return ca
+    Return New CustomEditAction(My.Resources.MeshBreakline_16, "Enforce Selected 2D Connection Breaklines", tsAction)
   End Function
 
   Public Function GetEnforceALLBreaklinesAction() As CustomEditAction
     Dim tsAction = New System.Action(Sub()
                                        EnforceSA2DAsBreaklines(Nothing)
                                      End Sub)
-    Dim ca As New CustomEditAction(My.Resources.MeshBreakline_16, "Enforce All 2D Connections as Breaklines", tsAction)
-    Return ca
+    Return New CustomEditAction(My.Resources.MeshBreakline_16, "Enforce All 2D Connections as Breaklines", tsAction)
   End Function
 
 #End Region
