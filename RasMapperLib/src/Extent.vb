@@ -462,8 +462,7 @@ Partial Public Class Extent
         Dim minM = Utilities.XML.DoubleTextElement(baseNode, "MinM", Nothing)
 
 
-        Dim ext = New Extent(maxX, minX, maxY, minY, maxZ, minZ, maxM, minM)
-        Return ext
+        Return New Extent(maxX, minX, maxY, minY, maxZ, minZ, maxM, minM)
     End Function
 
     ''' <summary>
@@ -537,8 +536,7 @@ Partial Public Class Extent
             MinM = point.M - DeltaM * 0.5
         End If
 
-        Dim Ext = New Extent(MaxX, MinX, MaxY, MinY, MaxZ, MinZ, MaxM, MinM)
-        Return Ext
+        Return New Extent(MaxX, MinX, MaxY, MinY, MaxZ, MinZ, MaxM, MinM)
     End Function
 
     ''' <summary>
@@ -758,8 +756,7 @@ Partial Public Class Extent
             minM = PointM.M - (PointM.M - _minM) * fractionOfOriginal
         End If
 
-        Dim Ext = New Extent(maxX, minX, maxY, minY, maxZ, minZ, maxM, minM)
-        Return Ext
+        Return New Extent(maxX, minX, maxY, minY, maxZ, minZ, maxM, minM)
 
     End Function
 
@@ -858,8 +855,7 @@ Partial Public Class Extent
             minY = _minY
         End If
 
-        Dim Ext = New Extent(maxX, minX, maxY, minY)
-        Return Ext
+        Return New Extent(maxX, minX, maxY, minY)
     End Function
 
     ''' <summary>
