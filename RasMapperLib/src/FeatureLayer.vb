@@ -1888,8 +1888,7 @@ Public Class FeatureLayer
 
     Protected Overridable Function GetAssociatedTerrainLayer() As TerrainLayer
         If TypeOf Me Is IGeometryLayer Then
-            Dim assocLayer As TerrainLayer = CType(Me, IGeometryLayer).GetAssociatedTerrainLayer()
-            Return assocLayer
+            Return CType(Me, IGeometryLayer).GetAssociatedTerrainLayer()
         End If
         Return Nothing
     End Function
