@@ -1176,8 +1176,7 @@ Public Class GroundLineModificationLayer
 #End Region
 
     Public Overrides Function GetFeatureEditor() As EditLayers.FeatureEditor
-        Dim editor = New EditLayers.GroundLineFeatureEditor(Me)
-        Return editor
+        Return New EditLayers.GroundLineFeatureEditor(Me)
     End Function
 
     Public Function NearestPointOnPolyline(idx As Integer, pt As PointM) As PointOnPolyline Implements IContainsControlPointsLayer.NearestPointOnPolyline
