@@ -62,7 +62,7 @@ Public Class FeatureEditorToolbarHelp
         For Each i As ToolStripItem In toolStripHelp.Items
             ' Separators are skipped. Only ToolStripButtons carry Checked and are touched here.
             If TypeOf (i) Is ToolStripButton Then
-                Dim tsb As ToolStripButton = DirectCast(CType(i, ToolStripButton), ToolStripButton)
+                Dim tsb As ToolStripButton = CType(i, ToolStripButton)
                 tsb.Checked = False
                 ' This clears the designer-set Tag on every button. After the constructor's first
                 ' CheckIt, no button still holds its Tag text, so buttons have to be identified by
