@@ -187,7 +187,7 @@ Public Class FinalNValueLayer : Inherits InterpolatedLayer : Implements IGeometr
                                                    Dim lcLayerIDRaster As Int32() = Nothing
                                                    If lcLayer.Rasterize(tile, lcLayerIDRaster) = False Then Return mValues
                                                    Dim regionFIDRaster As Int32() = Geometry.LandCoverRegions.Rasterize(tile)
-                                                   For i = 0 To CType(regionFIDRaster.Length, Integer) - 1
+                                                   For i = 0 To regionFIDRaster.Length - 1
                                                        Dim lcID As Integer = lcLayerIDRaster(i)
                                                        Dim regionFID As Integer = regionFIDRaster(i)
 
