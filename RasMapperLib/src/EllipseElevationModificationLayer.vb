@@ -86,7 +86,7 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
             Dim pl = Ellipse(ellipseIndex)
             Dim w = pl.RadiusX
             Dim hM = pl.RadiusY
-            Dim val = CSng(GetElevationModificationValue(ellipseIndex))
+            Dim val = GetElevationModificationValue(ellipseIndex)
             ' An ellipse with no elevation value changes nothing.
             If Single.IsNaN(val) Then Continue For
             Dim method As ElevationModificationType = GetElevationModificationType(ellipseIndex)
