@@ -394,7 +394,7 @@ LoadData:
                                       Dim ivalManningsN As Single = GetManningsFromTable(lcLayerIDRaster(ic), regionFIDRasterCopy(ic))
                                       ' Table results of Single.MaxValue, -9999 or below zero
                                       ' leave the cell at its 2D flow area value or NoData.
-                                      If ivalManningsN <> Single.MaxValue AndAlso ivalManningsN <> -9999 AndAlso ivalManningsN >= 0 Then
+                                      If ivalManningsN <> Single.MaxValue AndAlso ivalManningsN <> NoData AndAlso ivalManningsN >= 0 Then
                                           finalNValues(ic) = ivalManningsN
                                       End If
                                   End If
