@@ -1411,8 +1411,8 @@ Public Class GroundLineModificationLayer
                 Dim seg As SegmentM = leveePolyline.Segment(SegmentIDX)
                 If seg.Length > intervalToAddGuideProfile Then
                     For i As Int32 = 0 To CInt(Math.Floor(seg.Length / intervalToAddGuideProfile)) - 1
-                        Dim currdiscountfromSegmentStart As Double = (i + 1) * intervalToAddGuideProfile
-                        Dim controlDistance As Double = chainedDistanceToTheBeginningOfSeg + currdiscountfromSegmentStart
+                        Dim currDistFromSegmentStart As Double = (i + 1) * intervalToAddGuideProfile
+                        Dim controlDistance As Double = chainedDistanceToTheBeginningOfSeg + currDistFromSegmentStart
                         'interpolate into existing profile.
                         If Not allStationsInProfileHash.Contains(controlDistance) Then
                             ' Values come from the profile as it stood before any guide point,
