@@ -301,12 +301,12 @@ Namespace EditLayers
 
                             If geom.Structures.GetUSType(i) = "SA" Then
 
-                                Dim setBackAreaId As Integer = geom.StorageArea.GetFeatureByName(saOr2DName)
+                                Dim storageAreaId As Integer = geom.StorageArea.GetFeatureByName(saOr2DName)
 
                                 ' Reverses only when the first point is outside the storage area
                                 ' and the last point is inside it. If both ends are inside or both
                                 ' are outside, the order is unchanged.
-                                If Not geom.StorageArea.Item(setBackAreaId).Contains(firstpt) AndAlso geom.StorageArea.Item(setBackAreaId).Contains(lastPt) Then
+                                If Not geom.StorageArea.Item(storageAreaId).Contains(firstpt) AndAlso geom.StorageArea.Item(storageAreaId).Contains(lastPt) Then
                                     'need to change direction
                                     Dim edit As New EditOperations.ReplaceFeature(Me, fid, pline(fid).Reverse)
                                     edit.Apply()
