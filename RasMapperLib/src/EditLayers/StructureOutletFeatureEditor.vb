@@ -36,8 +36,8 @@ Namespace EditLayers
             Dim counter As Integer = -1
 
             For i As Integer = 0 To _layer.FeatureCount - 1
-                Dim str As Integer = _layer.TryGetStructureIndex(i)
-                If str = _intersectionFID Then counter += 1
+                Dim structIndex As Integer = _layer.TryGetStructureIndex(i)
+                If structIndex = _intersectionFID Then counter += 1
             Next
 
             Dim validName As Boolean
