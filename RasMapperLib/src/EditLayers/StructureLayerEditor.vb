@@ -815,17 +815,17 @@ Public Class StructureLayerEditor
     Dim param As PointOnPolyline = _structLayer.Geometry.XS.GetPolyline(usXSFID).NearestPointOnPolyline(
       _structLayer.GetPolyline(fid).FirstPointM, dist)
 
-    Dim str As SegmentM = _structLayer.Geometry.XS.GetPolyline(usXSFID).Segment(param.SegmentIndex)
+    Dim xsSeg As SegmentM = _structLayer.Geometry.XS.GetPolyline(usXSFID).Segment(param.SegmentIndex)
     Dim extensionLength As Double = dist
     Dim lastLen As Double = Double.MaxValue
     Dim newDist As Double
     Do While (Math.Abs(lastLen - newDist) > 0.001)
       lastLen = newDist
       extensionLength *= 2
-      str.Extend(extensionLength)
+      xsSeg.Extend(extensionLength)
       Dim temp As New PointMs
-      temp.Add(str.A)
-      temp.Add(str.B)
+      temp.Add(xsSeg.A)
+      temp.Add(xsSeg.B)
       Dim newPL As New Polyline(temp)
       newPL.NearestPointOnPolyline(_structLayer.GetPolyline(fid).FirstPointM, newDist)
     Loop
