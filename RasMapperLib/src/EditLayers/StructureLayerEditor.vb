@@ -909,11 +909,11 @@ Public Class StructureLayerEditor
     For i = 0 To _structLayer.Geometry.StorageArea.FeatureCount - 1
       Dim distToPoly As Double
 
-      Dim nonMinusOne = _structLayer.Geometry.StorageArea(i).NearestPointOnPolyline(startP.PointM, distToPoly)
+      Dim nearestPt = _structLayer.Geometry.StorageArea(i).NearestPointOnPolyline(startP.PointM, distToPoly)
 
       If Utilities.Vector.CrossProduct(CType(tmpPolyline.Segment(startP.SegmentIndex).A, PointM),
                                        CType(tmpPolyline.Segment(startP.SegmentIndex).B, PointM),
-                                       CType(nonMinusOne.PointM, PointM)) < 0 Then
+                                       CType(nearestPt.PointM, PointM)) < 0 Then
         If distToPoly < bestUSDist Then
           bestUSDist = distToPoly
           bestUSFID = i
@@ -933,11 +933,11 @@ Public Class StructureLayerEditor
     ' over a mesh perimeter.
     For i = 0 To _structLayer.Geometry.MeshPerimeters.FeatureCount - 1
       Dim distToPoly As Double
-      Dim nonMinusOne = _structLayer.Geometry.MeshPerimeters(i).NearestPointOnPolyline(startP.PointM, distToPoly)
+      Dim nearestPt = _structLayer.Geometry.MeshPerimeters(i).NearestPointOnPolyline(startP.PointM, distToPoly)
 
       If Utilities.Vector.CrossProduct(CType(tmpPolyline.Segment(startP.SegmentIndex).A, PointM),
                                        CType(tmpPolyline.Segment(startP.SegmentIndex).B, PointM),
-                                       CType(nonMinusOne.PointM, PointM)) < 0 Then
+                                       CType(nearestPt.PointM, PointM)) < 0 Then
         If distToPoly < bestUSDist Then
           bestUSDist = distToPoly
           bestUSFID = i
