@@ -989,14 +989,14 @@ Public Class StructureLayerEditor
       'Walk downstream until we get to the DS XS, dont ignore the first XS if it was the one we started from, but do ignore
       'the subsequent ones.  Once we backtrack to the DS XS then we can stop and add it.
       Dim ignoreThese As HashSet(Of Integer) = New HashSet(Of Integer)
-      Dim currentReach As RiverMap.CrossSection = RiverMap.GetCrossSection(usRiverStaion)
-      Dim currentCS = currentReach
+      Dim usCrossSection As RiverMap.CrossSection = RiverMap.GetCrossSection(usRiverStaion)
+      Dim currentCS = usCrossSection
       Do Until currentCS Is Nothing OrElse currentCS.ID = dsEndRiverStation
         ignoreThese.Add(currentCS.ID)
         currentCS = currentCS.DownstreamCrossSection()
       Loop
 
-      currentCS = currentReach.UpstreamCrossSection()
+      currentCS = usCrossSection.UpstreamCrossSection()
       Do Until currentCS Is Nothing
         ignoreThese.Add(currentCS.ID)
         currentCS = currentCS.UpstreamCrossSection()
