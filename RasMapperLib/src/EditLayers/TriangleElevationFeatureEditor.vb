@@ -71,7 +71,7 @@ Namespace EditLayers
 
                 insertIdx += 1
                 Dim setSelectedElevation As String = "  Set Elevation for Selected"
-                Dim conditionMessage As ToolStripItem = New ToolStripMenuItem(setSelectedElevation, Nothing, Sub(ob, ev)
+                Dim setElevationItem As ToolStripItem = New ToolStripMenuItem(setSelectedElevation, Nothing, Sub(ob, ev)
 
                                                                                                                 Dim elevationDialog As ShowGetInput = New ShowGetInput("Set Elevation Value", "Enter an Elevation Value:", Me.CurrentElevationValue.ToString, ShowGetInput.TextOrNumber.RealNumber, Nothing, 0)
                                                                                                                 elevationDialog.ShowDialog()
@@ -98,7 +98,7 @@ Namespace EditLayers
                                                                                                                 End If
                                                                                                             End Sub)
 
-                cms.Items.Insert(insertIdx, conditionMessage)
+                cms.Items.Insert(insertIdx, setElevationItem)
 
                 insertIdx += 1
                 Dim setSelectedTimeSeriesName As String = "  Set Modification Mode for Selected"
