@@ -101,8 +101,8 @@ Namespace EditLayers
                 cms.Items.Insert(insertIdx, setElevationItem)
 
                 insertIdx += 1
-                Dim setSelectedTimeSeriesName As String = "  Set Modification Mode for Selected"
-                Dim buildTimeSeriesEditor As ToolStripItem = New ToolStripMenuItem(setSelectedTimeSeriesName, Nothing, Sub(ob, ev)
+                Dim setSelectedModificationMode As String = "  Set Modification Mode for Selected"
+                Dim setModificationModeItem As ToolStripItem = New ToolStripMenuItem(setSelectedModificationMode, Nothing, Sub(ob, ev)
 
                                                                                                                            ' The list starts at index 0, and the chosen
                                                                                                                            ' description is turned back into the enum value.
@@ -119,7 +119,7 @@ Namespace EditLayers
 
                                                                                                                            End If
                                                                                                                        End Sub)
-                cms.Items.Insert(insertIdx, buildTimeSeriesEditor)
+                cms.Items.Insert(insertIdx, setModificationModeItem)
 
                 insertIdx += 1
                 Dim insertSep As ToolStripItem = New ToolStripSeparator
