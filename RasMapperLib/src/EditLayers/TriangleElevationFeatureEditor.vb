@@ -19,7 +19,7 @@ Namespace EditLayers
 
         Private Const DefaultElevationMode As ElevationModificationType = ElevationModificationType.SetValue
 
-        Public Property CurrentElevationMode As ElevationModificationType = ElevationModificationType.SetValue
+        Public Property CurrentElevationMode As ElevationModificationType = DefaultElevationMode
 
         Private _triangleLayer As TriangleElevationModificationLayer
 
