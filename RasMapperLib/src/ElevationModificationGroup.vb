@@ -375,12 +375,12 @@ Public Class ElevationModificationGroup
                                                               If customBeforeClickAction IsNot Nothing Then customBeforeClickAction()
                                                               Dim sNewName As String = Nothing
                                                               If TryNamePrompt(Me, "Triangles", sNewName) Then
-                                                                  Dim rectTerrainMod As New TriangleElevationModificationLayer(sNewName)
-                                                                  Me.Nodes.Insert(0, rectTerrainMod)
+                                                                  Dim triTerrainMod As New TriangleElevationModificationLayer(sNewName)
+                                                                  Me.Nodes.Insert(0, triTerrainMod)
                                                                   Me.Expand()
-                                                                  rectTerrainMod.Checked = True
-                                                                  rectTerrainMod.StartEditing()
-                                                                  SharedData.RasMapper.tvw.SelectedNode = rectTerrainMod
+                                                                  triTerrainMod.Checked = True
+                                                                  triTerrainMod.StartEditing()
+                                                                  SharedData.RasMapper.tvw.SelectedNode = triTerrainMod
                                                               End If
                                                           End Sub)
         tsmiCircle.DropDownItems.Add("Elongated Pier", Nothing, Sub(ob2, ev2)
