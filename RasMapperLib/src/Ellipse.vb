@@ -373,11 +373,11 @@ Public Class Ellipse
         ' A circle of radius nearDistance around the rotated point is intersected with this
         ' ellipse's axis-aligned formula. Both are taken relative to this ellipse's center, so the
         ' point must be rotated first.
-        Dim neariClosestAtRotAngle As New Ellipse(ptmRot, nearDistance, EllipseSection.All)
+        Dim nearCircle As New Ellipse(ptmRot, nearDistance, EllipseSection.All)
         Dim eq1 As EllipseFormulaVariables = Nothing 'Circle Approximating the nearRadius  
         Dim eq2 As EllipseFormulaVariables = Nothing 'Ellipse of this feature.  
         Dim pts As New List(Of System.Drawing.PointF)
-        eq1 = neariClosestAtRotAngle.GetEllipseFormulaVariables(New Point(Me.Center.X, Me.Center.Y))
+        eq1 = nearCircle.GetEllipseFormulaVariables(New Point(Me.Center.X, Me.Center.Y))
         eq2 = Me.GetEllipseFormulaVariables(New Point(Me.Center.X, Me.Center.Y))
         ' The root search is limited to the x range where both shapes exist.
         Dim xmin As Single = Math.Max(eq1.DX - eq1.RX, eq2.DX - eq2.RX)
