@@ -71,8 +71,8 @@ Public Class GeometriesGroup : Inherits BaseGroup
             Return
 
         End If
-        Dim min As New ManageGeometryTerrains
-        min.ShowAssociations(Nothing)
+        Dim manager As New ManageGeometryTerrains
+        manager.ShowAssociations(Nothing)
     End Sub
 
     Public Sub AddNewGeometry(filename As String, title As String)
