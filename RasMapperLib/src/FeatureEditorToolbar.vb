@@ -857,7 +857,7 @@ Public Class FeatureEditorToolbar
 
         Dim pge = TryCast(_editor, EditLayers.PolygonFeatureEditor)
 
-        Dim ResultString As Double
+        Dim bufferDistance As Double
 
         Dim message As String = "Enter a Buffer Distance for the polygon (a negative value will shrink)."
         Dim title As String = "Distance"
@@ -867,8 +867,8 @@ Public Class FeatureEditorToolbar
 
         ' A negative distance shrinks the polygon. A cancelled or non-numeric entry fails the
         ' parse and skips the buffer, but the map is still replotted.
-        If Double.TryParse(InputBox(message, title, defaultvalue, xpos, ypos), ResultString) Then
-            pge.BufferSelf(_editor.ActiveLayer.SelectedFeatures.FIDs(0), ResultString)
+        If Double.TryParse(InputBox(message, title, defaultvalue, xpos, ypos), bufferDistance) Then
+            pge.BufferSelf(_editor.ActiveLayer.SelectedFeatures.FIDs(0), bufferDistance)
         End If
 
 
