@@ -501,7 +501,7 @@ Public Class GroundLineEditor
     Private Sub FillXSStaticSeries(idx As Integer, staticSeries As List(Of OxyPlot.Series.Series))
 
         Dim XSPlotPoints As New PointMs
-        Dim elements As Polyline = _layer(_fid)
+        Dim groundLine As Polyline = _layer(_fid)
 
         ' Rows(idx) would throw on an empty grid. This also covers the constructor's first PlotXS,
         ' which runs before the grid has rows.
@@ -515,13 +515,13 @@ Public Class GroundLineEditor
         If Not IsDBNull(station) Then
             ' The grid station is used as a distance along the line to pick the segment the
             ' cross-section is drawn across.
-            Dim segIdx As Integer = elements.PointAtDistance(station).SegmentIndex
+            Dim segIdx As Integer = groundLine.PointAtDistance(station).SegmentIndex
             Dim osf = New OffsetStreamLinesFactory(0)
             Dim tempLeft As New PointMs
             Dim tempRight As New PointMs
             Dim lineSeg As New PointMs
-            lineSeg.Add(elements.Segment(segIdx).A)
-            lineSeg.Add(elements.Segment(segIdx).B)
+            lineSeg.Add(groundLine.Segment(segIdx).A)
+            lineSeg.Add(groundLine.Segment(segIdx).B)
             Dim multiplier As Single = 1
 
             OffsetStreamLinesFactory.ComputeSimpleOffset(_layer.GetMaxReach(_fid) * multiplier, lineSeg, tempLeft, tempRight)
