@@ -992,14 +992,14 @@ Public Class GroundLineEditor
         Dim i As Integer = 0
         For Each row As DataGridViewRow In dgvStaElev.Rows
             If i <> dgvStaElev.Rows.Count - 1 Then
-                Dim ele As Boolean = If(IsDBNull(row.Cells(_nameCtrlPtFID).Value),
+                Dim isControlPoint As Boolean = If(IsDBNull(row.Cells(_nameCtrlPtFID).Value),
                     False,
                     IsRowControlPoint(row))
 
                 ' Control point rows are left out of the profile. Their elevations live on the
                 ' control point layer and are written in dgvStaElev_CellValueChanged. i still
                 ' advances, so the last-row test stays aligned with the row position.
-                If ele Then
+                If isControlPoint Then
                     i += 1
                     Continue For
                 Else
