@@ -345,9 +345,7 @@ Public Class FeatureEditorToolbar
 
                         sw.Stop()
 
-                        Dim payload As New PlotDataPayload(Nothing, profiles, pointGroups)
-
-                        Return payload
+                        Return New PlotDataPayload(Nothing, profiles, pointGroups)
 
                     End Function
 
