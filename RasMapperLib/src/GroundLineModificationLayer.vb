@@ -919,9 +919,7 @@ Public Class GroundLineModificationLayer
 
         Dim dtf As New DelaunayTINFactory(0.001)
 
-        Dim devtin = dtf.ComputeTIN(boundingPgon, breakperimeters, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
-
-        Return devtin
+        Return dtf.ComputeTIN(boundingPgon, breakperimeters, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
     End Function
 
     ''' <summary>
@@ -1041,9 +1039,7 @@ Public Class GroundLineModificationLayer
         End If
         ' Rings are listed across the section, from the left outer edge to the right outer edge;
         ' keep that order when adding rings.
-        Dim devtin = RibbonTINFactory.CreateTIN(0.01, New List(Of IPoints) From {leftMaxReachPoints, leftTopWidthPoints, centerPLPoints, rightTopWidthPoints, rightMaxReachPoints})
-
-        Return devtin
+        Return RibbonTINFactory.CreateTIN(0.01, New List(Of IPoints) From {leftMaxReachPoints, leftTopWidthPoints, centerPLPoints, rightTopWidthPoints, rightMaxReachPoints})
     End Function
 
     ''' <summary>
