@@ -935,8 +935,8 @@ Public Class FeatureEditorToolbar
             If PointEditor.Edit(Pts) Then
 
                 _editor.ActiveLayer.ResetFeatureTable()
-                For ptei = 0 To Pts.Count - 1
-                    Dim pt As New Point(Pts(ptei))
+                For ptIdx = 0 To Pts.Count - 1
+                    Dim pt As New Point(Pts(ptIdx))
                     _editor.ActiveLayer.AddFeature(pt)
                 Next
             Else
