@@ -107,11 +107,11 @@ Public Class PolylineEditable
   Public Overrides ReadOnly Property Length As Double
     Get
       ' Summed again on every read, and 0 when there are no segments.
-      Dim lyr_length As Double = 0
+      Dim totalLength As Double = 0
       For i = 0 To SegmentCount() - 1
-        lyr_length += Segment(i).Length
+        totalLength += Segment(i).Length
       Next
-      Return lyr_length
+      Return totalLength
     End Get
   End Property
 
