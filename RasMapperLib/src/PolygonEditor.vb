@@ -66,11 +66,11 @@ Public Class PolygonEditor
         End If
     End Sub
 
-    Private Sub RectangleEditor_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub PolygonEditor_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.CenterToParent()
     End Sub
 
-    Private Sub RectangleEditor_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
+    Private Sub PolygonEditor_Paint(sender As Object, e As PaintEventArgs) Handles MyBase.Paint
         ' A field is drawn with a red border when its flag is False. The TextChanged handlers call
         ' Refresh so this repaints.
         Utilities.Form.DrawControlBorderRedIfBad(IGraphics.ConvertGraphics(e.Graphics), _tbElevationOK, tbElevation)
