@@ -63,11 +63,11 @@ Public Class PolygonEditable
         Else
             ' The closing segment is drawn only when the base drawing succeeds.
             Dim seg As New SegmentM(Me.FirstPointM, Me.LastPointM)
-            Dim ply_value As Boolean = MyBase.PlotGraphic(raster, g, symbology)
-            If ply_value Then
+            Dim plotted As Boolean = MyBase.PlotGraphic(raster, g, symbology)
+            If plotted Then
                 seg.PlotGraphic(raster, g, symbology)
             End If
-            Return ply_value
+            Return plotted
         End If
     End Function
 #End Region
