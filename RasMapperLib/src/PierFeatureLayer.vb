@@ -34,17 +34,17 @@ Public Class PierFeatureLayer
             Return
         End If
         Try
-            Using dest = New H5Assist.H5Reader(SourceFilename)
+            Using hr = New H5Assist.H5Reader(SourceFilename)
                 ' A file with no pier group gives an empty layer, not an error.
-                If Not dest.ExistsAsGroup(HDFGroup) Then
+                If Not hr.ExistsAsGroup(HDFGroup) Then
                     Return
                 End If
-                HDF5Storage.ReadPierFeatures(Me, dest, HDFDataset)
+                HDF5Storage.ReadPierFeatures(Me, hr, HDFDataset)
                 Dim attributePath = HDFGroup & "/Attributes"
                 ' The attributes dataset is optional; the features read so far are kept without
                 ' it.
-                If Not dest.ExistsAsDataset(attributePath) Then Return
-                ReadManagedColumns(dest, attributePath)
+                If Not hr.ExistsAsDataset(attributePath) Then Return
+                ReadManagedColumns(hr, attributePath)
             End Using
         Catch ex As Exception
             ' Load failures are reported through ErrorMessage instead of being thrown.
