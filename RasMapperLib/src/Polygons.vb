@@ -65,10 +65,10 @@ Public Class Polygons
         ' Equality depends on order: counts must match and members must be EqualXY pairwise at the
         ' same index.
         If TypeOf feature Is FeatureCollection(Of Polygon) Then
-            Dim polylines As FeatureCollection(Of Polygon) = feature
-            If polylines.Collection.Count = _collection.Count Then
+            Dim polygons As FeatureCollection(Of Polygon) = feature
+            If polygons.Collection.Count = _collection.Count Then
                 For i As Integer = 0 To _collection.Count - 1
-                    If Not _collection(i).EqualXY(polylines.Collection(i)) Then
+                    If Not _collection(i).EqualXY(polygons.Collection(i)) Then
                         Return False
                     End If
                 Next
