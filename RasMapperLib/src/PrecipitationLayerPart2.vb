@@ -83,7 +83,7 @@ Public Class PrecipitationLayerPart2
         Dim rasG = res.Geometry
         Dim nativeRaster = _dataSource.NativeRaster
         Dim nativeProjection = _dataSource.NativeProjection
-        Dim ratio_Renamed As Single = Me.Ratio
+        Dim multiplier As Single = Me.Ratio
         Dim nativeUnits = _dataSource.NativeUnits
         ' With unknown source units only the user Ratio is applied, and the values are still
         ' labelled in project units.
@@ -92,7 +92,7 @@ Public Class PrecipitationLayerPart2
         Else
             ' The user Ratio and the unit factor combine into one multiplier, e.g. Ratio 1 with
             ' inch data and a millimetre project gives 25.4.
-            ratio_Renamed *= CSng(nativeUnits.ConvertTo(SharedData.PrecipLengthUnits, 1.0))
+            multiplier *= CSng(nativeUnits.ConvertTo(SharedData.PrecipLengthUnits, 1.0))
         End If
         Dim dataType = _dataSource.NativeDataType
         If dataType = PrecipitationDataType.Unknown Then
@@ -130,9 +130,9 @@ Public Class PrecipitationLayerPart2
                         'Read in this band's data
                         _dataSource.GetProfile(bandIdx, buffer)
                         ' Skipping a ratio of exactly 1 avoids an extra pass over each band.
-                        If ratio_Renamed <> 1.0F Then
+                        If multiplier <> 1.0F Then
                             'Ensure we apply unit conversion before writing
-                            Global.Utility.Math.ArrayMultiplyAll(buffer, ratio_Renamed)
+                            Global.Utility.Math.ArrayMultiplyAll(buffer, multiplier)
                         End If
                         h5w.AddRow(valuesDSID, buffer)
                     Next
