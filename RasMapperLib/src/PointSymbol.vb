@@ -115,11 +115,11 @@ Public Class PointSymbol
         ' than the sprite.
         Dim pointDia As Integer = Me.Size
         Dim pointRadius As Integer = CInt(System.Math.Floor(pointDia / 2))
-        Dim y1 As Integer = CInt(y - pointRadius)
-        Dim y2 As Integer = CInt(y + pointRadius)
+        Dim y1 As Integer = y - pointRadius
+        Dim y2 As Integer = y + pointRadius
         For yy As Integer = y1 To y2
-            Dim x1 As Integer = CInt(x - pointRadius)
-            Dim x2 As Integer = CInt(x + pointRadius)
+            Dim x1 As Integer = x - pointRadius
+            Dim x2 As Integer = x + pointRadius
             For xx As Integer = x1 To x2
                 If yy < 0 OrElse xx < 0 Then Continue For
                 If yy >= mask.GetLength(0) OrElse xx >= mask.GetLength(1) Then Continue For
