@@ -234,8 +234,8 @@ Public Class PumpGroupLayer
         Return FeatureTable().GetString(fid, PumpGroupLayer.Cols.PumpGroupName, "")
     End Function
 
-    Public Sub SetGroupName(fID As Integer, sta As String)
-        FeatureRow(fID)(PumpGroupLayer.Cols.PumpGroupName) = sta
+    Public Sub SetGroupName(fID As Integer, name As String)
+        FeatureRow(fID)(PumpGroupLayer.Cols.PumpGroupName) = name
     End Sub
 
     Public Function GetWidth(fID As Integer) As Single Implements IGroupLayer.GetWidth
