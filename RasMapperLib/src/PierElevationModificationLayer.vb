@@ -307,8 +307,7 @@ Public Class PierElevationModificationLayer
 #End Region
 
     Public Overrides Function GetFeatureEditor() As FeatureEditor
-        Dim editor As New PierElevationFeatureEditor(Me)
-        Return editor
+        Return New PierElevationFeatureEditor(Me)
     End Function
 
 #End Region
