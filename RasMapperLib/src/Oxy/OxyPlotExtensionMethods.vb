@@ -30,8 +30,7 @@ Namespace Oxy
         <System.Runtime.CompilerServices.Extension()>
         Public Function CreateDefaultPlotModel(ByVal oxy As IPlotOxy, ByVal title As String) As PlotModel
             'Set the plot model
-            Dim pm As New PlotModel With {.Title = title, .TitleFontSize = 12, .LegendPosition = LegendPosition.TopRight, .Padding = New OxyThickness(2, 2, 30, 2)}
-            Return pm
+            Return New PlotModel With {.Title = title, .TitleFontSize = 12, .LegendPosition = LegendPosition.TopRight, .Padding = New OxyThickness(2, 2, 30, 2)}
         End Function
 
         ''' <summary>
