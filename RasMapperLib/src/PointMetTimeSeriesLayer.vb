@@ -105,9 +105,7 @@ Public Class MetTimeSeries
         ' The pair of MinValue and MaxValue dates marks a constant series.
         ' IsConstantValueTimeSeries and SanitizeDateTimes look for exactly this pair and swap it
         ' for a real window.
-        Dim met As New MetTimeSeries(New Single() {value, value}, New Date() {Date.MinValue, Date.MaxValue}, units, dataType)
-
-        Return met
+        Return New MetTimeSeries(New Single() {value, value}, New Date() {Date.MinValue, Date.MaxValue}, units, dataType)
     End Function
 
     Public Function IsConstantValueTimeSeries() As Boolean
