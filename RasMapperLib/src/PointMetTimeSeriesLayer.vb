@@ -486,14 +486,14 @@ Public Class PointMetTimeSeriesLayer
         Next
 
         '' hay-nay-rna-aye-zing managed to still bork something. A simple spaghetti rasterization, therein
-        Dim spaghetti As New SimpleTimeSeriesResampler(gauges, New Geospatial.Vectors.TinInterpolator(TinExtrapolationMethod.NearestNeighbor))
+        Dim resampler As New SimpleTimeSeriesResampler(gauges, New Geospatial.Vectors.TinInterpolator(TinExtrapolationMethod.NearestNeighbor))
         Dim metDefn As RasterM = metLayer.DefaultMetRasterization
         If metDefn Is Nothing Then
             prog.ReportError("Met station layer does not have a valid default rasterization.")
             Return False
         End If
         ' The grid cell layout comes from the station layer's default rasterization.
-        Dim rts As ITimeSeriesRaster(Of Single) = spaghetti.AsTimeSeriesRaster(metDefn.Convert)
+        Dim rts As ITimeSeriesRaster(Of Single) = resampler.AsTimeSeriesRaster(metDefn.Convert)
         lyr = New PointMetTimeSeriesLayer(metTypeName, rts)
         lyr.Ratio = ratio
         Return True
