@@ -317,8 +317,7 @@ Public Class PolylineFeatureLayer
     ''' </summary>
     Public Iterator Function Polylines() As IEnumerable(Of Polyline)
         For i As Integer = 0 To FeatureCount - 1
-            Dim plSpace = GetPolyline(i)
-            Yield plSpace
+            Yield GetPolyline(i)
         Next
     End Function
 End Class
