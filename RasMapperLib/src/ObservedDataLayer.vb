@@ -13,9 +13,9 @@ Public Class ObservedDataLayer
 #Region "Constants"
 	Public Const HDFGroupName As String = "/Event Conditions/Observed Data"
 
-	Public Const StageGroupName As String = CStr("/Event Conditions/Observed Data/Stage")
-	Public Const FlowGroupName As String = CStr("/Event Conditions/Observed Data/Flow")
-	Public Const RCGroupName As String = CStr("/Event Conditions/Observed Data/Rating Curves")
+	Public Const StageGroupName As String = "/Event Conditions/Observed Data/Stage"
+	Public Const FlowGroupName As String = "/Event Conditions/Observed Data/Flow"
+	Public Const RCGroupName As String = "/Event Conditions/Observed Data/Rating Curves"
 	Private Const sTimeSeries As String = "Time Series"
 #End Region
 
