@@ -153,7 +153,6 @@ Public Class ObservedDataLayer
 	Public Function TryReadRefBCLineTS(name As String) As List(Of MetTimeSeries)
 		If Results Is Nothing Then Return Nothing
 		EnsureObservedEntriesLoaded()
-		Dim ts As List(Of MetTimeSeries) = New List(Of MetTimeSeries)
 		Return New List(Of MetTimeSeries) From {TryReadRefBCLineData(name, _stageEntries), TryReadRefBCLineData(name, _flowEntries)}
 	End Function
 	Private Function TryReadRefBCLineData(name As String, entries As List(Of ObservedDataEntry)) As MetTimeSeries
@@ -195,7 +194,6 @@ Public Class ObservedDataLayer
 	Public Function TryReadCrossSectionTS(riv As String, rch As String, rs As String) As List(Of MetTimeSeries)
 		If Results Is Nothing Then Return Nothing
 		EnsureObservedEntriesLoaded()
-		Dim ts As List(Of MetTimeSeries) = New List(Of MetTimeSeries)
 		Return New List(Of MetTimeSeries) From {TryReadCrossSectionData(riv, rch, rs, _stageEntries), TryReadCrossSectionData(riv, rch, rs, _flowEntries)}
 	End Function
 	Private Function TryReadCrossSectionData(riv As String, rch As String, rs As String, entries As List(Of ObservedDataEntry)) As MetTimeSeries
