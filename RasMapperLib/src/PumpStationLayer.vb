@@ -187,7 +187,6 @@ Public Class PumpStationLayer
     Public Function ReadPS_DSSHydrograph(fid As Integer) As List(Of TimeSeriesVariable)
         If Me.Geometry.Results Is Nothing Then Return Nothing
 
-        Dim output As New List(Of TimeSeriesVariable)
         ' The variable name is derived from the base output path by swapping "Base Output" for
         ' "DSS Hydrograph Output". If the path does not contain that text, Replace leaves it
         ' unchanged.
@@ -198,7 +197,6 @@ Public Class PumpStationLayer
     Public Function ReadPS_DSSProfile(fid As Integer) As List(Of TimeSeriesVariable)
         If Me.Geometry.Results Is Nothing Then Return Nothing
 
-        Dim output As New List(Of TimeSeriesVariable)
         Dim varName As String = RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.PumpStations.StructureVariables(Me.GetFeatureName(fid)).Replace("Base Output", "DSS Profile Output")
         Return ReadVariableUnitDataset(Me.Geometry.Results.SourceFilename, varName)
 
