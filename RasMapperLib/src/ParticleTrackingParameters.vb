@@ -91,9 +91,9 @@ Public Class ParticleTrackingParameters
 
         ' These Text assignments raise the text box TextChanged handlers, which do not check
         ' _loadingData and push the same values back to the controller.
-        textBoxTimestep.Text = (trackTimestep.Value / 10).ToString
-        textBoxDensity.Text = (trackDensity.Value / 10).ToString
-        textBoxParticleWidth.Text = (trackParticleWidth.Value / 10).ToString
+        textBoxTimestep.Text = (trackTimestep.Value / TimestepDivisor).ToString
+        textBoxDensity.Text = (trackDensity.Value / DensityDivisor).ToString
+        textBoxParticleWidth.Text = (trackParticleWidth.Value / WidthDivisor).ToString
         textBoxLifetime.Text = trackLifetime.Value.ToString
 
         _loadingData = False
@@ -114,13 +114,13 @@ Public Class ParticleTrackingParameters
         Dim time = _vc.GetParticleTimestep
         ' TrackBar.Value throws when set outside Minimum to Maximum, so the controller timestep
         ' must lie in 0 to 100 after scaling by 10.
-        trackTimestep.Value = time * 10
+        trackTimestep.Value = time * TimestepDivisor
         Dim lifetime = _vc.GetParticleLifetime
-        trackLifetime.Value = lifetime * 1
+        trackLifetime.Value = lifetime * LifetimeDivisor
         Dim width = _vc.GetParticleWidth
-        trackParticleWidth.Value = width * 10
+        trackParticleWidth.Value = width * WidthDivisor
         Dim density = _vc.GetParticleDensity
-        trackDensity.Value = density * 10
+        trackDensity.Value = density * DensityDivisor
 
         ' _loadingData is still True here, so the R, G and B handlers return without calling the
         ' setters.
