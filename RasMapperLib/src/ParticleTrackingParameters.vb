@@ -42,10 +42,10 @@ Public Class ParticleTrackingParameters
         cboInterval.Items.Clear()
 
         ' This gives 15 spacing options, from 8 to 64 in steps of 4.
-        For checker = 8 To 64 Step 4
-            cboInterval.Items.Add(checker.ToString)
+        For interval = 8 To 64 Step 4
+            cboInterval.Items.Add(interval.ToString)
             ' If no option equals the current interval, nothing is selected.
-            If checker = _vc.VelocityInterval Then cboInterval.SelectedIndex = cboInterval.Items.Count - 1
+            If interval = _vc.VelocityInterval Then cboInterval.SelectedIndex = cboInterval.Items.Count - 1
         Next
         'initialize particle params
         trackTimestep.Minimum = 0
