@@ -271,7 +271,7 @@ Public Class ParticleTrackingParameters
         End If
     End Sub
 
-    Private Sub RASResultsMapVelocity_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub ParticleTrackingParameters_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         ' _vc is only set by LoadValues, so the form may close without a controller.
         If _vc Is Nothing Then Return
         _vc.SettingsFormClosed()
