@@ -105,7 +105,7 @@ Public Class ParticleTrackingParameters
         _loadingData = True
 
         ' A methodology of 2 shows as "Yes" and every other value shows as "No", in line with the
-        ' index mapping in VelocityMethodAA_SelectedIndexChanged.
+        ' index mapping in cbVelocityMethod_SelectedIndexChanged.
         If _vc.GetParticleMethodology = 2 Then
             cbVelocityMethod.SelectedIndex = 1
         Else
@@ -259,7 +259,7 @@ Public Class ParticleTrackingParameters
     ''' <summary>
     ''' Handles update to params for velocity controller
     ''' </summary>
-    Private Sub VelocityMethodAA_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbVelocityMethod.SelectedIndexChanged
+    Private Sub cbVelocityMethod_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cbVelocityMethod.SelectedIndexChanged
 
         If _loadingData Then Return
         ' SelectedIndex is -1 when nothing is selected, for example after the items are cleared.
