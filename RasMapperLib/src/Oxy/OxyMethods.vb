@@ -95,7 +95,7 @@ Public Class OxyMethods
             pointSeries.MarkerType = MarkerType.Circle
             pointSeries.MarkerFill = color
             For i As Integer = 0 To pointValues.Count - 1
-                pointSeries.Points.Add(New OxyPlot.Series.ScatterPoint(CType(pointValues(i).X, Double), CType(pointValues(i).Y, Double)))
+                pointSeries.Points.Add(New OxyPlot.Series.ScatterPoint(pointValues(i).X, pointValues(i).Y))
             Next
             Return pointSeries
         End If
@@ -438,8 +438,8 @@ Public Class OxyMethods
     Public Shared Sub AxisMinMax(ByVal series As ScatterSeries,
                                  ByRef minXAxis As Double, ByRef maxXAxis As Double,
                                  ByRef minYAxis As Double, ByRef maxYAxis As Double)
-        AxisMinMax(series.Points.Select(Function(pt) CType(pt.X, Double)).ToArray(), minXAxis, maxXAxis)
-        AxisMinMax(series.Points.Select(Function(pt) CType(pt.Y, Double)).ToArray(), minYAxis, maxYAxis)
+        AxisMinMax(series.Points.Select(Function(pt) pt.X).ToArray(), minXAxis, maxXAxis)
+        AxisMinMax(series.Points.Select(Function(pt) pt.Y).ToArray(), minYAxis, maxYAxis)
     End Sub
 
     Public Shared Sub AxisMinMax(ByVal series As AreaSeries,
