@@ -582,8 +582,7 @@ Public Class Point
     Public Shared Function GetAvailablePlotOptions(debugMode As Boolean) As List(Of PlotOption)
         ' A new empty list is returned on each call, so callers may add to it without
         ' affecting other callers.
-        Dim options As New List(Of PlotOption)
-        Return options
+        Return New List(Of PlotOption)
     End Function
 #End Region
 
