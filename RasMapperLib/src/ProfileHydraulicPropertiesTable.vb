@@ -486,7 +486,7 @@ Public Class ProfileHydraulicPropertiesTable
             ' Walking from the top down turns moments into stations. Rows with no area take the
             ' centroid of the nearest row above them, or 0 if the top row has no area.
             If (ret(i).Area > 0) Then
-                ret(i).CentroidX = CSng(ret(i).CentroidX / ret(i).Area)
+                ret(i).CentroidX = ret(i).CentroidX / ret(i).Area
                 lastKnownCX = ret(i).CentroidX
             Else
                 ret(i).CentroidX = lastKnownCX
