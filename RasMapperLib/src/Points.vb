@@ -42,9 +42,9 @@ Public Class Points
     ''' Wraps an existing list instead of copying it. See OverrideBuffersAndReinitialize.
     ''' </summary>
     Public Shared Function FromBuffers(ByVal points As IList(Of PointM)) As Points
-        Dim pointm As New Points(New PointMs)
-        pointm.OverrideBuffersAndReinitialize(points)
-        Return pointm
+        Dim pts As New Points(New PointMs)
+        pts.OverrideBuffersAndReinitialize(points)
+        Return pts
     End Function
 
     Protected Sub OverrideBuffersAndReinitialize(ByVal points As IList(Of PointM))
