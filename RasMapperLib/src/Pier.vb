@@ -119,13 +119,13 @@ Public Class Pier
         Dim angleRotationRads As Double = angleRotation * System.Math.PI / 180
         ' A body is made only when width and height are both positive. Any caps are then
         ' attached to its midsides in the block further down, not here.
-        If CDbl(width) > 0 AndAlso CDbl(rectangleHeight) > 0 Then
+        If width > 0 AndAlso rectangleHeight > 0 Then
             'The upstream vertex is assumed to be aligned with the origin, width aligns with the y-axis when at 0 degrees rotation
             rectangle = New RectangleFeature(center, width, rectangleHeight, angleRotation)
         ElseIf topCapRadiusY > 0 OrElse bottomCapRadiusY > 0 Then
             ' Without a body, caps are centered on the pier center itself, and only when width
             ' is positive. Zero width with positive radii still yields no parts.
-            If CDbl(width) > 0 Then
+            If width > 0 Then
                 If topCapRadiusY > 0 Then
                     ' When a cap radius is positive, its cap type must not be Nothing, because
                     ' IsSubclassOf is called on it. Types other than Ellipse or Triangle and
@@ -280,9 +280,9 @@ Public Class Pier
                                 bottomRad, If(_bottomCap IsNot Nothing, _bottomCap.GetType(), Nothing))
     End Sub
     Public Overrides Sub MD5HashAppend(hash As Utility.Hash)
-        Dim hasBody As Boolean = CBool(_body IsNot Nothing)
-        Dim hasTopCap As Boolean = CBool(_topCap IsNot Nothing)
-        Dim hasBottomCap As Boolean = CBool(_bottomCap IsNot Nothing)
+        Dim hasBody As Boolean = _body IsNot Nothing
+        Dim hasTopCap As Boolean = _topCap IsNot Nothing
+        Dim hasBottomCap As Boolean = _bottomCap IsNot Nothing
         ' -1 marks an absent cap in the hash, so a missing cap differs from one with real
         ' radii.
         Dim topEllipseCapRadiusX As Double = -1
