@@ -759,34 +759,33 @@ Public Class Pier
         Dim body As Feature = Nothing
         Dim topCap As Feature = Nothing
         Dim bottomCap As Feature = Nothing
-        ' The names say Z but hold M counts and values. The layout is the same as
-        ' SetZPerVertex, with the center M last.
-        Dim bodyZcount As Integer = If(_body Is Nothing, 0, _body.GetMPerVertex().Count)
-        Dim topCapZcount As Integer = If(_topCap Is Nothing, 0, _topCap.GetMPerVertex().Count)
-        Dim bottomCapZcount As Integer = If(_bottomCap Is Nothing, 0, _bottomCap.GetMPerVertex().Count)
-        Dim bodyZs As New List(Of Double)
-        For i As Integer = 0 To bodyZcount - 1
-            bodyZs.Add(ms(i))
+        ' The layout is the same as SetZPerVertex, with the center M last.
+        Dim bodyMcount As Integer = If(_body Is Nothing, 0, _body.GetMPerVertex().Count)
+        Dim topCapMcount As Integer = If(_topCap Is Nothing, 0, _topCap.GetMPerVertex().Count)
+        Dim bottomCapMcount As Integer = If(_bottomCap Is Nothing, 0, _bottomCap.GetMPerVertex().Count)
+        Dim bodyMs As New List(Of Double)
+        For i As Integer = 0 To bodyMcount - 1
+            bodyMs.Add(ms(i))
         Next
         If _body IsNot Nothing Then
-            body = _body.SetMPerVertex(bodyZs)
+            body = _body.SetMPerVertex(bodyMs)
         End If
-        Dim topCapZs As New List(Of Double)
-        For i As Integer = 0 To topCapZcount - 1
-            topCapZs.Add(ms(bodyZcount + i))
+        Dim topCapMs As New List(Of Double)
+        For i As Integer = 0 To topCapMcount - 1
+            topCapMs.Add(ms(bodyMcount + i))
         Next
         If _topCap IsNot Nothing Then
-            topCap = _topCap.SetMPerVertex(topCapZs)
+            topCap = _topCap.SetMPerVertex(topCapMs)
         End If
-        Dim bottomCapZs As New List(Of Double)
-        For i As Integer = 0 To bottomCapZcount - 1
-            bottomCapZs.Add(ms(bodyZcount + topCapZcount + i))
+        Dim bottomCapMs As New List(Of Double)
+        For i As Integer = 0 To bottomCapMcount - 1
+            bottomCapMs.Add(ms(bodyMcount + topCapMcount + i))
         Next
         If _bottomCap IsNot Nothing Then
-            bottomCap = _bottomCap.SetMPerVertex(bottomCapZs)
+            bottomCap = _bottomCap.SetMPerVertex(bottomCapMs)
         End If
         ' The center M is the value right after all part values, and its Z is kept.
-        Return New Pier(New PointM(Center.X, Center.Y, Center.Z, ms(bodyZcount + topCapZcount + bottomCapZcount)), body, topCap, bottomCap, AngleRotation)
+        Return New Pier(New PointM(Center.X, Center.Y, Center.Z, ms(bodyMcount + topCapMcount + bottomCapMcount)), body, topCap, bottomCap, AngleRotation)
     End Function
 #End Region
 
