@@ -388,7 +388,7 @@ Public Class PointPrecipitationLayer
 			End Using
 
 		Catch ex As Exception
-			prog.ReportMessage("Error processing precipitation data: " & ex.Message, CType(3, MessageType))
+			prog.ReportMessage("Error processing precipitation data: " & ex.Message, MessageType.Status)
 			Return False
 		End Try
 		Return True
