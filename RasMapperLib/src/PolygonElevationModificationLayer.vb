@@ -613,9 +613,9 @@ Public Class PolygonElevationModificationLayer
         'Make a new PointsM that is different from the original, so we don't obstruct results in the original.
         Dim profilePts = ComputePerimeterPointsFromPerimeterProfile(Me, fid, perimeterProfile)
         Dim perimeterPoly As New Polygon(profilePts)
-        Dim devTin As New DelaunayTINFactory(0.01)
+        Dim tinFactory As New DelaunayTINFactory(0.01)
         Dim ext = CType(profilePts.ComputeExtent, Extent).Ratio(3)
-        Dim devT = devTin.ComputeTIN(perimeterPoly, Nothing, ctrlPts, Nothing, True, Double.NaN, Nothing, Nothing, Nothing, ext, Double.NaN)
+        Dim devT = tinFactory.ComputeTIN(perimeterPoly, Nothing, ctrlPts, Nothing, True, Double.NaN, Nothing, Nothing, Nothing, ext, Double.NaN)
         Return devT
     End Function
 
