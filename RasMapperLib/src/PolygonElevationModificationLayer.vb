@@ -614,9 +614,8 @@ Public Class PolygonElevationModificationLayer
         Dim profilePts = ComputePerimeterPointsFromPerimeterProfile(Me, fid, perimeterProfile)
         Dim perimeterPoly As New Polygon(profilePts)
         Dim tinFactory As New DelaunayTINFactory(0.01)
-        Dim ext = CType(profilePts.ComputeExtent, Extent).Ratio(3)
-        Dim devT = tinFactory.ComputeTIN(perimeterPoly, Nothing, ctrlPts, Nothing, True, Double.NaN, Nothing, Nothing, Nothing, ext, Double.NaN)
-        Return devT
+        Dim ext = profilePts.ComputeExtent.Ratio(3)
+        Return tinFactory.ComputeTIN(perimeterPoly, Nothing, ctrlPts, Nothing, True, Double.NaN, Nothing, Nothing, Nothing, ext, Double.NaN)
     End Function
 
     ''' <summary>
@@ -656,7 +655,7 @@ Public Class PolygonElevationModificationLayer
             If station <= perimeterProfile.First.X Then
                 postProcessingNeeded.Add(i, pg.Length + station)
             ElseIf station > perimeterProfile.Last.X Then
-                postProcessingNeeded.Add(i, CType(station, Single))
+                postProcessingNeeded.Add(i, station)
             Else
                 pt.Z = perimeterProfile.Query(station)
                 newPts(i) = pt
