@@ -849,8 +849,8 @@ Public Class RASBoundaryConditionLines
 
                     ' The boundary point nearest the line's midpoint chooses which of the two arcs
                     ' between the end points is used.
-                    Dim [or] As PointM = pline.Midpoint.PointM
-                    Dim ptOnSAiiAnchor As PointOnPolyline = poly.NearestPointOnPolyline([or], 0)
+                    Dim midPt As PointM = pline.Midpoint.PointM
+                    Dim ptOnSAiiAnchor As PointOnPolyline = poly.NearestPointOnPolyline(midPt, 0)
 
                     Dim ls As PointM = pline.LastPointM()
                     Dim ptOnSAii As PointOnPolyline = poly.NearestPointOnPolyline(ls, 0)
