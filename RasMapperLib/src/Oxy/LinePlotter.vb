@@ -94,7 +94,7 @@ Namespace Oxy
                     Dim data = getData.Invoke
 
                     '*** Plot Profile Data
-                    Dim coolOffset As Integer = 0
+                    Dim colorIndex As Integer = 0
                     If data Is Nothing Then
                         Return Nothing
                     End If
@@ -111,14 +111,14 @@ Namespace Oxy
                             Dim prof = dkv.Value
 
                             '** Plot!
-                            If coolOffset = profileColors.Count Then coolOffset = 0
-                            plotSeries.Add(GetLineSeries(profName, SharedData.LengthUnits, SharedData.LengthUnits, prof, profileColors.Item(coolOffset), False))
-                            coolOffset += 1
+                            If colorIndex = profileColors.Count Then colorIndex = 0
+                            plotSeries.Add(GetLineSeries(profName, SharedData.LengthUnits, SharedData.LengthUnits, prof, profileColors.Item(colorIndex), False))
+                            colorIndex += 1
                         Next
                     End If
 
                     '*** Plot Point Data
-                    coolOffset = 0
+                    colorIndex = 0
                     ' Point colors fall back to the default palette when the list is missing or
                     ' empty, while profile colors fall back only when missing.
                     If pointColors.IsNullOrEmpty Then
@@ -132,9 +132,9 @@ Namespace Oxy
                             Dim pointList = dkv.Value
 
                             '** Plot!
-                            If coolOffset = pointColors.Count Then coolOffset = 0
-                            plotSeries.Add(GetPointSeries(pointListName, pointList, pointColors(coolOffset)))
-                            coolOffset += 1
+                            If colorIndex = pointColors.Count Then colorIndex = 0
+                            plotSeries.Add(GetPointSeries(pointListName, pointList, pointColors(colorIndex)))
+                            colorIndex += 1
                         Next
                     End If
 
