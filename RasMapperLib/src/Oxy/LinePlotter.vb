@@ -795,7 +795,7 @@ Namespace Oxy
                 Dim rbStation = xs.GetRightBankStation(xsID)
 
                 If Not Single.IsNaN(lbStation) Then
-                    lbStation -= CSng(shift)
+                    lbStation -= shift
                     ' Banks up to one unit outside the profile's station range are still drawn, at
                     ' the interpolated profile elevation.
                     If lbStation >= xsProf.MinX - 1 AndAlso lbStation <= xsProf.MaxX + 1 Then
@@ -804,7 +804,7 @@ Namespace Oxy
                 End If
 
                 If Not Single.IsNaN(rbStation) Then
-                    rbStation -= CSng(shift)
+                    rbStation -= shift
                     If rbStation >= xsProf.MinX - 1 AndAlso rbStation <= xsProf.MaxX + 1 Then
                         bankPts.Add(New PointM(rbStation, xsProf.InterpolateY(rbStation)))
                     End If
