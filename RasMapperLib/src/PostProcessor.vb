@@ -860,8 +860,8 @@ Public Class PostProcessor
         Dim nRecords As Integer = xs.FeatureCount
         If nRecords = 0 Then Return
 
-        Dim maxDVByProfile(nRecords - 1)() As Single
-        Dim minDVByProfile(nRecords - 1)() As Single
+        Dim maxShearByProfile(nRecords - 1)() As Single
+        Dim minShearByProfile(nRecords - 1)() As Single
 
         Dim cache As New H5RowCache(Of Single)(_resName)
         Dim steps As Integer = _result.ProfileCount
@@ -879,40 +879,40 @@ Public Class PostProcessor
                 ' The flow is passed squared into the shear calculation.
                 Dim shears() As Single = fdd.ComputeShearAlongSubsections(j, wsInterp, qRow(j) * qRow(j))
 
-                If maxDVByProfile(j) Is Nothing Then maxDVByProfile(j) = New Single(shears.Count - 1) {}
-                If minDVByProfile(j) Is Nothing Then
-                    minDVByProfile(j) = New Single(shears.Count - 1) {}
+                If maxShearByProfile(j) Is Nothing Then maxShearByProfile(j) = New Single(shears.Count - 1) {}
+                If minShearByProfile(j) Is Nothing Then
+                    minShearByProfile(j) = New Single(shears.Count - 1) {}
                     For kh As Integer = 0 To shears.Count - 1
-                        minDVByProfile(j)(kh) = Single.MaxValue
+                        minShearByProfile(j)(kh) = Single.MaxValue
                     Next
                 End If
 
                 For k As Integer = 0 To shears.Count - 1
                     Dim v As Single = shears(k)
-                    If v > maxDVByProfile(j)(k) Then
-                        maxDVByProfile(j)(k) = v
+                    If v > maxShearByProfile(j)(k) Then
+                        maxShearByProfile(j)(k) = v
                     End If
 
-                    If v < minDVByProfile(j)(k) Then
-                        minDVByProfile(j)(k) = v
+                    If v < minShearByProfile(j)(k) Then
+                        minShearByProfile(j)(k) = v
                     End If
                 Next
             Next
             reporter.ReportProgress(CInt(100 * (i + 1) / steps))
         Next
 
-        Dim maxDVDs As String = Names.PostProcessDatasets.Profile.CrossSections.MaxShear
-        Dim minDVDs As String = Names.PostProcessDatasets.Profile.CrossSections.MinShear
+        Dim maxShearDs As String = Names.PostProcessDatasets.Profile.CrossSections.MaxShear
+        Dim minShearDs As String = Names.PostProcessDatasets.Profile.CrossSections.MinShear
 
         'Now put it in the array format
-        Dim maxCountSub As Integer = maxDVByProfile.Max(Function(arr) arr.Count)
+        Dim maxCountSub As Integer = maxShearByProfile.Max(Function(arr) arr.Count)
 
         Dim maxAry(nRecords - 1, maxCountSub - 1) As Single
         Dim minAry(nRecords - 1, maxCountSub - 1) As Single
 
-        For j As Integer = 0 To maxDVByProfile.Count - 1
-            Dim arr() As Single = maxDVByProfile(j)
-            Dim arrmin() As Single = minDVByProfile(j)
+        For j As Integer = 0 To maxShearByProfile.Count - 1
+            Dim arr() As Single = maxShearByProfile(j)
+            Dim arrmin() As Single = minShearByProfile(j)
 
             For k As Integer = 0 To arr.Count - 1
                 maxAry(j, k) = arr(k)
@@ -921,14 +921,14 @@ Public Class PostProcessor
             Next
         Next
         Using wr As New H5Writer(_filename, True, False)
-            If wr.ExistsAsDataset(maxDVDs) Then
-                wr.Delete(maxDVDs)
+            If wr.ExistsAsDataset(maxShearDs) Then
+                wr.Delete(maxShearDs)
             End If
-            If wr.ExistsAsDataset(minDVDs) Then
-                wr.Delete(minDVDs)
+            If wr.ExistsAsDataset(minShearDs) Then
+                wr.Delete(minShearDs)
             End If
-            wr.WriteArray(maxDVDs, maxAry)
-            wr.WriteArray(minDVDs, minAry)
+            wr.WriteArray(maxShearDs, maxAry)
+            wr.WriteArray(minShearDs, minAry)
 
         End Using
 
