@@ -1482,14 +1482,14 @@ Public Class Polyline
         Dim targetSplit As Double = splitLength
         Dim splitLine As New List(Of PointOnPolyline)(maxpoints)
         splitLine.Add(FirstPointOnPolyline())
-        Dim sphPrev As Double = 0
+        Dim prevSD As Double = 0
         For i As Integer = 0 To SegmentCount() - 1
-            sphPrev = sd
+            prevSD = sd
             Dim seg As SegmentM = Segment(i)
             Dim segLen As Double = seg.Length
             sd += segLen
             While sd >= targetSplit
-                Dim lenToTarget As Double = targetSplit - sphPrev
+                Dim lenToTarget As Double = targetSplit - prevSD
                 Dim failSafeFrac As Double = lenToTarget / segLen
                 splitLine.Add(New PointOnPolyline(seg.PointAtFraction(failSafeFrac), i, failSafeFrac))
                 targetSplit += splitLength
