@@ -1417,7 +1417,7 @@ Refine:
            ' ever being chosen for removal.
            Return Double.MaxValue
        End If
-       Return Math.Abs(CDbl(pms(i - 1).Y * pms(i).X + _
+       Return Math.Abs((pms(i - 1).Y * pms(i).X + _
                   pms(i).Y * pms(i + 1).X + _
                   pms(i + 1).Y * pms(i - 1).X - _
                   (pms(i - 1).X * pms(i).Y + _
