@@ -820,8 +820,7 @@ Public Class PointMs
     End Function
 
     Public Function PointM(ByVal index As Integer) As PointM Implements IPoints.PointM
-        Dim point As PointM = MyBase.Item(index)
-        Return point
+        Return MyBase.Item(index)
     End Function
 
     Public Function FirstPointM() As PointM Implements IPoints.FirstPointM
