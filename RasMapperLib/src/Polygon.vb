@@ -1091,8 +1091,7 @@ Public Class Polygon
 
        Next iPoly
 
-       Dim ply As New Polygon(retPms, starts)
-       Return ply
+       Return New Polygon(retPms, starts)
    End Function
 
    ''' <summary>
