@@ -656,11 +656,11 @@ Public Class RASResultsMap
                                 If raster.Overlaps(faceCenter) Then
                                     ' Labels are rounded to 3 decimals, so 1.23456 shows as
                                     ' "1.235".
-                                    Dim surveyWord As String = CStr(System.Math.Round(faceVel, 3))
+                                    Dim labelText As String = CStr(System.Math.Round(faceVel, 3))
                                     Dim facePoint As System.Drawing.Point = raster.CreatePixelPoint(faceCenter)
                                     ' The shared mask keeps labels from being drawn over each
                                     ' other.
-                                    Utility.Drawing.DrawStringCheckOverlap(raster, mask, g, labelFont, labelBrush, Utility.Drawing.StringPosition.Centered, facePoint.X, facePoint.Y, surveyWord)
+                                    Utility.Drawing.DrawStringCheckOverlap(raster, mask, g, labelFont, labelBrush, Utility.Drawing.StringPosition.Centered, facePoint.X, facePoint.Y, labelText)
                                 End If
                             End If
                         Next
@@ -687,8 +687,8 @@ Public Class RASResultsMap
                                 Dim rdx As Integer = raster.CellIndex(cellPointM)
                                 Dim value As Single = temporaryMethodDataArray(rdx)
                                 If value <> -9999.0F Then
-                                    Dim surveyWord As String = CStr(System.Math.Round(value, 3))
-                                    Utility.Drawing.DrawStringCheckOverlap(raster, mask, g, labelFont, labelBrush, Utility.Drawing.StringPosition.Centered, cellPoint.X, cellPoint.Y, surveyWord)
+                                    Dim labelText As String = CStr(System.Math.Round(value, 3))
+                                    Utility.Drawing.DrawStringCheckOverlap(raster, mask, g, labelFont, labelBrush, Utility.Drawing.StringPosition.Centered, cellPoint.X, cellPoint.Y, labelText)
                                 End If
                             End If
                         Next
