@@ -1296,19 +1296,19 @@ Public Class RASXS
 
         ' Span widths for each piece. The channel span is halved because M runs over two units
         ' between the banks.
-        Dim ler As Single = lsta - f
-        Dim him As Single = (rsta - lsta) * 0.5F
-        Dim rej As Single = l - rsta
+        Dim leftSpan As Single = lsta - f
+        Dim channelSpan As Single = (rsta - lsta) * 0.5F
+        Dim rightSpan As Single = l - rsta
 
         Return Function(m)
                    If m <= -2.0F Then
                        Return f
                    ElseIf m < -1.0F Then
-                       Return CSng(f + ler * (2 + m))
+                       Return CSng(f + leftSpan * (2 + m))
                    ElseIf m < 1.0F Then
-                       Return CSng(lsta + him * (m + 1))
+                       Return CSng(lsta + channelSpan * (m + 1))
                    ElseIf m < 2.0F Then
-                       Return CSng(rsta + rej * (m - 1))
+                       Return CSng(rsta + rightSpan * (m - 1))
                    Else
                        Return l
                    End If
