@@ -1304,11 +1304,11 @@ Public Class RASXS
                    If m <= -2.0F Then
                        Return f
                    ElseIf m < -1.0F Then
-                       Return CSng(f + leftSpan * (2 + m))
+                       Return f + leftSpan * (2 + m)
                    ElseIf m < 1.0F Then
-                       Return CSng(lsta + channelSpan * (m + 1))
+                       Return lsta + channelSpan * (m + 1)
                    ElseIf m < 2.0F Then
-                       Return CSng(rsta + rightSpan * (m - 1))
+                       Return rsta + rightSpan * (m - 1)
                    Else
                        Return l
                    End If
