@@ -265,14 +265,14 @@ Public Class RASLandCoverManningsN
                 Dim locationName As String = regionLCNames(nameID)
                 Dim locationValue = regionLCValues(nameID)
 
-                For maatID As Integer = 0 To _landCoverNames.Count - 1 'find in landcover
-                    Dim maatName As String = _landCoverNames(maatID)
+                For landCoverIdx As Integer = 0 To _landCoverNames.Count - 1 'find in landcover
+                    Dim landCoverName As String = _landCoverNames(landCoverIdx)
                     ' Names match ignoring case under the current culture, and only the first
                     ' matching land cover row is used.
-                    If String.Equals(locationName, maatName, StringComparison.CurrentCultureIgnoreCase) Then
+                    If String.Equals(locationName, landCoverName, StringComparison.CurrentCultureIgnoreCase) Then
 
                         If goodValue(locationValue) Then
-                            _lcBaseManningsN(maatID) = locationValue
+                            _lcBaseManningsN(landCoverIdx) = locationValue
                         End If
 
                         For region As Integer = 0 To numRegions - 1 'assing values for every region
@@ -283,7 +283,7 @@ Public Class RASLandCoverManningsN
                             ' the land cover's spelling of it.
                             If dict.TryGetValue(locationName, regionValue) AndAlso
                                 goodValue(regionValue) Then
-                                _regionManningsN(maatID, region) = regionValue
+                                _regionManningsN(landCoverIdx, region) = regionValue
                             End If
                         Next
                         Exit For
