@@ -164,11 +164,11 @@ Public Class RASJunction
     ''' </summary>
     Private Function ComputePotentialJunctions() As List(Of JunctionShell)
         Dim limit As Double = 100
-        Dim nbz As New List(Of JunctionShell)
+        Dim junctionShells As New List(Of JunctionShell)
 
         ' find any river eps that are within our threshold
         Dim river As RASRiver = Geometry.River
-        If river.FeatureCount = 0 Then Return nbz
+        If river.FeatureCount = 0 Then Return junctionShells
 
         ' The tuple holds (river index, True when the point is the river's first point).
         Dim spi As New Global.Utility.Spatial.NeighborhoodSpatialIndex(Of Tuple(Of Integer, Boolean))(limit)
@@ -200,10 +200,10 @@ Public Class RASJunction
             ' The centroid is the mean of the grouped endpoints. For example, (0,0), (10,0) and
             ' (5,30) give (5,10).
             js.Centroid = New PointM(sumX / cnt, sumY / cnt)
-            nbz.Add(js)
+            junctionShells.Add(js)
         Next
 
-        Return nbz
+        Return junctionShells
 
 
     End Function
