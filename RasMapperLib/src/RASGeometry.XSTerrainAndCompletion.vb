@@ -295,21 +295,21 @@ Partial Public Class RASGeometry
 
         ' The capacity is only a preset; mesh perimeters, storage areas and merged TINs are added
         ' in that order.
-        Dim polygonaa As New List(Of Polygon)(D2FlowArea.FeatureCount() + StorageArea.FeatureCount() + XSInterpolationSurface.FeatureCount())
+        Dim polygons As New List(Of Polygon)(D2FlowArea.FeatureCount() + StorageArea.FeatureCount() + XSInterpolationSurface.FeatureCount())
         For Each mesh As MeshFV2D In D2FlowArea.Meshes()
-            polygonaa.Add(mesh.Perimeter)
+            polygons.Add(mesh.Perimeter)
         Next
         For Each stor As Polygon In StorageArea.Polygons()
-            polygonaa.Add(stor)
+            polygons.Add(stor)
         Next
         For Each surfaceTin As Tin In XSInterpolationSurface.Tins()
             Dim poly As Polygon = GeoProcessing.MergeTin(surfaceTin, tolerance, 1000.0)
             ' MergeTin can return Nothing, and such TINs are left out of the region.
             If poly IsNot Nothing Then
-                polygonaa.Add(poly)
+                polygons.Add(poly)
             End If
         Next
-        Dim regionPolygon As Polygon = GeoProcessing.MergePolygons(polygonaa, 1000.0)
+        Dim regionPolygon As Polygon = GeoProcessing.MergePolygons(polygons, 1000.0)
         Dim shapeName As String = Path.GetFileNameWithoutExtension(polyFN)
         Dim polylayer As New PolygonFeatureLayer(shapeName)
         polylayer.AddFeature(regionPolygon)
