@@ -1767,13 +1767,13 @@ Public Class RASXS
 
             If userSta Is Nothing Then
                 'get stations of cross sections upstream and downstream.  Won't ahve been saved yet.
-                Dim ooo As New List(Of Tuple(Of Double, Double))
+                Dim neighborStations As New List(Of Tuple(Of Double, Double))
                 ' Without a supplied computer, only this section's immediate neighbours provide
                 ' user stations.
-                If upXS IsNot Nothing Then ooo.Add(New Tuple(Of Double, Double)(rivLine.Length - upXS.DistanceFromEndOfRiver, upXS.RiverStationUser))
-                If downXS IsNot Nothing Then ooo.Add(New Tuple(Of Double, Double)(rivLine.Length - downXS.DistanceFromEndOfRiver, downXS.RiverStationUser))
+                If upXS IsNot Nothing Then neighborStations.Add(New Tuple(Of Double, Double)(rivLine.Length - upXS.DistanceFromEndOfRiver, upXS.RiverStationUser))
+                If downXS IsNot Nothing Then neighborStations.Add(New Tuple(Of Double, Double)(rivLine.Length - downXS.DistanceFromEndOfRiver, downXS.RiverStationUser))
 
-                userSta = UserStationingComputer.LoadRiverStationing(geo, rivName, ooo, rivMap)
+                userSta = UserStationingComputer.LoadRiverStationing(geo, rivName, neighborStations, rivMap)
             End If
             'lets still put our RRRS Calculations together
             Dim rs As Double = ComputeRSUnrounded(rivLine, rivPop, userSta)
