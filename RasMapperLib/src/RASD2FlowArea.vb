@@ -2361,12 +2361,12 @@ Public Class RASD2FlowArea
 
 
     Private Sub RecomputePartialMeshes(viewBox As Extent)
-        Dim even As Double = viewBox.Width * 0.5
-        Dim eveny As Double = viewBox.Height * 0.5
+        Dim halfWidth As Double = viewBox.Width * 0.5
+        Dim halfHeight As Double = viewBox.Height * 0.5
 
         ' Grows the view by a quarter of its width and height on each side. For example, a view
         ' 1000 wide becomes 1500.
-        Dim ebox As Extent = viewBox.Extend(even * 0.5, even * 0.5, eveny * 0.5, eveny * 0.5)
+        Dim ebox As Extent = viewBox.Extend(halfWidth * 0.5, halfWidth * 0.5, halfHeight * 0.5, halfHeight * 0.5)
 
         Dim lyr = Geometry.MeshPerimeters
         If lyr Is Nothing Then Return
