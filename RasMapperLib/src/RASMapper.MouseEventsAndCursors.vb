@@ -59,7 +59,7 @@ Partial Public Class RASMapper
 
                 ElseIf e.Button = System.Windows.Forms.MouseButtons.Left Then
 
-                    'Because of #797, first flag any open feature in the active feature layer for select.
+                    'With Space held, first flag any open feature in the active feature layer for select.
                     If KeyboardState.IsKeyDown(System.Windows.Forms.Keys.Space) Then
                         Dim fl = TryCast(tvw.SelectedNode, FeatureLayer)
                         If fl Is Nothing OrElse Not fl.IsEditingData OrElse Not fl.SelectedFeatures.HasOpenedFeature() Then
