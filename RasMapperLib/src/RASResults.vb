@@ -1850,8 +1850,7 @@ Partial Public Class RASResults
             If String.IsNullOrEmpty(shortID) Then Return ""
             ' The output folder is a folder named after the plan short ID next to the results
             ' file, and is empty when there is no short ID.
-            Dim path As String = IO.Path.GetDirectoryName(SourceFilename) + IO.Path.DirectorySeparatorChar + shortID
-            Return path
+            Return IO.Path.GetDirectoryName(SourceFilename) + IO.Path.DirectorySeparatorChar + shortID
         End Get
     End Property
 #End Region
