@@ -1282,16 +1282,14 @@ Public Class RASXSInterpolationSurface
         ' example, M = -0.5 with _usM0 = 0.5 gives usM = -0.25.
         Dim usM As Double = pt.M * (_usM0 + 1.0) + _usM0
         Dim dsM As Double = pt.M * (_dsM0 + 1.0) + _dsM0
-        Dim M As Double = usM * pt.Z + dsM * (1 - pt.Z)
-        Return M
+        Return usM * pt.Z + dsM * (1 - pt.Z)
       Else
         ' The M range 0..1 is stretched to _usM0..1 on the upstream edge and to _dsM0..1 on the
         ' downstream edge, and the two are then blended by Z. For example, M = 0.5, Z = 0.5, _usM0
         ' = 0.5 and _dsM0 = 0 give usM = 0.75 and dsM = 0.5, so the result is 0.625.
         Dim usM As Double = pt.M * (1.0 - _usM0) + _usM0
         Dim dsM As Double = pt.M * (1.0 - _dsM0) + _dsM0
-        Dim M As Double = usM * pt.Z + dsM * (1 - pt.Z)
-        Return M
+        Return usM * pt.Z + dsM * (1 - pt.Z)
       End If
     End Function
   End Class
