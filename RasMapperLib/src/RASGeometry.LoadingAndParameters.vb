@@ -464,11 +464,11 @@ Partial Public Class RASGeometry
         Get
             ' The extent is computed once from five child layers and cached in _extent.
             If _extent Is Nothing Then
-                Dim geomExt As Extent = CType(River, FeatureLayer).Extent
-                Dim xsExt As Extent = CType(XS, FeatureLayer).Extent
-                Dim terrainExt As Extent = CType(XSInterpolationSurface, FeatureLayer).Extent
-                Dim saExt As Extent = CType(StorageArea, FeatureLayer).Extent
-                Dim d2Ext As Extent = CType(D2FlowArea, FeatureLayer).Extent
+                Dim geomExt As Extent = River.Extent
+                Dim xsExt As Extent = XS.Extent
+                Dim terrainExt As Extent = XSInterpolationSurface.Extent
+                Dim saExt As Extent = StorageArea.Extent
+                Dim d2Ext As Extent = D2FlowArea.Extent
                 ' Only these five layers contribute, so features in other layers do not widen
                 ' the extent.
                 _extent = New Extent(New IExtent() {geomExt, xsExt, terrainExt, saExt, d2Ext})
