@@ -87,7 +87,7 @@ Public Class RASLandCoverManningsN
             _mnuExport.DropDownItems.Add("Tiff Raster", Nothing,
                                              Sub(ob As Object, ev As EventArgs)
                                                  Dim ct As New CreateTiff()
-                                                 ct.GetParameters(CType(landCoverLayer, ImageLayer).Extent)
+                                                 ct.GetParameters(landCoverLayer.Extent)
                                                  If ct.DialogResult = Windows.Forms.DialogResult.OK Then
                                                      Dim fn As String = ct.Filename
                                                      Dim cellsize As Double = ct.Cellsize
@@ -132,7 +132,7 @@ Public Class RASLandCoverManningsN
         End If
 
         EnsureCurrentData()
-        Dim ext As Extent = CType(landCover, ImageLayer).Extent
+        Dim ext As Extent = landCover.Extent
         Dim d2FlowArea As RASD2FlowArea = Geometry.D2FlowArea
 
         ' CInt rounds to the nearest integer, so a width of 1000.6 cells becomes 1001 columns.
