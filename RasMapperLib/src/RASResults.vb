@@ -1776,19 +1776,19 @@ Partial Public Class RASResults
 
 
             cm.Items.Add("Add 2D Variable", Nothing, Sub() mnuAddArbitraryVar())
-            Dim its = CType(cm.Items.Add("Initial Conditions", Nothing), ToolStripMenuItem)
-            Dim half = CType(its.DropDownItems.Add("Toggle Initial Condition WSEL", Nothing, Sub()
+            Dim icMenu = CType(cm.Items.Add("Initial Conditions", Nothing), ToolStripMenuItem)
+            Dim toggleWselItem = CType(icMenu.DropDownItems.Add("Toggle Initial Condition WSEL", Nothing, Sub()
                                                                                                  UseInitialConditions = Not UseInitialConditions
                                                                                              End Sub), ToolStripMenuItem)
-            half.Checked = UseInitialConditions
-            its.DropDownItems.Add("Approach Factor (" & ApproachFactor.ToString() & ")", Nothing, Sub()
+            toggleWselItem.Checked = UseInitialConditions
+            icMenu.DropDownItems.Add("Approach Factor (" & ApproachFactor.ToString() & ")", Nothing, Sub()
                                                                                                       Dim userValue As String = InputBox("How rapidly should cells transfer water (0-1)?", "Approach Factor?", ApproachFactor.ToString())
                                                                                                       Dim val As Single = 0I
 
                                                                                                       If Not Single.TryParse(userValue, val) Then Return
                                                                                                       ApproachFactor = val
                                                                                                   End Sub)
-            its.DropDownItems.Add("Iterations (" & NumberIterations.ToString() & ")", Nothing, Sub()
+            icMenu.DropDownItems.Add("Iterations (" & NumberIterations.ToString() & ")", Nothing, Sub()
                                                                                                    Dim userValue As String = InputBox("How many Initial Condition iterations should run?", "Initial Condition iterations?", NumberIterations.ToString())
                                                                                                    Dim val As Integer = 0I
 
