@@ -976,7 +976,7 @@ Partial Public Class RASMapper
             If rm Is Nothing Then Return 0
             ' The tolerance is five cells in map units, so a cell size of 2 gives 10. It is 0 when
             ' no raster exists.
-            Return rm.CellSize * 5
+            Return rm.CellSize * NearDistancePixelTolerance
         End Get
     End Property
 
