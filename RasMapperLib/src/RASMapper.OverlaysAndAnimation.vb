@@ -487,7 +487,7 @@ Partial Public Class RASMapper
             End Using
             ' In the order DrawBoxFilterOverlay uses, these arguments are radius 5, scale 0.3 and
             ' offset 160.
-            Using convoledImage = Convolution.ConvolveBoxSAT(cleanImageSnap, 5, 0.3F, 160, 5)
+            Using convoledImage = Convolution.ConvolveBoxSAT(cleanImageSnap, ConvolveRadius, 0.3F, 160, 5)
 
                 ' The blurred snapshot is drawn at the render position, without the pull offsets.
                 renderToGraphics.DrawImageUnscaled(convoledImage, xRenderActual, yRenderActual)
