@@ -454,15 +454,15 @@ Partial Public Class RASMapper
             Case RenderPosition.TopRight
                 ' Corner positions subtract the overlay size and one more pixel, e.g. source 800
                 ' and overlay 94 give 705, or 703 with renderToDX -2.
-                xRenderActual = CInt(srcBmpWidth - overlayWidth - 1)
+                xRenderActual = srcBmpWidth - overlayWidth - 1
             Case RenderPosition.TopDeadCenter
                 ' Centred position, e.g. (800 - 94) / 2 - 1 = 352; CInt rounds halves to even.
                 xRenderActual = CInt((srcBmpWidth - overlayWidth) / 2 - 1R)
             Case RenderPosition.BottomLeft
-                yRenderActual = CInt(srcBmpHeight - overlayHeight - 1I)
+                yRenderActual = srcBmpHeight - overlayHeight - 1I
             Case RenderPosition.BottomRight
-                xRenderActual = CInt(srcBmpWidth - overlayWidth - 1I) 'Relative position when positioned to a corner accounts for the size of the overlay
-                yRenderActual = CInt(srcBmpHeight - overlayHeight - 1I) 'Relative position when positioned to a corner accounts for the size of the overlay
+                xRenderActual = srcBmpWidth - overlayWidth - 1I 'Relative position when positioned to a corner accounts for the size of the overlay
+                yRenderActual = srcBmpHeight - overlayHeight - 1I 'Relative position when positioned to a corner accounts for the size of the overlay
         End Select
 
         xRenderActual = xRenderActual + renderToDX
