@@ -413,8 +413,8 @@ Partial Public Class RASMapper
         'measure overlay image size
         Dim OverlayBmpWidth As Integer = overlayBmp.Width
         Dim OverlayBmpHeight As Integer = overlayBmp.Height
-        Dim WithBufOverlayWidth As Integer = CInt(OverlayBmpWidth + xBufferx2)
-        Dim WithBufOverlayHeight As Integer = CInt(OverlayBmpHeight + yBufferx2)
+        Dim WithBufOverlayWidth As Integer = OverlayBmpWidth + xBufferx2
+        Dim WithBufOverlayHeight As Integer = OverlayBmpHeight + yBufferx2
         ' An overlay whose buffered size exceeds the source bitmap is skipped entirely, and the
         ' render position stays as the caller passed it.
         If WithBufOverlayWidth > srcBmp.Width OrElse WithBufOverlayHeight > srcBmp.Height Then
