@@ -335,8 +335,8 @@ Public Class RASJunction
     Public Function EnsureValidJunctionName(ByVal jxnName As String) As String
         ' make sure the name is 16 chars or less
         Dim validName As String = jxnName
-        If jxnName.Length > 16 Then
-            validName = Trim(Left(validName, 16))
+        If jxnName.Length > RASGeometry.MaxJunctionNameLength Then
+            validName = Trim(Left(validName, RASGeometry.MaxJunctionNameLength))
         End If
 
         Dim jxnLayer As RASJunction = Geometry.Junctions
