@@ -363,40 +363,40 @@ Public Class RASJunction
 
     End Sub
 
-    Public Function GetDescription(ByVal xsid As Integer) As String
+    Public Function GetDescription(ByVal fid As Integer) As String
         ' A missing description reads as an empty string.
-        Return FeatureTable.GetString(xsid, sDescription, "")
+        Return FeatureTable.GetString(fid, sDescription, "")
     End Function
 
-    Private Sub SetDescription(ByVal xsid As Integer, ByVal sta As String)
-        FeatureRow(xsid)(sDescription) = sta
+    Private Sub SetDescription(ByVal fid As Integer, ByVal description As String)
+        FeatureRow(fid)(sDescription) = description
     End Sub
 
-    Public Function GetMomentum(ByVal xsid As Integer) As Boolean
-        Return FeatureTable.GetBoolean(xsid, sMomentum)
+    Public Function GetMomentum(ByVal fid As Integer) As Boolean
+        Return FeatureTable.GetBoolean(fid, sMomentum)
     End Function
-    Private Sub SetMomentum(ByVal xsid As Integer, ByVal m As Boolean)
-        FeatureRow(xsid)(sMomentum) = m
+    Private Sub SetMomentum(ByVal fid As Integer, ByVal m As Boolean)
+        FeatureRow(fid)(sMomentum) = m
     End Sub
 
-    Public Function GetAddWeight(ByVal xsid As Integer) As Boolean
-        Return FeatureTable.GetBoolean(xsid, sAddWeight)
+    Public Function GetAddWeight(ByVal fid As Integer) As Boolean
+        Return FeatureTable.GetBoolean(fid, sAddWeight)
     End Function
-    Private Sub SetAddWeight(ByVal xsid As Integer, ByVal m As Boolean)
-        FeatureRow(xsid)(sAddWeight) = m
+    Private Sub SetAddWeight(ByVal fid As Integer, ByVal m As Boolean)
+        FeatureRow(fid)(sAddWeight) = m
     End Sub
 
-    Public Function GetAddFriction(ByVal xsid As Integer) As Boolean
-        Return FeatureTable.GetBoolean(xsid, sAddFriction)
+    Public Function GetAddFriction(ByVal fid As Integer) As Boolean
+        Return FeatureTable.GetBoolean(fid, sAddFriction)
     End Function
-    Private Sub SetAddFriction(ByVal xsid As Integer, ByVal m As Boolean)
-        FeatureRow(xsid)(sAddFriction) = m
+    Private Sub SetAddFriction(ByVal fid As Integer, ByVal m As Boolean)
+        FeatureRow(fid)(sAddFriction) = m
     End Sub
-    Public Function GetUnsteadyEnergy(ByVal xsid As Integer) As Boolean
-        Return FeatureTable.GetBoolean(xsid, sUnsteadyEnergy)
+    Public Function GetUnsteadyEnergy(ByVal fid As Integer) As Boolean
+        Return FeatureTable.GetBoolean(fid, sUnsteadyEnergy)
     End Function
-    Private Sub SetUnsteadyEnergy(ByVal xsid As Integer, ByVal m As Boolean)
-        FeatureRow(xsid)(sUnsteadyEnergy) = m
+    Private Sub SetUnsteadyEnergy(ByVal fid As Integer, ByVal m As Boolean)
+        FeatureRow(fid)(sUnsteadyEnergy) = m
     End Sub
 
 #End Region
