@@ -195,17 +195,17 @@ Public Class RASXSInterpolationSurface
     For xsid As Integer = 0 To _Geometry.XS.FeatureCount - 1
 
       ' Get FIDs of which surfaces come into and out of this XS
-      Dim surrounding As List(Of Integer) = xsToUpstreamISFidMap(xsid)
+      Dim upstreamFids As List(Of Integer) = xsToUpstreamISFidMap(xsid)
       Dim fids As List(Of Integer) = xsToDownstreamISFidMap(xsid)
 
       ' Only need to build bank line if there was an inflow or outflow (i.e. more than one surface feeding into or out of the cross section)
-      If surrounding.Count > 1 Then
+      If upstreamFids.Count > 1 Then
         If fids.Count <= 1 Then
 
           ' Find surface of inflow with same river name.
           Dim riverName As String = _Geometry.XS.GetRiverName(xsid)
           Dim foundInt As Integer = -1
-          For Each i As Integer In surrounding
+          For Each i As Integer In upstreamFids
             Dim x As Integer = GetUpstreamXSID(i)
             If _Geometry.XS.GetRiverName(x) = riverName Then
               foundInt = i
