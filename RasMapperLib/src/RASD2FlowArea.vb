@@ -2479,7 +2479,7 @@ Public Class RASD2FlowArea
 
 
         ' Suffix added to every area's line in the message overlay.
-        Dim localized = If(Me.IsEditingData, "   [Full Mesh Out-of-Date]", "   [Failed to Load. Start Editing to Recompute Mesh]")
+        Dim statusSuffix = If(Me.IsEditingData, "   [Full Mesh Out-of-Date]", "   [Failed to Load. Start Editing to Recompute Mesh]")
 
         For i = 0 To FeatureCount - 1
             Dim meshFV = Me.Mesh(i)
@@ -2541,11 +2541,11 @@ Public Class RASD2FlowArea
 
                             If Not fbMesh.IsComplete Then
                                 fbMesh.PlotMeshErrors(plot, g, drawMe, False)
-                                msgX.AppendLine(GetFeatureName(i) & ": " & fbMesh.GetMeshErrorMessage & "   [Displaying Local Mesh]" & localized)
+                                msgX.AppendLine(GetFeatureName(i) & ": " & fbMesh.GetMeshErrorMessage & "   [Displaying Local Mesh]" & statusSuffix)
                             Else
                                 Dim extraText = ""
                                 If meshFV.BadIndexes.Count > 0 Then extraText = " " & meshFV.BadIndexes.Count.ToString & " errors in the full mesh."
-                                msgX.AppendLine(GetFeatureName(i) & ": " & "[No errors in Local Mesh." & extraText & "]" & localized)
+                                msgX.AppendLine(GetFeatureName(i) & ": " & "[No errors in Local Mesh." & extraText & "]" & statusSuffix)
                             End If
                         Else
                             'Even if the mesh is null, show the perimeter 
@@ -2554,9 +2554,9 @@ Public Class RASD2FlowArea
 
                             If Not meshFV.IsComplete Then
                                 meshFV.PlotMeshErrors(plot, g, drawMe, False)
-                                msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage & localized)
+                                msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage & statusSuffix)
                             Else
-                                msgX.AppendLine(GetFeatureName(i) & ": " & localized)
+                                msgX.AppendLine(GetFeatureName(i) & ": " & statusSuffix)
                             End If
                         End If
                     End If
@@ -2568,11 +2568,11 @@ Public Class RASD2FlowArea
                     fbMesh.PlotFeature(plot, g, Me.Symbology, SelectedPlotOptions)
                     If Not fbMesh.IsComplete Then
                         fbMesh.PlotMeshErrors(plot, g, drawMe, False)
-                        msgX.AppendLine(GetFeatureName(i) & ": " & fbMesh.GetMeshErrorMessage & "   [Displaying Local Mesh]" & localized)
+                        msgX.AppendLine(GetFeatureName(i) & ": " & fbMesh.GetMeshErrorMessage & "   [Displaying Local Mesh]" & statusSuffix)
                     Else
                         Dim extraText = ""
                         If meshFV.BadIndexes.Count > 0 Then extraText = " " & meshFV.BadIndexes.Count.ToString & " errors in the full mesh."
-                        msgX.AppendLine(GetFeatureName(i) & ": " & "[No errors in Local Mesh." & extraText & "]" & localized)
+                        msgX.AppendLine(GetFeatureName(i) & ": " & "[No errors in Local Mesh." & extraText & "]" & statusSuffix)
                     End If
                 Else
                     'Even if the mesh is null, show the perimeter 
@@ -2583,9 +2583,9 @@ Public Class RASD2FlowArea
                         ' Out-of-date meshes with no fallback draw their errors with the orange
                         ' symbology.
                         meshFV.PlotMeshErrors(plot, g, fbMe, False)
-                        msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage & localized)
+                        msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage & statusSuffix)
                     Else
-                        msgX.AppendLine(GetFeatureName(i) & ": [No known errors]" & localized)
+                        msgX.AppendLine(GetFeatureName(i) & ": [No known errors]" & statusSuffix)
                     End If
                 End If
             End If
