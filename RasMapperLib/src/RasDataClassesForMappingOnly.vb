@@ -381,9 +381,8 @@ Public Class IneffectiveFlowAreaLayer
 
         ' This only flags a recompute and always returns True.
         Me.NeedToRecompute()
-        Dim ok As Boolean = True
 
-        Return ok
+        Return True
     End Function
 
     Public Overrides Function GetFeatureEditor() As EditLayers.FeatureEditor
