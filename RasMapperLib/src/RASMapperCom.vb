@@ -1691,7 +1691,7 @@ Public Class RASMapperCom
                         If MeshFV2D.ExistsAndIsCurrent(fh5, fMeshname, fMeshDate) Then
                             If useProgressBar Then
                                 SimpleComputeWindow.Compute(Sub(reporter)
-                                                                reporter.ReportMessage("Reading '" & fMeshname & "'", CType(3, Global.Utility.Progress.MessageType))
+                                                                reporter.ReportMessage("Reading '" & fMeshname & "'", Global.Utility.Progress.MessageType.Status)
                                                                 m = New MeshFV2D(fh5, fMeshname, reporter)
                                                             End Sub, "Reading Mesh", location, False)
                             Else
@@ -1712,7 +1712,7 @@ Public Class RASMapperCom
                     If m IsNot Nothing AndAlso m.MeshCompletionState = MeshStatus.Complete Then
                         If useProgressBar Then
                             SimpleComputeWindow.Compute(Sub(reporter)
-                                                            reporter.ReportMessage("Writing '" & fMeshname & "' (" & CInt(m.CellCount / 1000).ToString & "k cells)", CType(3, Global.Utility.Progress.MessageType))
+                                                            reporter.ReportMessage("Writing '" & fMeshname & "' (" & CInt(m.CellCount / 1000).ToString & "k cells)", Global.Utility.Progress.MessageType.Status)
                                                             Using writer = New H5Assist.H5Writer(fHDFFilename, True, False)
                                                                 m.SaveMesh(writer, fMeshname, fMeshDate, reporter)
                                                             End Using
