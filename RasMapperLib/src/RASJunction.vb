@@ -123,10 +123,10 @@ Public Class RASJunction
 
     Protected Overrides Sub OnFeatureChanged(args As FeatureChangedEventArgs)
         MyBase.OnFeatureChanged(args)
-        ' Added features, and change type 0, get a unique name when theirs is empty.
+        ' Added and modified features get a unique name when theirs is empty.
         ' XSsAroundJunction returns nothing for an unnamed junction.
         If args.ChangeType = FeatureChangedType.FeatureAdded OrElse
-           args.ChangeType = 0 Then
+           args.ChangeType = FeatureChangedType.FeatureModified Then
             For Each jxnIdx As Integer In args.FeatureIndicesChanged
                 If String.IsNullOrEmpty(GetFeatureName(jxnIdx)) Then
                     SetFeatureName(jxnIdx, GetUniqueFeatureName())
