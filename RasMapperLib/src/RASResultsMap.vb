@@ -2529,7 +2529,7 @@ Public Class RASResultsMap
             node.SetAttribute("PointLayername", _pointLayername)
         End If
 
-        If _elevationSource <> 0 And _elevationSource <> CType(MinProfileIndex, ElevationSources) Then
+        If _elevationSource <> ElevationSources.Terrain And _elevationSource <> CType(MinProfileIndex, ElevationSources) Then
             node.SetAttribute("ElevationSource", CInt(_elevationSource).ToString)
         End If
 
