@@ -2551,7 +2551,7 @@ Public Class RASResultsMap
             node.SetAttribute("ArrivalDepth", _depthThreshold.ToString)
         End If
 
-        If _arrivalStartMode <> 0 Then
+        If _arrivalStartMode <> ArrivalStartModes.AtBeginning Then
             node.SetAttribute("ArrivalStartMode", CInt(_arrivalStartMode).ToString)
         End If
 
