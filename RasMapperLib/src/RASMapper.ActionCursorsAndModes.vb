@@ -282,10 +282,10 @@ Partial Public Class RASMapper
           ByRef lParam As TVITEM) As IntPtr
 
         ''' <summary>
-        ''' 4352 is TV_FIRST (&amp;H1100). Offset 63 is the Unicode form of TVM_SETITEM, which
+        ''' TV_FIRST is &amp;H1100. Offset 63 is the Unicode form of TVM_SETITEM, which
         ''' matches the Auto charset used to marshal TVITEM and SendMessage.
         ''' </summary>
-        Private Const TVM_SETITEM As Integer = 4352 + 63
+        Private Const TVM_SETITEM As Integer = TV_FIRST + 63
         Private Const TVIF_STATE As Integer = &H8
         ''' <summary>
         ''' The state image index lives in bits 12 to 15, and index 0 means no image.
