@@ -254,7 +254,7 @@ Public Class RectangleElevationModificationLayer
 	End Function
 
 	Public Sub SetElevationModificationValue(fid As Integer, value As Single)
-		Me.FeatureRow(fid)("Elevation Value") = CType(value, Single)
+		Me.FeatureRow(fid)("Elevation Value") = value
 		Return
 	End Sub
 
