@@ -243,16 +243,16 @@ Public Class RectangleFeature
 
             new_center.X = Center.X + (dx / 2 * cos) + (dy / 2 * sin)
             new_center.Y = Center.Y - (dx / 2 * sin) + (dy / 2 * cos)
-            If CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperLeftOne OrElse CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperLeftTwo Then
+            If index = ModificationBoundingBoxIndices.UpperLeftOne OrElse index = ModificationBoundingBoxIndices.UpperLeftTwo Then
                 new_width = new_width - (dx / 2)
                 new_height = new_height + (dy / 2)
-            ElseIf CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperRight Then
+            ElseIf index = ModificationBoundingBoxIndices.UpperRight Then
                 new_width = new_width + (dx / 2)
                 new_height = new_height + (dy / 2)
-            ElseIf CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.LowerRight Then
+            ElseIf index = ModificationBoundingBoxIndices.LowerRight Then
                 new_width = new_width + (dx / 2)
                 new_height = new_height - (dy / 2)
-            ElseIf CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.LowerLeft Then
+            ElseIf index = ModificationBoundingBoxIndices.LowerLeft Then
                 new_width = new_width - (dx / 2)
                 new_height = new_height - (dy / 2)
             Else
@@ -263,18 +263,18 @@ Public Class RectangleFeature
 
         ElseIf IsSideIndex(index) Then
 
-            If CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.LeftMidside OrElse CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.RightMidside Then
+            If index = ModificationBoundingBoxIndices.LeftMidside OrElse index = ModificationBoundingBoxIndices.RightMidside Then
                 new_center.X = Center.X + (dx / 2 * cos)
                 new_center.Y = Center.Y - (dx / 2 * sin)
-                If CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.LeftMidside Then
+                If index = ModificationBoundingBoxIndices.LeftMidside Then
                     new_width = new_width - (dx / 2)
-                ElseIf CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.RightMidside Then
+                ElseIf index = ModificationBoundingBoxIndices.RightMidside Then
                     new_width = new_width + (dx / 2)
                 End If
-            ElseIf CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.UpperMidside OrElse CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.LowerMidside Then
+            ElseIf index = ModificationBoundingBoxIndices.UpperMidside OrElse index = ModificationBoundingBoxIndices.LowerMidside Then
                 new_center.X = Center.X + (dy / 2 * sin)
                 new_center.Y = Center.Y + (dy / 2 * cos)
-                If CType(index, ModificationBoundingBoxIndices) = ModificationBoundingBoxIndices.LowerMidside Then
+                If index = ModificationBoundingBoxIndices.LowerMidside Then
                     new_height = new_height - (dy / 2)
                 Else
                     new_height = new_height + (dy / 2)
