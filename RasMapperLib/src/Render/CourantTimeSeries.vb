@@ -165,7 +165,7 @@ Namespace Render
                             Dim cellA As Cell = mesh.Cell(face.cellA)
                             Dim distance As Single = CSng(cellA.Point.DistanceTo(mesh.Cell(face.cellB).Point))
                             Dim crnt As Single = Math.Abs(meshFaceVelocities(faceID)(i)) * timestep / distance
-                            courant = Math.Max(crnt, CSng(courant))
+                            courant = Math.Max(crnt, courant)
                         Next
                         For Each cellPointIdx As Integer In pt.MapPoints
                             'Only consider cells which have water                                 
