@@ -386,8 +386,7 @@ Public Class WaterSurfaceRenderer
         Dim mesh_dsn_arr As List(Of String) = Nothing
         Dim num_2d As Integer
         _names.Get2D(profile, mesh_dsn_arr, num_2d)
-        Dim meshCellWaterSurfaces As Single()() = Me.ReadMappedMeshProfile(mesh_dsn_arr, num_2d, _rowCache, Nothing)
-        Return meshCellWaterSurfaces
+        Return Me.ReadMappedMeshProfile(mesh_dsn_arr, num_2d, _rowCache, Nothing)
     End Function
 
     ''' <summary>
