@@ -223,8 +223,7 @@ Public MustInherit Class ResultMapBase
     Public Shared Function GetDefaultMapSurfaceFill(mt As Mapping.MapTypes) As SurfaceFill
         Dim cs As ColorScale = mt.DefaultColorScale
         Dim fixedValues As Double() = mt.DefaultValues
-        Dim sf As SurfaceFill = cs.ToSurfaceFill(fixedValues, True)
-        Return sf
+        Return cs.ToSurfaceFill(fixedValues, True)
     End Function
 
 
@@ -579,8 +578,7 @@ Public MustInherit Class ResultMapBase
         ' computation finishes without an exception.
         System.IO.File.Delete(tempFn)
 
-        Dim stats_ As Global.Utility.Stats = Global.Utility.Stats.Combine(allResults)
-        Return stats_
+        Return Global.Utility.Stats.Combine(allResults)
     End Function
 
 
