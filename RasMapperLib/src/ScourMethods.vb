@@ -88,8 +88,7 @@ Public Module ScourMethods
     End Function
 
     Public Function GetGeneralZeller(HydD As Single, V As Single, ES As Single, ymax As Single) As Single
-        Dim ds As Single = CSng(ymax * (0.0685 * V ^ 0.8 / (HydD ^ 0.4 * ES ^ 0.3) - 1))
-        Return ds
+        Return CSng(ymax * (0.0685 * V ^ 0.8 / (HydD ^ 0.4 * ES ^ 0.3) - 1))
     End Function
 
 #End Region
@@ -117,8 +116,7 @@ Public Module ScourMethods
     End Function
 
     Public Function GetLacey(HydD As Single, Bend As String) As Single
-        Dim ys As Single = CSng(Compute_Z(Bend, "Lacey")) * HydD
-        Return ys
+        Return CSng(Compute_Z(Bend, "Lacey")) * HydD
     End Function
 
     Public Function GetUSBREnv(Q As Single, W As Single, dm As Single) As Single
@@ -148,8 +146,7 @@ Public Module ScourMethods
     End Function
 
     Public Function GetUSBRVel(HydD As Single, Bend As String) As Single
-        Dim V As Single = CSng(Compute_Z(Bend, "Lacey")) * HydD
-        Return V
+        Return CSng(Compute_Z(Bend, "Lacey")) * HydD
     End Function
 
     ''' <summary>
