@@ -82,9 +82,7 @@ Public Module ScourMethods
 
         ' Unlike the other bend methods, the maximum depth is subtracted here, not the hydraulic
         ' depth.
-        Dim ds = dsMultiplier * HydD_US - ymax
-
-        Return ds
+        Return dsMultiplier * HydD_US - ymax
     End Function
 
     Public Function GetGeneralZeller(HydD As Single, V As Single, ES As Single, ymax As Single) As Single
