@@ -242,9 +242,7 @@ Public Structure Segment
         Dim denom As Double = Me.Length
         ' Projection divided by length squared, not clamped. Example: A(0,0), B(4,0), point (1,3)
         ' gives 4/16 = 0.25.
-        Dim t As Double = (Me.DeltaX * Hx + Me.DeltaY * Hy) / Math.Pow(denom, 2)
-
-        Return t
+        Return (Me.DeltaX * Hx + Me.DeltaY * Hy) / Math.Pow(denom, 2)
     End Function
 
     Public Overloads Function DistanceToPoint(ByVal point As Point) As Double
