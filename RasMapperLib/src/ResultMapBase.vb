@@ -558,7 +558,7 @@ Public MustInherit Class ResultMapBase
                                 ' One Stats per time step; these are merged per tile below and
                                 ' then across all tiles, so the result pools every time step and
                                 ' every mapped tile.
-                                Dim stats As Global.Utility.Stats = Global.Utility.Stats.Compute(singleTimeStep, -9999, singleTimeStep.Length, 1, singleTimeStep.Length, 1)
+                                Dim stats As Global.Utility.Stats = Global.Utility.Stats.Compute(singleTimeStep, NoData, singleTimeStep.Length, 1, singleTimeStep.Length, 1)
                                 tileResults.Add(stats)
                             Next
                         Else
