@@ -212,9 +212,9 @@ Namespace Render
             ' Each surface gets its own VelocityComputer1D, so the state set by UpdateXSIS is
             ' never shared between threads.
             System.Threading.Tasks.Parallel.ForEach(mps.MappedXSISs, Sub(interpSurface As MappedXSIS)
-                                                                         Dim geoman As VelocityComputer1D = New VelocityComputer1D(Me._flowDistribution, Me._XS, Me._XSIS)
-                                                                         geoman.UpdateXSIS(interpSurface.ID, xsWSELs, xsFlows)
-                                                                         geoman.ComputeShear(interpSurface.MapPoints, clipDepths, values)
+                                                                         Dim velComp As VelocityComputer1D = New VelocityComputer1D(Me._flowDistribution, Me._XS, Me._XSIS)
+                                                                         velComp.UpdateXSIS(interpSurface.ID, xsWSELs, xsFlows)
+                                                                         velComp.ComputeShear(interpSurface.MapPoints, clipDepths, values)
                                                                      End Sub)
         End Sub
 
