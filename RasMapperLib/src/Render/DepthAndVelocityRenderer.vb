@@ -153,8 +153,8 @@ ByRef output() As Single)
                            Dim outputArr() As Single = GetReusableBuffer()
                            Utility.Math.ArraySetAll(outputArr, -9999.0F, mps.InputCount)
 
-                           For Each proffer In profRends
-                               Dim arr() As Single = proffer(mps, terrain)
+                           For Each profRend In profRends
+                               Dim arr() As Single = profRend(mps, terrain)
 
                                For i As Integer = 0 To arr.Count - 1
                                    Dim curval As Single = outputArr(i)
@@ -183,8 +183,8 @@ ByRef output() As Single)
                            Dim outputArr() As Single = GetReusableBuffer()
                            Utility.Math.ArraySetAll(outputArr, -9999.0F, mps.InputCount)
 
-                           For Each proffer In profRends
-                               Dim arr() As Single = proffer(mps, terrain)
+                           For Each profRend In profRends
+                               Dim arr() As Single = profRend(mps, terrain)
 
                                For i As Integer = 0 To arr.Count - 1
                                    Dim curval As Single = outputArr(i)
