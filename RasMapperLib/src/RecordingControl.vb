@@ -107,9 +107,9 @@ Public Class RecordingControl
         Dim infile = """" & OutputDir & "rasimg%05d.png"""
 
         Dim codecsettings As String = GetFFMpegParams()
-        Dim ffmpagepats As String = "-i " & infile & " " & codecsettings & " " & vid
+        Dim ffmpegArgs As String = "-i " & infile & " " & codecsettings & " " & vid
         Dim proc As New Process
-        Dim staInfo As New ProcessStartInfo(FFMPEGLocation, ffmpagepats)
+        Dim staInfo As New ProcessStartInfo(FFMPEGLocation, ffmpegArgs)
         staInfo.CreateNoWindow = True
         staInfo.UseShellExecute = False
         staInfo.RedirectStandardOutput = True
