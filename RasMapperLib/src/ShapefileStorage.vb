@@ -1324,8 +1324,8 @@ Public Class ShapefileStorage
                             shpBinaryWriter.Write(ft.MaxX)          ' max x
                             shpBinaryWriter.Write(ft.MaxY)          ' max y
 
-                            shpBinaryWriter.Write(CInt(1))          ' num parts
-                            shpBinaryWriter.Write(CInt(5))          ' num points
+                            shpBinaryWriter.Write(1)          ' num parts
+                            shpBinaryWriter.Write(5)          ' num points
 
                             shpBinaryWriter.Write(0)                ' start part
 
