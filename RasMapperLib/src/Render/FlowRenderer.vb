@@ -35,8 +35,8 @@ Public Class FlowRenderer
     Public Shared Sub Compute(res As RASResults, profile As Integer, mps As RASGeometryMapPoints, terrain As Single(), ByRef outFlows As Single(), Optional cache As CacheCollection = Nothing)
         ' Each call builds a new renderer, so the dataset names are looked up and checked against
         ' the file again; reuse one instance when computing many profiles.
-        Dim caf As New FlowRenderer(res, cache)
-        caf.Compute(profile, mps, terrain, outFlows)
+        Dim fr As New FlowRenderer(res, cache)
+        fr.Compute(profile, mps, terrain, outFlows)
     End Sub
 
     Public Sub New(res As RASResults, Optional cache As CacheCollection = Nothing)
@@ -62,8 +62,8 @@ Public Class FlowRenderer
     ''' <returns>An array of flows over time at the specified cross section.</returns>
     Public Shared Function Read1DTimeSeries(res As RASResults, xsidx As Integer) As Single()
 
-        Dim caf As New FlowRenderer(res, Nothing)
-        Return caf.Read1DTimeSeries(xsidx)
+        Dim fr As New FlowRenderer(res, Nothing)
+        Return fr.Read1DTimeSeries(xsidx)
 
     End Function
 
