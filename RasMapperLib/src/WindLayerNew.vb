@@ -793,12 +793,12 @@ Public Class WindLayerNew
 
             ' Parse DSS data units and correct gridded ratio
             Dim grd = ts.GetGrid(0)
-            Dim rayshBlah = ConvertToNative(grd.DataUnits, 1.0F, prog)
+            Dim unitFactor = ConvertToNative(grd.DataUnits, 1.0F, prog)
             ' The unit factor is taken from the first Vx grid only and applied to both
             ' components. It is folded into the ratios so a single ScaleValueTransformer does
             ' both jobs; a ratio of 2 with a factor of 0.3048 scales by 0.6096.
-            ratioVx *= rayshBlah
-            ratioVy *= rayshBlah
+            ratioVx *= unitFactor
+            ratioVy *= unitFactor
 
             Dim timesAtGrid As ITimeSeriesRaster(Of Single) = ts.AsTimeSeriesRasterizer
             ' At exactly 1.0 no transformer is added and the source rasterizer is used as is.
