@@ -207,11 +207,11 @@ Public Class TerrainQueryVolumeElevationInfo
         Return Me._table
     End Function
     Private Sub ComputeTableIfNecessary()
-        Dim tEsts As Double = 1000.0
-        If SharedData.UnitsSystem = SharedData.sUSCustomaryUnits Then tEsts = 43560.0
+        Dim volumeFactor As Double = 1000.0
+        If SharedData.UnitsSystem = SharedData.sUSCustomaryUnits Then volumeFactor = 43560.0
         ' Without a terrain nothing is computed and GetTable returns Nothing.
         If Me._table Is Nothing AndAlso Not Me._trLayer Is Nothing Then
-            Me._table = Me._trLayer.ComputeElevationVolumeTable(Me._polygon, Me._tol, tEsts, 1000000, 65536)
+            Me._table = Me._trLayer.ComputeElevationVolumeTable(Me._polygon, Me._tol, volumeFactor, 1000000, 65536)
         End If
     End Sub
 End Class
