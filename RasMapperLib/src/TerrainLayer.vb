@@ -1907,7 +1907,7 @@ Public Class TerrainLayer
         Next
 
         Using ftr As New FloatTiffReader(rfi.Filename)
-            Dim tranalLockObject = New Object
+            Dim tileReadLock = New Object
             ' Profiles are gathered per thread and merged after the loop, so adding points needs
             ' no lock.
             Dim tlocal = New ThreadLocal(Of Dictionary(Of Integer, Profile))(Function() New Dictionary(Of Integer, Profile), True)
@@ -1933,7 +1933,7 @@ Public Class TerrainLayer
                     Dim tiledata() As Single = tr.Value
                     Dim tileMask(,) As Byte = tmaskLocal.Value
                     ' The tiff reader is shared by all threads, so tile reads are serialized.
-                    SyncLock tranalLockObject
+                    SyncLock tileReadLock
                         ftr.GetTile(0, tileIdx, tiledata)
                     End SyncLock
 
