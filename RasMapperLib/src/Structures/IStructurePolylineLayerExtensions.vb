@@ -28,8 +28,8 @@ Namespace Structures
                                                ' cell lists; other change types leave them as they
                                                ' are.
                                                If args.ChangeType = FeatureChangedType.FeatureModified Then
-                                                   For Each rertModelIndex In args.FeatureIndicesChanged
-                                                       NotifyStructurePolylineChanged(lyr, rertModelIndex)
+                                                   For Each fid In args.FeatureIndicesChanged
+                                                       NotifyStructurePolylineChanged(lyr, fid)
                                                    Next
                                                End If
                                            End Sub
