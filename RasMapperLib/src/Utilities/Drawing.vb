@@ -260,7 +260,7 @@ Namespace Utilities
                 Function(x)
                     Return Math.Abs(ColorNum(x) - targetNum) + GetHueDistance(x.GetHue(), targetHue)
                 End Function)
-            Dim min As Single = differences.Min(Function(n As Single) CSng(n))
+            Dim min As Single = differences.Min(Function(n As Single) n)
             Return differences.ToList().FindIndex(Function(x) x = min)
         End Function
 
