@@ -1340,7 +1340,7 @@ Public Class TerrainLayer
                                                                           ' A cell is written only while it still holds -9999,
                                                                           ' so a value set by an earlier file is not
                                                                           ' overwritten.
-                                                                          If vals(n) = -9999.0F Then
+                                                                          If vals(n) = NoData Then
                                                                               vals(n) = renderBlockA.Interpolate(rasCol.Fraction, rasRow.Fraction)
                                                                           End If
                                                                       Next
@@ -1434,7 +1434,7 @@ Public Class TerrainLayer
                  Sub(start, finish)
                      For q = start To finish
                          If maskarr(q) = 0 Then
-                             vals(q) = -9999.0F
+                             vals(q) = NoData
                          End If
                      Next
                  End Sub, 1024)
@@ -1523,7 +1523,7 @@ Public Class TerrainLayer
                  Sub(start, finish)
                      For q = start To finish
                          If maskarr(q) = 0 Then
-                             vals(q) = -9999.0F
+                             vals(q) = NoData
                          End If
                      Next
                  End Sub, 1024)
@@ -2594,7 +2594,7 @@ Public Class TerrainLayer
         Dim fill = DirectCast(Me.SurfaceFill, SurfaceFill)
         Dim argbs(data.Count - 1) As Integer
         Parallel.For(0, data.Count, Sub(n As Integer)
-                                        If data(n) <> -9999.0F Then
+                                        If data(n) <> NoData Then
                                             argbs(n) = fill.ColorARGB(data(n))
                                         End If
                                     End Sub)
@@ -3163,7 +3163,7 @@ Public Class TerrainLayer
             IsTileCompletelyMasked = True
             For n = 0 To TileWithPerimeterValues.Count - 1
                 If Not _tileWithPerimeterMask(n) Then
-                    TileWithPerimeterValues(n) = -9999.0F
+                    TileWithPerimeterValues(n) = NoData
                 Else
                     IsTileCompletelyMasked = False
                 End If
