@@ -568,7 +568,7 @@ Public Class StoredResultMap
                                                                                   If Not hasData Then
                                                                                       Utility.Parallel.SmartFor(mapVal.Count, Sub(start As Integer, finish As Integer)
                                                                                                                                   For z = start To finish
-                                                                                                                                      If mapVal(z) <> -9999.0F Then
+                                                                                                                                      If mapVal(z) <> NoData Then
                                                                                                                                           hasData = True
                                                                                                                                           Exit For
                                                                                                                                       End If
