@@ -223,8 +223,7 @@ Public Class TINWorker
         Dim vy = b.Y - a.Y
         Dim wx = c.X - a.X
         Dim wy = c.Y - a.Y
-        Dim product = vx * wy - vy * wx
-        Return product
+        Return vx * wy - vy * wx
     End Function
     Private Function FindTriangleWithPt(p As Integer) As Integer
         Static currentTriangle As Integer = 0
