@@ -238,8 +238,7 @@ Namespace Utilities
             Dim targetHue As Single = target.GetHue()
             Dim differences As IEnumerable(Of Single) = colors.Select(Function(n) GetHueDistance(n.GetHue(), targetHue))
             Dim leastDifference As Single = differences.Min(Function(n As Single) n)
-            Dim index As Integer = differences.ToList().FindIndex(Function(n) n = leastDifference)
-            Return index
+            Return differences.ToList().FindIndex(Function(n) n = leastDifference)
         End Function
 
         Public Shared Function ClosestColorRGBDistance(colors As List(Of Color), target As Color) As Integer
