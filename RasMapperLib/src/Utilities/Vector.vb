@@ -126,8 +126,7 @@ Public MustInherit Class Vector
         Dim acy As Double = c.Y - a.Y
         ' The value is positive when the angle at a is under 90 degrees, zero at 90 and negative
         ' beyond.
-        Dim dp As Double = abx * acx + aby * acy                'DotProduct
-        Return dp
+        Return abx * acx + aby * acy                'DotProduct
     End Function
 
     ''' <summary>2D Z-value of Cross-Product</summary>
@@ -140,8 +139,7 @@ Public MustInherit Class Vector
         ' Example: a=(0,0), b=(1,0), c=(0,1) gives 1*1 - 0*0 = 1. The value is positive when c
         ' lies counterclockwise of AB, negative clockwise and zero when collinear. Its magnitude
         ' is twice the triangle area.
-        Dim cp As Double = abx * acy - aby * acx                'BinaryCrossProduct
-        Return cp
+        Return abx * acy - aby * acx                'BinaryCrossProduct
     End Function
     ''' <summary>2D Z-value of Cross-Product</summary>
     Public Shared Function CrossProduct(ByVal a As Point2Double, _
@@ -150,8 +148,7 @@ Public MustInherit Class Vector
         Dim aby As Double = b.Y - a.Y
         Dim acx As Double = c.X - a.X
         Dim acy As Double = c.Y - a.Y
-        Dim cp As Double = abx * acy - aby * acx                'BinaryCrossProduct
-        Return cp
+        Return abx * acy - aby * acx                'BinaryCrossProduct
     End Function
 End Class
 End Namespace
