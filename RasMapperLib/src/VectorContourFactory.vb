@@ -96,8 +96,7 @@ Public Class VectorContourFactory
     ''' of 0 means contourVal equals min.
     ''' </summary>
     Private Function ContourValFraction(min As Double, max As Double, contourVal As Double) As Double
-        Dim frac As Double = (contourVal - min) / (max - min)
-        Return frac
+        Return (contourVal - min) / (max - min)
     End Function
 
     Private Function Lerp(min As Double, max As Double, frac As Double) As Double
