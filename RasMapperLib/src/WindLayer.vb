@@ -218,8 +218,7 @@ Public Class WindLayer
         If SharedData.SRSProjection Is Nothing Then Return input
         If Me.OverrideProjection Is Nothing Then Return input
         Dim trns = New ReprojectionTransformer(Me.OverrideProjection, SharedData.SRSProjection)
-        Dim repro = input.WithTransformer_Raster(trns, Nothing)
-        Return repro
+        Return input.WithTransformer_Raster(trns, Nothing)
     End Function
 
 
