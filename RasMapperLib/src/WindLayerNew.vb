@@ -227,8 +227,7 @@ Public Class WindLayerNew
         End If
 
         Dim xformer = New ReprojectionTransformer(OverrideProjection, SharedData.SRSProjection)
-        Dim w1 = input.WithTransformer_Raster(xformer)
-        Return w1
+        Return input.WithTransformer_Raster(xformer)
     End Function
 
     Public Overrides Sub PlotLayer(plot As Plot, g As IGraphics)
