@@ -714,7 +714,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
                       c(ic) = (rangeHi - vl) / avg
                       ' c must stay below 1 so the loop further down still inserts a closing
                       ' edge after this piece.
-                      If c(ic) = 1 Then c(ic) = 0.9999999 ' This is the case when the value is within machine precision of the rangeHi.
+                      If c(ic) = 1 Then c(ic) = utilMath.OneLessEpsilon ' This is the case when the value is within machine precision of the rangeHi.
                     End If
                   Else
                     If rangeHi >= vh Then b(ic) = 0 Else b(ic) = (vh - rangeHi) / avg
@@ -722,7 +722,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
                       c(ic) = 1
                     Else
                       c(ic) = (vh - rangelo) / avg
-                      If c(ic) = 1 Then c(ic) = 0.9999999 ' This is the case when the value is within machine precision of the rangeHi.
+                      If c(ic) = 1 Then c(ic) = utilMath.OneLessEpsilon ' This is the case when the value is within machine precision of the rangeHi.
                     End If
                   End If
 
