@@ -17,7 +17,7 @@ Public Class VelocityController
     Public Const ParticleMaxLifetime As Integer = 300
     Public Const ParticleMinLifetime As Integer = 10
     ''' <summary>
-    ''' SetParticleMethodology checks the literal bounds 1 and 2, which match these values.
+    ''' SetParticleMethodology ignores a method outside these bounds.
     ''' </summary>
     Public Const ParticleMinMethod As Integer = 1
     Public Const ParticleMaxMethod As Integer = 2
@@ -526,7 +526,7 @@ Public Class VelocityController
     End Function
     Public Sub SetParticleMethodology(method As Integer)
         ' An out-of-range method is ignored rather than clamped.
-        If method < 1 OrElse method > 2 Then Return
+        If method < ParticleMinMethod OrElse method > ParticleMaxMethod Then Return
         _particleMethod = method
         If Me.ParticleField IsNot Nothing Then
             Me.ParticleField.QueueMethodUpdate(_particleMethod)
