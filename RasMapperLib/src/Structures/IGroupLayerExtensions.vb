@@ -31,14 +31,14 @@ Public Module IGroupLayerExtensions
     <Runtime.CompilerServices.Extension()>
     Public Function AddNewGroup(Of T As {FeatureLayer, IGroupLayer})(ByVal lyr As T, ByVal parentStructureIndex As Integer, Optional ByVal groupName$ = "") As Integer
         ' The index is taken before adding because the new feature is expected to land at the end.
-        Dim retNEType As Integer = lyr.FeatureCount
+        Dim fid As Integer = lyr.FeatureCount
         lyr.AddFeature(Nothing)
         ' The structure index is set before naming, so the generated name is unique within the
         ' parent structure.
-        lyr.SetActualStructureIndex(retNEType, parentStructureIndex)
+        lyr.SetActualStructureIndex(fid, parentStructureIndex)
         If String.IsNullOrEmpty(groupName) Then groupName = lyr.GetUniqueNameWithinStructure(parentStructureIndex)
-        lyr.SetFeatureName(retNEType, groupName)
-        Return retNEType
+        lyr.SetFeatureName(fid, groupName)
+        Return fid
     End Function
 
     <Runtime.CompilerServices.Extension()>
