@@ -581,7 +581,7 @@ Public MustInherit Class Math
         ' CopyTo throws if the buffer lacks room from bufferIndex; bufferIndex only advances after
         ' a successful copy and then points just past the written bytes.
         bytesToAdd.CopyTo(bufferBytes, bufferIndex)
-        bufferIndex += CInt(bytesToAdd.Count)
+        bufferIndex += bytesToAdd.Count
     End Sub
 
     Public Shared Sub AddBytes(ByRef bufferIndex As Integer, bufferBytes As Byte(), byteToAdd As Byte)
