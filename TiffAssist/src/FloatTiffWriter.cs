@@ -977,8 +977,7 @@ namespace TiffAssist
 
             // Each row produces its own Stats in a concurrent bag, and they are merged once all
             // rows are done.
-            var stat = Stats.Combine(rows.ToArray());
-            return stat;
+            return Stats.Combine(rows.ToArray());
         }
         Stats RoundTileWithStats(float[,] tile, int TileNumber)
         {
@@ -1010,8 +1009,7 @@ namespace TiffAssist
             });
             System.Threading.Tasks.Parallel.For(0, height, process);
 
-            var stat = Stats.Combine(rows.ToArray());
-            return stat;
+            return Stats.Combine(rows.ToArray());
         }
 
         //only works when TrackingStats is true:
