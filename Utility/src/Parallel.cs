@@ -156,8 +156,7 @@ namespace Utility
         public static ParallelOptions GetReasonableParallelOptions()
         {
             // At most 32 loop bodies run at once, whatever the core count.
-            var parallelOptions = new ParallelOptions() { MaxDegreeOfParallelism = 32 };
-            return parallelOptions;
+            return new ParallelOptions() { MaxDegreeOfParallelism = 32 };
         }
 
         public static ParallelOptions FORCE_SERIAL_OPTIONS()
