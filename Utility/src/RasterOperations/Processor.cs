@@ -18,8 +18,7 @@ namespace Utility.RasterOperations
       if (errors.Count != 0)
         return false;
 
-      var success = CompilerAssist.TryFindMethod(assem, RasterCodeGenerator.QualifiedClassName, RasterCodeGenerator.FunctionName, ref myType, ref info);
-      return success;
+      return CompilerAssist.TryFindMethod(assem, RasterCodeGenerator.QualifiedClassName, RasterCodeGenerator.FunctionName, ref myType, ref info);
     }
   }
 }
