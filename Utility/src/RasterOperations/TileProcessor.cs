@@ -37,8 +37,7 @@ namespace Utility.RasterOperations
       {
         // The found method must be static and match ProcessTileAction exactly (List<float[]> in,
         // float[] out), otherwise CreateDelegate throws.
-        var compiledHandler = (ProcessTileAction) Delegate.CreateDelegate(typeof(ProcessTileAction), info);
-        return compiledHandler;
+        return (ProcessTileAction) Delegate.CreateDelegate(typeof(ProcessTileAction), info);
       }
       return null;
     }
