@@ -250,7 +250,7 @@ namespace H5Assist
 			byte[] curLoc = new byte[] { 0x2E };
 			for (int i = 0; i <= ct - 1; i++)
 			{
-				int length = (int)(IntPtr) H5A.get_name_by_idx (
+				int length = (int) H5A.get_name_by_idx (
 					objId, curLoc, H5.index_t.NAME, H5.iter_order_t.NATIVE, (ulong) i, nameBuffer, (IntPtr)nameBuffer.Length);
 				// The returned length does not include the terminating null, so one is added to
 				// make room for it.
@@ -308,7 +308,7 @@ namespace H5Assist
 			byte[] curLoc = new byte[] { 0x2E };
 			for (int i = 0; i <= ct - 1; i++)
 			{
-				int length = (int)(IntPtr) H5A.get_name_by_idx (
+				int length = (int) H5A.get_name_by_idx (
 					objId, curLoc, H5.index_t.NAME, H5.iter_order_t.NATIVE, (ulong) i, nameBuffer, (IntPtr)nameBuffer.Length);
 				// The extra byte is for the terminating null, as in GetAttributeNames.
 				length++;
@@ -3117,7 +3117,7 @@ namespace H5Assist
 								// a contiguous run of chunkBufferLength bytes in the transfer
 								// block. Chunk localI is therefore placed at localI times that
 								// length.
-								int chunkBufferLength = (int)readBuffer.Length * sizeOfT;
+								int chunkBufferLength = readBuffer.Length * sizeOfT;
 								for (int i = blockSrcChunksLeading; i < blockSrcChunksTrailing; i++)
 								{
 									int localI = i - blockSrcChunksLeading;
@@ -3131,7 +3131,7 @@ namespace H5Assist
 										// 1030 with chunk height 100 gives 11 chunks, so 1100 -
 										// 1030 = 70 padding rows, and 30 rows are copied.
 										int paddingRows = srcChunkHeight * srcChunksTall - srcHeight;
-										Buffer.BlockCopy(readBuffer, 0, transferBlockBuffer, chunkBufferLength *localI, (int)srcWidth * (srcChunkHeight - paddingRows) * sizeOfT);
+										Buffer.BlockCopy(readBuffer, 0, transferBlockBuffer, chunkBufferLength *localI, srcWidth * (srcChunkHeight - paddingRows) * sizeOfT);
 									}
 									else
 									{
