@@ -10,7 +10,7 @@ namespace Utility.Hashing
     {
         static int HashSize(int n)
         {
-            return 1 << (int)(n);
+            return 1 << n;
         }
 
         /// <summary>
@@ -57,7 +57,7 @@ namespace Utility.Hashing
 
             // The total length is folded in before the tail; e.g. 15 bytes leave one 12-byte block
             // and 3 tail bytes added into a.
-            c += (uint)len;
+            c += len;
             // Cases fall through so every remaining byte (1 to 11) is added; 0 leaves only the
             // length.
             switch (kLen)
