@@ -22,7 +22,7 @@ namespace Utility.Memory
             {
                 // The header words just before the element data are rewritten in place; the new
                 // length counts bytes, e.g. 3 floats give 12.
-                byte* byteBuffer = (byte*)(void*)(IntPtr)this._handle.AddrOfPinnedObject();
+                byte* byteBuffer = (byte*)(void*)this._handle.AddrOfPinnedObject();
                 UIntPtr* arrayLengthPointer = (UIntPtr*)(byteBuffer - Reinterpreter.PTR_SIZE);
                 UIntPtr* type = (UIntPtr*)(byteBuffer - Reinterpreter.TYPE_OFFSET);
                 *(IntPtr*)arrayLengthPointer = (IntPtr)(uint)(this._union.FloatArray.Length * sizeof(float));
