@@ -112,7 +112,7 @@ namespace Utility.Systems
             // into an empty array.
             if (arr == null || arr.Length == 0)
             {
-                writer.Write((int)0);
+                writer.Write(0);
                 writer.Flush();
                 return;
             }
@@ -155,7 +155,7 @@ namespace Utility.Systems
             // order, with Length equal to rows times columns, and must know the dimensions itself.
             if (arr == null || arr.Length == 0)
             {
-                writer.Write((int)0);
+                writer.Write(0);
                 writer.Flush();
                 return;
             }
@@ -187,7 +187,7 @@ namespace Utility.Systems
         {
             if (arr == null)
             {
-                writer.Write((int)0);
+                writer.Write(0);
                 writer.Flush();
                 return;
             }
