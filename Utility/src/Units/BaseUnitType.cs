@@ -265,7 +265,7 @@ namespace Utility.Units
             // Converts only between units of the same concrete class; a Length passed to a Flow
             // gives null, not a wrong number.
             if (GetType() == bt.GetType())
-                return ((BaseUnitType)this).BaseConvertTo(bt, values);
+                return this.BaseConvertTo(bt, values);
 
             return null;
         }
@@ -277,7 +277,7 @@ namespace Utility.Units
         public List<float> TryConvertTo(BaseUnitType bt, IList<float> values)
         {
             if (GetType() == bt.GetType())
-                return ((BaseUnitType)this).BaseConvertTo(bt, values);
+                return this.BaseConvertTo(bt, values);
 
             return null;
         }
