@@ -146,7 +146,7 @@ namespace TiffAssist
         {
             using (var tiffReader = new TiffAssist.TiffReader<byte>(Filename))
             {
-                FieldValue[] info = tiffReader._tiffImage.GetField((TiffTag)TiffTag.SAMPLEFORMAT);
+                FieldValue[] info = tiffReader._tiffImage.GetField(TiffTag.SAMPLEFORMAT);
                 try
                 {
                     if (info == null || info.Length == 0){
@@ -172,7 +172,7 @@ namespace TiffAssist
         {
             using (var tiffReader = new TiffAssist.TiffReader<byte>(filename))
             {
-                FieldValue[] info = tiffReader._tiffImage.GetField((TiffTag)TiffTag.SAMPLEFORMAT);
+                FieldValue[] info = tiffReader._tiffImage.GetField(TiffTag.SAMPLEFORMAT);
                 try
                 {
                     if (info == null || info.Length == 0)
@@ -198,7 +198,7 @@ namespace TiffAssist
         {
             using (var tiffReader = new TiffAssist.TiffReader<byte>(filename))
             {
-                FieldValue[] info = tiffReader._tiffImage.GetField((TiffTag)TiffTag.BITSPERSAMPLE);
+                FieldValue[] info = tiffReader._tiffImage.GetField(TiffTag.BITSPERSAMPLE);
                 try
                 {
                     if (info == null || info.Length == 0)
