@@ -1969,9 +1969,9 @@ namespace H5Assist
             int rowSize = (datasetWidth * bytesPerVal);
 
             // if it's larger than a chunk, then set it to exactly 1M, if not, 
-            chunkDims[0] = (ulong)Convert.ToUInt64(Math.Floor((double)DefaultMaxChunkSizeBytes / (double)rowSize));
-            chunkDims[0] = (ulong)Math.Min(chunkDims[0], (ulong)datasetHeight);
-            chunkDims[0] = (ulong)Math.Max(chunkDims[0], 1);
+            chunkDims[0] = Convert.ToUInt64(Math.Floor((double)DefaultMaxChunkSizeBytes / (double)rowSize));
+            chunkDims[0] = Math.Min(chunkDims[0], (ulong)datasetHeight);
+            chunkDims[0] = Math.Max(chunkDims[0], 1);
 
             return chunkDims;
         }
@@ -1988,17 +1988,17 @@ namespace H5Assist
             if (vol < DefaultMaxChunkSizeBytes)
             {
                 // if it's smaller than a chunk, then make each chunk a plane (or multiple if that's not 1M)
-                chunkDims[0] = (ulong)Convert.ToUInt64(Math.Floor((double)DefaultMaxChunkSizeBytes / (double)vol));
-                chunkDims[0] = (ulong)Math.Min(chunkDims[0], (ulong)datasetDepth);
-                chunkDims[0] = (ulong)Math.Max(chunkDims[0], 1);
+                chunkDims[0] = Convert.ToUInt64(Math.Floor((double)DefaultMaxChunkSizeBytes / (double)vol));
+                chunkDims[0] = Math.Min(chunkDims[0], (ulong)datasetDepth);
+                chunkDims[0] = Math.Max(chunkDims[0], 1);
             }
             else
             {
                 // otherwise fallback to one row at a time strategy:
                 chunkDims[0] = 1;
-                chunkDims[1] = (ulong)Convert.ToUInt64(Math.Floor((double)DefaultMaxChunkSizeBytes / (double)plane));
-                chunkDims[1] = (ulong)Math.Min(chunkDims[1], (ulong)datasetHeight);
-                chunkDims[1] = (ulong)Math.Max(chunkDims[1], 1);
+                chunkDims[1] = Convert.ToUInt64(Math.Floor((double)DefaultMaxChunkSizeBytes / (double)plane));
+                chunkDims[1] = Math.Min(chunkDims[1], (ulong)datasetHeight);
+                chunkDims[1] = Math.Max(chunkDims[1], 1);
             }
             return chunkDims;
         }
