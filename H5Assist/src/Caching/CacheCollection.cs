@@ -125,7 +125,7 @@ namespace H5Assist.Caching
                         H5ColumnCache<T> col = new H5ColumnCache<T>(fn);
                         _cachesToClear.Add(col);
                         dict.Add(k, col);
-                        return (H5ColumnCache<T>)col;
+                        return col;
                     }
 
                 }
@@ -172,7 +172,7 @@ namespace H5Assist.Caching
                         H5Cache1D<T> indexed = new H5Cache1D<T>(fn);
                         _cachesToClear.Add(indexed);
                         dict.Add(k, indexed);
-                        return (H5Cache1D<T>)indexed;
+                        return indexed;
                     }
 
                 }
@@ -185,7 +185,7 @@ namespace H5Assist.Caching
                     _cachesToClear.Add(indexed);
                     dict.Add(k, indexed);
                     _1DCaches.TryAdd(fn, dict);
-                    return (H5Cache1D<T>)indexed;
+                    return indexed;
                 }
             }
         }
@@ -211,7 +211,7 @@ namespace H5Assist.Caching
                         H5IndexedCache1D<T> indexed = new H5IndexedCache1D<T>(fn);
                         _cachesToClear.Add(indexed);
                         dict.Add(k, indexed);
-                        return (H5IndexedCache1D<T>)indexed;
+                        return indexed;
                     }
 
                 }
@@ -224,7 +224,7 @@ namespace H5Assist.Caching
                     _cachesToClear.Add(indexed);
                     dict.Add(k, indexed);
                     _indexedCaches.TryAdd(fn, dict);
-                    return (H5IndexedCache1D<T>)indexed;
+                    return indexed;
                 }
             }
         }
