@@ -69,7 +69,7 @@ namespace FiaTools
             float[] terrainElevations = t.ComputePointElevations(terrainPoints, true);
 
             // Read shapefile attributes
-            int[] ids = ((System.Collections.Generic.List<object>)pl1.GetValuesFromColumn("Index")).ToArray().Cast<int>().ToArray();
+            int[] ids = pl1.GetValuesFromColumn("Index").ToArray().Cast<int>().ToArray();
 
             //  Sample RAS Results
             RASGeometry rg = r.Geometry;
