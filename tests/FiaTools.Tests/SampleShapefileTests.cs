@@ -14,7 +14,7 @@ namespace FiaTools.Tests
         readonly SmallResult _res;
         public SampleShapefileTests(SmallResult res) { _res = res; }
 
-        static List<object> Column(PointFeatureLayer layer, string name) => (List<object>)layer.GetValuesFromColumn(name);
+        static List<object> Column(PointFeatureLayer layer, string name) => layer.GetValuesFromColumn(name);
 
         [Fact]
         public void SampleShapefileWritesTerrainMaxDepthAndWaterSurfaceAtEachPoint()
