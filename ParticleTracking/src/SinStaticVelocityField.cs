@@ -30,40 +30,40 @@ namespace ParticleTracking
             switch (Mode)
             {
                 case SinMode.SinXSinY:
-                    return new Vector2D((float)sinX, (float)sinY);
+                    return new Vector2D(sinX, sinY);
                 case SinMode.SinXCosY:
-                    return new Vector2D((float)sinX, (float)cosY);
+                    return new Vector2D(sinX, cosY);
                 case SinMode.CosXSinY:
-                    return new Vector2D((float)cosX, (float)sinY);
+                    return new Vector2D(cosX, sinY);
                 case SinMode.CosXCosY:
-                    return new Vector2D((float)cosX, (float)cosY);
+                    return new Vector2D(cosX, cosY);
 
                 case SinMode.SinYSinX:
-                    return new Vector2D((float)sinY, (float)sinX);
+                    return new Vector2D(sinY, sinX);
                 case SinMode.SinYCosX:
-                    return new Vector2D((float)sinY, (float)cosX);
+                    return new Vector2D(sinY, cosX);
                 case SinMode.CosYSinX:
-                    return new Vector2D((float)cosY, (float)sinX);
+                    return new Vector2D(cosY, sinX);
                 case SinMode.CosYCosX:
-                    return new Vector2D((float)cosY, (float)cosX);
+                    return new Vector2D(cosY, cosX);
 
                 case SinMode.SinXSinX:
-                    return new Vector2D((float)sinX, (float)sinX);
+                    return new Vector2D(sinX, sinX);
                 case SinMode.SinXCosX:
-                    return new Vector2D((float)sinX, (float)cosX);
+                    return new Vector2D(sinX, cosX);
                 case SinMode.CosXSinX:
-                    return new Vector2D((float)cosX, (float)sinX);
+                    return new Vector2D(cosX, sinX);
                 case SinMode.CosXCosX:
-                    return new Vector2D((float)cosX, (float)cosX);
+                    return new Vector2D(cosX, cosX);
 
                 case SinMode.SinYSinY:
-                    return new Vector2D((float)sinY, (float)sinY);
+                    return new Vector2D(sinY, sinY);
                 case SinMode.SinYCosY:
-                    return new Vector2D((float)sinY, (float)cosY);
+                    return new Vector2D(sinY, cosY);
                 case SinMode.CosYSinY:
-                    return new Vector2D((float)cosY, (float)sinY);
+                    return new Vector2D(cosY, sinY);
                 case SinMode.CosYCosY:
-                    return new Vector2D((float)cosY, (float)cosY);
+                    return new Vector2D(cosY, cosY);
                 // Any mode without a case throws.
                 default:
                     throw new NotSupportedException();
