@@ -113,7 +113,7 @@ Partial Public Class LandCoverLayer
             If (val = VariableNoData OrElse val = Single.MaxValue OrElse val = Single.MinValue OrElse Single.IsNaN(val)) Then
                 row(colName) = DBNull.Value
             Else
-                row(colName) = CSng(val)
+                row(colName) = val
             End If
         Else
             row(colName) = DBNull.Value
