@@ -233,8 +233,7 @@ Partial Public Class MeshFV2D
         Dim ptOnSeg As PointM = seg.MidPoint
         ' This casts from the segment midpoint along the normal onto the perimeter, with 1e-6
         ' passed on as the tolerance.
-        Dim ptOnPoly As PointOnPolyline = ccwperimeter.NearestPointOnPolyline(ptOnSeg, normal, 0.000001)
-        Return ptOnPoly
+        Return ccwperimeter.NearestPointOnPolyline(ptOnSeg, normal, 0.000001)
     End Function
 
     Private Function GetCellsAroundFacepoint(fp As Integer) As List(Of Integer)
@@ -302,8 +301,7 @@ Partial Public Class MeshFV2D
         Dim tolerance As Double = 0.000001
         Dim fact As New DelaunayTINFactory(tolerance)
         ' The TIN is built from the perimeter alone and is used only for the containment test.
-        Dim perimeterTIN As DevelopmentTin = fact.ComputeTIN(perimeter, Nothing, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
-        Return perimeterTIN
+        Return fact.ComputeTIN(perimeter, Nothing, Nothing, Nothing, False, Double.NaN, Nothing, Nothing, Nothing, Nothing, Double.NaN)
     End Function
 
     Private Function GetCCWPerimeter(perimeter As Polygon) As Polygon
