@@ -478,8 +478,7 @@ Partial Public Class MeshFV2D
             prob.Add(FaceLocations(fidx), v)
         Next
 
-        Dim z As Double = prob.SolveZ()       'This seems like the best, computes velocities that reverse across cell well
-        Return z
+        Return prob.SolveZ()       'This seems like the best, computes velocities that reverse across cell well
 
     End Function
 
