@@ -148,8 +148,7 @@ Partial Public Class MeshFV2D
 
         ' Complete must come after the last face is added and before Compute.
         coefs.Complete()
-        Dim vec = coefs.Compute(massFlux, massFluxY)
-        Return vec
+        Return coefs.Compute(massFlux, massFluxY)
     End Function
 
     ''' <summary>
