@@ -597,7 +597,7 @@ Partial Public Class MeshFV2D
         Dim overMaxFace As New List(Of Integer)
         For i = 0 To _cells.Count - 1
             ' Virtual cells are counted too, since every cell is scanned.
-            If _cells(i).Faces.Count > 8 Then
+            If _cells(i).Faces.Count > MAX_ALLOWED_FACE_COUNT_PER_CELL Then
                 overMaxFace.Add(i)
             End If
         Next
@@ -650,7 +650,7 @@ Partial Public Class MeshFV2D
             Dim cIdxsWE8sides As New HashSet(Of Integer)
             For cidx = 0 To NonVirtualCellCount - 1
                 Dim c As Cell = _cells(cidx)
-                If c.Faces.Count > 8 Then
+                If c.Faces.Count > MAX_ALLOWED_FACE_COUNT_PER_CELL Then
                     'find largest face w/o breaklines, and add it
                     Dim largeFaces As List(Of Integer) = c.Faces.Where(Function(fidx) Faces(fidx).InternalPoints.IsNullOrEmpty).OrderByDescending(Function(fidx) Me.FaceSimpleLength(fidx)).ToList
 
