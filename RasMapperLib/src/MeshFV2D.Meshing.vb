@@ -753,7 +753,7 @@ Partial Public Class MeshFV2D
 
         Dim cFpList As List(Of Integer) = CellFacePoints(cIdx)
         ' If we already have eight points we can't insert another facepoint.
-        If cFpList.Count >= 8 Then Return False
+        If cFpList.Count >= MAX_ALLOWED_FACE_COUNT_PER_CELL Then Return False
 
         ' Get the area of the polygon through the cell's facepoints
         Dim splitCenterList As PointMs = New PointMs(cFpList.Select(Function(fpIdx) FacePoints(fpIdx).PointM))
