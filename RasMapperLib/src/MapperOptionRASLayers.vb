@@ -184,11 +184,11 @@ Public Class MapperOptionRASLayers
 
         Dim b As Button = DirectCast(sender, Button)
         Dim s As Symbology = GetSymbol(b)
-        Dim yy As Graphics = e.Graphics
+        Dim g As Graphics = e.Graphics
         ' The size comes from btn2DPoints for every point button, so all point buttons must stay
         ' the same size. At 50x23 this gives a 46x19 area at (2,2).
         Dim r As Rectangle = New Rectangle(2, 2, Me.btn2DPoints.ClientSize.Width - 4, Me.btn2DPoints.ClientSize.Height - 4)
-        s.PointSymbol.Plot(yy, r)
+        s.PointSymbol.Plot(g, r)
 
     End Sub
 
@@ -221,12 +221,12 @@ Public Class MapperOptionRASLayers
                                                         btnStructures.Paint, btnErrorsLine.Paint
         Dim b As Button = DirectCast(sender, Button)
         Dim s As Symbology = GetSymbol(b)
-        Dim yy As Graphics = e.Graphics
+        Dim g As Graphics = e.Graphics
         ' The inset is twice the flat border width set in SetButton. At 50x23 with border 2, the
         ' line runs from x 4 to x 46 at y 11.
         Dim midpoint As Integer = b.Height \ 2
         Dim bb As Integer = b.FlatAppearance.BorderSize
-        yy.DrawLine(s.Pen, 2 * bb, midpoint, b.Width - 2 * bb, midpoint)
+        g.DrawLine(s.Pen, 2 * bb, midpoint, b.Width - 2 * bb, midpoint)
     End Sub
 
     Private Sub polygon_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _
@@ -248,7 +248,7 @@ Public Class MapperOptionRASLayers
 
         Dim b As Button = DirectCast(sender, Button)
         Dim s As Symbology = GetSymbol(b)
-        Dim yy As Graphics = e.Graphics
+        Dim g As Graphics = e.Graphics
         ' The fill is inset by half the outline width so the outline stays inside the button.
         ' Border 2 gives bb 3 and r0 (3,3,44,17). A pen of width 3 gives 3 + 1.5, which CInt
         ' rounds to even, so bb is 4 and r1 is (4,4,42,15).
@@ -257,15 +257,15 @@ Public Class MapperOptionRASLayers
         Dim oi As Integer = 2
         Dim r0 As New Rectangle(bb, bb, b.ClientSize.Width - 2 * bb, b.ClientSize.Height - 2 * bb)
         Dim white As New Pen(Color.White, oi)
-        yy.DrawRectangle(white, r0)
+        g.DrawRectangle(white, r0)
         white.Dispose()
         bb = CInt(bb + borwd / 2)
         Dim r1 As New Rectangle(bb, bb, b.ClientSize.Width - 2 * bb, b.ClientSize.Height - 2 * bb)
-        yy.FillRectangle(s.PolygonBrush, r1)
+        g.FillRectangle(s.PolygonBrush, r1)
         ' The outline takes the brush color at full alpha, so it stays opaque when the fill is
         ' translucent.
         white = New Pen(Color.FromArgb(255, s.PolygonBrush.Color.R, s.PolygonBrush.Color.G, s.PolygonBrush.Color.B), s.Pen.Width)
-        yy.DrawRectangle(white, r1)
+        g.DrawRectangle(white, r1)
         white.Dispose()
     End Sub
 #End Region
