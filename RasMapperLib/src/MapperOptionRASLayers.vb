@@ -256,17 +256,17 @@ Public Class MapperOptionRASLayers
         Dim bb As Integer = b.FlatAppearance.BorderSize + 1
         Dim oi As Integer = 2
         Dim r0 As New Rectangle(bb, bb, b.ClientSize.Width - 2 * bb, b.ClientSize.Height - 2 * bb)
-        Dim white As New Pen(Color.White, oi)
-        g.DrawRectangle(white, r0)
-        white.Dispose()
+        Dim outlinePen As New Pen(Color.White, oi)
+        g.DrawRectangle(outlinePen, r0)
+        outlinePen.Dispose()
         bb = CInt(bb + borwd / 2)
         Dim r1 As New Rectangle(bb, bb, b.ClientSize.Width - 2 * bb, b.ClientSize.Height - 2 * bb)
         g.FillRectangle(s.PolygonBrush, r1)
         ' The outline takes the brush color at full alpha, so it stays opaque when the fill is
         ' translucent.
-        white = New Pen(Color.FromArgb(255, s.PolygonBrush.Color.R, s.PolygonBrush.Color.G, s.PolygonBrush.Color.B), s.Pen.Width)
-        g.DrawRectangle(white, r1)
-        white.Dispose()
+        outlinePen = New Pen(Color.FromArgb(255, s.PolygonBrush.Color.R, s.PolygonBrush.Color.G, s.PolygonBrush.Color.B), s.Pen.Width)
+        g.DrawRectangle(outlinePen, r1)
+        outlinePen.Dispose()
     End Sub
 #End Region
 
