@@ -524,7 +524,7 @@ Public Class ImportRasterMetData
         Success = True
         Close()
     End Sub
-    Private Shared Sub asdf(hw As H5Writer, h5Dataset As String, tsR As ITimeSeriesRaster(Of Single), times As IList(Of Date), prog As ProgressReporter)
+    Private Shared Sub WriteTimeSeriesAndOptimize(hw As H5Writer, h5Dataset As String, tsR As ITimeSeriesRaster(Of Single), times As IList(Of Date), prog As ProgressReporter)
         H5RasterWriter.WriteTimeSeriesRaster(hw, tsR, h5Dataset, -9999, prog)
         prog.ReportMessage("Writing vertically chunked dataset...")
         H5RasterWriter.OptimizeForVerticalReading(hw, h5Dataset, prog)
