@@ -42,7 +42,7 @@ Public Class InitialConditionState
             'velocity render for faces
             Dim VelRend As New Render.VelocityRenderer(rslt)
 
-            Dim forMeshFaceVelocities(forGeometry.D2FlowArea.FeatureCount - 1)() As Single
+            Dim forMeshCellWaterSurfaces(forGeometry.D2FlowArea.FeatureCount - 1)() As Single
             Dim forMeshFaceFlux(forGeometry.D2FlowArea.FeatureCount - 1)() As Single
 
             ' Step number shown in progress messages; it only advances when a step actually runs.
@@ -110,7 +110,7 @@ Public Class InitialConditionState
 
                     ' This array holds cell water surfaces; the constructor stores it as
                     ' MeshCellWaterSurfaces and the flux array as MeshFaceVelocities.
-                    forMeshFaceVelocities(area) = area_results
+                    forMeshCellWaterSurfaces(area) = area_results
                     forMeshFaceFlux(area) = face_results_flux
                 Next
                 i += 1
@@ -225,7 +225,7 @@ Public Class InitialConditionState
             End If
 
             Return New InitialConditionState(forGeometry, forCrossSectionWaterSurface, forCrossSectionFlow,
-                                             forStorageAreaWaterSurface.ToArray, forMeshFaceVelocities, forMeshFaceFlux)
+                                             forStorageAreaWaterSurface.ToArray, forMeshCellWaterSurfaces, forMeshFaceFlux)
         Catch ex As Exception
             Return Nothing
         End Try
