@@ -175,24 +175,24 @@ Public Class InlineStructureLayer
 
         Dim elevComputer As Func(Of OxyPlottables) = Function() New OxyPlottables
         Dim lidBankComputers As Func(Of OxyPlottables) = Function() New OxyPlottables
-        Dim extentccm As RASResultsMap = Nothing
+        Dim elevationMap As RASResultsMap = Nothing
         ' Starts at Double.MaxValue so that any real elevation compared against it is lower.
         Dim elevMin = Double.MaxValue
 
-        ' With no results, extentccm stays Nothing and the outlet call gets a one-item list
+        ' With no results, elevationMap stays Nothing and the outlet call gets a one-item list
         ' holding Nothing. If results exist but hold no elevation map, a new elevation map is
         ' built from them.
         If result IsNot Nothing Then
             Dim maps = result.FindAllMaps()
-            extentccm = maps.Where(Function(resMap) resMap.MapType = MapTypes.Elevation).FirstOrDefault
-            If extentccm Is Nothing Then extentccm = New RASResultsMap(result, MapTypes.Elevation)
+            elevationMap = maps.Where(Function(resMap) resMap.MapType = MapTypes.Elevation).FirstOrDefault
+            If elevationMap Is Nothing Then elevationMap = New RASResultsMap(result, MapTypes.Elevation)
         End If
 
         Dim dsComputer As Func(Of OxyPlottables) = Nothing
         ' This must run before CombineComputers and AddUserDefinedWeirToPayloadList, because both
         ' use the computers and elevMin passed in here.
         Me._structLayer.GetOutletOxyComputers(fid, StructureLayer.StructureType.Inline, elevComputer, lidBankComputers,
-                                              {extentccm}.ToList(), elevMin, dsComputer)
+                                              {elevationMap}.ToList(), elevMin, dsComputer)
 
         Dim pfPayloadList As New List(Of LinePlotter.ProfileWithTerrainPayload)
         Dim cxComputer = LinePlotter.CombineComputers(elevComputer, lidBankComputers)
