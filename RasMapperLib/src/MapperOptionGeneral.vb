@@ -163,8 +163,8 @@ Public Class MapperOptionGeneral
     End Sub
 
     Private Sub Pen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMeasure.Click
-        Dim curBrush As Pen = _measurePen
-        Dim f As New SelectPen(curBrush)
+        Dim curPen As Pen = _measurePen
+        Dim f As New SelectPen(curPen)
         f.StartPosition = FormStartPosition.CenterParent
         If (DialogResult.OK = f.ShowDialog(Me)) Then
             _measurePen = f.Pen
