@@ -178,14 +178,14 @@ Public Class ImportRasterMetData
         Dim grSummaries = GdalRasterSummary.ParseCollection(_gdrc)
         ' Connection strings are mapped back to plain filenames so the grid shows paths relative
         ' to the key file.
-        Dim keyDirectory = mapping.Backward(_keyConnectionString)
+        Dim keyFilename = mapping.Backward(_keyConnectionString)
         'load all info into table
         Dim firstDurEq0 As New Dictionary(Of Date, List(Of Tuple(Of Integer, Date)))
         For Each summaryObj In grSummaries
             Dim connString = summaryObj.ConnectionString
             Dim fn = mapping.Backward(connString)
 
-            Dim relative = Utilities.Path.MakeRelative(fn, keyDirectory)
+            Dim relative = Utilities.Path.MakeRelative(fn, keyFilename)
             Dim numBands = summaryObj.BandCount
             For n = 1 To numBands
                 Dim ts = summaryObj.BandTimestamps(n - 1)
