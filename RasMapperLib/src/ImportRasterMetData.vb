@@ -180,7 +180,7 @@ Public Class ImportRasterMetData
         ' to the key file.
         Dim keyFilename = mapping.Backward(_keyConnectionString)
         'load all info into table
-        Dim firstDurEq0 As New Dictionary(Of Date, List(Of Tuple(Of Integer, Date)))
+        Dim rowsByTimestamp As New Dictionary(Of Date, List(Of Tuple(Of Integer, Date)))
         For Each summaryObj In grSummaries
             Dim connString = summaryObj.ConnectionString
             Dim fn = mapping.Backward(connString)
@@ -216,19 +216,19 @@ Public Class ImportRasterMetData
                 ' The cell order must follow the order in which the columns were added: object,
                 ' filename, band, use, time, forecast.
                 Dim rowIdx = dgv.Rows.Add(bid, relative, n, True, tsStr, fitStr)
-                If firstDurEq0.ContainsKey(ts) Then
-                    firstDurEq0(ts).Add(New Tuple(Of Integer, Date)(rowIdx, fit))
+                If rowsByTimestamp.ContainsKey(ts) Then
+                    rowsByTimestamp(ts).Add(New Tuple(Of Integer, Date)(rowIdx, fit))
                 Else
                     Dim lst = New List(Of Tuple(Of Integer, Date))
                     lst.Add(New Tuple(Of Integer, Date)(rowIdx, fit))
-                    firstDurEq0(ts) = lst
+                    rowsByTimestamp(ts) = lst
                 End If
 
             Next
         Next
 
         Dim cnt = 0
-        For Each kvp In firstDurEq0
+        For Each kvp In rowsByTimestamp
             ' Rows sharing a timestamp are sorted by forecast issue time and all but the last are
             ' unchecked, so the newest forecast stays selected. For example, three rows at 06:00
             ' with forecasts at 00:00, 03:00 and 05:00 leave only the 05:00 row checked and add 2
