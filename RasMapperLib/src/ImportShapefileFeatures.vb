@@ -398,11 +398,11 @@ Public Class ImportShapefileFeatures
         Dim bmap As New Bitmap(rMap.Cols, rMap.Rows)
         Dim values As Single() = Nothing
         Using New WaitCursor(Me)
-            Dim y As TerrainLayer = CType(Me.cbTerrain.SelectedItem, TerrainLayer)
-            If y IsNot Nothing Then
-                y.Resample(rMap, values)
-                Dim originalBmap As Bitmap = y.ComputeBitmapSimple(values, rMap.Cols, rMap.Rows)
-                y.ComputeBitmap(rMap, bmap, New Integer(values.Length - 1) {}, values, originalBmap, values)
+            Dim terrain As TerrainLayer = CType(Me.cbTerrain.SelectedItem, TerrainLayer)
+            If terrain IsNot Nothing Then
+                terrain.Resample(rMap, values)
+                Dim originalBmap As Bitmap = terrain.ComputeBitmapSimple(values, rMap.Cols, rMap.Rows)
+                terrain.ComputeBitmap(rMap, bmap, New Integer(values.Length - 1) {}, values, originalBmap, values)
 
                 ' This finds the furthest column and row holding a non-transparent pixel. When
                 ' both are above zero, the picture becomes the top-left maxAlphaX + 1 by maxAlphaY + 1
