@@ -53,19 +53,19 @@ Partial Public Class LandCoverLayer
                     Return Nothing
                 End If
             Else
-                Dim g As IResample(Of Integer)
+                Dim baseResampler As IResample(Of Integer)
                 If (_hasRasterFile) Then
                     Dim t = TiffTileProvider()
                     If t Is Nothing Then Return Nothing
-                    g = t.PyramidLevel(0).AsRasterizer()
+                    baseResampler = t.PyramidLevel(0).AsRasterizer()
                 Else
-                    g = ConstantValueResampler(Of Integer).None()
+                    baseResampler = ConstantValueResampler(Of Integer).None()
                 End If
 
                 Dim cls = Classification()
                 If cls Is Nothing Then Return Nothing
                 Dim polys = GetPolysAsMappedTuples(cls)
-                Dim resampl As New ClassificationResampler(g, polys, cls)
+                Dim resampl As New ClassificationResampler(baseResampler, polys, cls)
                 _resampler = resampl
             End If
             Return _resampler
