@@ -84,10 +84,10 @@ Public Class InterpolatedSurfaceFill
         Else
             ' The histogram spans the given minimum to maximum, so only the extremes and quantiles
             ' of the input survive.
-            Dim f As New Histogram(values.Min, values.Max)
-            f.AddQuantiles(1, Array.AsReadOnly(values))
+            Dim hist As New Histogram(values.Min, values.Max)
+            hist.AddQuantiles(1, Array.AsReadOnly(values))
 
-            _ColorValues = MakeValuesArray(f)
+            _ColorValues = MakeValuesArray(hist)
         End If
         _RegenerateForScreen = regenForScreen
         CreateColorsArray()
