@@ -74,10 +74,10 @@ Public Class MapperOptionProjection
             ' shown.
             If fi.Length < 1024 * 10 Then
                 FileStr = System.IO.File.ReadAllText(filename)
-                Dim s As Geospatial.GDALAssist.Projection = Geospatial.GDALAssist.Projection.FromFile(filename)
+                Dim fileProjection As Geospatial.GDALAssist.Projection = Geospatial.GDALAssist.Projection.FromFile(filename)
                 ' Runs on every filename change, including each keystroke, so the message box can
                 ' appear repeatedly while a path is typed.
-                If s.IsValid = Geospatial.GDALAssist.SRSValidation.NoSRS Then
+                If fileProjection.IsValid = Geospatial.GDALAssist.SRSValidation.NoSRS Then
                     Me.pbWarning.Visible = True
                     Me.lblCorrupt.Visible = True
                     MessageBox.Show("GDAL issued a warning that this projection file is corrupted.  You may experience problems using HEC-RAS with this projection file.", "Corrupt Projection", MessageBoxButtons.OK, MessageBoxIcon.Warning)
