@@ -244,9 +244,9 @@ Partial Public Class InterpolatedLayer
         ' This is the zenith angle, so its cosine is the sine of the sun altitude and its sine is
         ' the cosine. At altitude 45 both are about 0.707. At altitude 90 sin_altitude is 1 and
         ' cos_altitude is 0.
-        Dim altitude_rad As Double = (90.0! - altitude_deg) * Math.PI / 180.0
-        Dim sin_altitude As Single = Math.Cos(altitude_rad)
-        Dim cos_altitude As Single = Math.Sin(altitude_rad)
+        Dim zenith_rad As Double = (90.0! - altitude_deg) * Math.PI / 180.0
+        Dim sin_altitude As Single = Math.Cos(zenith_rad)
+        Dim cos_altitude As Single = Math.Sin(zenith_rad)
 
         ' Converts a compass azimuth, clockwise from north, into a math angle, counter-clockwise
         ' from east. Azimuth 315 gives 135. Azimuth 0 gives 450, which wraps to 90.
