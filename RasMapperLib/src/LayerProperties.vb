@@ -146,9 +146,9 @@ Public Class LayerProperties
       If sFill IsNot Nothing Then cbScreenHistogram.Checked = sFill.RegenerateForScreen
 
       If TypeOf _layer Is InterpolatedLayer Then
-        Dim rm As InterpolatedLayer = CType(_layer, InterpolatedLayer)
+        Dim il As InterpolatedLayer = CType(_layer, InterpolatedLayer)
         chkSurface.Enabled = True
-        chkSurface.Checked = rm.PlotSurface
+        chkSurface.Checked = il.PlotSurface
       Else
         chkSurface.Enabled = False
         chkSurface.Checked = True
