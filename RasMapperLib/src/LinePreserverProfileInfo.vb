@@ -241,17 +241,15 @@ Public Class LinePreserverProfileInfo
             'Determine the search radius at the newly adjusted cross section point locations based on the extents
             'of the original cross section
             Dim snapDist As Double = Double.MinValue
-            ' Despite the names, newXSExtent holds the original polyline's extent and origXSExtent
-            ' holds the current one.
-            Dim newXSExtent = _origXSPolyline.GetExtent
-            Dim origXSExtent = _xsLayer.GetPolyline(_xsid).GetExtent
-            Dim dist As Double = newXSExtent.DistanceTo(origXSExtent.LowerMidside)
+            Dim origXSExtent = _origXSPolyline.GetExtent
+            Dim newXSExtent = _xsLayer.GetPolyline(_xsid).GetExtent
+            Dim dist As Double = origXSExtent.DistanceTo(newXSExtent.LowerMidside)
             If dist > snapDist Then snapDist = dist
-            dist = newXSExtent.DistanceTo(origXSExtent.RightMidside)
+            dist = origXSExtent.DistanceTo(newXSExtent.RightMidside)
             If dist > snapDist Then snapDist = dist
-            dist = newXSExtent.DistanceTo(origXSExtent.UpperMidside)
+            dist = origXSExtent.DistanceTo(newXSExtent.UpperMidside)
             If dist > snapDist Then snapDist = dist
-            dist = newXSExtent.DistanceTo(origXSExtent.LeftMidside)
+            dist = origXSExtent.DistanceTo(newXSExtent.LeftMidside)
             If dist > snapDist Then snapDist = dist
             ' The greatest midside distance is doubled and raised to at least the current line
             ' length. Example: 40 becomes 80, and with a line length of 500 the search radius is
