@@ -123,19 +123,19 @@ Public Class LinePreserverProfileInfo
         ' The current bank points are projected onto the current line to get their distances along
         ' it. The original bank stations come from construction.
         Dim pOnPline As PointOnPolyline = bl.NearestPointOnPolyline(lppt)
-        Dim origLpDist As Double = _xsLayer.GetPolyline(_xsid).DistanceAlong(pOnPline)
+        Dim newLpDist As Double = _xsLayer.GetPolyline(_xsid).DistanceAlong(pOnPline)
         Dim origBankLeft As Single = _origXSBankPointStaElev.Item1 'Use the original line, not AXIS.
 
         Dim rppt As PointM = _xsLayer.GetRightBankPoint(_xsid)
         Dim rpOnPLine As PointOnPolyline = bl.NearestPointOnPolyline(rppt)
-        Dim origRpDist As Double = _xsLayer.GetPolyline(_xsid).DistanceAlong(rpOnPLine)
+        Dim newRpDist As Double = _xsLayer.GetPolyline(_xsid).DistanceAlong(rpOnPLine)
         Dim origBankRight As Single = _origXSBankPointStaElev.Item2
 
         ' For EntireXS neither check runs, so the linear-reference branch is always taken.
         Dim areSame As Boolean = True
         If _xsSubset = XSProfileFromElevationPoints.XSSubSet.ChannelOnly Then
             Dim origChanWidth As Single = origBankRight - origBankLeft
-            Dim newChanWidth As Double = origRpDist - origLpDist
+            Dim newChanWidth As Double = newRpDist - newLpDist
             ' Uses a 1% tolerance: an original channel width of 200 accepts new widths from 198 to
             ' 202.
             If Math.Abs(origChanWidth - newChanWidth) > (origChanWidth * 0.01) Then areSame = False
@@ -144,7 +144,7 @@ Public Class LinePreserverProfileInfo
             ' line end. Example: length 500 with banks at 150 and 350 gives 300, with a tolerance
             ' of 3.
             Dim origWS = origBankLeft + (_origXSPolyline.Length - origBankRight)
-            Dim newWS = origLpDist + (_xsLayer.GetPolyline(_xsid).Length - origRpDist)
+            Dim newWS = newLpDist + (_xsLayer.GetPolyline(_xsid).Length - newRpDist)
             If Math.Abs(origWS - newWS) > (origWS * 0.01) Then areSame = False
         End If
 
@@ -167,11 +167,11 @@ Public Class LinePreserverProfileInfo
                 ' Keeps computed terrain points on the side not being replaced. For EntireXS no
                 ' computed points are kept.
                 If _xsSubset = XSProfileFromElevationPoints.XSSubSet.ChannelOnly Then
-                    If pts.X < origLpDist OrElse pts.X > origRpDist Then
+                    If pts.X < newLpDist OrElse pts.X > newRpDist Then
                         newProfile.Add(pts.X, pts.Y) 'Add original points that are outside of the bank locations represented by the adjusted cross section profile.
                     End If
                 ElseIf _xsSubset = XSProfileFromElevationPoints.XSSubSet.OverBanksOnly Then
-                    If pts.X >= origLpDist AndAlso pts.X <= origRpDist Then
+                    If pts.X >= newLpDist AndAlso pts.X <= newRpDist Then
                         newProfile.Add(pts.X, pts.Y) 'Add original points that are inside of the bank locations represented by the adjusted cross section profile.
                     End If
                 End If
@@ -182,7 +182,7 @@ Public Class LinePreserverProfileInfo
             Dim pointMovedByAGivenAmount As Boolean = False
             ' Offset from original to new stationing. Example: left bank moved from 150 to 170
             ' gives an offset of 20, so an original point at 160 lands at 180.
-            Dim baseStationInNew As Double = origLpDist - origBankLeft
+            Dim baseStationInNew As Double = newLpDist - origBankLeft
             Dim adjustedStaforComp As Double = 0.0
 
             Dim origXSStaDelta As Double
