@@ -143,9 +143,9 @@ Public Class LinePreserverProfileInfo
             ' Overbank width is the left bank station plus the distance from the right bank to the
             ' line end. Example: length 500 with banks at 150 and 350 gives 300, with a tolerance
             ' of 3.
-            Dim origWS = origBankLeft + (_origXSPolyline.Length - origBankRight)
-            Dim newWS = newLpDist + (_xsLayer.GetPolyline(_xsid).Length - newRpDist)
-            If Math.Abs(origWS - newWS) > (origWS * 0.01) Then areSame = False
+            Dim origOverbankWidth = origBankLeft + (_origXSPolyline.Length - origBankRight)
+            Dim newOverbankWidth = newLpDist + (_xsLayer.GetPolyline(_xsid).Length - newRpDist)
+            If Math.Abs(origOverbankWidth - newOverbankWidth) > (origOverbankWidth * 0.01) Then areSame = False
         End If
 
         If areSame Then 'We can use the measurement like a linear reference measure since we didn't change the bank locations.
