@@ -642,16 +642,15 @@ Partial Public Class MeshFV2D
                 ifc = facepointObj.CCWFaceByLocalIndex(ifc)
             Loop Until ifc = vArcCW 'Continue if facepoint around the other side of shallow cell is inundated
 
-            ' Despite its name, this is the global index of the clockwise end face. It is added
-            ' only when that face is not hydraulically connected, so a connected end is never
-            ' counted.
-            Dim vArcCCWG As Integer = facepointObj.Faces(vArcCW)
-            If Not faceWSs(vArcCCWG).IsHydraulicallyConnected Then
-                Dim fnorm As ParticleTracking.Vector2D = FaceNormal(vArcCCWG)
-                Dim v As Single = perpendicularFaceVelocities(vArcCCWG)
-                sumPx += fnorm.X * v * FaceInvLengths(vArcCCWG)
-                sumPy += fnorm.Y * v * FaceInvLengths(vArcCCWG)
-                velCoef.AddWeightedFaceNormal(fnorm, FaceInvLengths(vArcCCWG))
+            ' The global index of the clockwise end face. It is added only when that face is not
+            ' hydraulically connected, so a connected end is never counted.
+            Dim vArcCWG As Integer = facepointObj.Faces(vArcCW)
+            If Not faceWSs(vArcCWG).IsHydraulicallyConnected Then
+                Dim fnorm As ParticleTracking.Vector2D = FaceNormal(vArcCWG)
+                Dim v As Single = perpendicularFaceVelocities(vArcCWG)
+                sumPx += fnorm.X * v * FaceInvLengths(vArcCWG)
+                sumPy += fnorm.Y * v * FaceInvLengths(vArcCWG)
+                velCoef.AddWeightedFaceNormal(fnorm, FaceInvLengths(vArcCWG))
             End If
 
             velCoef.Complete()
