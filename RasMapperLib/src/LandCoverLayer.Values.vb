@@ -19,14 +19,14 @@ Partial Public Class LandCoverLayer
         For i As Integer = 0 To Count - 1
             retValues(i) = VariableNoData
         Next
-        Dim mannVar = _baseParameters?.FirstOrDefault(Function(v) v.VariableName.RoughlyEquals(variableName))
-        If mannVar Is Nothing Then Return retValues
+        Dim overrideParam = _baseParameters?.FirstOrDefault(Function(v) v.VariableName.RoughlyEquals(variableName))
+        If overrideParam Is Nothing Then Return retValues
 
         Dim names = GetNames()
         For i As Integer = 0 To Count - 1
             Dim className = names(i)
             Dim value As Single
-            If (mannVar.Values.TryGetValue(className, value)) Then
+            If (overrideParam.Values.TryGetValue(className, value)) Then
                 retValues(i) = value
             Else
                 'leave it nodata
