@@ -46,10 +46,10 @@ Partial Public Class LandCoverLayer
                     ' Edge tiles still span a full 256 by 256 cells and can extend past the
                     ' extent.
                     Dim denseRaster As New RasterM(256, 256, tileXCoordSecond, tileXCoord, tileYCoord, tileYCoordSecond)
-                    Dim manTile(65535) As Single '  256x256
-                    Utility.Math.ArraySetAll(manTile, VariableNoData)
-                    manTile = getTileValues(manTile, denseRaster)
-                    writer.WriteTile(tileInd, manTile)
+                    Dim tileValues(65535) As Single '  256x256
+                    Utility.Math.ArraySetAll(tileValues, VariableNoData)
+                    tileValues = getTileValues(tileValues, denseRaster)
+                    writer.WriteTile(tileInd, tileValues)
                 Next
             Next
         End Using
