@@ -13,19 +13,19 @@ Public Structure LinearShape
     End Sub
 
     Public Sub InterpolationWeights(ByVal p As PointM, ByRef lambda0 As Double, ByRef lambda1 As Double)
-        Dim t As Double = pt0.DistanceTo(p)
+        Dim d0 As Double = pt0.DistanceTo(p)
         Dim d1 As Double = pt1.DistanceTo(p)
-        ' d0 is the sum of the distances from p to each end.
-        Dim d0 As Double = t + d1
+        ' The sum of the distances from p to each end.
+        Dim dSum As Double = d0 + d1
         ' The sum is zero only when p and both ends coincide, so the weight is split evenly.
-        If (d0 = 0) Then
+        If (dSum = 0) Then
             lambda0 = 0.5
             lambda1 = 0.5
             Return
         End If
         ' Each end is weighted by the other end's distance, e.g. distances 1 and 3 give lambda0
         ' 0.75, lambda1 0.25; the weights always sum to 1.
-        lambda0 = d1 / d0
+        lambda0 = d1 / dSum
         lambda1 = 1 - lambda0
     End Sub
 End Structure
