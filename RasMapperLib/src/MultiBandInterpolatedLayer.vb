@@ -544,16 +544,16 @@ Public Class MultiBandInterpolatedLayer
             Try
 
                 Dim srcs = GDALRaster.GetVRTSources(SourceFilename)
-                Dim dss As New Dictionary(Of String, DateTime())
+                Dim sourceDatetimes As New Dictionary(Of String, DateTime())
 
                 For Each src In srcs
                     If Not src.RoughlyEquals(SourceFilename) Then
                         Try
                             Using gdRaster As New GDALRaster(src)
-                                dss(src) = gdRaster.TryParseDatetimesPerBand
+                                sourceDatetimes(src) = gdRaster.TryParseDatetimesPerBand
                             End Using
                         Catch ex As Exception
-                            dss(src) = Nothing
+                            sourceDatetimes(src) = Nothing
                         End Try
                     End If
                 Next
@@ -562,12 +562,12 @@ Public Class MultiBandInterpolatedLayer
                         Dim vrtSrc As String = ""
                         Dim bandSrc As Integer
                         gdRaster.TryIdentifyVRTFileForBand(bandNum, vrtSrc, bandSrc)
-                        ' bandSrc is 1-based, hence the - 1 below. A source missing from dss
+                        ' bandSrc is 1-based, hence the - 1 below. A source missing from sourceDatetimes
                         ' makes the lookup throw, and the outer Catch ends the loop.
-                        If (Not String.IsNullOrEmpty(vrtSrc)) AndAlso bandSrc > 0 AndAlso dss(vrtSrc) IsNot Nothing Then
+                        If (Not String.IsNullOrEmpty(vrtSrc)) AndAlso bandSrc > 0 AndAlso sourceDatetimes(vrtSrc) IsNot Nothing Then
                             ' This format has no milliseconds, unlike the one in
                             ' TrySaveDateTimes.
-                            gdRaster.SetMetadataItem(bandNum, "Timestamp", dss(vrtSrc)(bandSrc - 1).ToString("ddMMMyyyy HH:mm:ss"), "")
+                            gdRaster.SetMetadataItem(bandNum, "Timestamp", sourceDatetimes(vrtSrc)(bandSrc - 1).ToString("ddMMMyyyy HH:mm:ss"), "")
                         End If
                     Next
                 End Using
