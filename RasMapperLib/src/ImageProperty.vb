@@ -2,7 +2,7 @@ Imports Geospatial.GDALAssist
 
 Public Class ImageProperty
 
-    Private Sub WMSProperty_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub ImageProperty_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         EnsureResampleMethodsLoaded()
     End Sub
 
