@@ -361,7 +361,7 @@ Public Class ImportShapefileFeatures
         End If
     End Sub
 
-    Private Sub ImportShapefile_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+    Private Sub ImportShapefileFeatures_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         Me.CenterToParent()
         UpdatePBMapImage(DefaultExtent())
     End Sub
