@@ -340,7 +340,7 @@ Public Class ManageGeometryAssociation
         CType(row.Cells(colIdx), DataGridViewComboBoxCell).DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing
     End Sub
 
-    Private Sub ManageGeometryTerrains_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub ManageGeometryAssociation_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' Load runs inside ShowDialog, after all rows exist, so the stored index is valid here. -1
         ' means the selected layer matched no row.
         If _selIdx <> -1 Then
