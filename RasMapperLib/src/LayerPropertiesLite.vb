@@ -139,7 +139,7 @@ Public Class LayerPropertiesLite
         _loadingData = False
     End Sub
 
-    Private Sub LayerProperties_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub LayerPropertiesLite_Load(sender As Object, e As EventArgs) Handles Me.Load
 
         ' position this form
         If _ownerForm IsNot Nothing Then
@@ -369,7 +369,7 @@ Public Class LayerPropertiesLite
 
 #End Region
 
-    Private Sub LayerProperties_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+    Private Sub LayerPropertiesLite_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         'if the layer isn't selected make it so
         If Not If(SharedData.RasMapper.tvw.SelectedNode?.Equals(_layer), False) Then
             SharedData.RasMapper.tvw.SelectedNode = _layer
