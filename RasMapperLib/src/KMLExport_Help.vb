@@ -40,7 +40,7 @@ Public Class KMLExport_Help
     ''' <summary>
     ''' Setting Owner keeps this window above the owner and minimises it with the owner.
     ''' </summary>
-    Private Sub RasterCalculator_Help_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub KMLExport_Help_Load(sender As Object, e As EventArgs) Handles Me.Load
         If _ownerForm IsNot Nothing Then
             Me.CenterOn(_ownerForm)
             Me.Owner = _ownerForm
