@@ -208,7 +208,7 @@ Partial Public Class MeshFV2D
             For ifp As Integer = 0 To FacePoints.Count - 1
                 ' True is written as -1 and False as 0, matching Visual Basic's integer value of
                 ' True.
-                br.AddRow(If(FacePointIsPerimeter(ifp), CInt(-1), CInt(0)))
+                br.AddRow(If(FacePointIsPerimeter(ifp), -1, 0))
             Next
         End Using
 
