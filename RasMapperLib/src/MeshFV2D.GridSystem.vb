@@ -358,9 +358,7 @@ Partial Public Class MeshFV2D
         meshTin = del.ComputeTIN(Nothing, Nothing, cellCenters, Nothing, False, Double.NaN, ReportProgress,
                                  Nothing, GetMassPoint_DeleteDupl, MBR, Double.NaN)
 
-        Dim dupVal As Boolean = ValidateDuplicatePoints(meshTin, cellCenters, counter)
-
-        Return dupVal
+        Return ValidateDuplicatePoints(meshTin, cellCenters, counter)
 
     End Function
 
