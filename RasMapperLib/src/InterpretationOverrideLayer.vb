@@ -171,7 +171,7 @@ Public Class InterpretationOverrideLayer
 
         If hr.ExistsAsDataset(BaseOverrideDataset) Then
             Dim vnames As New List(Of String)
-            Dim namesByVarName As New Dictionary(Of String, Single())
+            Dim valuesByVarName As New Dictionary(Of String, Single())
             Dim s As Dictionary(Of H5Assist.Identifiers.CompoundFieldDefinition, Array) = hr.ReadCompoundElements(BaseOverrideDataset)
 
             For Each e In s
@@ -180,13 +180,13 @@ Public Class InterpretationOverrideLayer
                 If e.Key.Name.RoughlyEquals(LCColumnName) Then
                     vnames.AddRange(TryCast(e.Value, String()))
                 Else
-                    namesByVarName.Add(e.Key.Name, TryCast(e.Value, Single()))
+                    valuesByVarName.Add(e.Key.Name, TryCast(e.Value, Single()))
                 End If
             Next
 
             _baseVariableOverrides = New ParameterSet
             If vnames IsNot Nothing AndAlso vnames.Count > 0 Then
-                For Each kvp In namesByVarName
+                For Each kvp In valuesByVarName
                     Dim p As New Parameter(kvp.Key)
                     For i As Integer = 0 To vnames.Count - 1
                         Dim vname As String = vnames(i)
