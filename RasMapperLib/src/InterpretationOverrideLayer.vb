@@ -170,7 +170,7 @@ Public Class InterpretationOverrideLayer
         End If
 
         If hr.ExistsAsDataset(BaseOverrideDataset) Then
-            Dim vnames As New List(Of String)
+            Dim lcNames As New List(Of String)
             Dim valuesByVarName As New Dictionary(Of String, Single())
             Dim s As Dictionary(Of H5Assist.Identifiers.CompoundFieldDefinition, Array) = hr.ReadCompoundElements(BaseOverrideDataset)
 
@@ -178,18 +178,18 @@ Public Class InterpretationOverrideLayer
                 ' The land-cover name column is matched with RoughlyEquals. Every other field is
                 ' taken as a variable.
                 If e.Key.Name.RoughlyEquals(LCColumnName) Then
-                    vnames.AddRange(TryCast(e.Value, String()))
+                    lcNames.AddRange(TryCast(e.Value, String()))
                 Else
                     valuesByVarName.Add(e.Key.Name, TryCast(e.Value, Single()))
                 End If
             Next
 
             _baseVariableOverrides = New ParameterSet
-            If vnames IsNot Nothing AndAlso vnames.Count > 0 Then
+            If lcNames IsNot Nothing AndAlso lcNames.Count > 0 Then
                 For Each kvp In valuesByVarName
                     Dim p As New Parameter(kvp.Key)
-                    For i As Integer = 0 To vnames.Count - 1
-                        Dim vname As String = vnames(i)
+                    For i As Integer = 0 To lcNames.Count - 1
+                        Dim lcName As String = lcNames(i)
                         ' All fields of one compound dataset share a length, so index i pairs the
                         ' i-th land-cover name with that row's value.
                         Dim v As Single = kvp.Value(i)
@@ -197,7 +197,7 @@ Public Class InterpretationOverrideLayer
                         ' one. Such entries are skipped here, so a save followed by a load keeps
                         ' only real overrides.
                         If Not v = -9999.0F Then
-                            p.AddOverride(vname, v)
+                            p.AddOverride(lcName, v)
                         End If
                     Next
                     _baseVariableOverrides.Add(p)
