@@ -137,9 +137,9 @@ Partial Public Class RASMapper
         ' below.
         Dim doRefreshAnimationState As Boolean = Me.TryLoadAnimatableMaps()
         Dim unsteadyResults As Boolean = False
-        Dim resMaps As RASResultsMap = _animatingMaps.FirstOrDefault
+        Dim firstAnimatingMap As RASResultsMap = _animatingMaps.FirstOrDefault
         ' Only the first animating map decides whether max/min buttons are enabled.
-        unsteadyResults = (resMaps IsNot Nothing AndAlso resMaps.MapType.SupportsDynamicMinMaxProfile AndAlso resMaps.Results.UnsteadyHydraulics)
+        unsteadyResults = (firstAnimatingMap IsNot Nothing AndAlso firstAnimatingMap.MapType.SupportsDynamicMinMaxProfile AndAlso firstAnimatingMap.Results.UnsteadyHydraulics)
         Dim velMap As RASResultsMap = Me.TryGetVelocityLayer
         Dim enableVelControls As Boolean = velMap IsNot Nothing
         Dim velMapIsDynMinMax As Boolean = (velMap IsNot Nothing AndAlso (velMap.IsMaxProfile OrElse velMap.IsMinProfile))
