@@ -60,13 +60,13 @@ Public Class MeshPointLayer
                 ElseIf args.SubFeatureChanged.ChangeType = FeatureChangedType.FeatureAdded Then
                     ' The Select is deferred, so pts is read by index only when the notification
                     ' enumerates it.
-                    Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeatureIndicesChanged.Select(Function(fffid As Integer) pts(fffid)))
+                    Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeatureIndicesChanged.Select(Function(ptIdx As Integer) pts(ptIdx)))
                 ElseIf args.SubFeatureChanged.ChangeType = FeatureChangedType.FeatureModified Then
-                    Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeatureIndicesChanged.Select(Function(fffid As Integer) pts(fffid)))
+                    Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeatureIndicesChanged.Select(Function(ptIdx As Integer) pts(ptIdx)))
                 Else
                     ' The remaining sub-feature changes are reported through the deleted points,
                     ' because their indices no longer exist.
-                    Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeaturesDeleted.Select(Function(delft) TryCast(delft, Point).PointM()))
+                    Me.Geometry.D2FlowArea.NotifyMeshInputsChanged(args.SubFeatureChanged.FeaturesDeleted.Select(Function(deletedFeature) TryCast(deletedFeature, Point).PointM()))
                 End If
             Next 'fid in feature indices changed
         Else
