@@ -211,8 +211,8 @@ Public Class MeshPointLayer
             Dim pts = mpPerimeterLayer.Polygon(colPoly)
             Dim dt = mpPerimeterLayer.GetDevelopmentTin(colPoly)
             Dim newPts = New PointMs()
-            For fffid = 0 To Me.FeatureCount - 1
-                Dim dataPoints = Points(fffid)
+            For fid = 0 To Me.FeatureCount - 1
+                Dim dataPoints = Points(fid)
                 For ptIdx = 0 To dataPoints.Count - 1
                     Dim dpt = dataPoints.PointM(ptIdx)
                     If dt.ContainsPoint(dpt) Then
