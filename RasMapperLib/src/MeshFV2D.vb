@@ -141,11 +141,11 @@ Partial Public Class MeshFV2D
     End Function
 
     Private Function MinAllowedFaceLength() As Single
-        ' Same values as MinFaceLenSI and MinFaceLenUS, as Single.
+        ' MinFaceLenSI and MinFaceLenUS, as Single.
         If SharedData.Units = SharedData.EnumUnits.SIUnits Then
-            Return 0.003F
+            Return MinFaceLenSI
         Else
-            Return 0.01F
+            Return MinFaceLenUS
         End If
     End Function
 
