@@ -391,7 +391,7 @@ Partial Public Class MeshFV2D
         If reporter Is Nothing Then reporter = ProgressReporter.None
         Dim sw = Stopwatch.StartNew()
         Try
-            reporter.ReportMessage("Validating input data...", CType(3, MessageType))
+            reporter.ReportMessage("Validating input data...", MessageType.Status)
             ' The perimeter is made counterclockwise before validation, the extent and the TINs
             ' are built from it.
             _perimeter = GetCCWPerimeter(perimeter)
@@ -415,7 +415,7 @@ Partial Public Class MeshFV2D
                 innerPerimTin = perimTin
             End If
 
-            reporter.ReportMessage("Creating the Mesh TIN...", CType(3, MessageType))
+            reporter.ReportMessage("Creating the Mesh TIN...", MessageType.Status)
             Dim meshTin As DevelopmentTin = Nothing
             Dim progressAction As Action(Of Integer) = Sub(pct) reporter.ReportProgress(pct)
             If Not GetValidateMeshTIN(cellCenters, meshTin, _extent, progressAction) Then Return
@@ -428,7 +428,7 @@ Partial Public Class MeshFV2D
             ' With no cells, Log gives negative infinity, Pow gives 0, and the capacity is 0.
             FacePoints = New List(Of FacePoint)(CInt(Math.Pow(2, Math.Floor(Math.Log(_cells.Count, 2)))))
 
-            reporter.ReportMessage("Setting Cell/Face connectivity...", CType(3, MessageType))
+            reporter.ReportMessage("Setting Cell/Face connectivity...", MessageType.Status)
             Dim perimIndex As DistinctSpatialIndex = ComputePerimeterSpatialIndex()
             SetCellsAndFaces(meshTin, perimTin, innerPerimTin, perimIndex, progressAction)
             reporter.ReportProgress(89)
@@ -436,16 +436,16 @@ Partial Public Class MeshFV2D
             ' TINs are used after this.
             meshTin = Nothing
 
-            reporter.ReportMessage("Generating Facepoints...", CType(3, MessageType))
+            reporter.ReportMessage("Generating Facepoints...", MessageType.Status)
             If Not SetFacepoints(perimIndex, perimTin) Then Return
             reporter.ReportProgress(95)
             perimTin = Nothing
             InternalFacepointInsertions()
 
-            reporter.ReportMessage("Validating Mesh connectivity...", CType(3, MessageType))
+            reporter.ReportMessage("Validating Mesh connectivity...", MessageType.Status)
             If Not ValidateDCSubgraphs() Then Return
 
-            reporter.ReportMessage("Applying Breaklines...", CType(3, MessageType))
+            reporter.ReportMessage("Applying Breaklines...", MessageType.Status)
             If Not ApplyBreaklinesOld(breakline) Then Return
             reporter.ReportProgress(98)
 
@@ -460,7 +460,7 @@ Partial Public Class MeshFV2D
                 iter += 1
             Loop
 
-            reporter.ReportMessage("Computing Cell statistics...", CType(3, MessageType))
+            reporter.ReportMessage("Computing Cell statistics...", MessageType.Status)
             If ActualValidatePolygonContainsCell Then
                 Dim badCells As List(Of Integer) = ComputeCellStatistics_WithPgonCheck()
                 If Not ValidatePointInCell(badCells) Then Return
@@ -469,7 +469,7 @@ Partial Public Class MeshFV2D
             End If
             reporter.ReportProgress(100)
 
-            reporter.ReportMessage("Validating Facepoints and Cells...", CType(3, MessageType))
+            reporter.ReportMessage("Validating Facepoints and Cells...", MessageType.Status)
             If Not ValidateAreaCheck() Then Return
             ' Virtual cells are added after the area check and before the facepoint, face length
             ' and faces-per-cell checks, so those three checks see them.
