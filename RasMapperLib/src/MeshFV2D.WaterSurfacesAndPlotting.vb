@@ -786,7 +786,7 @@ Partial Public Class MeshFV2D
             Return (BadIndexes.Count.ToString() & " Error(s) - Face Perimeter Connection Error")
         ElseIf MeshCompletionState = Mesh.MeshStatus.MaxFacesExceeded Then
             Return (BadIndexes.Count.ToString() & " Error(s) - Maximum 8 Faces per Cell")
-        ElseIf MeshCompletionState = 0 Then
+        ElseIf MeshCompletionState = Mesh.MeshStatus.FewerThanMinPerimeterPoints Then
             Return "Error - Needs More Perimeter Points"
         ElseIf MeshCompletionState = Mesh.MeshStatus.FewerThanMinNumCells Then
             Return "Error - Needs > 1 Cell"
