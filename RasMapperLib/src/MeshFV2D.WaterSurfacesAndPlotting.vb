@@ -749,7 +749,7 @@ Partial Public Class MeshFV2D
                 PlotCellsBadIndexes(plot.Raster, g, symbology)
             ElseIf MeshCompletionState = Mesh.MeshStatus.MaxFacesExceeded Then
                 PlotCellsBadIndexes(plot.Raster, g, symbology)
-            ElseIf MeshCompletionState = 0 OrElse MeshCompletionState = Mesh.MeshStatus.FewerThanMinNumCells Then
+            ElseIf MeshCompletionState = Mesh.MeshStatus.FewerThanMinPerimeterPoints OrElse MeshCompletionState = Mesh.MeshStatus.FewerThanMinNumCells Then
                 'Nothing to plot here
             ElseIf MeshCompletionState = Mesh.MeshStatus.CellAreaTotalError Then
                 'OK, see the error message in the Error Messages
