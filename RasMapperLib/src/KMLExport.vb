@@ -596,8 +596,8 @@ Public Class KMLExport
                 ShapefileStorage.WriteShapefile(exportLayer, intShapefile, "")
 
                 'Converting our now distinct shapefile to a kml file.
-                Dim AltMode As Geospatial.GDALAssist.KML.AltitudeMode = 0
-                If _altitudeMode = RelativeHeight Then AltMode = 1
+                Dim AltMode As Geospatial.GDALAssist.KML.AltitudeMode = Geospatial.GDALAssist.KML.AltitudeMode.ClampToGround
+                If _altitudeMode = RelativeHeight Then AltMode = Geospatial.GDALAssist.KML.AltitudeMode.RelativeToGround
                 Dim ogrInfo As String = ""
                 _fLayer.MakeKMLInternal(intShapefile, KMLFile, Color.Transparent, 0, _fLayer.Symbology.PolygonBrushColor, True, AltMode, ogrInfo)
 
