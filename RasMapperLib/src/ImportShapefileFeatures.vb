@@ -246,7 +246,7 @@ Public Class ImportShapefileFeatures
             For index As Integer = 0 To dataCols.Count - 1
                 Dim dataCol As CustomDataColumn = dataCols.Item(index)
                 'only be able to set the data from fields that are visible
-                If dataCol.ViewState = 0 Then
+                If dataCol.ViewState = DataColumnViewState.FreeRange Then
                     Dim col As New DataColumn(dataCol.ColumnName, GetType(String))
                     addCol.Invoke(col, dataCol.DataType)
                 End If
