@@ -43,8 +43,8 @@ Public Class RiverMap
         Dim UserSTLen As Double = 0.0#
         Dim ComputedSTLen As Double = 0.0#
 
-        For Each rch In Rivers
-            Dim xss As List(Of CrossSection) = rch.GetCrossSections
+        For Each riv In Rivers
+            Dim xss As List(Of CrossSection) = riv.GetCrossSections
             For i = 0 To xss.Count - 2
                 Dim us As CrossSection = xss(i)
                 Dim ds As CrossSection = xss(i + 1)
