@@ -248,11 +248,11 @@ Public Class RiverMap
                 If uscnx Is Nothing OrElse uscnx.IsMissing Then Exit Do
                 ' Only the first upstream reach on this same river is followed. Upstream reaches
                 ' of other rivers at a junction are skipped.
-                Dim nextUpReachId = uscnx.USReaches.FirstOrDefault(Function(rch) rch.River Is Me)
-                If nextUpReachId Is Nothing Then Exit Do
-                If nextUpReachId Is dsReach Then Exit Do 'this occurs in 3d circular rivers?
-                revReaches.Add(nextUpReachId)
-                currentReach = nextUpReachId
+                Dim nextUpReach = uscnx.USReaches.FirstOrDefault(Function(rch) rch.River Is Me)
+                If nextUpReach Is Nothing Then Exit Do
+                If nextUpReach Is dsReach Then Exit Do 'this occurs in 3d circular rivers?
+                revReaches.Add(nextUpReach)
+                currentReach = nextUpReach
             Loop
 
             Return revReaches
