@@ -91,14 +91,14 @@ Public Class Generic2DMapParameters
         Dim outputLocations As OutputBlockLocation() = DirectCast([Enum].GetValues(GetType(OutputBlockLocation)), OutputBlockLocation())
         For Each outputLoc In outputLocations
 
-            Dim stationBaseLoc = "Results/Unsteady/Output/Output Blocks/" & outputBlockName & "/" & Generic2DMapType.OutputBlockLocationToStr(outputLoc) _
+            Dim groupPath = "Results/Unsteady/Output/Output Blocks/" & outputBlockName & "/" & Generic2DMapType.OutputBlockLocationToStr(outputLoc) _
                        & "/2D Flow Areas/" & d2FlowAreaName
 
             'Check each output location for a dataset with the generic attributes
-            If hr.ExistsAsGroup(stationBaseLoc) Then
-                Dim dsets As List(Of String) = hr.GetDatasetNames(stationBaseLoc)
+            If hr.ExistsAsGroup(groupPath) Then
+                Dim dsets As List(Of String) = hr.GetDatasetNames(groupPath)
                 For Each dsetName In dsets
-                    Dim fullDset As String = stationBaseLoc & "/" & dsetName
+                    Dim fullDset As String = groupPath & "/" & dsetName
                     If IsValid(hr, fullDset) Then
                         Return True
                     End If
@@ -201,11 +201,11 @@ Public Class Generic2DMapParameters
 
         ' Only the Unsteady Time Series location is searched, unlike AvailableGenericDatasets,
         ' which tries every location.
-        Dim stationBaseLoc = "Results/Unsteady/Output/Output Blocks/" & outputBlockname & "/Unsteady Time Series/2D Flow Areas/" & d2FlowAreaName
+        Dim groupPath = "Results/Unsteady/Output/Output Blocks/" & outputBlockname & "/Unsteady Time Series/2D Flow Areas/" & d2FlowAreaName
 
-        Dim dsets As List(Of String) = hr.GetDatasetNames(stationBaseLoc)
+        Dim dsets As List(Of String) = hr.GetDatasetNames(groupPath)
         For Each dsetName In dsets
-            Dim fullDset As String = stationBaseLoc & "/" & dsetName
+            Dim fullDset As String = groupPath & "/" & dsetName
             ' The dataset name must match exactly; the first valid match is returned.
             If dsetName = dataset AndAlso IsValid(hr, fullDset) Then
                 Dim dataParams As Generic2DMapParameters = Nothing
