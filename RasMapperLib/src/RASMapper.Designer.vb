@@ -97,7 +97,7 @@ Partial Class RASMapper
         '
         'MenuStripRAS
         '
-        Me.MenuStripRAS.ImageScalingSize = New System.Drawing.Size(TimeForUI, TimeForUI)
+        Me.MenuStripRAS.ImageScalingSize = New System.Drawing.Size(MenuImageSize, MenuImageSize)
         Me.MenuStripRAS.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem, Me.ToolsToolStripMenuItem, Me.HelpToolStripMenuItem})
         Me.MenuStripRAS.Location = New System.Drawing.Point(0, 0)
         Me.MenuStripRAS.Name = "MenuStripRAS"

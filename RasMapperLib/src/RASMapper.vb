@@ -122,7 +122,7 @@ Partial Class RASMapper
     Private _frame2 As Frame
     Private Const DRAW_OVERLAY As Boolean = True
     Private Const RedrawDelayMS As Integer = 500
-    Private Const TimeForUI As Integer = 20
+    Private Const MenuImageSize As Integer = 20
     Private Const ConvolveRadius As Integer = 5
 
     ''' <summary>
