@@ -63,11 +63,11 @@ Public Class TriangleEditor
 
     End Sub
 
-    Private Sub RectangleEditor_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub TriangleEditor_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Me.CenterToParent()
     End Sub
 
-    Private Sub RectangleEditor_Paint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
+    Private Sub TriangleEditor_Paint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         Utilities.Form.DrawControlBorderRedIfBad(IGraphics.ConvertGraphics(e.Graphics), _tbElevationOK, tbElevation)
         Utilities.Form.DrawControlBorderRedIfBad(IGraphics.ConvertGraphics(e.Graphics), _tbWidthOK, tbWidth)
         Utilities.Form.DrawControlBorderRedIfBad(IGraphics.ConvertGraphics(e.Graphics), _tbNameOK, tbName)
@@ -193,7 +193,7 @@ Public Class TriangleEditor
     ''' <summary>
     ''' Each input control is listed so that F5 works wherever the focus is.
     ''' </summary>
-    Private Sub RectangleEditor_KeyDown(sender As Object, e As KeyEventArgs) Handles tbHeight.KeyDown, tbWidth.KeyDown, tbElevation.KeyDown, tbRotation.KeyDown, tbName.KeyDown, cbElevationModificationType.KeyDown, Me.KeyDown
+    Private Sub TriangleEditor_KeyDown(sender As Object, e As KeyEventArgs) Handles tbHeight.KeyDown, tbWidth.KeyDown, tbElevation.KeyDown, tbRotation.KeyDown, tbName.KeyDown, cbElevationModificationType.KeyDown, Me.KeyDown
         If e.KeyCode = Keys.F5 Then
             If _canApply Then
                 Me.ApplyFields()
