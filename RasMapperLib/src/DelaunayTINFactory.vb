@@ -213,10 +213,10 @@ Public Class DelaunayTINFactory
                     ' triangles with one or two super points are still scanned.
                     If Not IsSuperTriangle(t) Then
 
-                        Dim tin As DevelopmentTriangle = _triangles(t)
-                        Dim pt0 As PointM = _points(tin.p0)
-                        Dim pt1 As PointM = _points(tin.p1)
-                        Dim pt2 As PointM = _points(tin.p2)
+                        Dim triangle As DevelopmentTriangle = _triangles(t)
+                        Dim pt0 As PointM = _points(triangle.p0)
+                        Dim pt1 As PointM = _points(triangle.p1)
+                        Dim pt2 As PointM = _points(triangle.p2)
 
                         If Not Double.IsNaN(pt0.Z) AndAlso Not Double.IsNaN(pt1.Z) AndAlso Not Double.IsNaN(pt2.Z) Then
                             ' Triangle is in the Z plane
