@@ -686,13 +686,13 @@ Public Class DelaunayTINFactory
 
             ' We have reached an end line edgeTriangle where the edge is between pi and piplus1
             ' Now we will find the side of the edge line the segment exists. 
-            Dim segmentLineIntersectPointCount As Double
-            Dim pins1 As Double, grad2 As Double, drad2 As Double
+            Dim intersectX As Double
+            Dim intersectY As Double, segmentFraction As Double, edgeFraction As Double
 
-            ' Only grad2 is used: the fraction along the segment where it crosses edge_to_check,
+            ' Only segmentFraction is used: the fraction along the segment where it crosses edge_to_check,
             ' which places the new point.
-            segment.Intersects(edge_to_check, segmentLineIntersectPointCount, pins1, grad2, drad2, 0)
-            Dim newPoint As PointM = segment.PointAtFraction(grad2)
+            segment.Intersects(edge_to_check, intersectX, intersectY, segmentFraction, edgeFraction, 0)
+            Dim newPoint As PointM = segment.PointAtFraction(segmentFraction)
 
             Dim piIdx As Integer = EdgeFirstPoint(t, indexOfEdgeRightOf_tri_p_inTriangle_q)
             Dim pip1Idx As Integer = EdgeLastPoint(t, indexOfEdgeRightOf_tri_p_inTriangle_q)
