@@ -27,13 +27,13 @@ Public Class ComputeWindow2
     End Property
 
     Public Shared Sub Run(workTask As Action(Of ProgressReporter), Optional blocking As Boolean = True, Optional centerOn As Form = Nothing)
-        Dim weatherLoader As New ComputeWindow2(workTask)
-        If centerOn IsNot Nothing Then weatherLoader.CenterOn(centerOn)
+        Dim window As New ComputeWindow2(workTask)
+        If centerOn IsNot Nothing Then window.CenterOn(centerOn)
         If blocking Then
-            weatherLoader.ShowDialog()
-            weatherLoader.Dispose()
+            window.ShowDialog()
+            window.Dispose()
         Else
-            weatherLoader.Show()
+            window.Show()
         End If
     End Sub
 
