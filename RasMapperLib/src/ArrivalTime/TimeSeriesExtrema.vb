@@ -36,20 +36,20 @@ Public Class TimeSeriesExtrema
     ''' than two give an empty series.
     ''' </summary>
     Public Function ToWindowSeries() As WindowSeries
-        Dim time As New WindowSeries()
+        Dim series As New WindowSeries()
         For m = 0 To Count - 2
             Dim extremum1 As LocalExtremaValue = Me(m)
             Dim extremum2 As LocalExtremaValue = Me(m + 1)
             ' Equal values count as Increasing; either way MinValue receives the smaller value and
             ' MaxValue the larger.
             If extremum2.Value >= extremum1.Value Then
-                time.Add(New Window(extremum1.LocalExtrema.Time, extremum2.LocalExtrema.Time, extremum1.Value, extremum2.Value, Slope.Increasing))
+                series.Add(New Window(extremum1.LocalExtrema.Time, extremum2.LocalExtrema.Time, extremum1.Value, extremum2.Value, Slope.Increasing))
             Else
-                time.Add(New Window(extremum1.LocalExtrema.Time, extremum2.LocalExtrema.Time, extremum2.Value, extremum1.Value, Slope.Decreasing))
+                series.Add(New Window(extremum1.LocalExtrema.Time, extremum2.LocalExtrema.Time, extremum2.Value, extremum1.Value, Slope.Decreasing))
             End If
         Next
 
-        Return time
+        Return series
     End Function
 
     Public Function Combine(ByVal other As TimeSeriesExtrema) As WindowSeries
