@@ -103,8 +103,8 @@ Public Class BreaklineEditor
         items.Add("Near Repeats")
         items.Add("Far Spacing")
         items.Add("Enforce 1 Cell Protection Radius")
-        Dim cursXSE = New PolylineEditorTable(Me, fid, items)
-        cursXSE.ShowDialog()
+        Dim editor = New PolylineEditorTable(Me, fid, items)
+        editor.ShowDialog()
     End Sub
 
     Protected Overrides Sub OnFeatureClosed(ByVal fid As Integer)
