@@ -42,13 +42,13 @@ Namespace EditLayers.EditOperations
             Dim tbl As DataTable = Me._ftEditor.ActiveLayer.FeatureTable
             ' Undo requires Apply to have run first, since _rowData is only filled there.
             Dim fids() As Integer = Me._selectedFeatureCollection.FIDs.OrderBy(Function(f) f).ToArray
-            Dim dr As New Dictionary(Of Integer, IList(Of Object))
+            Dim rowMap As New Dictionary(Of Integer, IList(Of Object))
             For i As Integer = 0 To fids.Count - 1
-                Dim dr1 As List(Of Object) = _rowData(i)
-                dr.Add(fids(i), dr1)
+                Dim rowValues As List(Of Object) = _rowData(i)
+                rowMap.Add(fids(i), rowValues)
             Next
             ' Rows are restored at their original FIDs, with every column value saved in Apply.
-            Me._ftEditor.ActiveLayer.InsertDatarowRange(dr)
+            Me._ftEditor.ActiveLayer.InsertDatarowRange(rowMap)
         End Sub
 
         Public Overrides Function Label() As String
