@@ -23,9 +23,9 @@ Public Class ReplaceFeature
     ''' why Undo calls it and _feature is not ReadOnly.
     ''' </summary>
     Public Overrides Sub Apply()
-        Dim available As Feature = _ftEditor.ActiveLayer.Feature(_fid)
+        Dim current As Feature = _ftEditor.ActiveLayer.Feature(_fid)
         _ftEditor.ActiveLayer.SetFeature(_fid, _feature)
-        _feature = available
+        _feature = current
     End Sub
 
     Public Overrides Sub Undo()
