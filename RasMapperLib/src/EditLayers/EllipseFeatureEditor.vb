@@ -295,10 +295,10 @@ Namespace EditLayers
                     If _ellipseLayer.SelectedFeatures(index).SelectedPoints.Count() > 0 Then
                         ' Rotating a new copy leaves the stored ellipse unchanged during the
                         ' preview.
-                        Dim rotateRectangle As New Ellipse(circle.Center, circle.RadiusX, circle.RadiusY, circle.AngleRotation, EllipseSection.All)
-                        rotateRectangle.RotateFeature(Transformer)
-                        rotateRectangle.PlotFeature(raster, g, symbology, Nothing)
-                        rotateRectangle.PlotModificationBoundingBox(raster, g)
+                        Dim rotatedEllipse As New Ellipse(circle.Center, circle.RadiusX, circle.RadiusY, circle.AngleRotation, EllipseSection.All)
+                        rotatedEllipse.RotateFeature(Transformer)
+                        rotatedEllipse.PlotFeature(raster, g, symbology, Nothing)
+                        rotatedEllipse.PlotModificationBoundingBox(raster, g)
                     End If
                     index += 1
                 End If
