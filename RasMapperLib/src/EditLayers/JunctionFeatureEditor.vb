@@ -46,8 +46,8 @@ Namespace EditLayers
             cms.Items.Add("Recompute Junction Lengths", Nothing, Sub(ob As Object, ev As EventArgs)
 
 
-                                                                     Dim t1 = _junction.Geometry
-                                                                     Dim rmap = t1.CreateRiverMap(False)
+                                                                     Dim geom = _junction.Geometry
+                                                                     Dim rmap = geom.CreateRiverMap(False)
                                                                      Dim jcount As Integer = 0
 
                                                                      For Each r As RasMapperLib.Mapping.RiverMap.River In rmap.Rivers
@@ -61,7 +61,7 @@ Namespace EditLayers
                                                                              Dim us = rch.UpstreamCrossSection()
                                                                              Dim ds = rch.DownstreamCrossSection()
 
-                                                                             t1.ComputeJunctionDistanceOnReach(us.ID, ds.ID)
+                                                                             geom.ComputeJunctionDistanceOnReach(us.ID, ds.ID)
                                                                              jcount += 1
                                                                          Next
                                                                      Next
