@@ -325,15 +325,15 @@ Namespace EditLayers
                                                        If String.IsNullOrEmpty(txtinp) Then Exit Sub
                                                        ' "nodata" is stored as -9999.
                                                        If txtinp.RoughlyEquals("nodata") Then txtinp = (-9999.0F).ToString
-                                                       Dim doubVal As Single = 0
+                                                       Dim elevValue As Single = 0
                                                        ' Text that does not parse is ignored without a
                                                        ' message.
-                                                       If Single.TryParse(txtinp, doubVal) Then
+                                                       If Single.TryParse(txtinp, elevValue) Then
                                                            ' The entered value also becomes the default for
                                                            ' piers added later.
-                                                           CurrentElevationValue = doubVal
+                                                           CurrentElevationValue = elevValue
                                                            For Each selFid In SelFIDs
-                                                               _pierLayer.SetElevationModificationValue(selFid, doubVal)
+                                                               _pierLayer.SetElevationModificationValue(selFid, elevValue)
                                                            Next
                                                        End If
                                                    End If
