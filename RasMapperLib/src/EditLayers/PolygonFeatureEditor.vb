@@ -270,7 +270,7 @@ Namespace EditLayers
         Public Sub ClipSelf(keyFID As Integer)
             Dim clipper = _polygonLayer.Polygon(keyFID)
 
-            Dim polylines As New List(Of Polygon)
+            Dim overlapping As New List(Of Polygon)
             For i = 0 To _polygonLayer.FeatureCount - 1
                 If i = keyFID Then Continue For
 
@@ -278,14 +278,14 @@ Namespace EditLayers
                 ' The bounding-box test is cheaper and filters out most features before the full
                 ' intersection test.
                 If clipper.MBROverlaps(ft) AndAlso clipper.Intersects(ft) Then
-                    polylines.Add(ft)
+                    overlapping.Add(ft)
                 End If
             Next
 
             ' Nothing overlaps the clipper, so no edit is pushed.
-            If polylines.Count = 0 Then Return
+            If overlapping.Count = 0 Then Return
 
-            Dim newPoly = RasMapperLib.GeoProcessing.ClipPolygon(polylines, clipper, 1000)
+            Dim newPoly = RasMapperLib.GeoProcessing.ClipPolygon(overlapping, clipper, 1000)
 
             If newPoly Is Nothing Then Return
 
