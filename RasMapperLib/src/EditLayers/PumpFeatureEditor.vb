@@ -122,9 +122,9 @@ Namespace EditLayers
 
             'Find index to add menu items            
             Dim ml As Integer = 0
-            For cms_fid As Integer = 0 To cms.Items.Count - 1
-                If cms.Items(cms_fid).Text.Contains(MyBase.ActiveLayer.GetCMSTitle(fid)) Then
-                    ml = cms_fid
+            For itemIdx As Integer = 0 To cms.Items.Count - 1
+                If cms.Items(itemIdx).Text.Contains(MyBase.ActiveLayer.GetCMSTitle(fid)) Then
+                    ml = itemIdx
                     Exit For
                 End If
             Next
