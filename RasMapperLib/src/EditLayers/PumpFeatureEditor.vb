@@ -130,7 +130,7 @@ Namespace EditLayers
             Next
             ml += 1
 
-            Dim editBridge As New System.Windows.Forms.ToolStripMenuItem("  Edit Pump", My.Resources.Edit_table_16, Sub(ob, ev)
+            Dim editPump As New System.Windows.Forms.ToolStripMenuItem("  Edit Pump", My.Resources.Edit_table_16, Sub(ob, ev)
                                                                                                                      ' Editing an existing pump uses that pump's own
                                                                                                                      ' station and group indexes, not the values kept
                                                                                                                      ' from the last add.
@@ -138,7 +138,7 @@ Namespace EditLayers
                                                                                                                      r.ShowDialog()
                                                                                                                      Me.ActiveLayer.ValidateSelectedFeatures()
                                                                                                                  End Sub)
-            cms.Items.Insert(ml, editBridge)
+            cms.Items.Insert(ml, editPump)
 
             ' Renaming is offered only when exactly one pump is selected.
             If Me._pumpLayer.SelectedFeatures.Count = 1 Then
