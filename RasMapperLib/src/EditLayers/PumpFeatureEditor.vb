@@ -43,15 +43,15 @@ Namespace EditLayers
             selectedPumpStationID = -1
             _errorMessage = "This pump is invalid for the following reasons:"
 
-            Dim ptList As New List(Of String)
+            Dim stationNames As New List(Of String)
             For stationIdx As Integer = 0 To _pumpLayer.Geometry.PumpStations.FeatureCount - 1
                 Dim name = _pumpLayer.Geometry.PumpStations.GetFeatureName(stationIdx)
                 ' Unnamed stations are listed by their 1-based position, so the dropdown index
                 ' still matches the station index.
                 If name Is Nothing Then name = "(No Name) " & (stationIdx + 1).ToString
-                ptList.Add(name)
+                stationNames.Add(name)
             Next
-            If ptList.Count = 0 Then
+            If stationNames.Count = 0 Then
                 _errorMessage &= "  There are no pump stations, add a pump station first."
                 Return False
             End If
@@ -79,7 +79,7 @@ Namespace EditLayers
             ' If no station, or more than one station, lies within range, the user picks from the
             ' full list.
             If closest = -1 OrElse tooCloseToTwoStations Then
-                Dim ddl = New SelectFromDropdown(Of String)(ptList, 0) With {.Text = "Select a Pump Station"}
+                Dim ddl = New SelectFromDropdown(Of String)(stationNames, 0) With {.Text = "Select a Pump Station"}
                 If ddl.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then
                     ' Cancelling removes the pump but still returns True, leaving the station ID
                     ' at -1.
