@@ -244,10 +244,10 @@ Namespace EditLayers
                     If _rectangleLayer.SelectedFeatures(i).SelectedPoints.Count > 0 Then
                         ' A new RectangleFeature is built for the preview, so scaling never alters
                         ' the stored feature.
-                        Dim scalingNR As New RectangleFeature(r.Center, r.Width, r.Height, r.AngleRotation)
-                        scalingNR.ScaleFeature(Me.Transformer, _rectangleLayer.SelectedFeatures(i).SelectedPoints(0))
-                        scalingNR.PlotFeature(raster, g, sym, Nothing)
-                        scalingNR.PlotModificationBoundingBox(raster, g)
+                        Dim scaledOverlay As New RectangleFeature(r.Center, r.Width, r.Height, r.AngleRotation)
+                        scaledOverlay.ScaleFeature(Me.Transformer, _rectangleLayer.SelectedFeatures(i).SelectedPoints(0))
+                        scaledOverlay.PlotFeature(raster, g, sym, Nothing)
+                        scaledOverlay.PlotModificationBoundingBox(raster, g)
                     End If
                     i += 1
                 End If
