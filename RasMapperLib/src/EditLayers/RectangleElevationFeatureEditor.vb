@@ -50,8 +50,8 @@ Namespace EditLayers
                 Next
                 cmsIndex += 1
                 Dim EditText = New ToolStripMenuItem("  Edit Rectangle Modification", My.Resources.Edit_table_16, Sub(ob, ev)
-                                                                                                                         Dim _r = New RectangleEditor(Me, _rectangleLayer, fid, False, False, Nothing)
-                                                                                                                         _r.ShowDialog()
+                                                                                                                         Dim editor = New RectangleEditor(Me, _rectangleLayer, fid, False, False, Nothing)
+                                                                                                                         editor.ShowDialog()
                                                                                                                      End Sub)
                 cms.Items.Insert(cmsIndex, EditText)
                 cmsIndex += 1
