@@ -1351,8 +1351,8 @@ Public Class PointGenerator
                 ' are not tested again.
                 If cellsToRemove.Contains(ptCandidate) Then Continue For
                 Dim pt As PointM = cellPoints(ptCandidate)
-                Dim disSeg As SegmentM.RelativePosition = SegmentM.RelativePosition.Undefined
-                Dim dist As Double = seg.DistanceToPoint(pt, disSeg)
+                Dim relPos As SegmentM.RelativePosition = SegmentM.RelativePosition.Undefined
+                Dim dist As Double = seg.DistanceToPoint(pt, relPos)
                 If dist < SeveralFactorBuffer Then
                     CheckPointRemove(ptCandidate, seg)
                 End If
@@ -1370,11 +1370,11 @@ Public Class PointGenerator
     Private Sub SpecialSegmentCheck(seg As SegmentM, segRelPos As SegmentM.RelativePosition, addBeforeAfter As Boolean, minDeleteDistance As Double, maxDeleteDistance As Double, cellPoints As Points, ptsSpatialIndex As SpatialIndex(Of Integer), cellsToRemove As HashSet(Of Integer), TryCheckPointRemove As Action(Of Integer, SegmentM))
 
         Dim candidates As List(Of Integer) = ptsSpatialIndex.GetElements(seg, maxDeleteDistance)
-        Dim disSeg As SegmentM.RelativePosition = SegmentM.RelativePosition.Undefined
+        Dim relPos As SegmentM.RelativePosition = SegmentM.RelativePosition.Undefined
         For Each candIdx As Integer In candidates
             If cellsToRemove.Contains(candIdx) Then Continue For
-            Dim dist As Double = seg.DistanceToPoint(cellPoints(candIdx), disSeg)
-            If disSeg = segRelPos Then
+            Dim dist As Double = seg.DistanceToPoint(cellPoints(candIdx), relPos)
+            If relPos = segRelPos Then
 
                 If addBeforeAfter Then
                     If dist < maxDeleteDistance Then
