@@ -167,11 +167,11 @@ Public Class GroundLineFeatureEditor
         cms.Items.Insert(startIndex, editTableMI)
         startIndex += 1
 
-        Dim tocChk As ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem("  Create Control Points from Polyline Profile", Nothing,
+        Dim createControlPointsMI As ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem("  Create Control Points from Polyline Profile", Nothing,
                                                Sub(ob As Object, ev As EventArgs)
                                                    CreateControlPointsUsingPolylineProfile(fid)
                                                End Sub)
-        cms.Items.Insert(startIndex, tocChk)
+        cms.Items.Insert(startIndex, createControlPointsMI)
         startIndex += 1
 
         Dim modifyProfStartEndElevMI As ToolStripMenuItem = Nothing
