@@ -195,10 +195,10 @@ Public Class DSSPrecipitationLayer
         Using h5f As New H5Assist.H5Writer(hdfFilename)
           h5f.CleanGroup(precipFolder)
 
-          Dim datePart As List(Of Tuple(Of Integer, Date)) = Nothing
+          Dim inRangeDTs As List(Of Tuple(Of Integer, Date)) = Nothing
           ' Writes the in-range timestamps and returns (profile index, time) pairs. Rows below
           ' follow that order, and Item1 picks the DSS record for each row.
-          If Not MultiBandInterpolatedLayer.SaveInRangeDateTimes(h5f, precipFolder, res, Me.TryGetDatetimes, datePart, "ddMMMyyyy HH:mm:ss.fff", prog) Then Return False
+          If Not MultiBandInterpolatedLayer.SaveInRangeDateTimes(h5f, precipFolder, res, Me.TryGetDatetimes, inRangeDTs, "ddMMMyyyy HH:mm:ss.fff", prog) Then Return False
 
           ' Always saved as per-cum, since the rows are weighted into depths per step below.
           Dim precipDataType = "per-cum"
@@ -210,11 +210,11 @@ Public Class DSSPrecipitationLayer
           Using valuesArryId = h5f.OpenDataset(valuesArryPath, 25 * 1024 * 1024)
 
             'loop and write rows
-            For i = 0 To datePart.Count - 1
+            For i = 0 To inRangeDTs.Count - 1
 
               'need to time-weight these to avg over the hour.
               Dim tWeight As Single = 1.0
-              Dim rowNdx As Integer = datePart(i).Item1
+              Dim rowNdx As Integer = inRangeDTs(i).Item1
 
               ' Period-average values are rates. Each one is multiplied by the hours since the
               ' previous written time to give a depth. For example, with 15-minute steps a rate of
@@ -224,8 +224,8 @@ Public Class DSSPrecipitationLayer
                 If i = 0 Then
                   tWeight = 0
                 Else
-                  Dim lastTm = datePart(i - 1).Item2
-                  Dim timeStepHrs = (datePart(i).Item2 - lastTm).TotalHours
+                  Dim lastTm = inRangeDTs(i - 1).Item2
+                  Dim timeStepHrs = (inRangeDTs(i).Item2 - lastTm).TotalHours
                   tWeight *= CSng(timeStepHrs)
                 End If
               ElseIf g.DataType = DssDataType.PER_CUM Then
@@ -247,7 +247,7 @@ Public Class DSSPrecipitationLayer
                 Global.Utility.Math.ReplaceValue(pfVals, -9999.0F, 0.0F)
                 h5f.AddRow(valuesArryId, pfVals)
               Else
-                prog.ReportError("Could not read timestep " & datePart(i).Item2.ToString)
+                prog.ReportError("Could not read timestep " & inRangeDTs(i).Item2.ToString)
                 Return False
               End If
 
