@@ -680,9 +680,9 @@ Public Class ContourBandRaster
       Dim newClip As New Clipper
       ' The merged polygons are fed into a fresh Clipper and merged a second time before the
       ' containment split.
-      Dim clipperPath2 = 0
+      Dim newClipPathCount = 0
       For Each polygonPath In clipperPolygons
-        AddLongPointsToClipper(newClip, clipperPath2, polygonPath)
+        AddLongPointsToClipper(newClip, newClipPathCount, polygonPath)
       Next
 
       clipperPolygons = GeoProcessing.MergeClipperPoints(newClip)
