@@ -237,20 +237,20 @@ Partial Public Class AddWebTerrain
     ''' removes duplicates when several cells share a row.
     ''' </summary>
     Private Function GetSelectedRowsIncludingSelectedCells() As HashSet(Of Integer)
-        Dim rowDict As HashSet(Of Integer) = New HashSet(Of Integer)
+        Dim rowSet As HashSet(Of Integer) = New HashSet(Of Integer)
         For Each r As DataGridViewRow In dgv.SelectedRows
             'only include visible rows.
             If r.Visible Then
-                rowDict.Add(r.Index)
+                rowSet.Add(r.Index)
             End If
         Next
         For Each c As DataGridViewCell In dgv.SelectedCells
             'only include visible rows.
             If c.Visible Then
-                rowDict.Add(c.RowIndex)
+                rowSet.Add(c.RowIndex)
             End If
         Next
-        Return rowDict
+        Return rowSet
     End Function
 
     Private Sub btnSourceInformation_Click(sender As Object, e As EventArgs)
