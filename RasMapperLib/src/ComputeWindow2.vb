@@ -53,7 +53,7 @@ Public Class ComputeWindow2
         AddHandler _bw.RunWorkerCompleted, AddressOf Computable_Completed
     End Sub
 
-    Private Sub SmallComputeWindow_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub ComputeWindow2_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' Starting on Load means the work begins only once the form is shown.
         _bw.RunWorkerAsync()
     End Sub
