@@ -174,7 +174,7 @@ Public Class ComputeWindowMultipleProgress
         End If
     End Sub
 
-    Private Sub SimpleComputeWindow_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub ComputeWindowMultipleProgress_Load(sender As Object, e As EventArgs) Handles Me.Load
 
         ' Centering uses the size before the width changes and the collapse below, so the final
         ' window is not exactly centered. Example: center X 100 and width 340 give -70, which is
