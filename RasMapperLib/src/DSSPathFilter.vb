@@ -68,7 +68,7 @@ Public Class DSSPathFilter
     Private Sub DGVPaths_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles DGVPaths.CellContentClick
 
     End Sub
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub DSSPathFilter_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         InitializeDoubleBuffering()
         ' Must be set before any button is used. The select, clear and done handlers all cast
         ' DataSource to List(Of String).
