@@ -13,7 +13,7 @@ Public Class ColorMap(Of T As Structure)
     ''' <summary>
     ''' Random number generator
     ''' </summary>
-    Private _r As New Random(Date.Now.Millisecond)
+    Private _random As New Random(Date.Now.Millisecond)
     ''' <summary>
     ''' Alpha value of the colors.
     ''' </summary>
@@ -123,7 +123,7 @@ Public Class ColorMap(Of T As Structure)
             Return _valueColorPair(value)
         Else
             'random color
-            _valueColorPair.Add(value, Color.FromArgb(_alpha, _r.Next(0, 256), _r.Next(0, 256), _r.Next(0, 256)))
+            _valueColorPair.Add(value, Color.FromArgb(_alpha, _random.Next(0, 256), _random.Next(0, 256), _random.Next(0, 256)))
             Return _valueColorPair(value)
         End If
     End Function
