@@ -155,8 +155,8 @@ Public Class GdalFileDisplay
         dgvBackingData.Rows.Clear()
 
         Dim bandNumber As Integer
-        Dim python3File As String = ""
-        Dim python3Band As Integer = 0
+        Dim sourceFile As String = ""
+        Dim sourceBand As Integer = 0
         If cbBands.SelectedIndex <> -1 Then
             Try
                 Using gdr = GetBestGDR()
@@ -168,13 +168,13 @@ Public Class GdalFileDisplay
                     Next
 
                     'And see if we can get backing data.
-                    gdr.TryIdentifyVRTFileForBand(bandNumber, python3File, python3Band)
+                    gdr.TryIdentifyVRTFileForBand(bandNumber, sourceFile, sourceBand)
 
                     ' A backing raster is shown only when the band maps to another file.
-                    ' python3Band is the band number within that file.
-                    If Not String.IsNullOrEmpty(python3File) Then
-                        Using bgr As New GDALRaster(python3File)
-                            Dim bandMetadata2 = bgr.GetMetadataDictionary(python3Band, "")
+                    ' sourceBand is the band number within that file.
+                    If Not String.IsNullOrEmpty(sourceFile) Then
+                        Using bgr As New GDALRaster(sourceFile)
+                            Dim bandMetadata2 = bgr.GetMetadataDictionary(sourceBand, "")
                             For Each kvp2 In bandMetadata2
                                 dgvBackingData.Rows.Add(kvp2.Key, kvp2.Value)
                             Next
