@@ -126,19 +126,19 @@ Public Class ElevationModificationGroup
     ''' content is handled by their StopEditing, which StopEditing calls before this.
     ''' </summary>
     Friend Sub WriteModificationsToHDF()
-        Using har5 As New H5Assist.H5Writer(Me.SourceFilename)
+        Using hw As New H5Assist.H5Writer(Me.SourceFilename)
             'Make sure the HDF5 groups are in the latest version
-            TerrainLayer.HDFWriteLatestVersion(har5)
+            TerrainLayer.HDFWriteLatestVersion(hw)
 
             'Now, in the file, check to see if the modification group has content
             'If so, then we can perform necessary clean-up tasks
-            If har5.ExistsAsGroup(HDFModificationGroup) Then
+            If hw.ExistsAsGroup(HDFModificationGroup) Then
                 ' Each group's priority is the position of the layer with the same name in
                 ' Nodes, with 0 for the first node. The counter only grows past layers that
                 ' don't match, so it ends up equal to the match's index. For example, a file
                 ' group matching the third node is written with priority 2. Loading sorts by
                 ' ascending priority, so it rebuilds the same tree order.
-                For Each existingGroupName As String In har5.GetGroupNames(HDFModificationGroup)
+                For Each existingGroupName As String In hw.GetGroupNames(HDFModificationGroup)
 
                     Dim groupIsAlreadyInMemory As Boolean = False
                     Dim groupPriority As Integer = 0
@@ -146,7 +146,7 @@ Public Class ElevationModificationGroup
                         If String.Equals(CType(modlyr, Layer).LayerName, existingGroupName) Then
                             'We have a match, so now update the priority
                             Dim attPath As String = HDFModificationGroup & "/" & existingGroupName
-                            har5.WriteAttribute(attPath, ElevationModificationGroup.HDFPriorityAttribute, groupPriority)
+                            hw.WriteAttribute(attPath, ElevationModificationGroup.HDFPriorityAttribute, groupPriority)
                             groupIsAlreadyInMemory = True
                             Exit For
                         Else
@@ -161,7 +161,7 @@ Public Class ElevationModificationGroup
                     If groupIsAlreadyInMemory = False Then
                         'essentially we deleted this group and need to get rid of the obj from the hdf file as well
                         Dim modGroupPath As String = ElevationModificationGroup.HDFModificationGroup & "/" & existingGroupName
-                        har5.Delete(modGroupPath)
+                        hw.Delete(modGroupPath)
                     End If
 
                 Next
@@ -184,18 +184,18 @@ Public Class ElevationModificationGroup
             ' duplicated. Nodes are only filled after the file is closed, so an exception
             ' during reading leaves Nodes empty, and only ErrorMessage records the failure.
             Dim mods As New Dictionary(Of Layer, Integer)
-            Using har5 As New H5Assist.H5Reader(SourceFilename)
-                If har5.ExistsAsGroup(HDFModificationGroup) Then
+            Using hr As New H5Assist.H5Reader(SourceFilename)
+                If hr.ExistsAsGroup(HDFModificationGroup) Then
 
-                    For Each sGroup As String In har5.GetGroupNames(HDFModificationGroup)
+                    For Each sGroup As String In hr.GetGroupNames(HDFModificationGroup)
                         Dim modPath As String = HDFModificationGroup & "/" & sGroup
-                        Dim modType As String = har5.TryReadStringAttributeScalar(modPath, HDFTypeAttribute, "")
-                        Dim modSubtype As String = har5.TryReadStringAttributeScalar(modPath, HDFSubTypeAttribute, "")
+                        Dim modType As String = hr.TryReadStringAttributeScalar(modPath, HDFTypeAttribute, "")
+                        Dim modSubtype As String = hr.TryReadStringAttributeScalar(modPath, HDFSubTypeAttribute, "")
                         Dim modPriority As Integer = 0
                         ' A group without a priority attribute gets Int32.MaxValue, which
                         ' sorts it after every layer that has one. OrderBy is stable, so equal
                         ' priorities keep the file's group order.
-                        If Not har5.TryReadAttributeScalar(modPath, HDFPriorityAttribute, modPriority) Then
+                        If Not hr.TryReadAttributeScalar(modPath, HDFPriorityAttribute, modPriority) Then
                             modPriority = Int32.MaxValue
                         End If
 
