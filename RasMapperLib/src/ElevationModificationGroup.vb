@@ -263,7 +263,7 @@ Public Class ElevationModificationGroup
 
     Public Overrides Sub OnStartEditSession()
         MyBase.OnStartEditSession()
-        Dim unsureHadUnknownGroundline As Boolean = False
+        Dim anyHadUnknownGroundline As Boolean = False
         For Each model As FeatureLayer In AllModifiers()
             ' Only layers that have not started an edit session yet (no FeatureEditor) are
             ' started here. Layers already being edited are left alone.
@@ -275,13 +275,13 @@ Public Class ElevationModificationGroup
                 If TypeOf (model) Is GroundLineModificationLayer Then
                     Dim glml As GroundLineModificationLayer = CType(model, GroundLineModificationLayer)
                     If glml.HadUnknownSubmodeTypeOnStart Then
-                        unsureHadUnknownGroundline = True
+                        anyHadUnknownGroundline = True
                     End If
                 End If
             End If
         Next
         ' The message is shown once, however many line layers had an Unknown subtype.
-        If unsureHadUnknownGroundline Then
+        If anyHadUnknownGroundline Then
             MessageBox.Show(
                 "HEC-RAS converted existing line terrain modifications, please double check they are correct.",
                 "Line Modifications Converted",
