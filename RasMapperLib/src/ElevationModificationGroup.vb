@@ -264,16 +264,16 @@ Public Class ElevationModificationGroup
     Public Overrides Sub OnStartEditSession()
         MyBase.OnStartEditSession()
         Dim anyHadUnknownGroundline As Boolean = False
-        For Each model As FeatureLayer In AllModifiers()
+        For Each modLayer As FeatureLayer In AllModifiers()
             ' Only layers that have not started an edit session yet (no FeatureEditor) are
             ' started here. Layers already being edited are left alone.
-            If model.FeatureEditor Is Nothing Then
+            If modLayer.FeatureEditor Is Nothing Then
                 'if the feature class is null, then the layer has not been populated and needs to be from the main file
-                model.StartEditing()
+                modLayer.StartEditing()
 
                 'If this is a ground liner then check to see if they need to be converted
-                If TypeOf (model) Is GroundLineModificationLayer Then
-                    Dim glml As GroundLineModificationLayer = CType(model, GroundLineModificationLayer)
+                If TypeOf (modLayer) Is GroundLineModificationLayer Then
+                    Dim glml As GroundLineModificationLayer = CType(modLayer, GroundLineModificationLayer)
                     If glml.HadUnknownSubmodeTypeOnStart Then
                         anyHadUnknownGroundline = True
                     End If
