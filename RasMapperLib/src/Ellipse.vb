@@ -1002,12 +1002,12 @@ Public Class Ellipse
             For Each val As Single In t
                 Dim dx As Single = v1.X + (v2.X - v1.X) * val + cx
                 Dim dy As Single = v1.Y + (v2.Y - v1.Y) * val + cy
-                Dim rotangle As New System.Windows.Point(dx, dy)
+                Dim rotatedPt As New System.Windows.Point(dx, dy)
                 destPoints(0) = New PointF(dx, dy)
-                Dim pt As New Drawing.PointF(CSng(rotangle.X), CSng(rotangle.Y))
+                Dim pt As New Drawing.PointF(CSng(rotatedPt.X), CSng(rotatedPt.Y))
                 m.TransformPoints(destPoints)
-                rotangle = New System.Windows.Point(destPoints(0).X, destPoints(0).Y)
-                pt = New Drawing.PointF(CSng(rotangle.X), CSng(rotangle.Y))
+                rotatedPt = New System.Windows.Point(destPoints(0).X, destPoints(0).Y)
+                pt = New Drawing.PointF(CSng(rotatedPt.X), CSng(rotatedPt.Y))
                 possibleInt.Add(pt)
             Next val
             m.Dispose()
