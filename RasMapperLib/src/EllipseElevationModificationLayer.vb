@@ -83,14 +83,14 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
     Public Sub ObstructRaster(raster As RasterM, values As Single()) Implements IElevationModificationLayer.ObstructRaster
         If FeatureCount = 0 Then Return
         For ellipseIndex = 0 To FeatureCount - 1
-            Dim pl = Ellipse(ellipseIndex)
-            Dim w = pl.RadiusX
-            Dim hM = pl.RadiusY
+            Dim ellip = Ellipse(ellipseIndex)
+            Dim w = ellip.RadiusX
+            Dim hM = ellip.RadiusY
             Dim val = GetElevationModificationValue(ellipseIndex)
             ' An ellipse with no elevation value changes nothing.
             If Single.IsNaN(val) Then Continue For
             Dim method As ElevationModificationType = GetElevationModificationType(ellipseIndex)
-            Dim ext = pl.ModificationBoundingBox.GetExtent
+            Dim ext = ellip.ModificationBoundingBox.GetExtent
             If Not raster.Overlaps(ext) Then Continue For
             Dim rng = raster.RowColRange(ext, True)
             ' One slot for each cell in the bounding range, filled row by row. The second loop
@@ -107,13 +107,13 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
             Next
             ' The cell centres are rotated about the ellipse centre by its angle, so that
             ' containment can be tested against the rotated point.
-            Utility.Math.SmartRotatePoints(CSng(pl.AngleRotation), New PointF(CSng(pl.Center.X), CSng(pl.Center.Y)), rotatedPts)
+            Utility.Math.SmartRotatePoints(CSng(ellip.AngleRotation), New PointF(CSng(ellip.Center.X), CSng(ellip.Center.Y)), rotatedPts)
             ai = 0
             For i = rng.MinRow To rng.MaxRow
                 For j = rng.MinCol To rng.MaxCol
                     Dim indx = raster.CellIndex(i, j)
                     Dim ptM As New PointM(rotatedPts(ai).X, rotatedPts(ai).Y)
-                    If pl.ContainsRotatedPt(raster.CellCenter(i, j), ptM) Then
+                    If ellip.ContainsRotatedPt(raster.CellCenter(i, j), ptM) Then
                         values(indx) = ElevationModificationGroup.GetReplacementValue(values(indx), method, val)
                     End If
                     ai += 1
@@ -130,13 +130,13 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
         If FeatureCount = 0 Then Return
         Dim bits As New BitArray(profiles.Count)
         For ellipseIndex = 0 To FeatureCount - 1
-            Dim pl = Ellipse(ellipseIndex)
-            If RasMapperLib.Ellipse.IsValid(pl) Then
+            Dim ellip = Ellipse(ellipseIndex)
+            If RasMapperLib.Ellipse.IsValid(ellip) Then
                 Dim method As ElevationModificationType = GetElevationModificationType(ellipseIndex)
                 Dim val = GetElevationModificationValue(ellipseIndex)
                 ' An ellipse with no elevation value changes nothing.
                 If Single.IsNaN(val) Then Continue For
-                Dim ext = pl.ModificationBoundingBox.GetExtent
+                Dim ext = ellip.ModificationBoundingBox.GetExtent
                 For i = 0 To polylines.Count - 1
                     Dim ln = polylines(i)
                     If Not ext.Overlaps(ln) Then Continue For
@@ -148,13 +148,13 @@ Public Class EllipseElevationModificationLayer : Inherits EllipseFeatureLayer : 
                     End If
                     ' A line lying wholly inside the ellipse has its full station range, 0 to its
                     ' length, replaced.
-                    If pl.Contains(ln) Then
+                    If ellip.Contains(ln) Then
                         ElevationModificationGroup.ReplaceProfileSubsection(profile, profileLength, 0, profileLength, method, val)
                         profiles(i) = profile
                     Else
                         ' Otherwise only the contained pieces are replaced, each passed on as a
                         ' start and end pair.
-                        Dim list = pl.GetContainedSubsegments(ln)
+                        Dim list = ellip.GetContainedSubsegments(ln)
                         If list.IsNullOrEmpty Then
                             Continue For
                         End If
