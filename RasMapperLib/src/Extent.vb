@@ -353,13 +353,13 @@ Partial Public Class Extent
     ) As Extent
         Dim Ext = New Extent(Me)
         If width > 0 AndAlso DeltaX < width Then
-            Dim ll = CenterPointM()
-            Ext = New Extent(ll.X + width / 2, ll.X - width / 2, Ext.Top, Ext.Bottom)
+            Dim center = CenterPointM()
+            Ext = New Extent(center.X + width / 2, center.X - width / 2, Ext.Top, Ext.Bottom)
         End If
         If height > 0 AndAlso DeltaY < height Then
-            Dim ll = CenterPointM()
+            Dim center = CenterPointM()
             ' Reads X from Ext so that a widening made just above is kept.
-            Ext = New Extent(Ext.Right, Ext.Left, ll.Y + height / 2, ll.Y - height / 2)
+            Ext = New Extent(Ext.Right, Ext.Left, center.Y + height / 2, center.Y - height / 2)
         End If
         Return Ext
     End Function
