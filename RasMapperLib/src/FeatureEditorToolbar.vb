@@ -376,9 +376,9 @@ Public Class FeatureEditorToolbar
             ' is hooked, which keeps the plot following exactly one layer.
             Dim cb As New TreeViewCancelEventHandler(
                Sub(ob, ev)
-                   Dim launcher As FeatureLayer = TryCast(SharedData.RasMapper.tvw.SelectedNode, FeatureLayer)
+                   Dim trackedLayer As FeatureLayer = TryCast(SharedData.RasMapper.tvw.SelectedNode, FeatureLayer)
 
-                   If launcher IsNot Nothing Then remove(launcher)
+                   If trackedLayer IsNot Nothing Then remove(trackedLayer)
 
                    Dim fl As FeatureLayer = TryCast(ev.Node, FeatureLayer)
 
@@ -393,8 +393,8 @@ Public Class FeatureEditorToolbar
             ' On form close, unhook event handlers
             AddHandler ts.FormClosing,
                Sub(ob, ev)
-                   Dim launcher As FeatureLayer = TryCast(SharedData.RasMapper.tvw.SelectedNode, FeatureLayer)
-                   If launcher IsNot Nothing Then remove(launcher)
+                   Dim trackedLayer As FeatureLayer = TryCast(SharedData.RasMapper.tvw.SelectedNode, FeatureLayer)
+                   If trackedLayer IsNot Nothing Then remove(trackedLayer)
                    RemoveHandler SharedData.RasMapper.tvw.BeforeSelect, cb
                End Sub
 
