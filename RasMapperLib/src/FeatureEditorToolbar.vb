@@ -546,8 +546,8 @@ Public Class FeatureEditorToolbar
     Private Sub ElevationProfileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ElevationProfileToolStripMenuItem.Click
         Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
         Dim xs As RASXS = fl.XS
-        Dim btr As TerrainLayer = fl.Terrain
-        If btr Is Nothing OrElse Not btr.AllSourceFilesExist Then
+        Dim terrain As TerrainLayer = fl.Terrain
+        If terrain Is Nothing OrElse Not terrain.AllSourceFilesExist Then
             SharedData.ReportMessage("Error cutting from terrain - check Geometry/Terrain association, and make sure the terrain files exist.", False, False)
             Return
         End If
