@@ -470,9 +470,9 @@ Public Class FeatureEditorToolbar
     ''' example, "Updated River Stations for 3 of 40 Cross Sections."
     ''' </summary>
     Private Sub RiverStationsToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles RiverStationsToolStripMenuItem.Click
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
         Dim xs As RASXS = Nothing
-        xs = fl.XS
+        xs = geom.XS
         If xs.SelectedFeatures.Count = 0 Then
             xs.ComputeSetRRRSAll()
             Dim msg As New ShowMessage("Updated River Stations for All Cross Sections.")
@@ -497,16 +497,16 @@ Public Class FeatureEditorToolbar
     ''' only on the selected ones.
     ''' </summary>
     Private Sub BankStationsToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BankStationsToolStripMenuItem.Click
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
         Dim xs As RASXS = Nothing
 
-        xs = fl.XS
+        xs = geom.XS
         If xs.SelectedFeatures.Count = 0 Then
-            fl.EnforceBanklinesOnCrossSections()
+            geom.EnforceBanklinesOnCrossSections()
         Else
             Dim recomputed As New List(Of Integer)
             For Each fid In xs.SelectedFeatures.FIDs()
-                fl.EnforceBanklinesOnCrossSection(fid)
+                geom.EnforceBanklinesOnCrossSection(fid)
                 recomputed.Add(fid)
             Next
         End If
@@ -519,18 +519,18 @@ Public Class FeatureEditorToolbar
     ''' is built and reused for each selected cross section.
     ''' </summary>
     Private Sub ReachLengthsToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReachLengthsToolStripMenuItem.Click
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
         Dim xs As RASXS = Nothing
-        xs = fl.XS
+        xs = geom.XS
         If xs.SelectedFeatures.Count = 0 Then
-            fl.ComputeAllJunctionLengths()
+            geom.ComputeAllJunctionLengths()
         Else
-            Dim rm As RiverMap = fl.CreateRiverMap(False)
+            Dim rm As RiverMap = geom.CreateRiverMap(False)
             Dim xsi As RiverMap.CrossSection = Nothing
             Dim recomputed As New List(Of Integer)
             For Each fid In xs.SelectedFeatures.FIDs()
                 xsi = rm.GetCrossSection(fid)
-                fl.ComputeReachLengthOnXS(xsi)
+                geom.ComputeReachLengthOnXS(xsi)
                 recomputed.Add(fid)
             Next
         End If
@@ -544,9 +544,9 @@ Public Class FeatureEditorToolbar
     ''' exist.
     ''' </summary>
     Private Sub ElevationProfileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ElevationProfileToolStripMenuItem.Click
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
-        Dim xs As RASXS = fl.XS
-        Dim terrain As TerrainLayer = fl.Terrain
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        Dim xs As RASXS = geom.XS
+        Dim terrain As TerrainLayer = geom.Terrain
         If terrain Is Nothing OrElse Not terrain.AllSourceFilesExist Then
             SharedData.ReportMessage("Error cutting from terrain - check Geometry/Terrain association, and make sure the terrain files exist.", False, False)
             Return
@@ -562,8 +562,8 @@ Public Class FeatureEditorToolbar
 
     Private Sub tsiGenerateBankLines_Click(sender As Object, e As EventArgs) Handles tsiGenerateBankLines.Click
 
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
-        fl.BankLines.ComputeBankLines()
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        geom.BankLines.ComputeBankLines()
 
     End Sub
 
@@ -613,8 +613,8 @@ Public Class FeatureEditorToolbar
     End Sub
 
     Private Sub ValidateGeometryToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ValidateGeometryToolStripMenuItem.Click
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
-        fl.ValidateGeometry(True)
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        geom.ValidateGeometry(True)
     End Sub
 
     ''' <summary>
@@ -950,9 +950,9 @@ Public Class FeatureEditorToolbar
     End Sub
 
     Private Sub RecomputeMeshToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles RecomputeMeshToolStripMenuItem.Click
-        Dim fl As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
-        Dim d2fa As RASD2FlowArea = fl.D2FlowArea
-        Dim meshPerimeters As MeshPerimeterLayer = fl.MeshPerimeters
+        Dim geom As RASGeometry = CType(_editor.ActiveLayer, IGeometryLayer).Geometry
+        Dim d2fa As RASD2FlowArea = geom.D2FlowArea
+        Dim meshPerimeters As MeshPerimeterLayer = geom.MeshPerimeters
         ' When no mesh perimeter is selected, Nothing is passed in place of a list of IDs.
         If meshPerimeters.SelectedFeatures.Count = 0 Then
             d2fa.ComputeMeshesFromInputs(Nothing)
@@ -973,9 +973,9 @@ Public Class FeatureEditorToolbar
     ''' meshIdxs is passed through unchanged, Nothing included.
     ''' </summary>
     Public Sub ComputeMeshesFromInputs(Optional ByVal meshIdxs As IEnumerable(Of Integer) = Nothing, Optional ByVal showProgress As Boolean = True)
-        Dim fl As RASGeometry = TryCast(_editor.ActiveLayer, IGeometryLayer).Geometry
-        If fl IsNot Nothing Then
-            fl.D2FlowArea.ComputeMeshesFromInputs(meshIdxs, showProgress)
+        Dim geom As RASGeometry = TryCast(_editor.ActiveLayer, IGeometryLayer).Geometry
+        If geom IsNot Nothing Then
+            geom.D2FlowArea.ComputeMeshesFromInputs(meshIdxs, showProgress)
         End If
     End Sub
 
