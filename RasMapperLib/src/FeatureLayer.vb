@@ -2329,15 +2329,15 @@ Public Class FeatureLayer
 
         Dim ext As Extent = Nothing
         For Each sf As SelectedFeature In SelectedFeatures
-            Dim ft As Extent = Feature(sf.FID).GetExtent
+            Dim featureExt As Extent = Feature(sf.FID).GetExtent
             ' Features without an extent, or with null values in it, are skipped. Nothing is
             ' returned when no selected feature contributes.
-            If ft Is Nothing Then Continue For
-            If ft.HasNullValues Then Continue For
+            If featureExt Is Nothing Then Continue For
+            If featureExt.HasNullValues Then Continue For
             If ext Is Nothing Then
-                ext = ft
+                ext = featureExt
             Else
-                ext = ft.UnionXY(ext)
+                ext = featureExt.UnionXY(ext)
             End If
         Next
 
