@@ -946,16 +946,16 @@ Public Class FeatureLayer
     ''' <remarks></remarks>
     Public Function AddFeatureRange(ftList As List(Of Feature)) As List(Of DataRow)
         Dim fIndex As Integer = FeatureCount()
-        Dim vl As New List(Of DataRow)
+        Dim rows As New List(Of DataRow)
         Dim idlist As New List(Of Integer)
         For Each ft As Feature In ftList
             ' Ids run consecutively from the current count, and one event covers the whole range.
             Dim id As Integer = fIndex + idlist.Count
             idlist.Add(id)
-            vl.Add(InsertFeatureInternal(id, ft))
+            rows.Add(InsertFeatureInternal(id, ft))
         Next
         FeatureChangedInternal(New FeatureChangedEventArgs(idlist, FeatureChangedType.FeatureAdded))
-        Return vl
+        Return rows
     End Function
 
     Private Function InsertFeatureInternal(fID As Integer, feature As Feature) As DataRow
