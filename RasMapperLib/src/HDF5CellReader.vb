@@ -452,11 +452,11 @@ Public Class HDF5MemoryDiskMap
                     'Because NaN is reserved for DBNull we need to set to DBNull if we see a NaN.
                     If column.Key.Type Is GetType(Single) Then
                         For cpt = 0 To rowCount - 1
-                            Dim sin = CSng(array.GetValue(cpt))
-                            If Single.IsNaN(sin) Then
+                            Dim sng = CSng(array.GetValue(cpt))
+                            If Single.IsNaN(sng) Then
                                 dt.Rows(cpt)(colIndex) = DBNull.Value
                             Else
-                                dt.Rows(cpt)(colIndex) = sin
+                                dt.Rows(cpt)(colIndex) = sng
                             End If
 
                         Next
