@@ -70,15 +70,15 @@ Public Class ImageLayer
                     Try
                         _extentCameFromProjection = currentProj
                         Using gr As New GDALRaster(SourceFilename)
-                            Dim hucExtent As Corners
+                            Dim imgExtent As Corners
                             If currentProj IsNot Nothing AndAlso (gr.GetProjection.IsValid = SRSValidation.Complete Or gr.GetProjection.IsValid = SRSValidation.WKTOnly) Then
                                 'NOTE: The projection of the SourceFilename may not match the image's projection exactly
-                                hucExtent = gr.GetProjectedExtents(currentProj)
+                                imgExtent = gr.GetProjectedExtents(currentProj)
                                 ' Extent takes maxX, minX, maxY, minY in that order.
-                                Return New Extent(hucExtent.UpperRight.X, hucExtent.LowerLeft.X, hucExtent.UpperRight.Y, hucExtent.LowerLeft.Y)
+                                Return New Extent(imgExtent.UpperRight.X, imgExtent.LowerLeft.X, imgExtent.UpperRight.Y, imgExtent.LowerLeft.Y)
                             Else
-                                hucExtent = gr.GetFullNativeExtents
-                                Return New Extent(hucExtent.UpperRight.X, hucExtent.LowerLeft.X, hucExtent.UpperRight.Y, hucExtent.LowerLeft.Y)
+                                imgExtent = gr.GetFullNativeExtents
+                                Return New Extent(imgExtent.UpperRight.X, imgExtent.LowerLeft.X, imgExtent.UpperRight.Y, imgExtent.LowerLeft.Y)
                             End If
                         End Using
                     Catch ex As Exception
