@@ -455,7 +455,7 @@ Public Class ImageLayer
     ''' Holds the eight coefficients of one output, either source column or source row, in the order
     ''' of the basis terms built in WarpImage. They are narrowed to Single for the per-pixel loop.
     ''' </summary>
-    Private Structure TransformCoefficients77
+    Private Structure TransformCoefficients
         Dim A As Single
         Dim B As Single
         Dim C As Single
@@ -546,8 +546,8 @@ Public Class ImageLayer
         ' column 1 gives the source row, each as a function of the target cell.
         Utility.Math.GaussJordan(A, B, False)
 
-        Dim transSC As TransformCoefficients77 = New TransformCoefficients77(B, 0)
-        Dim transSR As TransformCoefficients77 = New TransformCoefficients77(B, 1)
+        Dim transSC As TransformCoefficients = New TransformCoefficients(B, 0)
+        Dim transSR As TransformCoefficients = New TransformCoefficients(B, 1)
 
         'STEP 3: Loop through all cells in targetRaster and through them fill in the values from sourceRaster
         Dim alphaBits As Integer = CInt(Me.Alpha) << 24
