@@ -241,10 +241,10 @@ LoadData:
                                                            End Function
 
             Dim regionNames As String() = Geometry.LandCoverRegions.GetLCNames()
-            Dim regionMaterials As Single() = Geometry.LandCoverRegions.GetOverriddenNValues()
+            Dim regionNValues As Single() = Geometry.LandCoverRegions.GetOverriddenNValues()
             Dim numRegions As Integer = Geometry.LandCoverRegions.FeatureCount()
             If regionNames Is Nothing Then regionNames = {}
-            If regionMaterials Is Nothing Then regionMaterials = {}
+            If regionNValues Is Nothing Then regionNValues = {}
             ' Single.MaxValue fills every land cover by region cell as "no override". A zero
             ' region count gives zero columns.
             ReDim _regionManningsN(_landCoverNames.Count - 1, numRegions - 1)
@@ -258,9 +258,9 @@ LoadData:
             If regionNames IsNot Nothing Then
                 For iCount As Integer = 0 To regionNames.Count - 1
                     Dim regionName As String = regionNames(iCount)
-                    ' regionMaterials must hold at least as many entries as regionNames, because
+                    ' regionNValues must hold at least as many entries as regionNames, because
                     ' they are indexed together.
-                    Dim mannVal As Single = regionMaterials(iCount)
+                    Dim mannVal As Single = regionNValues(iCount)
 
                     For lcID As Integer = 0 To _landCoverNames.Count - 1
                         Dim lcName As String = _landCoverNames(lcID)
