@@ -855,12 +855,12 @@ Public Class KMLExport
                         Try
                             System.IO.File.Delete(System.IO.Path.ChangeExtension(KMLFile, "kmz"))
                         Catch ex As Exception
-                            Dim message As DialogResult = MessageBox.Show(ex.Message, "Could not delete old KMZ file.", MessageBoxButtons.RetryCancel, MessageBoxIcon.Error)
-                            If message = System.Windows.Forms.DialogResult.Cancel Then
-                                message = MessageBox.Show("Try a different filename?", "Try a different filename?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
-                                If message = System.Windows.Forms.DialogResult.Cancel Then
+                            Dim answer As DialogResult = MessageBox.Show(ex.Message, "Could not delete old KMZ file.", MessageBoxButtons.RetryCancel, MessageBoxIcon.Error)
+                            If answer = System.Windows.Forms.DialogResult.Cancel Then
+                                answer = MessageBox.Show("Try a different filename?", "Try a different filename?", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
+                                If answer = System.Windows.Forms.DialogResult.Cancel Then
                                     Return
-                                ElseIf message = System.Windows.Forms.DialogResult.Yes Then
+                                ElseIf answer = System.Windows.Forms.DialogResult.Yes Then
                                     ' Only the final .kmz name changes. kml_Alone still points to
                                     ' the original .kml, and the .zip beside it, for the move and
                                     ' clean-up below.
