@@ -75,18 +75,18 @@ Public Class LandCoverLayerHelper
 
     Public Shared Function ManningsN() As LandCoverLayerHelper
 
-        Dim mget As New LandCoverLayerHelper With {.Title = "Land Cover Layer", .DefaultFilenamePrefix = "LandCover"}
+        Dim helper As New LandCoverLayerHelper With {.Title = "Land Cover Layer", .DefaultFilenamePrefix = "LandCover"}
         ' Column order sets the list index. Manning's n is index 0, the column
         ' UseFirstExtraColumnWhenRaster refers to.
-        mget.AddColumn("Manning's n", "Manning's n", "ManningsN")
-        mget.AddColumn("Percent Impervious", "Percent Impervious", "Percent Impervious")
+        helper.AddColumn("Manning's n", "Manning's n", "ManningsN")
+        helper.AddColumn("Percent Impervious", "Percent Impervious", "Percent Impervious")
 
         ' Dictionary.Add throws on a duplicate key, so each scheme key is added only once.
-        mget.WellKnownSchemes.Add(LandCoverLayerHelper.NLCDStandardKey, LandCoverCategories.NLCD2011Categories)
-        mget.WellKnownSchemes.Add(LandCoverLayerHelper.Anderson2StandardKey, LandCoverCategories.AndersonLevel2Categories)
-        mget.WellKnownSchemes.Add(LandCoverLayerHelper.NOAACCAPStandardKey, LandCoverCategories.CCAPCategories)
+        helper.WellKnownSchemes.Add(LandCoverLayerHelper.NLCDStandardKey, LandCoverCategories.NLCD2011Categories)
+        helper.WellKnownSchemes.Add(LandCoverLayerHelper.Anderson2StandardKey, LandCoverCategories.AndersonLevel2Categories)
+        helper.WellKnownSchemes.Add(LandCoverLayerHelper.NOAACCAPStandardKey, LandCoverCategories.CCAPCategories)
 
-        Return mget
+        Return helper
     End Function
 
     Public Shared Function DefaultSoils() As LandCoverLayerHelper
@@ -108,40 +108,40 @@ Public Class LandCoverLayerHelper
 
     Public Shared Function InfiltrationDC() As LandCoverLayerHelper
 
-        Dim dcout As New LandCoverLayerHelper
-        dcout.Title = "Infiltration Layer " & "Deficit Constant".InParentheses
-        dcout.DefaultFilenamePrefix = "InfiltrationDC"
+        Dim helper As New LandCoverLayerHelper
+        helper.Title = "Infiltration Layer " & "Deficit Constant".InParentheses
+        helper.DefaultFilenamePrefix = "InfiltrationDC"
         ' Each variable name serves alike as data column, shapefile field header and HDF dataset
         ' name.
         For Each s In ParameterNames.InfiltrationVariables.DeficitConstantLoss.AllVariables.ToList()
-            dcout.AddColumn(s, s, s)
+            helper.AddColumn(s, s, s)
         Next
 
-        Return dcout
+        Return helper
 
     End Function
 
     Public Shared Function InfiltrationSCS() As LandCoverLayerHelper
 
-        Dim dcout As New LandCoverLayerHelper
-        dcout.Title = "Infiltration Layer " & "SCS Curve Number".InParentheses
-        dcout.DefaultFilenamePrefix = "InfiltrationSCS"
+        Dim helper As New LandCoverLayerHelper
+        helper.Title = "Infiltration Layer " & "SCS Curve Number".InParentheses
+        helper.DefaultFilenamePrefix = "InfiltrationSCS"
         For Each s In ParameterNames.InfiltrationVariables.SCSCurveNumber.AllVariables.ToList()
-            dcout.AddColumn(s, s, s)
+            helper.AddColumn(s, s, s)
         Next
 
-        Return dcout
+        Return helper
 
     End Function
 
     Public Shared Function InfiltrationGA() As LandCoverLayerHelper
-        Dim dcout As New LandCoverLayerHelper
-        dcout.Title = "Infiltration Layer " & "Green and Ampt".InParentheses
-        dcout.DefaultFilenamePrefix = "InfiltrationGA"
+        Dim helper As New LandCoverLayerHelper
+        helper.Title = "Infiltration Layer " & "Green and Ampt".InParentheses
+        helper.DefaultFilenamePrefix = "InfiltrationGA"
         For Each s In ParameterNames.InfiltrationVariables.GreenAmpt.AllVariables.ToList()
-            dcout.AddColumn(s, s, s)
+            helper.AddColumn(s, s, s)
         Next
-        Return dcout
+        Return helper
     End Function
 
     ''' <summary>
