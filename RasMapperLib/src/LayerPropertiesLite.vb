@@ -252,9 +252,9 @@ Public Class LayerPropertiesLite
         ElseIf _layer.GetType() Is GetType(TerrainLayer) Then
 
             Dim terrain As TerrainLayer = _layer
-            Dim null As Double = 0.0
-            Dim threshold As Double = 0.0
-            terrain.GetStatistics(min, max, null, threshold)
+            Dim mean As Double = 0.0
+            Dim stdDev As Double = 0.0
+            terrain.GetStatistics(min, max, mean, stdDev)
 
         Else
             min = Double.NaN
