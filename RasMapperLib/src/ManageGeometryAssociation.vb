@@ -45,10 +45,10 @@ Public Class ManageGeometryAssociation
         Dim rm = SharedData.RasMapper
 
         ' Check if a geometry is being edited (cannot change layer associations when editing geometries)
-        Dim isAllTerrainBeingEdited = rm.GeometriesGroup.FindAllGeometries().Any(Function(geo) geo.IsEditingData)
+        Dim isAnyGeometryBeingEdited = rm.GeometriesGroup.FindAllGeometries().Any(Function(geo) geo.IsEditingData)
         ' True when any geometry is being edited; every geometry row is then locked below, not
         ' only the edited one.
-        If isAllTerrainBeingEdited Then
+        If isAnyGeometryBeingEdited Then
             MessageBox.Show("You are currently Editing a Geometry. You must Stop Editing before you change a Layer Association.", "Cannot Change Associations", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
 
@@ -212,7 +212,7 @@ Public Class ManageGeometryAssociation
 
             ' Only the dropdowns are locked; the geometry's stored associations are left
             ' unchanged.
-            If isAllTerrainBeingEdited Then
+            If isAnyGeometryBeingEdited Then
                 ' If a geometry is being edited, make the dropdowns not editable
                 SetRowReadonly(row, _terrainCol.Index)
                 SetRowReadonly(row, _nValueCol.Index)
