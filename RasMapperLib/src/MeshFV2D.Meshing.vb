@@ -690,20 +690,20 @@ Partial Public Class MeshFV2D
 
 #Region "Check for internal perimeter facepoints. Reduce them"
 
-        ' fi is a cell index here. A point shared by the internal points of two faces of the same
+        ' A point shared by the internal points of two faces of the same
         ' cell flags that cell.
-        For fi As Integer = 0 To _cells.Count - 1
-            Dim ci As Cell = _cells(fi)
+        For cellIdx As Integer = 0 To _cells.Count - 1
+            Dim meshCell As Cell = _cells(cellIdx)
             Dim seenPoints As HashSet(Of PointM) = Nothing
 
-            For i As Integer = 0 To ci.Faces.Count - 1
-                Dim fp As Face = Faces(ci.Faces(i))
-                If fp.InternalPoints.IsNullOrEmpty = False Then
+            For i As Integer = 0 To meshCell.Faces.Count - 1
+                Dim meshFace As Face = Faces(meshCell.Faces(i))
+                If meshFace.InternalPoints.IsNullOrEmpty = False Then
                     If seenPoints Is Nothing Then seenPoints = New HashSet(Of PointM)
 
                     Dim hasDups As Boolean = False
-                    For j As Integer = 0 To fp.InternalPoints.Count - 1
-                        Dim p As PointM = fp.InternalPoints(j)
+                    For j As Integer = 0 To meshFace.InternalPoints.Count - 1
+                        Dim p As PointM = meshFace.InternalPoints(j)
                         If Not seenPoints.Contains(p) Then
                             seenPoints.Add(p)
                         Else
@@ -714,7 +714,7 @@ Partial Public Class MeshFV2D
                     Next
                     If hasDups Then
                         ' Duplicate face points. RED FLAG
-                        problemCells.Add(fi)
+                        problemCells.Add(cellIdx)
                         Exit For
                     End If
 
