@@ -911,8 +911,8 @@ Partial Public Class MeshFV2D
         ' Ensure that all cells contain their circumcentered ref point.
         For i = 0 To _cells.Count - 1
             cellPgon = CellPolygon(i)
-            Dim _refPt As Cell = Cell(i)
-            If cellPgon.Contains(_refPt.Point.ToPointM) = False Then
+            Dim meshCell As Cell = Cell(i)
+            If cellPgon.Contains(meshCell.Point.ToPointM) = False Then
                 rtrnList.Add(i)
             End If
             currentCellArea = CellPolygonArea(i)
