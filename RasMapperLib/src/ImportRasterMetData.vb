@@ -206,13 +206,13 @@ Public Class ImportRasterMetData
                     fitStr = fit.ToString("yyyy-MM-dd HH:mm:ss")
                 End If
 
-                Dim dir As DatasetIdentifier
+                Dim datasetId As DatasetIdentifier
                 If String.IsNullOrEmpty(inputDriver) OrElse String.IsNullOrEmpty(_inputSubDs) Then
-                    dir = New DatasetIdentifier(fn)
+                    datasetId = New DatasetIdentifier(fn)
                 Else
-                    dir = New DatasetIdentifier(fn, inputDriver, _inputSubDs)
+                    datasetId = New DatasetIdentifier(fn, inputDriver, _inputSubDs)
                 End If
-                Dim bid As New BandIdentifier(dir, n)
+                Dim bid As New BandIdentifier(datasetId, n)
                 ' The cell order must follow the order in which the columns were added: object,
                 ' filename, band, use, time, forecast.
                 Dim rowIdx = dgv.Rows.Add(bid, relative, n, True, tsStr, fitStr)
