@@ -208,14 +208,14 @@ Public Class MeshPointLayer
         Dim mpGlobal As New MultiPointFeatureLayer("")
         Dim mpPerimeterLayer = Geometry.MeshPerimeters
         For colPoly = 0 To mpPerimeterLayer.FeatureCount - 1
-            Dim pts = mpPerimeterLayer.Polygon(colPoly)
-            Dim dt = mpPerimeterLayer.GetDevelopmentTin(colPoly)
+            Dim perimeterPoly = mpPerimeterLayer.Polygon(colPoly)
+            Dim devTin = mpPerimeterLayer.GetDevelopmentTin(colPoly)
             Dim newPts = New PointMs()
             For fid = 0 To Me.FeatureCount - 1
                 Dim dataPoints = Points(fid)
                 For ptIdx = 0 To dataPoints.Count - 1
                     Dim dpt = dataPoints.PointM(ptIdx)
-                    If dt.ContainsPoint(dpt) Then
+                    If devTin.ContainsPoint(dpt) Then
                         newPts.Add(dpt)
                     End If
                 Next
