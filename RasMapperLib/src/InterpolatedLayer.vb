@@ -1047,7 +1047,7 @@ Partial Public Class InterpolatedLayer
                         ' Holds one row, indexed as (col, 0).
                         ReDim values(raster.Cols - 1, 0)
 
-                        Using GDAL = New GDALAssist.GDALRaster(rasterFilename)
+                        Using gr = New GDALAssist.GDALRaster(rasterFilename)
 
                             ' Iterate through cells in the raster
                             For row As Integer = 0 To raster.Rows - 1
@@ -1056,7 +1056,7 @@ Partial Public Class InterpolatedLayer
                                 'Get the values as a 2D array
                                 'and get the Y coordinate for the entire row
                                 Dim yCoord As Double = raster.CellCenterY(row)
-                                GDAL.ReadBand(Of Single)(bandNumber, 0, row, raster.Cols, 1, raster.Cols, 1, values)
+                                gr.ReadBand(Of Single)(bandNumber, 0, row, raster.Cols, 1, raster.Cols, 1, values)
 
                                 For col As Integer = 0 To raster.Cols - 1
                                     ' Create a point
