@@ -81,9 +81,9 @@ Partial Public Class MeshFV2D
     ''' <summary>Determine minimum face on facepoint.</summary>
     Private Function MinLenFaceIdx(fpIdx As Integer, ByRef faceLen As Single) As Integer
         ' grab min length faceidx and facepoint current connecting to facepoint stuck
-        Dim minImp As Single = Single.MaxValue
+        Dim minLen As Single = Single.MaxValue
         ' With no faces, the result is -1 and faceLen is Single.MaxValue.
-        Dim minImpIdx As Integer = -1
+        Dim minLenIdx As Integer = -1
         ' grab min length faceidx and facepoint current connecting to facepoint stuck
         With FacePoints(fpIdx)
             For Each faceIdx As Integer In .Faces
@@ -93,32 +93,32 @@ Partial Public Class MeshFV2D
                 ' lose a small offset.
                 Dim dx As Single = CSng(.Point.X - fp2.Point.X)
                 Dim dy As Single = CSng(.Point.Y - fp2.Point.Y)
-                Dim imp As Single = CSng(Math.Sqrt(dx * dx + dy * dy))
-                If imp < minImp Then
-                    minImpIdx = faceIdx
-                    minImp = imp
+                Dim len As Single = CSng(Math.Sqrt(dx * dx + dy * dy))
+                If len < minLen Then
+                    minLenIdx = faceIdx
+                    minLen = len
                 End If
             Next
         End With
-        faceLen = minImp
-        Return minImpIdx
+        faceLen = minLen
+        Return minLenIdx
     End Function
 
     Private Function MinFaceLen(fpIdx As Integer) As Single
         ' Find Minimum Face Length
-        Dim minImp As Single = Single.MaxValue
+        Dim minLen As Single = Single.MaxValue
         With FacePoints(fpIdx)
             For Each faceIdx As Integer In .Faces
                 Dim face As Face = Faces(faceIdx)
                 Dim fp2 As FacePoint = FacePoints(face.OtherFacepoint(fpIdx))
                 Dim dx As Single = CSng(.Point.X - fp2.Point.X)
                 Dim dy As Single = CSng(.Point.Y - fp2.Point.Y)
-                Dim imp As Single = CSng(Math.Sqrt(dx * dx + dy * dy))
-                minImp = Math.Min(minImp, imp)
+                Dim len As Single = CSng(Math.Sqrt(dx * dx + dy * dy))
+                minLen = Math.Min(minLen, len)
             Next
         End With
         ' This returns Single.MaxValue when the facepoint has no faces.
-        Return minImp
+        Return minLen
     End Function
 
     Private Function AverageFaceLen(fpIdx As Integer) As Single
@@ -129,8 +129,8 @@ Partial Public Class MeshFV2D
                 Dim fp2 As FacePoint = FacePoints(face.OtherFacepoint(fpIdx))
                 Dim dx As Single = CSng(.Point.X - fp2.Point.X)
                 Dim dy As Single = CSng(.Point.Y - fp2.Point.Y)
-                Dim imp As Single = CSng(Math.Sqrt(dx * dx + dy * dy))
-                ave += imp
+                Dim len As Single = CSng(Math.Sqrt(dx * dx + dy * dy))
+                ave += len
             Next
             ' No faces gives 0/0, which is NaN for Single rather than an exception.
             Return ave / .Faces.Count
