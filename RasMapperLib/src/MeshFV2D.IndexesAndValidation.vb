@@ -152,10 +152,10 @@ Partial Public Class MeshFV2D
                                    badPoints As List(Of Integer)) As Point2Double
         ' Locate cell, localFaceIdx, cellij =sCell.Faces[numFace]
         Dim cell As Cell = _cells(cellIdx)
-        Dim faceLocalIdx As Integer = cell.Faces(localFaceIdx)
-        Dim iCell As Integer = Faces(faceLocalIdx).OtherCell(cellIdx)
-        Dim faceLocalCCWPrevIdx As Integer = cell.NextCWFaceByLocalIndex(localFaceIdx)
-        Dim iCellPrev As Integer = Faces(faceLocalCCWPrevIdx).OtherCell(cellIdx)
+        Dim faceIdx As Integer = cell.Faces(localFaceIdx)
+        Dim iCell As Integer = Faces(faceIdx).OtherCell(cellIdx)
+        Dim faceCCWPrevIdx As Integer = cell.NextCWFaceByLocalIndex(localFaceIdx)
+        Dim iCellPrev As Integer = Faces(faceCCWPrevIdx).OtherCell(cellIdx)
 
         ' If iCell==-1 and iCellMinus1 = -1, then error. You have a single cell with all external faces.
         ' Current RHS method inviolate except for cell sq
