@@ -141,7 +141,7 @@ Public Class ManningsNValuePolygonEditorDialog
     End Property
 
     Private Sub btnOk_Click(sender As Object, e As EventArgs) Handles btnOk.Click
-        DoIt()
+        AcceptIfValid()
     End Sub
 
 
@@ -154,12 +154,12 @@ Public Class ManningsNValuePolygonEditorDialog
     ''' </summary>
     Private Sub txtVal_KeyUp(sender As Object, e As KeyEventArgs) Handles txtnValue.KeyUp
         If e.KeyCode.Equals(Keys.Enter) Then
-            DoIt()
+            AcceptIfValid()
         End If
     End Sub
 
 
-    Private Sub DoIt()
+    Private Sub AcceptIfValid()
         ' If either box is empty nothing happens, and the dialog stays open with Result still
         ' False.
         Dim parsed As Single
@@ -234,7 +234,7 @@ Public Class ManningsNValuePolygonEditorDialog
 
     Private Sub cboName_KeyUp(sender As Object, e As KeyEventArgs) Handles cboName.KeyUp
         If e.KeyCode.Equals(Keys.Enter) Then
-            DoIt()
+            AcceptIfValid()
         End If
     End Sub
 
