@@ -193,8 +193,8 @@ Public Class PierFeatureLayer
     ''' <summary>
     ''' Shadows only hides the base method for calls made through a PierFeatureLayer reference.
     ''' </summary>
-    Public Shadows Function AddFeature(rect As Pier) As DataRow
-        Return MyBase.AddFeature(rect)
+    Public Shadows Function AddFeature(pierFeature As Pier) As DataRow
+        Return MyBase.AddFeature(pierFeature)
     End Function
 
     Public Function Pier(fid As Integer) As Pier
