@@ -52,13 +52,13 @@ Public Class OffsetStreamLinesFactory
         rightOffset.TrimSelfIntersections
     End Sub
 
-    Public Shared Sub ComputeDirectionalOffset(distanceLeft As Double, distanceRight As Double, stream As PointMs, leftOffset As PointMs, rightOffset As PointMs, Optional tieShoelaces As Boolean = False)
+    Public Shared Sub ComputeDirectionalOffset(distanceLeft As Double, distanceRight As Double, stream As PointMs, leftOffset As PointMs, rightOffset As PointMs, Optional anchorToStream As Boolean = False)
         ' The spacing is the mean of the two distances divided by 16. For example, 40 and 60 give
         ' 3.125.
         Dim MinimumSpacing As Double = (distanceLeft + distanceRight) / 2 / 16.0
         stream.FilterXY(MinimumSpacing)
-        If tieShoelaces Then
-            ' Tying starts both sides at the stream's first point and later ends them at its last
+        If anchorToStream Then
+            ' Anchoring starts both sides at the stream's first point and later ends them at its last
             ' point, so trimming works on lines anchored to the centerline.
             leftOffset.Add(stream.FirstPointM)
             rightOffset.Add(stream.FirstPointM)
@@ -76,7 +76,7 @@ Public Class OffsetStreamLinesFactory
             rightOffset.Add(rAP)
             rightOffset.Add(rbp)
         Next
-        If tieShoelaces Then
+        If anchorToStream Then
             Dim lastPointlAP As PointM = leftOffset.LastPointM
             Dim lastPointrAP As PointM = rightOffset.LastPointM
             Dim secondpointlAP As PointM = leftOffset(1)
