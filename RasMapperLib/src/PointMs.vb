@@ -1414,8 +1414,8 @@ Public Class PointMs
             Exit Sub
         End If
         Dim copy As PointMs = Me.Clone
-        Dim tol3 As Double = 1 ' arbitrary
-        copy.FilterXY(tol3)
+        Dim startTol As Double = 1 ' arbitrary
+        copy.FilterXY(startTol)
         If copy.PointMCount = targetPointCount Then
             Me.Clear()
             copy.CopyTo(Me)
@@ -1426,10 +1426,10 @@ Public Class PointMs
         Dim mostRecentValidFilter As PointMs = Nothing
         Dim bracketed As Boolean = False
         If copy.PointMCount < targetPointCount Then
-            tolToKeepCountTooLow = tol3
+            tolToKeepCountTooLow = startTol
             mostRecentValidFilter = copy
 
-            Dim tolx As Double = tol3
+            Dim tolx As Double = startTol
             For i As Integer = 0 To 99
                 tolx = tolx / 2
                 Dim copyx As PointMs = Me.Clone
@@ -1449,8 +1449,8 @@ Public Class PointMs
                 End If
             Next
         Else
-            tolToKeepCountTooHigh = tol3
-            Dim tolx As Double = tol3
+            tolToKeepCountTooHigh = startTol
+            Dim tolx As Double = startTol
             For i As Integer = 0 To 99
                 tolx = tolx * 2
                 Dim copyx = Me.Clone
