@@ -499,23 +499,23 @@ Public Structure PointM
     ''' </summary>
     Public Function ToSString(ByVal seperatorCharacter As String, ByVal xyFormat As String, ByVal zmFormat As String, Optional includeZ As Boolean = True, Optional includeM As Boolean = True) As String
 
-        Dim sb As String = Me.X.ToString(xyFormat) & seperatorCharacter & Me.Y.ToString(xyFormat)
+        Dim text As String = Me.X.ToString(xyFormat) & seperatorCharacter & Me.Y.ToString(xyFormat)
         Dim Zset As Boolean = False
         If Me.HasZ Then
             If includeZ Then 'print z or print nothing depending on if it contains Z or not
-                sb &= seperatorCharacter & Me.Z.ToString(zmFormat)
+                text &= seperatorCharacter & Me.Z.ToString(zmFormat)
                 Zset = True
             End If
         End If
 
         If Me.HasM Then
             If includeM Then 'print m or it's nothing depending on if it has M or not
-                If Not Zset Then sb &= seperatorCharacter 'if we didn't print out the Z value then we need to add an empty string before the M value
-                sb &= seperatorCharacter & Me.M.ToString(zmFormat)
+                If Not Zset Then text &= seperatorCharacter 'if we didn't print out the Z value then we need to add an empty string before the M value
+                text &= seperatorCharacter & Me.M.ToString(zmFormat)
             End If
         End If
 
-        Return sb
+        Return text
 
     End Function
     ''' <summary>
