@@ -124,7 +124,7 @@ Public Class Polygon
        ReDim Preserve _partArea(PartsCount() - 1)
        Utility.Math.ArrayToNan(_partArea)
        If PartsCount() <= 1 Then
-           Dim bar = Count
+           Dim pointCount = Count
        End If
    End Sub
 
