@@ -1228,11 +1228,11 @@ Public Class Polygon
    ''' </summary>
    Public Function FilterXYIterative(ByVal iterationCount As Integer, _
                                      ByVal targetPointCount As Integer) As Polygon
-       Dim pgon As New PointMs
-       CopyTo(pgon)
+       Dim pms As New PointMs
+       CopyTo(pms)
 
        If PointMCount() <= targetPointCount Then
-           Return New Polygon(pgon)
+           Return New Polygon(pms)
        End If
 
        Dim lowTol As Double
@@ -1240,13 +1240,13 @@ Public Class Polygon
        Dim highPgon As Polygon = Nothing
 
        Dim tol As Double = 1
-       Dim tolPline As Polygon = FilterXY(tol)
-       If tolPline.PointMCount = targetPointCount Then
-           Return tolPline
+       Dim tolPgon As Polygon = FilterXY(tol)
+       If tolPgon.PointMCount = targetPointCount Then
+           Return tolPgon
 
-       ElseIf tolPline.PointMCount < targetPointCount Then
+       ElseIf tolPgon.PointMCount < targetPointCount Then
            lowTol = tol
-           highPgon = tolPline
+           highPgon = tolPgon
 
            ' Brackets the target by halving from 1 (0.5, 0.25, ...) or, in the other branch,
            ' doubling (2, 4, ...), for at most 100 steps. If no bracket is found, the unfiltered
@@ -1266,7 +1266,7 @@ Public Class Polygon
                    GoTo Refine
                End If
            Next i
-           Return New Polygon(pgon)
+           Return New Polygon(pms)
        Else
            highTol = tol
 
@@ -1285,7 +1285,7 @@ Public Class Polygon
                    GoTo Refine
                End If
            Next i
-           Return New Polygon(pgon)
+           Return New Polygon(pms)
 Refine:
 
            ' Bisects between the two bracket tolerances iterationCount times. If no exact match
