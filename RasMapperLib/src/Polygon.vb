@@ -2206,41 +2206,41 @@ Refine:
                Else
                    ' The array is big enough, do a binary search until we narrow it down to a smaller one 
                    ' and then check that array 
-                   Dim quartVal As Integer = LastValidIndex \ 2
-                   Dim octVal As Integer = quartVal \ 2
-                   Do While quartVal > 0 AndAlso octVal > 4
-                       Dim pval As Double = Values(quartVal)
+                   Dim probeIdx As Integer = LastValidIndex \ 2
+                   Dim probeStep As Integer = probeIdx \ 2
+                   Do While probeIdx > 0 AndAlso probeStep > 4
+                       Dim pval As Double = Values(probeIdx)
                        If value = pval Then
-                           InsertAndPushBack(quartVal, idx, value)
+                           InsertAndPushBack(probeIdx, idx, value)
                            Return
                        ElseIf value < pval Then
-                           Dim pval2 = Values(quartVal - 1)
+                           Dim pval2 = Values(probeIdx - 1)
                            If value >= pval2 Then
                                ' We found it
-                               InsertAndPushBack(quartVal, idx, value)
+                               InsertAndPushBack(probeIdx, idx, value)
                                Return
                            End If
                            ' Start over
-                           quartVal -= octVal
-                           octVal = octVal \ 2
+                           probeIdx -= probeStep
+                           probeStep = probeStep \ 2
                        Else
                            ' Start over
-                           quartVal += octVal
-                           octVal = octVal \ 2
+                           probeIdx += probeStep
+                           probeStep = probeStep \ 2
                        End If
                    Loop
                    ' We did not find a spot to add the value.  We must have reached the
                    ' end of the binary search
-                   If quartVal < 0 Then
-                       quartVal = 0
+                   If probeIdx < 0 Then
+                       probeIdx = 0
                    End If
-                   ' After the halving search, a window of octVal*2+1 on each side of quartVal is
+                   ' After the halving search, a window of probeStep*2+1 on each side of probeIdx is
                    ' scanned linearly, clamped to 0 and LastValidIndex.
-                   Dim start = quartVal - ((octVal * 2) + 1)
+                   Dim start = probeIdx - ((probeStep * 2) + 1)
                    If start < 0 Then
                        start = 0
                    End If
-                   Dim last = quartVal + ((octVal * 2) + 1)
+                   Dim last = probeIdx + ((probeStep * 2) + 1)
                    If last > LastValidIndex Then
                        last = LastValidIndex
                    End If
