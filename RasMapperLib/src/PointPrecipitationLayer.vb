@@ -502,12 +502,12 @@ Public Class PointPrecipitationLayer
 				Dim filt_vals As New List(Of Single)
 				Dim filt_tms As New List(Of DateTime)
 				For j As Integer = 0 To vals.Count - 1
-					Dim dbl As Single = vals(j)
+					Dim precipVal As Single = vals(j)
 					Dim TmpDate As DateTime = tms(j)
 					' -9999 entries are plotted as zero rather than dropped, so each value stays
 					' paired with its time.
-					If dbl <> CSng(-9999) Then
-						filt_vals.Add(dbl)
+					If precipVal <> CSng(-9999) Then
+						filt_vals.Add(precipVal)
 					Else
 						filt_vals.Add(CSng(0))
 					End If
