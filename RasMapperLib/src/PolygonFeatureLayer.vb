@@ -384,23 +384,23 @@ Public Class PolygonFeatureLayer
         ' Merge menu action then saves nothing.
         If mergedPolygons.Count > 0 Then
             Dim prtIndices = New List(Of Integer)
-            Dim pgons As New PointMs
+            Dim mergedPts As New PointMs
             For Each prt In mergedPolygons
                 ' Empty output paths are skipped so no part index points at zero points.
                 If prt.Count > 0 Then
-                    prtIndices.Add(pgons.Count)
+                    prtIndices.Add(mergedPts.Count)
                     ' Points are copied in reverse of Clipper's output order. The start index is
                     ' recorded just before each part's points are added, so the indices line up
                     ' with the flat point list.
                     For i As Integer = prt.Count - 1 To 0 Step -1
                         Dim intpt As ClipperLib.IntPoint = prt(i)
-                        pgons.Add(intpt.X / scaleFactor, intpt.Y / scaleFactor)
+                        mergedPts.Add(intpt.X / scaleFactor, intpt.Y / scaleFactor)
                     Next
                 End If
             Next
 
             Dim output As New PolygonFeatureLayer("Merged")
-            Dim merged = New Polygon(pgons, prtIndices.ToArray)
+            Dim merged = New Polygon(mergedPts, prtIndices.ToArray)
             output.AddFeature(merged)
             Return output
         Else
