@@ -625,7 +625,7 @@ Public Class PolygonElevationModificationLayer
         Dim pg = CType(layer.Feature(fid), Polyline)
         If Not pg.IsValid Then Return Nothing
         pg.CopyPoints()
-        Dim likelySegmentIndex As Double() = Nothing
+        Dim cumulativeLengths As Double() = Nothing
         'Densify the polygon
         pg = pg.MakePolylineZFromProfile(perimeterProfile, Nothing)
 
@@ -648,7 +648,7 @@ Public Class PolygonElevationModificationLayer
                 pol = pg.NearestPointOnPolyline(pt, dist)
                 polyDict.Add(pt, pol)
             End If
-            Dim station As Single = pg.DistanceAlongFast(pol, likelySegmentIndex)
+            Dim station As Single = pg.DistanceAlongFast(pol, cumulativeLengths)
             ' Stations at or before the first profile station wrap past the end (station +
             ' perimeter length), and stations after the last are kept as they are. Both are
             ' filled from the closing profile below instead of the main profile.
@@ -666,7 +666,7 @@ Public Class PolygonElevationModificationLayer
         Dim profileExt = New Profile
         profileExt.Add(perimeterProfile.Last)
         Dim firstDist As Double = 0
-        Dim s = pg.DistanceAlongFast(pg.NearestPointOnPolyline(newPts(0), firstDist), likelySegmentIndex)
+        Dim s = pg.DistanceAlongFast(pg.NearestPointOnPolyline(newPts(0), firstDist), cumulativeLengths)
         profileExt.Add(New Point2D(CSng(pg.Length) + perimeterProfile(0).X, perimeterProfile(0).Y))
         For Each item As KeyValuePair(Of Integer, Single) In postProcessingNeeded
             Dim pt = newPts.PointM(item.Key)
