@@ -143,15 +143,15 @@ Public Class PolylineFeatureLayer
     Public Sub PlotSimpleTerrainProfile(tr As TerrainLayer, fid As Integer, plotTitle As String, lineLabel As String)
         If tr Is Nothing Then Return
         Dim pl = GetPolyline(fid)
-        Dim term = tr.ComputeProfile(pl, Single.NaN)
+        Dim trProf = tr.ComputeProfile(pl, Single.NaN)
         ' If no profile can be cut, the user is told and nothing is plotted or highlighted.
-        If term Is Nothing Then
+        If trProf Is Nothing Then
             MessageBox.Show("Error cutting terrain profile.")
             Return
         End If
         Me.RASMapperPreferredHighlighting(fid)
         Dim plotXsTerrain = New PlotTimeSeries(plotTitle, SharedData.RasMapper)
-        plotXsTerrain.SetProfileSeries(lineLabel, "Station", SharedData.LengthUnits, "Elevation", SharedData.LengthUnits, term, OxyPlot.OxyColors.Green)
+        plotXsTerrain.SetProfileSeries(lineLabel, "Station", SharedData.LengthUnits, "Elevation", SharedData.LengthUnits, trProf, OxyPlot.OxyColors.Green)
         plotXsTerrain.Show()
     End Sub
 
