@@ -690,11 +690,11 @@ Namespace Oxy
                     Dim wselProfile As Profile = Nothing
 
                     '*** Determine what to plot - we will default to the control file first if there is one - otherwise, for the time being, hard-code max
-                    Dim planToPlot = GetAppropriateProfileToPlot(geo)
-                    If String.IsNullOrEmpty(planToPlot) Then Return Nothing
+                    Dim profToPlot = GetAppropriateProfileToPlot(geo)
+                    If String.IsNullOrEmpty(profToPlot) Then Return Nothing
 
                     '*** Attempt to Plot Generated Results
-                    Dim pIndex = res.ProfileIndex(planToPlot)
+                    Dim pIndex = res.ProfileIndex(profToPlot)
                     If pIndex <> -1 Then
                         Dim wselValues As Single() = Nothing
                         res.ComputeSwitch(wseMap, computePts, pIndex, trElevations, Nothing, wselValues, False)
@@ -727,7 +727,7 @@ Namespace Oxy
                         ' The area is drawn between the invert line (riverStations,
                         ' invertElevations) and the water surface line (wselStations,
                         ' wselElevations).
-                        wselSeries.Add(GetAreaSeries("WSEL '" & planToPlot & "' (" & res.Name & ")", riverStations, invertElevations, wselStations, wselElevations, OxyColors.Blue))
+                        wselSeries.Add(GetAreaSeries("WSEL '" & profToPlot & "' (" & res.Name & ")", riverStations, invertElevations, wselStations, wselElevations, OxyColors.Blue))
                         Return New OxyPlottables(wselSeries)
                     Else
                         Return New OxyPlottables
