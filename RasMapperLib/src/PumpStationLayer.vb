@@ -147,10 +147,10 @@ Public Class PumpStationLayer
         ' The hydrograph item is offered only for result files with unsteady hydraulics. It is
         ' inserted at the title's index in the menu.
         If Me.Geometry.IsResultFile Then
-            Dim fidResults As RASResults = Me.Geometry.Results
+            Dim res As RASResults = Me.Geometry.Results
             Dim ts As New ToolStripMenuItem("  Results Time Series", My.Resources.PlotHydrograph_16)
-            If fidResults.UnsteadyHydraulics Then
-                ts.DropDownItems.Add("Hydrographs", Nothing, Sub(ob As Object, ev As EventArgs) SharedData.RasMapper.PlotHydrograph(fidResults, Me, fid))
+            If res.UnsteadyHydraulics Then
+                ts.DropDownItems.Add("Hydrographs", Nothing, Sub(ob As Object, ev As EventArgs) SharedData.RasMapper.PlotHydrograph(res, Me, fid))
                 Dim iTitle As Integer = Me.GetCMSTitleIndex(fid, cms)
                 cms.Items.Insert(iTitle, ts)
             End If
