@@ -209,14 +209,14 @@ Public MustInherit Class ProcessGeometry
                         ' The label is the value in column index 1 of the stream table. The lists
                         ' are comma separated and grow only when the label is not already listed.
                         Dim US As String = A.Item(1).ToString
-                        Dim useL() As String = jrow(dataColumn_US.ColumnName).Split(",")
-                        If Not useL.Contains(US) Then
+                        Dim usLabels() As String = jrow(dataColumn_US.ColumnName).Split(",")
+                        If Not usLabels.Contains(US) Then
                             If jrow(dataColumn_US.ColumnName).length Then jrow(dataColumn_US.ColumnName) &= ", "
                             jrow(dataColumn_US.ColumnName) &= US
                         End If
                         Dim DS As String = B.Item(1).ToString
-                        Dim dsnl() As String = jrow(dataColumn_DN.ColumnName).Split(",")
-                        If Not dsnl.Contains(DS) Then
+                        Dim dsLabels() As String = jrow(dataColumn_DN.ColumnName).Split(",")
+                        If Not dsLabels.Contains(DS) Then
                             If jrow(dataColumn_DN.ColumnName).length Then jrow(dataColumn_DN.ColumnName) &= ", "
                             jrow(dataColumn_DN.ColumnName) &= DS
                         End If
