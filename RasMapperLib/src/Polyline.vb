@@ -1746,7 +1746,7 @@ Public Class Polyline
             BestRounding = 6
         End If
 
-        Dim arialFont As Font = SharedData.RegularFont
+        Dim labelFont As Font = SharedData.RegularFont
         Dim aBrush As Brush = New SolidBrush(Color.Black)
 
         Dim RenderTickLabel As Action(Of List(Of PointOnPolyline), Double, Pen, Boolean) = _
@@ -1790,7 +1790,7 @@ Public Class Polyline
                                     End If
                                 End If
 
-                                Utility.Drawing.DrawStringCheckOverlap(raster, Nothing, g, arialFont, aBrush, Utility.Drawing.StringPosition.Left, textLocation.X, textLocation.Y, stationValue)
+                                Utility.Drawing.DrawStringCheckOverlap(raster, Nothing, g, labelFont, aBrush, Utility.Drawing.StringPosition.Left, textLocation.X, textLocation.Y, stationValue)
                             End If
                         End If
                     Next
