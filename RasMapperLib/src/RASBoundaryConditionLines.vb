@@ -291,10 +291,10 @@ Public Class RASBoundaryConditionLines
                     ' Only cells with an index below NonVirtualCellCount are drawn.
                     If c >= mesh.NonVirtualCellCount Then Continue For
 
-                    Dim pline As Polygon = mesh.CellPolygon(c)
-                    If pline Is Nothing OrElse Not pline.IsValid Then Continue For
+                    Dim cellPoly As Polygon = mesh.CellPolygon(c)
+                    If cellPoly Is Nothing OrElse Not cellPoly.IsValid Then Continue For
 
-                    pline.PlotFeature(plot, g, _connectionSymbology, Nothing)
+                    cellPoly.PlotFeature(plot, g, _connectionSymbology, Nothing)
 
                 Next
 
