@@ -360,9 +360,9 @@ Public Class Pier
                 If _body IsNot Nothing Then
                     Dim bodyExtents As Extent = _body.GetUnrotatedBoundingBox
                     If TypeOf _bottomCap Is Ellipse Then
-                        Dim br As Ellipse = _bottomCap
+                        Dim ellipseBottomCap As Ellipse = _bottomCap
                         ' The extra argument 1 is passed to the Ellipse constructor as is.
-                        Dim bottomCapOnMidside As New Ellipse(New PointM(bodyExtents.LowerMidside.X, bodyExtents.LowerMidside.Y), br.RadiusX, br.RadiusY, 1)
+                        Dim bottomCapOnMidside As New Ellipse(New PointM(bodyExtents.LowerMidside.X, bodyExtents.LowerMidside.Y), ellipseBottomCap.RadiusX, ellipseBottomCap.RadiusY, 1)
                         env = env.UnionXY(bottomCapOnMidside.GetUnrotatedBoundingBox)
                     ElseIf TypeOf _bottomCap Is Triangle Then
                         Dim triBottomCap As Triangle = _bottomCap
@@ -377,11 +377,11 @@ Public Class Pier
                     If TypeOf _bottomCap Is Ellipse Then
                         env = env.UnionXY(_bottomCap.GetUnrotatedBoundingBox)
                     Else
-                        Dim br As Triangle = _bottomCap
+                        Dim triBottomCap As Triangle = _bottomCap
                         ' Without a body, the triangle spans the lower edge of the extent so
                         ' far, with its apex one full height below the midside.
-                        Dim replaceWithXMinYMax As New Triangle(_bottomCap.Center, New Point(env.LowerLeft), New Point(env.LowerRight), New Point(env.LowerMidside.X, env.LowerMidside.Y - br.Height), 0)
-                        env = env.UnionXY(replaceWithXMinYMax.GetUnrotatedBoundingBox)
+                        Dim bottomCapOnLowerEdge As New Triangle(_bottomCap.Center, New Point(env.LowerLeft), New Point(env.LowerRight), New Point(env.LowerMidside.X, env.LowerMidside.Y - triBottomCap.Height), 0)
+                        env = env.UnionXY(bottomCapOnLowerEdge.GetUnrotatedBoundingBox)
                     End If
                 End If
             End If
