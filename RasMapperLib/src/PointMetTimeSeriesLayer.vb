@@ -435,7 +435,7 @@ Public Class PointMetTimeSeriesLayer
             Return False
         End If
         Dim metGauges As List(Of String) = metLayer.GetMetDatasetNames(metTypeName)
-        Dim rainH5Paths As New List(Of String) '' did we parse data from the hdf? This is deterministic
+        Dim gaugeH5Paths As New List(Of String) '' did we parse data from the hdf? This is deterministic
         Dim pts As New List(Of PointM)
         Dim gaugeNames As New List(Of String)
         For gi As Integer = 0 To metLayer.FeatureCount - 1
@@ -446,16 +446,16 @@ Public Class PointMetTimeSeriesLayer
             If Not h5r.ExistsAsDataset(gaugeH5DatasetName) Then
                 Continue For
             End If
-            ' rainH5Paths, pts and gaugeNames are added together and stay parallel. The loop below
+            ' gaugeH5Paths, pts and gaugeNames are added together and stay parallel. The loop below
             ' indexes pts and gaugeNames by the parsed series index, so the parser must return one
             ' entry per path, in the same order.
-            rainH5Paths.Add(gaugeH5DatasetName)
+            gaugeH5Paths.Add(gaugeH5DatasetName)
             '' Don't skip gauges here if they're missing data
             pts.Add(metLayer.Point(gi).PointM)
             gaugeNames.Add(gaugeName)
         Next
-        If rainH5Paths.Count = 0 Then prog.ReportError("Error loading " & mt & " time-series data. No valid data found. If you don't intend to use " & mt & ", " & "please go to the Meteorologic Editor and select 'None' from the dropdown.") : Return False
-        Dim metData As List(Of MetTimeSeries) = MetParser.TryParsePointTimeSeries(h5r, rainH5Paths, prog)
+        If gaugeH5Paths.Count = 0 Then prog.ReportError("Error loading " & mt & " time-series data. No valid data found. If you don't intend to use " & mt & ", " & "please go to the Meteorologic Editor and select 'None' from the dropdown.") : Return False
+        Dim metData As List(Of MetTimeSeries) = MetParser.TryParsePointTimeSeries(h5r, gaugeH5Paths, prog)
         If metData Is Nothing Then prog.ReportError("Error loading " & mt & " time-series data.") : Return False
         Dim gauges As New List(Of TimeSeriesGauge)
         Dim seriesList As New List(Of IDiscreteTimeSeries)
