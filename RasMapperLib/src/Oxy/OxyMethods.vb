@@ -326,11 +326,11 @@ Public Class OxyMethods
 
                                    'This fixes the axis labels, which tend to repeat
                                    'Resets tick sizes
-                                   Dim step1 As List(Of Double) = Nothing
-                                   Dim step2 As List(Of Double) = Nothing
-                                   Dim step3 As List(Of Double) = Nothing
+                                   Dim majorLabelValues As List(Of Double) = Nothing
+                                   Dim majorTickValues As List(Of Double) = Nothing
+                                   Dim minorTickValues As List(Of Double) = Nothing
 
-                                   xAxis.GetTickValues(step1, step2, step3)
+                                   xAxis.GetTickValues(majorLabelValues, majorTickValues, minorTickValues)
 
                                    ' Labels show the finest non-zero part of the time: midnight
                                    ' shows only the date, a whole minute adds HHmm, and seconds or
