@@ -23,7 +23,7 @@ Public Class Polygon
    Private _UsesBrush As Boolean = True
    Private _UsesSurfaceFill As Boolean = False
 
-   Private Shared ReadOnly _whitePen As New Pen(Brushes.Black, 2)
+   Private Shared ReadOnly _pointPen As New Pen(Brushes.Black, 2)
 
    ''' <summary>
    ''' One shared empty instance is returned to every caller.
@@ -1876,7 +1876,7 @@ Refine:
 
    Private Function PlotInternal(ByVal raster As RasterM, ByVal g As Graphics, ByVal pen As Pen, ByVal brush As System.Drawing.Brush, Optional ByVal transform As Transform = Nothing, Optional ByVal plotOptions As PlotOptionCollection = Nothing) As Boolean
        ' One shared pen serves every instance and call instead of creating one per draw.
-       Dim whitePen As Pen = _whitePen
+       Dim pointPen As Pen = _pointPen
 
        If pen Is Nothing Then
            Throw New ArgumentNullException("Pen")
@@ -1963,11 +1963,11 @@ Refine:
                            Dim xx, yy As Integer
                            xx = Int(rcm1.X)
                            yy = Int(rcm1.Y)
-                           g.DrawEllipse(whitePen, xx - 3, yy - 3, 6, 6)
+                           g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
                            If i = SegmentCount() - 1 Then
                                xx = Int(rcm2.X)
                                yy = Int(rcm2.Y)
-                               g.DrawEllipse(whitePen, xx - 3, yy - 3, 6, 6)
+                               g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
                            End If
                        End If
                    End If
@@ -2019,11 +2019,11 @@ Refine:
                        Dim xx, yy As Integer
                        xx = Int(rcm1.X)
                        yy = Int(rcm1.Y)
-                       g.DrawEllipse(whitePen, xx - 3, yy - 3, 6, 6)
+                       g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
                        If i = SegmentCount() - 1 Then
                            xx = Int(rcm2.X)
                            yy = Int(rcm2.Y)
-                           g.DrawEllipse(whitePen, xx - 3, yy - 3, 6, 6)
+                           g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
                        End If
 
                    End If
