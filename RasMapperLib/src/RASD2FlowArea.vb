@@ -2453,14 +2453,14 @@ Public Class RASD2FlowArea
     End Sub
 
     Public Overrides Sub PlotLayer(plot As Plot, g As Graphics)
-        Dim locF As Boolean = False
+        Dim partialMeshesRecomputed As Boolean = False
 
         ' Partial meshes are rebuilt at most once per draw, and only when some area needs a
         ' fallback.
         Dim GetFallBackMesh = Function(midx As Integer) As MeshFV2D
-                                  If Not locF Then
+                                  If Not partialMeshesRecomputed Then
                                       Me.RecomputePartialMeshes(plot.Raster.ComputeExtent)
-                                      locF = True
+                                      partialMeshesRecomputed = True
                                   End If
 
                                   Dim pm As PartialMesh = Me.GetPartialMesh(midx)
