@@ -1125,13 +1125,13 @@ Public Class RASD2FlowArea
                 ' Opens every terrain raster once for reuse across all cells. If a file is
                 ' missing, the readers already opened are disposed before the throw.
                 For n As Integer = 0 To terrain.RasterFileCount - 1
-                    Dim prs As String = terrain(n)
-                    If Not IO.File.Exists(prs) Then
+                    Dim rasterFilename As String = terrain(n)
+                    If Not IO.File.Exists(rasterFilename) Then
                         dictTerrain.DisposeAll()
-                        Throw New Exception("Error resampling terrain. File '" & prs & "' does not exist.")
+                        Throw New Exception("Error resampling terrain. File '" & rasterFilename & "' does not exist.")
                     End If
 
-                    dictTerrain.Add(prs, New TiffAssist.FloatTiffReader(prs))
+                    dictTerrain.Add(rasterFilename, New TiffAssist.FloatTiffReader(rasterFilename))
                 Next
 
                 Try
