@@ -2472,10 +2472,10 @@ Public Class RASD2FlowArea
         Dim msgX = New Text.StringBuilder
 
 
-        Dim drawMe = SharedData.LayerSymbology.Errors
+        Dim errorSymbology = SharedData.LayerSymbology.Errors
 
-        drawMe = drawMe.GetModified(drawMe.PointSymbol.GetModified(12))
-        Dim fbMe = drawMe.GetModified(drawMe.PointSymbol.GetModified(Color.Orange))
+        errorSymbology = errorSymbology.GetModified(errorSymbology.PointSymbol.GetModified(12))
+        Dim fallbackSymbology = errorSymbology.GetModified(errorSymbology.PointSymbol.GetModified(Color.Orange))
 
 
         ' Suffix added to every area's line in the message overlay.
@@ -2532,7 +2532,7 @@ Public Class RASD2FlowArea
                     End If
                 Else
                     If Me.IsEditingData Then
-                        meshFV.PlotMeshErrors(plot, g, drawMe, False)
+                        meshFV.PlotMeshErrors(plot, g, errorSymbology, False)
                         msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage)
                     Else
                         Dim fbMesh = GetFallBackMesh(i)
@@ -2540,7 +2540,7 @@ Public Class RASD2FlowArea
                             fbMesh.PlotFeature(plot, g, Me.Symbology, SelectedPlotOptions)
 
                             If Not fbMesh.IsComplete Then
-                                fbMesh.PlotMeshErrors(plot, g, drawMe, False)
+                                fbMesh.PlotMeshErrors(plot, g, errorSymbology, False)
                                 msgX.AppendLine(GetFeatureName(i) & ": " & fbMesh.GetMeshErrorMessage & "   [Displaying Local Mesh]" & statusSuffix)
                             Else
                                 Dim extraText = ""
@@ -2553,7 +2553,7 @@ Public Class RASD2FlowArea
                             If perimeter IsNot Nothing Then perimeter.PlotHatched(plot, g, Me.Symbology.Pen)
 
                             If Not meshFV.IsComplete Then
-                                meshFV.PlotMeshErrors(plot, g, drawMe, False)
+                                meshFV.PlotMeshErrors(plot, g, errorSymbology, False)
                                 msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage & statusSuffix)
                             Else
                                 msgX.AppendLine(GetFeatureName(i) & ": " & statusSuffix)
@@ -2567,7 +2567,7 @@ Public Class RASD2FlowArea
                 If Not fbMesh Is Nothing Then
                     fbMesh.PlotFeature(plot, g, Me.Symbology, SelectedPlotOptions)
                     If Not fbMesh.IsComplete Then
-                        fbMesh.PlotMeshErrors(plot, g, drawMe, False)
+                        fbMesh.PlotMeshErrors(plot, g, errorSymbology, False)
                         msgX.AppendLine(GetFeatureName(i) & ": " & fbMesh.GetMeshErrorMessage & "   [Displaying Local Mesh]" & statusSuffix)
                     Else
                         Dim extraText = ""
@@ -2582,7 +2582,7 @@ Public Class RASD2FlowArea
                     If Not meshFV.IsComplete Then
                         ' Out-of-date meshes with no fallback draw their errors with the orange
                         ' symbology.
-                        meshFV.PlotMeshErrors(plot, g, fbMe, False)
+                        meshFV.PlotMeshErrors(plot, g, fallbackSymbology, False)
                         msgX.AppendLine(GetFeatureName(i) & ": " & meshFV.GetMeshErrorMessage & statusSuffix)
                     Else
                         msgX.AppendLine(GetFeatureName(i) & ": [No known errors]" & statusSuffix)
