@@ -1459,13 +1459,13 @@ Public Class RASGeometryMapPoints
                 Dim slopedCellMaps As List(Of SlopingCellMap) = ConvertFlatToSloped(mesh, ipts, sloppedCellIdxMaps.Values.ToList)
 
                 ' compute the range of unique faces and facepoints to attach to this flat map set.
-                Dim dummyListSinceIAmLazy1 As List(Of Integer) = Nothing
-                Dim dummyListSinceIAmLazy2 As List(Of Integer) = Nothing
-                ComputeUniqueFacesAndFacepoints(sloppedCellIdxMaps.Values.Select(Function(ss) ss.Index).ToList, mesh, dummyListSinceIAmLazy1, dummyListSinceIAmLazy2)
+                Dim uniqueFPs As List(Of Integer) = Nothing
+                Dim uniqueFaces As List(Of Integer) = Nothing
+                ComputeUniqueFacesAndFacepoints(sloppedCellIdxMaps.Values.Select(Function(ss) ss.Index).ToList, mesh, uniqueFPs, uniqueFaces)
                 ' SlopingMeshMap takes faces before facepoints, the reverse of
                 ' ComputeUniqueFacesAndFacepoints' output order, so the two lists are swapped
                 ' here.
-                _slopingAreas.Add(New SlopingMeshMap(iMesh, slopedCellMaps, dummyListSinceIAmLazy2, dummyListSinceIAmLazy1))
+                _slopingAreas.Add(New SlopingMeshMap(iMesh, slopedCellMaps, uniqueFaces, uniqueFPs))
             End If
         Next
 
