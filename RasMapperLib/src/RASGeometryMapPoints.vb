@@ -481,17 +481,17 @@ Public Class RASGeometryMapPoints
 
             _slopingAreas.Add(New SlopingMeshMap(meshIdx, slopeResults, uniqueFaces, uniqueFPs))
 
-            Dim test As String = ""
+            Dim timingMessage As String = ""
             If slopeResults.Count > 0 Then
                 Dim sFaceCount = mesh.FaceCount
                 Dim sFPCount = mesh.FacePointCount
                 If uniqueFaces IsNot Nothing Then sFaceCount = uniqueFaces.Count
                 If uniqueFPs IsNot Nothing Then sFPCount = uniqueFPs.Count
-                test = "Sloping: " + tSloping.ToString + "ms with " + slopeResults.Count.ToString + " cells, Unique Faces: " + Math.Round(sFaceCount * 100 / mesh.FaceCount).ToString + "%, UniqueFacePoints: " + Math.Round(sFPCount * 100 / mesh.FacePointCount).ToString + "%"
+                timingMessage = "Sloping: " + tSloping.ToString + "ms with " + slopeResults.Count.ToString + " cells, Unique Faces: " + Math.Round(sFaceCount * 100 / mesh.FaceCount).ToString + "%, UniqueFacePoints: " + Math.Round(sFPCount * 100 / mesh.FacePointCount).ToString + "%"
             End If
             If flatResults.Count > 0 Then
-                If test <> "" Then test += vbCr
-                test += "Flat: " + tFlat.ToString + "ms with " + flatResults.Count.ToString + " cells"
+                If timingMessage <> "" Then timingMessage += vbCr
+                timingMessage += "Flat: " + tFlat.ToString + "ms with " + flatResults.Count.ToString + " cells"
             End If
         Next
     End Sub
