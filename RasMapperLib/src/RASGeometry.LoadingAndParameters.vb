@@ -606,16 +606,16 @@ Partial Public Class RASGeometry
 
             ' Mapped Mesh Cells
             For Each cellIndex As Integer In rgm.AllMappedMeshIndexes
-                For Each msa As FlatCellMap In rgm.AllMappedCells(cellIndex)
-                    For Each i In msa.MapPoints
+                For Each cellMap As FlatCellMap In rgm.AllMappedCells(cellIndex)
+                    For Each i In cellMap.MapPoints
                         values(i) = meshCellColor
                     Next
                 Next
             Next
 
             ' Mapped XS IS Points
-            For Each msa In rgm.MappedXSISs
-                For Each mp In msa.MapPoints
+            For Each mappedXsis In rgm.MappedXSISs
+                For Each mp In mappedXsis.MapPoints
                     values(mp.Index) = xsInterpolationColor
                 Next
             Next
