@@ -523,8 +523,8 @@ Partial Public Class RASGeometry
         Dim sw As New Stopwatch()
 
         sw.Start()
-        For Each source As RiverMap.River In map.Rivers
-            For Each reach As RiverMap.Reach In source.Reaches
+        For Each mapRiver As RiverMap.River In map.Rivers
+            For Each reach As RiverMap.Reach In mapRiver.Reaches
                 If reach.Errors.Count > 0 Then
                     Errors.AddError(New GeometryErrorCollection(Me.River, reach.ID, reach.Errors))
                 End If
