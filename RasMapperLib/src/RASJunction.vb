@@ -219,8 +219,8 @@ Public Class RASJunction
         Dim xsConnToJxn As New List(Of XStoJunction)
 
 
-        Dim xj As String = GetFeatureName(junctionID)
-        If String.IsNullOrEmpty(xj) Then Return xsConnToJxn
+        Dim jxnName As String = GetFeatureName(junctionID)
+        If String.IsNullOrEmpty(jxnName) Then Return xsConnToJxn
 
         ' regardless of start or end point of river polyline
         ' if the xs to river j is at a lower bearing angle than the polyline,
@@ -239,7 +239,7 @@ Public Class RASJunction
         ' first get all the Xs's that this river is connected to
         For i As Integer = 0 To rivs.FeatureCount - 1
             Dim riverUpstreamJunction As String = rivs.GetUpstreamJunction(i)
-            If riverUpstreamJunction = xj Then
+            If riverUpstreamJunction = jxnName Then
                 ' this river has us as the upstream junction
                 Dim upXSIntersections As List(Of PolylineIntersection) = geom.RiverXSIntersections(i)
                 If upXSIntersections.Count > 0 Then
@@ -261,7 +261,7 @@ Public Class RASJunction
             End If
 
             Dim riverDownstreamJunction As String = rivs.GetDownstreamJunction(i)
-            If riverDownstreamJunction = xj Then
+            If riverDownstreamJunction = jxnName Then
                 ' this river has us as the downstream junction
                 Dim dnXSIntersections As List(Of PolylineIntersection) = geom.RiverXSIntersections(i)
                 If dnXSIntersections.Count > 0 Then
