@@ -454,8 +454,8 @@ Partial Public Class RASMapper
     Private Sub AddFileToRasMapperPopup(filter As String, Optional addToNode As TreeNode = Nothing)
 
         'Select Data File source(s)
-        Dim ofRainDataFile As New OpenFileDialog()
-        With ofRainDataFile
+        Dim ofDataFile As New OpenFileDialog()
+        With ofDataFile
             .Title = "Browse for files"
             ' The starting folder is the last add-data folder if it still exists, otherwise the
             ' project file's folder. If deriving that path throws, it falls back to Documents.
@@ -475,8 +475,8 @@ Partial Public Class RASMapper
             .RestoreDirectory = False
         End With
 
-        If ofRainDataFile.ShowDialog = Windows.Forms.DialogResult.OK Then
-            AddFiles(ofRainDataFile.FileNames, addToNode)
+        If ofDataFile.ShowDialog = Windows.Forms.DialogResult.OK Then
+            AddFiles(ofDataFile.FileNames, addToNode)
         End If
     End Sub
 
