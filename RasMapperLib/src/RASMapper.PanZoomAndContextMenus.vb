@@ -697,8 +697,8 @@ Partial Public Class RASMapper
             mnuPlot.DropDownItems.Add("Velocity against Terrain", Nothing, Sub()
 
                                                                                Dim terr As List(Of TerrainLayer) = checkedTerrains
-                                                                               Dim textraster As RASResultsMap = vAgainstTerrainMap
-                                                                               plotVelocityVersusTerrain(terr, textraster, Me.Raster, pline, lineName)
+                                                                               Dim velocityMap As RASResultsMap = vAgainstTerrainMap
+                                                                               plotVelocityVersusTerrain(terr, velocityMap, Me.Raster, pline, lineName)
                                                                            End Sub)
         End If
 
