@@ -860,11 +860,11 @@ Partial Public Class RASMapper
     Public ReadOnly Property ExtentUsed() As Extent
         Get
             ' Nothing when there is no onscreen frame. Callers must check before use.
-            Dim rhs As RasterM = Raster
-            If rhs Is Nothing Then
+            Dim mapRaster As RasterM = Raster
+            If mapRaster Is Nothing Then
                 Return Nothing
             End If
-            Return rhs.ComputeExtent()
+            Return mapRaster.ComputeExtent()
         End Get
     End Property
 
