@@ -401,12 +401,12 @@ Public Class RASMapperCom
                         ' 01\Depth.vrt" becomes "Plan 01\|SimulationName|Depth.vrt". With no
                         ' backslash IndexOf is -1, so "Depth.vrt" becomes
                         ' "|SimulationName|Depth.vrt".
-                        Dim testWCF As String = resultsStoredFilename.Substring(0, end0 + 1) + "|SimulationName|" + resultsStoredFilename.Substring(end0 + 1)
+                        Dim wcfFilename As String = resultsStoredFilename.Substring(0, end0 + 1) + "|SimulationName|" + resultsStoredFilename.Substring(end0 + 1)
 
                         RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "Name", layerName)
                         RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "Type", resultsMapType)
                         RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "Filename", resultsStoredFilename)
-                        RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "WCFFilename", testWCF)
+                        RasMapperLib.Utilities.XML.AddTextElement(fnewDoc, resultEle, "WCFFilename", wcfFilename)
                     End If
                 End If
             Next
