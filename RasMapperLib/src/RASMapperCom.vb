@@ -1795,7 +1795,7 @@ Public Class RASMapperCom
 
             If saveMesh Then
                 'Return Mesh features arrays 
-                Dim messages As Stopwatch = Stopwatch.StartNew
+                Dim sw As Stopwatch = Stopwatch.StartNew
                 Dim faceCellsCount As Integer = 0
                 ' Arrays are sized from the caller's cellCount, one entry per input cell
                 ' point.
@@ -1856,7 +1856,7 @@ Public Class RASMapperCom
                     End If
                 Next
 
-                messages.Stop()
+                sw.Stop()
 
             Else
                 cellFacesCount = Nothing
