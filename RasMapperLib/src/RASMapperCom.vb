@@ -3328,9 +3328,9 @@ Public Class RASMapperCom
         Try
             Dim results As RASResults = New RASResults(resultsFilename)
             Dim streamDirectory As String = Path.GetDirectoryName(resultsFilename)
-            Dim frmDirectory As SedimentPlot = New SedimentPlot(streamDirectory)
+            Dim frmSediment As SedimentPlot = New SedimentPlot(streamDirectory)
             Dim fRiverStations As List(Of Integer) = Nothing
-            frmDirectory.ShowSedimentPlot(results, fRiverStations)
+            frmSediment.ShowSedimentPlot(results, fRiverStations)
         Catch
             MsgBox("Error loading sediment plot")
         End Try
