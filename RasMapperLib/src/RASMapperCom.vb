@@ -2604,12 +2604,12 @@ Public Class RASMapperCom
             Dim rTitle As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Name", "")
 
             Dim rFilename As String = RasMapperLib.Utilities.XML.StringAttribute(n, "Filename", "")
-            Dim rFlen As String = ""
-            If rFilename <> "" AndAlso rFilename.Length > 7 Then rFlen = (rFilename.Substring(rFilename.Length - 7)).ToLower
+            Dim rFileSuffix As String = ""
+            If rFilename <> "" AndAlso rFilename.Length > 7 Then rFileSuffix = (rFilename.Substring(rFilename.Length - 7)).ToLower
 
 
             ' A layer qualifies if its filename suffix, its title or its short ID matches.
-            If rFlen <> resultsFilename AndAlso rTitle <> planTitle AndAlso rTitle <> planShortID Then
+            If rFileSuffix <> resultsFilename AndAlso rTitle <> planTitle AndAlso rTitle <> planShortID Then
                 Continue For
             End If
 
