@@ -335,10 +335,10 @@ Public Class RASPipeLinks
                                     Dim segment As New SegmentM(New PointM(pc.Center.X - pc.RadiusX, y),
                                                                 New PointM(pc.Center.X + pc.RadiusX, y))
 
-                                    Dim centerIsGreater As Double = Double.NaN
-                                    Dim area As Double = pc.ComputeAreaOfMinorSegmentFromChord(segment, centerIsGreater)
+                                    Dim theta As Double = Double.NaN
+                                    Dim area As Double = pc.ComputeAreaOfMinorSegmentFromChord(segment, theta)
 
-                                    Dim wp As Double = pc.ComputeArcPerimeterUsingChord(segment, centerIsGreater)
+                                    Dim wp As Double = pc.ComputeArcPerimeterUsingChord(segment, theta)
 
                                     ' The chord routines work on the minor segment. Once the
                                     ' water line is above the centre, that minor segment is
