@@ -886,7 +886,7 @@ Partial Public Class RASResults
         Dim XS = geom.XS, SA = geom.StorageArea, D2 = geom.D2FlowArea
         ' Seeds start at the opposite extremes, so any value read replaces them. If nothing is
         ' read, min comes back as Double.MaxValue and max as Double.MinValue.
-        Dim iG As Double = Double.MaxValue, aG As Double = Double.MinValue
+        Dim globalMin As Double = Double.MaxValue, globalMax As Double = Double.MinValue
 
         Using hr As New H5Reader(Me.SourceFilename)
             If XS IsNot Nothing Then
@@ -895,7 +895,7 @@ Partial Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        aG = System.Math.Max(aG, hdfValues2(0, i))
+                        globalMax = System.Math.Max(globalMax, hdfValues2(0, i))
                     Next
                 End If
 
@@ -905,7 +905,7 @@ Partial Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        iG = System.Math.Min(iG, hdfValues2(0, i))
+                        globalMin = System.Math.Min(globalMin, hdfValues2(0, i))
                     Next
                 End If
             End If
@@ -916,7 +916,7 @@ Partial Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        aG = System.Math.Max(aG, hdfValues2(0, i))
+                        globalMax = System.Math.Max(globalMax, hdfValues2(0, i))
                     Next
                 End If
                 name = sUnsteadySummarySAMinWaterSurface
@@ -925,7 +925,7 @@ Partial Public Class RASResults
                     Dim hdfValues2(,) As Single = Nothing
                     hr.ReadRow(name, profile, hdfValues2)
                     For i = 0 To hdfValues2.GetLength(1) - 1
-                        iG = System.Math.Min(iG, hdfValues2(0, i))
+                        globalMin = System.Math.Min(globalMin, hdfValues2(0, i))
                     Next
                 End If
             End If
@@ -945,7 +945,7 @@ Partial Public Class RASResults
                         Dim hdfValues2(,) As Single = Nothing
                         hr.ReadRow(name, profile, hdfValues2)
                         For i = 0 To hdfValues2.GetLength(1) - 1
-                            aG = System.Math.Max(aG, hdfValues2(0, i))
+                            globalMax = System.Math.Max(globalMax, hdfValues2(0, i))
                         Next
                     End If
                 Next
@@ -956,7 +956,7 @@ Partial Public Class RASResults
                         Dim hdfValues2(,) As Single = Nothing
                         hr.ReadRow(name, profile, hdfValues2)
                         For i = 0 To hdfValues2.GetLength(1) - 1
-                            iG = System.Math.Min(iG, hdfValues2(0, i))
+                            globalMin = System.Math.Min(globalMin, hdfValues2(0, i))
                         Next
                     End If
                 Next
@@ -964,8 +964,8 @@ Partial Public Class RASResults
             End If
         End Using
 
-        min = iG
-        max = aG
+        min = globalMin
+        max = globalMax
     End Sub
 
 #Region " other private helper methods to compute maps before the refactoring works its way criss cross and all around "
