@@ -487,7 +487,7 @@ Public Class RASRiver
               Else
                 signFlip = -1.0F
               End If
-              Dim vol_total As Single = 0
+              Dim prev_flow As Single = 0
               For j As Integer = 0 To timeSeries1.Count - 1
                 Dim v As Single = timeSeries1(j) * signFlip
                 timeSeries(j) += v
@@ -495,19 +495,18 @@ Public Class RASRiver
                 If j > 0 Then
                   Dim vol_min As Single = 0.0F
                   Dim vol_max As Single = 0.0F
-                  If vol_total > v Then
+                  If prev_flow > v Then
                     vol_min = v
-                    vol_max = vol_total
+                    vol_max = prev_flow
                   Else
-                    vol_min = vol_total
+                    vol_min = prev_flow
                     vol_max = v
                   End If
 
                   'assuming linearly variation between two time steps
                   volume_aggregation(j) += CSng(vol_min * time_delta + 0.5 * time_delta * (vol_max - vol_min))
                 End If
-                ' vol_total holds the previous step's signed flow, not a running total.
-                vol_total = v
+                prev_flow = v
               Next
             End If
           Next
