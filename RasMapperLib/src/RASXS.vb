@@ -331,9 +331,9 @@ Public Class RASXS
             If hr.ExistsAsDataset(sAttributeLocation) Then
                 Me.ReadManagedColumns(hr, sAttributeLocation)
 
-                Dim ncols As List(Of List(Of Point2D)) = HDF5Storage.ReadPointCollection(hr, "Geometry/Cross Sections/Manning's n")
-                For j = 0 To ncols.Count - 1
-                    SetManningsN(j, New Point2DCollection(ncols(j)))
+                Dim manningsProfiles As List(Of List(Of Point2D)) = HDF5Storage.ReadPointCollection(hr, "Geometry/Cross Sections/Manning's n")
+                For j = 0 To manningsProfiles.Count - 1
+                    SetManningsN(j, New Point2DCollection(manningsProfiles(j)))
                 Next
 
                 ' Rating curve setup
@@ -415,9 +415,9 @@ Public Class RASXS
         HDF5Storage.ReadColumns(Me, hr, HDFGroupName + "/Ice Parameters (single)", {sIceThicknessLeftOB, sIceThicknessChannel, sIceThicknessRightOB, sIceMannLeftOB, sIceMannChannel, sIceMannRightOB, sIceSpecificGravity, sIceFrictionAngle, sIcePorosity, sIceK1, sIceMaxMeanVel, sIceCohesion})
 
         'Manning's n blocks
-        Dim ncols As List(Of List(Of Point2D)) = HDF5Storage.ReadPointCollection(hr, HDFGroupName + "/Manning's n")
-        For j = 0 To ncols.Count - 1
-            SetManningsN(j, New Point2DCollection(ncols(j)))
+        Dim manningsProfiles As List(Of List(Of Point2D)) = HDF5Storage.ReadPointCollection(hr, HDFGroupName + "/Manning's n")
+        For j = 0 To manningsProfiles.Count - 1
+            SetManningsN(j, New Point2DCollection(manningsProfiles(j)))
         Next
 
         LoadProfileMetadataFromDisk(hr, HDFGroupStationElevation, AddressOf SetProfileProperties)
