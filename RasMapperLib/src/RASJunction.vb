@@ -375,28 +375,28 @@ Public Class RASJunction
     Public Function GetMomentum(ByVal fid As Integer) As Boolean
         Return FeatureTable.GetBoolean(fid, sMomentum)
     End Function
-    Private Sub SetMomentum(ByVal fid As Integer, ByVal m As Boolean)
-        FeatureRow(fid)(sMomentum) = m
+    Private Sub SetMomentum(ByVal fid As Integer, ByVal value As Boolean)
+        FeatureRow(fid)(sMomentum) = value
     End Sub
 
     Public Function GetAddWeight(ByVal fid As Integer) As Boolean
         Return FeatureTable.GetBoolean(fid, sAddWeight)
     End Function
-    Private Sub SetAddWeight(ByVal fid As Integer, ByVal m As Boolean)
-        FeatureRow(fid)(sAddWeight) = m
+    Private Sub SetAddWeight(ByVal fid As Integer, ByVal value As Boolean)
+        FeatureRow(fid)(sAddWeight) = value
     End Sub
 
     Public Function GetAddFriction(ByVal fid As Integer) As Boolean
         Return FeatureTable.GetBoolean(fid, sAddFriction)
     End Function
-    Private Sub SetAddFriction(ByVal fid As Integer, ByVal m As Boolean)
-        FeatureRow(fid)(sAddFriction) = m
+    Private Sub SetAddFriction(ByVal fid As Integer, ByVal value As Boolean)
+        FeatureRow(fid)(sAddFriction) = value
     End Sub
     Public Function GetUnsteadyEnergy(ByVal fid As Integer) As Boolean
         Return FeatureTable.GetBoolean(fid, sUnsteadyEnergy)
     End Function
-    Private Sub SetUnsteadyEnergy(ByVal fid As Integer, ByVal m As Boolean)
-        FeatureRow(fid)(sUnsteadyEnergy) = m
+    Private Sub SetUnsteadyEnergy(ByVal fid As Integer, ByVal value As Boolean)
+        FeatureRow(fid)(sUnsteadyEnergy) = value
     End Sub
 
 #End Region
