@@ -461,8 +461,8 @@ Public Class SedimentPlot
                 Dim RSs As String = Me.lstRSandProfiles.Items(i).Text
                 If titleadd = "" Then titleadd = RSs Else titleadd &= "," & RSs
                 Dim xsIndex As Integer = 0
-                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
-                If GeomStudy Is Nothing Then Return "Select XS Location"
+                Dim xsRow As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
+                If xsRow Is Nothing Then Return "Select XS Location"
                 _results.Geometry.XS.AddSelected(xsIndex)
                 ' -1 means the parent variable node is selected: its total is plotted, plus one
                 ' series per grain class, named by each child's Tag.
@@ -508,8 +508,8 @@ Public Class SedimentPlot
                 Dim RSs As String = Me.lstRSandProfiles.Items(i).Text
                 If titleadd = "" Then titleadd = RSs Else titleadd &= "," & RSs
                 Dim xsIndex As Integer = 0
-                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
-                If GeomStudy Is Nothing Then Return "Select XS Location"
+                Dim xsRow As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSs, xsIndex)
+                If xsRow Is Nothing Then Return "Select XS Location"
                 _results.Geometry.XS.AddSelected(xsIndex)
                 LoadXS(xsIndex, RSs)
                 variableSing = "Elevation"
@@ -1129,9 +1129,9 @@ Public Class SedimentPlot
                 If RSs = "" Then RSs = RSstr Else RSs &= "," & RSstr
                 ' A literal 0 is passed, so this call only checks that the river station exists in
                 ' the reach.
-                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
+                Dim xsRow As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
 
-                If GeomStudy Is Nothing Then
+                If xsRow Is Nothing Then
                     MsgBox("Select XS to Store Result as Favorite")
                     Exit Sub
                 End If
@@ -1184,9 +1184,9 @@ Public Class SedimentPlot
 
                 Dim RSstr As String = Me.lstRSandProfiles.Items(Index).Text
                 If RSs = "" Then RSs = RSstr Else RSs &= "," & RSstr
-                Dim GeomStudy As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
+                Dim xsRow As DataRow = _results.Geometry.XS.GetXSRow(river, reach, RSstr, 0)
 
-                If GeomStudy Is Nothing Then
+                If xsRow Is Nothing Then
                     MsgBox("Select XS to Store Result as Favorite")
                     Exit Sub
                 End If
