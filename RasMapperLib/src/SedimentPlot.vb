@@ -807,18 +807,18 @@ Public Class SedimentPlot
         End If
 
         Dim geom As RASGeometry = _results.Geometry
-        Dim ReachStudy As RASXS.RiverReachXSData = geom.XS.GetRiverReachXSData(river, reach)
+        Dim reachXSData As RASXS.RiverReachXSData = geom.XS.GetRiverReachXSData(river, reach)
         Dim XSsta() As Single = geom.XS.ComputeXSStation
 
-        Dim xValues(ReachStudy.Count - 1) As Single
-        Dim yValues(ReachStudy.Count - 1) As Single
+        Dim xValues(reachXSData.Count - 1) As Single
+        Dim yValues(reachXSData.Count - 1) As Single
         ' reaHydData and yValues are reused for every selected profile; this works because
         ' AddRowSeriesXY copies each value into a new DataPoint.
         Dim reaHydData As Single(,) = Nothing
-        For i As Integer = 0 To ReachStudy.Count - 1
+        For i As Integer = 0 To reachXSData.Count - 1
             ' Converts the position within the reach to the geometry-wide XS index. Example:
             ' FirstXS 12 and Count 3 read stations and results at 12, 13 and 14.
-            Dim rsiGeo As Integer = i + ReachStudy.FirstXS
+            Dim rsiGeo As Integer = i + reachXSData.FirstXS
             xValues(i) = XSsta(rsiGeo)
         Next
 
@@ -828,8 +828,8 @@ Public Class SedimentPlot
             _results.ReadProfileData(dataset, i + 1, reaHydData)
             units = _results.ReadStringAttribute(dataset, "Units")
             If reaHydData IsNot Nothing Then
-                For j As Integer = 0 To ReachStudy.Count - 1
-                    Dim rsiREsult As Integer = j + ReachStudy.FirstXS
+                For j As Integer = 0 To reachXSData.Count - 1
+                    Dim rsiREsult As Integer = j + reachXSData.FirstXS
                     ' Result row 0 is used, with columns indexed by the geometry-wide XS index.
                     yValues(j) = reaHydData(0, rsiREsult)
                 Next
