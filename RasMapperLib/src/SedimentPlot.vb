@@ -430,18 +430,18 @@ Public Class SedimentPlot
 
         Dim lengunits As String = Nothing
 
-        Dim variableSing As String = Nothing
+        Dim variableName As String = Nothing
         Dim grainClassIndex As Integer
 
-        ' Cross-section mode needs no variable; variableSing is set to "Elevation" inside its
+        ' Cross-section mode needs no variable; variableName is set to "Elevation" inside its
         ' loop.
         If rbXS.Checked = False Then
             If VariableNode Is Nothing Then Return "Select variable to plot"
             If VariableNode.Level = 0 Then
-                variableSing = VariableNode.Text
+                variableName = VariableNode.Text
                 grainClassIndex = -1
             Else
-                variableSing = VariableNode.Parent.Text
+                variableName = VariableNode.Parent.Text
                 grainClassIndex = VariableNode.Index
                 grainClassIndex = _results.GrainClassIndex(VariableNode.Text)
             End If
@@ -467,14 +467,14 @@ Public Class SedimentPlot
                 ' -1 means the parent variable node is selected: its total is plotted, plus one
                 ' series per grain class, named by each child's Tag.
                 If grainClassIndex = -1 Then
-                    LoadTimeSeries(variableSing, variableSing & " " & RSs, xsIndex, lengunits)
+                    LoadTimeSeries(variableName, variableName & " " & RSs, xsIndex, lengunits)
                     For Each vnode As TreeNode In VariableNode.Nodes
-                        LoadTimeSeries(variableSing & " " & Format(vnode.Tag, ""), variableSing & " " & RSs & " " & vnode.Text, xsIndex, lengunits)
+                        LoadTimeSeries(variableName & " " & Format(vnode.Tag, ""), variableName & " " & RSs & " " & vnode.Text, xsIndex, lengunits)
                     Next
                 Else
 
                     ' The dataset name is the variable plus the one-based class number.
-                    LoadTimeSeries(variableSing & " " & Format(grainClassIndex + 1, ""), variableSing & " " & RSs & " " & VariableNode.Text, xsIndex, lengunits)
+                    LoadTimeSeries(variableName & " " & Format(grainClassIndex + 1, ""), variableName & " " & RSs & " " & VariableNode.Text, xsIndex, lengunits)
                 End If
             Next
             plt.Model.Title = river & "-" & reach & "  RS:" & titleadd
@@ -487,13 +487,13 @@ Public Class SedimentPlot
 
 
             If grainClassIndex = -1 Then
-                LoadProfiles(variableSing, variableSing, river, reach, lengunits)
+                LoadProfiles(variableName, variableName, river, reach, lengunits)
                 For Each vnode As TreeNode In VariableNode.Nodes
-                    LoadProfiles(variableSing & " " & Format(vnode.Tag, ""), variableSing & " " & vnode.Text, river, reach, lengunits)
+                    LoadProfiles(variableName & " " & Format(vnode.Tag, ""), variableName & " " & vnode.Text, river, reach, lengunits)
                 Next
             Else
 
-                LoadProfiles(variableSing & " " & Format(grainClassIndex + 1, ""), variableSing & " " & Format(grainClassIndex + 1, ""), river, reach, lengunits)
+                LoadProfiles(variableName & " " & Format(grainClassIndex + 1, ""), variableName & " " & Format(grainClassIndex + 1, ""), river, reach, lengunits)
             End If
             plt.Model.Title = "Profile Plot"
 
@@ -512,7 +512,7 @@ Public Class SedimentPlot
                 If xsRow Is Nothing Then Return "Select XS Location"
                 _results.Geometry.XS.AddSelected(xsIndex)
                 LoadXS(xsIndex, RSs)
-                variableSing = "Elevation"
+                variableName = "Elevation"
                 lengunits = _lengthUnits
 
 
@@ -522,7 +522,7 @@ Public Class SedimentPlot
         End If
         ' lengunits holds the Units attribute of the last dataset read, or the length unit in
         ' cross-section mode.
-        plt.SetYAxisTitle(variableSing, lengunits)
+        plt.SetYAxisTitle(variableName, lengunits)
         Return ""
     End Function
 
@@ -1083,17 +1083,17 @@ Public Class SedimentPlot
 
         Dim VariableNode As TreeNode = Me.tvwVariables.SelectedNode
 
-        Dim variableSing As String = Nothing
+        Dim variableName As String = Nothing
         Dim grainClassIndex As Integer
         Dim grainclass As String = Nothing
 
         If rbXS.Checked = False Then
             If VariableNode Is Nothing Then Exit Sub
             If VariableNode.Level = 0 Then
-                variableSing = VariableNode.Text
+                variableName = VariableNode.Text
                 grainClassIndex = -1
             Else
-                variableSing = VariableNode.Parent.Text
+                variableName = VariableNode.Parent.Text
                 ' The stored index is the node's position among its siblings; restore adds one and
                 ' looks the class up by that key.
                 grainClassIndex = VariableNode.Index
@@ -1138,10 +1138,10 @@ Public Class SedimentPlot
                 fav.RSs.Add(RSstr)
                 fav.GrainClassIndex = grainClassIndex
                 If grainClassIndex = -1 Then
-                    fav.Variable = variableSing
+                    fav.Variable = variableName
 
                 Else
-                    fav.Variable = variableSing
+                    fav.Variable = variableName
                     fav.GrainClass = grainclass
                 End If
                 xsIndex = xsIndex + 1
@@ -1161,7 +1161,7 @@ Public Class SedimentPlot
 
             fav.GrainClassIndex = grainClassIndex
             fav.GrainClass = grainclass
-            fav.Variable = variableSing
+            fav.Variable = variableName
 
             For Each Index As Integer In listOfSelectedIndices
                 Dim RSstr As String = Me.lstRSandProfiles.Items(Index).Text
@@ -1193,17 +1193,17 @@ Public Class SedimentPlot
                 fav.RSs.Add(RSstr)
                 fav.GrainClassIndex = grainClassIndex
                 If grainClassIndex = -1 Then
-                    fav.Variable = variableSing
+                    fav.Variable = variableName
 
                 Else
-                    fav.Variable = variableSing
+                    fav.Variable = variableName
                     fav.GrainClass = grainclass
                 End If
             Next
 
             fav.GrainClassIndex = grainClassIndex
             fav.GrainClass = grainclass
-            fav.Variable = variableSing
+            fav.Variable = variableName
 
             ' In cross-section mode the upper-list time steps are saved in Profiles and the cross
             ' sections in RSs.
