@@ -1281,10 +1281,10 @@ Public Class SedimentPlot
             If fav.GrainClassIndex = -1 Then
                 tvwVariables.SelectedNode = noder2(0)
             Else
-                Dim grainStr As Integer = fav.GrainClassIndex + 1
+                Dim grainClassNumber As Integer = fav.GrainClassIndex + 1
                 ' The grain class is looked up by its one-based number as a key: stored index 2
                 ' looks for node "3".
-                Dim noderGrainClass As TreeNode() = noder2(0).Nodes.Find(grainStr.ToString, False)
+                Dim noderGrainClass As TreeNode() = noder2(0).Nodes.Find(grainClassNumber.ToString, False)
                 If noderGrainClass.Length <> 0 Then
                     tvwVariables.SelectedNode = noderGrainClass(0)
                 End If
@@ -1298,8 +1298,8 @@ Public Class SedimentPlot
                 If fav.GrainClassIndex = -1 Then
                     tvwVariables.SelectedNode = noder2(0)
                 Else
-                    Dim grainStr As Integer = fav.GrainClassIndex + 1
-                    Dim noderGrainClass As TreeNode() = noder2(0).Nodes.Find(grainStr.ToString, False)
+                    Dim grainClassNumber As Integer = fav.GrainClassIndex + 1
+                    Dim noderGrainClass As TreeNode() = noder2(0).Nodes.Find(grainClassNumber.ToString, False)
                     If noderGrainClass.Length = 0 Then Exit Sub
                     tvwVariables.SelectedNode = noderGrainClass(0)
 
