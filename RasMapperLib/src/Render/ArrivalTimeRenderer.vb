@@ -452,11 +452,11 @@ Public Class ArrivalTimeRenderer
 
             ' RECESSION
             If computeRecession Then
-                Dim recessFunk As Action(Of XSISMapPoint, Integer) = Sub(px, time)
+                Dim recessFunc As Action(Of XSISMapPoint, Integer) = Sub(px, time)
                                                                          Dim waterElev As Single = _timeRatio * (_time(time) - _arrivalStart)
                                                                          _recessionTimes(px.Index) = waterElev
                                                                      End Sub
-                ParseWindowBackward(tSeries, _startTimeIndex, _depthThreshold, elevFunc, wetFunc, recessFunk, xsis.MapPoints)
+                ParseWindowBackward(tSeries, _startTimeIndex, _depthThreshold, elevFunc, wetFunc, recessFunc, xsis.MapPoints)
             End If
 
         Next
@@ -587,12 +587,12 @@ Public Class ArrivalTimeRenderer
 
             ' RECESSION
             If computeRecession Then
-                Dim recessFunk As Action(Of Integer, Integer) =
+                Dim recessFunc As Action(Of Integer, Integer) =
                     Sub(pixelIdx, time)
                         _recessionTimes(pixelIdx) = _timeRatio * (_time(time) - _arrivalStart)
                     End Sub
                 ParseWindowBackward(Of Integer)(vals, _startTimeIndex, _depthThreshold, getMinElev, wetFunc,
-                                                recessFunk, mapPointsWithElevBelowMaxWSP)
+                                                recessFunc, mapPointsWithElevBelowMaxWSP)
             End If
 
         Next
@@ -737,12 +737,12 @@ Public Class ArrivalTimeRenderer
 
                 ' RECESSION
                 If computeRecession Then
-                    Dim recessFunk As Action(Of Integer, Integer) =
+                    Dim recessFunc As Action(Of Integer, Integer) =
                         Sub(pt, time)
                             _recessionTimes(pt) = _timeRatio * (_time(time) - _arrivalStart)
                         End Sub
                     ParseWindowBackward(Of Integer)(wetWindows, startTimeIndex, _depthThreshold, mpIdxToElev, wetFunc,
-                                                    recessFunk, mp.MapPoints)
+                                                    recessFunc, mp.MapPoints)
                 End If
             Next
         Next ' loop over mesh
