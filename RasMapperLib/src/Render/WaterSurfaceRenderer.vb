@@ -54,8 +54,8 @@ Public Class WaterSurfaceRenderer
     Public Shared Function GetComputer(res As RASResults, profile As Integer, cache As H5Assist.Caching.CacheCollection, _
                                        GetReusableBuffer As Func(Of Single()), ReturnReusableBuffer As Action(Of Single()), _
                                        Optional allowNegativeValues As Boolean = False) As Func(Of RASGeometryMapPoints, Single(), Single())
-        Dim wse As New WaterSurfaceRenderer(res, cache, Nothing)
-        Return wse.GetComputer(profile, allowNegativeValues, GetReusableBuffer, ReturnReusableBuffer)
+        Dim wsr As New WaterSurfaceRenderer(res, cache, Nothing)
+        Return wsr.GetComputer(profile, allowNegativeValues, GetReusableBuffer, ReturnReusableBuffer)
     End Function
 
     ''' <summary>
