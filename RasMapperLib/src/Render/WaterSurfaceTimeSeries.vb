@@ -19,8 +19,8 @@ Public Class WaterSurfaceTimeSeries
     ''' Convenience entry that builds a one-off renderer for a single computation.
     ''' </summary>
     Public Shared Sub Compute(ByVal res As RASResults, ByVal mps As RASGeometryMapPoints, ByRef waterSurfaces As Single()(), Optional cache As CacheCollection = Nothing, Optional ByVal clipTerrain As Single() = Nothing)
-        Dim rasMapService As New WaterSurfaceTimeSeries(res, cache)
-        Call rasMapService.Compute(mps, waterSurfaces, clipTerrain)
+        Dim wsTimeSeries As New WaterSurfaceTimeSeries(res, cache)
+        Call wsTimeSeries.Compute(mps, waterSurfaces, clipTerrain)
     End Sub
 
     Public Sub New(ByVal res As RASResults, Optional cache As CacheCollection = Nothing)
