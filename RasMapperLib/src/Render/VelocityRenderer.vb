@@ -260,8 +260,8 @@ Public Class VelocityRenderer
     End Function
 
     ''' <summary>
-    ''' The returned function computes velocity magnitude into outDepth and depth into outVel. It
-    ''' then combines them in place into outDepth according to dvMethod.
+    ''' The returned function computes velocity magnitude into outVelocity and depth into outDepths. It
+    ''' then combines them in place into outVelocity according to dvMethod.
     ''' </summary>
     Public Function GetDVProfileComputer(profile As Integer, dvMethod As DepthVelocityMethod, GetReusableBuffer As Func(Of Single()), ReturnReusableBuffer As Action(Of Single())) As Func(Of RASGeometryMapPoints, Single(), Single())
 
@@ -276,20 +276,20 @@ Public Class VelocityRenderer
         interpComputer = PreprocessComputer(profile, GetReusableBuffer, ReturnReusableBuffer)
 
         Return Function(mps As RASGeometryMapPoints, terrain As Single()) As Single()
-                   Dim outDepth As Single() = GetReusableBuffer()
-                   Dim outDepthX As Single() = GetReusableBuffer()
-                   Dim outDepthY As Single() = GetReusableBuffer()
+                   Dim outVelocity As Single() = GetReusableBuffer()
+                   Dim outVelocityX As Single() = GetReusableBuffer()
+                   Dim outVelocityY As Single() = GetReusableBuffer()
 
-                   Utility.Math.ArraySetAll(outDepth, -9999.0F, mps.InputCount)
-                   Buffer.BlockCopy(outDepth, 0, outDepthX, 0, outDepth.Count * 4)
-                   Buffer.BlockCopy(outDepth, 0, outDepthY, 0, outDepth.Count * 4)
+                   Utility.Math.ArraySetAll(outVelocity, -9999.0F, mps.InputCount)
+                   Buffer.BlockCopy(outVelocity, 0, outVelocityX, 0, outVelocity.Count * 4)
+                   Buffer.BlockCopy(outVelocity, 0, outVelocityY, 0, outVelocity.Count * 4)
 
                    Dim allTasks As New List(Of Task)
-                   Dim outVel = interpComputer.DepthComputer(mps, terrain)
+                   Dim outDepths = interpComputer.DepthComputer(mps, terrain)
 
-                   ' The depth array outVel is passed as the clip depths, and the magnitude lands
-                   ' in outDepth.
-                   If interpComputer.FlowXS IsNot Nothing AndAlso interpComputer.WsXS IsNot Nothing AndAlso mps.HasMapped1DAreas Then allTasks.Add(Task.Factory.StartNew(Sub() ComputeVelocityInternal1DFromFlow(interpComputer.FlowXS, interpComputer.WsXS, mps, outVel, outDepthX, outDepthY, outDepth)))
+                   ' The depth array outDepths is passed as the clip depths, and the magnitude lands
+                   ' in outVelocity.
+                   If interpComputer.FlowXS IsNot Nothing AndAlso interpComputer.WsXS IsNot Nothing AndAlso mps.HasMapped1DAreas Then allTasks.Add(Task.Factory.StartNew(Sub() ComputeVelocityInternal1DFromFlow(interpComputer.FlowXS, interpComputer.WsXS, mps, outDepths, outVelocityX, outVelocityY, outVelocity)))
 
                    If mps.HasMappedStorageAreas Then
                        allTasks.Add(Task.Factory.StartNew(
@@ -300,8 +300,8 @@ Public Class VelocityRenderer
                                     Sub(start, finish)
                                         For i = start To finish
                                             Dim pointIndex As Integer = sa.MapPoints(i)
-                                            If outVel(pointIndex) > 0 Then
-                                                outDepth(pointIndex) = 0.0
+                                            If outDepths(pointIndex) > 0 Then
+                                                outVelocity(pointIndex) = 0.0
                                             End If
                                         Next
                                     End Sub, 4000)
@@ -309,53 +309,53 @@ Public Class VelocityRenderer
                         End Sub))
                    End If
 
-                   If interpComputer.MeshCellWS IsNot Nothing AndAlso interpComputer.MeshFaceVels IsNot Nothing AndAlso mps.HasMapped2DCells Then allTasks.Add(Task.Factory.StartNew(Sub() ComputeVelocity2D(interpComputer.MeshFaceVels, interpComputer.MeshCellWS, mps, outVel, outDepthX, outDepthY, outDepth, interpComputer.MeshFaceWSValues, interpComputer.MeshFaceTrueVels, interpComputer.MeshFPVels)))
+                   If interpComputer.MeshCellWS IsNot Nothing AndAlso interpComputer.MeshFaceVels IsNot Nothing AndAlso mps.HasMapped2DCells Then allTasks.Add(Task.Factory.StartNew(Sub() ComputeVelocity2D(interpComputer.MeshFaceVels, interpComputer.MeshCellWS, mps, outDepths, outVelocityX, outVelocityY, outVelocity, interpComputer.MeshFaceWSValues, interpComputer.MeshFaceTrueVels, interpComputer.MeshFPVels)))
 
                    Task.WaitAll(allTasks.ToArray())
                    ' X and Y are not needed for the combination, so they go back to the pool as
                    ' soon as all tasks have finished.
-                   ReturnReusableBuffer(outDepthX)
-                   ReturnReusableBuffer(outDepthY)
+                   ReturnReusableBuffer(outVelocityX)
+                   ReturnReusableBuffer(outVelocityY)
 
                    ' -9999 marks no data. A point missing either velocity or depth stays -9999.
                    ' With depth 2 and velocity 1.5, this gives 3.
                    If dvMethod = DepthVelocityMethod.DepthTimesVelocity Then
-                       Utility.Parallel.SmartFor(outDepth.Length,
+                       Utility.Parallel.SmartFor(outVelocity.Length,
                         Sub(start, fin)
                             For i = start To fin
-                                Dim v = outDepth(i)
-                                Dim d = outVel(i)
+                                Dim v = outVelocity(i)
+                                Dim d = outDepths(i)
                                 If v <> -9999 AndAlso d <> -9999 Then
-                                    outDepth(i) = d * v
+                                    outVelocity(i) = d * v
                                 Else
-                                    outDepth(i) = -9999
+                                    outVelocity(i) = -9999
                                 End If
                             Next
                         End Sub, 256)
                    ElseIf dvMethod = DepthVelocityMethod.DepthTimesVelocitySquared Then
-                       Utility.Parallel.SmartFor(outDepth.Length,
+                       Utility.Parallel.SmartFor(outVelocity.Length,
                         Sub(start, fin)
                             For i = start To fin
-                                Dim v = outDepth(i)
-                                Dim d = outVel(i)
+                                Dim v = outVelocity(i)
+                                Dim d = outDepths(i)
                                 If v <> -9999 AndAlso d <> -9999 Then
-                                    outDepth(i) = d * v * v
+                                    outVelocity(i) = d * v * v
                                 Else
-                                    outDepth(i) = -9999
+                                    outVelocity(i) = -9999
                                 End If
                             Next
                         End Sub, 256)
                    ElseIf dvMethod = DepthVelocityMethod.Froude Then
                        Dim grav As Single = SharedData.Gravity
-                       Utility.Parallel.SmartFor(outDepth.Length,
+                       Utility.Parallel.SmartFor(outVelocity.Length,
                         Sub(start, fin)
                             For i = start To fin
-                                Dim v = outDepth(i)
-                                Dim d = outVel(i)
+                                Dim v = outVelocity(i)
+                                Dim d = outDepths(i)
                                 If v <> -9999 AndAlso d <> -9999 Then
-                                    outDepth(i) = v / System.Math.Sqrt(grav * d)
+                                    outVelocity(i) = v / System.Math.Sqrt(grav * d)
                                 Else
-                                    outDepth(i) = -9999
+                                    outVelocity(i) = -9999
                                 End If
                             Next
                         End Sub, 256)
@@ -363,8 +363,8 @@ Public Class VelocityRenderer
 
                    ' The depths are needed by every combination loop above, so they are returned
                    ' to the pool only after those loops finish.
-                   ReturnReusableBuffer(outVel)
-                   Return outDepth
+                   ReturnReusableBuffer(outDepths)
+                   Return outVelocity
                End Function
 
     End Function
