@@ -131,9 +131,9 @@ Namespace Render
         Private Function ComputeShear(ByVal pixel As XSISMapPoint) As Single
             Dim usStation = _usStationComputer(pixel.M)
             Dim dsStation = _dsStationComputer(pixel.M)
-            Dim usVel = _flowDist.Shear(_USXS_ID, _usWSInterpData, usStation, _usFlowSqrd)
-            Dim dsVel = _flowDist.Shear(_DSXS_ID, _dsWSInterpData, dsStation, _dsFlowSqrd)
-            Return usVel * pixel.Z + dsVel * (1 - pixel.Z)
+            Dim usShear = _flowDist.Shear(_USXS_ID, _usWSInterpData, usStation, _usFlowSqrd)
+            Dim dsShear = _flowDist.Shear(_DSXS_ID, _dsWSInterpData, dsStation, _dsFlowSqrd)
+            Return usShear * pixel.Z + dsShear * (1 - pixel.Z)
         End Function
 
         Public Sub ComputeShear(ByVal points As List(Of XSISMapPoint), ByVal clipDepths As Single(),
