@@ -86,7 +86,7 @@ Public Class LaplaceRenderer
         For Each joinedMap In mps.JoinedMappedMeshes
             Dim meshIdx = joinedMap.Key
             Dim flatMap As FlatMeshMap = joinedMap.Value.Item1
-            Dim canMap As SlopingMeshMap = joinedMap.Value.Item2
+            Dim slopeMap As SlopingMeshMap = joinedMap.Value.Item2
 
             ' The arrays read by ReadMappedMeshProfile are indexed by mesh index.
             Dim pxWS As Single() = meshCellWS(meshIdx)
@@ -95,11 +95,11 @@ Public Class LaplaceRenderer
 
             ' Face values are averaged onto the sloping map's unique face points, then
             ' interpolated to pixels.
-            Dim pxCellLPUFp = AverageFaceScalarsToFacepointValuesSA(_d2FlowArea.Meshes(canMap.MeshIndex), pxLPU, canMap.UniqueFacePoints)
-            Dim pxCellLPVFp = AverageFaceScalarsToFacepointValuesSA(_d2FlowArea.Meshes(canMap.MeshIndex), pxLPV, canMap.UniqueFacePoints)
+            Dim pxCellLPUFp = AverageFaceScalarsToFacepointValuesSA(_d2FlowArea.Meshes(slopeMap.MeshIndex), pxLPU, slopeMap.UniqueFacePoints)
+            Dim pxCellLPVFp = AverageFaceScalarsToFacepointValuesSA(_d2FlowArea.Meshes(slopeMap.MeshIndex), pxLPV, slopeMap.UniqueFacePoints)
 
-            ComputeFromFacepointValues(canMap, pxCellLPUFp, outLaplacianU, clipPixelDepths, pxWS)
-            ComputeFromFacepointValues(canMap, pxCellLPVFp, outLaplacianV, clipPixelDepths, pxWS)
+            ComputeFromFacepointValues(slopeMap, pxCellLPUFp, outLaplacianU, clipPixelDepths, pxWS)
+            ComputeFromFacepointValues(slopeMap, pxCellLPVFp, outLaplacianV, clipPixelDepths, pxWS)
         Next
     End Sub
 
