@@ -136,17 +136,17 @@ Public Class SMSResultLayer
         Dim Times As Double() = Nothing
         Try
 
-            Using dss = New H5Assist.H5Reader(Me.SourceFilename)
+            Using hr = New H5Assist.H5Reader(Me.SourceFilename)
                 If IsWaterSurfaceFile(SourceFilename) Then
-                    If Not dss.ExistsAsDataset(WaterSurfaceTimesDataset) Then
+                    If Not hr.ExistsAsDataset(WaterSurfaceTimesDataset) Then
                         Return Nothing
                     End If
-                    dss.ReadDataset(WaterSurfaceTimesDataset, Times)
+                    hr.ReadDataset(WaterSurfaceTimesDataset, Times)
                 ElseIf IsVelocityFile(SourceFilename) Then
-                    If Not dss.ExistsAsDataset(VelocityTimesDataset) Then
+                    If Not hr.ExistsAsDataset(VelocityTimesDataset) Then
                         Return Nothing
                     End If
-                    dss.ReadDataset(VelocityTimesDataset, Times)
+                    hr.ReadDataset(VelocityTimesDataset, Times)
                 Else
                     Return Nothing
                 End If
@@ -186,24 +186,24 @@ Public Class SMSResultLayer
         Dim fort63Values As Single() = Nothing
         Dim nullValue As Single
 
-        Using dss = New H5Assist.H5Reader(Me.SourceFilename)
+        Using hr = New H5Assist.H5Reader(Me.SourceFilename)
             If IsWaterSurfaceFile(Me.SourceFilename) Then 'try to read a fort 63 file
 
                 Dim wseNullValsDataset = "/Datasets/Water Surface Elevation (63)/PROPERTIES/nullvalue"
 
-                dss.ReadRow(WaterSurfaceValuesDataset, profIdx, fort63Values)
+                hr.ReadRow(WaterSurfaceValuesDataset, profIdx, fort63Values)
 
                 'READ NODATA from the dataset
                 Dim noDataArr As Single() = Nothing
 
-                dss.ReadDataset(wseNullValsDataset, noDataArr)
+                hr.ReadDataset(wseNullValsDataset, noDataArr)
 
                 nullValue = noDataArr(0)
 
             ElseIf IsVelocityFile(Me.SourceFilename) Then 'try to read a fort 64 file
 
                 ' Velocity files are shown by magnitude only; the x and y components are not read.
-                dss.ReadRow(VelocityMagValuesDataset, profIdx, fort63Values)
+                hr.ReadRow(VelocityMagValuesDataset, profIdx, fort63Values)
 
 
                 Dim wseNullValsDataset = "/Datasets/Depth-averaged Velocity (64) mag/PROPERTIES/nullvalue"
@@ -211,7 +211,7 @@ Public Class SMSResultLayer
                 'READ NODATA from the dataset
                 Dim noDataArr As Single() = Nothing
 
-                dss.ReadDataset(wseNullValsDataset, noDataArr)
+                hr.ReadDataset(wseNullValsDataset, noDataArr)
 
                 nullValue = noDataArr(0)
 
@@ -278,44 +278,44 @@ Public Class SMSResultLayer
             System.IO.File.Delete(SourceFilename)
         End If
 
-        Using dss = New H5Assist.H5Writer(SourceFilename, True, True)
+        Using hw = New H5Assist.H5Writer(SourceFilename, True, True)
 
             'Write the H5's most basic properties!
-            dss.WriteArray("/File Type", New String() {"Xmdf"})
-            dss.WriteArray("/File Version", New Single() {1.9F})
+            hw.WriteArray("/File Type", New String() {"Xmdf"})
+            hw.WriteArray("/File Version", New Single() {1.9F})
 
             'write the Datasets group
             Dim dsGroup = "/Datasets"
-            dss.CreateGroup(dsGroup)
-            dss.WriteAttribute(dsGroup, "Grouptype", New String() {"MULTI DATASETS"})
-            dss.WriteArray(dsGroup & "/GUID", New String() {guid})
+            hw.CreateGroup(dsGroup)
+            hw.WriteAttribute(dsGroup, "Grouptype", New String() {"MULTI DATASETS"})
+            hw.WriteArray(dsGroup & "/GUID", New String() {guid})
 
 
             If IsWaterSurfaceFile(SourceFilename) Then
 
                 'WRITE THE WATER SURFACE FOLDER
                 Dim wseGroup As String = dsGroup & "/Water Surface Elevation (63)"
-                dss.CreateGroup(wseGroup)
-                dss.WriteAttribute(wseGroup, "Data Type", New Integer() {0})
-                dss.WriteAttribute(wseGroup, "DatasetCompression", New Integer() {-1})
+                hw.CreateGroup(wseGroup)
+                hw.WriteAttribute(wseGroup, "Data Type", New Integer() {0})
+                hw.WriteAttribute(wseGroup, "DatasetCompression", New Integer() {-1})
                 ' The units label follows the global unit setting at the time of export, not the
                 ' units of the result.
                 Dim units As String = If(SharedData.Units = SharedData.EnumUnits.SIUnits, "m", "ft")
-                dss.WriteAttribute(wseGroup, "DatasetUnits", New String() {units})
-                dss.WriteAttribute(wseGroup, "Grouptype", New String() {"DATASET SCALAR"})
-                dss.WriteAttribute(wseGroup, "TimeUnits", New String() {"Seconds"})
+                hw.WriteAttribute(wseGroup, "DatasetUnits", New String() {units})
+                hw.WriteAttribute(wseGroup, "Grouptype", New String() {"DATASET SCALAR"})
+                hw.WriteAttribute(wseGroup, "TimeUnits", New String() {"Seconds"})
 
                 'WRITE THE fort63 Properties Group
                 Dim wsePropsGroup As String = wseGroup & "/PROPERTIES"
-                dss.CreateGroup(wsePropsGroup)
-                dss.WriteAttribute(wsePropsGroup, "Grouptype", New String() {"PROPERTIES"})
-                dss.WriteArray(wsePropsGroup & "/Object Type", New String() {"MESH2DDATAOBJ"})
+                hw.CreateGroup(wsePropsGroup)
+                hw.WriteAttribute(wsePropsGroup, "Grouptype", New String() {"PROPERTIES"})
+                hw.WriteArray(wsePropsGroup & "/Object Type", New String() {"MESH2DDATAOBJ"})
 
                 ' The stored nullvalue is -99999, which differs from the renderer's -9999. Readers
                 ' must use this value to spot dry nodes.
-                dss.WriteArray(wsePropsGroup & "/nullvalue", New Single() {CSng(-99999)})
+                hw.WriteArray(wsePropsGroup & "/nullvalue", New Single() {CSng(-99999)})
 
-                dss.WriteArray(WaterSurfaceTimesDataset, profileTimes)
+                hw.WriteArray(WaterSurfaceTimesDataset, profileTimes)
 
                 'VALUES
 
@@ -335,7 +335,7 @@ Public Class SMSResultLayer
 
                 ' This dataset grows by one row per time step, and each row holds one value per
                 ' mesh node. AddRows writes step i as row i.
-                dss.Create2dExtendibleDataset(WaterSurfaceValuesDataset, GetType(Single), 1, theMesh.PointMCount())
+                hw.Create2dExtendibleDataset(WaterSurfaceValuesDataset, GetType(Single), 1, theMesh.PointMCount())
 
                 ' A single one-row buffer is reused for every step. Each step overwrites every
                 ' entry that the renderer returns.
@@ -357,7 +357,7 @@ Public Class SMSResultLayer
                         End If
                     Next
 
-                    dss.AddRows(WaterSurfaceValuesDataset, rowOfData, 1, i)
+                    hw.AddRows(WaterSurfaceValuesDataset, rowOfData, 1, i)
 
                     Dim theMax As Single = Single.MinValue
                     Dim theMin As Single = Single.MaxValue
@@ -386,8 +386,8 @@ Public Class SMSResultLayer
                 Next
 
                 'Write Mins and maxes
-                dss.WriteArray(WaterSurfaceMaxDataset, maxs)
-                dss.WriteArray(WaterSurfaceMinDataset, mins)
+                hw.WriteArray(WaterSurfaceMaxDataset, maxs)
+                hw.WriteArray(WaterSurfaceMinDataset, mins)
 
             ElseIf IsVelocityFile(SourceFilename) Then
 
@@ -396,31 +396,31 @@ Public Class SMSResultLayer
                 Dim velMagGroup As String = dsGroup & "/Depth-averaged Velocity (64) mag"
 
 
-                dss.CreateGroup(velGroup)
-                dss.CreateGroup(velMagGroup)
+                hw.CreateGroup(velGroup)
+                hw.CreateGroup(velMagGroup)
 
                 'Write the time paths
-                dss.WriteArray(VelocityTimesDataset, profileTimes)
-                dss.WriteArray(VelocityMagTimesDataset, profileTimes)
+                hw.WriteArray(VelocityTimesDataset, profileTimes)
+                hw.WriteArray(VelocityMagTimesDataset, profileTimes)
 
-                dss.WriteAttribute(velGroup, "Data Type", New Integer() {0})
-                dss.WriteAttribute(velMagGroup, "Data Type", New Integer() {0})
+                hw.WriteAttribute(velGroup, "Data Type", New Integer() {0})
+                hw.WriteAttribute(velMagGroup, "Data Type", New Integer() {0})
 
-                dss.WriteAttribute(velGroup, "DatasetCompression", New Integer() {-1})
-                dss.WriteAttribute(velMagGroup, "DatasetCompression", New Integer() {-1})
+                hw.WriteAttribute(velGroup, "DatasetCompression", New Integer() {-1})
+                hw.WriteAttribute(velMagGroup, "DatasetCompression", New Integer() {-1})
 
                 Dim units As String = If(SharedData.Units = SharedData.EnumUnits.SIUnits, "m/s", "f/s")
 
 
-                dss.WriteAttribute(velGroup, "DatasetUnits", New String() {units})
-                dss.WriteAttribute(velMagGroup, "DatasetUnits", New String() {units})
+                hw.WriteAttribute(velGroup, "DatasetUnits", New String() {units})
+                hw.WriteAttribute(velMagGroup, "DatasetUnits", New String() {units})
 
-                dss.WriteAttribute(velGroup, "Grouptype", New String() {"DATASET VECTOR"})
-                dss.WriteAttribute(velMagGroup, "Grouptype", New String() {"DATASET SCALAR"})
+                hw.WriteAttribute(velGroup, "Grouptype", New String() {"DATASET VECTOR"})
+                hw.WriteAttribute(velMagGroup, "Grouptype", New String() {"DATASET SCALAR"})
 
 
-                dss.WriteAttribute(velGroup, "TimeUnits", New String() {"Seconds"})
-                dss.WriteAttribute(velMagGroup, "TimeUnits", New String() {"Seconds"})
+                hw.WriteAttribute(velGroup, "TimeUnits", New String() {"Seconds"})
+                hw.WriteAttribute(velMagGroup, "TimeUnits", New String() {"Seconds"})
 
                 'WRITE THE fort64 Properties Group
                 'Write velocities and magnitude properties groups and values
@@ -428,18 +428,18 @@ Public Class SMSResultLayer
                 Dim velMagPropsGroup As String = velMagGroup & "/PROPERTIES"
 
 
-                dss.CreateGroup(velPropsGroup)
-                dss.CreateGroup(velMagPropsGroup)
+                hw.CreateGroup(velPropsGroup)
+                hw.CreateGroup(velMagPropsGroup)
 
-                dss.WriteAttribute(velPropsGroup, "Grouptype", New String() {"PROPERTIES"})
-                dss.WriteAttribute(velMagPropsGroup, "Grouptype", New String() {"PROPERTIES"})
+                hw.WriteAttribute(velPropsGroup, "Grouptype", New String() {"PROPERTIES"})
+                hw.WriteAttribute(velMagPropsGroup, "Grouptype", New String() {"PROPERTIES"})
 
-                dss.WriteArray(velPropsGroup & "/Object Type", New String() {"MESH2DDATAOBJ"})
-                dss.WriteArray(velMagPropsGroup & "/Object Type", New String() {"MESH2DDATAOBJ"})
+                hw.WriteArray(velPropsGroup & "/Object Type", New String() {"MESH2DDATAOBJ"})
+                hw.WriteArray(velMagPropsGroup & "/Object Type", New String() {"MESH2DDATAOBJ"})
 
 
-                dss.WriteArray(velPropsGroup & "/nullvalue", New Single() {CSng(-99999)})
-                dss.WriteArray(velMagPropsGroup & "/nullvalue", New Single() {CSng(-99999)})
+                hw.WriteArray(velPropsGroup & "/nullvalue", New Single() {CSng(-99999)})
+                hw.WriteArray(velMagPropsGroup & "/nullvalue", New Single() {CSng(-99999)})
 
 
                 'VALUES
@@ -458,7 +458,7 @@ Public Class SMSResultLayer
                 Dim maxs(profileTimes.Length - 1) As Single
                 Dim mins(profileTimes.Length - 1) As Single
 
-                dss.Create2dExtendibleDataset(VelocityMagValuesDataset, GetType(Single), 1, theMesh.PointMCount())
+                hw.Create2dExtendibleDataset(VelocityMagValuesDataset, GetType(Single), 1, theMesh.PointMCount())
 
 
                 ' Velocity vectors are indexed [time, node, component], with x in slot 0 and y in
@@ -496,7 +496,7 @@ Public Class SMSResultLayer
                         End If
                     Next
 
-                    dss.AddRows(VelocityMagValuesDataset, rowOfData, 1, i)
+                    hw.AddRows(VelocityMagValuesDataset, rowOfData, 1, i)
 
                     Dim theMax As Single = Single.MinValue
                     Dim theMin As Single = Single.MaxValue
@@ -523,15 +523,15 @@ Public Class SMSResultLayer
                 Next
 
                 'Create the dataset
-                dss.WriteArray(VelocityValuesDataset, velStackedData)
+                hw.WriteArray(VelocityValuesDataset, velStackedData)
 
 
                 'Write Mins and maxes
-                dss.WriteArray(VelocityMagMaxDataset, maxs)
+                hw.WriteArray(VelocityMagMaxDataset, maxs)
                 ' The vector dataset gets the same per-step max and min as the magnitude dataset.
-                dss.WriteArray(VelocityMaxDataset, maxs)
-                dss.WriteArray(VelocityMagMinDataset, mins)
-                dss.WriteArray(VelocityMinDataset, mins)
+                hw.WriteArray(VelocityMaxDataset, maxs)
+                hw.WriteArray(VelocityMagMinDataset, mins)
+                hw.WriteArray(VelocityMinDataset, mins)
             Else
                 Return False 'AN ERROR
             End If
@@ -550,7 +550,7 @@ Public Class SMSResultLayer
     ''' </summary>
     Private Sub WriteTheTextFile()
 
-        Using dss = New H5Assist.H5Reader(SourceFilename)
+        Using hr = New H5Assist.H5Reader(SourceFilename)
 
             Dim theText = New System.Text.StringBuilder()
 
@@ -573,7 +573,7 @@ Public Class SMSResultLayer
             If IsWaterSurfaceFile(SourceFilename) Then
 
                 Dim profileTimesFort63 As Double() = Nothing
-                dss.ReadDataset(Of Double)(WaterSurfaceTimesDataset, profileTimesFort63)
+                hr.ReadDataset(Of Double)(WaterSurfaceTimesDataset, profileTimesFort63)
 
                 ' The header's time step comes from the first two stored times. With a single
                 ' time step it is written as 0.
@@ -581,7 +581,7 @@ Public Class SMSResultLayer
 
                 Dim valuesfort63 As Single(,) = Nothing
 
-                dss.ReadDataset(WaterSurfaceValuesDataset, valuesfort63)
+                hr.ReadDataset(WaterSurfaceValuesDataset, valuesfort63)
 
                 ' The header holds the time count, the node count, a fixed field and dt. The last
                 ' field is 1 here and 2 in fort.64, which matches the number of value columns
@@ -608,7 +608,7 @@ Public Class SMSResultLayer
 
             ElseIf IsVelocityFile(SourceFilename) Then
                 Dim profileTimesFort64 As Double() = Nothing
-                dss.ReadDataset(Of Double)(VelocityTimesDataset, profileTimesFort64)
+                hr.ReadDataset(Of Double)(VelocityTimesDataset, profileTimesFort64)
 
                 ' As for fort.63, dt comes from the first two stored times and is 0 for a single
                 ' time step.
@@ -616,7 +616,7 @@ Public Class SMSResultLayer
 
                 Dim valuesfort64 As Single(,,) = Nothing
 
-                dss.ReadDataset(VelocityValuesDataset, valuesfort64)
+                hr.ReadDataset(VelocityValuesDataset, valuesfort64)
 
                 theText.AppendLine(vbTab & vbTab & profileTimesFort64.Count.ToString() & vbTab & vbTab & valuesfort64.GetLength(1).ToString() & " 1800 " & vbTab & dt.ToString(CultureInfo.InvariantCulture) & vbTab & "2")
 
