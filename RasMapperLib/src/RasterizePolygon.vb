@@ -63,7 +63,7 @@ Public Class RasterizePolygon
                 If dy <> 0 Then
                     'apply the rule to determine what happens to the polygons on
                     'the segments that bound the line
-                    Dim leftY, leftX, rightY, rightX, lengthSquared As Double
+                    Dim leftY, leftX, rightY, rightX, edgeHeight As Double
                     Dim rightOffset, leftOffset As Integer
                     ' Every edge is oriented bottom to top: left* is the lower endpoint and right*
                     ' the upper one. The offsets follow the same endpoints so the vertex test
@@ -86,7 +86,7 @@ Public Class RasterizePolygon
                     End If
 
                     ' Holds |dy| after the flip, so it is always positive here.
-                    lengthSquared = dy
+                    edgeHeight = dy
 
                     Dim row0, row1 As Integer
                     ' row0 is handled as the row at the upper end of the edge and row1 as the row
@@ -94,7 +94,7 @@ Public Class RasterizePolygon
                     If _raster.RowsInRange(leftY, rightY, row0, row1) Then
                         ' This is the X change per unit of Y along the edge. For an edge from
                         ' (0,0) up to (4,2) it is 2, so at Y 1 the crossing is at X 2.
-                        Dim dintPtYLengthSquared As Double = (rightX - leftX) / lengthSquared
+                        Dim dxPerDy As Double = (rightX - leftX) / edgeHeight
                         Dim cellCenter As Double = _raster.CellCenterY(row0)
 
                         ' Once nudged below the center, the upper end no longer reaches row0, so
@@ -143,7 +143,7 @@ Public Class RasterizePolygon
                             End If
                         ElseIf rightY > cellCenter AndAlso leftY < cellCenter Then
                             'need an intersection point
-                            Dim intX As Double = leftX + (cellCenter - leftY) * dintPtYLengthSquared
+                            Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                             ' Crossings at or right of MaxX are dropped. An odd count left by this
                             ' is closed with MaxX further down.
                             If intX < _raster.MaxX Then
@@ -174,7 +174,7 @@ Public Class RasterizePolygon
                                 End If
                             ElseIf leftY < cellCenter Then
                                 'need an intersection point
-                                Dim intX As Double = leftX + (cellCenter - leftY) * dintPtYLengthSquared
+                                Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                                 If intX < _raster.MaxX Then
                                     _rowData(row1).Add(intX)
                                 End If
@@ -183,7 +183,7 @@ Public Class RasterizePolygon
                             ' Rows strictly between row0 and row1 are crossed at their centers
                             ' without any endpoint test.
                             For ir As Integer = row0 + 1 To row1 - 1
-                                Dim intX As Double = leftX + (_raster.CellCenterY(ir) - leftY) * dintPtYLengthSquared
+                                Dim intX As Double = leftX + (_raster.CellCenterY(ir) - leftY) * dxPerDy
                                 If intX < _raster.MaxX Then
                                     _rowData(ir).Add(intX)
                                 End If
@@ -272,7 +272,7 @@ Public Class RasterizePolygon
             Dim leftX As Double
             Dim rightY As Double
             Dim rightX As Double
-            Dim lengthSquared As Double
+            Dim edgeHeight As Double
             'apply the rule to determine what happens to the polygons on
             'the segments that bound the line
             If dy > 0 Then
@@ -288,13 +288,13 @@ Public Class RasterizePolygon
                 dy = -dy
             End If
 
-            lengthSquared = dy
+            edgeHeight = dy
             ' Horizontal edges add no crossings. The flip above has already made dy non-negative.
             If dy <> 0 Then
                 Dim row0 As Integer
                 Dim row1 As Integer
                 If _raster.RowsInRange(leftY, rightY, row0, row1) Then
-                    Dim dintPtYLengthSquared As Double = (rightX - leftX) / lengthSquared
+                    Dim dxPerDy As Double = (rightX - leftX) / edgeHeight
                     Dim cellCenter As Double = _raster.CellCenterY(row0)
 
                     ' With no nudge, an endpoint exactly on a center is added at most once per row
@@ -313,7 +313,7 @@ Public Class RasterizePolygon
                         End If
                     ElseIf rightY > cellCenter AndAlso leftY < cellCenter Then
                         'need an intersection point
-                        Dim intX As Double = leftX + (cellCenter - leftY) * dintPtYLengthSquared
+                        Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                         If intX < _raster.MaxX Then
                             _rowData(row0).Add(intX)
                         End If
@@ -334,14 +334,14 @@ Public Class RasterizePolygon
                             End If
                         ElseIf leftY < cellCenter Then
                             'need an intersection point
-                            Dim intX As Double = leftX + (cellCenter - leftY) * dintPtYLengthSquared
+                            Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                             If intX < _raster.MaxX Then
                                 _rowData(row1).Add(intX)
                             End If
                         End If
 
                         For ir As Integer = row0 + 1 To row1 - 1
-                            Dim intX As Double = leftX + (_raster.CellCenterY(ir) - leftY) * dintPtYLengthSquared
+                            Dim intX As Double = leftX + (_raster.CellCenterY(ir) - leftY) * dxPerDy
                             If intX < _raster.MaxX Then
                                 _rowData(ir).Add(intX)
                             End If
@@ -420,7 +420,7 @@ Public Class RasterizePolygon
             Dim leftX As Double
             Dim rightY As Double
             Dim rightX As Double
-            Dim lengthSquared As Double
+            Dim edgeHeight As Double
             'apply the rule to determine what happens to the polygons on
             'the segments that bound the line
             If dy > 0 Then
@@ -436,12 +436,12 @@ Public Class RasterizePolygon
                 dy = -dy
             End If
 
-            lengthSquared = dy
+            edgeHeight = dy
             If dy <> 0 Then
                 Dim row0 As Integer
                 Dim row1 As Integer
                 If _raster.RowsInRange(leftY, rightY, row0, row1) Then
-                    Dim dintPtYLengthSquared As Double = (rightX - leftX) / lengthSquared
+                    Dim dxPerDy As Double = (rightX - leftX) / edgeHeight
                     Dim cellCenter As Double = _raster.CellCenterY(row0)
 
                     If rightY = cellCenter Then
@@ -458,7 +458,7 @@ Public Class RasterizePolygon
                         End If
                     ElseIf rightY > cellCenter AndAlso leftY < cellCenter Then
                         'need an intersection point
-                        Dim intX As Double = leftX + (cellCenter - leftY) * dintPtYLengthSquared
+                        Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                         If intX < _raster.MaxX Then
                             _rowData(row0).Add(intX)
                         End If
@@ -478,14 +478,14 @@ Public Class RasterizePolygon
                             End If
                         ElseIf leftY < cellCenter Then
                             'need an intersection point
-                            Dim intX As Double = leftX + (cellCenter - leftY) * dintPtYLengthSquared
+                            Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                             If intX < _raster.MaxX Then
                                 _rowData(row1).Add(intX)
                             End If
                         End If
 
                         For ir As Integer = row0 + 1 To row1 - 1
-                            Dim intX As Double = leftX + (_raster.CellCenterY(ir) - leftY) * dintPtYLengthSquared
+                            Dim intX As Double = leftX + (_raster.CellCenterY(ir) - leftY) * dxPerDy
                             If intX < _raster.MaxX Then
                                 _rowData(ir).Add(intX)
                             End If
