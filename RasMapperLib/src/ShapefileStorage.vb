@@ -834,7 +834,7 @@ Public Class ShapefileStorage
 
         Dim dt As DataTable = ftl.FeatureTable()
 
-        Dim shp() As Byte = File.ReadAllBytes(dbfFilename)
+        Dim dbfBytes() As Byte = File.ReadAllBytes(dbfFilename)
         Dim numflds As Integer = fields.Length
 
         Dim recPos As Integer = numflds * 32 + 32 + 1
@@ -854,7 +854,7 @@ Public Class ShapefileStorage
             For fldno As Integer = 0 To fields.Count - 1
                 Dim fld As dbfField = fields(fldno)
 
-                Dim sval As String = Text.Encoding.UTF8.GetString(shp, recPos, fld.Length)
+                Dim sval As String = Text.Encoding.UTF8.GetString(dbfBytes, recPos, fld.Length)
 
                 If fldindices(fldno) <> -1 Then
                     If fld.Type Is GetType(Integer) Then
