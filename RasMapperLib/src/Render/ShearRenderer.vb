@@ -178,29 +178,29 @@ Namespace Render
                     Dim hydrRadii As Single()() = Me.ReadMappedMeshProfile(perimNames, profile, Me._ppCache, mps)
                     ' One vector per output entry; each is preset to NoData so pixels outside
                     ' every mesh still read as no data after the 2D pass.
-                    Dim dxw() As Vector2D = New Vector2D(shearStress.Count() - 1) {}
+                    Dim shearVectors() As Vector2D = New Vector2D(shearStress.Count() - 1) {}
 
                     ' Fills in chunks of 4000 entries.
                     Parallel.SmartFor(shearStress.Count, Sub(start, finish)
                                                              For i As Integer = start To finish
-                                                                 dxw(i) = Vector2D.NoData
+                                                                 shearVectors(i) = Vector2D.NoData
                                                              Next
                                                          End Sub, 4000)
 
-                    ComputeShearInternal2D(mps, hydrRadii, wses, velocities, Me._meshFaceManns, dxw, clipPixelDepths)
+                    ComputeShearInternal2D(mps, hydrRadii, wses, velocities, Me._meshFaceManns, shearVectors, clipPixelDepths)
 
                     ' VB lambdas cannot capture a ByRef parameter, so the loop below writes
                     ' through this local that refers to the same array.
-                    Dim dxx As Single() = shearStress
+                    Dim shearOut As Single() = shearStress
 
                     ' Writes the magnitude of the vector where one was written; elsewhere the 1D
                     ' result or preset no-data stays, and entries past InputCount get -9999.
                     Parallel.SmartFor(shearStress.Count, Sub(start, finish)
                                                              For i As Integer = start To finish
-                                                                 If dxw(i) <> Vector2D.NoData Then
-                                                                     dxx(i) = dxw(i).Magnitude
+                                                                 If shearVectors(i) <> Vector2D.NoData Then
+                                                                     shearOut(i) = shearVectors(i).Magnitude
                                                                  ElseIf i >= mps.InputCount Then
-                                                                     dxx(i) = -9999.0F
+                                                                     shearOut(i) = -9999.0F
                                                                  End If
                                                              Next
                                                          End Sub, 4000)
