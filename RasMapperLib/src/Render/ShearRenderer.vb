@@ -170,12 +170,12 @@ Namespace Render
                     ' Run the 2D shear alg.
                     Dim wses As Single()() = Me.ReadMappedMeshProfile(_ws2D, Me._ws2DRow, cache1, mps)
 
-                    ' Create a list of the perimeter names.
-                    Dim perimNames As List(Of String) = Global.RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.HydraulicRadius(Me._d2FlowAreaNames)
+                    ' Create a list of the hydraulic radius dataset names.
+                    Dim hydrRadiusNames As List(Of String) = Global.RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.HydraulicRadius(Me._d2FlowAreaNames)
                     Dim velocities As Single()() = Me.ReadMappedMeshProfile(Me._vel2D, Me._vel2DRow, cache1, mps)
                     ' Rows of the post-process hydraulic radius datasets are taken as the profile
                     ' number itself, not as a row from the Names lookup.
-                    Dim hydrRadii As Single()() = Me.ReadMappedMeshProfile(perimNames, profile, Me._ppCache, mps)
+                    Dim hydrRadii As Single()() = Me.ReadMappedMeshProfile(hydrRadiusNames, profile, Me._ppCache, mps)
                     ' One vector per output entry; each is preset to NoData so pixels outside
                     ' every mesh still read as no data after the 2D pass.
                     Dim shearVectors() As Vector2D = New Vector2D(shearStress.Count() - 1) {}
