@@ -431,8 +431,8 @@ Namespace Render
         ''' Averages the facepoint values from surrounding faces on a surface area.
         ''' </summary>
         Protected Function AverageFaceScalarsToFacepointValuesSA(mesh As MeshFV2D, faceScalarValues As Single(), Optional fpList As List(Of Integer) = Nothing) As Single()
-            Dim fpAveragedElevs(mesh.FacePointCount - 1) As Single
-            Utility.Math.ArraySetAll(fpAveragedElevs, -9999.0F)
+            Dim fpAveragedValues(mesh.FacePointCount - 1) As Single
+            Utility.Math.ArraySetAll(fpAveragedValues, -9999.0F)
             ' Nothing or an empty list averages every facepoint. With a list, only the listed
             ' facepoints are computed and all others keep -9999, which FacepointWeightedPaint
             ' treats as no data.
@@ -440,12 +440,12 @@ Namespace Render
                 Utility.Parallel.SmartFor(mesh.FacePointCount, Sub(start, finish)
                                                                    For fpIdx = start To finish
                                                                        Dim fp = mesh.FacePoints(fpIdx)
-                                                                       Dim sumElevs As Single = 0.0F
+                                                                       Dim sumValues As Single = 0.0F
                                                                        For i = 0 To fp.Faces.Count - 1
                                                                            Dim faceIdx = fp.Faces(i)
-                                                                           sumElevs += faceScalarValues(faceIdx)
+                                                                           sumValues += faceScalarValues(faceIdx)
                                                                        Next
-                                                                       fpAveragedElevs(fpIdx) = sumElevs / fp.Faces.Count
+                                                                       fpAveragedValues(fpIdx) = sumValues / fp.Faces.Count
                                                                    Next
                                                                End Sub, 4000)
             Else
@@ -453,16 +453,16 @@ Namespace Render
                                                             For fpIdx2 = start To finish
                                                                 Dim fpIdx = fpList(fpIdx2)
                                                                 Dim fp = mesh.FacePoints(fpIdx)
-                                                                Dim sumElevs As Single = 0.0F
+                                                                Dim sumValues As Single = 0.0F
                                                                 For i = 0 To fp.Faces.Count - 1
                                                                     Dim faceIdx = fp.Faces(i)
-                                                                    sumElevs += faceScalarValues(faceIdx)
+                                                                    sumValues += faceScalarValues(faceIdx)
                                                                 Next
-                                                                fpAveragedElevs(fpIdx) = sumElevs / fp.Faces.Count
+                                                                fpAveragedValues(fpIdx) = sumValues / fp.Faces.Count
                                                             Next
                                                         End Sub, 4000)
             End If
-            Return fpAveragedElevs
+            Return fpAveragedValues
         End Function
 
         Protected Function AverageFaceVectorsToFacepointValuesSA(mesh As MeshFV2D, faceVectors As Vector2D(), Optional fpList As List(Of Integer) = Nothing) As Vector2D()
@@ -509,9 +509,9 @@ Namespace Render
         Protected Function AverageFaceScalarsToFacepointValuesPZ(meshIdx As Integer, faceScalarValues As Single(), Optional slopedArea As SlopingMeshMap = Nothing) As Single()
             'faceScalarValues is a whole mesh value dataset for all of the respective faces.
             Dim mesh = Me._d2FlowArea.Meshes(meshIdx)
-            Dim fpAveragedElevs(mesh.FacePointCount - 1) As Single
+            Dim fpAveragedValues(mesh.FacePointCount - 1) As Single
             Dim fpCoordFunc = Me._d2FlowArea.GetFaceLocationFunc(meshIdx)
-            Utility.Math.ArraySetAll(fpAveragedElevs, -9999.0F)
+            Utility.Math.ArraySetAll(fpAveragedValues, -9999.0F)
 
             ' Nothing, or an area with no unique facepoints, computes the whole mesh. Otherwise
             ' only the area's facepoints are set, and the rest stay -9999.
@@ -527,7 +527,7 @@ Namespace Render
                                                                            reg.Add(fpCoordFunc(faceIdx), faceScalarValues(faceIdx))
                                                                        Next
                                                                        Dim value = CSng(reg.SolveZ)
-                                                                       fpAveragedElevs(fpIdx) = value
+                                                                       fpAveragedValues(fpIdx) = value
                                                                    Next
                                                                End Sub, 4000)
             Else
@@ -540,12 +540,12 @@ Namespace Render
                                                                                          reg.Add(fpCoordFunc(faceIdx), faceScalarValues(faceIdx))
                                                                                      Next
                                                                                      Dim value = CSng(reg.SolveZ)
-                                                                                     fpAveragedElevs(fpIdx) = value
+                                                                                     fpAveragedValues(fpIdx) = value
                                                                                  Next
                                                                              End Sub, 4000)
             End If
 
-            Return fpAveragedElevs
+            Return fpAveragedValues
         End Function
 
         Protected Function AverageFaceScalarsToCellValues(mesh As MeshFV2D, faceScalarValues As Single(), Optional uniqueCells As List(Of Integer) = Nothing) As Single()
@@ -568,14 +568,14 @@ Namespace Render
             ComputeCellValuesInternal(outCellVals.Count, uniqueCells, Sub(cIdx)
                                                                           Dim cell = mesh.Cell(cIdx)
                                                                           Dim faceCount = cell.Faces.Count
-                                                                          Dim sumElevs As Single = 0.0F
+                                                                          Dim sumValues As Single = 0.0F
                                                                           For i = 0 To faceCount - 1
                                                                               Dim fIdx = cell.Faces(i)
-                                                                              sumElevs += faceScalarValues(fIdx)
+                                                                              sumValues += faceScalarValues(fIdx)
                                                                           Next
                                                                           ' Plain average of the face values, with no
                                                                           ' weighting by face length or position.
-                                                                          outCellVals(cIdx) = sumElevs / faceCount
+                                                                          outCellVals(cIdx) = sumValues / faceCount
                                                                       End Sub)
         End Sub
 
