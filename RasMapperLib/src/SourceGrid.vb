@@ -937,11 +937,11 @@ ContinueNextCell:
         ' We're working with the same list.
         Dim NextNext As LinkedListNode(Of ContourEdge) = node.Next
         If NextNext Is Nothing Then NextNext = list1.First
-        Dim PrevName As LinkedListNode(Of ContourEdge) = node.Previous
-        If PrevName Is Nothing Then PrevName = list1.Last
+        Dim PrevNode As LinkedListNode(Of ContourEdge) = node.Previous
+        If PrevNode Is Nothing Then PrevNode = list1.Last
         ' When the two nodes are adjacent in the ring, counting the wrap from last to first, the
         ' two copies cancel and both are simply removed.
-        If (NextNext Is node2) OrElse (PrevName Is node2) Then
+        If (NextNext Is node2) OrElse (PrevNode Is node2) Then
           ' The shared edges are next to each other, so we can just remove them.
           list1.Remove(node)
           list2.Remove(node2)
@@ -982,15 +982,15 @@ ContinueNextCell:
           Else
             ' Move from node2 to node
             Dim ni As LinkedListNode(Of ContourEdge)
-            Dim nextName2 As LinkedListNode(Of ContourEdge) = node2.Next
-            If nextName2 Is Nothing Then nextName2 = list2.First
-            ni = nextName2
+            Dim nextNode2 As LinkedListNode(Of ContourEdge) = node2.Next
+            If nextNode2 Is Nothing Then nextNode2 = list2.First
+            ni = nextNode2
             While ni IsNot node
-              nextName2 = ni.Next
-              If nextName2 Is Nothing Then nextName2 = list2.First
+              nextNode2 = ni.Next
+              If nextNode2 Is Nothing Then nextNode2 = list2.First
               list2.Remove(ni)
               list3.AddLast(ni)
-              ni = nextName2
+              ni = nextNode2
             End While
           End If
 
