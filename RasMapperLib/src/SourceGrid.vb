@@ -248,7 +248,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
     Dim AllOldMean As Double
     Dim AllOldS As Double = 0
 
-    Dim sw As Int32 = Environment.TickCount
+    Dim startTicks As Int32 = Environment.TickCount
 
     If SharedData.DebugMode Then SharedData.RasMapper.Plot.StatusMessageAdd("Reading grid: " & Path.GetFileName(Filename) & " ...", False)
 
@@ -317,7 +317,7 @@ Public Class SourceGrid : Implements ISource    ' Grid Source
 
     If SharedData.DebugMode Then
       Dim ms As Int32 = Environment.TickCount
-      SharedData.RasMapper.Plot.StatusMessageAdd("Reading grid: " & Path.GetFileName(Filename) & " " & utilForm.MillisecondsToString(ms - sw), True)
+      SharedData.RasMapper.Plot.StatusMessageAdd("Reading grid: " & Path.GetFileName(Filename) & " " & utilForm.MillisecondsToString(ms - startTicks), True)
     End If
 
   End Sub
