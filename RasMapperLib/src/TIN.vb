@@ -551,10 +551,10 @@ Public Class TIN
     Private Function TriangleArea(ByVal ax As Double, ByVal ay As Double, ByVal bx As Double, ByVal by As Double, _
         ByVal cx As Double, ByVal cy As Double) As Double
         Dim area As Double = 0
-        Dim PriorPivot As Double = (MinY * 2.0)
-        area += ((by + ay) - PriorPivot) * (bx - ax)
-        area += ((cy + by) - PriorPivot) * (cx - bx)
-        area += ((ay + cy) - PriorPivot) * (ax - cx)
+        Dim twiceMinY As Double = (MinY * 2.0)
+        area += ((by + ay) - twiceMinY) * (bx - ax)
+        area += ((cy + by) - twiceMinY) * (cx - bx)
+        area += ((ay + cy) - twiceMinY) * (ax - cx)
         Return Math.Abs(area * 0.5)
     End Function
 
@@ -584,7 +584,7 @@ Public Class TIN
         Next e012
         Dim area As Double = 0
         Dim i0 As Integer
-        Dim PriorPivot As Double = (MinY * 2.0)
+        Dim twiceMinY As Double = (MinY * 2.0)
         For i1 As Integer = 0 To ptsCount - 1
             If (i1 = 0) Then
                 i0 = ptsCount - 1
@@ -593,7 +593,7 @@ Public Class TIN
             End If
             Dim dx As Double = pts(i1).X - pts(i0).X
             If (dx <> 0) Then
-                area += ((pts(i1).Y + pts(i0).Y - PriorPivot) * dx)
+                area += ((pts(i1).Y + pts(i0).Y - twiceMinY) * dx)
             End If
         Next i1
         Return Math.Abs(area * 0.5)
