@@ -762,29 +762,29 @@ Public Class SpatialIndex(Of T)
 
         ' This index is built on the same raster, so its bin numbers are the same as this index's
         ' bin numbers.
-        Dim btree As New SpatialIndex(Of Integer)(Raster)
+        Dim edgeIndex As New SpatialIndex(Of Integer)(Raster)
         For s As Integer = 0 To pgon.SegmentCount - 1
-            btree.Add(pgon.Segment(s), s)
+            edgeIndex.Add(pgon.Segment(s), s)
         Next
 
         Dim interiorTin As DevelopmentTin = PolygonFeatureLayer.ComputeDevelopmentTIN(pgon)
 
         '' First add the bins that are not covered by the pgon fully
         '' to the partially covered list.
-        For j = 0 To btree.Bins.Count - 1
+        For j = 0 To edgeIndex.Bins.Count - 1
 
             ' Any bin crossed by a polygon edge is partial. Every other bin is complete only if
             ' its centre falls in the polygon's triangulation. This loop visits every bin in the
             ' raster, not just those near the polygon.
-            If btree.Bins(j).Count > 0 Then
+            If edgeIndex.Bins(j).Count > 0 Then
                 partiallyCoveredBins.Add(j)
             Else
                 '' If it isn't partially covered, then
                 '' test if the center is in the polygon to see if it's completely covered
-                Dim pt As PointM = btree.Raster.CellCenter(j)
+                Dim pt As PointM = edgeIndex.Raster.CellCenter(j)
                 If interiorTin.ContainsPoint(pt) Then
                     completelyCoveredBins.Add(j)
-                ElseIf buffer > 0 AndAlso pgon.AreaIntersects(btree.Raster.CellExtent(j).Extend(buffer)) Then
+                ElseIf buffer > 0 AndAlso pgon.AreaIntersects(edgeIndex.Raster.CellExtent(j).Extend(buffer)) Then
                     '' Bins within the buffer distance of the polygon are partially covered
                     partiallyCoveredBins.Add(j)
                 End If
