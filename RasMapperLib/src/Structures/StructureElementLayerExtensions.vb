@@ -48,11 +48,11 @@ Public Module StructureElementLayerExtensions
 
         Dim newPolygons As New List(Of Polygon)
         For Each eltFID As Integer In barrelLayer.FindElementsWithinGroup(groupFID)
-            Dim ts = New PointMs()
-            Dim ts2 = New PointMs()
+            Dim leftOffset = New PointMs()
+            Dim rightOffset = New PointMs()
             ' Each barrel line is offset by the group width into its own polygon. The pieces are
             ' merged into one multipart outline.
-            Dim newPoly As Polygon = barrelLayer.GetPolyline(eltFID).GetOffsetPolygon(grpWid, ts, ts2)
+            Dim newPoly As Polygon = barrelLayer.GetPolyline(eltFID).GetOffsetPolygon(grpWid, leftOffset, rightOffset)
             newPolygons.Add(newPoly)
         Next
         Return Polygon.MergeToMultipartPolygon(newPolygons)
