@@ -745,11 +745,11 @@ Public Class TerrainLayer
                 Next
             End If
             If Not _obstructionRects Is Nothing Then
-                For Each circle In _obstructionRects
-                    Dim ctr = circle.Item1
-                    Dim wd = circle.Item2
-                    Dim ht = circle.Item3
-                    Dim elev = circle.Item4
+                For Each rect In _obstructionRects
+                    Dim ctr = rect.Item1
+                    Dim wd = rect.Item2
+                    Dim ht = rect.Item3
+                    Dim elev = rect.Item4
                     Dim ext As New Extent(ctr.ToPointM, wd, ht)
                 Next
             End If
@@ -842,11 +842,11 @@ Public Class TerrainLayer
             Next
         End If
         If _obstructionRects IsNot Nothing Then
-            For Each circle In _obstructionRects
-                Dim ctr = circle.Item1
-                Dim w = circle.Item2
-                Dim h = circle.Item3
-                Dim elev = circle.Item4
+            For Each rect In _obstructionRects
+                Dim ctr = rect.Item1
+                Dim w = rect.Item2
+                Dim h = rect.Item3
+                Dim elev = rect.Item4
                 ' The extent is centered on ctr. For example, width 10 at x = 100 spans 95 to 105.
                 Dim ext As New Extent(ctr.ToPointM, w, h)
                 If raster.Overlaps(ext) Then
@@ -932,11 +932,11 @@ Public Class TerrainLayer
             Next
         End If
         If Not _obstructionRects Is Nothing Then
-            For Each circle In _obstructionRects
-                Dim ctr = circle.Item1
-                Dim wd = circle.Item2
-                Dim ht = circle.Item3
-                Dim elev = circle.Item4
+            For Each rect In _obstructionRects
+                Dim ctr = rect.Item1
+                Dim wd = rect.Item2
+                Dim ht = rect.Item3
+                Dim elev = rect.Item4
                 Dim ext As New Extent(ctr.ToPointM, wd, ht)
                 If rasterX.Overlaps(ext) Then
                     Dim myraster = rasterX.RowColRange(ext, True)
