@@ -828,9 +828,9 @@ Public Class TerrainLayer
                 ' the distance from each cell center.
                 Dim ext As New Extent(ctr.ToPointM, radius * 2, radius * 2)
                 If raster.Overlaps(ext) Then
-                    Dim myraster = raster.RowColRange(ext, True)
-                    For r = myraster.MinRow To myraster.MaxRow
-                        For c = myraster.MinCol To myraster.MaxCol
+                    Dim cellRange = raster.RowColRange(ext, True)
+                    For r = cellRange.MinRow To cellRange.MaxRow
+                        For c = cellRange.MinCol To cellRange.MaxCol
                             ' Strictly less than the radius, so a center lying exactly on the
                             ' circle is left alone.
                             If raster.CellCenter(r, c).DistanceTo(ctr) < radius Then
@@ -850,9 +850,9 @@ Public Class TerrainLayer
                 ' The extent is centered on ctr. For example, width 10 at x = 100 spans 95 to 105.
                 Dim ext As New Extent(ctr.ToPointM, w, h)
                 If raster.Overlaps(ext) Then
-                    Dim myraster = raster.RowColRange(ext, True)
-                    For r = myraster.MinRow To myraster.MaxRow
-                        For c = myraster.MinCol To myraster.MaxCol
+                    Dim cellRange = raster.RowColRange(ext, True)
+                    For r = cellRange.MinRow To cellRange.MaxRow
+                        For c = cellRange.MinCol To cellRange.MaxCol
                             ' Rectangles have no per-cell test. Every cell in the row/column range
                             ' of the extent is set.
                             values(raster.CellIndex(r, c)) = elev
@@ -939,19 +939,19 @@ Public Class TerrainLayer
                 Dim elev = rect.Item4
                 Dim ext As New Extent(ctr.ToPointM, wd, ht)
                 If rasterX.Overlaps(ext) Then
-                    Dim myraster = rasterX.RowColRange(ext, True)
-                    If myraster.MaxCol = rasterX.Cols - 1 Then
-                        For row = myraster.MinRow To myraster.MaxRow
+                    Dim cellRange = rasterX.RowColRange(ext, True)
+                    If cellRange.MaxCol = rasterX.Cols - 1 Then
+                        For row = cellRange.MinRow To cellRange.MaxRow
                             perim(0, row) = elev
                         Next
                     End If
                     Dim rowL = rasterX.Rows - 1
-                    If myraster.MaxRow = rasterX.Rows - 1 Then
-                        For col = myraster.MinCol To myraster.MaxCol
+                    If cellRange.MaxRow = rasterX.Rows - 1 Then
+                        For col = cellRange.MinCol To cellRange.MaxCol
                             perim(0, rowL + col) = elev
                         Next
                     End If
-                    If myraster.MaxRow = rasterX.Rows - 1 AndAlso myraster.MaxCol = rasterX.Cols - 1 Then
+                    If cellRange.MaxRow = rasterX.Rows - 1 AndAlso cellRange.MaxCol = rasterX.Cols - 1 Then
                         perim(0, perim.GetLength(1) - 1) = elev
                     End If
                 End If
