@@ -1927,7 +1927,7 @@ Public Class TerrainLayer
                     Dim tileRas As New RasterM
                     minlevelRas.SetCellTileRasterM(tileIdx, rfi.TileSize(0), tileRas)
 
-                    Dim renderblock2 As New RasterizeSegment(tileRas)
+                    Dim tileRasterizer As New RasterizeSegment(tileRas)
 
                     Dim renderblockdata(,) As Single = trloc.Value
                     Dim tiledata() As Single = tr.Value
@@ -1971,7 +1971,7 @@ Public Class TerrainLayer
                         Dim segment = polylines(polylineIdx).Segment(segmentIdx)
                         Dim startingStation As Double = segstartstation.SegmentStartingStation
 
-                        Dim myProfileData = ComputeProfilesOnTile(tileRas, renderblock2, renderblock0, segment, startingStation)
+                        Dim myProfileData = ComputeProfilesOnTile(tileRas, tileRasterizer, renderblock0, segment, startingStation)
 
                         ' Check if filtering the values
                         If Single.IsNaN(filterTol) Or filterTol <= 0 Then
