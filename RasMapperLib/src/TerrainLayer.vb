@@ -1888,16 +1888,16 @@ Public Class TerrainLayer
         tilePerimData = New Single(tileSmallCount - 1)(,) {}
 
         ' Read only a few small chunks of tiles at a time to save memory for the giant tile readers
-        For de As Integer = 0 To tileSmallCount - 1
-            Dim k = 1000 * de
+        For chunk As Integer = 0 To tileSmallCount - 1
+            Dim k = 1000 * chunk
             Dim l = Math.Min(tileAndPerimTile.Count - k, 1000)
             Dim smallTileList = tileAndPerimTile.GetRange(k, l)
             Dim maskdata(,) As Byte = Nothing
             Dim perimeterdata(,) As Single = Nothing
             hr.ReadRows(Of Byte)(rfi.Groupname & "/0/Mask", smallTileList, maskdata)
             hr.ReadRows(Of Single)(rfi.Groupname & "/0/Perimeter", smallTileList, perimeterdata)
-            tilePerimeters(de) = maskdata
-            tilePerimData(de) = perimeterdata
+            tilePerimeters(chunk) = maskdata
+            tilePerimData(chunk) = perimeterdata
         Next
 
         ' Maps each tile index to its position in the sorted list. Position 1234 means chunk 1,
