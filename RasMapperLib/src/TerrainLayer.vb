@@ -2000,7 +2000,7 @@ Public Class TerrainLayer
         ' then compute the profile elevations of any terrain block overlapping it
         Dim pointSegmentCopy As SegmentM
         tileProfile.Clear()
-        Dim sza As Double = segment.Length
+        Dim segLength As Double = segment.Length
         ' Now compute the intersection with the render block sides
         If tile.Contains(segment.A) Then
             Dim val = ComputePointElevationOnTile(tile, rb, segment.A)
@@ -2011,7 +2011,7 @@ Public Class TerrainLayer
         If tile.Contains(segment.B) Then
             Dim val = ComputePointElevationOnTile(tile, rb, segment.B)
             If Not val = NoData Then
-                tileProfile.Add(startingStation + sza, val)
+                tileProfile.Add(startingStation + segLength, val)
             End If
         End If
 
@@ -2064,7 +2064,7 @@ Public Class TerrainLayer
                         ' If we have intersection, add them
                         If segment.Intersects(pointSegmentCopy, intersectX, intersectY, percentSegmentDistance, percentCellDistance, 0.000001) Then
                             Dim pctElev As Single = CSng(pointSegmentCopy.ZAtFraction(percentCellDistance))
-                            tileProfile.Add(CSng(startingStation + sza * percentSegmentDistance), pctElev)
+                            tileProfile.Add(CSng(startingStation + segLength * percentSegmentDistance), pctElev)
                         End If
                     Next
                 End If
@@ -2082,7 +2082,7 @@ Public Class TerrainLayer
         ' then compute the profile elevations of any terrain block overlapping it
         Dim pointSegmentCopy As SegmentM
         Dim myProfile As New Profile
-        Dim sza As Double = segment.Length
+        Dim segLength As Double = segment.Length
         ' Now compute the intersection with the render block sides
         If tile.Contains(segment.A) Then
             Dim val = ComputePointElevationOnTile(tile, rb, segment.A)
@@ -2093,7 +2093,7 @@ Public Class TerrainLayer
         If tile.Contains(segment.B) Then
             Dim val = ComputePointElevationOnTile(tile, rb, segment.B)
             If Not val = NoData Then
-                myProfile.Add(startingStation + sza, val)
+                myProfile.Add(startingStation + segLength, val)
             End If
         End If
 
@@ -2151,7 +2151,7 @@ Public Class TerrainLayer
                             ' Elevation is interpolated linearly along the crossed edge. Station =
                             ' start + length × fraction. For example, 100 + 20 × 0.25 = 105.
                             Dim pctElev As Single = CSng(pointSegmentCopy.ZAtFraction(percentCellDistance))
-                            myProfile.Add(CSng(startingStation + sza * percentSegmentDistance), pctElev)
+                            myProfile.Add(CSng(startingStation + segLength * percentSegmentDistance), pctElev)
                         End If
                     Next
                 End If
