@@ -531,9 +531,9 @@ Partial Public Class USGSRequests
     ''' even if HTTPS requests would succeed.
     ''' </summary>
     Public Async Function ServerAvailable() As Task(Of Boolean)
-        Using myProcess As New Net.NetworkInformation.Ping
+        Using ping As New Net.NetworkInformation.Ping
         Try
-            Dim result As Net.NetworkInformation.PingReply = Await myProcess.SendPingAsync(USGSRequests._domain, 5000)
+            Dim result As Net.NetworkInformation.PingReply = Await ping.SendPingAsync(USGSRequests._domain, 5000)
             If result.Status = Net.NetworkInformation.IPStatus.Success Then
                 Return True
             Else
