@@ -358,8 +358,8 @@ Public Class VelocityController
                 Return False
             End If
 
-            Dim wallM As Integer = width * height
-            If liveVX.Length <> wallM OrElse liveVY.Length <> wallM Then
+            Dim cellCount As Integer = width * height
+            If liveVX.Length <> cellCount OrElse liveVY.Length <> cellCount Then
                 'velocities must cover every cell of the bitmap
                 Return False 'bail without progressing
             End If
