@@ -90,20 +90,20 @@ Public MustInherit Class Form
         Dim curFont As Font = ctrl.Font
         Dim gr As Graphics = form.CreateGraphics
         Dim MaxLength As Single = ctrl.Width - 2
-        Dim widen As Boolean = False
+        Dim someOmitted As Boolean = False
         Dim i As Integer = cnt - 2
         While i >= 1
             Dim sLen As System.Drawing.SizeF = gr.MeasureString(StrHead & " ...\" & sArr(i) & StrTail, curFont)
             If sLen.Width < MaxLength Then
                 StrTail = "\" & sArr(i) & StrTail
             Else
-                widen = True
+                someOmitted = True
                 Exit While
             End If
             i -= 1
         End While
         gr.Dispose()
-        If widen Then
+        If someOmitted Then
             Return StrHead & "\ ..." & StrTail
         Else
             Return StrHead & StrTail
