@@ -40,8 +40,8 @@ Public Class VectorContourFactory
 
         ''Dump all points into a big list
         Dim segList As New List(Of SegmentM)
-        For Each ptoList As List(Of SegmentM) In _contourSegmentList.Values
-            segList.AddRange(ptoList)
+        For Each threadSegList As List(Of SegmentM) In _contourSegmentList.Values
+            segList.AddRange(threadSegList)
         Next
 
         ''Find decimal place
