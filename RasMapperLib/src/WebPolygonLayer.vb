@@ -100,21 +100,21 @@ Public Class WebPolygonLayer
     ''' Add download items to rightclick when feature is rightclicked
     ''' </summary>
     Protected Overrides Sub OnFeatureRightClicked(ByVal fid As Integer, ByVal hitPt As PointM, ByVal cms As ContextMenuStrip)
-        Dim sOns As String = "Selected Product"
+        Dim productsText As String = "Selected Product"
         ' Example: one selected gives "Selected Product", and three give "Selected Products (3)".
         If SelectedFeatures.Count > 1 Then
-            sOns &= "s"
-            sOns &= " (" & SelectedFeatures.Count.ToString & ")"
+            productsText &= "s"
+            productsText &= " (" & SelectedFeatures.Count.ToString & ")"
         End If
         If _layerType = LayerType.AllAvailable Then
-            cms.Items.Add(New ToolStripMenuItem("  Add " & sOns & " for Download", My.Resources.Add,
+            cms.Items.Add(New ToolStripMenuItem("  Add " & productsText & " for Download", My.Resources.Add,
                 Sub(ob, ev)
                     ' The selection is copied when the item is clicked, not when the menu is
                     ' built.
                     _controller.AddToSelectedSet(Me, SelectedFeatures.CopyFIDs)
                 End Sub))
         ElseIf _layerType = LayerType.SelectedForDownload Then
-            cms.Items.Add(New ToolStripMenuItem("  Remove " & sOns & " for Download", My.Resources.Delete,
+            cms.Items.Add(New ToolStripMenuItem("  Remove " & productsText & " for Download", My.Resources.Delete,
                 Sub(ob, ev)
                     _controller.RemoveFromSelectedSet(Me, SelectedFeatures.CopyFIDs)
                 End Sub))
