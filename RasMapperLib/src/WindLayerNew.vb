@@ -1094,21 +1094,21 @@ Public Class WindLayerNew
 
             Dim timeSeriesVel As New List(Of IDiscreteVelocityTimeSeries)
             For i As Integer = 0 To tsA.Count - 1
-                Dim tsei As MetTimeSeries = tsA(i)
-                Dim tsdi As MetTimeSeries = tsB(i)
+                Dim tsAi As MetTimeSeries = tsA(i)
+                Dim tsBi As MetTimeSeries = tsB(i)
                 ' A single gauge with no series fails the whole parse.
-                If tsei Is Nothing OrElse tsdi Is Nothing Then
+                If tsAi Is Nothing OrElse tsBi Is Nothing Then
                     prog.ReportError("Could not load data for gauge " & validGaugeNames(i))
                     Return False
                 End If
 
                 Dim vals As List(Of Single) = Nothing           ' For Vx or Speed
                 Dim times As List(Of Date) = Nothing
-                tsei.GetCompleteTimeSeries(startTime, vals, times)
+                tsAi.GetCompleteTimeSeries(startTime, vals, times)
 
                 Dim valsD As List(Of Single) = Nothing          ' For Vy or Direction
                 Dim timesD As List(Of Date) = Nothing
-                tsdi.GetCompleteTimeSeries(startTime, valsD, timesD)
+                tsBi.GetCompleteTimeSeries(startTime, valsD, timesD)
 
                 If vals Is Nothing OrElse times Is Nothing OrElse valsD Is Nothing OrElse timesD Is Nothing Then
                     prog.ReportError("Could not load any data for gauge " & validGaugeNames(i))
@@ -1132,10 +1132,10 @@ Public Class WindLayerNew
                 ' 10.
                 Dim origUnitsB = 1.0F
                 If isVxVy Then
-                    origUnitsA = ConvertToNative(tsei.UnitString, 1.0F, prog)
-                    origUnitsB = ConvertToNative(tsdi.UnitString, 1.0F, prog)
+                    origUnitsA = ConvertToNative(tsAi.UnitString, 1.0F, prog)
+                    origUnitsB = ConvertToNative(tsBi.UnitString, 1.0F, prog)
                 Else
-                    origUnitsA = ConvertToNative(tsei.UnitString, 1.0F, prog)
+                    origUnitsA = ConvertToNative(tsAi.UnitString, 1.0F, prog)
                 End If
                 If isVxVy Then
                     timeSeriesVel.Add(New VelocityTimeSeries(times, vals.Select(Function(s) CDbl(s * aRatio * origUnitsA)).ToArray(), valsD.Select(Function(s) CDbl(s * bRatio * origUnitsB)).ToArray()))
