@@ -1150,7 +1150,7 @@ Public Class WindLayerNew
             Dim ptCoords = Utilities.Converter.Convert(validPoints)
             ' Gauge values are interpolated over a TIN, using the Nearest extrapolation method
             ' outside it. -9999 is the NoData value.
-            Dim v2 As New GaugedVelocityResampler(ptCoords, timeSeriesVel, New TinInterpolator(TinExtrapolationMethod.Nearest), -9999)
+            Dim resampler As New GaugedVelocityResampler(ptCoords, timeSeriesVel, New TinInterpolator(TinExtrapolationMethod.Nearest), -9999)
 
             ' Rasterize at default resolution
             Dim metRaster As RasterM = metLayer.DefaultMetRasterization
@@ -1161,7 +1161,7 @@ Public Class WindLayerNew
                 Return False
             End If
 
-            Dim velTime As IVelocityRasterizer(Of Single) = v2.AsVelocityRaster(Utilities.Converter.Convert(metRaster))
+            Dim velTime As IVelocityRasterizer(Of Single) = resampler.AsVelocityRaster(Utilities.Converter.Convert(metRaster))
 
             ' Done!
             lyr = New WindLayerNew("Wind", velTime)
