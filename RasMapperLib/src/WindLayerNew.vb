@@ -478,8 +478,8 @@ Public Class WindLayerNew
                 Dim vx As Single() = Nothing
                 Dim vy As Single() = Nothing
                 ' Each dataset is opened with 25 * 1024 * 1024 = 26,214,400 bytes.
-                Using dsD = h5w.OpenDataset(vxName, 25 * 1024 * 1024),
-                    dsV = h5w.OpenDataset(vyName, 25 * 1024 * 1024)
+                Using dsVx = h5w.OpenDataset(vxName, 25 * 1024 * 1024),
+                    dsVy = h5w.OpenDataset(vyName, 25 * 1024 * 1024)
 
                     ' Cells are written on the native grid. OverrideProjection is passed to
                     ' the element sampling and the metadata below rather than used to
@@ -495,8 +495,8 @@ Public Class WindLayerNew
                         Global.Utility.Math.ReplaceValue(vy, -9999.0F, 0.0F)
 
                         ' Save to HDF
-                        h5w.AddRow(dsD, vx)
-                        h5w.AddRow(dsV, vy)
+                        h5w.AddRow(dsVx, vx)
+                        h5w.AddRow(dsVy, vy)
                     Next
                 End Using
 
