@@ -176,8 +176,8 @@ Public Class UserStationingComputer
             End If
             Dim lowSlack As Double = pline.Length - lastMarker.Item1
             If lowSlack >= 0.01 Then
-                Dim flowStation = lastMarker.Item2 - lowSlack * SharedData.RSConversionFactor
-                markers.Add(New Tuple(Of Double, Double)(pline.Length, flowStation))
+                Dim fBottomStation = lastMarker.Item2 - lowSlack * SharedData.RSConversionFactor
+                markers.Add(New Tuple(Of Double, Double)(pline.Length, fBottomStation))
             End If
         End If
 #End Region
