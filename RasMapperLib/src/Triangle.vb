@@ -552,9 +552,9 @@ Public Class Triangle
         Dim segA As SegmentM = New SegmentM(_ptARotated.PointM, _ptBRotated.PointM)
         Dim segB As SegmentM = New SegmentM(_ptBRotated.PointM, _ptCRotated.PointM)
         Dim segC As SegmentM = New SegmentM(_ptCRotated.PointM, _ptARotated.PointM)
-        Dim cellAllLines = {segA, segB, segC}.ToList()
-        For i = 0 To cellAllLines.Count - 1
-            Dim segm = cellAllLines(i)
+        Dim triEdges = {segA, segB, segC}.ToList()
+        For i = 0 To triEdges.Count - 1
+            Dim segm = triEdges(i)
             For j = 0 To polyline.SegmentCount - 1
                 'the cumulative precision requirements come down to DistanceAlong()
                 '  which is accurate to 1e-10 on "small" rings (down to hydrant tees making a ring)
