@@ -1914,7 +1914,7 @@ Public Class TerrainLayer
             ' Buffers are sized for 256 x 256 tiles: 65,536 cells and 513 perimeter values.
             Dim tmaskLocal = New ThreadLocal(Of Byte(,))(Function() New Byte(0, 65535) {}, True)
             Dim trloc = New ThreadLocal(Of Single(,))(Function() New Single(0, 512) {}, True)
-            Dim tr = New ThreadLocal(Of Single())(Function() New Single(65535) {}, True)
+            Dim tileDataLocal = New ThreadLocal(Of Single())(Function() New Single(65535) {}, True)
 
             Parallel.ForEach(tileAndPerims,
                 Sub(t2p As KeyValuePair(Of Integer, List(Of PolylineSegmentStartStation)))
@@ -1930,7 +1930,7 @@ Public Class TerrainLayer
                     Dim tileRasterizer As New RasterizeSegment(tileRas)
 
                     Dim renderblockdata(,) As Single = trloc.Value
-                    Dim tiledata() As Single = tr.Value
+                    Dim tiledata() As Single = tileDataLocal.Value
                     Dim tileMask(,) As Byte = tmaskLocal.Value
                     ' The tiff reader is shared by all threads, so tile reads are serialized.
                     SyncLock tileReadLock
