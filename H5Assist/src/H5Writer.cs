@@ -133,14 +133,14 @@ namespace H5Assist
             }
             H5P.close(fileAccess);
 
-            H5Writer reader = new H5Writer()
+            H5Writer writer = new H5Writer()
             {
                 _filename = identifier,
                 UseCompression = true,
                 FileId = fileId,
             };
 
-            return reader;
+            return writer;
         }
 
         /// <summary>
