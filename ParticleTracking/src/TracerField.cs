@@ -383,22 +383,20 @@ namespace ParticleTracking
         {
             Bitmap resultBitmap = new Bitmap(Width, Height);
             Rectangle rect = new Rectangle(0, 0, Width, Height);
-            // Despite the name, resultBmpData locks the heatmap and texBmpData locks the output
-            // bitmap.
-            BitmapData resultBmpData = _baseBmp.LockBits(rect, ImageLockMode.ReadWrite, _baseBmp.PixelFormat);
-            BitmapData texBmpData = resultBitmap.LockBits(rect, ImageLockMode.ReadWrite, resultBitmap.PixelFormat);
+            BitmapData heatmapBmpData = _baseBmp.LockBits(rect, ImageLockMode.ReadWrite, _baseBmp.PixelFormat);
+            BitmapData resultBmpData = resultBitmap.LockBits(rect, ImageLockMode.ReadWrite, resultBitmap.PixelFormat);
 
             byte* particleBytePtr = (byte*)_particleBmpData.Scan0;
             int* particleIntPtr = (int*)_particleBmpData.Scan0;
-            byte* heatmapBytePtr = (byte*)resultBmpData.Scan0;
-            byte* resultBytePtr = (byte*)texBmpData.Scan0;
+            byte* heatmapBytePtr = (byte*)heatmapBmpData.Scan0;
+            byte* resultBytePtr = (byte*)resultBmpData.Scan0;
 
             MoveParticles(particleIntPtr, particleBytePtr);
 
             DecayAlphaBlendHeatmap(particleBytePtr, resultBytePtr, heatmapBytePtr);
 
-            _baseBmp.UnlockBits(resultBmpData);
-            resultBitmap.UnlockBits(texBmpData);
+            _baseBmp.UnlockBits(heatmapBmpData);
+            resultBitmap.UnlockBits(resultBmpData);
 
             return resultBitmap;
         }
