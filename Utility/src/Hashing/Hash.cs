@@ -66,9 +66,9 @@ namespace Utility.Hashing
         {
             // Raw bytes of the elements, e.g. 3 ints give 12 bytes. BlockCopy accepts only
             // primitive element types, so other structs throw.
-            var ash = new byte[System.Buffer.ByteLength(buf)];
-            System.Buffer.BlockCopy(buf, 0, ash, 0, ash.Length);
-            _buffers.Add(ash);
+            var bytes = new byte[System.Buffer.ByteLength(buf)];
+            System.Buffer.BlockCopy(buf, 0, bytes, 0, bytes.Length);
+            _buffers.Add(bytes);
         }
         public void Add(string str)
         {
