@@ -30,18 +30,18 @@ namespace Utility.DataStructures
             }
             
             // Perform in parallel
-            var localValuesSum = new System.Threading.ThreadLocal<HashSet<T>>(() => new HashSet<T>(), true);
+            var localValues = new System.Threading.ThreadLocal<HashSet<T>>(() => new HashSet<T>(), true);
             // Each worker fills its own thread-local set, so no set is shared while adding; the
             // range end is inclusive.
             Parallel.SmartFor(count, (start, end) => {
-                HashSet<T> lvs = localValuesSum.Value;
+                HashSet<T> lvs = localValues.Value;
                 for (int x = start; x <= end; x++)
                     lvs.Add(elements[x]);
             }, 256);
 
             // Merging the per-thread sets removes duplicates that landed in different threads.
             HashSet<T> result = new HashSet<T>();
-            foreach(var value in localValuesSum.Values)
+            foreach(var value in localValues.Values)
             foreach (T elem in value)
                 result.Add(elem);
 
