@@ -141,13 +141,13 @@ namespace Utility.Extensions
 		/// Each separator character yields the piece before it, so adjacent separators give empty
 		/// pieces and "a,,b" splits into "a", "", "b".
 		/// </summary>
-		public static IEnumerable<string> Split(this string str, Func<char, bool> controller)
+		public static IEnumerable<string> Split(this string str, Func<char, bool> isSeparator)
 		{
 			int nextPiece = 0;
 
 			for (int c = 0; c < str.Length; c++)
 			{
-				if (controller(str[c]))
+				if (isSeparator(str[c]))
 				{
 					yield return str.Substring(nextPiece, c - nextPiece);
 					nextPiece = c + 1;

@@ -15,8 +15,8 @@ namespace Utility.Units {
         /// </summary>
         static Precipitation() {
             //just force static initializers to run
-            var foo = PeriodAveragePrecipitation.InchesPerHour;
-            var bar = PeriodCumulativePrecipitation.Inches;
+            var averageUnit = PeriodAveragePrecipitation.InchesPerHour;
+            var cumulativeUnit = PeriodCumulativePrecipitation.Inches;
         }
         #endregion
 
