@@ -8,9 +8,9 @@ Public Class frmConvert
         ' piece start with a switch name, and the text before the first "/" matches nothing.
         ' Only a "/" at the start or after a space and followed by one word is a switch, so the
         ' "/" inside a path such as /tmp/x/a.flt does not split it.
-        Dim strbl As String = Command()
+        Dim strcmdline As String = Command()
 
-        Dim strargs As String() = System.Text.RegularExpressions.Regex.Split(strbl, "(?<=^|\s)/(?=[^\s/]+(?:\s|$))")
+        Dim strargs As String() = System.Text.RegularExpressions.Regex.Split(strcmdline, "(?<=^|\s)/(?=[^\s/]+(?:\s|$))")
         Dim valuename As String = ""
         Dim valueunits As String = ""
         Dim valuetolerance As Single = Single.NaN
