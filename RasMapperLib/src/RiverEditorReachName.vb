@@ -51,10 +51,10 @@ Public Class RiverEditorReachName
     End Sub
 
     Private Sub btnOk_Click(sender As Object, e As EventArgs) Handles btnOk.Click
-        DoIt()
+        AcceptIfValid()
     End Sub
 
-    Private Sub DoIt()
+    Private Sub AcceptIfValid()
         ' Enter key handlers also call this, so the Enabled test stops Enter from accepting names
         ' that failed the check.
         If btnOk.Enabled Then
@@ -104,7 +104,7 @@ Public Class RiverEditorReachName
 
     Private Sub RiverEditorReachName_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyUp
         If e.KeyCode.Equals(Keys.Enter) Then
-            DoIt()
+            AcceptIfValid()
         End If
     End Sub
 
@@ -134,13 +134,13 @@ Public Class RiverEditorReachName
 
     Private Sub cboRiverName_KeyUp(sender As Object, e As KeyEventArgs) Handles cboRiverName.KeyUp
         If e.KeyCode.Equals(Keys.Enter) Then
-            DoIt()
+            AcceptIfValid()
         End If
     End Sub
 
     Private Sub txtReach_KeyUp(sender As Object, e As KeyEventArgs) Handles txtReachName.KeyUp
         If e.KeyCode.Equals(Keys.Enter) Then
-            DoIt()
+            AcceptIfValid()
         End If
 
     End Sub
