@@ -860,7 +860,7 @@ Public Class PointGenerator
     Private Sub GenerateWithProtectionZones(generatedPts As List(Of PointM), Optional onlyForPerimIdx As Integer = -1)
         If generatedPts.Count = 0 Then Exit Sub
         Dim pts As Points = _ptsLayer.Points(0)
-        Dim suspects As New PointMs
+        Dim ptsToAdd As New PointMs
         Dim suspectIdx As New List(Of Integer)
         For i As Integer = 0 To generatedPts.Count - 1
             Dim rPnt As PointM = generatedPts(i)
@@ -896,16 +896,16 @@ Public Class PointGenerator
                 Next
             End If
             If canAdd Then
-                suspects.Add(rPnt)
+                ptsToAdd.Add(rPnt)
             End If
         Next
-        If suspects.Count = 0 Then Exit Sub
+        If ptsToAdd.Count = 0 Then Exit Sub
         If _ptsLayer.FeatureCount = 0 Then
-            _ptsLayer.AddFeature(New PointsEditable(suspects))
+            _ptsLayer.AddFeature(New PointsEditable(ptsToAdd))
             Exit Sub
         Else
             Dim pts2 As PointsEditable = CType(_ptsLayer.EditableFeature(0), PointsEditable)
-            pts2.InsertPoints(pts2.PointMCount, suspects)
+            pts2.InsertPoints(pts2.PointMCount, ptsToAdd)
         End If
 
 
