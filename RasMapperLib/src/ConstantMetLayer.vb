@@ -66,7 +66,7 @@ Public Class ConstantMetLayer
 
                 'Write out the values dataset. There is only a single value here.
                 'We create a 'dummy' point value, and write out the spatial data
-                Dim val = CType(New Single(0, 0) {}, Single(,))
+                Dim val = New Single(0, 0) {}
                 val(0, 0) = Me.Value * Ratio
                 hdf.WriteArray(folder & "/Values", val)
 
