@@ -613,7 +613,7 @@ Namespace EditLayers
                 '' Only one point is selected for insert. It's currently keep state
                 '' on how to proceed with the next step. In other words, it tells
                 '' us where to insert the next point.
-                Dim selIndex = CInt(Me._mouseAction.HoveredFeature.SelectedPoints(0))
+                Dim selIndex = Me._mouseAction.HoveredFeature.SelectedPoints(0)
 
                 '' Add new vertex to the feature
                 Dim edit = New InsertPointOnFeature(Me, hoF, pt, selIndex)
