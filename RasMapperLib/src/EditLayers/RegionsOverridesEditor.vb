@@ -392,7 +392,7 @@ NextFID:
             _lastUsedLCClassification = prefix
             _lcLayer.OverridePolygonLayer.SetFeatureName(fId, prefix)
 
-            Dim lValues As List(Of Single) = dlg.Values.Select(Function(val) CSng(val)).ToList
+            Dim lValues As List(Of Single) = dlg.Values.ToList
 
             Dim dt = LandCoverLayer.GetClassificationVariablesAsDataTable(_lcLayer.Classification, _lcLayer.Parameters)
 
