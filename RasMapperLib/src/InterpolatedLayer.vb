@@ -308,7 +308,7 @@ Partial Public Class InterpolatedLayer
 
                                                   Dim tan_slope As Single = zfactor * CSng((dz_dx * dz_dx + dz_dy * dz_dy) ^ 0.5)
                                                   Dim slopeDenominator As Single = CSng((tan_slope * tan_slope + 1.0!) ^ 0.5)
-                                                  Dim invDenominator As Single = CSng(1.0! / slopeDenominator)
+                                                  Dim invDenominator As Single = 1.0! / slopeDenominator
                                                   Dim slopeCos As Single = invDenominator
                                                   Dim slopeSin As Single = tan_slope * invDenominator
 
