@@ -29,11 +29,11 @@ Public Class PierEditable
             newBody.TransformFeature(transformer)
         End If
         If TopCap IsNot Nothing Then
-            newtopcap = DirectCast(TopCap.GetMutableView(), IEditableFeature)
+            newtopcap = TopCap.GetMutableView()
             newtopcap.TransformFeature(transformer)
         End If
         If BottomCap IsNot Nothing Then
-            newbottomcap = DirectCast(BottomCap.GetMutableView(), IEditableFeature)
+            newbottomcap = BottomCap.GetMutableView()
             newbottomcap.TransformFeature(transformer)
         End If
         ' Caps go back in as AffineFeature, so each cap's mutable view must also be an
