@@ -306,7 +306,7 @@ Public Class PlotTimeSeries
 
         If series IsNot Nothing Then
             ' An empty series gives a loop from 0 to -1, so the table has headers but no rows.
-            For i = 0 To CInt(series.Points.Count - 1)
+            For i = 0 To series.Points.Count - 1
 
                 Dim dr As DataRow
 
@@ -344,7 +344,7 @@ Public Class PlotTimeSeries
         dt.Columns.Add(new DataColumn( _plt.Model.Axes(1).Title & " (" & _plt.Model.Axes(1).Unit & ")", GetType(Double)))
 
         If series IsNot Nothing Then
-            For i = 0 To CInt(series.Points.Count - 1)
+            For i = 0 To series.Points.Count - 1
 
                 Dim dr As DataRow
 
