@@ -523,7 +523,7 @@ Public Class Point2DCollection
         For i As Integer = first + 1 To last - 1
             'Calculate the distance of the pixel to the line segment created by the ends
             Dim Distance As Single = Math.Abs(Me(first).X * Me(last).Y + Me(last).X * Me(i).Y + Me(i).X * Me(first).Y - Me(last).X * Me(first).Y - Me(i).X * Me(last).Y - Me(first).X * Me(i).Y) / distanceDenom
-            If distanceDenom = 0 Then Distance = CSng(Me(first).DistanceTo(Me(i)))
+            If distanceDenom = 0 Then Distance = Me(first).DistanceTo(Me(i))
             ' dmax starts at 0 and the comparison is strict. Points exactly on the line are never
             ' chosen, and among ties the earliest point wins.
             If Distance > dmax Then
