@@ -311,7 +311,7 @@ Public Class PolygonElevationModificationLayer
                         indices.Add(i)
                         newPtIdx.Add(pf.Count)
                     Else
-                        z = CType(pg(i), PointM).Z
+                        z = pg(i).Z
                     End If
                     pf.Add(newStation, z)
                     usedStations.Add(newStation)
