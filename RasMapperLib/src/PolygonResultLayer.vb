@@ -94,7 +94,7 @@ Partial Public Class PolygonResultLayer
         If Not Me.IsVisible Then Return
 
         Using icon As Bitmap = My.Resources.save10x10
-            g.DrawImageUnscaled(icon, CInt(Me.Bounds.Left + Me.DrawNodeTextSize.Width), Me.Bounds.Top + 1)
+            g.DrawImageUnscaled(icon, Me.Bounds.Left + Me.DrawNodeTextSize.Width, Me.Bounds.Top + 1)
         End Using
         If Not Me.NodeAndAllParentsChecked Then Return
 
