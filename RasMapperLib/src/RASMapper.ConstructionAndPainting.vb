@@ -445,7 +445,7 @@ Partial Public Class RASMapper
                 Dim pm = _measurePoints.Last
                 Dim col1 = raster.Col(pm.X)
                 Dim row1 = raster.Row(pm.Y)
-                g.DrawLine(SharedData.DrawLinePen, CInt(col1), CInt(row1), p.X, p.Y)
+                g.DrawLine(SharedData.DrawLinePen, col1, row1, p.X, p.Y)
             End If
 
 
