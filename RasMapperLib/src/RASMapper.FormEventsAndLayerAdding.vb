@@ -312,7 +312,7 @@ Partial Public Class RASMapper
             Case "closingprogram", "closingproject", "closeproject" : SharedData.RasMapperCom.CloseProject()
             Case "simulationcomplete"
                 If s.Length = 2 Then
-                    Dim filename As String = CType(s(1), String)
+                    Dim filename As String = s(1)
                     If IO.File.Exists(filename) Then
                         ResultsGroup.EnsureResult(filename)
                     End If
