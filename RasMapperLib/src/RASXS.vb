@@ -1246,11 +1246,11 @@ Public Class RASXS
         If m <= -2.0F Then
             Return f
         ElseIf m < -1.0F Then
-            Return CSng(f + (bp.LeftBankStation - f) * (2 + m))
+            Return f + (bp.LeftBankStation - f) * (2 + m)
         ElseIf m < 1.0F Then
             Return CSng(bp.LeftBankStation + (bp.RightBankStation - bp.LeftBankStation) * (m + 1) * 0.5)
         ElseIf m < 2.0F Then
-            Return CSng(bp.RightBankStation + (l - bp.RightBankStation) * (m - 1))
+            Return bp.RightBankStation + (l - bp.RightBankStation) * (m - 1)
         Else
             Return l
         End If
@@ -1269,13 +1269,13 @@ Public Class RASXS
         If m <= -2.0F Then
             Return f
         ElseIf m < -1.0F Then
-            Return CSng(f + (bp.LeftBankStation - f) * (2 + m))
+            Return f + (bp.LeftBankStation - f) * (2 + m)
         ElseIf m < 0.0F Then
-            Return CSng(bp.LeftBankStation + (bp.CenterlineStation - bp.LeftBankStation) * (m + 1))
+            Return bp.LeftBankStation + (bp.CenterlineStation - bp.LeftBankStation) * (m + 1)
         ElseIf m < 1.0F Then
-            Return CSng(bp.CenterlineStation + (bp.RightBankStation - bp.CenterlineStation) * m)
+            Return bp.CenterlineStation + (bp.RightBankStation - bp.CenterlineStation) * m
         ElseIf m < 2.0F Then
-            Return CSng(bp.RightBankStation + (l - bp.RightBankStation) * (m - 1))
+            Return bp.RightBankStation + (l - bp.RightBankStation) * (m - 1)
         Else
             Return l
         End If
