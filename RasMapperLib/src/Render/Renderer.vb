@@ -64,7 +64,7 @@ Namespace Render
             Me._geometry.Junctions.FeatureTable()
 
             'geometry values
-            ReDim Me._d2FlowAreaNames(CInt(Me._result.Geometry.D2FlowArea.FeatureCount - 1))
+            ReDim Me._d2FlowAreaNames(Me._result.Geometry.D2FlowArea.FeatureCount - 1)
             For i = 0 To Me._d2FlowAreaNames.Count - 1
                 Me._d2FlowAreaNames(i) = Me._result.Geometry.D2FlowArea.GetFeatureName(i)
             Next
