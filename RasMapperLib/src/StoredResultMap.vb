@@ -722,7 +722,7 @@ Public Class StoredResultMap
             DrawNodeText(g, LayerNameWithParameters)
 
             Dim bitmap As Bitmap = My.Resources.save10x10
-            g.DrawImageUnscaled(bitmap, CInt(Bounds.Left + DrawNodeTextSize.Width), Bounds.Top + 1)
+            g.DrawImageUnscaled(bitmap, Bounds.Left + DrawNodeTextSize.Width, Bounds.Top + 1)
             If Me.NodeAndAllParentsChecked Then
                 Dim r As Rectangle = GetNodeSymbologyRectangle()
                 SurfaceFill.PlotLegend(g, r, True, True, False)
