@@ -267,7 +267,7 @@ Namespace Utilities
         ''' The result runs from 0 to 255/256 (about 0.996 for white), never reaching 1.
         ''' </summary>
         Public Shared Function GetColorBrightness(c As Color) As Single
-            Return CSng((c.R * 0.299F + c.G * 0.587F + c.B * 0.114F) / 256F)
+            Return (c.R * 0.299F + c.G * 0.587F + c.B * 0.114F) / 256F
         End Function
 
         ''' <summary>
