@@ -102,9 +102,9 @@ Namespace Utility
             ' Nothing check keeps DateTime.MinValue out of AddDays(-1), which would throw.
             If dt.Hour = 0 AndAlso dt.Minute = 0 AndAlso dt <> Nothing Then
                 Dim subtractDt = dt.AddDays(-1)
-                Return CStr(Format(subtractDt, "dd")) & DSSMonth(subtractDt) & Format(subtractDt, "yyyy") & " 24:00:00"
+                Return Format(subtractDt, "dd") & DSSMonth(subtractDt) & Format(subtractDt, "yyyy") & " 24:00:00"
             Else
-                Return CStr(Format(dt, "dd")) & DSSMonth(dt) & Format(dt, "yyyy HH:mm:ss")
+                Return Format(dt, "dd") & DSSMonth(dt) & Format(dt, "yyyy HH:mm:ss")
             End If
         End Function
 
