@@ -305,7 +305,7 @@ Public Class Drawing
         Select Case sa
             Case StringPosition.AboveLeft, StringPosition.Left, StringPosition.BelowLeft : newPt.X = x - width - spacing
             Case StringPosition.Above, StringPosition.Centered, StringPosition.Below : newPt.X = CInt(x - width * 0.5)
-            Case Else : newPt.X = CInt(x + spacing)
+            Case Else : newPt.X = x + spacing
         End Select
         Select Case sa
             Case StringPosition.AboveLeft, StringPosition.Above, StringPosition.AboveRight : newPt.Y = y - height - spacing
@@ -403,7 +403,7 @@ Public Class Drawing
         Select Case sa
             Case StringPosition.AboveLeft, StringPosition.Left, StringPosition.BelowLeft : left = CInt(x - totalWidth)
             Case StringPosition.Above, StringPosition.Centered, StringPosition.Below : left = CInt(x - totalWidth * 0.5)
-            Case Else : left = CInt(x + columnSpace)
+            Case Else : left = x + columnSpace
         End Select
         Select Case sa
             Case StringPosition.AboveLeft, StringPosition.Above, StringPosition.AboveRight : top = CInt(y - totalHeight - rowSpace)
