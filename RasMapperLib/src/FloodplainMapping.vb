@@ -29,7 +29,7 @@ Public Class FloodplainMapping
     ToolTip.SetToolTip(btnTerrainAddFiles, "Add grid (flt) files to an existing terrain layer")
   End Sub
 
-  Private Sub RasInundation_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
+  Private Sub FloodplainMapping_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Activated
     ' Refreshing on every activation picks up layers added or removed in the map while this form
     ' was in the background.
     RefreshAvailableLayerCombos()
@@ -792,7 +792,7 @@ Public Class FloodplainMapping
   ''' Closing is cancelled and the form is only hidden, so this instance and its plan state remain
   ''' for the next time it is shown.
   ''' </summary>
-  Private Sub RasInundation_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+  Private Sub FloodplainMapping_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
     If Me.WindowState = FormWindowState.Normal Then
       My.Settings.RasInundationPosition = Me.Location
       My.Settings.RasInundatiaonSize = Me.Size
