@@ -126,7 +126,7 @@ Public Class GateOpeningLayer
     ''' <summary>
     ''' The interface members route to the protected load and save methods.
     ''' </summary>
-    Private Sub HDFLoadFeatureTable_NEW(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
+    Private Sub IGeometryLayer_HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
         HDFLoadFeatureTable(hr)
     End Sub
 
@@ -141,7 +141,7 @@ Public Class GateOpeningLayer
         WriteManagedColumns(hw, "Geometry/Structures/Gate Groups/Openings/Attributes")
     End Sub
 
-    Private Sub HDFSaveFeatureTable_NEW(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
+    Private Sub IGeometryLayer_HDFSaveFeatureTable(hw As H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         HDFSaveFeatureTable(hw)
     End Sub
 
