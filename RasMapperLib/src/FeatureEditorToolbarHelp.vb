@@ -2,7 +2,7 @@ Public Class FeatureEditorToolbarHelp
 
     ''' <summary>
     ''' Each member needs a case in CheckIt and ShowTopic and a button that maps to it in
-    ''' GetButtonText.
+    ''' GetButtonTopic.
     ''' </summary>
     Public Enum HelpTopic
         AddNew
@@ -50,7 +50,7 @@ Public Class FeatureEditorToolbarHelp
     ''' </summary>
     Private Sub TSB_Click(sender As Object, e As EventArgs) Handles tsbAddNew.Click, tsbEdit.Click, tsbUndo.Click, tsbRedo.Click, tsbPlot.Click, tsbTools.Click, tsbRASCompute.Click
         Dim b As ToolStripButton = DirectCast(sender, ToolStripButton)
-        _help = GetButtonText(b)
+        _help = GetButtonTopic(b)
         ' tsbAddNew and tsbEdit have CheckOnClick, so they toggle themselves before Click is
         ' raised, and clicking the one already checked would uncheck it. CheckIt checks it again
         ' after clearing the others.
@@ -66,7 +66,7 @@ Public Class FeatureEditorToolbarHelp
                 tsb.Checked = False
                 ' This clears the designer-set Tag on every button. After the constructor's first
                 ' CheckIt, no button still holds its Tag text, so buttons have to be identified by
-                ' reference, as GetButtonText does.
+                ' reference, as GetButtonTopic does.
                 tsb.Tag = ""
             End If
         Next
@@ -94,7 +94,7 @@ Public Class FeatureEditorToolbarHelp
         End Select
     End Sub
 
-    Private Function GetButtonText(b As ToolStripButton) As HelpTopic
+    Private Function GetButtonTopic(b As ToolStripButton) As HelpTopic
         ' Buttons are matched by reference rather than by Tag or Text, because UnCheckAll blanks
         ' every Tag.
         If b Is tsbAddNew Then
