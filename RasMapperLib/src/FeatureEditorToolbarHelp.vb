@@ -1,7 +1,7 @@
 Public Class FeatureEditorToolbarHelp
 
     ''' <summary>
-    ''' Each member needs a case in CheckIt and ShowTopic and a button that maps to it in
+    ''' Each member needs a case in CheckTopicButton and ShowTopic and a button that maps to it in
     ''' GetButtonTopic.
     ''' </summary>
     Public Enum HelpTopic
@@ -16,7 +16,7 @@ Public Class FeatureEditorToolbarHelp
 
     ''' <summary>
     ''' This is the topic ShowTopic renders. It is kept in step with the checked button through
-    ''' CheckIt.
+    ''' CheckTopicButton.
     ''' </summary>
     Dim _help As HelpTopic
     Dim _ownerForm As Form
@@ -34,9 +34,9 @@ Public Class FeatureEditorToolbarHelp
         ' ShowTopic reads _help instead of taking a parameter, so _help must be set before the
         ' call.
         _help = helpTopic
-        ' InitializeComponent must run before this. CheckIt and ShowTopic use the buttons and
+        ' InitializeComponent must run before this. CheckTopicButton and ShowTopic use the buttons and
         ' rtfHelp that it creates.
-        CheckIt(helpTopic)
+        CheckTopicButton(helpTopic)
         ShowTopic()
     End Sub
 
@@ -52,9 +52,9 @@ Public Class FeatureEditorToolbarHelp
         Dim b As ToolStripButton = DirectCast(sender, ToolStripButton)
         _help = GetButtonTopic(b)
         ' tsbAddNew and tsbEdit have CheckOnClick, so they toggle themselves before Click is
-        ' raised, and clicking the one already checked would uncheck it. CheckIt checks it again
+        ' raised, and clicking the one already checked would uncheck it. CheckTopicButton checks it again
         ' after clearing the others.
-        CheckIt(_help)
+        CheckTopicButton(_help)
         ShowTopic()
     End Sub
 
@@ -65,14 +65,14 @@ Public Class FeatureEditorToolbarHelp
                 Dim tsb As ToolStripButton = CType(i, ToolStripButton)
                 tsb.Checked = False
                 ' This clears the designer-set Tag on every button. After the constructor's first
-                ' CheckIt, no button still holds its Tag text, so buttons have to be identified by
+                ' CheckTopicButton, no button still holds its Tag text, so buttons have to be identified by
                 ' reference, as GetButtonTopic does.
                 tsb.Tag = ""
             End If
         Next
     End Sub
 
-    Private Sub CheckIt(topic As HelpTopic)
+    Private Sub CheckTopicButton(topic As HelpTopic)
         ' Clearing first leaves exactly one button checked.
         UnCheckAll()
         ' There is no Case Else. An unlisted topic leaves every button unchecked.
@@ -113,7 +113,7 @@ Public Class FeatureEditorToolbarHelp
             Return HelpTopic.Compute
         Else
             ' A button wired to TSB_Click without a branch here throws when clicked. A new button
-            ' needs a branch here, a HelpTopic member, and cases in CheckIt and ShowTopic.
+            ' needs a branch here, a HelpTopic member, and cases in CheckTopicButton and ShowTopic.
             Throw New NotImplementedException
         End If
     End Function
