@@ -9,7 +9,7 @@ Public Class CreateRasterPlane
     ''' </summary>
     Public FileCreated As String
 
-    Private Sub cmdBrowseFolder_Click(sender As Object, e As EventArgs) Handles cmdBrowseFile.Click
+    Private Sub cmdBrowseFile_Click(sender As Object, e As EventArgs) Handles cmdBrowseFile.Click
 
         Using dlg As New SaveFileDialog
 
