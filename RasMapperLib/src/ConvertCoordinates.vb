@@ -283,7 +283,7 @@ Public Class ConvertCoordinates
         Next
     End Sub
 
-    Private Sub txtBrowse_Click(sender As Object, e As EventArgs) Handles txtFromBrowse.Click
+    Private Sub txtFromBrowse_Click(sender As Object, e As EventArgs) Handles txtFromBrowse.Click
         Dim file As New OpenFileDialog
         file.Title = "Browse for the spatial reference projection file for this project"
 
