@@ -494,7 +494,7 @@ Public Class GroundLineEditor
         SetStElevSeries(_XSPlot, staticSeries)
 
     End Sub
-    Private Sub ChkPlotGround_CheckedChanged_1(sender As Object, e As EventArgs) Handles chkPlotGround.CheckedChanged
+    Private Sub chkPlotGround_CheckedChanged(sender As Object, e As EventArgs) Handles chkPlotGround.CheckedChanged
         PlotXS()
     End Sub
 
