@@ -238,7 +238,7 @@ Public Class GroupAndOpeningEditor(Of OpeningLayer As {PolylineFeatureLayer, IOp
     ''' _hasLoaded is set before SelectRowsGivenFIDs so that this selection updates the map.
     ''' Selection changes during construction do not.
     ''' </summary>
-    Private Sub GroupAndGroupedEditor_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub GroupAndOpeningEditor_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.CenterToParent()
         If _isNew Then dgvGrouped.ClearSelection()
         colDSTerrainElev.DefaultCellStyle.BackColor = SystemColors.Control
