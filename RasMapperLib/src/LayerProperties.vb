@@ -100,7 +100,7 @@ Public Class LayerProperties
 
       ' If the defination changes, we want to update the grid.
       AddHandler CType(layer, FeatureLayer).FeatureChanged, AddressOf RefreshDGVFromSource
-      ' Both handlers are removed in FeatureLayerProperties_FormClosing. Any handler added here
+      ' Both handlers are removed in LayerProperties_FormClosing. Any handler added here
       ' needs a matching RemoveHandler there.
       AddHandler CType(layer, FeatureLayer).FeatureTableLoaded, AddressOf RefreshDGVFromSource
 
@@ -285,7 +285,7 @@ Public Class LayerProperties
 
 
   End Sub
-  Private Sub FeatureLayerProperties_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+  Private Sub LayerProperties_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
 
     ' Save position and size if window is not maxmized or minimized
     If Me.WindowState = FormWindowState.Normal Then
@@ -1124,7 +1124,7 @@ Public Class LayerProperties
     frm.ShowDialog()
   End Sub
 
-  Private Sub FeatureLayerProperties_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
+  Private Sub LayerProperties_SizeChanged(sender As Object, e As EventArgs) Handles Me.SizeChanged
     ' Lets the error text wrap at the form width less 30 px.
     lblErrorMessage.MaximumSize = New Size(Me.Size.Width - 30, 0)
   End Sub
