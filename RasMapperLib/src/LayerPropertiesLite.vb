@@ -166,7 +166,7 @@ Public Class LayerPropertiesLite
         tt.SetToolTip(Me.btnCopySymbology, "Paste the symbology from another RAS Layer")
     End Sub
 
-    Private Sub FeatureLayerProperties_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub LayerPropertiesLite_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         'user initiated
         If Me.WindowState = FormWindowState.Normal Then
             ' Saved only in the Normal state, so minimized or maximized bounds are never stored.
