@@ -1129,7 +1129,7 @@ Public Class LayerProperties
     lblErrorMessage.MaximumSize = New Size(Me.Size.Width - 30, 0)
   End Sub
 
-  Private Sub btnCopySurfaceFill_Click(sender As Object, e As EventArgs) Handles btnCopySymbology.Click
+  Private Sub btnCopySymbology_Click(sender As Object, e As EventArgs) Handles btnCopySymbology.Click
     SharedData.CopiedSymbology = _layer.Symbology
     If TypeOf _layer Is InterpolatedLayer Then
       ' Other layer types leave SharedData.CopiedAlpha as it was. Pasting takes alpha from the
@@ -1140,7 +1140,7 @@ Public Class LayerProperties
     End If
   End Sub
 
-  Private Sub btnPasteSurfaceFill_Click(sender As Object, e As EventArgs) Handles btnPasteSymbology.Click
+  Private Sub btnPasteSymbology_Click(sender As Object, e As EventArgs) Handles btnPasteSymbology.Click
     If SharedData.CopiedSymbology IsNot Nothing Then
       UpdateSymbology(SharedData.CopiedSymbology)
     End If

@@ -377,13 +377,13 @@ Public Class LayerPropertiesLite
         End If
     End Sub
 
-    Private Sub btnCopySurfaceFill_Click(sender As Object, e As EventArgs) Handles btnCopySymbology.Click
+    Private Sub btnCopySymbology_Click(sender As Object, e As EventArgs) Handles btnCopySymbology.Click
         ' Same-process pastes use this object. The XML copy lets another instance paste.
         SharedData.CopiedSymbology = _layer.Symbology
         Clipboard.SetText(_layer.Symbology.XMLSave(New XmlDocument, "Symbology").InnerXml)
     End Sub
 
-    Private Sub btnPasteSurfaceFill_Click(sender As Object, e As EventArgs) Handles btnPasteSymbology.Click
+    Private Sub btnPasteSymbology_Click(sender As Object, e As EventArgs) Handles btnPasteSymbology.Click
         If SharedData.CopiedSymbology IsNot Nothing Then
             UpdateSymbology(SharedData.CopiedSymbology)
         Else
