@@ -187,7 +187,7 @@ Public Class KMLExport
     ''' Setting SelectedIndex in Load raises this event, so _altitudeMode is replaced by one of the
     ''' AbsoluteHeight or RelativeHeight constants before any export.
     ''' </summary>
-    Private Sub cboElevationSource_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboElevationMode.SelectedIndexChanged
+    Private Sub cboElevationMode_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles cboElevationMode.SelectedIndexChanged
         _altitudeMode = cboElevationMode.SelectedItem.ToString
     End Sub
 
