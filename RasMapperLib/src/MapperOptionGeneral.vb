@@ -162,7 +162,7 @@ Public Class MapperOptionGeneral
         _outputDecimalPlaces = System.Convert.ToInt32(Me.numDecimalPlaces.Value)
     End Sub
 
-    Private Sub Pen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMeasure.Click
+    Private Sub btnMeasure_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMeasure.Click
         Dim curPen As Pen = _measurePen
         Dim f As New SelectPen(curPen)
         f.StartPosition = FormStartPosition.CenterParent
@@ -173,7 +173,7 @@ Public Class MapperOptionGeneral
         lblMeasure.Focus()
     End Sub
 
-    Private Sub btnEditPen_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles btnMeasure.Paint
+    Private Sub btnMeasure_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles btnMeasure.Paint
         Dim graph As Graphics = e.Graphics
         ' The sample line sits at mid-height, inset 4 pixels from each end.
         Dim padding As Integer = btnMeasure.Height \ 2
