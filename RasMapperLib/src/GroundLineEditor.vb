@@ -1194,7 +1194,7 @@ Public Class GroundLineEditor
         dgvStaElev_KeyDown(sender, newEvent)
     End Sub
 
-    Private Sub BtnRoundStaElev_Click(sender As Object, e As EventArgs) Handles btnSetDecimalXY.Click, btnSetDecimalStaElev.Click
+    Private Sub BtnSetDecimal_Click(sender As Object, e As EventArgs) Handles btnSetDecimalXY.Click, btnSetDecimalStaElev.Click
 
         If DirectCast(sender, Button).Equals(btnSetDecimalXY) OrElse dgvStaElev.SelectedCells.Count > 0 Then
 
