@@ -304,7 +304,7 @@ Public Class HDF5Storage
         If hr.ExistsAsDataset(infoDatasetName) AndAlso hr.ExistsAsDataset(pointsDatasetName) Then
             infoBhw = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
             pointsBhw = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
-            PointBhwZM(pointsBhw, hasZ, hasM)
+            PointBhrZM(pointsBhw, hasZ, hasM)
             Return True
         Else
             Return False
@@ -327,7 +327,7 @@ Public Class HDF5Storage
                 partBhw = New HDFBufferedReader(Of Integer)(hr, partsDatasetName)
             End If
             pointsBhw = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
-            PointBhwZM(pointsBhw, hasZ, hasM)
+            PointBhrZM(pointsBhw, hasZ, hasM)
 
             Dim ss As String = ""
             hr.ReadAttributeScalar(Of String)(infoDatasetName, "Feature Type", ss)
@@ -354,7 +354,7 @@ Public Class HDF5Storage
             infoBhw = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
             triBhw = New HDFBufferedReader(Of Integer)(hr, triDatasetName)
             pointsBhw = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
-            PointBhwZM(pointsBhw, hasZ, hasM)
+            PointBhrZM(pointsBhw, hasZ, hasM)
             Return True
         Else
             Return False
@@ -490,7 +490,7 @@ Public Class HDF5Storage
     ''' M and 2 means X, Y. With 3 columns the name of the third column decides. Only "Z" is taken
     ''' as Z, and any other name is taken as M.
     ''' </summary>
-    Private Shared Sub PointBhwZM(pointsBhr As HDFBufferedReader(Of Double), ByRef hasZ As Boolean, ByRef hasM As Boolean)
+    Private Shared Sub PointBhrZM(pointsBhr As HDFBufferedReader(Of Double), ByRef hasZ As Boolean, ByRef hasM As Boolean)
         If pointsBhr.Cols = 4 Then
             hasZ = True
             hasM = True
@@ -511,10 +511,10 @@ Public Class HDF5Storage
     End Sub
 
     ''' <summary>
-    ''' Reads one row in the layout PointBhwZM found and sets any dimension the file lacks to NaN. A
+    ''' Reads one row in the layout PointBhrZM found and sets any dimension the file lacks to NaN. A
     ''' reused PointM therefore never keeps Z or M from the previous row.
     ''' </summary>
-    Private Shared Sub PointFromBhw(hasZ As Boolean, hasM As Boolean, pointsBhr As HDFBufferedReader(Of Double), ByRef PointM As PointM)
+    Private Shared Sub PointFromBhr(hasZ As Boolean, hasM As Boolean, pointsBhr As HDFBufferedReader(Of Double), ByRef PointM As PointM)
 
         If hasZ And hasM Then
             pointsBhr.ReadRow(PointM.X, PointM.Y, PointM.Z, PointM.M)
@@ -713,12 +713,12 @@ Public Class HDF5Storage
         If hr.ExistsAsDataset(datasetName) Then
             Dim hasZ As Boolean, hasM As Boolean
             Dim pointsBhr = New HDFBufferedReader(Of Double)(hr, datasetName)
-            PointBhwZM(pointsBhr, hasZ, hasM)
+            PointBhrZM(pointsBhr, hasZ, hasM)
 
             Dim PointM As PointM
 
             For i As Integer = 0 To pointsBhr.Rows - 1
-                PointFromBhw(hasZ, hasM, pointsBhr, PointM)
+                PointFromBhr(hasZ, hasM, pointsBhr, PointM)
                 ftl.AddFeature(New Point(PointM))
             Next
 
@@ -770,7 +770,7 @@ Public Class HDF5Storage
                 End If
 
                 For iPoint As Integer = 1 To cnt
-                    PointFromBhw(hasZ, hasM, pointsBhr, pm)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pm)
                     pts.Add(pm)
                 Next
                 ftl.AddFeature(New Points(pts))
@@ -869,7 +869,7 @@ Public Class HDF5Storage
                 ' Seeded with Double.MinValue coordinates so the first real point is always kept.
                 lastPoint = New PointM(Double.MinValue, Double.MinValue)
                 For iPoint As Integer = 1 To cnt
-                    PointFromBhw(hasZ, hasM, pointsBhr, pm)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pm)
                     ' With sanitizing on, a point equal in X and Y to the last kept point is
                     ' dropped, so runs of repeats collapse to one. Example: A, A, B, A keeps A, B,
                     ' A. Every point is still read from the file, which keeps the stream in step
@@ -990,7 +990,7 @@ Public Class HDF5Storage
                 End If
 
                 For iPoint As Integer = 1 To cnt
-                    PointFromBhw(hasZ, hasM, pointsBhr, pm)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pm)
                     pts.Add(pm)
                 Next
                 ftl.AddFeature(New Tin(pts, triPoints))
