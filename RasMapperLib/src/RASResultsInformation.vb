@@ -17,7 +17,7 @@ Public Class RASResultsInformation
     ''' <summary>
     ''' When the user closes it, hide rather than close, so the same instance can be shown again.
     ''' </summary>
-    Private Sub LayerProperties_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub RASResultsInformation_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If e.CloseReason <> System.Windows.Forms.CloseReason.UserClosing Then Return
         Me.Hide()
         e.Cancel = True
