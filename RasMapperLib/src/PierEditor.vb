@@ -168,7 +168,7 @@ Public Class PierEditor
             tbLength.Enabled = False
         End If
         ' Re-runs validation because whether the length is required depends on this box.
-        tbHeight_TextChanged(sender, e)
+        tbLength_TextChanged(sender, e)
         If _canApply Then
             ApplyFields()
         End If
@@ -230,7 +230,7 @@ Public Class PierEditor
         Refresh()
         AllowApplyIfAllGood()
     End Sub
-    Private Sub tbHeight_TextChanged(sender As Object, e As EventArgs) Handles tbLength.TextChanged
+    Private Sub tbLength_TextChanged(sender As Object, e As EventArgs) Handles tbLength.TextChanged
         Dim x As Double
         _tbLengthOK = Double.TryParse(tbLength.Text, x)
         If _tbLengthOK AndAlso x < 0.0 Then
