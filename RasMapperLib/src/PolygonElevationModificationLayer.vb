@@ -897,7 +897,7 @@ Public Class PolygonElevationModificationLayer
 #Region "Control Points Layer Support"
 
     'For Adding and removing control points.
-    Private Function IHDPFeatureCount() As Integer Implements IContainsControlPointsLayer.FeatureCount
+    Private Function IContainsControlPointsLayer_FeatureCount() As Integer Implements IContainsControlPointsLayer.FeatureCount
         Return FeatureCount()
     End Function
 
