@@ -164,10 +164,9 @@ Partial Public Class RASMapper
     End Sub
 
     ''' <summary>
-    ''' Handles SelectedIndexChanged despite the name, and rebuilds the list only when the
-    ''' feature-names tab is shown.
+    ''' Rebuilds the feature-names list only when the feature-names tab is shown.
     ''' </summary>
-    Private Sub tbOptions_TabIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles tbOptions.SelectedIndexChanged
+    Private Sub tbOptions_SelectedIndexChanged_FeatureNames(ByVal sender As Object, ByVal e As EventArgs) Handles tbOptions.SelectedIndexChanged
         If tbOptions.SelectedTab.Equals(tbFeatureNames) Then
             ResetFeatureNamesList()
         End If
