@@ -30,7 +30,7 @@ Public Class RasterCalculator_ShowCode
         _errors = errors
     End Sub
 
-    Private Sub Show_RTFMessage_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub RasterCalculator_ShowCode_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         'first, report compiler errors if there are any
         ReportErrors()
         ' ReportErrors must run first because it fills _errLineNumbers, which ParseCode uses to
