@@ -70,11 +70,11 @@ Public Class SelectBrush
     Private Sub Control_ValueChanged(sender As Object, e As EventArgs) Handles tb.ValueChanged, cboColor.SelectedIndexChanged
         If LoadingData Then Exit Sub
 
-        MakeAndShowPen()
+        MakeAndShowBrush()
         Changed = True
     End Sub
 
-    Private Sub MakeAndShowPen()
+    Private Sub MakeAndShowBrush()
 
         Dim curColor As Color = Utility.Drawing.NameColors(cboColor.SelectedIndex).Color
 
