@@ -61,11 +61,11 @@ Public Class SelectSurfaceFill
     Private Sub Control_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboColor.SelectedIndexChanged, tb.ValueChanged
         If LoadingData Then Exit Sub
 
-        MakeAndShowPen()
+        MakeAndShowSurfaceFill()
         Changed = True
     End Sub
 
-    Private Sub MakeAndShowPen()
+    Private Sub MakeAndShowSurfaceFill()
 
         Dim cs As utilDrawing.ColorScale = utilDrawing.ColorScales(cboColor.SelectedIndex)
         Dim alpha As Integer = tb.Value
