@@ -31,7 +31,7 @@ Public Class VelocityController
     ''' <summary>
     ''' Shared, so a color set on any controller changes the arrows drawn by every instance.
     ''' </summary>
-    Private Shared _arrowPen1 As New System.Drawing.Pen(Drawing.Brushes.Black, ArrowPenWidth)
+    Private Shared _arrowPen As New System.Drawing.Pen(Drawing.Brushes.Black, ArrowPenWidth)
 
     Public Property ParticleField As ParticleTracking.TracerField
     Public Property IsAnimating As Boolean = False
@@ -300,7 +300,7 @@ Public Class VelocityController
                                 ' positive VY therefore points up on screen.
                                 Dim startPoint As System.Drawing.Point = New System.Drawing.Point(x - xOffset, y + yOffset)
                                 Dim endPoint As System.Drawing.Point = New System.Drawing.Point(x + xOffset, y - yOffset)
-                                Utility.Drawing.DrawArrowPixel(g, _arrowPen1, startPoint, endPoint)
+                                Utility.Drawing.DrawArrowPixel(g, _arrowPen, startPoint, endPoint)
                             End If
                         Next
                     Next
@@ -311,7 +311,7 @@ Public Class VelocityController
         Return _staticBitmap
     End Function
     Public Function GetArrowBrush() As Drawing.Brush
-        Return _arrowPen1.Brush
+        Return _arrowPen.Brush
     End Function
 
     Public Sub LaunchOrShowVelocitySettingsMenu()
@@ -571,8 +571,8 @@ Public Class VelocityController
     End Sub
     Public Sub SetArrowColor(brush As System.Drawing.Brush)
         ' create a new pen with the given brush and redraw the arrows
-        Dim oldPen As System.Drawing.Pen = _arrowPen1
-        Me._arrowPen1 = New System.Drawing.Pen(brush, ArrowPenWidth)
+        Dim oldPen As System.Drawing.Pen = _arrowPen
+        Me._arrowPen = New System.Drawing.Pen(brush, ArrowPenWidth)
         If oldPen IsNot Nothing Then oldPen.Dispose()
         ' The next GetStaticArrowBitmap call redraws the arrows with the new pen.
         Me._staticInvalid = True
