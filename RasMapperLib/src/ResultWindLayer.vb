@@ -56,10 +56,10 @@ Public Class ResultWindLayer
        End Property
        Public Property OverrideProjection As Geospatial.GDALAssist.Projection
            Get
-               Return _OverrideProjection_IPrecip
+               Return _windOverrideProj
            End Get
            Set(value As Projection)
-               _OverrideProjection_IPrecip = value
+               _windOverrideProj = value
            End Set
        End Property
        ''' <summary>
@@ -88,7 +88,7 @@ Public Class ResultWindLayer
        End Property
 
        Private _Result As RASResults
-       Private _OverrideProjection_IPrecip As Projection
+       Private _windOverrideProj As Projection
 
 #End Region
 
