@@ -97,7 +97,7 @@ Public Class TerrainRename
     Private Sub tbNewTerrainName_Leave(sender As Object, e As EventArgs) Handles tbNewTerrainName.Leave
         Call UpdateFilenames()
     End Sub
-    Private Sub My_KeyPress(sender As Object, e As KeyPressEventArgs)
+    Private Sub TileNameEditor_KeyPress(sender As Object, e As KeyPressEventArgs)
         ' Tile names accept only letters, digits, period and backspace, a narrower set than the
         ' terrain name.
         If Not Char.IsNumber(e.KeyChar) AndAlso Not Char.IsLetterOrDigit(e.KeyChar) AndAlso e.KeyChar <> "." AndAlso Not e.KeyChar = ControlChars.Back Then
@@ -106,9 +106,9 @@ Public Class TerrainRename
     End Sub
     Private Sub dgv_EditingControlShowing(sender As Object, e As DataGridViewEditingControlShowingEventArgs) Handles dgv.EditingControlShowing
         ' Only the Tile Name column gets the key filter.
-        RemoveHandler CType(e.Control, TextBox).KeyPress, New KeyPressEventHandler(AddressOf My_KeyPress)
+        RemoveHandler CType(e.Control, TextBox).KeyPress, New KeyPressEventHandler(AddressOf TileNameEditor_KeyPress)
         If dgv.CurrentCell.ColumnIndex = 1 Then
-            AddHandler CType(e.Control, TextBox).KeyPress, New KeyPressEventHandler(AddressOf My_KeyPress)
+            AddHandler CType(e.Control, TextBox).KeyPress, New KeyPressEventHandler(AddressOf TileNameEditor_KeyPress)
         End If
     End Sub
     ''' <summary>
