@@ -232,7 +232,6 @@ Public Class DynamicResultMap
                                              Dim face = mesh.Faces(ff)
                                              Dim seg = mesh.FaceSegment(ff)
 
-                                             Dim midPoint = seg.MidPoint
                                              ' The segment spans the face points and is trimmed to
                                              ' its middle half, 0.25 to 0.75. A face 40 units long
                                              ' gives a 20-unit piece, which is then turned
@@ -360,7 +359,6 @@ Public Class DynamicResultMap
                         Dim ptCenter As New PointM(mesh.GetFaceMidSide(ff).Point)
                         ' Faces whose midpoint falls outside this tile are not labelled.
                         If Not raster.Overlaps(ptCenter) Then Continue For
-                        Dim cellPoint = mesh.Cell(PtIndex).Point.ToPointM
 
                         Dim rIdx As Integer = raster.CellIndex(ptCenter)
 
