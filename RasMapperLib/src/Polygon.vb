@@ -123,9 +123,6 @@ Public Class Polygon
        ' empty.
        ReDim Preserve _partArea(PartsCount() - 1)
        Utility.Math.ArrayToNan(_partArea)
-       If PartsCount() <= 1 Then
-           Dim pointCount = Count
-       End If
    End Sub
 
 
