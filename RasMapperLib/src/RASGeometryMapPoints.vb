@@ -468,7 +468,7 @@ Public Class RASGeometryMapPoints
             Dim uniqueFaces As List(Of Integer) = Nothing
             SplitCellsOnThreshold(mesh, nearbyCells, meshCellAreas, flatCells, slopedCells)
 
-            Dim tFlat As Long = TimeIt(Sub() flatResults = ComputeRasterizedPixelLocations(flatCells, mesh, mask))
+            TimeIt(Sub() flatResults = ComputeRasterizedPixelLocations(flatCells, mesh, mask))
 
             ' The same two ByRef lists are reused for the sloping pass, so the flat map must be
             ' built before they are reassigned.
@@ -476,23 +476,11 @@ Public Class RASGeometryMapPoints
 
             _flatAreas.Add(New FlatMeshMap(meshIdx, flatResults, uniqueFaces, uniqueFPs))
 
-            Dim tSloping As Long = TimeIt(Sub() slopeResults = ComputeSlopedCellsSquareOptimization(slopedCells, meshIdx, mask))
+            TimeIt(Sub() slopeResults = ComputeSlopedCellsSquareOptimization(slopedCells, meshIdx, mask))
             TimeIt(Sub() ComputeUniqueFacesAndFacepoints(slopeResults.Select(Function(scm) scm.Index).ToList, mesh, uniqueFPs, uniqueFaces))
 
             _slopingAreas.Add(New SlopingMeshMap(meshIdx, slopeResults, uniqueFaces, uniqueFPs))
 
-            Dim timingMessage As String = ""
-            If slopeResults.Count > 0 Then
-                Dim sFaceCount = mesh.FaceCount
-                Dim sFPCount = mesh.FacePointCount
-                If uniqueFaces IsNot Nothing Then sFaceCount = uniqueFaces.Count
-                If uniqueFPs IsNot Nothing Then sFPCount = uniqueFPs.Count
-                timingMessage = "Sloping: " + tSloping.ToString + "ms with " + slopeResults.Count.ToString + " cells, Unique Faces: " + Math.Round(sFaceCount * 100 / mesh.FaceCount).ToString + "%, UniqueFacePoints: " + Math.Round(sFPCount * 100 / mesh.FacePointCount).ToString + "%"
-            End If
-            If flatResults.Count > 0 Then
-                If timingMessage <> "" Then timingMessage += vbCr
-                timingMessage += "Flat: " + tFlat.ToString + "ms with " + flatResults.Count.ToString + " cells"
-            End If
         Next
     End Sub
 
