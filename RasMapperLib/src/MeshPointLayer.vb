@@ -200,7 +200,6 @@ Public Class MeshPointLayer
     Public Sub HDFSaveFeatureTable(hw As H5Assist.H5Writer) Implements IGeometryLayer.HDFSaveFeatureTable
         hw.CreateGroup(HDFGroupName)
 
-        Dim sw = System.Diagnostics.Stopwatch.StartNew
         '2020.01.29 - Since we allow multiple Cell point sets per 2D area, we'll add back the 
         'old-style larger datasets to each mesh perimeter/area (note, old-style is where a new fid was not added
         'when the Cell points were added to an existing polygon.
@@ -208,7 +207,6 @@ Public Class MeshPointLayer
         Dim mpGlobal As New MultiPointFeatureLayer("")
         Dim mpPerimeterLayer = Geometry.MeshPerimeters
         For colPoly = 0 To mpPerimeterLayer.FeatureCount - 1
-            Dim perimeterPoly = mpPerimeterLayer.Polygon(colPoly)
             Dim devTin = mpPerimeterLayer.GetDevelopmentTin(colPoly)
             Dim newPts = New PointMs()
             For fid = 0 To Me.FeatureCount - 1
@@ -222,7 +220,6 @@ Public Class MeshPointLayer
             Next
             mpGlobal.AddFeature(New Points(newPts))
         Next colPoly
-        sw.Stop()
         ' This path matches the one HDFLoadFeatureTable reads.
         HDF5Storage.WriteMultiPointFeatures(mpGlobal, hw, Me.HDFGroupName & "/Cell")
     End Sub

@@ -1795,7 +1795,6 @@ Public Class RASMapperCom
 
             If saveMesh Then
                 'Return Mesh features arrays 
-                Dim sw As Stopwatch = Stopwatch.StartNew
                 Dim faceCellsCount As Integer = 0
                 ' Arrays are sized from the caller's cellCount, one entry per input cell
                 ' point.
@@ -1856,7 +1855,6 @@ Public Class RASMapperCom
                     End If
                 Next
 
-                sw.Stop()
 
             Else
                 cellFacesCount = Nothing
