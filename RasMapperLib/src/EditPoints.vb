@@ -470,9 +470,7 @@ Public Class EditPoints
                 Dim row As DataRow = _dt.Rows(r)
 
                 For c As Integer = stCol To enCol
-                    Dim v As Double
-                    v = value
-                    row(c) = v
+                    row(c) = value
                 Next
             Next
         End Using
