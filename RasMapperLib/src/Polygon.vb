@@ -23,6 +23,7 @@ Public Class Polygon
    Private _UsesBrush As Boolean = True
    Private _UsesSurfaceFill As Boolean = False
 
+   ' One shared pen serves every instance and call instead of creating one per draw.
    Private Shared ReadOnly _pointPen As New Pen(Brushes.Black, 2)
 
    ''' <summary>
@@ -1872,9 +1873,6 @@ Refine:
    End Sub
 
    Private Function PlotInternal(ByVal raster As RasterM, ByVal g As Graphics, ByVal pen As Pen, ByVal brush As System.Drawing.Brush, Optional ByVal transform As Transform = Nothing, Optional ByVal plotOptions As PlotOptionCollection = Nothing) As Boolean
-       ' One shared pen serves every instance and call instead of creating one per draw.
-       Dim pointPen As Pen = _pointPen
-
        If pen Is Nothing Then
            Throw New ArgumentNullException("Pen")
        End If
@@ -1960,11 +1958,11 @@ Refine:
                            Dim xx, yy As Integer
                            xx = Int(rcm1.X)
                            yy = Int(rcm1.Y)
-                           g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
+                           g.DrawEllipse(_pointPen, xx - 3, yy - 3, 6, 6)
                            If i = SegmentCount() - 1 Then
                                xx = Int(rcm2.X)
                                yy = Int(rcm2.Y)
-                               g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
+                               g.DrawEllipse(_pointPen, xx - 3, yy - 3, 6, 6)
                            End If
                        End If
                    End If
@@ -2016,11 +2014,11 @@ Refine:
                        Dim xx, yy As Integer
                        xx = Int(rcm1.X)
                        yy = Int(rcm1.Y)
-                       g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
+                       g.DrawEllipse(_pointPen, xx - 3, yy - 3, 6, 6)
                        If i = SegmentCount() - 1 Then
                            xx = Int(rcm2.X)
                            yy = Int(rcm2.Y)
-                           g.DrawEllipse(pointPen, xx - 3, yy - 3, 6, 6)
+                           g.DrawEllipse(_pointPen, xx - 3, yy - 3, 6, 6)
                        End If
 
                    End If
