@@ -20,17 +20,16 @@ Public Class Parallel
     Public Shared Sub SmartFor(count As Integer, startToEndSubLoop As Action(Of Integer, Integer), Optional LoopSize As Integer = 4000)
         ' Chunks cover indices 0 to count − 1 with inclusive ends: count 10000 and LoopSize 4000
         ' gives (0, 3999), (4000, 7999), (8000, 9999).
-        Dim subLoopSize As Integer = LoopSize
         ' Floating division with Ceiling counts a partial last chunk; count 0 gives no chunks and
         ' no calls.
-        Dim subLoopCount As Integer = CInt(System.Math.Ceiling(count / subLoopSize))
+        Dim subLoopCount As Integer = CInt(System.Math.Ceiling(count / LoopSize))
         Dim totalLoopCountMinusOne As Integer = count - 1
 
         ' Chunks run concurrently in any order, so startToEndSubLoop must be safe to call from
         ' several threads at once; each index belongs to exactly one chunk.
         System.Threading.Tasks.Parallel.For(0, subLoopCount, Sub(n)
-                                                                 Dim iStart As Integer = n * subLoopSize
-                                                                 Dim iEnd As Integer = (n + 1) * subLoopSize - 1
+                                                                 Dim iStart As Integer = n * LoopSize
+                                                                 Dim iEnd As Integer = (n + 1) * LoopSize - 1
                                                                  If iEnd > totalLoopCountMinusOne Then iEnd = totalLoopCountMinusOne
                                                                  startToEndSubLoop(iStart, iEnd)
                                                              End Sub)
