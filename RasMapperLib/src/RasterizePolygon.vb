@@ -63,7 +63,7 @@ Public Class RasterizePolygon
                 If dy <> 0 Then
                     'apply the rule to determine what happens to the polygons on
                     'the segments that bound the line
-                    Dim leftY, leftX, rightY, rightX, edgeHeight As Double
+                    Dim leftY, leftX, rightY, rightX As Double
                     Dim rightOffset, leftOffset As Integer
                     ' Every edge is oriented bottom to top: left* is the lower endpoint and right*
                     ' the upper one. The offsets follow the same endpoints so the vertex test
@@ -85,16 +85,13 @@ Public Class RasterizePolygon
                         leftOffset = polygon.GetNextPointOnPart(partIdx, rightOffset)
                     End If
 
-                    ' Holds |dy| after the flip, so it is always positive here.
-                    edgeHeight = dy
-
                     Dim row0, row1 As Integer
                     ' row0 is handled as the row at the upper end of the edge and row1 as the row
                     ' at the lower end. Rows between them are crossed completely.
                     If _raster.RowsInRange(leftY, rightY, row0, row1) Then
                         ' This is the X change per unit of Y along the edge. For an edge from
                         ' (0,0) up to (4,2) it is 2, so at Y 1 the crossing is at X 2.
-                        Dim dxPerDy As Double = (rightX - leftX) / edgeHeight
+                        Dim dxPerDy As Double = (rightX - leftX) / dy
                         Dim cellCenter As Double = _raster.CellCenterY(row0)
 
                         ' Once nudged below the center, the upper end no longer reaches row0, so
@@ -272,7 +269,6 @@ Public Class RasterizePolygon
             Dim leftX As Double
             Dim rightY As Double
             Dim rightX As Double
-            Dim edgeHeight As Double
             'apply the rule to determine what happens to the polygons on
             'the segments that bound the line
             If dy > 0 Then
@@ -288,13 +284,12 @@ Public Class RasterizePolygon
                 dy = -dy
             End If
 
-            edgeHeight = dy
             ' Horizontal edges add no crossings. The flip above has already made dy non-negative.
             If dy <> 0 Then
                 Dim row0 As Integer
                 Dim row1 As Integer
                 If _raster.RowsInRange(leftY, rightY, row0, row1) Then
-                    Dim dxPerDy As Double = (rightX - leftX) / edgeHeight
+                    Dim dxPerDy As Double = (rightX - leftX) / dy
                     Dim cellCenter As Double = _raster.CellCenterY(row0)
 
                     ' With no nudge, an endpoint exactly on a center is added at most once per row
@@ -420,7 +415,6 @@ Public Class RasterizePolygon
             Dim leftX As Double
             Dim rightY As Double
             Dim rightX As Double
-            Dim edgeHeight As Double
             'apply the rule to determine what happens to the polygons on
             'the segments that bound the line
             If dy > 0 Then
@@ -436,12 +430,11 @@ Public Class RasterizePolygon
                 dy = -dy
             End If
 
-            edgeHeight = dy
             If dy <> 0 Then
                 Dim row0 As Integer
                 Dim row1 As Integer
                 If _raster.RowsInRange(leftY, rightY, row0, row1) Then
-                    Dim dxPerDy As Double = (rightX - leftX) / edgeHeight
+                    Dim dxPerDy As Double = (rightX - leftX) / dy
                     Dim cellCenter As Double = _raster.CellCenterY(row0)
 
                     If rightY = cellCenter Then
