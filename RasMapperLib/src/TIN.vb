@@ -851,22 +851,18 @@ Public Class TIN
             MyBase.PlotFeature(plot, layer, g)
         End If
         If (layer.TriangleNumbers = True) Then
-            Using font As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Point)
             For t As Integer = 0 To _triangle.Count - 1
                 Dim c As Point = TriangleCenter(t)
                 Dim px As System.Drawing.Point = plot.CreatePixelPoint(c)
                 DrawStringTransluscentBackGround(g, plot.SelectedFont, Brushes.Cyan, (t + triangleZeroBased).ToString, px.X, px.Y)
             Next
-            End Using
         End If
         If (layer.TrianglePointNumbers = True) Then
-            Using font As New System.Drawing.Font("Arial", 12, FontStyle.Regular, GraphicsUnit.Point)
             For i As Integer = 0 To _pt.Count - 1
                 Dim px As System.Drawing.Point = plot.CreatePixelPoint(_pt(i).X, _pt(i).Y)
                 DrawStringTransluscentBackGround(g, plot.SelectedFont, _
                     Brushes.Violet, (i + triangleZeroBased).ToString, px.X, px.Y)
             Next
-            End Using
         End If
 
         Return plottedAnything
