@@ -294,7 +294,7 @@ Public Class HDF5Storage
 #Region " Points/Multipoints "
 
     Public Shared Function BeginPointsBhr(hr As H5Reader, datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean,
-                                          ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef pointsBhw As HDFBufferedReader(Of Double)) As Boolean
+                                          ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef pointsBhr As HDFBufferedReader(Of Double)) As Boolean
 
         ' Two datasets share the prefix: " Info" holds the start and count for each feature, and "
         ' Points" holds the coordinates. Both must exist, or nothing is opened.
@@ -302,9 +302,9 @@ Public Class HDF5Storage
         Dim pointsDatasetName As String = datasetname & " Points"
 
         If hr.ExistsAsDataset(infoDatasetName) AndAlso hr.ExistsAsDataset(pointsDatasetName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
-            pointsBhw = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
-            PointBhrZM(pointsBhw, hasZ, hasM)
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
+            pointsBhr = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
+            PointBhrZM(pointsBhr, hasZ, hasM)
             Return True
         Else
             Return False
@@ -313,21 +313,21 @@ Public Class HDF5Storage
     End Function
 
     Public Shared Function BeginPolyBhr(hr As H5Reader, datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean, ByRef isPolygon As Boolean,
-                                         ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef partBhw As HDFBufferedReader(Of Integer), ByRef pointsBhw As HDFBufferedReader(Of Double)) As Boolean
+                                         ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef partBhr As HDFBufferedReader(Of Integer), ByRef pointsBhr As HDFBufferedReader(Of Double)) As Boolean
 
         Dim infoDatasetName As String = datasetname & " Info"
         Dim partsDatasetName As String = datasetname & " Parts"
         Dim pointsDatasetName As String = datasetname & " Points"
 
         If hr.ExistsAsDataset(infoDatasetName) AndAlso hr.ExistsAsDataset(pointsDatasetName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
-            ' The Parts dataset is optional. When it is absent, partBhw is left as the caller
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
+            ' The Parts dataset is optional. When it is absent, partBhr is left as the caller
             ' passed it.
             If hr.ExistsAsDataset(partsDatasetName) Then
-                partBhw = New HDFBufferedReader(Of Integer)(hr, partsDatasetName)
+                partBhr = New HDFBufferedReader(Of Integer)(hr, partsDatasetName)
             End If
-            pointsBhw = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
-            PointBhrZM(pointsBhw, hasZ, hasM)
+            pointsBhr = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
+            PointBhrZM(pointsBhr, hasZ, hasM)
 
             Dim ss As String = ""
             hr.ReadAttributeScalar(Of String)(infoDatasetName, "Feature Type", ss)
@@ -343,7 +343,7 @@ Public Class HDF5Storage
     End Function
 
     Public Shared Function BeginTINBhr(hr As H5Reader, datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean,
-                                          ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef triBhw As HDFBufferedReader(Of Integer), ByRef pointsBhw As HDFBufferedReader(Of Double)) As Boolean
+                                          ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef triBhr As HDFBufferedReader(Of Integer), ByRef pointsBhr As HDFBufferedReader(Of Double)) As Boolean
 
 
         Dim infoDatasetName As String = datasetname & " Info"
@@ -351,10 +351,10 @@ Public Class HDF5Storage
         Dim pointsDatasetName As String = datasetname & " Points"
 
         If hr.ExistsAsDataset(infoDatasetName) AndAlso hr.ExistsAsDataset(triDatasetName) AndAlso hr.ExistsAsDataset(pointsDatasetName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
-            triBhw = New HDFBufferedReader(Of Integer)(hr, triDatasetName)
-            pointsBhw = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
-            PointBhrZM(pointsBhw, hasZ, hasM)
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
+            triBhr = New HDFBufferedReader(Of Integer)(hr, triDatasetName)
+            pointsBhr = New HDFBufferedReader(Of Double)(hr, pointsDatasetName)
+            PointBhrZM(pointsBhr, hasZ, hasM)
             Return True
         Else
             Return False
