@@ -7,7 +7,6 @@ Public Class DSSPathSelector
     Dim _exitMode As DialogResult
     Dim _dt As New DataTable
     Dim _PathCol As Hec.Dss.DssPathCollection = Nothing
-    Dim _selectedFile As String
     Dim _selectedPath As Hec.Dss.DssPath
     Dim _initialFile As String
     Dim _initialPath As Hec.Dss.DssPath
@@ -88,10 +87,8 @@ Public Class DSSPathSelector
 
         Me.ShowDialog()
         If _exitMode = DialogResult.OK Then
-            _selectedFile = _initialFile
-            If LCase(_initialFile) <> LCase(_selectedFile) Or _
-            Not Hec.Dss.DssPath.EqualsDateLess(_initialPath, _selectedPath) Then
-                filename = _selectedFile
+            If Not Hec.Dss.DssPath.EqualsDateLess(_initialPath, _selectedPath) Then
+                filename = _initialFile
                 pathname = _selectedPath.FullPath
                 Return True
             End If
