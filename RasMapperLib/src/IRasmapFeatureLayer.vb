@@ -66,41 +66,6 @@ Public Class RasmapPointLayer
 			End If
 		Next
 	End Sub
-
-	''' <summary>
-	''' Output is "X,Y,Z,M" using the current culture's number format.
-	''' </summary>
-	Protected Overrides Function FeatureToCSV(ByVal fId As Integer) As String
-		Dim bcp As Point = Me.Point(fId)
-		If bcp Is Nothing Then Return ""
-		Return bcp.X.ToString & "," & bcp.Y.ToString & "," & bcp.Z.ToString & "," & bcp.M.ToString
-	End Function
-
-	''' <summary>
-	''' Empty entries are dropped, so "1,,2" reads as X=1, Y=2. Fewer than two values gives no
-	''' feature.
-	''' </summary>
-	Protected Overrides Function CSVToFeature(ByVal featureCSV As String, ByVal typeName As String) As Feature
-		Dim values() As String = featureCSV.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
-		If values.Length < 2 Then
-			Return Nothing
-		End If
-		Dim x As Double
-		Dim y As Double
-		' Z and M stay NaN when absent. "1,2,3" gives Z=3 and M=NaN. Values beyond the fourth are
-		' ignored.
-		Dim z As Double = Double.NaN
-		Dim m As Double = Double.NaN
-		If Double.TryParse(values(0), x) AndAlso Double.TryParse(values(1), y) Then
-			' A failed TryParse sets its output to 0, so a non-numeric Z becomes 0 rather than
-			' NaN.
-			If values.Length >= 3 Then Call Double.TryParse(values(2), z)
-			If values.Length >= 4 Then Call Double.TryParse(values(3), m)
-			Return New Point(x, y, z, m)
-		Else
-			Return Nothing
-		End If
-	End Function
 End Class
 
 Public Class RasmapPolylineLayer
