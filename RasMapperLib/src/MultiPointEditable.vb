@@ -91,19 +91,23 @@ Public Class MultiPointEditable
     End Sub
 
     Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer)) Implements EditLayers.IEditableFeature.TransFormPoints
-        Dim hadspatialindex = EnsureSpatialIndex()
+        Dim olds(indexes.Count - 1) As PointM
+        Dim newpts(indexes.Count - 1) As PointM
         For i = 0 To indexes.Count - 1
             Dim idx = indexes(i)
-            Dim old = _pointM(idx)
+            olds(i) = _pointM(idx)
             transformer.TransformPointM(_pointM(idx))
-            Dim newpt = _pointM(idx)
-            If Not hadspatialindex Then
-                _pointQuadTree.RemoveCoordinate(old.X, old.Y, 0.00001)
-                _pointQuadTree.Insert(newpt.X, newpt.Y, idx)
-            End If
+            newpts(i) = _pointM(idx)
         Next
         PointDataChanged()
-        If hadspatialindex Then RefreshSpatialIndex()
+        ' As in TransformPoint, a True result means the index was just built from the moved
+        ' points, so only an index that already existed is patched, in the order the points moved.
+        If Not EnsureSpatialIndex() Then
+            For i = 0 To indexes.Count - 1
+                _pointQuadTree.RemoveCoordinate(olds(i).X, olds(i).Y, 0.00001)
+                _pointQuadTree.Insert(newpts(i).X, newpts(i).Y, indexes(i))
+            Next
+        End If
     End Sub
 
     Public Sub InsertPoint(point As PointM, index As Integer) Implements EditLayers.IEditableFeature.InsertPoint
