@@ -61,8 +61,12 @@ Public Class GroundLineStartAndEndStationSetter
         Dim dgvRow = 0
         Dim modifiedFeatures As New HashSet(Of Integer)
         Dim hadInvalidRows = False
-        For Each rowOK In _dgvCellOK
-            If Array.IndexOf(rowOK, False) >= 0 Then hadInvalidRows = True
+        ' Nothing edits the grid while this runs, so each row's flag is worked out once here and
+        ' used both for the warning and for skipping the row below.
+        Dim rowHasInvalidCell(_dgvCellOK.Length - 1) As Boolean
+        For r = 0 To _dgvCellOK.Length - 1
+            rowHasInvalidCell(r) = Array.IndexOf(_dgvCellOK(r), False) >= 0
+            If rowHasInvalidCell(r) Then hadInvalidRows = True
         Next
         ' The warning is shown before anything is written. No or Cancel leaves the dialog open
         ' with no changes made.
@@ -77,7 +81,7 @@ Public Class GroundLineStartAndEndStationSetter
         ' so _fids must enumerate in the same order here as in Load.
         For Each fid As Integer In _fids
             Try
-                If Array.IndexOf(_dgvCellOK(dgvRow), False) >= 0 Then Continue For
+                If rowHasInvalidCell(dgvRow) Then Continue For
 
                 Dim p = _layer.GetProfile(fid)
                 If p Is Nothing OrElse p.Count < 2 Then
