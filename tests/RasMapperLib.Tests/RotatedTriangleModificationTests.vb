@@ -5,9 +5,7 @@ Public Class RotatedTriangleModificationTests
 
     <Fact>
     Public Sub ProfileStartingOnATurnedEdgeIsRaisedOnlyInsideTheTriangle()
-        Dim dir As String = NewFolder()
-        Dim tif As String = WriteTiff(Path.Combine(dir, "flat.tif"), 0, 20, 20, 20, Function(r, c) 5)
-        Dim terrain As New RasMapperLib.TerrainLayer("T", CreateTerrain(dir, "T", New List(Of String) From {tif}))
+        Dim terrain As New RasMapperLib.TerrainLayer("T", FlatTerrain())
         Dim pads As New RasMapperLib.TriangleElevationModificationLayer("Pads")
         terrain.Modifications.Nodes.Insert(0, pads)
         ' 4 x 4 about (10, 10), turned 90 degrees: corners (8, 12), (8, 8) and (12, 10).
