@@ -12,11 +12,7 @@ Public Class OneDimensionalAndUncertaintyResultsTests
         Dim hdf As String = Path.Combine(dir, "Plan.p01.hdf")
         RASGeometry.CreateEmpty(hdf, "Geom", SharedData.EnumUnits.SIUnits)
         Using hw As New H5Assist.H5Writer(hdf, True, False)
-            Dim info As String = "Plan Data/Plan Information"
-            hw.CreateGroup("Plan Data")
-            hw.CreateGroup(info)
-            hw.WriteAttribute(Of String)(info, "Plan Name", "Test Plan")
-            hw.WriteAttribute(Of String)(info, "Plan ShortID", "P01")
+            PlanFile.WritePlanInformation(hw)
             hw.CreateGroup("Results")
         End Using
         Return hdf
@@ -35,8 +31,7 @@ Public Class OneDimensionalAndUncertaintyResultsTests
                            RASResults.sUnsteadySummaryGroup, RASResults.sUnsteadySummaryGroup & RASResults.sCrossSections}
                 hw.CreateGroup(g)
             Next
-            hw.WriteArray(ts & "/Time", New Double() {0, 1 / 24.0})
-            hw.WriteArray(ts & "/Time Date Stamp", PlanFile.ProfileNames)
+            PlanFile.WriteOutputTimes(hw, 2)
             hw.WriteArray(RASResults.sUnsteadySummaryXSMaxWaterSurface, New Single(,) {{10.5F, 12.25F, 11.0F}})
             hw.WriteArray(RASResults.sUnsteadySummaryXSMinWaterSurface, New Single(,) {{3.5F, 4.0F, 2.75F}})
         End Using
