@@ -361,15 +361,15 @@ Public Class HDF5Storage
         End If
     End Function
 
-    Public Shared Function BeginProfilesBhr(hr As H5Reader, datasetPrefix As String, ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef valuesBhw As HDFBufferedReader(Of Single)) As Boolean
+    Public Shared Function BeginProfilesBhr(hr As H5Reader, datasetPrefix As String, ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef valuesBhr As HDFBufferedReader(Of Single)) As Boolean
 
         Dim infoDatasetName As String = datasetPrefix & " Info"
         Dim valuesDatasetName As String = datasetPrefix & " Values"
 
 
         If hr.ExistsAsDataset(infoDatasetName) AndAlso hr.ExistsAsDataset(valuesDatasetName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
-            valuesBhw = New HDFBufferedReader(Of Single)(hr, valuesDatasetName)
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoDatasetName)
+            valuesBhr = New HDFBufferedReader(Of Single)(hr, valuesDatasetName)
             Return True
         Else
             Return False
