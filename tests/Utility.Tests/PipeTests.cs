@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Text;
 using System.Threading.Tasks;
+using Utility.Extensions;
 using Utility.Systems;
 using Xunit;
 
@@ -66,6 +67,16 @@ namespace Utility.Tests
         public void CharArraysRoundTrip()
         {
             Assert.Equal("Perimeter 1".ToCharArray(), Pipe.ReadArray<char>(Reader(w => Pipe.WriteArray(w, "Perimeter 1".ToCharArray()))));
+        }
+
+        [Fact]
+        public void TextDatesKeepMillisecondsAndKind()
+        {
+            var dt = new DateTime(2020, 1, 2, 3, 4, 5, 678, DateTimeKind.Utc);
+            DateTime read = Reader(w => w.Write(dt)).ReadDate();
+            Assert.Equal(dt, read);
+            Assert.Equal(dt.Kind, read.Kind);
+            Assert.Equal(dt.AddMilliseconds(-678), Reader(w => w.WriteStringA(dt.ToString())).ReadDate());
         }
 
         static BinaryReader Reader(Action<BinaryWriter> write)

@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Text;
@@ -293,13 +294,15 @@ namespace Utility.Extensions
 		public static void Write(this BinaryWriter bw, DateTime dt)
 		{
 			// https://msdn.microsoft.com/en-us/library/k862s8b8(v=vs.110).aspx
-			bw.WriteStringA(dt.ToString());
+			bw.WriteStringA(dt.ToString("o", CultureInfo.InvariantCulture));
 		}
 
 		public static DateTime ReadDate(this BinaryReader br)
 		{
 			// https://msdn.microsoft.com/en-us/library/k862s8b8(v=vs.110).aspx
-			return DateTime.Parse(br.ReadStringA());
+			string s = br.ReadStringA();
+			DateTime dt;
+			return DateTime.TryParseExact(s, "o", CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind, out dt) ? dt : DateTime.Parse(s);
 		}
 
 	}
