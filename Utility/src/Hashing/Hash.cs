@@ -106,8 +106,7 @@ namespace Utility.Hashing
         public string HashString()
         {
             var hash = HashBytes();
-            var encoder = _encoders.Value;
-            return encoder.GetString(hash);
+            return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant();
         }
     }
 }
