@@ -287,7 +287,7 @@ Public Class DSSPrecipitationProvider
   ''' <summary>
   ''' NativeProjection always returns this fixed projection, whatever the file holds.
   ''' </summary>
-  Protected ReadOnly _localProj As Geospatial.GDALAssist.Proj4Projection = New Geospatial.GDALAssist.Proj4Projection("+proj=aea +lat_0=23 +lat_1=29.5 +lat_2=42.5 +lon_0=-96") 'hardcode specific to DSS data
+  Protected ReadOnly _localProj As Geospatial.GDALAssist.Proj4Projection = New Geospatial.GDALAssist.Proj4Projection("+proj=aea +lat_0=23 +lat_1=29.5 +lat_2=45.5 +lon_0=-96") 'hardcode specific to DSS data
 
 
   Private _loadedSuccessfully As Boolean = False
