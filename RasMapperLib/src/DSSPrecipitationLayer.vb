@@ -428,11 +428,13 @@ Public Class DSSPrecipitationProvider
 
           Select Case firstGrid.DataType
             Case DssDataType.PER_AVER
-              _nativeDataType = PrecipitationDataType.InstantaneousRate
-            Case DssDataType.PER_CUM, DssDataType.INST_CUM
+              _nativeDataType = PrecipitationDataType.PeriodAverageRate
+            Case DssDataType.PER_CUM
+              _nativeDataType = PrecipitationDataType.PeriodCumulative
+            Case DssDataType.INST_CUM
               _nativeDataType = PrecipitationDataType.Cumulative
             Case DssDataType.INST_VAL
-              _nativeDataType = PrecipitationDataType.PeriodCumulative
+              _nativeDataType = PrecipitationDataType.InstantaneousRate
             Case Else
               _nativeDataType = PrecipitationDataType.Unknown
               prog.ReportError("Precipitation data type not recognized: " & firstGrid.DataType.ToString)
