@@ -292,9 +292,9 @@ Public Class RasterizePolygon
                     Dim dxPerDy As Double = (rightX - leftX) / dy
                     Dim cellCenter As Double = _raster.CellCenterY(row0)
 
-                    ' With no nudge, an endpoint exactly on a center is added at most once per row
-                    ' through the Contains checks. Two edges meeting there therefore give one
-                    ' crossing, however they meet.
+                    ' With no nudge, an edge crosses a center that its upper end lies on but not one
+                    ' that its lower end lies on. A vertex on a center thus gives one crossing where
+                    ' the boundary passes through it, and two or none at a local top or bottom.
                     If rightY = cellCenter Then
                         'we know all of include points have higher y values
                         'add intersection with portion of polygon outside raster extent
@@ -302,9 +302,7 @@ Public Class RasterizePolygon
 
                         If rightX < _raster.MaxX Then
                             ' vertex is overriding vertex is intersection pt
-                            If Not _rowData(row0).Contains(rightX) Then
-                                _rowData(row0).Add(rightX)
-                            End If
+                            _rowData(row0).Add(rightX)
                         End If
                     ElseIf rightY > cellCenter AndAlso leftY < cellCenter Then
                         'need an intersection point
@@ -320,14 +318,7 @@ Public Class RasterizePolygon
                         cellCenter = _raster.CellCenterY(row1)
 
                         'ready to add points to lists
-                        If leftY = cellCenter Then
-                            'vertex contains vertex
-                            If leftX < _raster.MaxX Then
-                                If Not _rowData(row1).Contains(leftX) Then
-                                    _rowData(row1).Add(leftX)
-                                End If
-                            End If
-                        ElseIf leftY < cellCenter Then
+                        If leftY < cellCenter Then
                             'need an intersection point
                             Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                             If intX < _raster.MaxX Then
@@ -445,9 +436,7 @@ Public Class RasterizePolygon
                         If rightX < _raster.MaxX Then
                             ' vertex is overriding vertex is intersection pt
 
-                            If Not _rowData(row0).Contains(rightX) Then
-                                _rowData(row0).Add(rightX)
-                            End If
+                            _rowData(row0).Add(rightX)
                         End If
                     ElseIf rightY > cellCenter AndAlso leftY < cellCenter Then
                         'need an intersection point
@@ -462,14 +451,7 @@ Public Class RasterizePolygon
                         cellCenter = _raster.CellCenterY(row1)
 
                         'ready to add points to lists
-                        If leftY = cellCenter Then
-                            'vertex contains vertex
-                            If leftX < _raster.MaxX Then
-                                If Not _rowData(row1).Contains(leftX) Then
-                                    _rowData(row1).Add(leftX)
-                                End If
-                            End If
-                        ElseIf leftY < cellCenter Then
+                        If leftY < cellCenter Then
                             'need an intersection point
                             Dim intX As Double = leftX + (cellCenter - leftY) * dxPerDy
                             If intX < _raster.MaxX Then
