@@ -270,6 +270,7 @@ Public Class Points
             deleteBits(index) = True
         Next
 
+        If TypeOf _pointM Is PointM() Then _pointM = New List(Of PointM)(_pointM)
         ' Removing from the end keeps the positions of the points not yet visited unchanged.
         For i = _pointM.Count - 1 To 0 Step -1
             If deleteBits(i) Then
