@@ -30,6 +30,7 @@ Public Class Image
 	End Sub
 
 	Public Sub New(ByVal grid As Grid, ByVal histogram As SurfaceFill)
+		_filename = grid.Filename
 		ReadWorldFile()
 	End Sub
 
