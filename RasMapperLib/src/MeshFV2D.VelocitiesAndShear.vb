@@ -182,6 +182,7 @@ Partial Public Class MeshFV2D
 
         For lfI = 0 To fpPt.Faces.Count - 1
             'lfI = LocalFaceIndex as in the index of this Face in fpObj.Faces
+            pr.Clear()
             Dim sLfI, eLfI As Integer
             Me.GetHydraulicallyConnectedArc(fp, lfI, faceWSs, sLfI, eLfI)
 

@@ -154,4 +154,21 @@ Public Class ResultRendererTests
         Render.CourantRenderer.Compute(res, 1, mps, terrain, values)
         Return values
     End Function
+
+    ''' <summary>
+    ''' Face point values of a face-normal scalar where no face around the point is connected: each
+    ''' face gets the mean of its own value and its CCW neighbour's, not a fit over earlier arcs too.
+    ''' </summary>
+    <Fact>
+    Public Sub FacePointDVFitsEachArcAlone()
+        Dim perim As New Polygon(New PointMs(New Double() {2, 10, 10, 2}, New Double() {2, 2, 10, 10}))
+        Dim mesh As New MeshFV2D(perim, New PointMs(New Double() {4, 8, 4, 8}, New Double() {4, 4, 8, 8}))
+        mesh.EnsureFaceNormals()
+        Dim fp As Integer = mesh.FacePoints.FindIndex(Function(p) p.Faces.Count = 4)
+        Dim dv(mesh.FaceCount - 1) As Single
+        dv(mesh.FacePoints(fp).Faces(0)) = 1
+        Dim dvs = mesh.ComputeFacePointDV_FacePerpLeastSquares_Weighted(fp, dv, New Mesh.FaceValues(mesh.FaceCount - 1) {},
+            Function(f) mesh.FacePoints(mesh.Faces(f).fpA).Point.MidPoint(mesh.FacePoints(mesh.Faces(f).fpB).Point))
+        Assert.Equal(New Single() {0.5F, 0, 0, 0.5F}, dvs)
+    End Sub
 End Class
