@@ -636,6 +636,9 @@ Public Class RiverStationNamesByRiver
                     Dim row As DataRow = _dtRS.Rows(rowNum)
 
                     For cNum As Integer = stCol To enCol
+                        ' The original RS column is read-only; a selection that takes it in
+                        ' changes only the New RS column.
+                        If _dtRS.Columns(cNum).ReadOnly Then Continue For
                         Dim v As Double = CDbl(row(cNum))
                         v += dblV
                         row(cNum) = v
@@ -671,6 +674,7 @@ Public Class RiverStationNamesByRiver
                     Dim row As DataRow = _dtRS.Rows(rowNum)
 
                     For cNum As Integer = stCol To enCol
+                        If _dtRS.Columns(cNum).ReadOnly Then Continue For
                         Dim v As Double = CDbl(row(cNum))
                         v *= dblV
                         row(cNum) = v
@@ -706,6 +710,7 @@ Public Class RiverStationNamesByRiver
                     Dim row As DataRow = _dtRS.Rows(rowNum)
 
                     For cNum As Integer = stCol To enCol
+                        If _dtRS.Columns(cNum).ReadOnly Then Continue For
                         Dim v As Double = CDbl(row(cNum))
                         v = System.Math.Round(v, intV)
                         row(cNum) = v

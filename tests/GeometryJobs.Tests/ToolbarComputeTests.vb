@@ -2,7 +2,8 @@
 ' geometry of the layer edited): "Extract Elevation Profile from Terrain" and "Validate Geometry" on cross
 ' sections, "Extract Elevation-Volume Curve" on a storage area and "Recompute Connections" on a
 ' boundary-condition line tied to it. The geometry is added to the project as the host answers
-' "Add New Geometry", one of its layers is edited, and the items are clicked on the toolbar. This
+' "Add New Geometry", one of its layers is edited, and the items are clicked on the toolbar (the
+' cross sections' Adjust River Stations table is opened as its menu item opens it). This
 ' part of FeatureEditorToolbarTests uses its project window, STA runner and toolbar strip.
 Partial Public Class FeatureEditorToolbarTests
 
@@ -134,6 +135,39 @@ Partial Public Class FeatureEditorToolbarTests
                        Finally
                            RasMapperLib.SharedData.SetUnitsSystem(units)
                        End Try
+                   End Sub)
+    End Sub
+
+    ' Adjust River Stations (the cross sections' menu): Add on a selection that takes in the
+    ' read-only RS column changes only the New RS column.
+    <Fact>
+    Public Sub AddOnWholeRowsOfAdjustRiverStationsChangesOnlyTheNewStations()
+        WithMapper(Sub(mapper)
+                       Dim geom = NewGeometry(mapper)
+                       geom.River.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2000, 2500}, {250, 250})))
+                       geom.River.SetRiverName(0, "Creek")
+                       geom.River.SetReachName(0, "Upper")
+                       geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2100, 2100}, {400, 100})))
+                       geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2400, 2400}, {400, 100})))
+                       geom.LoadSaveAllLayers()
+
+                       Editing(geom.XS,
+                               Sub()
+                                   geom.XS.ComputeSetRRRSAll()
+                                   Using dlg As New RasMapperLib.RiverStationNamesByRiver(geom.XS.GetFeatureEditor(), Nothing)
+                                       dlg.Show()
+                                       Dim rs = DirectCast(dlg.Controls.Find("dgvRS", True).Single(), System.Windows.Forms.DataGridView)
+                                       Dim old = rs.Rows.Cast(Of System.Windows.Forms.DataGridViewRow)().Select(Function(r) CDbl(r.Cells(0).Value)).ToArray()
+                                       Assert.Equal(2, old.Length)
+                                       rs.SelectAll()
+                                       AnswerInputBox("1")
+                                       DirectCast(dlg.Controls.Find("btnAdd", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                       For i = 0 To 1
+                                           Assert.Equal(old(i), CDbl(rs.Rows(i).Cells(0).Value))
+                                           Assert.Equal(old(i) + 1, CDbl(rs.Rows(i).Cells(1).Value))
+                                       Next
+                                   End Using
+                               End Sub)
                    End Sub)
     End Sub
 End Class
