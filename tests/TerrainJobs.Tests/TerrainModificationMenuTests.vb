@@ -177,6 +177,20 @@ Public Class TerrainModificationMenuTests
     End Sub
 
     <Fact>
+    Public Sub RectangleCancelledInTheRectangleEditorLeavesNothingToUndo()
+        RunOnTerrain(Sub(form, terrain)
+                       Dim mods = terrain.Modifications
+                       AnswerName("Pads")
+                       ContextItem(mods, "Add Modification", "Polygons", "Rectangle").PerformClick()
+                       Dim pads = Assert.IsType(Of PolygonElevationModificationLayer)(mods.AllModifiers().Single())
+                       WhenShown(Function(f) TypeOf f Is RectangleEditor, Sub(f) Button(f, "Cancel").PerformClick())
+                       ClickMap(form, Centre)
+                       Assert.Equal(0, pads.FeatureCount)
+                       Assert.False(form.Editor.CanUndo())
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub HighGroundLineDrawnFromTheMenuWithItsProfileSetInTheGroundLineEditorRaisesTheTerrainAlongIt()
         RunOnTerrain(Sub(form, terrain)
                        Dim mods = terrain.Modifications

@@ -246,8 +246,7 @@ Namespace EditLayers
                 Dim sf As New SelectedFeature(fid)
 
                 Dim add As New EditOperations.AddFeature(Me, fid, newPoly)
-                ' The add goes onto the undo stack first. Cancelling the dialog later deletes this
-                ' same index to undo it.
+                ' The add goes onto the undo stack first. Cancelling the dialog later undoes it.
                 ExecutePushUndo(add, False)
                 _polyLayer.SelectedFeatures.ClearSelection()
                 _polyLayer.SelectedFeatures.Add(sf)
@@ -296,10 +295,11 @@ Namespace EditLayers
                         rectLayer.DeleteFeature(0)
                     End If
                 Else
-                    ' On cancel, the polygon added above is removed and the layer returns to its
-                    ' earlier state.
+                    ' On cancel, the add above (and any replace from Apply) is undone and taken
+                    ' off the undo stack, so the layer returns to its earlier state.
                     If _polyLayer.FeatureCount > 0 Then ' This properly reverts the layers to before
-                        _polyLayer.DeleteFeature(fid)
+                        Do While _polyLayer.FeatureCount > fid AndAlso Me.TryUndoWithoutRedo()
+                        Loop
                     End If
                 End If
 
