@@ -222,6 +222,7 @@ Namespace Scripting
                                      Await client.DownloadFileTaskAsync(uri, outFile)
                                      _finishedClients(clientIndex) = True
                                  Catch ex As Exception
+                                     mainProg.ReportError("Couldn't download " & System.IO.Path.GetFileName(outFilename) & " : " & ex.Message)
                                  End Try
                              End Function)
                 Next
@@ -294,6 +295,7 @@ Namespace Scripting
                 End If
             Next
             If e.Error IsNot Nothing OrElse e.Cancelled = True Then
+                _cancellationTokenArr(index).Cancel()
                 _totalBytesToDownloadPerClient(index) = Nothing
                 _bytesRecievedPerClient(index) = Nothing
                 _bytesPerSecondPerClient(index) = Nothing
