@@ -815,7 +815,7 @@ Public Class KMLExport
                                                         value = CSng(SlicedTopLeft(d) * wTopLeft + SlicedTopRight(d) * wTopRight + SlicedBottLeft(d) * wBottLeft + SlicedBottRight(d) * wBottRight)
                                                     End If
                                                     value = CSng(Math.Round(value, CInt(numUpDown.Value)))
-                                                    sb.Insert(charIndex, value.ToString & rest)
+                                                    sb.Insert(charIndex, value.ToString(Globalization.CultureInfo.InvariantCulture) & rest)
                                                     lines(h) = sb.ToString
                                                     ptIndex += 1
                                                     commaCount = 0
