@@ -92,7 +92,7 @@ Public Class DSSRasterLayer
         End Try
     End Function
 
-    Protected Shared ReadOnly _albersProj As New Proj4Projection("+proj=aea +lat_0=23 +lat_1=29.5 +lat_2=42.5 +lon_0=-96")
+    Protected Shared ReadOnly _albersProj As New Proj4Projection("+proj=aea +lat_0=23 +lat_1=29.5 +lat_2=45.5 +lon_0=-96")
 
     Private Function ProcessFileInfo() As List(Of KeyValuePair(Of Date, List(Of String)))
         ' Removing D and E parts because they are irrelevant to what we are trying to do.
