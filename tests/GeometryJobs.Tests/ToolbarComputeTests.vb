@@ -45,6 +45,13 @@ Partial Public Class FeatureEditorToolbarTests
         End Try
     End Sub
 
+    ' The reach "Creek" / "Upper" running west to east at y 250, from x 2000 to 2500.
+    Private Shared Sub AddCreek(geom As RasMapperLib.RASGeometry)
+        geom.River.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2000, 2500}, {250, 250})))
+        geom.River.SetRiverName(0, "Creek")
+        geom.River.SetReachName(0, "Upper")
+    End Sub
+
     ' Extract Elevation Profile from Terrain fills each cross section's profile from the terrain
     ' along its cut line; Validate Geometry then lists the sections' faults in the Errors layer,
     ' among them the one section drawn the wrong way (right to left looking downstream).
@@ -52,9 +59,7 @@ Partial Public Class FeatureEditorToolbarTests
     Public Sub CrossSectionProfilesAreCutFromTheTerrainAndValidatedFromTheToolbar()
         WithMapper(Sub(mapper)
                        Dim geom = NewGeometry(mapper)
-                       geom.River.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2000, 2500}, {250, 250})))
-                       geom.River.SetRiverName(0, "Creek")
-                       geom.River.SetReachName(0, "Upper")
+                       AddCreek(geom)
                        geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2100, 2100}, {400, 100})))
                        geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2250, 2250}, {100, 400})))
                        geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2400, 2400}, {400, 100})))
@@ -144,9 +149,7 @@ Partial Public Class FeatureEditorToolbarTests
     Public Sub AddOnWholeRowsOfAdjustRiverStationsChangesOnlyTheNewStations()
         WithMapper(Sub(mapper)
                        Dim geom = NewGeometry(mapper)
-                       geom.River.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2000, 2500}, {250, 250})))
-                       geom.River.SetRiverName(0, "Creek")
-                       geom.River.SetReachName(0, "Upper")
+                       AddCreek(geom)
                        geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2100, 2100}, {400, 100})))
                        geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2400, 2400}, {400, 100})))
                        geom.LoadSaveAllLayers()
