@@ -1,3 +1,6 @@
+' The jobs share the map library's static settings and meshing state, so these tests run one at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Inputs of the geometry job tests only.</summary>
 Public Module GeometryHelpers
 
