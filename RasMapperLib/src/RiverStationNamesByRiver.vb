@@ -607,6 +607,9 @@ Public Class RiverStationNamesByRiver
             stCol = System.Math.Min(stCol, eCell.ColumnIndex)
             enCol = System.Math.Max(enCol, eCell.ColumnIndex)
         Next
+        ' The original RS column, first and read-only, is left out, so a selection that takes it in
+        ' changes only the New RS column.
+        If stCol <= enCol AndAlso _dtRS.Columns(stCol).ReadOnly Then stCol += 1
 
     End Sub
     Private Sub btnAdd_Click(sender As Object, e As EventArgs) Handles btnAdd.Click
@@ -636,9 +639,6 @@ Public Class RiverStationNamesByRiver
                     Dim row As DataRow = _dtRS.Rows(rowNum)
 
                     For cNum As Integer = stCol To enCol
-                        ' The original RS column is read-only; a selection that takes it in
-                        ' changes only the New RS column.
-                        If _dtRS.Columns(cNum).ReadOnly Then Continue For
                         Dim v As Double = CDbl(row(cNum))
                         v += dblV
                         row(cNum) = v
@@ -674,7 +674,6 @@ Public Class RiverStationNamesByRiver
                     Dim row As DataRow = _dtRS.Rows(rowNum)
 
                     For cNum As Integer = stCol To enCol
-                        If _dtRS.Columns(cNum).ReadOnly Then Continue For
                         Dim v As Double = CDbl(row(cNum))
                         v *= dblV
                         row(cNum) = v
@@ -710,7 +709,6 @@ Public Class RiverStationNamesByRiver
                     Dim row As DataRow = _dtRS.Rows(rowNum)
 
                     For cNum As Integer = stCol To enCol
-                        If _dtRS.Columns(cNum).ReadOnly Then Continue For
                         Dim v As Double = CDbl(row(cNum))
                         v = System.Math.Round(v, intV)
                         row(cNum) = v
