@@ -297,10 +297,8 @@ Namespace EditLayers
                 Else
                     ' On cancel, the add above (and any replace from Apply) is undone and taken
                     ' off the undo stack, so the layer returns to its earlier state.
-                    If _polyLayer.FeatureCount > 0 Then ' This properly reverts the layers to before
-                        Do While _polyLayer.FeatureCount > fid AndAlso Me.TryUndoWithoutRedo()
-                        Loop
-                    End If
+                    Do While _polyLayer.FeatureCount > fid AndAlso Me.TryUndoWithoutRedo()
+                    Loop
                 End If
 
                 ' True is returned whether the dialog was accepted or cancelled.
