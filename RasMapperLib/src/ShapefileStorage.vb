@@ -183,8 +183,9 @@ Public Class ShapefileStorage
             If Not File.Exists(shxFilename) Then Throw New FileNotFoundException(shxFilename)
 
             LoadAttributeColumns(shpFilename, ftl, fields)
-            LoadFeaturesNew(shpFilename, ftl)                       '<- Preferred pathway
-            ReadAttributes(shpFilename, ftl, fields)
+            Dim kept As New List(Of Integer)
+            LoadFeaturesNew(shpFilename, ftl, kept)                 '<- Preferred pathway
+            ReadAttributes(shpFilename, ftl, fields, kept)
 
         Catch ex As Exception
             ftl.ErrorMessage = "Load Error: " & ex.Message
@@ -487,7 +488,7 @@ Public Class ShapefileStorage
         Return ret
     End Function
 
-    Private Shared Sub LoadFeaturesNew(ByVal shpFilename As String, ByVal ftl As FeatureLayer)
+    Private Shared Sub LoadFeaturesNew(ByVal shpFilename As String, ByVal ftl As FeatureLayer, ByVal kept As List(Of Integer))
         Dim shxFilename As String = ShapefileStorage.MakeShxFilename(shpFilename)
 
         If Not File.Exists(shpFilename) OrElse Not File.Exists(shxFilename) Then Throw New FileNotFoundException
@@ -505,28 +506,28 @@ Public Class ShapefileStorage
 
 
         If TypeOf (ftl) Is PolygonFeatureLayer Then
-            Dim plgfts As List(Of Polygon) = LoadPolygonFeatures(recOffsets, shpbytes, projectto)
+            Dim plgfts As List(Of Polygon) = LoadPolygonFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Polygon In plgfts
                 ftl.AddFeature(ft)
             Next
 
         ElseIf TypeOf (ftl) Is PolylineFeatureLayer Then
-            Dim plyfts As List(Of Polyline) = LoadPolylineFeatures(recOffsets, shpbytes, projectto)
+            Dim plyfts As List(Of Polyline) = LoadPolylineFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Polyline In plyfts
                 ftl.AddFeature(ft)
             Next
 
         ElseIf TypeOf (ftl) Is MultiPointFeatureLayer Then
-            Dim mpfts As List(Of Points) = LoadMultiPointFeatures(recOffsets, shpbytes, projectto)
+            Dim mpfts As List(Of Points) = LoadMultiPointFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Points In mpfts
                 ftl.AddFeature(ft)
             Next
 
         ElseIf TypeOf (ftl) Is PointFeatureLayer Then
-            Dim pntfts As List(Of Point) = LoadPointFeatures(recOffsets, shpbytes, projectto)
+            Dim pntfts As List(Of Point) = LoadPointFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Point In pntfts
                 ftl.AddFeature(ft)
@@ -535,25 +536,25 @@ Public Class ShapefileStorage
         Else
             'whatever - add them all and see what we get
 
-            Dim plgfts As List(Of Polygon) = LoadPolygonFeatures(recOffsets, shpbytes, projectto)
+            Dim plgfts As List(Of Polygon) = LoadPolygonFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Polygon In plgfts
                 ftl.AddFeature(ft)
             Next
 
-            Dim plyfts As List(Of Polyline) = LoadPolylineFeatures(recOffsets, shpbytes, projectto)
+            Dim plyfts As List(Of Polyline) = LoadPolylineFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Polyline In plyfts
                 ftl.AddFeature(ft)
             Next
 
-            Dim mpfts As List(Of Points) = LoadMultiPointFeatures(recOffsets, shpbytes, projectto)
+            Dim mpfts As List(Of Points) = LoadMultiPointFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Points In mpfts
                 ftl.AddFeature(ft)
             Next
 
-            Dim pntfts As List(Of Point) = LoadPointFeatures(recOffsets, shpbytes, projectto)
+            Dim pntfts As List(Of Point) = LoadPointFeatures(recOffsets, shpbytes, kept, projectto)
 
             For Each ft As Point In pntfts
                 ftl.AddFeature(ft)
@@ -564,7 +565,7 @@ Public Class ShapefileStorage
     End Sub
 
     Private Shared Function LoadPointFeatures(ByVal records() As Integer,
-                                              ByVal shpBytes() As Byte,
+                                              ByVal shpBytes() As Byte, ByVal kept As List(Of Integer),
                                               Optional ByVal destProjection As Projection = Nothing) As List(Of Point)
         Dim retlist As New List(Of Point)
         ' We know we are going to have a number of data features
@@ -610,12 +611,13 @@ Public Class ShapefileStorage
             End If
 
             retlist.Add(pt)
+            kept.Add(ctr)
         Next
 
         Return retlist
     End Function
     Private Shared Function LoadPolylineFeatures(ByVal records() As Integer,
-                                                 ByVal shpBytes() As Byte,
+                                                 ByVal shpBytes() As Byte, ByVal kept As List(Of Integer),
                                                  Optional ByVal destProjection As Projection = Nothing) As List(Of Polyline)
         Dim retlist As New List(Of Polyline)
 
@@ -664,12 +666,13 @@ Public Class ShapefileStorage
                                 tmpPms, reproject, destProjection, SharedData.SRSProjection)
 
             retlist.Add(New Polyline(tmpPms, Parts))
+            kept.Add(ctr)
         Next
 
         Return retlist
     End Function
     Private Shared Function LoadPolygonFeatures(ByVal records() As Integer,
-                                                ByVal shpBytes() As Byte,
+                                                ByVal shpBytes() As Byte, ByVal kept As List(Of Integer),
                                                 Optional ByVal destProjection As Projection = Nothing) As List(Of Polygon)
         Dim retlist As New List(Of Polygon)
 
@@ -727,6 +730,7 @@ Public Class ShapefileStorage
 
 
                 retlist.Add(poly)
+                kept.Add(ctr)
 
                 Continue For
             End If
@@ -772,6 +776,7 @@ Public Class ShapefileStorage
 
             If Not hasTriangles Then
                 retlist.Add(New Polygon(tmpPms, Parts))
+                kept.Add(ctr)
             End If
             Continue For
         Next
@@ -779,7 +784,7 @@ Public Class ShapefileStorage
         Return retlist
     End Function
     Private Shared Function LoadMultiPointFeatures(ByVal records() As Integer,
-                                                   ByVal shpBytes() As Byte,
+                                                   ByVal shpBytes() As Byte, ByVal kept As List(Of Integer),
                                                    Optional ByVal destProjection As Projection = Nothing) As List(Of Points)
         Dim retlist As New List(Of Points)
 
@@ -821,6 +826,7 @@ Public Class ShapefileStorage
                                     tmpPms, reproject, destProjection, SharedData.SRSProjection)
 
                 retlist.Add(New Points(tmpPms))
+                kept.Add(ctr)
 
                 Continue For
             End If
@@ -829,7 +835,7 @@ Public Class ShapefileStorage
         Return retlist
     End Function
 
-    Private Shared Sub ReadAttributes(ByVal shpFilename As String, ByVal ftl As FeatureLayer, ByVal fields() As dbfField)
+    Private Shared Sub ReadAttributes(ByVal shpFilename As String, ByVal ftl As FeatureLayer, ByVal fields() As dbfField, ByVal kept As List(Of Integer))
         Dim dbfFilename As String = ShapefileStorage.MakeDbfFilename(shpFilename)
 
         Dim dt As DataTable = ftl.FeatureTable()
@@ -838,6 +844,8 @@ Public Class ShapefileStorage
         Dim numflds As Integer = fields.Length
 
         Dim recPos As Integer = numflds * 32 + 32 + 1
+        Dim firstRecPos As Integer = recPos
+        Dim recLen As Integer = 1 + fields.Sum(Function(f) f.Length)
         Dim fldPos As Integer = 0
 
         Dim fldindices(numflds - 1) As Integer
@@ -849,7 +857,8 @@ Public Class ShapefileStorage
         Next
 
         For ftno As Integer = 0 To dt.Rows.Count - 1
-            recPos += 1
+            ' Each feature reads its own record's row, so rows of records the loaders skipped are stepped over.
+            recPos = firstRecPos + kept(ftno) * recLen + 1
 
             For fldno As Integer = 0 To fields.Count - 1
                 Dim fld As dbfField = fields(fldno)
