@@ -689,6 +689,43 @@ Public Class SourceShapefile
                                 bw.Write(p.M)
                             End If
                         End If
+                    Case "MultiPoint"
+                        If TypeOf feature Is RasMapperLib.Points Then
+                            Dim pts As RasMapperLib.Points = CType(feature, RasMapperLib.Points)
+                            bw.Write(utilMath.BitConverterSwapBytesGetBytes(NoDataValue))       'Write feature ID
+                            bw.Write(utilMath.BitConverterSwapBytesGetBytes(NoDataValue))       'Content length
+                            bw.Write(featureType)
+
+                            ''Writes the Extents
+                            bw.Write(feature.MinX)
+                            bw.Write(feature.MinY)
+                            bw.Write(feature.MaxX)
+                            bw.Write(feature.MaxY)
+
+                            'Write Points
+                            bw.Write(pts.Count)
+                            For iPt As Integer = 0 To pts.Count - 1
+                                bw.Write(pts.X(iPt))
+                                bw.Write(pts.Y(iPt))
+                            Next
+
+                            'Write Z range
+                            If featureType = 18 Then
+                                bw.Write(feature.MinZ)
+                                bw.Write(feature.MaxZ)
+                                For iPt As Integer = 0 To pts.Count - 1
+                                    bw.Write(pts.Z(iPt))
+                                Next
+                            End If
+
+                            If featureType = 18 OrElse featureType = 28 Then       'Write M
+                                bw.Write(feature.MinM)
+                                bw.Write(feature.MaxM)
+                                For iPt As Integer = 0 To pts.Count - 1
+                                    bw.Write(pts.M(iPt))
+                                Next
+                            End If
+                        End If
                     Case "Polyline"
                         If (TypeOf feature Is RasMapperLib.Polyline) OrElse (TypeOf feature Is RasMapperLib.Polylines) Then
 
