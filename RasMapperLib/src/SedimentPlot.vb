@@ -33,10 +33,11 @@ Public Class SedimentPlot
     End Enum
 
     ''' <summary>
-    ''' Last range reported by VirtualItemsSelectionRangeChanged; it is read only as a fallback when
-    ''' a list's SelectedIndices is empty.
+    ''' Last range reported by VirtualItemsSelectionRangeChanged and the list that reported it; the
+    ''' range is read only as a fallback when that list's SelectedIndices is empty.
     ''' </summary>
     Private _startEndSelectedRange As Tuple(Of Integer, Integer) = Nothing
+    Private _selectedRangeList As ListView = Nothing
     ''' <summary>
     ''' While true, the SelectedIndexChanged handlers neither replot nor take focus, and the timer
     ''' stops itself on its next tick once this turns false.
@@ -314,14 +315,15 @@ Public Class SedimentPlot
 
     ''' <summary>
     ''' In virtual mode, shift-range selections raise this event rather than per-item selection.
-    ''' Both list views share it and therefore share _startEndSelectedRange. Deselecting clears the
-    ''' range without replotting.
+    ''' Both list views share it and therefore share _startEndSelectedRange; _selectedRangeList keeps
+    ''' which list the range belongs to. Deselecting clears the range without replotting.
     ''' </summary>
     Private Sub VirtualItemSelectRange(ByVal sender As Object, ByVal e As ListViewVirtualItemsSelectionRangeChangedEventArgs)
 
 
         If e.IsSelected Then
             _startEndSelectedRange = New Tuple(Of Integer, Integer)(e.StartIndex, e.EndIndex)
+            _selectedRangeList = CType(sender, ListView)
             PlotData()
 
         Else
@@ -332,8 +334,8 @@ Public Class SedimentPlot
     End Sub
     ''' <summary>
     ''' Real selections take precedence. The stored range is used only when SelectedIndices is empty
-    ''' and is inclusive: Start 3 and End 6 give Range(3, 4), which is 3, 4, 5, 6. Returns an empty
-    ''' list when there is neither.
+    ''' and the range came from this list, and is inclusive: Start 3 and End 6 give Range(3, 4),
+    ''' which is 3, 4, 5, 6. Returns an empty list when there is neither.
     ''' </summary>
     Private Function GetLVRSandProfilesSelectedIndices() As List(Of Integer)
         If lstRSandProfiles.SelectedIndices.Count > 0 Then
@@ -342,7 +344,7 @@ Public Class SedimentPlot
                 l.Add(lstRSandProfiles.SelectedIndices(i))
             Next
             Return l
-        ElseIf _startEndSelectedRange IsNot Nothing Then
+        ElseIf _startEndSelectedRange IsNot Nothing AndAlso _selectedRangeList Is lstRSandProfiles Then
             Return Enumerable.Range(_startEndSelectedRange.Item1, _startEndSelectedRange.Item2 - _startEndSelectedRange.Item1 + 1).ToList()
         End If
 
@@ -355,7 +357,7 @@ Public Class SedimentPlot
                 l.Add(lstStationsPlotXS.SelectedIndices(i))
             Next
             Return l
-        ElseIf _startEndSelectedRange IsNot Nothing Then
+        ElseIf _startEndSelectedRange IsNot Nothing AndAlso _selectedRangeList Is lstStationsPlotXS Then
             Return Enumerable.Range(_startEndSelectedRange.Item1, _startEndSelectedRange.Item2 - _startEndSelectedRange.Item1 + 1).ToList()
         End If
 
