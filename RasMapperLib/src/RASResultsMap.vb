@@ -1547,7 +1547,7 @@ Public Class RASResultsMap
                 Dim terrainElevs() As Single = mterrain.ComputePointElevations(mextent, plist)
 
                 Dim seriesValues As List(Of Single()) = map.GetTimeSeriesValues(geoPoints, terrainElevs)
-                If seriesValues.Count > 0 Then
+                If seriesValues IsNot Nothing AndAlso seriesValues.Count > 0 Then
                     seriesNames.Add(map.Results.Name)
                     dateEnums.Add(map.Results.ProfileDateTimes)
                     dataValues.Add(seriesValues(0))

@@ -44,8 +44,10 @@ Public Class LoadResultsTests
             Assert.Contains(maps, Function(m) m.MapType Is Mapping.MapTypes.Elevation)
             Assert.Same(mapper.TerrainsGroup.FindAllTerrains().Single(), depth.Terrain)
 
-            ' Terrain at x = 6.5 is 7: the surface of 5 then 12.5 gives depths of none then 5.5.
-            RASResultsMap.ParseMultipleUnsteadyResults(New List(Of RASResultsMap) From {depth}, New PointM(6.5, 10.5))
+            ' Terrain at x = 6.5 is 7: the surface of 5 then 12.5 gives depths of none then 5.5. A
+            ' stored map among the maps plotted has no time series and is left out.
+            Dim stored As New RASResultsMap(res, Mapping.MapTypes.Depth) With {.OutputMode = Mapping.OutputModes.StoredDefaultTerrain}
+            RASResultsMap.ParseMultipleUnsteadyResults(New List(Of RASResultsMap) From {stored, depth}, New PointM(6.5, 10.5))
             Dim plot = Windows.Forms.Application.OpenForms.OfType(Of PlotTimeSeries)().Single()
             Try
                 Dim series = CType(Oxy.OxyPlotExtensionMethods.GetPlotModel(plot).Series.Single(), OxyPlot.Series.LineSeries)
