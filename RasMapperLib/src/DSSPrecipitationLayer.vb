@@ -116,7 +116,7 @@ Public Class DSSPrecipitationLayer
       Dim allProfiles As New List(Of Any(Of Single()))
       Dim pfVals As Single() = Nothing
       For pfIdx = 0 To Me.ProfileCount - 1
-        TryReadRatioTile(dssr, pfIdx, convertFactor2, pfVals)
+        If Not TryReadRatioTile(dssr, pfIdx, convertFactor2, pfVals) Then Return Nothing
         ' ToArray copies the reused buffer, so each profile keeps its own values.
         allProfiles.Add(pfVals.ToArray)
       Next
