@@ -355,8 +355,8 @@ namespace H5Assist
                     bool isString = typeof(T) == typeof(string);
 
                     // A null value is stored as an empty string. This cast only works when T is
-                    // string; for any other type it throws, and the catch below swallows the
-                    // error.
+                    // string; for any other type it throws, and the catch below passes the error
+                    // on.
                     if (value == null)
                     {
                         value = (T)(object)string.Empty;
@@ -396,9 +396,10 @@ namespace H5Assist
             }
             catch (Exception ex)
             {
-                // Errors are only written to the console and never rethrown, so callers of this
-                // overload cannot detect a failed write.
+                // Errors are written to the console and rethrown, so callers of this overload
+                // see a failed write.
                 Console.WriteLine("WRITE ATTR ERROR: " + ex.Message);
+                throw;
             }
         }
 
@@ -440,6 +441,7 @@ namespace H5Assist
             catch (Exception ex)
             {
                 Console.WriteLine("WRITE ATTR ERROR: " + ex.Message);
+                throw;
             }
         }
 

@@ -104,6 +104,10 @@ namespace H5Assist.Tests
                 writer.WriteAttribute("/Geometry/Mesh", "Cells", 43);
                 writer.CreateGroup("/Geometry/Old");
                 writer.Delete("/Geometry/Old");
+
+                // A write to a missing object fails for the caller, not only on the console.
+                Assert.ThrowsAny<Exception>(() => writer.WriteAttribute("/Missing", "Title", "River reach"));
+                Assert.ThrowsAny<Exception>(() => writer.WriteAttribute("/Missing", "Extent", new[] { 0.5, 10.0 }));
             }
 
             using (var reader = new H5Reader(file))
