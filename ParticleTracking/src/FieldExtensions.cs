@@ -24,11 +24,9 @@ namespace ParticleTracking
             // determine size of x component in phys units
             double pixelSizeX = bbox.Width / pxWidth;
             double pixelSizeY = bbox.Height / pxHeight;
-
-            // A single averaged cell size is used for both axes, so the sample grid is square. For
-            // example, a box 4 wide and 2 high at 2 by 2 pixels gives sizes 2 and 1, an average of
-            // 1.5, and samples at x = 0.75 and 2.25.
-            float pixelSizeAvg = (float)(pixelSizeX + pixelSizeY) / 2f;
+            // Each axis uses its own cell size, so the samples fill the box. For example, a box 4
+            // wide and 2 high at 2 by 2 pixels gives sizes 2 and 1, and samples at x = 1 and 3,
+            // y = 0.5 and 1.5.
 
             // store in [y,x]
             for (int y = 0; y < pxHeight; y++)
@@ -36,7 +34,7 @@ namespace ParticleTracking
                 for (int x = 0; x < pxWidth; x++)
                 {
                     // Save position
-                    Point2D pos = (bbox.LowerLeft + (new Vector2D((x + 0.5f) * pixelSizeAvg, (y + 0.5f) * pixelSizeAvg)));
+                    Point2D pos = (bbox.LowerLeft + (new Vector2D((x + 0.5f) * (float)pixelSizeX, (y + 0.5f) * (float)pixelSizeY)));
 
                     result[y, x] = field.GetVelocity(pos);
 
@@ -45,7 +43,7 @@ namespace ParticleTracking
                     if (result[y, x] != Vector2D.NullVelocity)
                     {
                         // Converts velocity into pixel units per unit time.
-                        result[y, x] /= pixelSizeAvg;
+                        result[y, x] = new Vector2D(result[y, x].X / (float)pixelSizeX, result[y, x].Y / (float)pixelSizeY);
                     }
                 }
             }
