@@ -3372,7 +3372,7 @@ Public Class RASMapperCom
                 If iExists Then
                     ' For plan "C:\M\Model.p01" and run 3 this is "...\3\Run3.p01.hdf". A
                     ' folder without this file is skipped and the loop continues.
-                    Dim runTPlanFn As String = iDirectory & "\Run" & Format(i) & planFiletype & ".hdf"
+                    Dim runTPlanFn As String = Path.Combine(iDirectory, "Run" & Format(i) & planFiletype & ".hdf")
                     If File.Exists(runTPlanFn) Then
 
                         Dim data0(,) As Single = Nothing

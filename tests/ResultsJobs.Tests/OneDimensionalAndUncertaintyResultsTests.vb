@@ -62,4 +62,33 @@ Public Class OneDimensionalAndUncertaintyResultsTests
         Assert.Equal("", res.ErrorMessage)
         Assert.Equal({"Run0", "Run1", "Run2"}, res.ProfileNames)
     End Sub
+
+    ''' <summary>
+    ''' The uncertainty summary of a plan with two cross sections and two runs gathers each run's
+    ''' maximum water surfaces into one row per run, which the plan then loads as its profiles.
+    ''' </summary>
+    <Fact>
+    Public Sub UncertaintySummaryGathersOneRowPerRun()
+        Dim dir As String = PlanFile.NewFolder()
+        Dim hdf As String = WritePlanWithoutOutput(dir)
+        Using hw As New H5Assist.H5Writer(hdf, True, False)
+            hw.WriteArray("Geometry/Cross Sections/Lengths", New Single(,) {{1.0F, 1.0F, 1.0F}, {2.0F, 2.0F, 2.0F}})
+        End Using
+        For j = 0 To 1
+            Dim runDir As String = Directory.CreateDirectory(Path.Combine(dir, "Title", "Uncertainty Analysis", j.ToString())).FullName
+            ' The same name the summary builds for the run's plan file.
+            Using hw As New H5Assist.H5Writer(Path.Combine(runDir, "Run" & j & ".p01.hdf"))
+                hw.WriteArray(RASResults.sUnsteadySummaryXSMaxWaterSurface, New Single(,) {{10.0F + j, 20.0F + j}, {1.0F, 2.0F}})
+            End Using
+        Next
+
+        Call New RASMapperCom().UncertaintySummarize(Path.Combine(dir, "Plan.p01"), "Title")
+
+        Using hr As New H5Assist.H5Reader(hdf)
+            Dim rows(,) As Single = Nothing
+            hr.ReadDataset(RASResults.sUncertaintyAnalysisXSWaterSurface, rows)
+            Assert.Equal(New Single(,) {{10.0F, 20.0F}, {11.0F, 21.0F}}, rows)
+        End Using
+        Assert.Equal({"Run0", "Run1"}, New RASResults(hdf).ProfileNames)
+    End Sub
 End Class
