@@ -365,7 +365,7 @@ Partial Public Class RASMapper
     Private Sub tvw_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles tvw.KeyDown
 
         'Delete the layer node
-        If e.KeyCode = Keys.Delete AndAlso Me.tvw.SelectedNode.Level > 0 Then
+        If e.KeyCode = Keys.Delete AndAlso Me.tvw.SelectedNode IsNot Nothing AndAlso Me.tvw.SelectedNode.Level > 0 Then
             Dim selLayer As Layer = TryCast(Me.tvw.SelectedNode, Layer)
             If selLayer IsNot Nothing AndAlso selLayer.AllowRemove Then
                 selLayer.RemoveLayer()

@@ -104,6 +104,23 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub DeleteInTheLayerTreeWithNoNodeSelectedRemovesNothing()
+        Dim dir = NewFolder()
+        Dim tif = WriteTiff(dir, "kept")
+        Window.Run(Sub()
+                       Dim com As New RASMapperCom()
+                       com.ShowRasMapper(Path.Combine(dir, "new.rasmap"), "")
+                       Dim form = SharedData.RasMapper
+                       form.AddFiles({tif})
+                       Dim tvw = DirectCast(form.Controls.Find("tvw", True).Single(), TreeView)
+                       tvw.SelectedNode = Nothing
+                       Dim onKeyDown = GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance)
+                       onKeyDown.Invoke(tvw, {New KeyEventArgs(Keys.Delete)})
+                       Assert.Equal({"kept"}, LayerNames(form.MapLayersGroup))
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub FileSaveWritesProjectAndKeepsTheOldOneAsBackup()
         Dim dir = NewFolder()
         Dim a = WriteTiff(dir, "a")
