@@ -63,17 +63,22 @@ Partial Public Class LandCoverLayer
 
                     For i As Integer = 0 To Parameters.Parameters.Count - 1
                         Dim myPara = Parameters.Parameters(i)
-                        ' Iterates over a copy because the loop adds and removes keys in
-                        ' myPara.Values.
+                        ' Iterates over a copy because the loop removes keys from myPara.Values.
+                        ' Renamed values are added after it, as a new name may be a key not yet
+                        ' renamed. A key that is not a current class name is kept as it is.
                         Dim valDict = New Dictionary(Of String, Single)(myPara.Values)
+                        Dim renamed As New Dictionary(Of String, Single)
                         For Each kvp In valDict
                             Dim indxInName = oldClassNames.IndexOf(kvp.Key)
                             Dim newName = Classification.Classes.ElementAtOrDefault(indxInName)
-                            If kvp.Key <> newName Then
-                                myPara.Values.Add(newName, kvp.Value)
+                            If newName IsNot Nothing AndAlso kvp.Key <> newName Then
+                                renamed.Add(newName, kvp.Value)
                                 myPara.Values.Remove(kvp.Key)
                                 changeLogs.Add(New Tuple(Of String, String)(kvp.Key, newName))
                             End If
+                        Next
+                        For Each kvp In renamed
+                            myPara.Values(kvp.Key) = kvp.Value
                         Next
                     Next
 

@@ -104,6 +104,33 @@ Public Class LandCoverJobTests
         Assert.Equal(0.0F, ids(17, 5))
     End Sub
 
+    ' "Sanitize Classification Names" on a layer whose classes are named "a/b" and "a-b" (as a raster's
+    ' class table may name them) and whose table also holds a value of no current class: "a/b" becomes
+    ' "a-b" while that name is still held, and "a-b" becomes "a-b (2)"; each keeps its values.
+    <Fact>
+    Public Sub SanitizeClassificationNamesKeepsEachClassValuesUnderItsNewName()
+        Dim dir = NewFolder()
+        Dim lc = CreateLandCoverLayer.CreateFromPolygons(Path.Combine(dir, "LC.hdf"), LandCoverLayer.LandCoverType.LandCover, WriteCoverShapefile(dir), "Class", 10)
+        Window.Run(Sub()
+                       Dim form = OpenWindow(dir)
+                       form.MapLayersGroup.AddIfNotContains(lc)
+                       Dim cls = CType(lc.Classification, Geospatial.Rasters.Classifications.Classification)
+                       cls.Add(cls.GetID("Forest"), "a/b")
+                       cls.Add(cls.GetID("Grass"), "a-b")
+                       Dim n = lc.Parameters(LandCoverLayer.MANNINGS_HDF).Values
+                       n.Clear()
+                       n("a/b") = 0.1F
+                       n("a-b") = 0.2F
+                       n("Gone") = 0.3F
+                       WhenShown(Function(f) f.GetType().Name = "MessageBoxForm", Sub(box) box.Close())
+                       ContextItem(lc, "Sanitize Classification Names").PerformClick()
+                       Assert.Equal({"NoData", "a-b", "a-b (2)"}, lc.Classification.Classes.ToArray())
+                       Dim back = lc.Parameters(LandCoverLayer.MANNINGS_HDF).Values
+                       Assert.Equal(0.1F, back("a-b"))
+                       Assert.Equal(0.2F, back("a-b (2)"))
+                   End Sub)
+    End Sub
+
     ' Tools > New Land Cover with its default "empty" choice: the new layer holds class 0 "NoData" (the
     ' class of cells outside every classification polygon), saves, and its table edited in "Edit Land
     ' Cover Data Table" is saved with it.
