@@ -742,5 +742,14 @@ Public Class RiverStationNamesByRiver
 
     End Sub
 
+    ''' <summary>
+    ''' Every column of both grids is made unsortable as it is added, because the handlers index
+    ''' _riverMap.Rivers and _dtRS with grid row indices. A bound grid rebuilds its columns when its
+    ''' handle is created (under Mono), which drops the NotSortable set when the grids are set up.
+    ''' </summary>
+    Private Sub dgv_ColumnAdded(sender As Object, e As DataGridViewColumnEventArgs) Handles dgvRS.ColumnAdded, dgvRivers.ColumnAdded
+        e.Column.SortMode = DataGridViewColumnSortMode.NotSortable
+    End Sub
+
 
 End Class

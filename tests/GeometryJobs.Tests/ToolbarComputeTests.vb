@@ -173,4 +173,50 @@ Partial Public Class FeatureEditorToolbarTests
                                End Sub)
                    End Sub)
     End Sub
+
+    ' Adjust River Stations: after a click on the stations grid's header, Add changes the station
+    ' of the row selected; after a click on the river grid's header, the river picked in a row is
+    ' the one named in it, with its own stations listed.
+    <Fact>
+    Public Sub RowsPickedAfterAHeaderClickInAdjustRiverStationsAreTheOnesShown()
+        WithMapper(Sub(mapper)
+                       Dim geom = NewGeometry(mapper)
+                       AddCreek(geom)
+                       geom.River.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2000, 2500}, {50, 50})))
+                       geom.River.SetRiverName(1, "Alpha")
+                       geom.River.SetReachName(1, "Lower")
+                       geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2100, 2100}, {400, 100})))
+                       geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2400, 2400}, {400, 100})))
+                       geom.XS.AddFeature(New RasMapperLib.Polyline(New RasMapperLib.PointMs({2300, 2300}, {90, 10})))
+                       geom.LoadSaveAllLayers()
+
+                       Editing(geom.XS,
+                               Sub()
+                                   geom.XS.ComputeSetRRRSAll()
+                                   Using dlg As New RasMapperLib.RiverStationNamesByRiver(geom.XS.GetFeatureEditor(), Nothing)
+                                       dlg.Show()
+                                       Dim rivers = DirectCast(dlg.Controls.Find("dgvRivers", True).Single(), System.Windows.Forms.DataGridView)
+                                       Dim rs = DirectCast(dlg.Controls.Find("dgvRS", True).Single(), System.Windows.Forms.DataGridView)
+                                       Dim onHeaderClick = GetType(System.Windows.Forms.DataGridView).GetMethod("OnColumnHeaderMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                                       Dim headerClick = New System.Windows.Forms.DataGridViewCellMouseEventArgs(0, -1, 5, 5, New System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.Left, 1, 5, 5, 0))
+                                       Dim pick = Sub(river As String) rivers.CurrentCell = rivers.Rows.Cast(Of System.Windows.Forms.DataGridViewRow)().Single(Function(r) CStr(r.Cells(0).Value) = river).Cells(0)
+
+                                       pick("Creek")
+                                       Assert.Equal(2, rs.RowCount)
+                                       onHeaderClick.Invoke(rs, {headerClick})
+                                       rs.ClearSelection()
+                                       rs.Rows(0).Cells(1).Selected = True
+                                       AnswerInputBox("1")
+                                       DirectCast(dlg.Controls.Find("btnAdd", True).Single(), System.Windows.Forms.Button).PerformClick()
+                                       Assert.Equal(CDbl(rs.Rows(0).Cells(0).Value) + 1, CDbl(rs.Rows(0).Cells(1).Value))
+
+                                       onHeaderClick.Invoke(rivers, {headerClick})
+                                       For Each river In {"Alpha", "Creek"}
+                                           pick(river)
+                                           Assert.Equal(If(river = "Alpha", 1, 2), rs.RowCount)
+                                       Next
+                                   End Using
+                               End Sub)
+                   End Sub)
+    End Sub
 End Class
