@@ -169,7 +169,7 @@ Public Class KMLExport
     End Sub
 
     Private Sub tbCellSize_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles tbCellSize.TextChanged
-        _isCellSizeOK = Int32.TryParse(tbCellSize.Text, _cellSize)
+        _isCellSizeOK = Int32.TryParse(tbCellSize.Text, _cellSize) AndAlso _cellSize > 0
         Me.Refresh()
         IsDataOk()
     End Sub
@@ -201,6 +201,7 @@ Public Class KMLExport
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click
+        If Not _canApply Then Return
         If ExportLayer2KML() Then
             _clickedOK = True
             Me.Close()
