@@ -561,6 +561,7 @@ Public Class KMLExport
                     reporter.ReportMessage("Processing polygons: " & polyCount.ToString & "/" & validCells.Count.ToString, MessageType.Progress)
                     reporter.ReportProgress(CInt(polyCount / validCells.Count * 30) + 40)
                 End While
+                processTask.Wait()
 
                 'Various lists used to fill in the properties of our kml file.
                 Dim SlicedTopLeft As List(Of Single) = New List(Of Single)(CellPolygons.Length)
@@ -665,6 +666,7 @@ Public Class KMLExport
                         reporter.ReportMessage("Adding KML MetaData (" & (polyCount / (exportLayer.FeatureCount() - 1) * 100).ToString("0.##") & "%)", MessageType.Progress)
                         reporter.ReportProgress(CInt(polyCount / (exportLayer.FeatureCount() - 1) * 20) + 70)
                     End While
+                    metaTask.Wait()
 
                 Catch ex As Exception
                     MessageBox.Show("There was an issue making the KML file. " & vbCrLf & "Exception information: " & ex.Message & vbCrLf & "Ogr2ogr2 information: " & ogrInfo, "Error saving KML", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -834,6 +836,7 @@ Public Class KMLExport
                     reporter.ReportMessage("Adding elevation information to KML file (" & (polyCount / (nodenum.Count - 1) * 100).ToString("0.##") & "%)", MessageType.Progress)
                     reporter.ReportProgress(CInt(polyCount / (nodenum.Count - 1) * 10) + 90)
                 End While
+                Task2.Wait()
 
                 'Last task for the kml file is re-writing the whole file.
                 System.IO.File.WriteAllLines(KMLFile, lines)
