@@ -609,9 +609,9 @@ Public Class KMLExport
                 Try
                     kml = XDocument.Load(KMLFile)
                     Dim kmlxmlns As XNamespace = "http://www.opengis.net/kml/2.2"
-                    kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Add(New XElement("SimpleField", New XAttribute("name", "Depth"), New XAttribute("type", "float")))
-                    kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Add(New XElement("SimpleField", New XAttribute("name", "Velocity"), New XAttribute("type", "float")))
-                    kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Add(New XElement("SimpleField", New XAttribute("name", "Water Surface Elevation"), New XAttribute("type", "float")))
+                    kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Add(New XElement(kmlxmlns + "SimpleField", New XAttribute("name", "Depth"), New XAttribute("type", "float")))
+                    kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Add(New XElement(kmlxmlns + "SimpleField", New XAttribute("name", "Velocity"), New XAttribute("type", "float")))
+                    kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Add(New XElement(kmlxmlns + "SimpleField", New XAttribute("name", "Water Surface Elevation"), New XAttribute("type", "float")))
                     ' The schema's name and id are set to "RAS" so that every SchemaData's
                     ' schemaUrl of "#RAS" refers to it.
                     kml.Element(kmlxmlns + "kml").Element(kmlxmlns + "Document").Element(kmlxmlns + "Schema").Attribute("name").SetValue(Schem)
@@ -645,17 +645,17 @@ Public Class KMLExport
                                         End With
                                         Element.SetAttributeValue("id", index)
                                         If _altitudeMode = AbsoluteHeight Then
-                                            Element.Add(New XElement("name", If(SlicedWSE(index) = -9999, "NoData", "WSE:" & SlicedWSE(index).ToString & "ft")))
+                                            Element.Add(New XElement(kmlxmlns + "name", If(SlicedWSE(index) = -9999, "NoData", "WSE:" & SlicedWSE(index).ToString & "ft")))
                                         Else
-                                            Element.Add(New XElement("name", If(SlicedDepth(index) = -9999, "NoData", "Depth:" & SlicedDepth(index).ToString & "ft")))
+                                            Element.Add(New XElement(kmlxmlns + "name", If(SlicedDepth(index) = -9999, "NoData", "Depth:" & SlicedDepth(index).ToString & "ft")))
                                         End If
                                         ' The converted attributes are replaced by text values for
                                         ' Depth, Velocity and WSE. A value of -9999 is shown as
                                         ' "NoData".
                                         data.RemoveNodes()
-                                        data.Add(New XElement("SimpleData", If(SlicedDepth(index) = -9999, "NoData", SlicedDepth(index).ToString & "ft"), New XAttribute("name", "Depth")))
-                                        data.Add(New XElement("SimpleData", If(SlicedVelocity(index) = -9999, "NoData", SlicedVelocity(index).ToString & "ft/s"), New XAttribute("name", "Velocity")))
-                                        data.Add(New XElement("SimpleData", If(SlicedWSE(index) = -9999, "NoData", SlicedWSE(index).ToString & "ft"), New XAttribute("name", "WSE")))
+                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedDepth(index) = -9999, "NoData", SlicedDepth(index).ToString & "ft"), New XAttribute("name", "Depth")))
+                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedVelocity(index) = -9999, "NoData", SlicedVelocity(index).ToString & "ft/s"), New XAttribute("name", "Velocity")))
+                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedWSE(index) = -9999, "NoData", SlicedWSE(index).ToString & "ft"), New XAttribute("name", "WSE")))
                                         polyCount = System.Threading.Interlocked.Increment(polyCount)
                                     End If
                                 End Sub)
