@@ -645,17 +645,17 @@ Public Class KMLExport
                                         End With
                                         Element.SetAttributeValue("id", index)
                                         If _altitudeMode = AbsoluteHeight Then
-                                            Element.Add(New XElement(kmlxmlns + "name", If(SlicedWSE(index) = -9999, "NoData", "WSE:" & SlicedWSE(index).ToString & "ft")))
+                                            Element.Add(New XElement(kmlxmlns + "name", If(SlicedWSE(index) = -9999, "NoData", "WSE:" & SlicedWSE(index).ToString & SharedData.ShortLengthUnits)))
                                         Else
-                                            Element.Add(New XElement(kmlxmlns + "name", If(SlicedDepth(index) = -9999, "NoData", "Depth:" & SlicedDepth(index).ToString & "ft")))
+                                            Element.Add(New XElement(kmlxmlns + "name", If(SlicedDepth(index) = -9999, "NoData", "Depth:" & SlicedDepth(index).ToString & SharedData.ShortLengthUnits)))
                                         End If
                                         ' The converted attributes are replaced by text values for
                                         ' Depth, Velocity and WSE. A value of -9999 is shown as
                                         ' "NoData".
                                         data.RemoveNodes()
-                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedDepth(index) = -9999, "NoData", SlicedDepth(index).ToString & "ft"), New XAttribute("name", "Depth")))
-                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedVelocity(index) = -9999, "NoData", SlicedVelocity(index).ToString & "ft/s"), New XAttribute("name", "Velocity")))
-                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedWSE(index) = -9999, "NoData", SlicedWSE(index).ToString & "ft"), New XAttribute("name", "WSE")))
+                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedDepth(index) = -9999, "NoData", SlicedDepth(index).ToString & SharedData.ShortLengthUnits), New XAttribute("name", "Depth")))
+                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedVelocity(index) = -9999, "NoData", SlicedVelocity(index).ToString & SharedData.ShortVelocityUnits), New XAttribute("name", "Velocity")))
+                                        data.Add(New XElement(kmlxmlns + "SimpleData", If(SlicedWSE(index) = -9999, "NoData", SlicedWSE(index).ToString & SharedData.ShortLengthUnits), New XAttribute("name", "WSE")))
                                         polyCount = System.Threading.Interlocked.Increment(polyCount)
                                     End If
                                 End Sub)
