@@ -54,8 +54,8 @@ Public Class StructureIdentifier
     End Function
     ''' <summary>
     ''' Text is compared after Trim, so surrounding spaces never matter. This instance's Connection
-    ''' alone picks the branch, and the other identifier's compared fields must be non-null because
-    ''' Trim is called on them.
+    ''' alone picks the branch, and the other identifier's River, Reach and RiverStation must be
+    ''' non-null because Trim is called on them; its missing Connection reads as empty.
     ''' </summary>
     Public Function Matches(ByVal otherStructure As StructureIdentifier) As Boolean
         If otherStructure Is Nothing Then Return False
@@ -69,7 +69,7 @@ Public Class StructureIdentifier
                 Return False
             End If
         Else
-            If Connection.Trim = otherStructure.Connection.Trim Then
+            If Connection.Trim = otherStructure.Connection?.Trim Then
                 Return True
             Else
                 Return False

@@ -1,0 +1,10 @@
+' Structure identifiers: one naming a connection and one naming a river station are simply unequal.
+Public Class StructureIdentifierTests
+
+    <Fact>
+    Public Sub ConnectionAndRiverStationIdentifiersDoNotMatch()
+        Dim conn As New RasMapperLib.StructureIdentifier("Levee")
+        Dim rs As New RasMapperLib.StructureIdentifier("Creek", "Upper", "100")
+        Assert.False(conn.Matches(rs))
+    End Sub
+End Class
