@@ -54,8 +54,7 @@ Public Class StructureIdentifier
     End Function
     ''' <summary>
     ''' Text is compared after Trim, so surrounding spaces never matter. This instance's Connection
-    ''' alone picks the branch, and the other identifier's River, Reach and RiverStation must be
-    ''' non-null because Trim is called on them; its missing Connection reads as empty.
+    ''' alone picks the branch, and the other identifier's missing fields read as empty.
     ''' </summary>
     Public Function Matches(ByVal otherStructure As StructureIdentifier) As Boolean
         If otherStructure Is Nothing Then Return False
@@ -63,7 +62,7 @@ Public Class StructureIdentifier
             Return PumpStation?.Trim = otherStructure.PumpStation?.Trim
         End If
         If String.IsNullOrEmpty(Connection) Then
-            If River.Trim = otherStructure.River.Trim AndAlso Reach.Trim = otherStructure.Reach.Trim AndAlso RiverStation.Trim = otherStructure.RiverStation.Trim Then
+            If River.Trim = otherStructure.River?.Trim AndAlso Reach.Trim = otherStructure.Reach?.Trim AndAlso RiverStation.Trim = otherStructure.RiverStation?.Trim Then
                 Return True
             Else
                 Return False

@@ -6,5 +6,6 @@ Public Class StructureIdentifierTests
         Dim conn As New RasMapperLib.StructureIdentifier("Levee")
         Dim rs As New RasMapperLib.StructureIdentifier("Creek", "Upper", "100")
         Assert.False(conn.Matches(rs))
+        Assert.False(rs.Matches(conn))
     End Sub
 End Class
