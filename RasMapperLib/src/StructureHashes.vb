@@ -47,7 +47,10 @@ Public Class StructureIdentifier
         Return Not (IsConnection)
     End Function
     Public Overrides Function GetHashCode() As Integer
-        Return (River & Reach & RiverStation & Connection & PumpStation).GetHashCode
+        ' Hashes only what Matches compares, trimmed, so identifiers that match hash alike.
+        If Not String.IsNullOrEmpty(PumpStation) Then Return PumpStation.Trim.GetHashCode
+        If String.IsNullOrEmpty(Connection) Then Return (River?.Trim & Reach?.Trim & RiverStation?.Trim).GetHashCode
+        Return Connection.Trim.GetHashCode
     End Function
     Public Overrides Function Equals(obj As Object) As Boolean
         Return Matches(TryCast(obj, StructureIdentifier))
@@ -92,7 +95,7 @@ Public Class StructureGroupIdentifier
         Me.GroupName = groupname
     End Sub
     Public Overrides Function GetHashCode() As Integer
-        Return (StructureID.River & StructureID.Reach & StructureID.RiverStation & StructureID.Connection & GroupName).GetHashCode
+        Return (StructureID.GetHashCode & GroupName).GetHashCode
     End Function
     Public Overrides Function Equals(obj As Object) As Boolean
         Return Matches(TryCast(obj, StructureGroupIdentifier))
