@@ -105,7 +105,8 @@ Public Class DelaunayTINFactory
             _stitches = Nothing
         End If
 
-        ' An empty but non-null perimeter, breakline list or point set still passes this check.
+        ' An empty but non-null perimeter, breakline list or point set still passes this check; when
+        ' all of them are empty the extent below comes out Nothing, and that is refused the same way.
         If _perimeter Is Nothing AndAlso
            _breaklines Is Nothing AndAlso
            _massPoints Is Nothing AndAlso
@@ -135,6 +136,9 @@ Public Class DelaunayTINFactory
 
         ' Initially set extent to cover all Perimeter, Breaklines, MassPoints and Stitches.
         Dim newExtent As Extent = ComputeMaximalExtent()
+        If newExtent Is Nothing Then
+            Throw New ArgumentException("DelaunayTINFactory: At least 1 of the following inputs/constraints should be non-empty: Perimeter, Breaklines, MassPoints, Stitches.")
+        End If
 
         ' It is possible that all objects are co-located. Enforce small tolerances to avoid that problem
         ' Also make sure the extent is 'squoctagonable' by the AddOctagonPointsAndTriangles() function.
