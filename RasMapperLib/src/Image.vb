@@ -35,8 +35,9 @@ Public Class Image
 	End Sub
 
 	''' <summary>
-	''' Reads six lines, in order, into _A.._F. A missing file or an unparsable line returns False,
-	''' and values parsed before the failure stay assigned.
+	''' Reads six lines, in order, into _A.._F, then sets the bounds from them and the image's size
+	''' in pixels. A missing file, an unparsable line or an unreadable image returns False, and
+	''' values set before the failure stay assigned.
 	''' </summary>
 	Public Function ReadWorldFile() As Boolean
 		Dim worldFilename As String = GetWorldFilename(_filename)
@@ -49,6 +50,15 @@ Public Class Image
 			_E = Double.Parse(myFile.ReadLine)
 			_F = Double.Parse(myFile.ReadLine)
 			myFile.Close()
+			End Using
+			' The six values place pixel centres (x = _A * col + _C * row + _E, y = _B * col + _D * row + _F),
+			' so the bounds run along the outer edges of the corner pixels, half a pixel further out.
+			Using bmp As New Bitmap(_filename)
+			Dim x0 As Double = _E - (_A + _C) / 2, y0 As Double = _F - (_B + _D) / 2
+			_minX = x0 + System.Math.Min(0, bmp.Width * _A) + System.Math.Min(0, bmp.Height * _C)
+			_maxX = x0 + System.Math.Max(0, bmp.Width * _A) + System.Math.Max(0, bmp.Height * _C)
+			_minY = y0 + System.Math.Min(0, bmp.Width * _B) + System.Math.Min(0, bmp.Height * _D)
+			_maxY = y0 + System.Math.Max(0, bmp.Width * _B) + System.Math.Max(0, bmp.Height * _D)
 			End Using
 			Return True
 		Catch ex As Exception
