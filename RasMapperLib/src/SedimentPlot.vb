@@ -1044,12 +1044,12 @@ Public Class SedimentPlot
             dgv.DataSource = _dt
             dgv.RowHeadersWidth = 20
             dgv.Columns(0).Width = 40
-            ' Column 1 is there only when a series is selected.
-            If Me.lstSeries.SelectedIndices.Count > 0 Then dgv.Columns(1).Width = 100
+            ' Column 1 is there only when a selected series was written to the table.
+            If dgv.Columns.Count > 1 Then dgv.Columns(1).Width = 100
             For i As Integer = 2 To dgv.Columns.Count - 1
                 dgv.Columns(2).Width = 100
             Next
-            If _dateAxis = True AndAlso Me.lstSeries.SelectedIndices.Count > 0 Then dgv.Columns(1).DefaultCellStyle.Format = "ddMMMyyyy HH:mm:ss"
+            If _dateAxis = True AndAlso dgv.Columns.Count > 1 Then dgv.Columns(1).DefaultCellStyle.Format = "ddMMMyyyy HH:mm:ss"
             dgv.ResumeLayout()
 
         End If
