@@ -1430,7 +1430,7 @@ Public Class SedimentPlot
     End Sub
 
     Private Sub ckWSE_CheckedChanged(sender As Object, e As EventArgs) Handles ckWSE.CheckedChanged
-        LoadPlotData()
+        PlotData()
     End Sub
 #End Region
 End Class
