@@ -50,9 +50,14 @@ Public Class OxyPlotHEC
     End Function
 
     Public Sub UpdateAxisLimits()
-        ' Recalculates the model first so ActualMinimum and ActualMaximum reflect the current data
+        ' Clears the old absolute limits, which would bound the recalculated range, then recalculates
+        ' the model at once so ActualMinimum and ActualMaximum reflect the current data
         ' before they are copied into the absolute limits that bound panning and zooming.
-        _plotModel.InvalidatePlot(True)
+        For Each objAxis As Axis In _plotModel.Axes
+            objAxis.AbsoluteMinimum = Double.MinValue
+            objAxis.AbsoluteMaximum = Double.MaxValue
+        Next
+        CType(_plotModel, IPlotModel).Update(True)
         'populate Y axis limits
         For Each objSeries As LineSeries In _plotModel.Series
             Dim objAxis As Axis = GetYAxis(objSeries.YAxisKey)

@@ -30,4 +30,32 @@ Public Class SedimentPlotTests
             Assert.Equal(1, CType(dgv.DataSource, Data.DataTable).Columns.Count)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A replot clears the series at heights 1 to 2 and adds one at 10 to 20: the Y axis's
+    ''' absolute limits, which bound panning and zooming, take in the new heights.
+    ''' </summary>
+    <Fact>
+    Public Sub AReplotWithHigherDataWidensTheYAxisLimitsToTheNewData()
+        Using form As New SedimentPlot()
+            Dim plt = CType(form.Controls.Find("plt", True).Single(), OxyPlotHEC)
+            plt.LoadPlotModel()
+            plt.AddXAxisPrimary("Station", "ft")
+            plt.AddYAxisPrimary("Elevation", "ft")
+            Dim low As New OxyPlot.Series.LineSeries With {.XAxisKey = OxyPlotHEC.sXAxisPrimary, .YAxisKey = OxyPlotHEC.sYAxisPrimary}
+            low.Points.Add(New OxyPlot.DataPoint(0, 1))
+            low.Points.Add(New OxyPlot.DataPoint(1, 2))
+            plt.AddSeries(low)
+
+            plt.Model.Series.Clear()
+            Dim high As New OxyPlot.Series.LineSeries With {.XAxisKey = OxyPlotHEC.sXAxisPrimary, .YAxisKey = OxyPlotHEC.sYAxisPrimary}
+            high.Points.Add(New OxyPlot.DataPoint(0, 10))
+            high.Points.Add(New OxyPlot.DataPoint(1, 20))
+            plt.AddSeries(high)
+
+            Dim yAxis = plt.Model.Axes.Single(Function(a) a.Key = OxyPlotHEC.sYAxisPrimary)
+            Assert.InRange(yAxis.AbsoluteMinimum, Double.MinValue, 10)
+            Assert.InRange(yAxis.AbsoluteMaximum, 20, Double.MaxValue)
+        End Using
+    End Sub
 End Class
