@@ -65,6 +65,11 @@ Public Class KMLExport
     End Sub
 
     Private Sub KMLExport_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ' A layer refused by New leaves no _fLayer; the dialog closes instead of loading.
+        If _fLayer Is Nothing Then
+            Close()
+            Return
+        End If
         ToolTipSetup()
 
         lblFilterTol.Text = "Boundary Polygon Filter Tolerance " & SharedData.ShortLengthUnits.ToString.InParentheses & ":"

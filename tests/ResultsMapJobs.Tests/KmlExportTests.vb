@@ -35,4 +35,16 @@ Public Class KmlExportTests
                        Assert.Empty(Directory.GetFiles(folder, "*.km?"))
                    End Sub)
     End Sub
+
+    ''' <summary>A layer that is not a results map is refused: its message answered, the dialog shown closes at once.</summary>
+    <Fact>
+    Public Sub ALayerNotAResultsMapClosesTheDialog()
+        Window.Run(Sub()
+                       Answer(Of Form)(Sub(box) box.Close(), Function(f) f.GetType().Name = "MessageBoxForm")
+                       Dim dlg As New KMLExport(New PolygonFeatureLayer)
+                       dlg.Show()
+                       Assert.False(dlg.Visible)
+                       Assert.True(dlg.IsDisposed)
+                   End Sub)
+    End Sub
 End Class
